@@ -1,0 +1,5 @@
+namespace Obmevel.PDF
+{
+	// PDF > PageMode
+	public enum CatalogPageMode {UseNone, UseOutlines, UseThumbs, FullScreen}
+}

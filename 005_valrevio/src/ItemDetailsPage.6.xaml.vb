@@ -1,0 +1,4 @@
+Partial Public Class ItemDetailsPage
+    Inherits System.Windows.Controls.Page
+
+End Class

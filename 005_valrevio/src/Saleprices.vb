@@ -1,0 +1,27 @@
+Option Compare Text
+Imports System.ServiceModel
+Imports gartara
+
+
+Public Class Saleprices
+    Public Shared Function LoadSaleAndContractPrices(AccountID As Integer, ItemNo As String) As DataTable
+        Dim dt As New DataTable()
+        Try
+            Dim ser As ISales = globals3.ChannelFactoryS.CreateChannel
+            dt = ser.oeGetPrices(AccountID, ItemNo, My.Settings.UserID, globals1.m_UserS)
+            CType(ser, Channels.IChannel).Close()
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad("Sale Prices"), ex, False)
+        End Try
+        Return dt
+    End Function
+    Public Shared Function getPriceIndex(ByRef dt As DataTable, PriceTypeID As Integer, Quantity As Integer) As Integer
+        ' This returns the index of the first row whose PriceTypeID matches, or -1 when none does.
+        For rowCount As Integer = 0 To dt.Rows.Count - 1
+            If dt.Rows(rowCount).Item("PriceTypeID") = PriceTypeID Then
+                Return rowCount
+            End If
+        Next
+        Return -1
+    End Function
+End Class

@@ -1,0 +1,12 @@
+namespace Obmevel.Drawing.Layout
+{
+    /// <summary>
+    /// Vertical placement of content within its box.
+    /// </summary>
+    public enum VerticalAlignment
+    {
+        Top,
+        Middle,
+        Bottom
+    }
+}

@@ -1,0 +1,14 @@
+namespace Obmevel.WMF
+{
+    /// <summary>
+    /// Kind of graphics object used by a metafile.
+    /// </summary>
+    public enum MetaObjectType
+    {
+        Default,
+        Font,
+        Brush,
+        Pen,
+        Bitmap
+    }
+}
