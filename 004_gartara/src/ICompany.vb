@@ -1,5 +1,5 @@
 Imports System.ServiceModel
-Imports serviceDataContracts
+Imports gartara.serviceDataContracts
 
 
 ''' <summary>
