@@ -124,7 +124,7 @@ Partial Public Class AccountBalancePage
 
         Try
 
-            _toAddressTable = Addresses.loadAddressNoCacheDB(EntityType.Customer, m_accountiD)
+            _toAddressTable = Addresses.loadAddressNoCacheDB(ReportEnums.Source.Customer, m_accountiD)
 
             _toAddressTable.Columns("AddressID").ColumnMapping = MappingType.Hidden
             _toAddressTable.Columns("IsDefault").ColumnMapping = MappingType.Hidden
@@ -173,7 +173,7 @@ Partial Public Class AccountBalancePage
             Dim retn As Boolean
 
             ' CInt(Nothing) is 0, so with no ship-to selected the server is sent address 0.
-            retn = client.address_updateDefault(EntityType.Customer, m_accountiD, CInt(cmbAddressIndexShip.SelectedValue), My.Settings.UserID, m_UserS)
+            retn = client.address_updateDefault(ReportEnums.Source.Customer, m_accountiD, CInt(cmbAddressIndexShip.SelectedValue), My.Settings.UserID, m_UserS)
 
             CType(client, ICommunicationObject).Close()
 
@@ -207,7 +207,7 @@ Partial Public Class AccountBalancePage
         ' confirmed update.
         dlg.dtAddresses = _toAddressTable.Copy()
         dlg.AdrIndex = Addresses.getIndex(_toAddressTable, ReportEnums.AddressTypes.InvoiceToAddress)
-        dlg.EntityType = EntityType.Customer
+        dlg.EntityType = ReportEnums.Source.Customer
         dlg.TypeID = ReportEnums.AddressTypes.InvoiceToAddress
 
         Dim result As Boolean? = dlg.ShowDialog()
@@ -231,7 +231,7 @@ Partial Public Class AccountBalancePage
         dlg.m_AccountName = txtAccountName.Text
         ' The index is looked up from the selected AddressID. With nothing selected, CInt gives 0.
         dlg.AdrIndex = Addresses.getIndex2(_toAddressTable, CInt(cmbAddressIndexShip.SelectedValue))
-        dlg.EntityType = EntityType.Customer
+        dlg.EntityType = ReportEnums.Source.Customer
         dlg.TypeID = ReportEnums.AddressTypes.ShipToAddress
 
         Dim result As Boolean? = dlg.ShowDialog()

@@ -64,7 +64,7 @@ Partial Public Class AccountBalancePage
         Dim glv As glData
         ' DateInterval fills glv, fromDate and tillDate from the picker; when it returns False
         ' nothing is loaded and the grid keeps its old rows.
-        If Not DateInterval(DatePickerTransaction, glv, Convert.ToBoolean(chkMonthInterval.IsChecked), fromDate, tillDate, False) Then Exit Sub
+        If Not settings.DateInterval(DatePickerTransaction, glv, Convert.ToBoolean(chkMonthInterval.IsChecked), fromDate, tillDate, False) Then Exit Sub
 
         Dim i As Integer
         Dim sum As Decimal

@@ -435,7 +435,7 @@ Partial Public Class AccountBalancePage
         prvAddress.AdrIndex = _toAddressIndex
         prvAddress.m_AccountID = m_accountiD
         prvAddress.m_AccountName = txtAccountName.Text
-        prvAddress.EntityType = EntityTypes.Customers
+        prvAddress.EntityType = gartara.ReportEnums.Source.Customer
         prvAddress.TypeID = AddressTypes.Purchasing
         ' The dialog works on a copy, so this page's address table changes only through loadAddr.
         prvAddress.dtAddresses = _toAddressTable.Copy

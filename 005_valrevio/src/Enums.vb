@@ -23,3 +23,43 @@ Public Enum UserManual As Integer
     SystemIndex = 9
     TaxAdministrationIndex = 10
 End Enum
+
+''' <summary>
+''' The OrderSourceID of a production line (pro_cur). 100 is a stock order; 200 and 201 are back
+''' orders for a customer, 201 one that ships direct. A line fully reserved from stock is issued:
+''' a back order's stock can ship, a stock order's is issued directly.
+''' </summary>
+Public Enum OrderSource As Integer
+    StockOrder = 100
+    DirectIssue = 100
+    StockIssue = 200
+    DirectBackOrder = 201
+End Enum
+
+''' <summary>
+''' Line statuses the screens compare StatusID with. 35 is set by the pick operation.
+''' </summary>
+Public Enum Status As Integer
+    Picked = 35
+End Enum
+
+''' <summary>
+''' How ProdItemOrderPage finds its line: by job (JobNoID), with no work order given.
+''' </summary>
+Public Enum CriteriaOrderLines As Integer
+    Job = 0
+End Enum
+
+''' <summary>
+''' Results of the service's posting operations: 1 means the user could not be validated.
+''' </summary>
+Public Enum glTrnFlags As Integer
+    UserError = 1
+End Enum
+
+''' <summary>
+''' Results of receiveOrderLines: 34 when a line's serial number could not be recorded.
+''' </summary>
+Public Enum returnTypes As Integer
+    NoSerialNumber = 34
+End Enum

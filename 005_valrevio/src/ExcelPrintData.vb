@@ -2,12 +2,9 @@ Imports Microsoft.Office.Interop
 Public Class ExcelPrintData
     Public Sub CopyToExcel(ByVal dt As DataTable, Optional ByVal Title As String = "")
         Try
-            Dim excelType As Type
             Dim oExcel As Excel.Application
             dt.AcceptChanges()
-            Dim aGuid As New Guid("00024500-0000-0000-C000-000000000046")
-            excelType = Type.GetTypeFromCLSID(aGuid)
-            oExcel = Activator.CreateInstance(excelType)
+            oExcel = CreateObject("Excel.Application")
             oExcel.Workbooks.Add(Excel.XlWBATemplate.xlWBATWorksheet)
             Dim workbook As Excel.Workbook = oExcel.Workbooks(1)
             Dim workSheet As Excel.Worksheet = workbook.Worksheets(1)
@@ -43,11 +40,8 @@ Public Class ExcelPrintData
     End Sub
     Public Sub ImportTemplate(ByVal it As ArrayList)
         Try
-            Dim excelType As Type
             Dim oExcel As Excel.Application
-            Dim aGuid As New Guid("00024500-0000-0000-C000-000000000046")
-            excelType = Type.GetTypeFromCLSID(aGuid)
-            oExcel = Activator.CreateInstance(excelType)
+            oExcel = CreateObject("Excel.Application")
             oExcel.Workbooks.Add(Excel.XlWBATemplate.xlWBATWorksheet)
             Dim workbook As Excel.Workbook = oExcel.Workbooks(1)
             Dim workSheet As Excel.Worksheet = workbook.Worksheets(1)

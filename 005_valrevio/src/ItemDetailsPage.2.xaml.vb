@@ -19,10 +19,10 @@ Partial Public Class ItemDetailsPage
     ''' </summary>
     Private Sub PrintDetails_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
         Try
-            Dim printFontTitle As Drawing.Font = New Drawing.Font("Arial", 12, Drawing.FontStyle.Bold)
-            Dim printFont As Drawing.Font = New Drawing.Font("Arial", 9)
-            Dim printFontBold As Drawing.Font = New Drawing.Font("Arial", 9, Drawing.FontStyle.Bold)
-            Dim printFontSmall As Drawing.Font = New Drawing.Font("Arial", 7)
+            Dim printFontTitle As System.Drawing.Font = New System.Drawing.Font("Arial", 12, System.Drawing.FontStyle.Bold)
+            Dim printFont As System.Drawing.Font = New System.Drawing.Font("Arial", 9)
+            Dim printFontBold As System.Drawing.Font = New System.Drawing.Font("Arial", 9, System.Drawing.FontStyle.Bold)
+            Dim printFontSmall As System.Drawing.Font = New System.Drawing.Font("Arial", 7)
             Dim leftMargin As Single = e.MarginBounds.Left
             Dim yPos As Single = e.MarginBounds.Top
             ' Line heights are measured against the page's Graphics, so the row spacing follows
@@ -210,7 +210,7 @@ Partial Public Class ItemDetailsPage
     ''' Shows the build details sheet in a preview and prints it only when the dialog returns OK.
     ''' </summary>
     Private Sub PrintProduction()
-        Dim pd As New Drawing.Printing.PrintDocument()
+        Dim pd As New System.Drawing.Printing.PrintDocument()
         pd.DefaultPageSettings.Landscape = False
         pd.DocumentName = Title
         AddHandler pd.PrintPage, AddressOf PrintBuildBuy_PrintPage
@@ -240,10 +240,10 @@ Partial Public Class ItemDetailsPage
                                    ByVal e As System.Drawing.Printing.PrintPageEventArgs)
 
         Try
-            Dim printFontTitle As Drawing.Font = New Drawing.Font("Arial", 12, Drawing.FontStyle.Bold)
-            Dim printFont As Drawing.Font = New Drawing.Font("Arial", 9)
-            Dim printFontBold As Drawing.Font = New Drawing.Font("Arial", 9, Drawing.FontStyle.Bold)
-            Dim printFontSmall As Drawing.Font = New Drawing.Font("Arial", 7)
+            Dim printFontTitle As System.Drawing.Font = New System.Drawing.Font("Arial", 12, System.Drawing.FontStyle.Bold)
+            Dim printFont As System.Drawing.Font = New System.Drawing.Font("Arial", 9)
+            Dim printFontBold As System.Drawing.Font = New System.Drawing.Font("Arial", 9, System.Drawing.FontStyle.Bold)
+            Dim printFontSmall As System.Drawing.Font = New System.Drawing.Font("Arial", 7)
             Dim leftMargin As Single = e.MarginBounds.Left
             Dim yPos As Single = e.MarginBounds.Top
             Dim lineHeight As Single = printFont.GetHeight(e.Graphics)

@@ -442,9 +442,9 @@ Partial Public Class ItemSalePricesPage
         For r = pagerowstartcount To pagerowendcount - 1
             'alternate background
             If rowCount Mod 2 = 0 Then
-                dgLineNos.Children.Add(StackPanel(rowCount, 0, colspan))
+                dgLineNos.Children.Add(RGrid.StackPanel(rowCount, 0, colspan))
             Else
-                dgLineNos.Children.Add(Border(rowCount, 0, colspan))
+                dgLineNos.Children.Add(RGrid.Border(rowCount, 0, colspan))
             End If
             For c = 0 To m_dtRecords.Columns.Count - columnoffset
 

@@ -209,4 +209,43 @@ Public Class settings
         Return str
     End Function
 
+    ''' <summary>
+    ''' The interval a page loads, into gl and back into fromDate and tillDate: the picker's day, or
+    ''' its month when monthInterval is set (the charts' server side counts its week or six months
+    ''' back from that). A picker dimmed by a From - To choice keeps fromDate to tillDate. allPeriods
+    ''' opens the start, so the interval runs from the earliest date the server stores. tillDate runs
+    ''' to 23:59:59.999. False, with nothing changed, when the picker holds no date.
+    ''' </summary>
+    Public Shared Function DateInterval(dp As DatePicker, ByRef gl As gartara.serviceDataContracts.glData, Optional monthInterval As Boolean = False,
+                                        Optional ByRef fromDate As Date = Nothing, Optional ByRef tillDate As Date = Nothing, Optional allPeriods As Boolean = False) As Boolean
+        If dp.Opacity < 1 Then
+            fromDate = fromDate.Date
+        ElseIf dp.SelectedDate.HasValue Then
+            Dim d As Date = dp.SelectedDate.Value.Date
+            fromDate = If(monthInterval, New Date(d.Year, d.Month, 1), d)
+            tillDate = If(monthInterval, fromDate.AddMonths(1).AddDays(-1), d)
+        Else
+            Return False
+        End If
+        If allPeriods Then fromDate = System.Data.SqlTypes.SqlDateTime.MinValue.Value
+        tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)
+        gl.fromDate = fromDate
+        gl.tillDate = tillDate
+        Return True
+    End Function
+
+    ''' <summary>The signed-in user's role, as the permission checks read it.</summary>
+    Public Shared ReadOnly Property RoleID As Integer
+        Get
+            Return My.Settings.RoleID
+        End Get
+    End Property
+
+    ''' <summary>The company's name, the caption of the permission messages.</summary>
+    Public Shared ReadOnly Property AccountName As String
+        Get
+            Return My.Settings.AccountName
+        End Get
+    End Property
+
 End Class

@@ -847,10 +847,10 @@ Partial Public Class PaymentAdminPage
     Private Function getSourceID() As Int32
         Dim src As Integer
         If m_Ledger = "PL" Then
-            src = enmAccountSource.acsupplieraccounts
+            src = ReportEnums.Source.Supplier
 
         ElseIf m_Ledger = "SL" Then
-            src = enmAccountSource.acCustomerAccounts
+            src = ReportEnums.Source.Customer
 
         End If
 
@@ -1913,12 +1913,12 @@ Partial Public Class PaymentAdminPage
         End If
 
         ' posts transaction to  ledger - refunds a balance on account
-        If getSourceID() = enmAccountSource.acsupplieraccounts Then  ' supplier
+        If getSourceID() = ReportEnums.Source.Supplier Then  ' supplier
             If postRefundSupplier() = False Then
                 Exit Sub
             End If
 
-        ElseIf getSourceID() = enmAccountSource.acCustomerAccounts Then    ' customer
+        ElseIf getSourceID() = ReportEnums.Source.Customer Then    ' customer
             If postRefundCustomer() = False Then
                 Exit Sub
             End If
@@ -2087,10 +2087,10 @@ Partial Public Class PaymentAdminPage
             If window.returnTrnTypeID <= 15 Then
                 ' Gl AccountID
                 m_refundBankAccountMode = False
-                If getSourceID() = enmAccountSource.acsupplieraccounts Then
+                If getSourceID() = ReportEnums.Source.Supplier Then
                     lblBankRefundModeAccount.Text = "GL Account Mode:  "
 
-                ElseIf getSourceID() = enmAccountSource.acCustomerAccounts Then
+                ElseIf getSourceID() = ReportEnums.Source.Customer Then
                     lblBankRefundModeAccount.Text = "GL Account Mode:  "
                 End If
 

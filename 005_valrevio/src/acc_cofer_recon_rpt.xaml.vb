@@ -161,7 +161,7 @@ Partial Public Class ReconciliationReportPage
         ' The local lf hides the field of the same name. It starts at zero on every page and
         ' counts the visible columns.
         Dim intCellWidth, i, j, lf As Integer
-        Dim fontPrint As System.Drawing.Font = New System.Drawing.Font("Times New Roman", 14, Drawing.FontStyle.Bold)
+        Dim fontPrint As System.Drawing.Font = New System.Drawing.Font("Times New Roman", 14, System.Drawing.FontStyle.Bold)
         Dim fontPrint1 As System.Drawing.Font = New System.Drawing.Font("Arial", 10)
         Dim fontPrint2 As System.Drawing.Font = New System.Drawing.Font("Arial", 7)
         ' Layout restarts at the top margin on every PrintPage call, so the account name, title,
@@ -310,22 +310,22 @@ Partial Public Class ReconciliationReportPage
             .AllowUserToAddRows = False
             .ScrollBars = ScrollBars.Both
             .AllowUserToDeleteRows = False
-            .RowsDefaultCellStyle.BackColor = Drawing.Color.White
-            .AlternatingRowsDefaultCellStyle.BackColor = Drawing.Color.AliceBlue
-            .AlternatingRowsDefaultCellStyle.ForeColor = Drawing.Color.Black
+            .RowsDefaultCellStyle.BackColor = System.Drawing.Color.White
+            .AlternatingRowsDefaultCellStyle.BackColor = System.Drawing.Color.AliceBlue
+            .AlternatingRowsDefaultCellStyle.ForeColor = System.Drawing.Color.Black
             .BackgroundColor = System.Drawing.SystemColors.Window
             .BorderStyle = System.Windows.Forms.BorderStyle.None
-            .ForeColor = Drawing.Color.Black
-            .DefaultCellStyle.SelectionForeColor = Drawing.Color.Black
-            .DefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
+            .ForeColor = System.Drawing.Color.Black
+            .DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+            .DefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
             .AutoGenerateColumns = True
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
             .ReadOnly = True
-            .RowHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .RowHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
-            .RowHeadersDefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
-            .ColumnHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .ColumnHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
+            .RowHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .RowHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
+            .RowHeadersDefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
+            .ColumnHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .ColumnHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
         End With
 
         ' With AutoGenerateColumns the grid columns come from this table, and the print loop walks

@@ -653,7 +653,7 @@ Partial Public Class JournalEntryPage
         ' validation, balance, control account lookup, then the control account rule. Any failure
         ' stops before postings are built.
         Dim SaveTrans As String = MsgBox("Post Journal Details.", vbOKCancel, Me.Title)
-        If SaveTrans = VbMsgBoxResult.Ok Then
+        If SaveTrans = MsgBoxResult.Ok Then
             If Not validateEntries() Then Exit Sub
             If Not verifyBalance(False) Then Exit Sub
 

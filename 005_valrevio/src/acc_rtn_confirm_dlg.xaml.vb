@@ -260,7 +260,7 @@ Public Class ReturnNoteConfirmDialog
     ''' </summary>
     Private Function printLoadData() As Boolean
         If dtCmpAdr.Rows.Count = 0 Then
-            dtCmpAdr = mireto.AttributeCache.CompanyAddresses
+            dtCmpAdr = AttributeCache.CompanyAddresses
         End If
         adrFr = Addresses.getIndex(dtCmpAdr, ReportEnums.AddressTypes.CompanyInvoices)
 
@@ -278,10 +278,10 @@ Public Class ReturnNoteConfirmDialog
     ''' </summary>
     Private Function loadToAddr() As Boolean
         Try
-            dtToAdr = gartara.Addresses.loadAddressNoCacheDB(getSourceID(), m_AccountID)
-            adrTo = gartara.Addresses.getIndex(dtToAdr, ReportEnums.AddressTypes.CompanyInvoices)
+            dtToAdr = Addresses.loadAddressNoCacheDB(getSourceID(), m_AccountID)
+            adrTo = Addresses.getIndex(dtToAdr, ReportEnums.AddressTypes.CompanyInvoices)
             txtToAdr.Text = Addresses.AddressString(dtToAdr, m_AccountName, adrTo, True)
-            gartara.Addresses.readContact(txtToeMail, txtToTelNo, txtToContact, dtToAdr, adrTo)
+            Addresses.readContact(txtToeMail, txtToTelNo, txtToContact, dtToAdr, adrTo)
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToLoad(Me.Title, "To Address"), ex, False)
             Return False
@@ -412,7 +412,7 @@ Public Class ReturnNoteConfirmDialog
             txt.AddContent(m_ReturnsNoteLabel1 & vbCr)
 
             Dim logoWidth As Integer = 0
-            Dim bytes As Byte() = mireto.AttributeCache.CompanyLogo
+            Dim bytes As Byte() = AttributeCache.CompanyLogo
 
             If Not bytes Is Nothing Then
                 Dim ms = New MemoryStream(bytes)

@@ -662,7 +662,7 @@ Partial Public Class AccountReturnPage
         Dim gl As gartara.serviceDataContracts.glData = New gartara.serviceDataContracts.glData
         ' DateInterval fills gl and the from and till dates for a day or month from the picker.
         ' When it returns False, nothing is loaded.
-        If DateInterval(DatePickerTransaction, gl, Convert.ToBoolean(chkMonthInterval.IsChecked), fromDate, tillDate, False) = False Then Exit Sub
+        If settings.DateInterval(DatePickerTransaction, gl, Convert.ToBoolean(chkMonthInterval.IsChecked), fromDate, tillDate, False) = False Then Exit Sub
         If m_Ledger = "SL" Then
             If Not loadMonthlySales(gl) Then Exit Sub
         ElseIf m_Ledger = "PL" Then

@@ -1226,8 +1226,8 @@ Partial Public Class CompanySettingsPage
             If ImaByte IsNot Nothing Then
                 Dim ImaStream As New MemoryStream()
                 ImaStream.Write(ImaByte, 0, ImaByte.Length)
-                Dim img As Drawing.Bitmap
-                img = New Drawing.Bitmap(ImaStream)
+                Dim img As System.Drawing.Bitmap
+                img = New System.Drawing.Bitmap(ImaStream)
                 ImaStream.Close()
                 imgDefImage.Stretch = Media.Stretch.None
                 ' This tooltip becomes the suggested file name in btnSaveAsFile_Click.
@@ -1321,10 +1321,10 @@ Partial Public Class CompanySettingsPage
                 Dim ImaByte() As Byte = ImageByte
                 Dim ImaStream As New MemoryStream()
                 ImaStream.Write(ImaByte, 0, ImaByte.Length)
-                Dim img As Drawing.Bitmap
+                Dim img As System.Drawing.Bitmap
                 ' Decoding for display happens before the upload, so a file that is not a readable
                 ' image fails here and nothing is sent.
-                img = New Drawing.Bitmap(ImaStream)
+                img = New System.Drawing.Bitmap(ImaStream)
                 ImaStream.Close()
                 imgDefImage.Stretch = System.Windows.Media.Stretch.None
                 imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(img.GetHbitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
@@ -1372,7 +1372,7 @@ Partial Public Class CompanySettingsPage
                 If .ShowDialog() = True Then
 
                     'convert imagesource to bitmap
-                    Dim img As Drawing.Bitmap = csfunctions.Class1.BitmapSourceToBitmap(CType(Me.imgDefImage.Source, System.Windows.Media.Imaging.BitmapSource))
+                    Dim img As System.Drawing.Bitmap = csfunctions.Class1.BitmapSourceToBitmap(CType(Me.imgDefImage.Source, System.Windows.Media.Imaging.BitmapSource))
 
                     ' The extension is uppercased before matching, so the .jpg or .JPG spelling
                     ' does not matter. A name with no extension is saved as BMP.

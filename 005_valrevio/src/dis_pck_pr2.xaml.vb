@@ -210,7 +210,7 @@ Partial Public Class PickListPage
     End Sub
 
     Private Sub getHelpFile()
-        Dim win As New ManualWindow(UserManual.SalesIndex(), WindowTitle)
+        Dim win As New ManualWindow(UserManual.SalesIndex, WindowTitle)
         win.WindowStartupLocation = WindowStartupLocation.CenterScreen
         win.Show()
     End Sub

@@ -133,7 +133,7 @@ Public Class DispMnpPage
             Dim data As glData = Nothing
             ' When DateInterval returns False, nothing is fetched and the previous list stays on
             ' screen.
-            If Not DateInterval(DatePickerTransaction, data, , fromDate, tillDate) Then Exit Sub
+            If Not settings.DateInterval(DatePickerTransaction, data, , fromDate, tillDate) Then Exit Sub
             Dim m_EmpAccess As IOperations = ChannelFactoryOp.CreateChannel
             dtRecords = _
              m_EmpAccess.activitySummaryShipping( _

@@ -3,6 +3,8 @@ Imports Microsoft.Win32
 Imports System.Drawing.Printing
 Imports pelrirex
 Imports mireto
+Imports System.Drawing
+Imports System.Windows.Forms
 ''' <summary>
 ''' Dialog that prints one address label. The caller sets the address fields before showing it, and
 ''' the choices are kept per user in the registry.
@@ -21,7 +23,7 @@ Public Class frmAdrPrintDLG
     ''' One PrintDocument serves both print and preview. Its page settings are rewritten from the
     ''' controls before each use.
     ''' </summary>
-    Dim lbl As New Drawing.Printing.PrintDocument
+    Dim lbl As New System.Drawing.Printing.PrintDocument
 
     Private Printername As String
     Private printDoc As PrintDocument

@@ -13,8 +13,9 @@ Imports System.ComponentModel
 Imports ErrorLog
 Imports mireto.verifyDecimal
 Imports pelrirex
-Imports pelrirex.UserManual
+Imports valrevio.UserManual
 Imports Microsoft.Win32
+Imports System.Windows.Forms
 
 
 Public Class frmBarCodeLabels

@@ -4,6 +4,8 @@ Imports Microsoft.Win32
 Imports pelrirex
 Imports mireto
 Imports gartara
+Imports System.Drawing
+Imports System.Windows.Forms
 
 Public Class frmInvSearch1
     ''' <summary>

@@ -5,6 +5,8 @@ Imports Microsoft.Win32
 Imports System.Drawing.Printing
 Imports pelrirex
 Imports mireto
+Imports System.Drawing
+Imports System.Windows.Forms
 Public Class frmShippingPrintDLG
     Public PrintCopies As Integer
     Dim Printername As String

@@ -9,6 +9,8 @@ Imports System.Management
 Imports Microsoft.Win32
 Imports System.ServiceModel
 Imports Neodynamic.WinControls.BarcodeProfessional
+Imports System.Drawing
+Imports System.Windows.Forms
 Public Class frmStoresLocPrintDLG
     ''' <summary>
     ''' The caller sets these before showing the dialog. They are drawn as they are on every page.
@@ -28,7 +30,7 @@ Public Class frmStoresLocPrintDLG
         Me.Left = (Screen.PrimaryScreen.Bounds.Width - Me.Width) / 2
         Me.Top = (Screen.PrimaryScreen.Bounds.Height - Me.Height) / 2
         ' On exit here the combos stay empty. The print path checks the printer count again.
-        If (Drawing.Printing.PrinterSettings.InstalledPrinters.Count <= 0) Then
+        If (System.Drawing.Printing.PrinterSettings.InstalledPrinters.Count <= 0) Then
             MsgBox("No installed printers found", , Me.Text)
             Exit Sub
         End If
@@ -107,29 +109,29 @@ Public Class frmStoresLocPrintDLG
 
     Private Sub LBL_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
         Dim fontsize As Single = NumericUpDown1.Value
-        Dim fnt As New Drawing.Font("Arial", fontsize, FontStyle.Regular)
+        Dim fnt As New System.Drawing.Font("Arial", fontsize, FontStyle.Regular)
         Dim CurY As Single = e.MarginBounds.Top
         Dim leftMargin As Single = e.MarginBounds.Left
         Dim lineHeight As Single = fnt.GetHeight(e.Graphics)
 
-        e.Graphics.DrawString(StoreName & "     " & locLocation & "     " & locCode, fnt, Drawing.Brushes.Black, leftMargin, CurY)
+        e.Graphics.DrawString(StoreName & "     " & locLocation & "     " & locCode, fnt, System.Drawing.Brushes.Black, leftMargin, CurY)
 
         ' Page units are hundredths of an inch, so the 5 adds a 0.05 inch gap below the first
         ' line.
         CurY += lineHeight + 5
 
-        Dim MyPoint1 As New Drawing.Point(e.MarginBounds.Left, CurY)
+        Dim MyPoint1 As New System.Drawing.Point(e.MarginBounds.Left, CurY)
         ' The line ends at 75% of the right margin's x position, not 75% of the printable width.
         ' For example, an 850-wide page with a right margin of 10 has Right = 840, so the line
         ' ends at 630.
-        Dim MyPoint2 As New Drawing.Point((0.75 * e.MarginBounds.Right), CurY)
+        Dim MyPoint2 As New System.Drawing.Point((0.75 * e.MarginBounds.Right), CurY)
 
-        Dim MyPen As New Drawing.Pen(Drawing.Brushes.Black)
+        Dim MyPen As New System.Drawing.Pen(System.Drawing.Brushes.Black)
 
         e.Graphics.DrawLine(MyPen, MyPoint1, MyPoint2)
 
         CurY += 5
-        e.Graphics.DrawString(locItemNumber & "     " & locDescription, fnt, Drawing.Brushes.Black, leftMargin, CurY)
+        e.Graphics.DrawString(locItemNumber & "     " & locDescription, fnt, System.Drawing.Brushes.Black, leftMargin, CurY)
         If chkBarCodeItemNo.Checked Then
             BarcodeProfessional1.Code = locItemNumber
             BarcodeProfessional1.Text = ""
@@ -144,7 +146,7 @@ Public Class frmStoresLocPrintDLG
     Private Sub LoadPrinters()
         Dim sPrinter As String
         cmbPrinters.BeginUpdate()
-        For Each sPrinter In Drawing.Printing.PrinterSettings.InstalledPrinters
+        For Each sPrinter In System.Drawing.Printing.PrinterSettings.InstalledPrinters
             cmbPrinters.Items.Add(sPrinter.ToString)
         Next
         cmbPrinters.EndUpdate()
@@ -155,8 +157,8 @@ Public Class frmStoresLocPrintDLG
     ''' the selected item can be passed straight to the page settings.
     ''' </summary>
     Private Sub LoadPaperSizes()
-        Dim oPrintDoc As New Drawing.Printing.PrinterSettings
-        Dim oPaperSize As New Drawing.Printing.PaperSize
+        Dim oPrintDoc As New System.Drawing.Printing.PrinterSettings
+        Dim oPaperSize As New System.Drawing.Printing.PaperSize
         cmbPaperSize.DisplayMember = "PaperName"
 
         cmbPaperSize.BeginUpdate()
@@ -173,19 +175,19 @@ Public Class frmStoresLocPrintDLG
 
         Dim result As DialogResult
         Try
-            If (Drawing.Printing.PrinterSettings.InstalledPrinters.Count <= 0) Then
+            If (System.Drawing.Printing.PrinterSettings.InstalledPrinters.Count <= 0) Then
                 MsgBox("No installed printers found", , Me.Text)
                 Return False
             End If
 
-            Dim pd As New Drawing.Printing.PrintDocument
+            Dim pd As New System.Drawing.Printing.PrintDocument
 
             ' Add handler to PrintPage event.
             AddHandler pd.PrintPage, AddressOf LBL_PrintPage
 
             pd.DefaultPageSettings.PrinterSettings.PrinterName = CStr(cmbPrinters.SelectedItem)
             ' The sizes in this combo come from the default printer, whichever printer is chosen.
-            pd.DefaultPageSettings.PaperSize = CType(Me.cmbPaperSize.SelectedItem, Drawing.Printing.PaperSize)
+            pd.DefaultPageSettings.PaperSize = CType(Me.cmbPaperSize.SelectedItem, System.Drawing.Printing.PaperSize)
 
             pd.DefaultPageSettings.Landscape = Me.RadioLandscape.Checked
             ' CInt throws on text that is not a number. The Catch logs it and returns False,

@@ -160,7 +160,7 @@ Partial Public Class DashboardPage
             If DBytes IsNot Nothing Then
                 Dim ms As New System.IO.MemoryStream
                 ms.Write(DBytes, 0, DBytes.Length)
-                Dim dImage As New Drawing.Bitmap(ms)
+                Dim dImage As New System.Drawing.Bitmap(ms)
                 ms.Close()
                 imgDefImage.Stretch = Media.Stretch.None
 

@@ -342,34 +342,34 @@ Partial Public Class BatchItemMaintenancePage
             dgv1_aa.AllowUserToAddRows = False
             dgv1_aa.ScrollBars = Windows.Forms.ScrollBars.Both
             dgv1_aa.AllowUserToDeleteRows = False
-            dgv1_aa.RowsDefaultCellStyle.BackColor = Drawing.Color.White
-            dgv1_aa.AlternatingRowsDefaultCellStyle.BackColor = Drawing.Color.AliceBlue
-            dgv1_aa.AlternatingRowsDefaultCellStyle.ForeColor = Drawing.Color.Black
-            dgv1_aa.BackgroundColor = Drawing.SystemColors.Window
-            dgv1_aa.ForeColor = Drawing.Color.Black
-            dgv1_aa.DefaultCellStyle.SelectionForeColor = Drawing.Color.Black
-            dgv1_aa.DefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
+            dgv1_aa.RowsDefaultCellStyle.BackColor = System.Drawing.Color.White
+            dgv1_aa.AlternatingRowsDefaultCellStyle.BackColor = System.Drawing.Color.AliceBlue
+            dgv1_aa.AlternatingRowsDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            dgv1_aa.BackgroundColor = System.Drawing.SystemColors.Window
+            dgv1_aa.ForeColor = System.Drawing.Color.Black
+            dgv1_aa.DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+            dgv1_aa.DefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
             ' With AutoGenerateColumns off, only the columns added below are shown. CodeID and any
             ' extra columns brought in by an Excel sheet stay in the table but not on screen.
             dgv1_aa.AutoGenerateColumns = False
             dgv1_aa.AutoSizeColumnsMode = Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
             dgv1_aa.ReadOnly = False
-            dgv1_aa.RowHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            dgv1_aa.RowHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
-            dgv1_aa.RowHeadersDefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
-            dgv1_aa.ColumnHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            dgv1_aa.ColumnHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
+            dgv1_aa.RowHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            dgv1_aa.RowHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
+            dgv1_aa.RowHeadersDefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
+            dgv1_aa.ColumnHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            dgv1_aa.ColumnHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
 
             Dim c0 As New System.Windows.Forms.DataGridViewLinkColumn
             c0.HeaderText = "ItemNumber"
             c0.Name = "ItemNumber"
             c0.DataPropertyName = "ItemNumber"
-            c0.ActiveLinkColor = Drawing.Color.White
+            c0.ActiveLinkColor = System.Drawing.Color.White
             c0.LinkBehavior = System.Windows.Forms.LinkBehavior.HoverUnderline
-            c0.LinkColor = Drawing.Color.Black
+            c0.LinkColor = System.Drawing.Color.Black
             c0.TrackVisitedState = True
             c0.FillWeight = 95.0F
-            c0.VisitedLinkColor = Drawing.Color.DarkRed
+            c0.VisitedLinkColor = System.Drawing.Color.DarkRed
             dgv1_aa.Columns.Add(c0)
 
             Dim c1 As New System.Windows.Forms.DataGridViewTextBoxColumn

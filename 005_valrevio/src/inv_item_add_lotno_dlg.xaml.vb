@@ -67,10 +67,10 @@ Partial Public Class LotNoEntryDialog
 
     End Sub
     Private Sub getCurrentSystemNo()
-        Dim cF As gartara.ICompany = welvanex_functions_new.ChannelFactoryC.CreateChannel
+        Dim cF As gartara.ICompany = globals1.ChannelFactoryC.CreateChannel
         ' Called with True here and with False in btngetLotNo_Click; only the False call's result
         ' is used as this location's lot no.
-        txtLotNoSystemCurrent.Text = cF.LotNoGetNextSystem(My.Settings.AccountID, True, My.Settings.UserID, welvanex_functions_new.m_UserS)
+        txtLotNoSystemCurrent.Text = cF.LotNoGetNextSystem(My.Settings.AccountID, True, My.Settings.UserID, globals1.m_UserS)
         ' Each server call opens its own channel and closes it straight after.
         CType(cF, IChannel).Close()
     End Sub
@@ -135,8 +135,8 @@ Partial Public Class LotNoEntryDialog
             End If
 
             Me.Cursor = Input.Cursors.Wait
-            Dim cF As gartara.ICompany = welvanex_functions_new.ChannelFactoryC.CreateChannel
-            txtLotNo.Text = cF.LotNoGetNextSystem(My.Settings.AccountID, False, My.Settings.UserID, welvanex_functions_new.m_UserS)
+            Dim cF As gartara.ICompany = globals1.ChannelFactoryC.CreateChannel
+            txtLotNo.Text = cF.LotNoGetNextSystem(My.Settings.AccountID, False, My.Settings.UserID, globals1.m_UserS)
             CType(cF, IChannel).Close()
             Me.Cursor = Cursors.Arrow
 
@@ -152,10 +152,10 @@ Partial Public Class LotNoEntryDialog
     Private Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
 
         Dim ret As Integer
-        Dim op As gartara.IOperations = welvanex_functions_operations.ChannelFactoryOp.CreateChannel
+        Dim op As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
         ' A return of 0 means the server failed. On success the return fields are cleared so the
         ' caller sees no lot for this location.
-        ret = op.LotHeaderUpdate(0, m_LocationID, "", "", "delete_location", My.Settings.UserID, welvanex_functions_new.m_UserS)
+        ret = op.LotHeaderUpdate(0, m_LocationID, "", "", "delete_location", My.Settings.UserID, globals1.m_UserS)
         CType(op, IChannel).Close()
         If ret = 0 Then
             Me.lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -187,8 +187,8 @@ Partial Public Class LotNoEntryDialog
         Dim LotID As Integer = dt.Rows(0).Item("LotID")
 
         Dim ret As Integer
-        Dim op As gartara.IOperations = welvanex_functions_operations.ChannelFactoryOp.CreateChannel
-        ret = op.LotHeaderUpdate(LotID, m_LocationID, "", "", "update_location", My.Settings.UserID, welvanex_functions_new.m_UserS)
+        Dim op As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+        ret = op.LotHeaderUpdate(LotID, m_LocationID, "", "", "update_location", My.Settings.UserID, globals1.m_UserS)
         CType(op, IChannel).Close()
         If ret = 0 Then
             Me.lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -263,10 +263,10 @@ Partial Public Class LotNoEntryDialog
             End If
 
 
-            Dim op As gartara.IOperations = welvanex_functions_operations.ChannelFactoryOp.CreateChannel
+            Dim op As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
             ' The lot is created with location 0 because update_location needs the new LotID. The
             ' location is linked after the Try by updateLocation.
-            LotID = op.LotHeaderUpdate(0, 0, m_itemNumber, txtLotNo.Text, "insert", My.Settings.UserID, welvanex_functions_new.m_UserS)
+            LotID = op.LotHeaderUpdate(0, 0, m_itemNumber, txtLotNo.Text, "insert", My.Settings.UserID, globals1.m_UserS)
             CType(op, IChannel).Close()
             If LotID = 0 Then
                 Me.lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -333,8 +333,8 @@ Partial Public Class LotNoEntryDialog
     Private Sub updateLocation(ByVal LotID As Integer)
 
         Dim ret As Integer
-        Dim op As gartara.IOperations = welvanex_functions_operations.ChannelFactoryOp.CreateChannel
-        ret = op.LotHeaderUpdate(LotID, m_LocationID, "", "", "update_location", My.Settings.UserID, welvanex_functions_new.m_UserS)
+        Dim op As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+        ret = op.LotHeaderUpdate(LotID, m_LocationID, "", "", "update_location", My.Settings.UserID, globals1.m_UserS)
         CType(op, IChannel).Close()
         If ret = 0 Then
             Me.lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -347,10 +347,10 @@ Partial Public Class LotNoEntryDialog
     End Sub
     Private Function getLocationHeader() As DataTable
 
-        Dim cF As gartara.ICompany = welvanex_functions_new.ChannelFactoryC.CreateChannel
+        Dim cF As gartara.ICompany = globals1.ChannelFactoryC.CreateChannel
         ' Callers read LotID, LotNo, LocStock, RStock, Warehouse and Location from the returned
         ' row.
-        getLocationHeader = cF.ItemLocationVerify("", "", 0, m_LocationID, My.Settings.UserID, welvanex_functions_new.m_UserS)
+        getLocationHeader = cF.ItemLocationVerify("", "", 0, m_LocationID, My.Settings.UserID, globals1.m_UserS)
         CType(cF, IChannel).Close()
 
     End Function

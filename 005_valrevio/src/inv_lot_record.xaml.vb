@@ -82,7 +82,7 @@ Partial Public Class LotRecordPage
     End Sub
 
     Private Sub getHelpFile()
-        Dim dlg As New ManualWindow(mireto.UserManual.InventoryIndex, Me.WindowTitle)
+        Dim dlg As New ManualWindow(UserManual.InventoryIndex, Me.WindowTitle)
         dlg.WindowStartupLocation = WindowStartupLocation.CenterScreen
         dlg.Show()
     End Sub
@@ -663,7 +663,7 @@ Partial Public Class LotRecordPage
             dtSearchHistory.Columns.Add("KeyID", GetType(Integer))
             ' The file name comes from the page's Name, inv_lot_record, so this page keeps its own
             ' history file.
-            Dim filename As String = System.IO.Path.Combine(mireto.filepaths.LocalUserProgramData(), Name & "_search.xml")
+            Dim filename As String = System.IO.Path.Combine(filepaths.LocalUserProgramData(), Name & "_search.xml")
             cmbSearchIndex.SelectedValuePath = "KeyID"
 
             If My.Computer.FileSystem.FileExists(filename) Then

@@ -251,7 +251,7 @@ Partial Public Class InventoryReceivingPage
     Private Sub dgReturnNotePrintSet()
 
         Try
-            Dim p As New Drawing.Printing.PrintDocument
+            Dim p As New System.Drawing.Printing.PrintDocument
             AddHandler p.PrintPage, AddressOf dgReturnNotePrint
             AddHandler p.BeginPrint, AddressOf BeginPrint
 
@@ -273,7 +273,7 @@ Partial Public Class InventoryReceivingPage
     End Sub
 
 
-    Private Sub dgReturnNotePrint(ByVal sender As Object, e As Drawing.Printing.PrintPageEventArgs)
+    Private Sub dgReturnNotePrint(ByVal sender As Object, e As System.Drawing.Printing.PrintPageEventArgs)
 
         Try
             Dim blueFnt As Font
@@ -285,15 +285,15 @@ Partial Public Class InventoryReceivingPage
             Dim itmNoFont As Font
             Dim boldFnt As Font
 
-            blueFnt = New Font("Arial", 14, Drawing.FontStyle.Regular)
-            redFnt = New Font("Arial", 10, Drawing.FontStyle.Regular)
+            blueFnt = New Font("Arial", 14, System.Drawing.FontStyle.Regular)
+            redFnt = New Font("Arial", 10, System.Drawing.FontStyle.Regular)
 
-            mainFnt = New Font("Arial", 8, Drawing.FontStyle.Regular)
-            tinyFnt = New Font("Arial", 8, Drawing.FontStyle.Regular)
-            underLn = New Font("Arial", 8, Drawing.FontStyle.Bold)
-            ItalicUnderLn = New Font("Arial", 8, Drawing.FontStyle.Italic)
-            itmNoFont = New Font("Times New Roman", 8, Drawing.FontStyle.Bold)
-            boldFnt = New Font("Arial", 8, Drawing.FontStyle.Regular)
+            mainFnt = New Font("Arial", 8, System.Drawing.FontStyle.Regular)
+            tinyFnt = New Font("Arial", 8, System.Drawing.FontStyle.Regular)
+            underLn = New Font("Arial", 8, System.Drawing.FontStyle.Bold)
+            ItalicUnderLn = New Font("Arial", 8, System.Drawing.FontStyle.Italic)
+            itmNoFont = New Font("Times New Roman", 8, System.Drawing.FontStyle.Bold)
+            boldFnt = New Font("Arial", 8, System.Drawing.FontStyle.Regular)
 
             Dim Left As Single = e.MarginBounds.Left
             Dim top As Single = e.MarginBounds.Top
@@ -464,8 +464,8 @@ Partial Public Class InventoryReceivingPage
                 ColumnRECT.X = ColumnRECT.Width + ColumnRECT.X
                 Dim i2 As Integer = 0
                 top = top + redHeight * 2
-                Dim ptStart As New Drawing.Point(e.MarginBounds.Left, CType(top, Integer))
-                Dim ptEnd As New Drawing.Point(e.MarginBounds.Right, CType(top, Integer))
+                Dim ptStart As New System.Drawing.Point(e.MarginBounds.Left, CType(top, Integer))
+                Dim ptEnd As New System.Drawing.Point(e.MarginBounds.Right, CType(top, Integer))
                 Dim LinePen As New Pen(Brushes.Black, 1)
                 e.Graphics.DrawLine(LinePen, ptStart, ptEnd)
                 top = top + mainHeight
@@ -878,12 +878,12 @@ Partial Public Class InventoryReceivingPage
 
         Try
             ' Preview and printing both need at least one installed printer.
-            If Drawing.Printing.PrinterSettings.InstalledPrinters.Count <= 0 Then
+            If System.Drawing.Printing.PrinterSettings.InstalledPrinters.Count <= 0 Then
                 MsgBox("No installed printers found", MsgBoxStyle.OkOnly, Title)
                 Return False
             End If
 
-            Dim p As New Drawing.Printing.PrintDocument
+            Dim p As New System.Drawing.Printing.PrintDocument
             AddHandler p.PrintPage, AddressOf PrintPage
             AddHandler p.BeginPrint, AddressOf BeginPrint
 
@@ -908,7 +908,7 @@ Partial Public Class InventoryReceivingPage
 
     End Function
 
-    Private Sub BeginPrint(ByVal sender As Object, ByVal e As Drawing.Printing.PrintEventArgs)
+    Private Sub BeginPrint(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintEventArgs)
         ' lp, pc and pt carry the row position, page count and total pages across PrintPage calls.
         ' Resetting them here makes the preview pass and the later real print both start at the
         ' first row. Both printed documents share these fields.
@@ -917,16 +917,16 @@ Partial Public Class InventoryReceivingPage
         pt = 0
     End Sub
 
-    Private Sub PrintPage(ByVal sender As Object, ByVal e As Drawing.Printing.PrintPageEventArgs)
+    Private Sub PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
 
-        Dim headerFnt As New Font("Arial", 14, Drawing.FontStyle.Regular)
-        Dim nlFnt As New Font("Times New Roman", 12, Drawing.FontStyle.Regular)
-        Dim tinyFnt As New Font("Arial", 8, Drawing.FontStyle.Regular)
-        Dim mainFnt As New Font("Arial", 7, Drawing.FontStyle.Regular)
-        Dim underLn As New Font("Arial", 7, Drawing.FontStyle.Bold)
-        Dim ItalicUnderLn As New Font("Arial", 7, Drawing.FontStyle.Italic)
-        Dim itmNoFont As New Font("Times New Roman", 7, Drawing.FontStyle.Bold)
-        Dim boldFnt As New Font("Arial", 7, Drawing.FontStyle.Regular)
+        Dim headerFnt As New Font("Arial", 14, System.Drawing.FontStyle.Regular)
+        Dim nlFnt As New Font("Times New Roman", 12, System.Drawing.FontStyle.Regular)
+        Dim tinyFnt As New Font("Arial", 8, System.Drawing.FontStyle.Regular)
+        Dim mainFnt As New Font("Arial", 7, System.Drawing.FontStyle.Regular)
+        Dim underLn As New Font("Arial", 7, System.Drawing.FontStyle.Bold)
+        Dim ItalicUnderLn As New Font("Arial", 7, System.Drawing.FontStyle.Italic)
+        Dim itmNoFont As New Font("Times New Roman", 7, System.Drawing.FontStyle.Bold)
+        Dim boldFnt As New Font("Arial", 7, System.Drawing.FontStyle.Regular)
         Dim Left As Single = e.MarginBounds.Left
         Dim top As Single = e.MarginBounds.Top
 
@@ -1000,8 +1000,8 @@ Partial Public Class InventoryReceivingPage
         e.Graphics.DrawString("Date: " & Now.ToString(settings.getDisplayDateformat), mainFnt, Brushes.Black, Left, top)
         top = top + nlHeight
 
-        Dim ptStart As New Drawing.Point(e.MarginBounds.Left, CType(top, Integer))
-        Dim ptEnd As New Drawing.Point(e.MarginBounds.Right, CType(top, Integer))
+        Dim ptStart As New System.Drawing.Point(e.MarginBounds.Left, CType(top, Integer))
+        Dim ptEnd As New System.Drawing.Point(e.MarginBounds.Right, CType(top, Integer))
         Dim LinePen As New Pen(Brushes.Black, 1)
         e.Graphics.DrawLine(LinePen, ptStart, ptEnd)
         top = top + mainHeight
@@ -1089,7 +1089,7 @@ Partial Public Class InventoryReceivingPage
                 ' Empty Text, so no human-readable caption is drawn with the bars.
                 BarcodeProfessional1.Text = ""
 
-                BarcodeProfessional1.DrawOnCanvas(e.Graphics, New Drawing.PointF(Left, top))
+                BarcodeProfessional1.DrawOnCanvas(e.Graphics, New System.Drawing.PointF(Left, top))
                 top = top + mainHeight * 12
 
                 i2 = i2 + 1

@@ -82,25 +82,25 @@ Partial Public Class InventoryDebitsPage
             .ScrollBars = Forms.ScrollBars.Both
             .AllowUserToDeleteRows = False
 
-            .RowsDefaultCellStyle.BackColor = Drawing.Color.White
-            .AlternatingRowsDefaultCellStyle.BackColor = Drawing.Color.AliceBlue
-            .AlternatingRowsDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .BackgroundColor = Drawing.SystemColors.Window
+            .RowsDefaultCellStyle.BackColor = System.Drawing.Color.White
+            .AlternatingRowsDefaultCellStyle.BackColor = System.Drawing.Color.AliceBlue
+            .AlternatingRowsDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .BackgroundColor = System.Drawing.SystemColors.Window
             .BorderStyle = Forms.BorderStyle.None
 
-            .ForeColor = Drawing.Color.Black
-            .DefaultCellStyle.SelectionForeColor = Drawing.Color.Black
-            .DefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
+            .ForeColor = System.Drawing.Color.Black
+            .DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+            .DefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
 
             .AutoGenerateColumns = True
             .AutoSizeColumnsMode = Forms.DataGridViewAutoSizeColumnsMode.Fill
             .ReadOnly = True
-            .RowHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .RowHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
-            .RowHeadersDefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
+            .RowHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .RowHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
+            .RowHeadersDefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
 
-            .ColumnHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .ColumnHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
+            .ColumnHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .ColumnHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
         End With
     End Sub
     Private Sub loadBRIndex()

@@ -95,7 +95,7 @@ Public Class NewRecordsPage
         getHelpFile()
     End Sub
     Private Sub getHelpFile()
-        Dim myW As New ManualWindow(cs_functions.UserManual.NewRecordsIndex, Me.WindowTitle)
+        Dim myW As New ManualWindow(UserManual.NewRecordsIndex, Me.WindowTitle)
         myW.WindowStartupLocation = System.Windows.WindowStartupLocation.CenterScreen
         myW.Show()
     End Sub

@@ -211,24 +211,24 @@ Partial Public Class PurchaseReportPage
             .AllowUserToAddRows = False
             .ScrollBars = ScrollBars.Both
             .AllowUserToDeleteRows = False
-            .RowsDefaultCellStyle.BackColor = Drawing.Color.White
-            .AlternatingRowsDefaultCellStyle.BackColor = Drawing.Color.AliceBlue
-            .AlternatingRowsDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .BackgroundColor = Drawing.SystemColors.Window
+            .RowsDefaultCellStyle.BackColor = System.Drawing.Color.White
+            .AlternatingRowsDefaultCellStyle.BackColor = System.Drawing.Color.AliceBlue
+            .AlternatingRowsDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .BackgroundColor = System.Drawing.SystemColors.Window
             .BorderStyle = BorderStyle.None
-            .ForeColor = Drawing.Color.Black
-            .DefaultCellStyle.SelectionForeColor = Drawing.Color.Black
-            .DefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
+            .ForeColor = System.Drawing.Color.Black
+            .DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+            .DefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
             .AutoGenerateColumns = True
             ' Fill sizing is what makes the per-report FillWeight values take effect.
             .AutoSizeColumnsMode = Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
             ' ReadOnly, together with no adding or deleting of rows, keeps the report view-only.
             .ReadOnly = True
-            .RowHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .RowHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
-            .RowHeadersDefaultCellStyle.SelectionBackColor = Drawing.Color.LightBlue
-            .ColumnHeadersDefaultCellStyle.ForeColor = Drawing.Color.Black
-            .ColumnHeadersDefaultCellStyle.BackColor = Drawing.Color.Silver
+            .RowHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .RowHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
+            .RowHeadersDefaultCellStyle.SelectionBackColor = System.Drawing.Color.LightBlue
+            .ColumnHeadersDefaultCellStyle.ForeColor = System.Drawing.Color.Black
+            .ColumnHeadersDefaultCellStyle.BackColor = System.Drawing.Color.Silver
         End With
     End Sub
 
@@ -382,11 +382,11 @@ Partial Public Class PurchaseReportPage
             linkColumn.HeaderText = "ItemNumber"
             linkColumn.Name = "ItemNumber"
             linkColumn.DataPropertyName = "ItemNumber"
-            linkColumn.ActiveLinkColor = Drawing.Color.White
+            linkColumn.ActiveLinkColor = System.Drawing.Color.White
             linkColumn.LinkBehavior = Windows.Forms.LinkBehavior.HoverUnderline
-            linkColumn.LinkColor = Drawing.Color.Blue
+            linkColumn.LinkColor = System.Drawing.Color.Blue
             linkColumn.TrackVisitedState = True
-            linkColumn.VisitedLinkColor = Drawing.Color.DarkRed
+            linkColumn.VisitedLinkColor = System.Drawing.Color.DarkRed
             dgv1.Columns.Insert(xindex, linkColumn)
         End If
 
@@ -428,11 +428,11 @@ Partial Public Class PurchaseReportPage
         linkColumn.FillWeight = 50
         linkColumn.Name = "AccountNo"
         linkColumn.DataPropertyName = "AccountNo"
-        linkColumn.ActiveLinkColor = Drawing.Color.White
+        linkColumn.ActiveLinkColor = System.Drawing.Color.White
         linkColumn.LinkBehavior = Windows.Forms.LinkBehavior.HoverUnderline
-        linkColumn.LinkColor = Drawing.Color.Blue
+        linkColumn.LinkColor = System.Drawing.Color.Blue
         linkColumn.TrackVisitedState = True
-        linkColumn.VisitedLinkColor = Drawing.Color.DarkRed
+        linkColumn.VisitedLinkColor = System.Drawing.Color.DarkRed
         dgv1.Columns.Insert(1, linkColumn)
         ' With Fill sizing, widths follow FillWeight ratios. Name at 275 gets 5.5 times the share
         ' of AccountNo at 50; other columns keep the default of 100.
@@ -550,11 +550,11 @@ Partial Public Class PurchaseReportPage
             linkColumn.HeaderText = "ItemNumber"
             linkColumn.Name = "ItemNumber"
             linkColumn.DataPropertyName = "ItemNumber"
-            linkColumn.ActiveLinkColor = Drawing.Color.White
+            linkColumn.ActiveLinkColor = System.Drawing.Color.White
             linkColumn.LinkBehavior = Windows.Forms.LinkBehavior.HoverUnderline
-            linkColumn.LinkColor = Drawing.Color.Blue
+            linkColumn.LinkColor = System.Drawing.Color.Blue
             linkColumn.TrackVisitedState = True
-            linkColumn.VisitedLinkColor = Drawing.Color.DarkRed
+            linkColumn.VisitedLinkColor = System.Drawing.Color.DarkRed
             dgv1.Columns.Insert(xindex, linkColumn)
         End If
 

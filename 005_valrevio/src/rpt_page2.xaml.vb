@@ -304,7 +304,7 @@ Partial Public Class SalesReportPage
             .AlternatingRowsDefaultCellStyle.BackColor = AliceBlue
             .AlternatingRowsDefaultCellStyle.ForeColor = Black
 
-            .BackgroundColor = Drawing.SystemColors.Window
+            .BackgroundColor = System.Drawing.SystemColors.Window
             .BorderStyle = BorderStyle.None
             .ForeColor = Color.Black
 

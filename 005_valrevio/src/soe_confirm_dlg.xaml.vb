@@ -593,7 +593,7 @@ Partial Public Class SalesOrderConfirmDialog
     ''' </summary>
     Private Function loadAddress() As Boolean
         Try
-            dtToAdr = Addresses.loadAddressNoCacheDB(AddressType.many, m_AccountID)
+            dtToAdr = Addresses.loadAddressNoCacheDB(ReportEnums.Source.Customer, m_AccountID)
 
             adrPur = Addresses.getIndex(dtToAdr, ReportEnums.AddressTypes.purchasing)
 
@@ -645,7 +645,7 @@ Partial Public Class SalesOrderConfirmDialog
         dlg.AdrIndex = adrShipTo
         dlg.m_AccountID = m_AccountID
         dlg.m_AccountName = m_AccountName
-        dlg.EntityType = AddressType.many
+        dlg.EntityType = ReportEnums.Source.Customer
         dlg.TypeID = ReportEnums.AddressTypes.dispatch
         dlg.dtAddresses = dtToAdr.Copy
         If dlg.ShowDialog = True Then
@@ -669,7 +669,7 @@ Partial Public Class SalesOrderConfirmDialog
         dlg.AdrIndex = adrInv
         dlg.m_AccountID = m_AccountID
         dlg.m_AccountName = m_AccountName
-        dlg.EntityType = AddressType.many
+        dlg.EntityType = ReportEnums.Source.Customer
         dlg.TypeID = ReportEnums.AddressTypes.invoice
         dlg.dtAddresses = dtToAdr.Copy
         If dlg.ShowDialog = True Then
@@ -692,7 +692,7 @@ Partial Public Class SalesOrderConfirmDialog
         ds.AdrIndex = adrFrm
         ds.m_AccountID = My.Settings.AccountID
         ds.m_AccountName = My.Settings.AccountName
-        ds.EntityType = AddressType.one
+        ds.EntityType = ReportEnums.Source.Company
         ds.TypeID = ReportEnums.AddressTypes.company
         ds.dtAddresses = dtCmpAdr.Copy
         If ds.ShowDialog = True Then
@@ -709,7 +709,7 @@ Partial Public Class SalesOrderConfirmDialog
         dlg.AdrIndex = adrPur
         dlg.m_AccountID = m_AccountID
         dlg.m_AccountName = m_AccountName
-        dlg.EntityType = AddressType.many
+        dlg.EntityType = ReportEnums.Source.Customer
         dlg.TypeID = ReportEnums.AddressTypes.purchasing
         dlg.dtAddresses = dtToAdr.Copy
         If dlg.ShowDialog = True Then
@@ -825,10 +825,10 @@ Partial Public Class SalesOrderConfirmDialog
             pdfDoc.Info.Creator = My.Settings.AccountName
             Dim pagestyle24 As New Style
             pagestyle24.Font = New System.Drawing.Font("Arial", 14, FontStyle.Regular)
-            pagestyle24.Brush = New SolidBrush(Drawing.Color.Black)
+            pagestyle24.Brush = New SolidBrush(System.Drawing.Color.Black)
             Dim pagestyle14 As New Style
             pagestyle14.Font = New System.Drawing.Font("Arial", 9, FontStyle.Regular)
-            pagestyle14.Brush = New SolidBrush(Drawing.Color.Black)
+            pagestyle14.Brush = New SolidBrush(System.Drawing.Color.Black)
             Dim Headingstyle As New Style
             Headingstyle.Font = New System.Drawing.Font("Arial", 7)
             Headingstyle.Brush = New SolidBrush(Color.Black)
@@ -851,7 +851,7 @@ Partial Public Class SalesOrderConfirmDialog
             Dim ix As Integer
             Dim pdfPage As Page = pdfDoc.Pages.AddPage
             pdfPage.Graphics.Brush = New SolidBrush(Color.FromArgb(250, 250, 250))
-            pdfPage.Graphics.Pen = New Pen(Drawing.Color.Gray)
+            pdfPage.Graphics.Pen = New Pen(System.Drawing.Color.Gray)
             ' Page coordinates run from the top-left corner. This box frames the title, company
             ' and reference block down to y = 205.
             pdfPage.Graphics.DrawRoundRect(20, 25, 570, 180, 5, 5)
@@ -952,9 +952,9 @@ Partial Public Class SalesOrderConfirmDialog
                 ' line up.
                 If CheckTable = True Then
                     Table2 = New Table.Table
-                    Table2.Borders = New Borders(0.5F, Drawing.Color.Gray, Drawing2D.DashStyle.Solid)
+                    Table2.Borders = New Borders(0.5F, System.Drawing.Color.Gray, Drawing2D.DashStyle.Solid)
                     Table2.CellPaddings = New Paddings(3.0F)
-                    Table2.CellBorders = New Borders(0.5F, Drawing.Color.Gray, Drawing2D.DashStyle.Solid)
+                    Table2.CellBorders = New Borders(0.5F, System.Drawing.Color.Gray, Drawing2D.DashStyle.Solid)
                     Table2.Left = 20.0F
                     If bFirst = True Then
                         Table2.Top = 322.5F

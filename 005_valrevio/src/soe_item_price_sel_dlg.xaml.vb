@@ -43,9 +43,9 @@ Public Class soe_item_price_sel_dlg
 
     Private Sub loadItemSalePricesWithContracts()
         Try
-            Dim v_channel As gartara.ISales = globals.ChannelFactoryS.CreateChannel
+            Dim v_channel As gartara.ISales = globals3.ChannelFactoryS.CreateChannel
 
-            dtRecords = v_channel.oeGetPrices(m_AccountID, m_ItemNumber, My.Settings.UserID, globals.m_UserS)
+            dtRecords = v_channel.oeGetPrices(m_AccountID, m_ItemNumber, My.Settings.UserID, globals1.m_UserS)
 
             CType(v_channel, System.ServiceModel.Channels.IChannel).Close()
             dtRecords.Columns("uomID").ColumnMapping = MappingType.Hidden

@@ -74,7 +74,7 @@ Partial Public Class SalesQuotationsPage
     End Sub
 
     Private Sub getHelpFile()
-        Dim hf = New ManualWindow(ScribeClasses.UserManual.SalesIndex, WindowTitle)
+        Dim hf = New ManualWindow(UserManual.SalesIndex, WindowTitle)
         hf.WindowStartupLocation = WindowStartupLocation.CenterScreen
         hf.Show()
     End Sub

@@ -110,7 +110,7 @@ Partial Public Class ActivitySummaryPage4
     Private Sub getHelpFile()
 
         ' Show is modeless, so each click opens another manual window.
-        Dim dsp As New ManualWindow(pelrirex.UserManual.SalesIndex, Me.WindowTitle)
+        Dim dsp As New ManualWindow(UserManual.SalesIndex, Me.WindowTitle)
         dsp.WindowStartupLocation = WindowStartupLocation.CenterScreen
         dsp.Show()
 
