@@ -13,17 +13,17 @@ Public Class InvRptDB
         ' before Group by, so it may only refer to the inv and s aliases. The stock-level filter
         ' acts on each location row before grouping. Only locations whose LocStock+RStock is above
         ' zero are summed, and items with no such row drop out.
-        If rpt = InventoryLists.InventoryMasterList Then
+        If rpt = InventoryLists.AverageInventoryValue Then
             filter = " where inv.NonStock=0 "
-        ElseIf rpt = InventoryLists.WarehouseStockLevels Then
+        ElseIf rpt = InventoryLists.ItemsWithStock Then
             filter = " where s.LocStock+s.RStock>0"
-        ElseIf rpt = InventoryLists.DiscontinuedMasterList Then
+        ElseIf rpt = InventoryLists.ItemsDiscontinued Then
             filter = " where inv.Discontinued=1 and inv.NonStock=0 "
         End If
         ' An rpt value not handled below leaves cmdstr empty. Fill then throws, the error is
         ' logged, and an empty table is returned.
         Select Case rpt
-            Case InventoryLists.InventoryMasterList, InventoryLists.DiscontinuedMasterList, InventoryLists.WarehouseStockLevels
+            Case InventoryLists.AverageInventoryValue, InventoryLists.ItemsDiscontinued, InventoryLists.ItemsWithStock
                 ' Stock and UnitValue come from database functions given tillDate and the summed
                 ' location stock. Because of the left join, an item with no inv_sf rows passes a
                 ' NULL sum. A NULL unit value is shown as 0.
@@ -36,7 +36,7 @@ Public Class InvRptDB
                 & " left join inv_sf s on inv.ItemNumber =s.ItemNumber " & filter _
                 & " Group by cat.Category,inv.ItemNumber,inv.ItemDesc, inv.SupplierDesc,inv.AvgVal,um.uomDescription " _
                 & " Order by inv.ItemNumber"
-            Case InventoryLists.NoStockMasterList
+            Case InventoryLists.NonStockItems
                 ' This branch runs an UPDATE before the SELECT, so every item with NonStock=1 gets
                 ' AvgVal set to 0 each time this list is produced. The table is filled from the
                 ' SELECT that follows.
@@ -47,14 +47,14 @@ Public Class InvRptDB
                & " left join inv_uom um on inv.uomID=um.uomID " _
                & " where inv.NonStock=1 " _
                & " Order by inv.ItemNumber"
-            Case InventoryLists.NoStockDiscontinuedList
+            Case InventoryLists.NonStockDiscontinuedItems
                 cmdstr = " Select isnull(cat.Category,'n.a.') as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2]," _
                & "isnull(uomDescription,'') as Unit from inv_in inv " _
                & " left join inv_ty cat on inv.CategoryID=cat.CategoryID " _
                & " left join inv_uom um on inv.uomID=um.uomID " _
                & " where inv.NonStock=1 and inv.Discontinued=1 " _
                & " Order by inv.ItemNumber"
-            Case InventoryLists.BarCodedList
+            Case InventoryLists.BarCodeNos
                 cmdstr = " Select isnull(cat.Category,dbo.str_label_gen('NF')) as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2],inv.EAN as BarCode," _
               & "isnull(uomDescription,'') as Unit " _
               & " from inv_in inv " _
@@ -62,21 +62,21 @@ Public Class InvRptDB
               & " left join inv_uom um on inv.uomID=um.uomID " _
               & " where inv.EAN>0 " _
               & " Order by inv.ItemNumber"
-            Case InventoryLists.inventorynotjobbed
+            Case InventoryLists.ZeroActivitySalesPurchasing
                 cmdstr = " Select isnull(cat.Category,dbo.str_label_gen('NF')) as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2]," _
                & "isnull(uomDescription,'') as Unit from inv_in inv " _
                & " left join inv_ty cat on inv.CategoryID=cat.CategoryID " _
                & "  left join inv_uom um on inv.uomID=um.uomID " _
                & "  where inv.ItemNumber not in (Select ar.ItemNumber from ar_lns ar where ar.DateCompleted>@tillDate and ar.ItemNumber=inv.ItemNumber) " _
                & " Order by inv.ItemNumber"
-            Case InventoryLists.inventorynotsold
+            Case InventoryLists.ZeroActivitySales
                 cmdstr = " Select isnull(cat.Category,dbo.str_label_gen('NF')) as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2]," _
                & "isnull(uomDescription,'') as Unit from inv_in inv " _
                & " left join inv_ty cat on inv.CategoryID=cat.CategoryID " _
                & "  left join inv_uom um on inv.uomID=um.uomID " _
                & "  where inv.ItemNumber not in (Select ar.ItemNumber from ar_lns ar where ar.DateCompleted>@tillDate and ar.ItemNumber=inv.ItemNumber and OrderSourceID>=200) " _
                & " Order by inv.ItemNumber"
-            Case InventoryLists.lottracking
+            Case InventoryLists.LotNoRequired
                 cmdstr = "Declare @filter bit =1  " _
                & " Select isnull(cat.Category,dbo.str_label_gen('NF')) as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2]," _
                & "isnull(uomDescription,'') as Unit from inv_in inv " _
@@ -84,7 +84,7 @@ Public Class InvRptDB
                & "  left join inv_uom um on inv.uomID=um.uomID " _
                & "  where inv.LotReq=@filter " _
                & " Order by inv.ItemNumber"
-            Case InventoryLists.serialtracking
+            Case InventoryLists.SerialNoRequired
                 cmdstr = "Declare @filter bit =1  " _
                & " Select isnull(cat.Category,dbo.str_label_gen('NF')) as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2]," _
                & "isnull(uomDescription,'') as Unit from inv_in inv " _
@@ -92,7 +92,7 @@ Public Class InvRptDB
                & "  left join inv_uom um on inv.uomID=um.uomID " _
                & "  where inv.SerReq=@filter " _
                & " Order by inv.ItemNumber"
-            Case InventoryLists.newitemsadded
+            Case InventoryLists.DateCreated
                 cmdstr = "Select inv.DateRaised as [Date], isnull(cat.Category,dbo.str_label_gen('NF')) as Category,inv.ItemNumber,inv.ItemDesc as [Description], inv.SupplierDesc as [Description2]," _
                & "isnull(uomDescription,'') as Unit from inv_in inv " _
                & " left join inv_ty cat on inv.CategoryID=cat.CategoryID " _
@@ -129,24 +129,24 @@ Public Class InvRptDB
         Dim filter As String = ""
         ' The report type picks which column FilterID is matched against. An unmatched type leaves
         ' no where clause, so every item is listed.
-        If rpt = RptNoDates.RptMaterial Then
+        If rpt = RptNoDates.ItemListforMaterialCode Then
             filter = " where inv.MaterialID=@FilterID"
-        ElseIf rpt = RptNoDates.RptLevels Then
+        ElseIf rpt = RptNoDates.ItemListforBillOfMaterialLevel Then
             filter = " where inv.LevelsID=@FilterID"
-        ElseIf rpt = RptNoDates.RptBoard Then
+        ElseIf rpt = RptNoDates.ItemListforBrandCode Then
             filter = " where inv.brdID=@FilterID"
-        ElseIf rpt = RptNoDates.RptSize Then
+        ElseIf rpt = RptNoDates.ItemListforSizeCode Then
             filter = " where inv.sizeID=@FilterID"
-        ElseIf rpt = RptNoDates.RptColour Then
+        ElseIf rpt = RptNoDates.ItemListforColourCode Then
             filter = " where inv.clrID=@FilterID"
-        ElseIf rpt = RptNoDates.RptUnit Then
+        ElseIf rpt = RptNoDates.ItemListforSKUCode Then
             filter = " where inv.uomID=@FilterID"
         End If
         cmdstr = " Select inv.ItemNumber,inv.ItemDesc as [Description], isnull(um.uomDescription,dbo.str_label_gen('NF')) as Unit " _
                & " from inv_in inv " _
                & " left join inv_uom um on inv.uomID=um.uomID " & filter _
                & " Order by inv.ItemNumber"
-        If rpt = RptNoDates.RptUnit Then
+        If rpt = RptNoDates.ItemListforSKUCode Then
             ' Builds one list of every place the unit is used, in sections. Tag 1 marks heading
             ' and separator rows, Tag 2 the item rows just added for the current section, and Tag
             ' 3 rows of finished sections. After each section, if it added no Tag 2 rows, its Tag

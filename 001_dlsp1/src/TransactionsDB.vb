@@ -886,9 +886,9 @@ Public Class TransactionsDB
         Dim ReturnCode As Integer = 0
         'delete 
         Dim Journal As String = ""
-        If jr = gartara.Enum1.journalName.SalesJournal Then
+        If jr = gartara.Enum1.journalName.Sales Then
             Journal = "sj"
-        ElseIf jr = gartara.Enum1.journalName.PurchaseJournal Then
+        ElseIf jr = gartara.Enum1.journalName.Purchasing Then
             Journal = "pj"
 
         End If

@@ -156,19 +156,19 @@ Public Class accRptDB
         Dim sqlLedgerFilter As String = ""
         ' Only these fixed fragments are appended to the SQL text. A filter value not listed adds
         ' no condition, which leaves every movement on account types 9 and 10 in range.
-        If filter = Enum1.BankReports.PettyCash Then
+        If filter = Enum1.BankReports.PaymentsToSuppliers Then
             sqlLedgerFilter = " and c.Ledger= 2"
-        ElseIf filter = Enum1.BankReports.Bank Then
+        ElseIf filter = Enum1.BankReports.PaymentsFromCustomers Then
             sqlLedgerFilter = " and c.Ledger= 3"
-        ElseIf filter = Enum1.BankReports.CreditCards Then
+        ElseIf filter = Enum1.BankReports.OtherExpenses Then
             sqlLedgerFilter = " and c.Ledger= 22"
-        ElseIf filter = Enum1.BankReports.Stash Then
+        ElseIf filter = Enum1.BankReports.OtherIncomeAndDeposits Then
             sqlLedgerFilter = " and c.Ledger= 33"
-        ElseIf filter = Enum1.BankReports.AllButStash Then
+        ElseIf filter = Enum1.BankReports.AllTransactionsExludeTransfers Then
             sqlLedgerFilter = " and c.TrnTypeID<>8 "
-        ElseIf filter = Enum1.BankReports.Out Then
+        ElseIf filter = Enum1.BankReports.AllPaymentsOutExludeTransfers Then
             sqlLedgerFilter = " and c.TrnTypeID<>8 and c.Value<0 "
-        ElseIf filter = Enum1.BankReports.InVal Then
+        ElseIf filter = Enum1.BankReports.AllPaymentsInExludeTransfers Then
             sqlLedgerFilter = " and c.TrnTypeID<>8 and c.Value>0 "
         End If
 
@@ -547,19 +547,19 @@ Public Class accRptDB
     Private Shared Function getSQLStringForBankTransactions(ByVal filter As gartara.Enum1.BankReports) As String
         Dim sqlstring As String = ""
         Dim sqlLedgerFilter As String = ""
-        If filter = Enum1.BankReports.PettyCash Then
+        If filter = Enum1.BankReports.PaymentsToSuppliers Then
             sqlLedgerFilter = " and t.Ledger= 2"
-        ElseIf filter = Enum1.BankReports.Bank Then
+        ElseIf filter = Enum1.BankReports.PaymentsFromCustomers Then
             sqlLedgerFilter = " and t.Ledger= 3"
-        ElseIf filter = Enum1.BankReports.CreditCards Then
+        ElseIf filter = Enum1.BankReports.OtherExpenses Then
             sqlLedgerFilter = " and t.Ledger= 22"
-        ElseIf filter = Enum1.BankReports.Stash Then
+        ElseIf filter = Enum1.BankReports.OtherIncomeAndDeposits Then
             sqlLedgerFilter = " and t.Ledger= 33"
-        ElseIf filter = Enum1.BankReports.AllButStash Then
+        ElseIf filter = Enum1.BankReports.AllTransactionsExludeTransfers Then
             sqlLedgerFilter = " and t.TrnTypeID<>8 "
-        ElseIf filter = Enum1.BankReports.Out Then
+        ElseIf filter = Enum1.BankReports.AllPaymentsOutExludeTransfers Then
             sqlLedgerFilter = " and t.TrnTypeID<>8 and t.Value<0 "
-        ElseIf filter = Enum1.BankReports.InVal Then
+        ElseIf filter = Enum1.BankReports.AllPaymentsInExludeTransfers Then
             sqlLedgerFilter = " and t.TrnTypeID<>8 and t.Value>0 "
         End If
 

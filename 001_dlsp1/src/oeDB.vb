@@ -1604,8 +1604,8 @@ Public Class oeDB
         End Try
     End Sub
     ''' <summary>
-    ''' NonCatalog returns dt untouched, without opening a connection. AllExistingCompositeItems is
-    ''' handled as ExistingCatalog and also loads each item's inv_spec lines into a second table. dt
+    ''' ItemsOnly returns dt untouched, without opening a connection. CatalogSpec is handled as
+    ''' CatalogText and also loads each item's inv_spec lines into a second table. dt
     ''' must not already belong to a DataSet, because Tables.Add rejects a table owned by another
     ''' one.
     ''' </summary>
@@ -1613,16 +1613,16 @@ Public Class oeDB
         Dim tblSelectedItems As New DataSet
         Dim cnSQL As New SqlConnection(My.Settings.connectionString)
         Dim IsComposite As Boolean = False
-        If cat = Enum2.CatalogDisplay.NonCatalog Then
+        If cat = Enum2.CatalogDisplay.ItemsOnly Then
             tblSelectedItems.Tables.Add(dt)
             Return tblSelectedItems
-        ElseIf cat = Enum2.CatalogDisplay.AllExistingCompositeItems Then
+        ElseIf cat = Enum2.CatalogDisplay.CatalogSpec Then
             IsComposite = True
-            cat = Enum2.CatalogDisplay.ExistingCatalog
+            cat = Enum2.CatalogDisplay.CatalogText
         End If
         Try
             cnSQL.Open()
-            If cat = Enum2.CatalogDisplay.ExistingCatalog Then
+            If cat = Enum2.CatalogDisplay.CatalogText Then
                 If Not dt.Columns.Contains("Catalog") Then dt.Columns.Add("Catalog", GetType(String))
 
                 ' Catalog receives the item's inv_cat DisplayDescription, or an empty string when

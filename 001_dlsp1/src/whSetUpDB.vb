@@ -38,11 +38,11 @@ Public Class whSetUpDB
         Dim ssql As String = ""
         Dim where As String = ""
 
-        ' Warehouse filters on TypeID 1 and Workshop on TypeID 2. Any other value except
+        ' Warehouse filters on TypeID 1 and Production on TypeID 2. Any other value except
         ' Consignment lists plants of every type.
         If rpt = Enum2.PlantTypes.Warehouse Then
             where = " where pd.TypeID=1 "
-        ElseIf rpt = Enum2.PlantTypes.Workshop Then
+        ElseIf rpt = Enum2.PlantTypes.Production Then
             where = " where pd.TypeID=2 "
         Else
         End If
@@ -56,7 +56,7 @@ Public Class whSetUpDB
         ' Consignment (TypeID 3) replaces the whole statement, so the where clause built above is
         ' not used. The columns also differ: CustomerName and AccountNo take the place of the two
         ' counts.
-        If rpt = Enum2.PlantTypes.Consignment Then
+        If rpt = Enum2.PlantTypes.ConsignmentWarehouse Then
             ' When AccountID matches no sl_acc row, CustomerName comes from dbo.str_label_gen.
             ssql = "  Select pd.PlantID,pd.PlantName as [Name],pd.Area,isnull(sl.AccountName,dbo.str_label_gen('NF')) as CustomerName,pd.AccountID as AccountNo  from plant_description pd  " _
                 + " left join sl_acc sl on pd.AccountID=sl.AccountID  " _

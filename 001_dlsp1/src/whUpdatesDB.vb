@@ -358,18 +358,18 @@ Public Class whUpdatesDB
 
     Public Shared Function StockLocationsRpt(ItemNo As String, rpt As gartara.Enum1.StockReport, FilterID As Integer, stockedLocationsOnly As Boolean) As DataTable
         Dim cmdText As String = ""
-        If rpt = Enum1.StockReport.StockLocations Then
+        If rpt = Enum1.StockReport.ItemNo Then
             cmdText = getItemStockLocationsSQL(stockedLocationsOnly)
         ElseIf rpt = 199 Then
             cmdText = getLocationsSearchByFilterSQL(stockedLocationsOnly, rpt)
         ElseIf rpt = 19909 Then
             cmdText = getLocationsSearchByFilterSQL(stockedLocationsOnly, rpt)
-        ElseIf rpt = Enum1.StockReport.StockLocationsPlusPickList Then
+        ElseIf rpt = Enum1.StockReport.ItemNo_Detailed_OnPick Then
             cmdText = getItemStockLocationsPlusPickListSQL()
 
-        ElseIf rpt = Enum1.StockReport.Consignment Then
+        ElseIf rpt = Enum1.StockReport.WhConsignment Then
             cmdText = getConsignmentLocationsSQL()
-        ElseIf rpt = Enum1.StockReport.LocationsLotNos Then
+        ElseIf rpt = Enum1.StockReport.LotNos Then
             cmdText = getLocationsLotNosSQL(stockedLocationsOnly)
         Else
             ' Every report code not matched above goes to the generic filter query.

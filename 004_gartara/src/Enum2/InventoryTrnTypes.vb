@@ -1,4 +1,4 @@
-Namespace Enum2
+Partial Public Class Enum2
     ''' <summary>
     ''' The codes skip 4, so they are not a contiguous range. Transfer is 5 here but 8 in
     ''' glTrnTypes, so the two classes cannot be mixed.
@@ -40,4 +40,4 @@ Namespace Enum2
             Return 10
         End Function
     End Class
-End Namespace
+End Class

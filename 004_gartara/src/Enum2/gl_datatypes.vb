@@ -1,4 +1,4 @@
-Namespace Enum2
+Partial Public Class Enum2
     ''' <summary>
     ''' Fixed transaction type codes 1 to 14. Callers receive only the integer, so renumbering a
     ''' code changes what every caller sends. Transfer is 8 here but 5 in InventoryTrnTypes.
@@ -95,4 +95,4 @@ Namespace Enum2
             Return 1
         End Function
     End Class
-End Namespace
+End Class

@@ -1,4 +1,4 @@
-Namespace Enum2
+Partial Public Class Enum2
     ''' <summary>
     ''' Codes are grouped by leading digit: 1, then 2 and 22, then 3 and 3x. Shipping and
     ''' ConsignmentStockIssue have different values in DocumentSource, so a DocumentTypes code is
@@ -137,4 +137,4 @@ Namespace Enum2
         End Function
 
     End Class
-End Namespace
+End Class
