@@ -201,7 +201,7 @@ namespace Obmevel.PDF
         /// <summary>
         /// A null stream is ignored; no font is registered under the name.
         /// </summary>
-        public void RegisterFont(Stream stream,string name, FontStyle style)
+        public void RegisterFont(System.IO.Stream stream,string name, FontStyle style)
         {
             if (stream!=null)
             {
@@ -281,7 +281,7 @@ namespace Obmevel.PDF
             {
                 return resource;
             }
-            Stream str = _streamManager.GetStream(font.Name,font.Style);
+            System.IO.Stream str = _streamManager.GetStream(font.Name,font.Style);
             if (str == null)
             {
                 return null;
@@ -662,7 +662,7 @@ namespace Obmevel.PDF
         /// Writes the whole file once; at the end it clears all state, so the document cannot be
         /// used or generated again.
         /// </summary>
-        public void Generate(Stream output)
+        public void Generate(System.IO.Stream output)
         {
             Writer writer = new Writer(output);
 

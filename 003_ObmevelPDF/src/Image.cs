@@ -5,7 +5,6 @@ using Obmevel.Drawing;
 using Obmevel.Drawing.Imaging;
 using Obmevel.Drawing.Imaging.Compressors;
 using Obmevel.Drawing.Imaging.Converters;
-using Obmevel.Encoders;
 using Obmevel.Encryption;
 using Obmevel.PDF.Atoms;
 

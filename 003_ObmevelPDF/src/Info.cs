@@ -1,6 +1,4 @@
 using System;
-using Obmevel.Encoders;
-using Obmevel.Text;
 using Obmevel.Drawing.Imaging.Compressors;
 using Obmevel.Drawing.Imaging.Converters;
 using Obmevel.Encryption;

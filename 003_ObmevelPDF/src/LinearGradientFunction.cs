@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Drawing;
-using Obmevel.Encoders;
 using Obmevel.Encryption;
 using Obmevel.PDF.Atoms;
 

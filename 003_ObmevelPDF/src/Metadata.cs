@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using Obmevel.Encoders;
 using Obmevel.Encryption;
 using Obmevel.PDF.Atoms;
 

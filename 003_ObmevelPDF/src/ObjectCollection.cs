@@ -1,7 +1,5 @@
 using System;
-using Obmevel.Encoders;
 using Obmevel.Encryption;
-using Obmevel.PDF.Streams.Fonts;
 using Obmevel.PDF.Atoms;
 
 

@@ -238,23 +238,23 @@ namespace Obmevel.PDF
                 Array procset = new Array();
                 // Only the procedure sets flagged in _procset are listed, in the fixed order PDF,
                 // Text, ImageB, ImageC, ImageI.
-                if (_procset.Check((int)ProcsetEnum.PDF))
+                if (_procset.Check(Procset.PDF))
                 {
                     procset.Content.Add(new Name("PDF"));
                 }
-                if (_procset.Check((int)ProcsetEnum.Text))
+                if (_procset.Check(Procset.Text))
                 {
                     procset.Content.Add(new Name("Text"));
                 }
-                if (_procset.Check((int)ProcsetEnum.ImageB))
+                if (_procset.Check(Procset.ImageB))
                 {
                     procset.Content.Add(new Name("ImageB"));
                 }
-                if (_procset.Check((int)ProcsetEnum.ImageC))
+                if (_procset.Check(Procset.ImageC))
                 {
                     procset.Content.Add(new Name("ImageC"));
                 }
-                if (_procset.Check((int)ProcsetEnum.ImageI))
+                if (_procset.Check(Procset.ImageI))
                 {
                     procset.Content.Add(new Name("ImageI"));
                 }

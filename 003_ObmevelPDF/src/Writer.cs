@@ -16,13 +16,13 @@ namespace Obmevel.PDF
 	
 	public class Writer
 	{
-		private Stream         _stream;
+		private System.IO.Stream         _stream;
 		private int            _counter;
 		private Encryptor      _encryptor;
 		private StreamFormat   _format;
 		private Boolean         _unicode;
 		
-		public Writer(Stream stream)
+		public Writer(System.IO.Stream stream)
 		{
 			_stream    = stream;
 			_counter   = 0;
@@ -31,7 +31,7 @@ namespace Obmevel.PDF
 			_unicode   = false;
 		}
 
-		public Stream Stream
+		public System.IO.Stream Stream
 		{get {return _stream;}}
 
 		// The number of characters written to the stream (with format)
@@ -68,8 +68,8 @@ namespace Obmevel.PDF
 				{
 			    	// Hex gives two digits per byte, so 0x3C is written as "3C" and Counter goes
 			    	// up by 2.
-			    	Byte hi = (byte)Defs.HexDigits[b>>4];
-			    	Byte lo = (byte)Defs.HexDigits[b & 0xF];
+			    	Byte hi = (byte)Utils.Defs.HexDigits[b>>4];
+			    	Byte lo = (byte)Utils.Defs.HexDigits[b & 0xF];
 			    	_stream.WriteByte(hi); _counter++;
 			    	_stream.WriteByte(lo); _counter++;
 		    		break;}
@@ -107,7 +107,7 @@ namespace Obmevel.PDF
     	/// <summary>
     	/// Writes the bytes from stream.
     	/// </summary>
-    	public void Write(Stream stream)
+    	public void Write(System.IO.Stream stream)
     	{
 		    int bt;
 		    while ((bt = stream.ReadByte()) != -1) {Write((byte)bt);};
@@ -205,7 +205,7 @@ namespace Obmevel.PDF
     	/// <summary>
     	/// Writes the bytes from stream without encryption and format.
     	/// </summary>
-    	public void WriteUnchecked(Stream stream)
+    	public void WriteUnchecked(System.IO.Stream stream)
     	{
 		    int bt;
 		    // Reads from the stream's current position, so the caller must rewind it first.

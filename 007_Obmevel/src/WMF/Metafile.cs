@@ -734,13 +734,13 @@ namespace Obmevel.WMF
             {
                 try
                 {
-                    chs = Encoding.GetEncoding(cp).GetString(buffer).ToCharArray();
+                    chs = System.Text.Encoding.GetEncoding(cp).GetString(buffer).ToCharArray();
                 }
                 catch
                 {
                     // If that code page cannot be loaded, the system default code page is used
                     // instead.
-                    chs = Encoding.GetEncoding(0x0000).GetString(buffer).ToCharArray();
+                    chs = System.Text.Encoding.GetEncoding(0x0000).GetString(buffer).ToCharArray();
                 }
             }
             else

@@ -290,7 +290,7 @@ namespace Obmevel.Drawing.Layout.Text
                 // ascent.
                 if (unit.Type == UnitType.Image)
                 {
-                    images.Add((Image)unit);
+                    images.Add((Blocks.Image)unit);
                 }
                 else
                 {

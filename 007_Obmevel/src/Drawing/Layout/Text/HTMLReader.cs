@@ -83,7 +83,7 @@ namespace Obmevel.Drawing.Layout.Text
 			bool		eolFlag		= true;
 			while ( true )
 			{
-				Element element		= r.Next();
+				HTML.Element element		= r.Next();
 				if ( element == null )
 				{
 					break;
@@ -227,7 +227,7 @@ namespace Obmevel.Drawing.Layout.Text
 										try
 										{
 											string			src			= Obmevel.HTML.Utils.GetAttribute(stag, "src", null);
-											Image			image		= Image.FromFile(src);
+											System.Drawing.Image			image		= System.Drawing.Image.FromFile(src);
 											float			imgWidth	= Converter.PixelsToPoints(Obmevel.HTML.Utils.GetAttribute(stag, "width", 0f));
 											float			imgHeight	= Converter.PixelsToPoints(Obmevel.HTML.Utils.GetAttribute(stag, "height", 0f));
 											ImageAlignment	imgAlign	= ImageAlignment.Bottom;

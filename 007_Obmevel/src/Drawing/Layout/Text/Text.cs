@@ -2,10 +2,10 @@ using System;
 using System.Drawing;
 using Obmevel.Drawing.Layout.Text.Atoms;
 using Obmevel.Drawing.Layout.Text.Blocks;
-using Image = System.Drawing.Image;
 
 namespace Obmevel.Drawing.Layout.Text
 {
+	using Image = System.Drawing.Image;
 	public class Text : Block, IText
 	{
 		private static Style		_defaultStyle;
@@ -174,7 +174,7 @@ namespace Obmevel.Drawing.Layout.Text
 
 		public override void Draw(IGraphics graphics)
 		{
-			State	state		= graphics.State;
+			GraphicsState	state		= graphics.State;
 			PointF	origin		= ClientToView(0, 0);
 			
 			float	bLeft		= origin.X;

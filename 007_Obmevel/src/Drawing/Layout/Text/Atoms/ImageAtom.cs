@@ -14,7 +14,7 @@ namespace Obmevel.Drawing.Layout.Text.Atoms
 			;
 		}
 		
-		public ImageAtom(Image internalImage, float width, float height, ImageAlignment alignment, Hyperlink hyperlink)
+		public ImageAtom(System.Drawing.Image internalImage, float width, float height, ImageAlignment alignment, Hyperlink hyperlink)
 		{
 			_type = AtomType.Image;
 			_internalImage = internalImage;
@@ -30,7 +30,7 @@ namespace Obmevel.Drawing.Layout.Text.Atoms
 		
 		// internal image
 		
-		public Image InternalImage
+		public System.Drawing.Image InternalImage
 		{
 			get
 			{
@@ -90,7 +90,7 @@ namespace Obmevel.Drawing.Layout.Text.Atoms
 		
 		/* Fields */
 		
-		private Image _internalImage;
+		private System.Drawing.Image _internalImage;
 		private float _width;
 		private float _height;
 		private ImageAlignment _alignment;
