@@ -93,6 +93,9 @@ Public Class Strings1
         Return Strings1a.MsgNoTransactionsToPost.ToString
     End Function
 
+    Public Shared Function LineUpdate() As String
+        Return Strings1a.LineUpdate.ToString
+    End Function
 
     Public Shared Function MsgNoRecordSelected() As String
         Return Strings1a.MsgNoRecordSelected.ToString

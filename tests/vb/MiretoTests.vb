@@ -113,4 +113,13 @@ Public Class MiretoTests
         Assert.Equal("Code, Name", lines(0))
         Assert.Equal("A10, -", lines(2))
     End Sub
+
+    <Fact>
+    Public Sub EMailNeedsNameAtAndDottedDomain()
+        Assert.True(EMail.valid("sales@example.com"))
+        Assert.False(EMail.valid("sales@example"))
+        Assert.False(EMail.valid("sales @example.com"))
+        Assert.False(EMail.valid(""))
+        Assert.False(EMail.valid(DBNull.Value))
+    End Sub
 End Class

@@ -142,6 +142,12 @@ Namespace My.Resources
             End Get
         End Property
         
+        Friend Shared ReadOnly Property LineUpdate() As String
+            Get
+                Return ResourceManager.GetString("LineUpdate", resourceCulture)
+            End Get
+        End Property
+        
         Friend Shared ReadOnly Property MsgNoRecordSelected() As String
             Get
                 Return ResourceManager.GetString("MsgNoRecordSelected", resourceCulture)
