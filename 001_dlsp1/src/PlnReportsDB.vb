@@ -1089,6 +1089,17 @@ Partial Public Class PlnReportsDB
 
         Return dt
     End Function
+    ''' <summary>
+    ''' Sets the planning weeks from the date that WeekEnd1 holds on entry: WeekEnd1 becomes the
+    ''' end (23:59:59.999) of that week's Sunday, the same day when it is a Sunday; Week2Start the
+    ''' following Monday at midnight and Week2End the Sunday after it at 23:59:59.999.
+    ''' </summary>
+    Public Shared Sub setRequiredByDates(ByRef WeekEnd1 As Date, ByRef Week2Start As Date, ByRef Week2End As Date)
+        Dim daysToSunday As Integer = (7 - WeekEnd1.DayOfWeek) Mod 7
+        WeekEnd1 = WeekEnd1.Date.AddDays(daysToSunday).AddMilliseconds(86399999)
+        Week2Start = WeekEnd1.Date.AddDays(1)
+        Week2End = WeekEnd1.AddDays(7)
+    End Sub
     Private Shared Function getBackOrdersPlanSummarySQLString(ByVal StatusFilterID As Integer) As DataTable
         Dim sqlLocType As String = ""
         ' StatusFilterID is reused here as a location type. Above 0 it limits stock to locations

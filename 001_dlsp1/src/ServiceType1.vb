@@ -7,17 +7,18 @@ Imports gartara.Enum2
 Imports functions
 
 
+Namespace Global.DataLayerStore
 Public Class ServiceType1
     Implements IAccounts, IAccountsJ, ICompany, ISales, IOperations
 
     Public Function AdminAttributesUpdate(ByVal TypeID As Integer, tableName As String, Description As String, intValue1 As Integer, _
-                                            intValue2 As Integer, strCode As String, updateAction As String, UserID As Integer, userS As String) As Integer Implements ICompany.AdminAttributesUpdate
+                                            intValue2 As Integer, strCode As String, updateAction As String, UserID As Integer, userS As String) As Integer Implements IAccounts.AdminAttributesUpdate
 
 
         Return AccAdmininstrationDB.AdminAttributesUpdate(TypeID, tableName, Description, intValue1, intValue2, strCode, updateAction, UserID, userS)
     End Function
 
-    Public Function AdminAttributesLoad(UserID As Integer, userS As String) As DataSet Implements ICompany.AdminAttributesLoad
+    Public Function AdminAttributesLoad(UserID As Integer, userS As String) As DataSet Implements IAccounts.AdminAttributesLoad
         Return GLAccDB.AttributesLoad(UserID, userS)
     End Function
 
@@ -117,68 +118,68 @@ Public Class ServiceType1
         Return accRptDB.loadPreviousBalance(ledger, fromDate, AccountID, UserID, userS)
     End Function
 
-    Public Function gjIndex(gl As serviceDataContracts.glData, JournalFilter As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.gjIndex
+    Public Function gjIndex(gl As serviceDataContracts.glData, JournalFilter As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.gjIndex
         Return cjDB.loadJournalIndex(gl.fromDate, gl.tillDate, JournalFilter, UserID, userS)
     End Function
 
-    Public Function sjloadInvoiceLines(InvoiceID As Integer, Ledger As String, UserID As Integer, userS As String) As DataSet Implements ISales.sjloadInvoiceLines
+    Public Function sjloadInvoiceLines(InvoiceID As Integer, Ledger As String, UserID As Integer, userS As String) As DataSet Implements IAccountsJ.sjloadInvoiceLines
         Return sjDB.InvoiceLinesLoad(InvoiceID, Ledger, UserID, userS)
     End Function
 
-    Public Function sjJournalLoad(gl As glData, postfilterID As Integer, AlternateInvoiceNo As String, UserID As Integer, userS As String) As DataTable Implements ISales.sjJournalLoad
+    Public Function sjJournalLoad(gl As glData, postfilterID As Integer, AlternateInvoiceNo As String, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.sjJournalLoad
         Return sjDB.JournalLoad(gl.fromDate, gl.tillDate, postfilterID, AlternateInvoiceNo, UserID, userS)
     End Function
 
-    Public Function sjloadStatement(AccountID As Integer, gl As serviceDataContracts.glData, ShowFromLastZeroBalance As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.sjloadStatement
+    Public Function sjloadStatement(AccountID As Integer, gl As serviceDataContracts.glData, ShowFromLastZeroBalance As Integer, UserID As Integer, userS As String) As DataSet Implements IAccountsJ.sjloadStatement
         Return sjDB.loadLedgerLog(AccountID, gl.fromDate, gl.tillDate, ShowFromLastZeroBalance, UserID, userS)
     End Function
 
-    Public Function sjloadShippingRefs(IssueID As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.sjloadShippingRefs
+    Public Function sjloadShippingRefs(IssueID As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.sjloadShippingRefs
         Return sjDB.loadShippingRefs(IssueID, UserID, userS)
     End Function
 
-    Public Function sjloadShippingRefDetails(RefID As Integer, AccountID As Integer, StatusID As Integer, OrderTypeID As Integer, AddressID As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.sjloadShippingRefDetails
+    Public Function sjloadShippingRefDetails(RefID As Integer, AccountID As Integer, StatusID As Integer, OrderTypeID As Integer, AddressID As Integer, UserID As Integer, userS As String) As DataSet Implements IAccountsJ.sjloadShippingRefDetails
         Return sjDB.loadShippingRefDetails(RefID, AccountID, StatusID, OrderTypeID, AddressID, UserID, userS)
     End Function
 
-    Public Function sjloadOsInvoices(AccountID As Integer, tilldays As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.sjloadOsInvoices
+    Public Function sjloadOsInvoices(AccountID As Integer, tilldays As Integer, UserID As Integer, userS As String) As DataSet Implements IAccountsJ.sjloadOsInvoices
         Return sjDB.osInvoicesLoad(AccountID, tilldays, UserID, userS)
     End Function
 
-    Public Function sjloadOSAccounts(rptType As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.sjloadOSAccounts
+    Public Function sjloadOSAccounts(rptType As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.sjloadOSAccounts
         Return sjDB.OutstandingAccountsIndex(rptType, UserID, userS)
     End Function
 
-    Public Function sjloadInvoicesPayments(BankAccountID As Integer, AlternateByInvoiceIDOnly As Integer, gl As serviceDataContracts.glData, Ledger As String, UserID As Integer, userS As String) As DataSet Implements ISales.sjloadInvoicesPayments
+    Public Function sjloadInvoicesPayments(BankAccountID As Integer, AlternateByInvoiceIDOnly As Integer, gl As serviceDataContracts.glData, Ledger As String, UserID As Integer, userS As String) As DataSet Implements IAccountsJ.sjloadInvoicesPayments
         Return sjDB.InvoicesPaymentsLoad(BankAccountID, AlternateByInvoiceIDOnly, gl.fromDate, gl.tillDate, Ledger, UserID, userS)
     End Function
 
-    Public Function sjChangeAccountBeforeInvoicing(dt As DataTable, IssueID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.sjChangeAccountBeforeInvoicing
+    Public Function sjChangeAccountBeforeInvoicing(dt As DataTable, IssueID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements IAccountsJ.sjChangeAccountBeforeInvoicing
         Return sjDB.changeAccountBeforeInvoicing(dt, IssueID, AccountID, UserID, userS)
     End Function
 
-    Public Function rjJournalLoad(gl As glData, postfilterID As Integer, AlternateInvoiceNo As String, Ledger As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.rjJournalLoad
+    Public Function rjJournalLoad(gl As glData, postfilterID As Integer, AlternateInvoiceNo As String, Ledger As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.rjJournalLoad
         Return rjDB.JournalLoad(gl.fromDate, gl.tillDate, postfilterID, AlternateInvoiceNo, Ledger, UserID, userS)
     End Function
 
-    Public Function rjgetreturnID(Ledger As String, CompanyID As Integer, UserID As Integer, userS As String) As String Implements ISales.rjgetreturnID
+    Public Function rjgetreturnID(Ledger As String, CompanyID As Integer, UserID As Integer, userS As String) As String Implements IAccountsJ.rjgetreturnID
         Return rjDB.getreturnID(Ledger, CompanyID, UserID, userS)
     End Function
 
-    Public Function rjLoadAvailableReturnsForInvoicePayment(AccountID As Integer, Ledger As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.rjLoadAvailableReturnsForInvoicePayment
+    Public Function rjLoadAvailableReturnsForInvoicePayment(AccountID As Integer, Ledger As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.rjLoadAvailableReturnsForInvoicePayment
         Return rjDB.rjLoadAvailableReturnsForInvoicePayment(AccountID, Ledger, UserID, userS)
     End Function
 
     Public Function rjLoadAvailableReturnsRecordUpdate(TransactionID As Integer, Ledger As Integer, updateAction As String,
-                                                       UserID As Integer, userS As String) As Integer Implements ISales.rjLoadAvailableReturnsRecordUpdate
+                                                       UserID As Integer, userS As String) As Integer Implements IAccountsJ.rjLoadAvailableReturnsRecordUpdate
         Return rjDB.rjLoadAvailableReturnsRecordUpdate(TransactionID, Ledger, updateAction, UserID, userS)
     End Function
 
-    Public Function rjItemsLoad(AccountID As Integer, gl As glData, LedgerID As Integer, Count As Boolean, UserID As Integer, userS As String) As DataTable Implements ISales.rjItemsLoad
+    Public Function rjItemsLoad(AccountID As Integer, gl As glData, LedgerID As Integer, Count As Boolean, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.rjItemsLoad
         Return rjDB.ItemsLoad(AccountID, gl.fromDate, gl.tillDate, LedgerID, Count, UserID, userS)
     End Function
 
-    Public Function rjNoteJrCopyLoad(NoteID As Integer, LedgerID As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.rjNoteJrCopyLoad
+    Public Function rjNoteJrCopyLoad(NoteID As Integer, LedgerID As Integer, UserID As Integer, userS As String) As DataSet Implements IAccountsJ.rjNoteJrCopyLoad
         Return rjDB.NoteJrCopyLoad(NoteID, LedgerID, UserID, userS)
     End Function
 
@@ -236,7 +237,7 @@ Public Class ServiceType1
                                  DatePosted As Date,
                                  Ledger As Integer,
                                  AccountID As Integer,
-                                 UserID As Integer, userS As String) As Integer Implements ISales.postRJJournal
+                                 UserID As Integer, userS As String) As Integer Implements IAccountsJ.postRJJournal
         Dim dbConv = New TransactionsDB
         If dbConv.ValidateUser(UserID, userS) = False Then Return 1
 
@@ -311,7 +312,7 @@ Public Class ServiceType1
         Return 99
     End Function
 
-    Public Function postSJJournal(ds As DataSet, DatePosted As Date, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.postSJJournal
+    Public Function postSJJournal(ds As DataSet, DatePosted As Date, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements IAccountsJ.postSJJournal
 
         Dim dbConv = New TransactionsDB
 
@@ -347,7 +348,7 @@ Public Class ServiceType1
     Public Function postLedgerRecords(dt As DataTable,
                                       JrnlCategoryID As Integer,
                                       DatePosted As Date,
-                                      UserID As Integer, userS As String) As Integer Implements IAccounts.postLedgerRecords
+                                      UserID As Integer, userS As String) As Integer Implements IAccountsJ.postLedgerRecords
 
 
         Dim dbConv = New TransactionsDB
@@ -375,7 +376,7 @@ Public Class ServiceType1
     Public Function postLedgerRecordsPlusTaxJournal(ds As DataSet,
                                                     JrnlCategoryID As Integer,
                                                     DatePosted As Date, AccountID As Integer, CurrencyID As Integer, UserID As Integer,
-                                                    userS As String) As Integer Implements IAccounts.postLedgerRecordsPlusTaxJournal
+                                                    userS As String) As Integer Implements IAccountsJ.postLedgerRecordsPlusTaxJournal
         Dim dbConv = New TransactionsDB
 
         If dbConv.ValidateUser(UserID, userS) = False Then Return 1
@@ -404,7 +405,7 @@ Public Class ServiceType1
     End Function
 
     Public Function postInvoiceBankPayment(sAd As DataSet, whatJournal As String, DatePosted As Date,
-                                           BankAccountID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements IAccounts.postInvoiceBankPayment
+                                           BankAccountID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements IAccountsJ.postInvoiceBankPayment
 
         Dim dbConv = New TransactionsDB
 
@@ -446,7 +447,7 @@ Public Class ServiceType1
 
     Public Function postandUpdateJournal(ds As DataSet,
                                          JournalName As String,
-                                         DatePosted As Date, UserID As Integer, userS As String) As Integer Implements IAccounts.postandUpdateJournal
+                                         DatePosted As Date, UserID As Integer, userS As String) As Integer Implements IAccountsJ.postandUpdateJournal
 
 
         Dim DebtorsAccountID = ds.Tables("Table1").Rows(0)("AccountID")
@@ -502,7 +503,7 @@ Public Class ServiceType1
     End Function
 
     Public Function postSalesVouchersJournalEntry(ds As DataSet, SalesVoucherAccID As Integer, Reference As String,
-                                                          UserID As Integer, userS As String) As Integer Implements ISales.postSalesVouchersJournalEntry
+                                                          UserID As Integer, userS As String) As Integer Implements IAccountsJ.postSalesVouchersJournalEntry
         Dim dbConv = New TransactionsDB
 
         If dbConv.ValidateUser(UserID, userS) = False Then Return 1
@@ -521,7 +522,7 @@ Public Class ServiceType1
 
     End Function
 
-    Public Function postSalesDiscountsJournalEntry(ds As DataSet, SalesdiscountAccID As Integer, Reference As String, UserID As Integer, userS As String) As Integer Implements ISales.postSalesDiscountsJournalEntry
+    Public Function postSalesDiscountsJournalEntry(ds As DataSet, SalesdiscountAccID As Integer, Reference As String, UserID As Integer, userS As String) As Integer Implements IAccountsJ.postSalesDiscountsJournalEntry
         Dim dbConv = New TransactionsDB
         If dbConv.ValidateUser(UserID, userS) = False Then Return 1
         dbConv.setTransaction()
@@ -558,42 +559,42 @@ Public Class ServiceType1
         Return JournalNo * -1
     End Function
 
-    Public Function TransactionsTemplateID(Template As Integer, UserID As Integer, userS As String) As Integer Implements IAccountsJ.TransactionsTemplateID
+    Public Function TransactionsTemplateID(Template As Integer, UserID As Integer, userS As String) As Integer Implements ICompany.TransactionsTemplateID
         Return cpDB.getTemplateNo(Template, UserID, userS)
     End Function
 
-    Public Function TransactionsTemplateIndex(TemplateType As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.TransactionsTemplateIndex
+    Public Function TransactionsTemplateIndex(TemplateType As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.TransactionsTemplateIndex
         Return cpDB.loadTemplateIndex(TemplateType, UserID, userS)
     End Function
 
-    Public Function TransactionsTemplateInsert(TemplateTypeID As Integer, dt As serviceDataContracts.dt, tempName As String,
-                                                   transID As Integer, UserID As Integer, userS As String) As Integer Implements IAccountsJ.TransactionsTemplateInsert
+    Public Function TransactionsTemplateInsert(TemplateTypeID As Integer, dt As serviceDataContracts.TemplateData, tempName As String,
+                                                   transID As Integer, UserID As Integer, userS As String) As Integer Implements ICompany.TransactionsTemplateInsert
         Return cpDB.TemplateInsert(TemplateTypeID, dt.dt, tempName, transID, UserID, userS)
     End Function
 
-    Public Function TransactionsTemplateLoad(TemplateTypeID As Integer, TransactionID As Integer, UserID As Integer, userS As String) As DataTable Implements IAccountsJ.TransactionsTemplateLoad
+    Public Function TransactionsTemplateLoad(TemplateTypeID As Integer, TransactionID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.TransactionsTemplateLoad
         Return cpDB.loadTemplate(TemplateTypeID, TransactionID, UserID, userS)
     End Function
 
-    Public Function TransactionsTemplateDelete(TransactionID As Integer, TypeID As Integer, UserID As Integer, userS As String) As Integer Implements IAccountsJ.TransactionsTemplateDelete
+    Public Function TransactionsTemplateDelete(TransactionID As Integer, TypeID As Integer, UserID As Integer, userS As String) As Integer Implements ICompany.TransactionsTemplateDelete
         Return cpDB.deleteTemplate(TransactionID, TypeID, UserID, userS)
     End Function
 
-    Public Function TemplateUpdate(TransactionID As Integer, TemplateName As String, UserID As Integer, userS As String) As Integer Implements IAccountsJ.TemplateUpdate
+    Public Function TemplateUpdate(TransactionID As Integer, TemplateName As String, UserID As Integer, userS As String) As Integer Implements ICompany.TemplateUpdate
         Return cpDB.updateTemplate(TransactionID, TemplateName, UserID, userS)
     End Function
-    Public Function getAttributesCU(ByVal CountAssociations As Boolean) As DataSet Implements IOperations.getAttributesCU
+    Public Function getAttributesCU(ByVal CountAssociations As Boolean) As DataSet Implements ICompany.getAttributesCU
         Return cuAdminDB.attributes(CountAssociations)
     End Function
-    Public Function attribInsert(UserID As Integer, userS As String, CodeDescription As String, tableName As String, Value As Decimal, Code As String) As Integer Implements IOperations.attribInsert
+    Public Function attribInsert(UserID As Integer, userS As String, CodeDescription As String, tableName As String, Value As Decimal, Code As String) As Integer Implements ICompany.attribInsert
         Return AdminDB.attribInsert(UserID, userS, CodeDescription, tableName, Value, Code)
     End Function
 
-    Public Function loadInventoryAttributesEditable(CountAssociations As Boolean) As DataSet Implements IOperations.loadInventoryAttributesEditable
+    Public Function loadInventoryAttributesEditable(CountAssociations As Boolean) As DataSet Implements ICompany.loadInventoryAttributesEditable
         Return InvBsDB.loadAttributesEditable(CountAssociations)
     End Function
 
-    Public Function loadInventoryAttributesNonEditable() As DataSet Implements IOperations.loadInventoryAttributesNonEditable
+    Public Function loadInventoryAttributesNonEditable() As DataSet Implements ICompany.loadInventoryAttributesNonEditable
         Return InvBsDB.loadAttributesNonEditable()
     End Function
     Public Function loadSuppAttributes(UserID As Integer, userS As String) As DataSet Implements ICompany.loadSuppAttributes
@@ -601,7 +602,7 @@ Public Class ServiceType1
     End Function
 
 
-    Public Function oeAttributesload(ByVal CountAssociations As Boolean) As DataSet Implements IOperations.oeAttributesload
+    Public Function oeAttributesload(ByVal CountAssociations As Boolean) As DataSet Implements ICompany.oeAttributesload
         Return oeDB.oeAttributes(CountAssociations)
     End Function
 
@@ -628,35 +629,35 @@ Public Class ServiceType1
     End Function
 
 
-    Public Function AdminAdditionalSettingsLoad(UserID As Integer, userS As String) As DataSet Implements ICompany.AdminAdditionalSettingsLoad
+    Public Function AdminAdditionalSettingsLoad(UserID As Integer, userS As String) As DataSet Implements IAccounts.AdminAdditionalSettingsLoad
         Return AdminDB.loadAdditionalSettings(UserID, userS)
     End Function
 
-    Public Function AdminAdditionalSettingsUpdate(gl As glUpdateData, UserID As Integer, userS As String) As Integer Implements ICompany.AdminAdditionalSettingsUpdate
+    Public Function AdminAdditionalSettingsUpdate(gl As glUpdateData, UserID As Integer, userS As String) As Integer Implements IAccounts.AdminAdditionalSettingsUpdate
         Return AdminDB.AdditionalSettingsUpdate(gl, UserID, userS)
     End Function
 
-    Public Function oeGetOrderID(AccountID As Integer, UserID As Integer, userS As String) As String Implements IOperations.oeGetOrderID
+    Public Function oeGetOrderID(AccountID As Integer, UserID As Integer, userS As String) As String Implements ICompany.oeGetOrderID
         Return cpDB.oeGetOrderID(AccountID, UserID, userS)
     End Function
 
-    Public Function soGetOrderID(AccountID As Integer, UserID As Integer, userS As String) As String Implements IOperations.soGetOrderID
+    Public Function soGetOrderID(AccountID As Integer, UserID As Integer, userS As String) As String Implements ICompany.soGetOrderID
         Return cpDB.soGetOrderID(AccountID, UserID, userS)
     End Function
 
-    Public Function sjGetInvID(AccountID As Integer, UserID As Integer, userS As String) As String Implements ISales.sjGetInvID
+    Public Function sjGetInvID(AccountID As Integer, UserID As Integer, userS As String) As String Implements ICompany.sjGetInvID
         Return cpDB.sjGetInvID(AccountID, UserID, userS)
     End Function
 
-    Public Function LotNoGetNextSystem(AccountID As Integer, getLastUsed As Boolean, UserID As Integer, userS As String) As String Implements IOperations.LotNoGetNextSystem
+    Public Function LotNoGetNextSystem(AccountID As Integer, getLastUsed As Boolean, UserID As Integer, userS As String) As String Implements ICompany.LotNoGetNextSystem
         Return cpDB.LotNoGetNextSystem(AccountID, getLastUsed, UserID, userS)
     End Function
 
-    Public Function SerialNoGetNextSystem(AccountID As Integer, getLastUsed As Boolean, UserID As Integer, userS As String) As String Implements IOperations.SerialNoGetNextSystem
+    Public Function SerialNoGetNextSystem(AccountID As Integer, getLastUsed As Boolean, UserID As Integer, userS As String) As String Implements ICompany.SerialNoGetNextSystem
         Return cpDB.SerialNoGetNextSystem(AccountID, getLastUsed, UserID, userS)
     End Function
 
-    Public Function getBalanceOnly(indexKey As String, ledger As Integer, OptionalUserNameSearch As String, UserID As Integer, userS As String) As DataTable Implements ISales.getBalanceOnly
+    Public Function getBalanceOnly(indexKey As String, ledger As Integer, OptionalUserNameSearch As String, UserID As Integer, userS As String) As DataTable Implements ICompany.getBalanceOnly
         Return sjDB.getBalanceOnly(indexKey, ledger, OptionalUserNameSearch, UserID, userS)
     End Function
 
@@ -776,35 +777,35 @@ Public Class ServiceType1
         Return cpDB.updateMailServer(AccountID, Server, UserName, Password, enableSSL, mailHTML, PortNo, SMTPAlways, UserID, userS)
 
     End Function
-    Public Function getCurrencies(UserID As Integer, userS As String) As DataSet Implements IAccounts.getCurrencies
+    Public Function getCurrencies(UserID As Integer, userS As String) As DataSet Implements ICompany.getCurrencies
         Return curDB.getCurrencies()
     End Function
 
     Public Function insertCurrency(RegionName As String, Currency As String, CurrencySymbol As String,
-                                   BaseCurrency As Boolean, ConversionRate As Decimal, UserID As Integer, userS As String) As Integer Implements IAccounts.insertCurrency
+                                   BaseCurrency As Boolean, ConversionRate As Decimal, UserID As Integer, userS As String) As Integer Implements ICompany.insertCurrency
         Return curDB.Insert(RegionName, Currency, CurrencySymbol,
                             BaseCurrency, ConversionRate, UserID, userS)
     End Function
 
     Public Function CurrencyUpdate(ByVal CurrencyID As Integer, ByVal CurSym As String, ByVal ConversionRate As Decimal,
-                                        updateAction As String, UserID As Integer, userS As String) As Integer Implements IAccounts.CurrencyUpdate
+                                        updateAction As String, UserID As Integer, userS As String) As Integer Implements ICompany.CurrencyUpdate
         Return curDB.CurrencyUpdate(CurrencyID, CurSym, ConversionRate, updateAction, UserID, userS)
     End Function
 
-    Public Function CurrencyForeignAgeingInvoicesGainLoss(UserID As Integer, userS As String) As DataSet Implements IAccounts.CurrencyForeignAgeingInvoicesGainLoss
+    Public Function CurrencyForeignAgeingInvoicesGainLoss(UserID As Integer, userS As String) As DataSet Implements ICompany.CurrencyForeignAgeingInvoicesGainLoss
         Return curDB.ForeignAgeingInvoicesGainLoss(UserID, userS)
     End Function
 
 
-    Public Function CurrencyForeignUnRealisedReport(Ledger As Integer, UserID As Integer, userS As String) As DataSet Implements IAccounts.CurrencyForeignUnRealisedReport
+    Public Function CurrencyForeignUnRealisedReport(Ledger As Integer, UserID As Integer, userS As String) As DataSet Implements ICompany.CurrencyForeignUnRealisedReport
         Return curDB.ForeignUnRealisedReport(Ledger, UserID, userS)
     End Function
 
-    Public Function CurrencyUpdatesLog(CurrencyID As Integer, UserID As Integer, userS As String) As DataSet Implements IAccounts.CurrencyUpdatesLog
+    Public Function CurrencyUpdatesLog(CurrencyID As Integer, UserID As Integer, userS As String) As DataSet Implements ICompany.CurrencyUpdatesLog
         Return curDB.CurrencyUpdatesLog(CurrencyID, UserID, userS)
     End Function
 
-    Public Function CurrencyForeignAccountList(Ledger As Integer, CurrencyID As Integer, UserID As Integer, userS As String) As DataSet Implements IAccounts.CurrencyForeignAccountList
+    Public Function CurrencyForeignAccountList(Ledger As Integer, CurrencyID As Integer, UserID As Integer, userS As String) As DataSet Implements ICompany.CurrencyForeignAccountList
         Return curDB.getForeignCurrencyAccountList(Ledger, CurrencyID)
     End Function
 
@@ -953,7 +954,7 @@ Public Class ServiceType1
         Return cpDB.loadTaxLocationsChildCodes(filter, LocationCodeID, UserID, userS)
     End Function
 
-    Public Function ItemTaxCodesUpdate(ItemNumber As String, LocationCodeID As Integer, TaxCodeID As Integer, updateAction As String, UserID As Integer, userS As String) As Integer Implements IOperations.ItemTaxCodesUpdate
+    Public Function ItemTaxCodesUpdate(ItemNumber As String, LocationCodeID As Integer, TaxCodeID As Integer, updateAction As String, UserID As Integer, userS As String) As Integer Implements ICompany.ItemTaxCodesUpdate
         Return cpDB.ItemTaxCodesUpdate(ItemNumber, LocationCodeID, TaxCodeID, updateAction, UserID, userS)
     End Function
 
@@ -968,65 +969,65 @@ Public Class ServiceType1
 
 
     Public Function WarehouseRecordInsert(ByVal PlantName As String, ByVal PlantLocation As String, ByVal PlantTypeID As Integer, ByVal notes As String,
-                               ByVal labourrate As Decimal, ByVal plantexpensesrate As Decimal, ByVal ConsignmentCustomer As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.WarehouseRecordInsert
+                               ByVal labourrate As Decimal, ByVal plantexpensesrate As Decimal, ByVal ConsignmentCustomer As Integer, UserID As Integer, userS As String) As Integer Implements ICompany.WarehouseRecordInsert
         Return whSetUpDB.insertNewPlant(PlantName, PlantLocation, PlantTypeID, notes, labourrate, plantexpensesrate, ConsignmentCustomer, UserID, userS)
     End Function
 
 
-    Public Function PlantDelete(ByVal PlantID As Integer, UserID As Integer, userS As String) As Object Implements IOperations.PlantDelete
+    Public Function PlantDelete(ByVal PlantID As Integer, UserID As Integer, userS As String) As Object Implements ICompany.PlantDelete
         Return whSetUpDB.deletePlant(PlantID, UserID, userS)
     End Function
 
-    Public Function PlantDetailsload(ByVal PlantID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantDetailsload
+    Public Function PlantDetailsload(ByVal PlantID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantDetailsload
         Return whSetUpDB.loadPlantDetails(PlantID, UserID, userS)
     End Function
 
     Public Function PlantDetailsUpdate(ByVal PlantID As Integer, ByVal PlantName As String, ByVal PlantLocation As String, ByVal PlantTypeID As Integer, ByVal notes As String,
                                   ByVal labourrate As Decimal, ByVal plantexpensesrate As Decimal, ByVal IsConsignmentStore As Integer, UserID As Integer,
-                                  userS As String) As Integer Implements IOperations.PlantDetailsUpdate
+                                  userS As String) As Integer Implements ICompany.PlantDetailsUpdate
         Return whSetUpDB.updatePlantDetails(PlantID, PlantName, PlantLocation, PlantTypeID, notes, labourrate, plantexpensesrate,
                                           IsConsignmentStore, UserID, userS)
     End Function
 
-    Public Function PlantIndexLoad(rpt As Enum2.PlantTypes, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantIndexLoad
+    Public Function PlantIndexLoad(rpt As Enum2.PlantTypes, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantIndexLoad
         Return whSetUpDB.loadPlantIndex(rpt, UserID, userS)
     End Function
 
-    Public Function PlantLocationsLoad(BasicList As Boolean, WarehouseID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantLocationsLoad
+    Public Function PlantLocationsLoad(BasicList As Boolean, WarehouseID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantLocationsLoad
         Return whUpdatesDB.getWarehouseLocations(BasicList, WarehouseID, UserID, userS)
     End Function
-    Public Function PlantWorkCentresload(PlantID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantWorkCentresload
+    Public Function PlantWorkCentresload(PlantID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantWorkCentresload
 
         Return whSetUpDB.loadPlantDetailsWorkCentres(PlantID, UserID, userS)
     End Function
 
-    Public Function ItemLocationDefaultUpdate(ItemNumber As String, LocationID As Integer, defaultLoc As Boolean, UserID As Integer, userS As String) As Integer Implements IOperations.ItemLocationDefaultUpdate
+    Public Function ItemLocationDefaultUpdate(ItemNumber As String, LocationID As Integer, defaultLoc As Boolean, UserID As Integer, userS As String) As Integer Implements ICompany.ItemLocationDefaultUpdate
         Return whUpdatesDB.ItemLocationDefaultUpdate(ItemNumber, LocationID, defaultLoc, UserID, userS)
     End Function
 
 
-    Public Function ItemLocationUpdate(LocationID As Integer, LocationName As String, LocationTypeID As Integer, updateType As UpdateAction, UserID As Integer, userS As String) As Integer Implements IOperations.ItemLocationUpdate
+    Public Function ItemLocationUpdate(LocationID As Integer, LocationName As String, LocationTypeID As Integer, updateType As UpdateAction, UserID As Integer, userS As String) As Integer Implements ICompany.ItemLocationUpdate
         Return whUpdatesDB.ItemLocationUpdate(LocationID, LocationName, LocationTypeID, updateType, UserID, userS)
     End Function
 
     Public Function ItemLocationVerify(ItemNumber As String, Location As String, WarehouseID As Integer,
-                                       AlternateUseLocationID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.ItemLocationVerify
+                                       AlternateUseLocationID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.ItemLocationVerify
         Return whUpdatesDB.verifyLocation(ItemNumber, Location, WarehouseID, AlternateUseLocationID, UserID, userS)
     End Function
 
-    Public Function ItemLocationsMissing(UserID As Integer, userS As String) As DataTable Implements IOperations.ItemLocationsMissing
+    Public Function ItemLocationsMissing(UserID As Integer, userS As String) As DataTable Implements ICompany.ItemLocationsMissing
         Return whUpdatesDB.NoLocations(UserID, userS)
     End Function
 
-    Public Function ItemLocationsInsert(dt As DataTable, Reference As String, UserID As Integer, userS As String) As Boolean Implements IOperations.ItemLocationsInsert
+    Public Function ItemLocationsInsert(dt As DataTable, Reference As String, UserID As Integer, userS As String) As Boolean Implements ICompany.ItemLocationsInsert
         Return whUpdatesDB.insertLocation(dt, Reference, UserID, userS)
     End Function
 
-    Public Function ItemLocationReOrderUpdate(LocationID As Integer, ReOrderLevel As Integer, ReOrderQty As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.ItemLocationReOrderUpdate
+    Public Function ItemLocationReOrderUpdate(LocationID As Integer, ReOrderLevel As Integer, ReOrderQty As Integer, UserID As Integer, userS As String) As Integer Implements ICompany.ItemLocationReOrderUpdate
         Return whUpdatesDB.ReOrderUpdate(LocationID, ReOrderLevel, ReOrderQty, UserID, userS)
     End Function
 
-    Public Function ItemDefaultLocationLoad(ItemNumber As String, UserID As Integer, userS As String) As DataTable Implements IOperations.ItemDefaultLocationLoad
+    Public Function ItemDefaultLocationLoad(ItemNumber As String, UserID As Integer, userS As String) As DataTable Implements ICompany.ItemDefaultLocationLoad
         Return whUpdatesDB.getItemDefaultLocation(ItemNumber, UserID, userS)
     End Function
 
@@ -1036,62 +1037,62 @@ Public Class ServiceType1
 
 
     Public Function StockLocationsRpt(ItemNo As String, rpt As Enum1.StockReport, FilterID As Integer,
-                                      stockedLocationsOnly As Boolean, UserID As Integer, userS As String) As DataTable Implements IOperations.StockLocationsRpt
+                                      stockedLocationsOnly As Boolean, UserID As Integer, userS As String) As DataTable Implements ICompany.StockLocationsRpt
         Return whUpdatesDB.StockLocationsRpt(ItemNo, rpt, FilterID, stockedLocationsOnly)
 
 
     End Function
 
-    Public Function StockCountRpt(ReportType As Integer, FilterID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.StockCountRpt
+    Public Function StockCountRpt(ReportType As Integer, FilterID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.StockCountRpt
         Return whUpdatesDB.StockCountRpt(ReportType, FilterID)
     End Function
 
     Public Function StockLocationsRptForTransfer(itd As glData, ItemNo As String, ReportType As Integer,
-                                                 FilterID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.StockLocationsRptForTransfer
+                                                 FilterID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.StockLocationsRptForTransfer
         Return whUpdatesDB.StockLocationsRptForTransfer(itd.fromDate, itd.tillDate, ItemNo, ReportType, FilterID, UserID, userS)
     End Function
 
 
-    Public Function PlantEquipNewRecords(dt As DataTable, UserID As Integer, userS As String) As Integer Implements IOperations.PlantEquipNewRecords
+    Public Function PlantEquipNewRecords(dt As DataTable, UserID As Integer, userS As String) As Integer Implements ICompany.PlantEquipNewRecords
         Return eqAdminDB.insertNewEquipReference(dt, UserID, userS)
     End Function
 
-    Public Function PlantEquipSummaryload(attribute As String, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantEquipSummaryload
+    Public Function PlantEquipSummaryload(attribute As String, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantEquipSummaryload
         Return eqAdminDB.PlantEquipSummaryload(attribute, UserID, userS)
     End Function
 
-    Public Function PlantEquipCategoryStructure(UserID As Integer, userS As String) As DataTable Implements IOperations.PlantEquipCategoryStructure
+    Public Function PlantEquipCategoryStructure(UserID As Integer, userS As String) As DataTable Implements ICompany.PlantEquipCategoryStructure
         Return eqAdminDB.CategoryStructureLoad(UserID, userS)
     End Function
 
-    Public Function PlantEquipHdrCategoryUpdateAction(ParentCategoryID As Integer, CategoryID As Integer, Category As String, updateAction As String, UserID As Integer, userS As String) As Integer Implements IOperations.PlantEquipHdrCategoryUpdateAction
+    Public Function PlantEquipHdrCategoryUpdateAction(ParentCategoryID As Integer, CategoryID As Integer, Category As String, updateAction As String, UserID As Integer, userS As String) As Integer Implements ICompany.PlantEquipHdrCategoryUpdateAction
         Return eqAdminDB.CategoryUpdateAction(ParentCategoryID, CategoryID, Category, updateAction, UserID, userS)
     End Function
 
-    Public Function PlantEquipHdrDelete(EquipID As Integer, attribute As String, UserID As Integer, userS As String) As Integer Implements IOperations.PlantEquipHdrDelete
+    Public Function PlantEquipHdrDelete(EquipID As Integer, attribute As String, UserID As Integer, userS As String) As Integer Implements ICompany.PlantEquipHdrDelete
         Return eqAdminDB.RecordDelete(EquipID, attribute, UserID, userS)
     End Function
 
     Public Function PlantEquipHdrUpdate(EquipID As Integer, TagNo As String, TagName As String, Manufacturer As String, Supplier As String, DateInstalled As Date, ElapsedHrs As Decimal,
                                      InputRange As String, OutputRange As String, AdditionalDetails As String,
-                                     EquipTypeID As Integer, Location As String, netCost As Decimal) As Integer Implements IOperations.PlantEquipHdrUpdate
+                                     EquipTypeID As Integer, Location As String, netCost As Decimal) As Integer Implements ICompany.PlantEquipHdrUpdate
         Return eqAdminDB.updateEquipmentDetails(EquipID, TagNo, TagName, Manufacturer, Supplier, DateInstalled, ElapsedHrs, InputRange, OutputRange, AdditionalDetails, EquipTypeID,
                                                 Location, netCost)
     End Function
 
-    Public Function PlantEquipImageinsert(EquipID As Integer, EquipImage As Byte(), fileSize As Long, ImageID As String) As Integer Implements IOperations.PlantEquipImageinsert
+    Public Function PlantEquipImageinsert(EquipID As Integer, EquipImage As Byte(), fileSize As Long, ImageID As String) As Integer Implements ICompany.PlantEquipImageinsert
         Return eqAdminDB.insertNewEquipmentImage(EquipID, EquipImage, fileSize, ImageID)
     End Function
 
-    Public Function PlantEquipmentHdr(RecordID As Integer, AlternateRecordNo As String, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantEquipmentHdr
+    Public Function PlantEquipmentHdr(RecordID As Integer, AlternateRecordNo As String, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantEquipmentHdr
         Return eqAdminDB.loadEquipmentHeaders(RecordID, AlternateRecordNo, UserID, userS)
     End Function
 
-    Public Function PlantEquipTagValidate(TagNo As String, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantEquipTagValidate
+    Public Function PlantEquipTagValidate(TagNo As String, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantEquipTagValidate
         Return eqAdminDB.verifyTagNo(TagNo, UserID, userS)
     End Function
 
-    Public Function PlantEquipIndexByCategory(CategoryID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.PlantEquipIndexByCategory
+    Public Function PlantEquipIndexByCategory(CategoryID As Integer, UserID As Integer, userS As String) As DataTable Implements ICompany.PlantEquipIndexByCategory
         Return eqAdminDB.loadEquipmentIndexBasic(CategoryID, UserID, userS)
     End Function
 
@@ -1180,7 +1181,7 @@ Public Class ServiceType1
         Return InvBsDB.loadSimilarLinked(ItemNumber, UserID, userS)
     End Function
 
-    Public Function ItemRemovePickLines(PickID As String, AlternateByItemNumber As String, UserID As Integer, userS As String) As Integer Implements ISales.ItemRemovePickLines
+    Public Function ItemRemovePickLines(PickID As String, AlternateByItemNumber As String, UserID As Integer, userS As String) As Integer Implements IOperations.ItemRemovePickLines
         Return InvBsDB.RemovePickLines(PickID, AlternateByItemNumber, UserID, userS)
     End Function
 
@@ -1193,12 +1194,12 @@ Public Class ServiceType1
         Return InvbsDB.Count(gl.fromDate, gl.tillDate, all, UserID, userS)
     End Function
 
-    Public Function StockTrnDatatable(dt As serviceDataContracts.dt, dc As String, TransactionTypeID As Integer, Reference As String,
+    Public Function StockTrnDatatable(dt As serviceDataContracts.TemplateData, dc As String, TransactionTypeID As Integer, Reference As String,
                                       UserID As Integer, UserS As String) As Integer Implements IOperations.StockTrnDatatable
         Return InvTrnDB.StockTrnDatatable(dt.dt, dc, TransactionTypeID, Reference, UserID, UserS)
     End Function
 
-    Public Function ItemBranchDebits(dt As serviceDataContracts.dt, dc As String, TransactionTypeID As Integer, Reference As String, BranchID As Integer,
+    Public Function ItemBranchDebits(dt As serviceDataContracts.TemplateData, dc As String, TransactionTypeID As Integer, Reference As String, BranchID As Integer,
                                   UserID As Integer, UserS As String) As Integer Implements IOperations.ItemBranchDebits
         Return InvTrnDB.StockOutNonSale(dt.dt, dc, TransactionTypeID, Reference, BranchID, UserID, UserS)
 
@@ -1228,60 +1229,60 @@ Public Class ServiceType1
         Return InvBsDB.FixedCostsUpdateItem(RecordID, ItemNoInsertOnly, CodeID, UnitValue, Units, updateAction, UserID, userS)
     End Function
 
-    Public Function SalePricePercentageUpdate(CategoryID As Integer, PriceTypeID As Integer, Percentage As Decimal, UserID As Integer, userS As String) As Integer Implements ISales.SalePricePercentageUpdate
+    Public Function SalePricePercentageUpdate(CategoryID As Integer, PriceTypeID As Integer, Percentage As Decimal, UserID As Integer, userS As String) As Integer Implements IOperations.SalePricePercentageUpdate
         Return InvBsDB.SalePricePercentageUpdate(CategoryID, PriceTypeID, Percentage, UserID, userS)
     End Function
 
-    Public Function SalePricesLoad(ItemNumber As String, CategoryID As Integer, PriceTypeID As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.SalePricesLoad
+    Public Function SalePricesLoad(ItemNumber As String, CategoryID As Integer, PriceTypeID As Integer, UserID As Integer, userS As String) As DataSet Implements IOperations.SalePricesLoad
         Return InvBsDB.SalePricesLoad(ItemNumber, CategoryID, PriceTypeID, UserID, userS)
     End Function
 
-    Public Function SalePriceTableInsert(ds As DataTable, UserID As Integer, userS As String) As Boolean Implements ISales.SalePriceTableInsert
+    Public Function SalePriceTableInsert(ds As DataTable, UserID As Integer, userS As String) As Boolean Implements IOperations.SalePriceTableInsert
         Return InvbsDB.SalePriceTableInsert(ds, UserID, userS)
     End Function
 
     Public Function SalePriceUpdate(ByVal RecordID As Integer, ByVal ItemNoInsertOnly As String, ByVal PriceTypeIDInsertOnly As Integer,
                                     ByVal uomID As Integer, ByVal UnitPrice As Decimal, ByVal LeadTime As Integer, ByVal QtyBreak As Integer,
-                                    ua As Enum2.UpdateAction, UserID As Integer, userS As String) As Integer Implements ISales.SalePriceUpdate
+                                    ua As Enum2.UpdateAction, UserID As Integer, userS As String) As Integer Implements IOperations.SalePriceUpdate
         Return InvbsDB.SalePriceUpdate(RecordID, ItemNoInsertOnly, PriceTypeIDInsertOnly, uomID, UnitPrice, LeadTime, QtyBreak, ua, UserID, userS)
     End Function
 
-    Public Function CatItemLoad(ItemNumber As String, PriceTypeID As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.CatItemLoad
+    Public Function CatItemLoad(ItemNumber As String, PriceTypeID As Integer, UserID As Integer, userS As String) As DataSet Implements IOperations.CatItemLoad
         Return InvbsDB.CatalogDetailsLoad(ItemNumber, PriceTypeID, UserID, userS)
     End Function
 
     Public Function CatImgUpdate(ByVal RecordID As Long, ByVal ItemNumber As String, ByVal ImageID As String, ByVal CaptionText As String,
-                                 ByVal ViewID As Integer, ByVal updateAction As String, UserID As Integer, userS As String) As Long Implements ISales.CatImgUpdate
+                                 ByVal ViewID As Integer, ByVal updateAction As String, UserID As Integer, userS As String) As Long Implements IOperations.CatImgUpdate
         Return InvbsDB.CatalogImageUpdate(RecordID, ItemNumber, ImageID, CaptionText, ViewID, updateAction, UserID, userS)
     End Function
 
-    Public Function CatSpecUpdate(ItemNumber As String, LineDescription As String, RecordID As Long, updateAction As String, UserID As Integer, userS As String) As Long Implements ISales.CatSpecUpdate
+    Public Function CatSpecUpdate(ItemNumber As String, LineDescription As String, RecordID As Long, updateAction As String, UserID As Integer, userS As String) As Long Implements IOperations.CatSpecUpdate
         Return InvbsDB.CatalogSpecificationUpdate(ItemNumber, LineDescription, RecordID, updateAction, UserID, userS)
     End Function
 
     Public Function CatTextUpdate(ByVal ItemNumber As String, displaytitle As String, DisplayDescription As String,
-                                  ByVal BodyText As String, UserID As Integer, userS As String) As Integer Implements ISales.CatTextUpdate
+                                  ByVal BodyText As String, UserID As Integer, userS As String) As Integer Implements IOperations.CatTextUpdate
         Return InvbsDB.CatalogTextUpdate(ItemNumber, displaytitle, DisplayDescription, BodyText, UserID, userS)
     End Function
 
-    Public Function CatPriceList(ItemTypeID As Integer, PriceTypeID As Integer, ItemNo As String, UserID As Integer, userS As String) As DataTable Implements ISales.CatPriceList
+    Public Function CatPriceList(ItemTypeID As Integer, PriceTypeID As Integer, ItemNo As String, UserID As Integer, userS As String) As DataTable Implements IOperations.CatPriceList
         Return InvbsDB.CatalogPriceList(ItemTypeID, PriceTypeID, ItemNo, UserID, userS)
     End Function
 
-    Public Function CatItemImageFileNamesLoad(OptionalItemNumberFilter As String, UserID As Integer, userS As String) As DataTable Implements ISales.CatItemImageFileNamesLoad
+    Public Function CatItemImageFileNamesLoad(OptionalItemNumberFilter As String, UserID As Integer, userS As String) As DataTable Implements IOperations.CatItemImageFileNamesLoad
         Return InvbsDB.CatalogImageRecordsLoad(OptionalItemNumberFilter, UserID, userS)
     End Function
 
-    Public Function CatImageImportFileNames(dt As DataTable, SaveImageToDatabase As Boolean, UserID As Integer, userS As String) As Integer Implements ISales.CatImageImportFileNames
+    Public Function CatImageImportFileNames(dt As DataTable, SaveImageToDatabase As Boolean, UserID As Integer, userS As String) As Integer Implements IOperations.CatImageImportFileNames
         Return InvbsDB.CatalogImageImportFileNames(dt, SaveImageToDatabase, UserID, userS)
     End Function
 
-    Public Function CategoryBranchLoad(CategoryID As Integer, UserID As Integer, userS As String) As DataSet Implements ICompany.CategoryBranchLoad
+    Public Function CategoryBranchLoad(CategoryID As Integer, UserID As Integer, userS As String) As DataSet Implements IOperations.CategoryBranchLoad
         Return invBSdb.CategoryBranchLoad(CategoryID, UserID, userS)
     End Function
 
     Public Function CategoryUpdateAction(ParentCategoryID As Integer, CategoryID As Integer, Category As String,
-                                    updateAction As String, UserID As Integer, userS As String) As Integer Implements ICompany.CategoryUpdateAction
+                                    updateAction As String, UserID As Integer, userS As String) As Integer Implements IOperations.CategoryUpdateAction
         Return invBSdb.CategoryUpdateAction(ParentCategoryID, CategoryID, Category, updateAction, UserID, userS)
 
     End Function
@@ -1635,41 +1636,41 @@ Public Class ServiceType1
         Return oeDB.DeletePrepaidRecordBeforePosting(TransactionID, UserID, userS)
     End Function
 
-    Public Function oeGetPrices(AccountID As Integer, ItemNo As String, UserID As Integer, userS As String) As DataTable Implements IOperations.oeGetPrices
+    Public Function oeGetPrices(AccountID As Integer, ItemNo As String, UserID As Integer, userS As String) As DataTable Implements ISales.oeGetPrices
         Return oedb.GetPrices(AccountID, ItemNo, UserID, userS)
     End Function
 
-    Public Function oeAckload(AccountID As Integer, rpttype As String, UserID As Integer, userS As String) As DataTable Implements IOperations.oeAckload
+    Public Function oeAckload(AccountID As Integer, rpttype As String, UserID As Integer, userS As String) As DataTable Implements ISales.oeAckload
         Return oedb.loadAck(AccountID, rpttype, UserID, userS)
     End Function
 
-    Public Function oeAckloadByLineNo(gl As glData, rpttype As String, AccountID As Integer, AlternateLineNoSearch As String, UserID As Integer, userS As String) As DataTable Implements IOperations.oeAckloadByLineNo
+    Public Function oeAckloadByLineNo(gl As glData, rpttype As String, AccountID As Integer, AlternateLineNoSearch As String, UserID As Integer, userS As String) As DataTable Implements ISales.oeAckloadByLineNo
         Return oeDB.loadAckByLineNo(gl.fromDate, gl.tillDate, rpttype, AccountID, AlternateLineNoSearch, UserID, userS)
     End Function
 
     Public Function oeAckUpdate(WorkOrderID As Integer, gl As glData, OrderQty As Integer, CustOrderRef As String, UnitPrice As Decimal, ItemDiscount As Decimal,
                                 AckDate As String, ShipMethodID As Integer, StatusID As Integer, ContractNo As String,
-                                OrderTypeID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.oeAckUpdate
+                                OrderTypeID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.oeAckUpdate
 
         Return oeDB.updateAck(WorkOrderID, gl.fromDate, OrderQty, CustOrderRef, UnitPrice, ItemDiscount, AckDate, ShipMethodID, StatusID, ContractNo, OrderTypeID,
                               UserID, userS)
     End Function
 
-    Public Function oeAckChgAccount(WorkOrderID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.oeAckChgAccount
+    Public Function oeAckChgAccount(WorkOrderID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.oeAckChgAccount
         Return oeDB.updateAckChgAccount(WorkOrderID, AccountID, UserID, userS)
     End Function
 
-    Public Function oeAckAdrUpdate(WorkOrderID As Integer, AddressID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.oeAckAdrUpdate
+    Public Function oeAckAdrUpdate(WorkOrderID As Integer, AddressID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.oeAckAdrUpdate
         Return oeDB.updateAckAdr(WorkOrderID, AddressID, UserID, userS)
     End Function
 
-    Public Function oeAckDel(WorkOrderID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.oeAckDel
+    Public Function oeAckDel(WorkOrderID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.oeAckDel
         Return oeDB.deleteAck(WorkOrderID, UserID, userS)
     End Function
 
     Public Function OrderLinesInsert(dtOrderLines As DataTable, dtPosPayments As DataTable, AccountID As Integer, AddressID As Integer, ShipMethodID As Integer, CustomerOrderRef As String, SalesOrderRef As String,
                                      datereq As Date, orderPolicy As Integer, CurrencyID As Integer, ConversionRate As Decimal, spDiscountPercentage As Decimal, spDiscountID As Integer,
-                                     vcrValue As Decimal, vcrID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.OrderLinesInsert
+                                     vcrValue As Decimal, vcrID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.OrderLinesInsert
 
         Dim WorkOrderID As Integer
         WorkOrderID = oeDB.InsertWO(dtOrderLines, dtPosPayments, AccountID, AddressID, ShipMethodID, CustomerOrderRef, SalesOrderRef,
@@ -1679,23 +1680,23 @@ Public Class ServiceType1
 
     Public Function consIssue(dt As DataTable, SalesOrderRef As String, CustomerRef As String,
                                   AccountID As Integer, tranTypeID As Integer, OrderTypeID As Integer,
-                                  AddressID As Integer, WarehouseID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.consIssue
+                                  AddressID As Integer, WarehouseID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.consIssue
 
         Return oeDB.IssueUnreservedStock(dt, SalesOrderRef, CustomerRef, AccountID, tranTypeID, OrderTypeID, AddressID, WarehouseID, UserID, userS)
 
     End Function
 
-    Public Function loadConsHistory(gl As glData, AccountID As Integer, OrderTypeID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.loadConsHistory
+    Public Function loadConsHistory(gl As glData, AccountID As Integer, OrderTypeID As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.loadConsHistory
         Return oeDB.loadConsHistory(gl.fromDate, gl.tillDate, AccountID, OrderTypeID, UserID, userS)
 
 
     End Function
     Public Function ContactLogUpdate(ByVal TransactionID As Long, ByVal AccountID As Integer, ByVal Description As String, ByVal Contact As String, updateAction As String,
-                                     UserID As Integer, userS As String) As Long Implements IOperations.ContactLogUpdate
+                                     UserID As Integer, userS As String) As Long Implements ISales.ContactLogUpdate
         Return oeDB.ContactLogUpdate(TransactionID, AccountID, Description, Contact, updateAction, UserID, userS)
 
     End Function
-    Public Function loadContactLog(AccountID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.loadContactLog
+    Public Function loadContactLog(AccountID As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.loadContactLog
         Return oeDB.loadContactLog(AccountID, UserID, userS)
     End Function
 
@@ -1765,29 +1766,29 @@ Public Class ServiceType1
 
     End Function
 
-    Public Function loadWOLineCurrentHeader(WorkOrderID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.loadWOLineCurrentHeader
+    Public Function loadWOLineCurrentHeader(WorkOrderID As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.loadWOLineCurrentHeader
         Return oedb.loadWOCurrentHeader(WorkOrderID, UserID, userS)
     End Function
 
-    Public Function loadWOLineDetails(RecordID As Integer, AlternateRecordNo As String, UserID As Integer, UserS As String) As DataSet Implements IOperations.loadWOLineDetails
+    Public Function loadWOLineDetails(RecordID As Integer, AlternateRecordNo As String, UserID As Integer, UserS As String) As DataSet Implements ISales.loadWOLineDetails
         Return oedb.loadWOLineDetails(RecordID, AlternateRecordNo, UserID, UserS)
     End Function
 
-    Public Function reInstateWorkOrderID(WorkOrderID As Integer, UserID As Integer, UserS As String) As Integer Implements IOperations.reInstateWorkOrderID
+    Public Function reInstateWorkOrderID(WorkOrderID As Integer, UserID As Integer, UserS As String) As Integer Implements ISales.reInstateWorkOrderID
         Return oeDB.reInstateWorkOrderID(WorkOrderID, UserID, UserS)
     End Function
 
-    Public Function VoucherJournalLoad(gl As glData, AccountID As Integer, filterID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.VoucherJournalLoad
+    Public Function VoucherJournalLoad(gl As glData, AccountID As Integer, filterID As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.VoucherJournalLoad
         Return oeDB.VoucherJournalLoad(gl.fromDate, gl.tillDate, AccountID, filterID, UserID, userS)
     End Function
 
-    Public Function VoucherRecordUpdate(RecordID As Integer, CodeID As Integer, AccountID As Integer, Days As Integer, updateAction As String, UserID As Integer, userS As String) As Integer Implements IOperations.VoucherRecordUpdate
+    Public Function VoucherRecordUpdate(RecordID As Integer, CodeID As Integer, AccountID As Integer, Days As Integer, updateAction As String, UserID As Integer, userS As String) As Integer Implements ISales.VoucherRecordUpdate
         Return oeDB.VoucherRecordUpdate(RecordID, CodeID, AccountID, Days, updateAction, UserID, userS)
 
     End Function
 
 
-    Public Function VoucherVerify(RecordID As Long, UserID As Integer, userS As String) As DataTable Implements IOperations.VoucherVerify
+    Public Function VoucherVerify(RecordID As Long, UserID As Integer, userS As String) As DataTable Implements ISales.VoucherVerify
 
         Return oeDB.VoucherVerify(RecordID, UserID, userS)
     End Function
@@ -1845,34 +1846,34 @@ Public Class ServiceType1
 
     Public Function plnActSum(gl As glData, rptType As String, UserID As Integer, userS As String) As DataSet Implements IOperations.plnActSum
 
-        Return plnRptDB.activitySummary(gl.fromDate, gl.tillDate, rptType, UserID, userS)
+        Return PlnReportsDB.activitySummary(gl.fromDate, gl.tillDate, rptType, UserID, userS)
     End Function
 
 
     Public Function rptProductionTrends(OptionalItemNo As String, gl As glData, rptType As String, OptionalAccountID As Integer,
                                         IsWeek As Boolean, UserID As Integer, userS As String) As DataTable Implements IOperations.rptProductionTrends
-        Return plnRptDB.ProductionTrends(OptionalItemNo, gl.fromDate, gl.tillDate, rptType, OptionalAccountID, IsWeek, UserID, userS)
+        Return PlnReportsDB.ProductionTrends(OptionalItemNo, gl.fromDate, gl.tillDate, rptType, OptionalAccountID, IsWeek, UserID, userS)
     End Function
 
     Public Function loadDeletedOrders(gl As glData, UserID As Integer, userS As String) As DataTable Implements IOperations.loadDeletedOrders
-        Return plnRptDB.loadDeletedOrders(gl.fromDate, gl.tillDate, UserID, userS)
+        Return PlnReportsDB.loadDeletedOrders(gl.fromDate, gl.tillDate, UserID, userS)
     End Function
 
     Public Function JobNoChangeLog(JobNoID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.JobNoChangeLog
-        Return plnRptDB.JobNoChangeLog(JobNoID, UserID, userS)
+        Return PlnReportsDB.JobNoChangeLog(JobNoID, UserID, userS)
     End Function
 
     Public Function BackOrdersInBatch(BatchID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.BackOrdersInBatch
-        Return plnRptDB.BackOrdersInBatch(BatchID, UserID, userS)
+        Return PlnReportsDB.BackOrdersInBatch(BatchID, UserID, userS)
     End Function
 
     Public Function loadCompletedJobNoIssueDetails(WorkOrderID As Integer, UserID As Integer,
                                      UserS As String) As DataSet Implements IOperations.loadCompletedJobNoIssueDetails
-        Return plnRptDB.loadCompletedJobNoIssueDetails(WorkOrderID, UserID, UserS)
+        Return PlnReportsDB.loadCompletedJobNoIssueDetails(WorkOrderID, UserID, UserS)
     End Function
 
     Public Function rptloadBatchedOrders(rptType As Integer, gl As glData, ItemNumber As String, UserID As Integer, userS As String) As DataTable Implements IOperations.rptloadBatchedOrders
-        Return plnRptDB.rptloadBatchedOrders(rptType, gl.fromDate, gl.tillDate, ItemNumber, UserID, userS)
+        Return PlnReportsDB.rptloadBatchedOrders(rptType, gl.fromDate, gl.tillDate, ItemNumber, UserID, userS)
     End Function
 
     Public Function loadCurrentOrders(OptionalKey1 As String,
@@ -1880,7 +1881,7 @@ Public Class ServiceType1
                                       FilterID As Integer, gl As glData, AlternateLineNoSearch2 As String,
                                       UserID As Integer, userS As String) As DataTable Implements IOperations.loadCurrentOrders
 
-        Return plnRptDB.loadCurrentOrders(OptionalKey1, BomFilterID, StatusFilterID, rptType, FilterID, gl.fromDate, gl.tillDate, AlternateLineNoSearch2,
+        Return PlnReportsDB.loadCurrentOrders(OptionalKey1, BomFilterID, StatusFilterID, rptType, FilterID, gl.fromDate, gl.tillDate, AlternateLineNoSearch2,
                                           UserID, userS)
     End Function
 
@@ -1898,45 +1899,45 @@ Public Class ServiceType1
     End Function
 
     Public Function loadSaleGrossProfit(gl As glData, AccountID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.loadSaleGrossProfit
-        Return plnRptDB.loadSaleGrossProfit(gl.fromDate, gl.tillDate, AccountID, UserID, userS)
+        Return PlnReportsDB.loadSaleGrossProfit(gl.fromDate, gl.tillDate, AccountID, UserID, userS)
     End Function
 
     Public Function masOrdersCompleted(gl As serviceDataContracts.glData, rptType As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.masOrdersCompleted
-        Return plnRptDB.masOrdersCompleted(gl.fromDate, gl.tillDate, rptType, UserID, userS)
+        Return PlnReportsDB.masOrdersCompleted(gl.fromDate, gl.tillDate, rptType, UserID, userS)
     End Function
 
     Public Function rptProductionPeriod(gl As glData, rptType As String, UserID As Integer, userS As String) As DataTable Implements IOperations.rptProductionPeriod
-        Return plnRptDB.ProductionLinesCompleted(gl.fromDate, gl.tillDate, UserID, userS)
+        Return PlnReportsDB.ProductionLinesCompleted(gl.fromDate, gl.tillDate, UserID, userS)
     End Function
 
 
     Public Function rptSalesOrdersCompletedLocations(gl As serviceDataContracts.glData, rptType As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.rptSalesOrdersCompletedLocations
-        Return plnRptDB.SalesOrdersCompletedLocations(gl.fromDate, gl.tillDate, rptType, UserID, userS)
+        Return PlnReportsDB.SalesOrdersCompletedLocations(gl.fromDate, gl.tillDate, rptType, UserID, userS)
     End Function
 
     Public Function rptReceivingLocations(gl As serviceDataContracts.glData, rptType As Integer, AccountID As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.rptReceivingLocations
-        Return plnRptDB.ReceivingLocations(gl.fromDate, gl.tillDate, rptType, AccountID, UserID, userS)
+        Return PlnReportsDB.ReceivingLocations(gl.fromDate, gl.tillDate, rptType, AccountID, UserID, userS)
     End Function
 
     Public Function rptProductionOrphanBackOrders(UserID As Integer, userS As String) As DataTable Implements IOperations.rptProductionOrphanBackOrders
 
-        Return plnRptDB.ProductionOrphanBackOrders(UserID, userS)
+        Return PlnReportsDB.ProductionOrphanBackOrders(UserID, userS)
     End Function
 
-    Public Function rptloadSalesShippingConsignments(gl As glData, AccountID As Integer, UserID As Integer, userS As String) As DataSet Implements ISales.rptloadSalesShippingConsignments
+    Public Function rptloadSalesShippingConsignments(gl As glData, AccountID As Integer, UserID As Integer, userS As String) As DataSet Implements IOperations.rptloadSalesShippingConsignments
         Return CurptDB.loadSalesSC(gl.fromDate, gl.tillDate, AccountID, UserID, userS)
     End Function
 
     Public Function rptloadPeriodProductionRejects(gl As glData, rptType As String, OptionalKeyID As Integer, OptionalItemKey As String, UserID As Integer, userS As String) As DataSet Implements IOperations.rptloadPeriodProductionRejects
-        Return plnRptDB.loadPeriodRJ(gl.fromDate, gl.tillDate, rptType, OptionalKeyID, OptionalItemKey, UserID, userS)
+        Return PlnReportsDB.loadPeriodRJ(gl.fromDate, gl.tillDate, rptType, OptionalKeyID, OptionalItemKey, UserID, userS)
     End Function
 
     Public Function rptloadPeriodBuildVarCostCodeDetail(OptionalJobNoIDFilter As Integer, OptionalItemNumber As String, gl As glData, UserID As Integer, userS As String) As DataSet Implements IOperations.rptloadPeriodBuildVarCostCodeDetail
-        Return plnRptDB.loadPeriodBuildVarCostCodeDetail(OptionalJobNoIDFilter, OptionalItemNumber, gl.fromDate, gl.tillDate, UserID, userS)
+        Return PlnReportsDB.loadPeriodBuildVarCostCodeDetail(OptionalJobNoIDFilter, OptionalItemNumber, gl.fromDate, gl.tillDate, UserID, userS)
     End Function
 
     Public Function rptloadPeriodBuildVarCostCodeSummary(gl As glData, UserID As Integer, userS As String) As DataSet Implements IOperations.rptloadPeriodBuildVarCostCodeSummary
-        Return plnRptDB.loadPeriodBuildVarCostCodeSummary(gl.fromDate, gl.tillDate, UserID, userS)
+        Return PlnReportsDB.loadPeriodBuildVarCostCodeSummary(gl.fromDate, gl.tillDate, UserID, userS)
     End Function
 
     Public Function rptRawMaterialDemand(UserID As Integer, userS As String) As DataTable Implements IOperations.rptRawMaterialDemand
@@ -1945,27 +1946,27 @@ Public Class ServiceType1
     End Function
 
     Public Function rptProductionSimplifiedBom(WorkOrderID As Integer, OptionalStockOrderID As Integer, OutstandingOnly As Integer, UserID As Integer, userS As String) As DataSet Implements IOperations.rptProductionSimplifiedBom
-        Return plnRptdb.rptProductionSimplifiedBom(WorkOrderID, OptionalStockOrderID, OutstandingOnly, UserID, userS)
+        Return PlnReportsDB.rptProductionSimplifiedBom(WorkOrderID, OptionalStockOrderID, OutstandingOnly, UserID, userS)
     End Function
 
     Public Function currentBackOrdersReservedList(ItemNumber As String, ReportType As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.currentBackOrdersReservedList
-        Return plnRptDB.currentBackOrdersReservedList(ItemNumber, ReportType, UserID, userS)
+        Return PlnReportsDB.currentBackOrdersReservedList(ItemNumber, ReportType, UserID, userS)
     End Function
 
     Public Function currentOrdersPickList(ItemNumber As String, UserID As Integer, userS As String) As DataTable Implements IOperations.currentOrdersPickList
-        Return plnRptDB.currentOrdersPickList(ItemNumber, UserID, userS)
+        Return PlnReportsDB.currentOrdersPickList(ItemNumber, UserID, userS)
     End Function
 
     Public Function rptloadCompletedLineLocations(WorkOrderID As Integer, UserID As Integer, UserS As String) As DataSet Implements IOperations.rptloadCompletedLineLocations
-        Return plnRptDB.loadCompletedLineLocations(WorkOrderID, UserID, UserS)
+        Return PlnReportsDB.loadCompletedLineLocations(WorkOrderID, UserID, UserS)
     End Function
 
 
-    Public Function updateShipMethodID(dt As DataTable, ShipMethodID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.updateShipMethodID
+    Public Function updateShipMethodID(dt As DataTable, ShipMethodID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.updateShipMethodID
         Return ShippingDB.updateShipMethodID(dt, ShipMethodID, UserID, userS)
     End Function
 
-    Public Function getShippingRef(CompanyID As Integer, UserID As Integer, userS As String) As String Implements ISales.getShippingRef
+    Public Function getShippingRef(CompanyID As Integer, UserID As Integer, userS As String) As String Implements IOperations.getShippingRef
         Return ShippingDB.getShippingRef(CompanyID, UserID, userS)
     End Function
 
@@ -1973,50 +1974,50 @@ Public Class ServiceType1
                                        AddressID As Integer, TrackNo As String,
                                        Packs As Integer, NetWeight As Decimal, GrossWeight As Decimal, TypeGoods As String,
                                        Pallets As Decimal, TotalVolume As Decimal, dsAddress As Boolean,
-                                       UserID As Integer, userS As String) As Integer Implements ISales.updateShipping
+                                       UserID As Integer, userS As String) As Integer Implements IOperations.updateShipping
 
         Return ShippingDB.shipLines(ds.Tables("stocklines"), TransactionTypeID, ShipmentLines, ShipmentCharges, ShippingRefNo, AccountID, ShipMethodID, AddressID, TrackNo,
                                 Packs, NetWeight, GrossWeight, TypeGoods, Pallets, TotalVolume, dsAddress, UserID, userS)
     End Function
 
-    Public Function loadSalesOrders(AccountID As Integer, gl As glData, ForwardWindow As Integer, UserID As Integer, userS As String) As DataTable Implements ISales.loadSalesOrders
+    Public Function loadSalesOrders(AccountID As Integer, gl As glData, ForwardWindow As Integer, UserID As Integer, userS As String) As DataTable Implements IOperations.loadSalesOrders
         Return ShippingDB.SalesOrders(AccountID, gl.fromDate, gl.tillDate, ForwardWindow, UserID, userS)
     End Function
 
     Public Function getPickListDetail(AccountID As Integer, ShipMethodID As Integer, AddressID As Integer, ForwardWindow As Integer,
-                                          Linesfilter As Integer, Refresh As Boolean, gl As glData, UserID As Integer, userS As String) As DataSet Implements ISales.getPickListDetail
+                                          Linesfilter As Integer, Refresh As Boolean, gl As glData, UserID As Integer, userS As String) As DataSet Implements IOperations.getPickListDetail
         Return ShippingDB.getPickListDetail(AccountID, ShipMethodID, AddressID, ForwardWindow, Linesfilter, Refresh, gl.fromDate, gl.tillDate, UserID, userS)
     End Function
 
-    Public Function activitySummaryShipping(AccountID As Integer, gl As glData, UserID As Integer, userS As String) As DataSet Implements ISales.activitySummaryShipping
+    Public Function activitySummaryShipping(AccountID As Integer, gl As glData, UserID As Integer, userS As String) As DataSet Implements IOperations.activitySummaryShipping
         Return ShippingDB.activitySummary(AccountID, gl.fromDate, gl.tillDate, UserID, userS)
     End Function
 
-    Public Function updateShipTrackNo(RecordID As Integer, ShipNo As String, TrackNo As String, CarrierRef As String, ShipCharge As Decimal, UserID As Integer, userS As String) As Integer Implements ISales.updateShipTrackNo
+    Public Function updateShipTrackNo(RecordID As Integer, ShipNo As String, TrackNo As String, CarrierRef As String, ShipCharge As Decimal, UserID As Integer, userS As String) As Integer Implements IOperations.updateShipTrackNo
         Return ShippingDB.updateShipTrackNo(RecordID, ShipNo, TrackNo, CarrierRef, ShipCharge, UserID, userS)
     End Function
 
-    Public Function ShippingHeader(RecordID As Integer, AlternateRecordNo As String, UserID As Integer, userS As String) As DataTable Implements ISales.ShippingHeader
+    Public Function ShippingHeader(RecordID As Integer, AlternateRecordNo As String, UserID As Integer, userS As String) As DataTable Implements IOperations.ShippingHeader
         Return ShippingDB.ShippingHeader(RecordID, AlternateRecordNo)
     End Function
 
-    Public Function PickremoveSalesLineFromPickList(WorkOrderID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.PickremoveSalesLineFromPickList
+    Public Function PickremoveSalesLineFromPickList(WorkOrderID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.PickremoveSalesLineFromPickList
         Return ShippingDB.removeSalesLineFromPickList(WorkOrderID, UserID, userS)
 
     End Function
 
-    Public Function PickupdatePickLocation(PickID As Integer, LocationID As Integer, PickQty As Integer, UserID As Integer, userS As String) As Integer Implements ISales.PickupdatePickLocation
+    Public Function PickupdatePickLocation(PickID As Integer, LocationID As Integer, PickQty As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.PickupdatePickLocation
         Return ShippingDB.updatePickLocation(PickID, LocationID, PickQty, UserID, userS)
 
     End Function
 
-    Public Function PickupdateSalesOrderPickListStatus(dt As DataTable, UserID As Integer, userS As String) As Integer Implements ISales.PickupdateSalesOrderPickListStatus
+    Public Function PickupdateSalesOrderPickListStatus(dt As DataTable, UserID As Integer, userS As String) As Integer Implements IOperations.PickupdateSalesOrderPickListStatus
         Return ShippingDB.updateSalesOrderPickListStatus(dt, UserID, userS)
 
 
     End Function
 
-    Public Function PickSerialiseLine(PickID As Integer, UserID As Integer, userS As String) As Integer Implements ISales.PickSerialiseLine
+    Public Function PickSerialiseLine(PickID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.PickSerialiseLine
         Return ShippingDB.SerialisePickLine(PickID, UserID, userS)
 
 
@@ -2162,3 +2163,4 @@ Public Class ServiceType1
         Return UserFormDB.loadRolesPermissions(filter, RoleID, UserID, userS)
     End Function
 End Class
+End Namespace

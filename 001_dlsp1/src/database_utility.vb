@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
+Namespace Global.DataLayerStore
 ''' <summary>
 ''' Runs the SQL scripts embedded as resources against a given connection string.
 ''' </summary>
@@ -111,3 +112,4 @@ Public Class database_utility
 
     End Function
 End Class
+End Namespace

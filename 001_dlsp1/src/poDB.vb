@@ -75,7 +75,7 @@ Public Class poDB
             ' case the lines are not filtered by address.
             If OptionalAddressIDFilter > 0 Then ds.Tables.Add(AdrDB.byID(OptionalAddressIDFilter, UserID, userS))
         Catch ex As Exception
-            WriteMsg("poDB , Error 1 ", ex, False)
+            ErrorLog.WriteMsg("poDB , Error 1 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try
@@ -149,7 +149,7 @@ Public Class poDB
         Catch ex As Exception
             returnValue = False
             tran.Rollback()
-            WriteMsg("poDB , Error 3 ", ex, False)
+            ErrorLog.WriteMsg("poDB , Error 3 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try
@@ -183,7 +183,7 @@ Public Class poDB
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             returnValue = False
-            WriteMsg("poDB  , Error 4 ", ex, False)
+            ErrorLog.WriteMsg("poDB  , Error 4 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try
@@ -216,7 +216,7 @@ Public Class poDB
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             returnValue = False
-            WriteMsg("poDB  , Error 4.1 ", ex, False)
+            ErrorLog.WriteMsg("poDB  , Error 4.1 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try
@@ -237,7 +237,7 @@ Public Class poDB
         Try
             da.Fill(ds)
         Catch ex As Exception
-            WriteMsg("poDB  , Error 5 ", ex, False)
+            ErrorLog.WriteMsg("poDB  , Error 5 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try
@@ -272,7 +272,7 @@ Public Class poDB
         Try
             da.Fill(dt)
         Catch ex As Exception
-            WriteMsg("poDB  , Error 6 ", ex, False)
+            ErrorLog.WriteMsg("poDB  , Error 6 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try
@@ -304,7 +304,7 @@ Public Class poDB
 
         Catch ex As Exception
             rc = 0
-            WriteMsg("poDB  , Error 7 ", ex, False)
+            ErrorLog.WriteMsg("poDB  , Error 7 ", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try

@@ -100,7 +100,7 @@ Public Class recDB
         Catch ex As Exception
             rc = 0
             tran.Rollback()
-            WriteMsg("recDB , Error  1", ex, False)
+            ErrorLog.WriteMsg("recDB , Error  1", ex, False)
         Finally
             If conn IsNot Nothing Then conn.Close()
         End Try

@@ -1,3 +1,4 @@
+Namespace Global.DataLayerStore
 Public Class settingsDL
     Public Shared Function DBInstance() As String
         If My.Settings.dbType = "SQLEXPRESS" Then Return ".\SQLEXPRESS"
@@ -76,3 +77,4 @@ Public Class settingsDL
         My.Settings.Save()
     End Sub
 End Class
+End Namespace

@@ -62,7 +62,7 @@ Imports gartara.serviceDataContracts
 <OperationContract()> Function address_updateDefault(ByVal sourceID As Integer, ByVal AccountID As Integer, ByVal AddressID As Integer, ByVal UserID As Integer, ByVal userS As String) As Boolean
 
 
-<OperationContract()> Function TransactionsTemplateInsert(ByVal TemplateTypeID As Integer, ByVal dt As dt, ByVal tempName As String, ByVal transID As Integer, ByVal UserID As Integer, ByVal userS As String) As Integer
+<OperationContract()> Function TransactionsTemplateInsert(ByVal TemplateTypeID As Integer, ByVal dt As TemplateData, ByVal tempName As String, ByVal transID As Integer, ByVal UserID As Integer, ByVal userS As String) As Integer
 <OperationContract()> Function TransactionsTemplateLoad(ByVal TemplateTypeID As Integer, ByVal TransactionID As Integer, ByVal UserID As Integer, ByVal userS As String) As DataTable
 <OperationContract()> Function TransactionsTemplateDelete(ByVal TransactionID As Integer, ByVal TypeID As Integer, ByVal UserID As Integer, ByVal userS As String) As Integer
 <OperationContract()> Function TransactionsTemplateIndex(ByVal TemplateType As Integer, ByVal UserID As Integer, ByVal userS As String) As DataTable

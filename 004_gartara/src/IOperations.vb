@@ -314,7 +314,7 @@ Public Interface IOperations
 #Region "Stock Take Contracts"
     <OperationContract()> Function ItemCount(gl As serviceDataContracts.glData, all As Integer, UserID As Integer, userS As String) As DataSet
     <OperationContract()> Function ItemStockLoad(ItemNumber As String, LocationTypeID As Integer, UserID As Integer, userS As String) As DataSet
-    <OperationContract()> Function ItemBranchDebits(dt As serviceDataContracts.dt, dc As String, TransactionTypeID As Integer, Reference As String, BranchID As Integer, UserID As Integer, UserS As String) As Integer
+    <OperationContract()> Function ItemBranchDebits(dt As serviceDataContracts.TemplateData, dc As String, TransactionTypeID As Integer, Reference As String, BranchID As Integer, UserID As Integer, UserS As String) As Integer
 
 #End Region
 
@@ -362,7 +362,7 @@ UserID As Integer, userS As String) As DataTable
 #Region "Stock Contracts"
     <OperationContract()> Function ItemLocationDebitCredit(ItemNo As String, dc As String, Qty As Integer, LocationID As Integer, TransactionTypeID As Integer, Reference As String, OpeningValue As Decimal, UserID As Integer, UserS As String) As Integer
     <OperationContract()> Function ItemLocationTransfer(dt As DataTable, Reference As String, TransactionTypeID As Integer, UserID As Integer, UserS As String) As Integer
-    <OperationContract()> Function StockTrnDatatable(dt As serviceDataContracts.dt, dc As String, TransactionTypeID As Integer, Reference As String, UserID As Integer, UserS As String) As Integer
+    <OperationContract()> Function StockTrnDatatable(dt As serviceDataContracts.TemplateData, dc As String, TransactionTypeID As Integer, Reference As String, UserID As Integer, UserS As String) As Integer
 #End Region
 
 #End Region

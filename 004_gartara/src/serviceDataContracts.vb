@@ -74,4 +74,11 @@ Public Class serviceDataContracts
         Public message As String
     End Structure
 
+    ''used for transaction tables: templates and stock debit/credit batches
+    <DataContract>
+    Public Structure TemplateData
+        <DataMember>
+        Public dt As DataTable
+    End Structure
+
 End Class
