@@ -37,30 +37,30 @@ Partial Public Class AccountBalancePage
 
             ' styles
             Dim tStyleHeader1 As New Obmevel.Drawing.Layout.Style
-            tStyleHeader1.Font = New Font("Arial", 14, FontStyle.Regular)
+            tStyleHeader1.Font = New System.Drawing.Font("Arial", 14, FontStyle.Regular)
             tStyleHeader1.Brush = New SolidBrush(Color.Black)
             Dim tStyleHeader2 As New Obmevel.Drawing.Layout.Style
-            tStyleHeader2.Font = New Font("Arial", 9, FontStyle.Regular)
+            tStyleHeader2.Font = New System.Drawing.Font("Arial", 9, FontStyle.Regular)
             tStyleHeader2.Brush = New SolidBrush(Color.Black)
             Dim tStyleGen As New Obmevel.Drawing.Layout.Style
-            tStyleGen.Font = New Font("Arial", 7)
+            tStyleGen.Font = New System.Drawing.Font("Arial", 7)
             tStyleGen.Brush = New SolidBrush(Color.Black)
             Dim tStyleItalic As New Obmevel.Drawing.Layout.Style
-            tStyleItalic.Font = New Font("Arial", 7, FontStyle.Italic)
+            tStyleItalic.Font = New System.Drawing.Font("Arial", 7, FontStyle.Italic)
             tStyleItalic.Brush = New SolidBrush(Color.Black)
             Dim tStyleWhiteBorders As New Borders
             tStyleWhiteBorders.Left = New Border
 
             Dim tStyleItalicGray As New Obmevel.Drawing.Layout.Style
-            tStyleItalicGray.Font = New Font("Arial", 7, FontStyle.Italic)
+            tStyleItalicGray.Font = New System.Drawing.Font("Arial", 7, FontStyle.Italic)
             tStyleItalicGray.Brush = New SolidBrush(Color.Gray)
 
             Dim tStyleGenFont8 As New Obmevel.Drawing.Layout.Style
-            tStyleGenFont8.Font = New Font("Arial", 7, FontStyle.Regular)
+            tStyleGenFont8.Font = New System.Drawing.Font("Arial", 7, FontStyle.Regular)
             tStyleGenFont8.Brush = New SolidBrush(Color.Black)
 
             Dim tStyleGenFont8Med As New Obmevel.Drawing.Layout.Style
-            tStyleGenFont8Med.Font = New Font("Arial", 7, FontStyle.Bold)
+            tStyleGenFont8Med.Font = New System.Drawing.Font("Arial", 7, FontStyle.Bold)
             tStyleGenFont8Med.Brush = New SolidBrush(Color.Black)
 
 
@@ -111,7 +111,7 @@ Partial Public Class AccountBalancePage
             tText.Top = 50
             tText.Draw(tPage.Graphics)
 
-            tPage.Graphics.Font = New Font("Arial", 7)
+            tPage.Graphics.Font = New System.Drawing.Font("Arial", 7)
             tPage.Graphics.Brush = New SolidBrush(Color.Black)
 
             ' The print date uses the display format setting, while the Required column below uses

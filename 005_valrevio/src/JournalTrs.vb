@@ -3,6 +3,8 @@ Imports gartara.ReportEnums
 Imports gartara.serviceDataContracts
 Imports System.ServiceModel
 Imports gartara.DocumentEnums
+Imports gartara
+Imports pelrirex
 
 Public Class JournalTrs
     Private m_Net As Decimal

@@ -36,11 +36,11 @@ Partial Class TrialBalancePage
             document.Info.Creator = My.Settings.AccountName
 
             'define styles
-            Dim styleCompanyName As New Style With {.Font = New Font("Arial", 12, FontStyle.Bold), .Brush = (New SolidBrush(Color.Black))}
-            Dim styleSubHeading As New Style With {.Font = New Font("Arial", 10, FontStyle.Regular), .Brush = (New SolidBrush(Color.Black))}
-            Dim styleText As New Style With {.Font = New Font("Arial", 8), .Brush = (New SolidBrush(Color.Black))}
-            Dim styleTextBold As New Style With {.Font = New Font("Arial", 8, FontStyle.Bold), .Brush = (New SolidBrush(Color.Black))}
-            Dim styleTextSmall As New Style With {.Font = New Font("Arial", 7, FontStyle.Regular), .Brush = (New SolidBrush(Color.Black))}
+            Dim styleCompanyName As New Style With {.Font = New System.Drawing.Font("Arial", 12, FontStyle.Bold), .Brush = (New SolidBrush(Color.Black))}
+            Dim styleSubHeading As New Style With {.Font = New System.Drawing.Font("Arial", 10, FontStyle.Regular), .Brush = (New SolidBrush(Color.Black))}
+            Dim styleText As New Style With {.Font = New System.Drawing.Font("Arial", 8), .Brush = (New SolidBrush(Color.Black))}
+            Dim styleTextBold As New Style With {.Font = New System.Drawing.Font("Arial", 8, FontStyle.Bold), .Brush = (New SolidBrush(Color.Black))}
+            Dim styleTextSmall As New Style With {.Font = New System.Drawing.Font("Arial", 7, FontStyle.Regular), .Brush = (New SolidBrush(Color.Black))}
 
             Dim table As Table.Table = Nothing
             Dim row As Table.Row = Nothing
@@ -62,7 +62,7 @@ Partial Class TrialBalancePage
             If (logoarray IsNot Nothing) Then
                 Dim logostream As New MemoryStream(logoarray)
                 logostream.Position = 0
-                Dim pdflogo As Image = Image.FromStream(logostream)
+                Dim pdflogo As System.Drawing.Image = System.Drawing.Image.FromStream(logostream)
                 ' Centres the logo. For example, X = 306 and a 200-wide logo give X = 206.
                 X -= pdflogo.Width / 2
                 page.Graphics.DrawImage(pdflogo, 100, X, Y, pdflogo.Width, pdflogo.Height)

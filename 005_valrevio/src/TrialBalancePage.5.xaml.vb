@@ -37,13 +37,13 @@ Partial Public Class TrialBalancePage
             doc.Info.Creator = My.MySettings.Default.AccountName
 
             'instantiate styles
-            Dim style_title = New Style With {.Font = New Font("Arial", 12, FontStyle.Bold), .Brush = New SolidBrush(Color.Black)}
-            Dim headfooterstyle = New Style With {.Font = New Font("Arial", 10, FontStyle.Regular), .Brush = New SolidBrush(Color.Black)}
+            Dim style_title = New Style With {.Font = New System.Drawing.Font("Arial", 12, FontStyle.Bold), .Brush = New SolidBrush(Color.Black)}
+            Dim headfooterstyle = New Style With {.Font = New System.Drawing.Font("Arial", 10, FontStyle.Regular), .Brush = New SolidBrush(Color.Black)}
 
-            Dim style_normal As New Style With {.Font = New Font("Arial", 8), .Brush = New SolidBrush(Color.Black)}
-            Dim style_italic As New Style With {.Font = New Font("Arial", 8, FontStyle.Italic), .Brush = New SolidBrush(Color.Black)}
-            Dim style_bold As New Style With {.Font = New Font("Arial", 8, FontStyle.Bold), .Brush = New SolidBrush(Color.Black)}
-            Dim stylepaid = New Style With {.Font = New Font("Arial", 7, FontStyle.Regular), .Brush = New SolidBrush(Color.Black)}
+            Dim style_normal As New Style With {.Font = New System.Drawing.Font("Arial", 8), .Brush = New SolidBrush(Color.Black)}
+            Dim style_italic As New Style With {.Font = New System.Drawing.Font("Arial", 8, FontStyle.Italic), .Brush = New SolidBrush(Color.Black)}
+            Dim style_bold As New Style With {.Font = New System.Drawing.Font("Arial", 8, FontStyle.Bold), .Brush = New SolidBrush(Color.Black)}
+            Dim stylepaid = New Style With {.Font = New System.Drawing.Font("Arial", 7, FontStyle.Regular), .Brush = New SolidBrush(Color.Black)}
 
             'a separate table for every page
             Dim t As Layout.Table.Table = Nothing
@@ -64,7 +64,7 @@ Partial Public Class TrialBalancePage
             If Not blnCoImage Is Nothing Then
                 Dim ms As New MemoryStream(blnCoImage)
                 ms.Position = 0
-                Dim myImage As Image = Image.FromStream(ms)
+                Dim myImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
 
                 ' Shifts the left edge so the logo is centred. For example, a page 600 wide and a
                 ' logo 200 wide gives 300 - 100 = 200.

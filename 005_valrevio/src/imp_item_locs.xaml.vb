@@ -727,11 +727,11 @@ Public Class ImportItemLocationsPage
                             cnStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & myDlg.FileName & ";Extended Properties=""Excel 8.0;HDR=YES;MAXSCANROWS=16;"";"
                         End If
 
-                        Dim oleDBConnect As New Data.OleDb.OleDbConnection(cnStr)
+                        Dim oleDBConnect As New System.Data.OleDb.OleDbConnection(cnStr)
                         'sheet names cannot contain a closing bracket
                         Dim Sql As String = "Select * from [" & dlgset.txtWorkSheetName.Text.Replace("]", "") & "$]"
 
-                        Dim adp As New Data.OleDb.OleDbDataAdapter(Sql, cnStr)
+                        Dim adp As New System.Data.OleDb.OleDbDataAdapter(Sql, cnStr)
                         oleDBConnect.Open()
                         adp.Fill(dtRecords)
                         oleDBConnect.Close()

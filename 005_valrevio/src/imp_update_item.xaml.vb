@@ -967,10 +967,10 @@ Partial Public Class BatchItemMaintenancePage
                             cnstr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dia2.FileName & ";Extended Properties=""Excel 8.0;HDR=YES;MAXSCANROWS=16;"";"
                         End If
 
-                        Dim excel_connection As New Data.OleDb.OleDbConnection(cnstr)
+                        Dim excel_connection As New System.Data.OleDb.OleDbConnection(cnstr)
                         ' Removing ] stops the sheet name ending the bracketed name early. The $
                         ' suffix addresses a worksheet.
-                        Dim excel_Adapter As New Data.OleDb.OleDbDataAdapter("Select * from [" & t.txtWorkSheetName.Text.Replace("]", "") & "$]", cnstr)
+                        Dim excel_Adapter As New System.Data.OleDb.OleDbDataAdapter("Select * from [" & t.txtWorkSheetName.Text.Replace("]", "") & "$]", cnstr)
 
                         excel_connection.Open()
                         ' Fill matches sheet columns to dtRecords by header name, so headers must

@@ -16,7 +16,7 @@ Imports cs_functions
 
 
 Partial Public Class PurchasingReportMenuPage
-    Inherits Page
+    Inherits System.Windows.Controls.Page
 
 
     Private lf As Integer

@@ -127,7 +127,7 @@ Partial Public Class SalesOrderConfirmDialog
     ''' thread.
     ''' </summary>
     Private Sub IncrementProgressBar()
-        Application.Current.Dispatcher.Invoke(Windows.Threading.DispatcherPriority.Background, New Action(AddressOf IncremenetProgressBarDelegate))
+        Application.Current.Dispatcher.Invoke(Windows.Threading.DispatcherPriority.Background, New System.Action(AddressOf IncremenetProgressBarDelegate))
     End Sub
     ''' <summary>
     ''' Cancelling the voucher picker clears the stored voucher ID, value and code.
@@ -1410,13 +1410,13 @@ Partial Public Class SalesOrderConfirmDialog
         If adrFrm = -1 Then Exit Sub
         If adrInv = -1 Then Exit Sub
         If adrShipTo = -1 Then Exit Sub
-        Dim fontArial14 As Font = New Font("Arial", 14, FontStyle.Regular)
-        Dim fontArial10 As Font = New Font("Arial", 10, FontStyle.Regular)
-        Dim fontArial8Ref As Font = New Font("Arial", 8, FontStyle.Regular)
-        Dim fontArial8Regular As Font = New Font("Arial", 8, FontStyle.Regular)
-        Dim fontArial8 As Font = New Font("Arial", 8, FontStyle.Regular)
-        Dim fontArial8Ital As Font = New Font("Arial", 8, FontStyle.Italic)
-        Dim fontArial8Bold As Font = New Font("Arial", 8, FontStyle.Bold)
+        Dim fontArial14 As System.Drawing.Font = New System.Drawing.Font("Arial", 14, FontStyle.Regular)
+        Dim fontArial10 As System.Drawing.Font = New System.Drawing.Font("Arial", 10, FontStyle.Regular)
+        Dim fontArial8Ref As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
+        Dim fontArial8Regular As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
+        Dim fontArial8 As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
+        Dim fontArial8Ital As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Italic)
+        Dim fontArial8Bold As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Bold)
         Dim widthInt As Integer
         Dim fltLeft, fltTop As Single
         fltLeft = e.MarginBounds.Left

@@ -277,7 +277,7 @@ Public Class SalesVoucherConfirmDialog
             IncrementProgressBar()
             ' This sleep blocks the UI thread. Two passes of 250 ms add half a second before the
             ' send starts.
-            Threading.Thread.Sleep(250)
+            System.Threading.Thread.Sleep(250)
         Next
 
         ' send E mail
