@@ -6,6 +6,10 @@ Imports Xunit
 Imports gartara
 Imports gartara.serviceDataContracts
 
+' Mono's settings provider loads a settings class's values without a lock: the test classes that
+' reach dl_sp1's My.Settings run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The service as the program hosts it: DataLayerStore.ServiceType1 in a ServiceHost with one
 ''' endpoint per contract, called through ChannelFactory channels. The connection string points at
