@@ -2,7 +2,7 @@ Option Compare Text
 Option Strict On
 Option Explicit On
 
-
+Namespace My
 <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
  Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "12.0.0.0"),  _
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
@@ -570,6 +570,7 @@ Partial Friend NotInheritable Class MySettings
         End Set
     End Property
 End Class
+End Namespace
 
 Namespace My
     
@@ -579,9 +580,9 @@ Namespace My
     Friend Module MySettingsProperty
         
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
-        Friend ReadOnly Property Settings() As Global.valrevio.MySettings
+        Friend ReadOnly Property Settings() As Global.valrevio.My.MySettings
             Get
-                Return Global.valrevio.MySettings.Default
+                Return Global.valrevio.My.MySettings.Default
             End Get
         End Property
     End Module

@@ -345,6 +345,10 @@ Partial Public Class DashboardPage
         End If
     End Sub
 
+    Private Sub lnkCompanyNav_Click(sender As Object, e As RoutedEventArgs)
+        MouseUp_NavCompanyPage(sender, Nothing)
+    End Sub
+
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)
         ' These handlers are attached only to TextBlocks in the XAML, so the cast holds as long as
         ' that stays true.

@@ -93,8 +93,7 @@ Public Class ImportItemLocationsPage
         If Me.NavigationService.CanGoBack = True Then
             Me.NavigationService.GoBack()
         Else
-            Dim NavigationWindow_c As New Navigation.NavigationWindow
-            NavigationWindow_c.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
 
     End Sub

@@ -112,8 +112,7 @@ Partial Public Class SalePriceImportPage
         If NavigationService.CanGoBack Then
             NavigationService.GoBack()
         Else
-            Dim nw As New Navigation.NavigationWindow
-            nw.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
 
 

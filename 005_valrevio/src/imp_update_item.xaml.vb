@@ -248,8 +248,7 @@ Partial Public Class BatchItemMaintenancePage
         If (NavigationService.CanGoBack) Then
             NavigationService.GoBack()
         Else
-            Dim T = New System.Windows.Navigation.NavigationWindow()
-            T.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
 

@@ -221,8 +221,7 @@ Partial Public Class StockBatchPage
         If Me.NavigationService.CanGoBack Then
             Me.NavigationService.GoBack()
         Else
-            Dim mainWindow As New Navigation.NavigationWindow
-            mainWindow.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
 

@@ -135,8 +135,7 @@ Partial Public Class ItemCatalogImagePage
             Me.NavigationService.GoBack()
         Else
             ' With no back history, opens the home page in a new window.
-            Dim window3 As New NavigationWindow
-            window3.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
 

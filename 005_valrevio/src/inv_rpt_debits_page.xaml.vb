@@ -45,8 +45,7 @@ Partial Public Class InventoryDebitsPage
             NavigationService.GoBack()
         Else
             ' If there's no navigation history, navigate to the home page
-            Dim window_ As New Navigation.NavigationWindow
-            window_.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
 
         End If
 

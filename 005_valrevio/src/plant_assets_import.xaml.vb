@@ -81,8 +81,7 @@ Partial Public Class PlantAssetsImportPage
         If NavigationService.CanGoBack Then
             NavigationService.GoBack()
         Else
-            Dim ws As New Navigation.NavigationWindow()
-            ws.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
     Private Sub runNavigateCategoryPageMouseUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)

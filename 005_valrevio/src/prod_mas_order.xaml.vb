@@ -130,8 +130,7 @@ Class ProductionOrderPage
         If Me.NavigationService.CanGoBack = True Then
             Me.NavigationService.GoBack()
         Else
-            Dim myNavWin As New Navigation.NavigationWindow
-            myNavWin.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
 #End Region

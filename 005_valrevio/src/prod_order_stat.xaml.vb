@@ -165,8 +165,7 @@ Partial Public Class ProdOrderStatPage
         If (NavigationService.CanGoBack) Then
             NavigationService.GoBack()
         Else
-            Dim main As New NavigationWindow
-            main.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
     Private Sub btnExcelDatatable_Click(sender As Object, e As RoutedEventArgs)

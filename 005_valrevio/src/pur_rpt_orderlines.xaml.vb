@@ -95,8 +95,7 @@ Partial Public Class PurchaseOrderLinesPage
             NavigationService.GoBack()
         Else
             ' Without back history, a new navigation window is created for the home page.
-            Dim n As New NavigationWindow
-            n.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
 
     End Sub

@@ -102,8 +102,7 @@ Public Class OrderLinesReportPage
         If Me.NavigationService.CanGoBack = True Then
             Me.NavigationService.GoBack()
         Else
-            Dim x As New NavigationWindow
-            x.Navigate("hmp_mnp.xaml")
+            Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub
 

@@ -1,0 +1,70 @@
+Imports System.ServiceModel
+Imports Xunit
+Imports valrevio
+
+' The start: the channel factories of globals1..5 reach the service through Client, and the main
+' window signs the user in through SignIn.
+Public Class StartTests
+
+    <Fact>
+    Public Sub ServerReachesItsOwnServiceThroughThePipe()
+        Assert.True(valrevio.My.MySettings.Default.isServer)
+        Dim binding = Assert.IsType(Of NetNamedPipeBinding)(Client.Binding)
+        Assert.Equal(Integer.MaxValue, CInt(binding.MaxReceivedMessageSize))
+        Assert.Equal(Integer.MaxValue, binding.ReaderQuotas.MaxArrayLength)
+        Assert.Equal(New Uri("net.pipe://localhost/"), Client.EndpointAddress.Uri)
+        Assert.Equal(Client.EndpointAddress.Uri, globals1.ChannelFactoryC.Endpoint.Address.Uri)
+    End Sub
+
+    <Fact>
+    Public Sub OtherMachineReachesTheServerAtTheSetUpAddressAndPort()
+        Dim s = valrevio.My.MySettings.Default
+        s.isServer = False
+        s.ipAddress = "server1"
+        s.Port = 8123
+        Try
+            Dim binding = Assert.IsType(Of BasicHttpBinding)(Client.Binding)
+            Assert.Equal(Integer.MaxValue, CInt(binding.MaxReceivedMessageSize))
+            Assert.Equal(New Uri("http://server1:8123/"), Client.EndpointAddress.Uri)
+        Finally
+            s.Reload()
+        End Try
+    End Sub
+
+    Private Shared Function userVerifyRow(password As String) As DataTable
+        ' The row user_verify returns for a user: the password is stored as cmp_userp stores it.
+        Dim dt As New DataTable
+        dt.Columns.Add("UserID", GetType(Integer))
+        dt.Columns.Add("UserName", GetType(String))
+        dt.Columns.Add("UserPassword", GetType(String))
+        dt.Columns.Add("RoleID", GetType(Integer))
+        dt.Columns.Add("LastLogin", GetType(Date))
+        dt.Rows.Add(7, "ann", Auth.ComputeHash(password, "SHA1", Nothing), 3, New Date(2024, 5, 1))
+        Return dt
+    End Function
+
+    <Fact>
+    Public Sub RightPasswordSignsTheUserIn()
+        Dim s = valrevio.My.MySettings.Default
+        Try
+            Assert.True(SignIn.Accept(userVerifyRow("secret1"), "secret1"))
+            Assert.Equal(7, s.UserID)
+            Assert.Equal("ann", s.UserName)
+            Assert.Equal(3, s.RoleID)
+            Assert.Equal(New Date(2024, 5, 1).ToString, s.UserLastLogin)
+            Assert.Equal("ann", globals1.m_UserS)
+        Finally
+            s.Reload()
+            globals1.m_UserS = ""
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordOrUnknownUserIsRefusedAndChangesNothing()
+        Dim s = valrevio.My.MySettings.Default
+        Assert.False(SignIn.Accept(userVerifyRow("secret1"), "secret2"))
+        Assert.False(SignIn.Accept(userVerifyRow("secret1").Clone, "secret1"))
+        Assert.Equal(0, s.UserID)
+        Assert.Equal("", s.UserName)
+    End Sub
+End Class
