@@ -38,11 +38,11 @@ Public Class ActivitySummaryPage
         If My.Settings.AccountName <> "" Then
             txtCompanyNameMain.Foreground = Brushes.Gray
             txtCompanyNameMain.Text = My.Settings.AccountName
-            txtCompanyNameMain.ToolTip = "Company database file name: " & SettingsDataLayer.settingsDL.CurrentDB
+            txtCompanyNameMain.ToolTip = "Company database file name: " & DataLayerStore.settingsDL.CurrentDB
         ElseIf My.Settings.AccountName = "" Then
             txtCompanyNameMain.Foreground = Brushes.DarkRed
             txtCompanyNameMain.Text = "Company Setup Required"
-            txtCompanyNameMain.ToolTip = "Company database file name: " & SettingsDataLayer.settingsDL.CurrentDB
+            txtCompanyNameMain.ToolTip = "Company database file name: " & DataLayerStore.settingsDL.CurrentDB
         End If
         'images
         imgStatusBarAppType.Stretch = Media.Stretch.None

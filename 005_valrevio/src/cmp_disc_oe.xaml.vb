@@ -135,7 +135,7 @@ Partial Public Class DiscountPage
 
     Private Sub loadRecords()
         Try
-            Dim con As New glData
+            Dim con As New gartara.serviceDataContracts.glData
             con.fromDate = Now
             con.tillDate = Now
             Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel

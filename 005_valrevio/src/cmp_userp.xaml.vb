@@ -69,11 +69,11 @@ Public Class UserSetupPage
         txtCompanyNameMain.Foreground = Windows.Media.Brushes.DarkBlue
         If My.Settings.AccountID > 0 Then
             txtCompanyNameMain.Text = My.Settings.AccountName
-            txtCompanyNameMain.ToolTip = "Company database file name: " & SettingsDataLayer.settingsDL.CurrentDB()
+            txtCompanyNameMain.ToolTip = "Company database file name: " & DataLayerStore.settingsDL.CurrentDB()
         Else
             txtCompanyNameMain.Foreground = Windows.Media.Brushes.DarkRed
             txtCompanyNameMain.Text = "Company Setup Required"
-            txtCompanyNameMain.ToolTip = "Database: " & SettingsDataLayer.settingsDL.CurrentDB()
+            txtCompanyNameMain.ToolTip = "Database: " & DataLayerStore.settingsDL.CurrentDB()
         End If
         txtCompanyWebsite.Text = My.Settings.WebSite
     End Sub

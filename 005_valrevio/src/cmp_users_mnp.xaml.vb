@@ -123,8 +123,8 @@ Partial Public Class RolePermissionsPage
 
     Private Sub loadRolePermissions()
         Try
-            Dim ch As ChannelFactory(Of ICompany) = globals1.ChannelFactoryC
-            Dim RF As ICompany = ch.CreateChannel()
+            Dim ch As ChannelFactory(Of gartara.ICompany) = globals1.ChannelFactoryC
+            Dim RF As gartara.ICompany = ch.CreateChannel()
             dsTreeView = RF.loadRolesPermissions("role_treeview", 0, My.Settings.UserID, globals1.m_UserS)
             CType(RF, ICommunicationObject).Close()
             ' Tables are named by position: the first result is taken as roles and the second as

@@ -43,7 +43,7 @@ Public Class inv_locations_edit_dlg
     End Sub
 
     Private Sub btnCopyToClipBoard_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Clipboard.SetDataObject(dtLocation.TableToString(True), True)
+        Clipboard.SetDataObject(Strings2.TableToString(dtLocation, True), True)
     End Sub
     Private Sub btnPrintDatatable_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim pd As New PrintGrids

@@ -824,25 +824,25 @@ Partial Public Class SalesOrderConfirmDialog
             pdfDoc.Info.Author = My.Settings.AccountName
             pdfDoc.Info.Creator = My.Settings.AccountName
             Dim pagestyle24 As New Style
-            pagestyle24.Font = New System.Drawing.Font("Arial", 14, FontStyle.Regular)
+            pagestyle24.Font = New System.Drawing.Font("Arial", 14, System.Drawing.FontStyle.Regular)
             pagestyle24.Brush = New SolidBrush(System.Drawing.Color.Black)
             Dim pagestyle14 As New Style
-            pagestyle14.Font = New System.Drawing.Font("Arial", 9, FontStyle.Regular)
+            pagestyle14.Font = New System.Drawing.Font("Arial", 9, System.Drawing.FontStyle.Regular)
             pagestyle14.Brush = New SolidBrush(System.Drawing.Color.Black)
             Dim Headingstyle As New Style
             Headingstyle.Font = New System.Drawing.Font("Arial", 7)
             Headingstyle.Brush = New SolidBrush(Color.Black)
             Dim Footingstyle As New Style
-            Footingstyle.Font = New System.Drawing.Font("Arial", 7, FontStyle.Bold)
+            Footingstyle.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Bold)
             Footingstyle.Brush = New SolidBrush(Color.Black)
             Dim ItalicFooting As New Style
-            ItalicFooting.Font = New System.Drawing.Font("Arial", 7, FontStyle.Italic)
+            ItalicFooting.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Italic)
             ItalicFooting.Brush = New SolidBrush(Color.Black)
             Dim ItalicHeading As New Style
-            ItalicHeading.Font = New System.Drawing.Font("Arial", 7, FontStyle.Italic)
+            ItalicHeading.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Italic)
             ItalicHeading.Brush = New SolidBrush(Color.Gray)
             Dim ITemStyle7 As New Style
-            ITemStyle7.Font = New System.Drawing.Font("Arial", 7, FontStyle.Regular)
+            ITemStyle7.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Regular)
             ITemStyle7.Brush = New SolidBrush(Color.Black)
             Dim Table2 As Table.Table = Nothing
             Dim Tablerow As Table.Row = Nothing
@@ -1238,7 +1238,7 @@ Partial Public Class SalesOrderConfirmDialog
             tx1.Top = Vspace
             tx1.Draw(pdfPage.Graphics)
             pdfPage.Graphics.Brush = New SolidBrush(Color.Black)
-            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7, FontStyle.Regular)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Regular)
             pdfPage.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
             ' Tax codes go at the left of the totals, and payments one line below.
             pdfPage.Graphics.DrawString(25, Vspace, tfi.taxableCodesAsString)
@@ -1248,7 +1248,7 @@ Partial Public Class SalesOrderConfirmDialog
                 pdfPage.Graphics.DrawString(25, Vspace + 10, "Paid:  " & getPaymentstring)
             End If
 
-            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7, FontStyle.Regular)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Regular)
             pdfPage.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
             'footer
             ix = 0
@@ -1410,13 +1410,13 @@ Partial Public Class SalesOrderConfirmDialog
         If adrFrm = -1 Then Exit Sub
         If adrInv = -1 Then Exit Sub
         If adrShipTo = -1 Then Exit Sub
-        Dim fontArial14 As System.Drawing.Font = New System.Drawing.Font("Arial", 14, FontStyle.Regular)
-        Dim fontArial10 As System.Drawing.Font = New System.Drawing.Font("Arial", 10, FontStyle.Regular)
-        Dim fontArial8Ref As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
-        Dim fontArial8Regular As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
-        Dim fontArial8 As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
-        Dim fontArial8Ital As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Italic)
-        Dim fontArial8Bold As System.Drawing.Font = New System.Drawing.Font("Arial", 8, FontStyle.Bold)
+        Dim fontArial14 As System.Drawing.Font = New System.Drawing.Font("Arial", 14, System.Drawing.FontStyle.Regular)
+        Dim fontArial10 As System.Drawing.Font = New System.Drawing.Font("Arial", 10, System.Drawing.FontStyle.Regular)
+        Dim fontArial8Ref As System.Drawing.Font = New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Regular)
+        Dim fontArial8Regular As System.Drawing.Font = New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Regular)
+        Dim fontArial8 As System.Drawing.Font = New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Regular)
+        Dim fontArial8Ital As System.Drawing.Font = New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Italic)
+        Dim fontArial8Bold As System.Drawing.Font = New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Bold)
         Dim widthInt As Integer
         Dim fltLeft, fltTop As Single
         fltLeft = e.MarginBounds.Left

@@ -362,7 +362,7 @@ Partial Public Class SalesReportPage2
         For intLoop As Integer = 0 To dt.Rows.Count - 1
             ' Balance holds display text built from the account's own currency symbol; the total
             ' below sums the numeric BalanceValue.
-            dt.Rows.Item(intLoop).Item("Balance") = Strings.BalanceSuffix(dt.Rows(intLoop).Item("CurrencySymbol"), dt.Rows(intLoop).Item("BalanceValue"), "")
+            dt.Rows.Item(intLoop).Item("Balance") = Strings2.BalanceSuffix(dt.Rows(intLoop).Item("CurrencySymbol"), dt.Rows(intLoop).Item("BalanceValue"), "")
             stockTake = stockTake + dt.Rows.Item(intLoop).Item("BalanceValue")
         Next
         ' Clears link columns left from the previous bind before binding the new table.
@@ -387,7 +387,7 @@ Partial Public Class SalesReportPage2
         dgv1.Columns.Insert(1, linkAccountNumber)
         dgv1.Columns.Item("Name").FillWeight = 250
         ' The total uses the local currency symbol, whatever the currencies of the rows.
-        txtStock.Text = Strings.BalanceSuffix(My.Settings.CurrencySymbol, stockTake, "")
+        txtStock.Text = Strings2.BalanceSuffix(My.Settings.CurrencySymbol, stockTake, "")
     End Sub
 
     Private Sub loadTabPageSales(fromdate As Date, tilldate As Date)
