@@ -1,0 +1,35 @@
+-- Rows a new database needs before the first screen opens: labels, statuses and code lists.
+INSERT dbo.app_lbl_gen (Code, Label) VALUES
+  ('NF', N'-'), ('NA', N'N/A'),
+  ('PICKREMOVE', N'Removed from pick list'), ('BOREINSTATE', N'Back order reinstated'),
+  ('BOMREMOVE', N'Removed from assembly'), ('BATCHADD', N'Added to batch'),
+  ('QTYINCREASED', N'Quantity increased'), ('QTYDECREASED', N'Quantity decreased'),
+  ('PARENTSALEITEM', N'SALES ORDER'), ('PARENTSTOCKORDERITEM', N'STOCK ORDER'),
+  ('ORDERSOURCE100', N'Stock'), ('ORDERSOURCE200', N'Assembly'), ('ORDERSOURCE201', N'Sales')
+INSERT dbo.app_info (Property, Value, Value2, Value3) VALUES ('JR_AGE', 30, 30, getdate())
+-- TypeID 1 alternate stock locations, 2 stock valuation methods, 3 address types.
+INSERT dbo.app_lbl_str3 (TypeID, CodeID, Label) VALUES
+  (1, -1, N'Non Stock'), (1, -2, N'Drop Shipped'), (1, -3, N'Direct Issue'), (1, -4, N'Stock Issue'), (1, -99, N'Warehouse Sales'),
+  (2, 1, N'Average Cost'), (2, 2, N'Standard Cost'),
+  (3, 1, N'Invoice'), (3, 2, N'Purchasing'), (3, 3, N'Sales'), (3, 4, N'Shipping')
+INSERT dbo.app_lbl_views (CodeID, Label) VALUES (1, N'Main'), (2, N'Front'), (3, N'Back'), (4, N'Side'), (5, N'Detail')
+INSERT dbo.pro_st (StatusID, StatusName, Display, UserUpdate) VALUES
+  (1, N'New', 1, 0), (3, N'Open', 1, 1), (12, N'In Progress', 0, 0), (13, N'Closed', 0, 0),
+  (16, N'Converted', 0, 0), (20, N'On Hold', 1, 1), (22, N'Active', 0, 0), (23, N'Inactive', 0, 0),
+  (25, N'Acknowledged', 1, 1), (31, N'Orphaned', 1, 0), (34, N'Available', 0, 0), (35, N'On Pick List', 1, 0),
+  (99, N'Completed', 1, 0)
+INSERT dbo.inv_bb (BuildBuyID, BuildBuy) VALUES (1, N'Buy'), (2, N'Build')
+INSERT dbo.inv_loc_ty (LocationTypeID, LocationCode) VALUES (1, N'INV'), (2, N'QA'), (3, N'HLD'), (4, N'EXT')
+INSERT dbo.inv_trn_ty (TransactionTypeID, TransactionType) VALUES
+  (1, N'Receipt'), (2, N'Stock Issue'), (3, N'Warehouse Sales'), (4, N'Transfer'), (5, N'Debit'),
+  (6, N'Credit'), (7, N'Stock Take'), (8, N'Returns'), (9, N'Raw Material Issue'), (10, N'Order Completed')
+INSERT dbo.oe_ty (OrderTypeID, OrderType) VALUES (1, N'Sales Order'), (2, N'Distribution'), (3, N'Warranty'), (4, N'Service'), (5, N'Warehouse Sales')
+INSERT dbo.inv_uom (uomDescription, uomMultiple, LastUpdated, TypeID, parentID) VALUES (N'Each', 1, getdate(), 1, 1)
+INSERT dbo.inv_sp_ty (TypeName) VALUES (N'Standard')
+INSERT dbo.su_types (TypeName) VALUES (N'Standard')
+INSERT dbo.inv_ty (ParentCategoryID, Category) VALUES (0, N'General')
+INSERT dbo.us_roles (RoleName, DateRaised) VALUES (N'Administrator', getdate())
+GO
+-- The built-in user (TypeID 1), which UserUpdate never deletes.
+INSERT dbo.us_users (UserID, UserName, FirstName, LastName, RoleID, TypeID, DateCreated, LastUpdated) VALUES (1, N'admin', N'System', N'Administrator', 1, 1, getdate(), getdate())
+GO

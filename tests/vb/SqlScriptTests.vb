@@ -1,0 +1,226 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Resources
+Imports System.Text.RegularExpressions
+Imports Microsoft.SqlServer.TransactSql.ScriptDom
+Imports Xunit
+
+''' <summary>
+''' The database scripts that dlsp1 embeds, read through its resources and checked against what
+''' the data layer's own source (001_dlsp1/src/*.vb) sends to SQL Server.
+''' </summary>
+Public Class SqlScriptTests
+
+    Private Shared ReadOnly ScriptNames As String() = {"tables", "procedures", "udf_functions", "defaultproductiondata", "defaultaccountdata", "rebuildTableIndexes"}
+
+    Private Shared Function Script(baseName As String, name As String) As String
+        Return New ResourceManager("dl_sp1." & baseName, Assembly.Load("dlsp1")).GetString(name)
+    End Function
+
+    ' The pieces database_utility.RunScript sends one by one.
+    Private Shared Function Batches(text As String) As String()
+        Return Regex.Split(text, "GO" & vbCrLf, RegexOptions.IgnoreCase).Where(Function(b) b.Trim().Length > 0).ToArray()
+    End Function
+
+    Private Shared Function Parse(batch As String, where As String) As TSqlScript
+        Dim errors As IList(Of ParseError) = Nothing
+        Dim result = DirectCast(New TSql160Parser(False).Parse(New StringReader(batch), errors), TSqlScript)
+        Assert.True(errors.Count = 0, where & ": " & String.Join("; ", errors.Select(Function(e) e.Line & ": " & e.Message)) & vbLf & batch)
+        Return result
+    End Function
+
+    Private Shared Function Statements(baseName As String, name As String) As IEnumerable(Of TSqlStatement)
+        Return Batches(Script(baseName, name)).SelectMany(Function(b) Parse(b, name).Batches.SelectMany(Function(x) x.Statements))
+    End Function
+
+    <Fact>
+    Public Sub EveryScriptParsesPieceByPieceAsRunScriptSendsIt()
+        Dim all = ScriptNames.Select(Function(n) Tuple.Create("database_scripts", n)).Concat({Tuple.Create("database_scripts_updates", "updateto1_3_1")})
+        For Each s In all
+            Dim text = Script(s.Item1, s.Item2)
+            Assert.False(String.IsNullOrWhiteSpace(text), s.Item2)
+            Assert.False(Regex.IsMatch(text, "(?<!\r)\n"), s.Item2 & " has a line end without CR, which RunScript does not split")
+            Assert.Empty(Regex.Matches(text, "^(?!GO\r$).*GO\r$", RegexOptions.Multiline Or RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(m) s.Item2 & ": " & m.Value))
+            For Each piece In Batches(text)
+                Dim parsed = Parse(piece, s.Item2)
+                Assert.Single(parsed.Batches)
+                For Each st In parsed.Batches(0).Statements
+                    If TypeOf st Is CreateProcedureStatement OrElse TypeOf st Is CreateFunctionStatement Then Assert.Single(parsed.Batches(0).Statements)
+                Next
+            Next
+        Next
+        ' RunTableIndexRebuildScript sends the whole text as one batch.
+        Assert.Single(Batches(Script("database_scripts", "rebuildTableIndexes")))
+    End Sub
+
+    <Fact>
+    Public Sub EveryProcedureTheDataLayerCallsTakesItsParameters()
+        Dim procs = Statements("database_scripts", "procedures").OfType(Of CreateProcedureStatement).ToDictionary(Function(p) p.ProcedureReference.Name.BaseIdentifier.Value, Function(p) p.Parameters, StringComparer.OrdinalIgnoreCase)
+        Dim faults As New List(Of String)
+        Dim sites = DataLayerCalls()
+        Assert.True(sites.Count > 150)
+        For Each site In sites
+            For Each name In site.Names
+                Dim declared As IList(Of ProcedureParameter) = Nothing
+                If Not procs.TryGetValue(name, declared) Then faults.Add(site.Where & ": no procedure " & name) : Continue For
+                Dim byName = declared.ToDictionary(Function(p) p.VariableName.Value, StringComparer.OrdinalIgnoreCase)
+                For Each p In site.Params
+                    If Not byName.ContainsKey(p) Then faults.Add(site.Where & ": " & name & " lacks " & p)
+                Next
+                For Each p In site.Outputs
+                    If byName.ContainsKey(p) AndAlso byName(p).Modifier <> Microsoft.SqlServer.TransactSql.ScriptDom.ParameterModifier.Output Then faults.Add(site.Where & ": " & name & " " & p & " is not OUTPUT")
+                Next
+                For Each n In site.OutputPositions
+                    If n < declared.Count AndAlso declared(n).Modifier <> Microsoft.SqlServer.TransactSql.ScriptDom.ParameterModifier.Output Then faults.Add(site.Where & ": " & name & " argument " & (n + 1) & " is not OUTPUT")
+                Next
+                If site.Positional > declared.Count Then faults.Add(site.Where & ": " & name & " takes fewer than " & site.Positional & " arguments")
+                Dim passed = If(site.Positional >= 0, declared.Skip(site.Positional), declared.Where(Function(d) Not site.Params.Contains(d.VariableName.Value, StringComparer.OrdinalIgnoreCase)))
+                For Each d In passed
+                    If d.Value Is Nothing Then faults.Add(site.Where & ": " & name & " " & d.VariableName.Value & " is not sent and has no default")
+                Next
+            Next
+        Next
+        Assert.True(faults.Count = 0, String.Join(vbLf, faults))
+    End Sub
+
+    <Fact>
+    Public Sub EveryTableAndFunctionTheInlineSqlNamesIsCreated()
+        Dim tables = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).Select(Function(t) t.SchemaObjectName.BaseIdentifier.Value)
+        Dim functions = Statements("database_scripts", "udf_functions").OfType(Of CreateFunctionStatement).Select(Function(f) f.Name.BaseIdentifier.Value)
+        Dim wantTables As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim wantFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        For Each file In DataLayerFiles()
+            For Each run In LiteralRuns(file)
+                For Each m As Match In Regex.Matches(run, "\b(?:from|join|into|update|delete|insert)\s+(?:dbo\.)?([a-z]\w*_\w*)", RegexOptions.IgnoreCase)
+                    wantTables.Add(m.Groups(1).Value)
+                Next
+                For Each m As Match In Regex.Matches(run, "\bdbo\.(\w+)\s*\(", RegexOptions.IgnoreCase)
+                    wantFunctions.Add(m.Groups(1).Value)
+                Next
+            Next
+            ' Table names handed out as strings (TransactionsDB, rjDB).
+            For Each m As Match In Regex.Matches(IO.File.ReadAllText(file), "\bReturn\s+""([a-z]+_\w+)""")
+                wantTables.Add(m.Groups(1).Value)
+            Next
+        Next
+        Assert.True(wantTables.Count > 100)
+        Assert.Empty(wantTables.Except(tables, StringComparer.OrdinalIgnoreCase))
+        Assert.Equal(11, wantFunctions.Count)
+        Assert.Empty(wantFunctions.Except(functions, StringComparer.OrdinalIgnoreCase))
+    End Sub
+
+    ' ---- reading the data layer's source ----
+
+    Private Class CallSite
+        Public Names As New List(Of String)
+        Public Params As New List(Of String)
+        Public Outputs As New List(Of String)
+        Public Positional As Integer = -1
+        Public OutputPositions As New List(Of Integer)
+        Public Where As String
+    End Class
+
+    Private Shared Function DataLayerFiles() As IEnumerable(Of String)
+        Dim dir = New DirectoryInfo(Path.GetDirectoryName(New Uri(GetType(SqlScriptTests).Assembly.CodeBase).LocalPath))
+        Do Until Directory.Exists(Path.Combine(dir.FullName, "001_dlsp1", "src"))
+            dir = dir.Parent
+        Loop
+        ' The OLE DB layer and the second contracts copy send nothing to SQL Server.
+        Dim notDataLayer = {"DB.vb", "Settings.vb", "serviceDataContracts.vb", "Anypar.vb"}
+        Return Directory.GetFiles(Path.Combine(dir.FullName, "001_dlsp1", "src"), "*.vb").Where(Function(f) Not notDataLayer.Contains(Path.GetFileName(f)))
+    End Function
+
+    Private Shared Function CodeLines(file As String) As String()
+        ' Drops comments: an apostrophe outside a string literal.
+        Return IO.File.ReadAllLines(file).Select(Function(l) Regex.Replace(l, "^((?:[^""']|""[^""]*"")*)'.*$", "$1")).ToArray()
+    End Function
+
+    ' The string literals of each statement, literals joined by & forming one run.
+    Private Shared Iterator Function LiteralRuns(file As String) As IEnumerable(Of String)
+        Dim statement = ""
+        For Each line In CodeLines(file).Concat({""})
+            Dim s = line.Trim()
+            If statement.Length > 0 AndAlso Not s.StartsWith("&") AndAlso Not Regex.IsMatch(statement, "[&_,(]\s*$") Then
+                Dim run As String = Nothing, lastEnd = 0
+                For Each m As Match In Regex.Matches(statement, """((?:[^""]|"""")*)""")
+                    If run IsNot Nothing AndAlso statement.Substring(lastEnd, m.Index - lastEnd).Contains("&") Then
+                        run &= " " & m.Groups(1).Value
+                    Else
+                        If run IsNot Nothing Then Yield run
+                        run = m.Groups(1).Value
+                    End If
+                    lastEnd = m.Index + m.Length
+                Next
+                If run IsNot Nothing Then Yield run
+                statement = ""
+            End If
+            statement &= " " & s
+        Next
+    End Function
+
+    ' Each command a method builds: the procedure names its text may hold (a literal, or the
+    ' one-word literals assigned to the variable it is built from) and the parameters added to it.
+    Private Shared Function DataLayerCalls() As List(Of CallSite)
+        Dim sites As New List(Of CallSite)
+        Dim create = New Regex("(\w+)\s*(?:As\s+New|(?:As\s+[\w.]+\s*)?=\s*New)\s+(?:SqlClient\.)?(?:SqlCommand|SqlDataAdapter)\(\s*([^,)]*)", RegexOptions.IgnoreCase)
+        Dim commandText = New Regex("(\w+)\.CommandText\s*=\s*(.+)$", RegexOptions.IgnoreCase)
+        Dim add = New Regex("(\w+)(?:\.SelectCommand)?\.Parameters\.Add(?:WithValue)?\(\s*""([^""]+)""", RegexOptions.IgnoreCase)
+        Dim addObject = New Regex("(\w+)\.Parameters\.Add\((\w+)\)")
+        Dim arg = "\s*(?:@\w+(?:\s+OUTPUT)?|'[^']*'|-?\d+)\s*"
+        Dim exec = New Regex("\bexec(?:ute)?\s+(\w+)((?:" & arg & ",)*" & arg & ")?", RegexOptions.IgnoreCase)
+        For Each file In DataLayerFiles()
+            Dim lines = CodeLines(file)
+            Dim start = -1
+            For i = 0 To lines.Length - 1
+                If start < 0 AndAlso Regex.IsMatch(lines(i), "^\s*(?:(?:Public|Private|Friend|Protected|Shared|Overloads|Overrides)\s+)*(?:Function|Sub)\s+\w+", RegexOptions.IgnoreCase) Then start = i
+                If start < 0 OrElse Not Regex.IsMatch(lines(i), "^\s*End\s+(?:Function|Sub)\b", RegexOptions.IgnoreCase) Then Continue For
+                Dim body = lines.Skip(start).Take(i - start + 1).ToArray()
+                Dim current As New Dictionary(Of String, CallSite)(StringComparer.OrdinalIgnoreCase)
+                Dim lastParameter As String = Nothing
+                Dim hasOutput = body.Any(Function(l) Regex.IsMatch(l, "Direction\s*=\s*ParameterDirection\.(?:Input)?Output"))
+                For k = 0 To body.Length - 1
+                    Dim where = Path.GetFileName(file) & ":" & (start + k + 1)
+                    Dim starts = create.Matches(body(k)).Cast(Of Match).Select(Function(m) Tuple.Create(m.Groups(1).Value, m.Groups(2).Value)).ToList()
+                    Dim ct = commandText.Match(body(k))
+                    If ct.Success Then starts.Add(Tuple.Create(ct.Groups(1).Value, ct.Groups(2).Value))
+                    For Each c In starts
+                        Dim site As New CallSite With {.Where = where, .Names = ProcedureNames(c.Item2.Trim(), body)}
+                        current(c.Item1) = site
+                        If site.Names.Count > 0 Then sites.Add(site)
+                    Next
+                    Dim site2 As CallSite = Nothing
+                    For Each m As Match In add.Matches(body(k))
+                        If current.TryGetValue(m.Groups(1).Value, site2) Then site2.Params.Add("@" & m.Groups(2).Value.Trim().TrimStart("@"c))
+                    Next
+                    Dim np = Regex.Match(body(k), "New SqlParameter\(""(@\w+)""")
+                    If np.Success Then lastParameter = np.Groups(1).Value
+                    Dim ao = addObject.Match(body(k))
+                    If ao.Success AndAlso lastParameter IsNot Nothing AndAlso current.TryGetValue(ao.Groups(1).Value, site2) Then
+                        site2.Params.Add(lastParameter)
+                        If hasOutput Then site2.Outputs.Add(lastParameter)
+                    End If
+                Next
+                start = -1
+            Next
+            For Each run In LiteralRuns(file)
+                For Each m As Match In exec.Matches(run)
+                    Dim args = If(m.Groups(2).Value.Trim() = "", New String() {}, m.Groups(2).Value.Split(","c))
+                    sites.Add(New CallSite With {.Where = Path.GetFileName(file) & " EXEC", .Names = New List(Of String) From {m.Groups(1).Value}, .Positional = args.Length,
+                        .OutputPositions = Enumerable.Range(0, args.Length).Where(Function(n) args(n).Trim().EndsWith("OUTPUT", StringComparison.OrdinalIgnoreCase)).ToList()})
+                Next
+            Next
+        Next
+        For Each s In sites
+            s.Params = s.Params.Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+        Next
+        Return sites
+    End Function
+
+    Private Shared Function ProcedureNames(arg As String, body As String()) As List(Of String)
+        Dim literal = Regex.Match(arg, "^""\s*(\w+)\s*""$")
+        If literal.Success Then Return New List(Of String) From {literal.Groups(1).Value}
+        If Not Regex.IsMatch(arg, "^\w+$") Then Return New List(Of String)
+        Dim assigned = New Regex("\b" & arg & "\s*(?:As\s+String\s*)?=\s*""\s*(\w+)\s*""\s*(?:$|Then|Else|End|:)", RegexOptions.IgnoreCase)
+        Return body.SelectMany(Function(l) assigned.Matches(l).Cast(Of Match)).Select(Function(m) m.Groups(1).Value).ToList()
+    End Function
+End Class
