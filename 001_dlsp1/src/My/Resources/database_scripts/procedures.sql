@@ -19,7 +19,20 @@ CREATE PROCEDURE dbo.add_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- CopyAll writes the same address under every address type of the account.
+  DECLARE @NewID int
+  IF @IsDefault = 1
+    UPDATE dbo.add_adr SET IsDefault = 0 WHERE AccountID = @AccountID AND SourceID = @SourceID AND TypeID = @TypeID
+  INSERT dbo.add_adr (SourceID, AccountID, AddLine1, AddLine2, AddLine3, AddPostCode, AddLine4, TelNo, eMail, FaxNo, Contact, IsDefault, TypeName, TypeID, UseName)
+  VALUES (@SourceID, @AccountID, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddLine4, @TelNo, @eMail, @FaxNo, @Contact, @IsDefault, @TypeName, @TypeID, 0)
+  SET @NewID = SCOPE_IDENTITY()
+  IF @CopyAll = 1
+    INSERT dbo.add_adr (SourceID, AccountID, AddLine1, AddLine2, AddLine3, AddPostCode, AddLine4, TelNo, eMail, FaxNo, Contact, IsDefault, TypeName, TypeID, UseName)
+    SELECT @SourceID, @AccountID, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddLine4, @TelNo, @eMail, @FaxNo, @Contact, 1, @TypeName, t.CodeID, 0
+    FROM dbo.app_lbl_str3 t
+    WHERE t.TypeID = 3 AND t.CodeID <> @TypeID
+      AND NOT EXISTS (SELECT 1 FROM dbo.add_adr a WHERE a.AccountID = @AccountID AND a.SourceID = @SourceID AND a.TypeID = t.CodeID)
+  SELECT @NewID
 END
 GO
 
@@ -29,7 +42,9 @@ CREATE PROCEDURE dbo.add_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT AddressID, TypeID, TypeName AS [Name], AddLine1 AS Street, AddLine2 AS Line2, AddLine3 AS Line3,
+    AddPostCode AS PostCode, AddLine4 AS Country, TelNo, eMail, FaxNo, Contact, IsDefault, isnull(UseName, 0) AS UseName
+  FROM dbo.add_adr WHERE SourceID = @SourceID AND AccountID = @AccountID ORDER BY TypeID, AddressID
 END
 GO
 
@@ -38,7 +53,9 @@ CREATE PROCEDURE dbo.add_load_ID
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT AddressID, SourceID, AccountID, TypeID, TypeName AS [Name], AddLine1 AS Street, AddLine2 AS Line2, AddLine3 AS Line3,
+    AddPostCode AS PostCode, AddLine4 AS Country, TelNo, eMail, FaxNo, Contact, IsDefault, isnull(UseName, 0) AS UseName
+  FROM dbo.add_adr WHERE AddressID = @AddressID
 END
 GO
 
@@ -61,7 +78,18 @@ CREATE PROCEDURE dbo.add_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  DECLARE @AccountID int, @SourceID int
+  SELECT @AccountID = AccountID, @SourceID = SourceID FROM dbo.add_adr WHERE AddressID = @AddressID
+  IF @IsDefault = 1
+    UPDATE dbo.add_adr SET IsDefault = 0 WHERE AccountID = @AccountID AND SourceID = @SourceID AND TypeID = @TypeID
+  UPDATE dbo.add_adr SET AddLine1 = @AddLine1, AddLine2 = @AddLine2, AddLine3 = @AddLine3, AddPostCode = @AddPostCode,
+    AddLine4 = @AddLine4, TelNo = @TelNo, eMail = @eMail, FaxNo = @FaxNo, Contact = @Contact, IsDefault = @IsDefault,
+    TypeName = @TypeName, TypeID = @TypeID, UseName = @UseName
+  WHERE AddressID = @AddressID
+  IF @CopyAll = 1
+    UPDATE dbo.add_adr SET AddLine1 = @AddLine1, AddLine2 = @AddLine2, AddLine3 = @AddLine3, AddPostCode = @AddPostCode,
+      AddLine4 = @AddLine4, TelNo = @TelNo, eMail = @eMail, FaxNo = @FaxNo, Contact = @Contact
+    WHERE AccountID = @AccountID AND SourceID = @SourceID AND AddressID <> @AddressID
 END
 GO
 
@@ -71,7 +99,18 @@ CREATE PROCEDURE dbo.admin_attribute_delete_verify
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  IF @Attribute = 'inv_mat' UPDATE dbo.inv_in SET MaterialID = 0 WHERE MaterialID = @AttributeTypeID
+  ELSE IF @Attribute = 'inv_brd' UPDATE dbo.inv_in SET BrdID = 0 WHERE BrdID = @AttributeTypeID
+  ELSE IF @Attribute = 'inv_sz' UPDATE dbo.inv_in SET SizeID = 0 WHERE SizeID = @AttributeTypeID
+  ELSE IF @Attribute = 'cu_rg' BEGIN
+    UPDATE dbo.sl_acc SET RegionID = 0 WHERE RegionID = @AttributeTypeID
+    UPDATE dbo.pl_acc SET RegionID = 0 WHERE RegionID = @AttributeTypeID
+  END
+  ELSE IF @Attribute = 'disp_methods' BEGIN
+    UPDATE dbo.sl_acc SET ShipMethodID = 0 WHERE ShipMethodID = @AttributeTypeID
+    UPDATE dbo.pl_acc SET ShipMethodID = 0 WHERE ShipMethodID = @AttributeTypeID
+  END
+  ELSE IF @Attribute = 'eq_ty' UPDATE dbo.eq_ref SET TypeID = 0 WHERE TypeID = @AttributeTypeID
 END
 GO
 
@@ -81,7 +120,11 @@ CREATE PROCEDURE dbo.admin_attribute_plant_delete
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  IF @Attribute = 'eq_ty' BEGIN
+    UPDATE dbo.eq_ref SET TypeID = 0 WHERE TypeID = @AttributeTypeID
+    DELETE dbo.eq_ty WHERE CategoryID = @AttributeTypeID
+  END
+  ELSE RAISERROR('Unknown plant attribute table %s', 16, 1, @Attribute)
 END
 GO
 
@@ -91,7 +134,9 @@ CREATE PROCEDURE dbo.admin_attribute_plant_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Plant attributes are the plant types (eq_ty categories hold equipment types).
+  IF @tablename = 'eq_ty' INSERT dbo.eq_ty (Category, ParentCategoryID) VALUES (@attributename, 0)
+  ELSE RAISERROR('Unknown plant attribute table %s', 16, 1, @tablename)
 END
 GO
 
@@ -101,7 +146,18 @@ CREATE PROCEDURE dbo.admin_delete
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A code still in use is cleared from the rows that use it first.
+  EXEC dbo.admin_attribute_delete_verify @CodeID, @Attribute
+  IF @Attribute = 'disp_methods' DELETE dbo.disp_methods WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'inv_mat' DELETE dbo.inv_mat WHERE MaterialID = @CodeID
+  ELSE IF @Attribute = 'inv_brd' DELETE dbo.inv_brd WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'cu_rg' DELETE dbo.cu_rg WHERE RegionID = @CodeID
+  ELSE IF @Attribute = 'inv_dc_ty' DELETE dbo.inv_dc_ty WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'inv_sz' DELETE dbo.inv_sz WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'inv_rj_ty' DELETE dbo.inv_rj_ty WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'oe_vcr_ty' UPDATE dbo.oe_vcr_ty SET Archived = 1, LastUpdated = getdate() WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'eq_ty' DELETE dbo.eq_ty WHERE CategoryID = @CodeID
+  ELSE RAISERROR('Unknown attribute table %s', 16, 1, @Attribute)
 END
 GO
 
@@ -113,7 +169,17 @@ CREATE PROCEDURE dbo.admin_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- @tablename names the code table; @CodeDescription is its name text, @Code and @Value its code and value.
+  IF @tablename = 'disp_methods' INSERT dbo.disp_methods (CodeDescription, Code, Value, LeadTime) VALUES (@CodeDescription, @Code, @Value, 0)
+  ELSE IF @tablename = 'inv_mat' INSERT dbo.inv_mat (Material, Code) VALUES (@CodeDescription, @Code)
+  ELSE IF @tablename = 'inv_brd' INSERT dbo.inv_brd (CodeName, Code) VALUES (@CodeDescription, @Code)
+  ELSE IF @tablename = 'cu_rg' INSERT dbo.cu_rg (Region, Code) VALUES (@CodeDescription, @Code)
+  ELSE IF @tablename = 'inv_dc_ty' INSERT dbo.inv_dc_ty (CodeDescription, Code, Value) VALUES (@CodeDescription, @Code, @Value)
+  ELSE IF @tablename = 'inv_sz' INSERT dbo.inv_sz (CodeName, Code) VALUES (@CodeDescription, @Code)
+  ELSE IF @tablename = 'inv_rj_ty' INSERT dbo.inv_rj_ty (CodeDescription, Code, Value) VALUES (@CodeDescription, @Code, @Value)
+  ELSE IF @tablename = 'oe_vcr_ty' INSERT dbo.oe_vcr_ty (CodeDescription, Code, Value, Used, Archived, DateRaised, LastUpdated) VALUES (@CodeDescription, @Code, @Value, 0, 0, getdate(), getdate())
+  ELSE IF @tablename = 'eq_ty' INSERT dbo.eq_ty (Category, Code, ParentCategoryID) VALUES (@CodeDescription, @Code, 0)
+  ELSE RAISERROR('Unknown attribute table %s', 16, 1, @tablename)
 END
 GO
 
@@ -126,7 +192,16 @@ CREATE PROCEDURE dbo.admin_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  IF @Attribute = 'disp_methods' UPDATE dbo.disp_methods SET CodeDescription = @Description, Code = @Code, Value = @Value WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'inv_mat' UPDATE dbo.inv_mat SET Material = @Description, Code = @Code WHERE MaterialID = @CodeID
+  ELSE IF @Attribute = 'inv_brd' UPDATE dbo.inv_brd SET CodeName = @Description, Code = @Code WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'cu_rg' UPDATE dbo.cu_rg SET Region = @Description, Code = @Code WHERE RegionID = @CodeID
+  ELSE IF @Attribute = 'inv_dc_ty' UPDATE dbo.inv_dc_ty SET CodeDescription = @Description, Code = @Code, Value = @Value WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'inv_sz' UPDATE dbo.inv_sz SET CodeName = @Description, Code = @Code WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'inv_rj_ty' UPDATE dbo.inv_rj_ty SET CodeDescription = @Description, Code = @Code, Value = @Value WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'oe_vcr_ty' UPDATE dbo.oe_vcr_ty SET CodeDescription = @Description, Code = @Code, Value = @Value, LastUpdated = getdate() WHERE CodeID = @CodeID
+  ELSE IF @Attribute = 'eq_ty' UPDATE dbo.eq_ty SET Category = @Description, Code = @Code WHERE CategoryID = @CodeID
+  ELSE RAISERROR('Unknown attribute table %s', 16, 1, @Attribute)
 END
 GO
 
@@ -135,7 +210,10 @@ CREATE PROCEDURE dbo.bm_assy_nos
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Where used: the assemblies that list @ItemNumber as a component.
+  SELECT p.ItemNumber, i.ItemDesc, i.Discontinued, p.Qty AS Quantity, p.LastUpdated
+  FROM dbo.bm_prs p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
+  WHERE p.ChildItem = @ItemNumber ORDER BY p.ItemNumber
 END
 GO
 
@@ -144,7 +222,20 @@ CREATE PROCEDURE dbo.bm_basic
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The whole bill of materials below @ItemNumber, one row per component and path. The column
+  -- order matches the table that bmDB fills with INSERT ... EXECUTE.
+  ;WITH b AS (
+    SELECT 1 AS Depth, p.ChildItem AS ItemNumber, p.Qty AS Quantity, p.Qty AS Total, p.ItemNumber AS ParentItem,
+      convert(nvarchar(max), p.ItemNumber + '/' + p.ChildItem) AS Path, p.LastUpdated
+    FROM dbo.bm_prs p WHERE p.ItemNumber = @ItemNumber
+    UNION ALL
+    SELECT b.Depth + 1, p.ChildItem, p.Qty, b.Total * p.Qty, p.ItemNumber, b.Path + '/' + p.ChildItem, p.LastUpdated
+    FROM dbo.bm_prs p JOIN b ON p.ItemNumber = b.ItemNumber)
+  SELECT convert(varchar(50), b.Depth) AS Depth, b.ItemNumber, i.ItemDesc AS [Description], b.Quantity, b.Total,
+    convert(decimal(19,2), isnull(i.AvgVal, 0)) AS UnitValue, isnull(u.uomDescription, '') AS Unit, b.ParentItem, b.Path,
+    b.LastUpdated, replicate('.', b.Depth - 1) + convert(varchar(10), b.Depth) AS Levels
+  FROM b LEFT JOIN dbo.inv_in i ON b.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  ORDER BY b.Path
 END
 GO
 
@@ -153,7 +244,11 @@ CREATE PROCEDURE dbo.bm_childitems
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT '1' AS Depth, p.ChildItem AS ItemNumber, i.ItemDesc AS [Description], p.Qty AS Quantity, p.Qty AS Total,
+    convert(decimal(19,2), isnull(i.AvgVal, 0)) AS UnitValue, isnull(u.uomDescription, '') AS Unit, p.ItemNumber AS ParentItem,
+    p.ItemNumber + '/' + p.ChildItem AS Path, p.LastUpdated, '1' AS Levels, i.ItemDesc, i.Discontinued
+  FROM dbo.bm_prs p LEFT JOIN dbo.inv_in i ON p.ChildItem = i.ItemNumber LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  WHERE p.ItemNumber = @ItemNumber ORDER BY p.ChildItem
 END
 GO
 
@@ -170,7 +265,20 @@ CREATE PROCEDURE dbo.cmp_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The company row also carries the document number counters, all starting at 0.
+  INSERT dbo.cmp_dt (AccountName, MassUnit, DimUnit, POText, InvText, POText2, InvText2, CurrencyID, FiscalYear, DateRaised, LastUpdated,
+    oeCount, oePrefix, oeSuffix, oeSize, shCount, shPrefix, shSuffix, shSize, soCount, soPrefix, soSuffix, soSize,
+    invCount, invPrefix, invSuffix, invSize, qCount, qPrefix, qSuffix, qSize, qCountP, qPrefixP, qSuffixP, qSizeP,
+    ltCount, ltPrefix, ltSuffix, ltSize, drCount, drPrefix, drSuffix, drSize, crCount, crPrefix, crSuffix, crSize,
+    serCount, serPrefix, serSuffix, serSize, InvoiceShip, InvoiceRec, BalBrackets, OrderPolicy, RecordZeroTax, ImageDatabase, ValMethodID)
+  VALUES (@AccountName, @MassUnit, @DimUnit, @PurchaseOrderText, @SalesInvoiceText, @PurchaseOrderText2, @SalesInvoiceText2, @CurrencyID, @FiscalYear, getdate(), getdate(),
+    0, 'SO', '', 6, 0, 'SH', '', 6, 0, 'PO', '', 6,
+    0, 'INV', '', 6, 0, 'Q', '', 6, 0, 'QP', '', 6,
+    0, 'LT', '', 6, 0, 'DR', '', 6, 0, 'CR', '', 6,
+    0, 'SN', '', 6, 0, 0, 0, 0, 0, 0, 1)
+  DECLARE @AccountID int = SCOPE_IDENTITY()
+  UPDATE dbo.cmp_cur SET AccountID = @AccountID WHERE CurrencyID = @CurrencyID
+  SELECT @AccountID
 END
 GO
 
@@ -194,7 +302,11 @@ CREATE PROCEDURE dbo.cmp_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.cmp_dt SET AccountName = @AccountName, RegistrationNo = @RegistrationNo, VatNo = @VatNo, FiscalYear = @FiscalYear,
+    ValMethodID = @ValMethodID, ImagePath = @CatalogImagePath, Website = @Website, MassUnit = @massUnit, InvoiceShip = @InvoiceShip,
+    InvoiceRec = @InvoiceRec, BalBrackets = @BalBrackets, DimUnit = @DimUnit, OrderPolicy = @OrderPolicy,
+    RecordZeroTax = @RecordZeroTax, ImageDatabase = @ImageDatabase, LastUpdated = getdate()
+  WHERE AccountID = @AccountID
 END
 GO
 
@@ -207,7 +319,31 @@ CREATE PROCEDURE dbo.cp_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Home page counts: stock below its re-order level, sales lines due, shipments and receipts
+  -- today and yesterday, open purchase and production orders, new sales lines and pick lines.
+  DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom))
+  SELECT
+    (SELECT count(*) FROM dbo.inv_in i WHERE i.BuildBuy = 1 AND i.ReOrderLevel > 0 AND i.ReOrderLevel > isnull((SELECT sum(s.LocStock) FROM dbo.inv_sf s WHERE s.ItemNumber = i.ItemNumber AND s.LocationTypeID = @LocTypeID), 0)) AS MinStockReOrderBuy,
+    (SELECT count(*) FROM dbo.inv_in i WHERE i.BuildBuy = 2 AND i.ReOrderLevel > 0 AND i.ReOrderLevel > isnull((SELECT sum(s.LocStock) FROM dbo.inv_sf s WHERE s.ItemNumber = i.ItemNumber AND s.LocationTypeID = @LocTypeID), 0)) AS MinStockReOrderBuild,
+    (SELECT count(*) FROM dbo.oe_lns WHERE DateReq < @todayFrom) AS ShippingLate,
+    (SELECT count(*) FROM dbo.oe_lns WHERE DateReq BETWEEN @todayFrom AND dateadd(day, @ShippingWindow, @todayTill)) AS ShippingNext,
+    (SELECT count(*) FROM dbo.ar_oe_sh WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS ShippingConsignmentsToday,
+    (SELECT count(*) FROM dbo.ar_oe_sh WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS ShippingConsignmentsYesterday
+  SELECT
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 1 AND isnull(OrderLoaded, 0) = 0) AS buyNotPrinted,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 1 AND OrderLoaded = 1) AS buyPrinted,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2 AND isnull(OrderLoaded, 0) = 0) AS BuildNotPrinted,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2 AND OrderLoaded = 1) AS BuildPrinted,
+    (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @todayFrom AND @todayTill) AS ReceivedToday,
+    (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @yesterdayFrom AND @yesterdayTill) AS ReceivedYesterday,
+    (SELECT count(*) FROM dbo.oe_lns WHERE DateRaised BETWEEN @todayFrom AND @todayTill)
+      - (SELECT count(*) FROM dbo.ar_oe_lns WHERE DispDate BETWEEN @todayFrom AND @todayTill) AS BackLogGr
+  SELECT
+    (SELECT count(*) FROM dbo.oe_lns WHERE DateRaised BETWEEN @todayFrom AND @todayTill)
+      + (SELECT count(*) FROM dbo.ar_oe_lns WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS NewSalesOrdersTodayCount,
+    (SELECT count(*) FROM dbo.oe_lns WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill)
+      + (SELECT count(*) FROM dbo.ar_oe_lns WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS NewSalesOrdersYesterdayCount,
+    (SELECT count(*) FROM dbo.sh_pk WHERE StatusID = 35) AS ShippingPickLines
 END
 GO
 
@@ -216,7 +352,13 @@ CREATE PROCEDURE dbo.cp_details
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT AccountID, AccountName, RegistrationNo, VatNo, FiscalYear, ValMethodID, ImagePath AS CatalogImagePath, Website AS WebSite,
+    MassUnit AS massUnit, DimUnit AS dimensionUnit, isnull(InvoiceShip, 0) AS InvoiceShip, isnull(InvoiceRec, 0) AS InvoiceRec,
+    isnull(BalBrackets, 0) AS BalBrackets, isnull(OrderPolicy, 0) AS OrderPolicy, isnull(RecordZeroTax, 0) AS RecordZeroTax,
+    isnull(ImageDatabase, 0) AS ImageDatabase, CurrencyID, QuoText1 AS QuotationText1, InvText AS SalesInvoiceText,
+    InvText2 AS SalesInvoiceText2, POText AS PurchaseOrderText, POText2 AS PurchaseOrderText2, CatalogText AS CatalogShippingText,
+    Logo, defBarcode, defBarWidth, DateRaised, LastUpdated
+  FROM dbo.cmp_dt WHERE AccountID = @AccountID
 END
 GO
 
@@ -231,7 +373,9 @@ CREATE PROCEDURE dbo.cp_text_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.cmp_dt SET QuoText1 = @QuoText1, InvText = @InvText, InvText2 = @InvText2, POText = @POText, POText2 = @POText2,
+    CatalogText = @CatalogText, LastUpdated = getdate()
+  WHERE AccountID = @AccountID
 END
 GO
 
@@ -241,7 +385,12 @@ CREATE PROCEDURE dbo.cu_act_sales
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Shipments per customer in the period.
+  SELECT sh.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], count(*) AS Shipments, sum(sh.Lines) AS Lines,
+    isnull(sum(sh.Charges), 0) AS Charges
+  FROM dbo.ar_oe_sh sh LEFT JOIN dbo.sl_acc cu ON sh.AccountID = cu.AccountID
+  WHERE sh.DateRaised BETWEEN @fromDate AND @tillDate
+  GROUP BY sh.AccountID, cu.AccountName ORDER BY sh.AccountID
 END
 GO
 
@@ -253,7 +402,15 @@ CREATE PROCEDURE dbo.cu_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Customer dashboard: shipments and invoiced values this week, month and year to date.
+  SELECT
+    (SELECT count(*) FROM dbo.ar_oe_sh WHERE DateRaised BETWEEN @WeekStart AND @YearEnd) AS ShipmentsWeek,
+    (SELECT count(*) FROM dbo.ar_oe_sh WHERE DateRaised BETWEEN @MonthStart AND @YearEnd) AS ShipmentsMonth,
+    (SELECT count(*) FROM dbo.ar_oe_sh WHERE DateRaised BETWEEN @YearStart AND @YearEnd) AS ShipmentsYear,
+    isnull((SELECT sum(Net) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @WeekStart AND @YearEnd), 0) AS InvoicedWeek,
+    isnull((SELECT sum(Net) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @MonthStart AND @YearEnd), 0) AS InvoicedMonth,
+    isnull((SELECT sum(Net) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @YearStart AND @YearEnd), 0) AS InvoicedYear,
+    (SELECT count(*) FROM dbo.sl_acc WHERE DateRaised BETWEEN @YearStart AND @YearEnd) AS NewCustomers
 END
 GO
 
@@ -334,7 +491,12 @@ CREATE PROCEDURE dbo.cur_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  IF @BaseCurrency = 1 UPDATE dbo.cmp_cur SET BaseCurrency = 0
+  INSERT dbo.cmp_cur (RegionName, Currency, CurrencySymbol, BaseCurrency, ConversionRate, LastUpdated)
+  VALUES (@RegionName, @Currency, @CurrencySymbol, @BaseCurrency, CASE WHEN @BaseCurrency = 1 THEN 1 ELSE @ConversionRate END, getdate())
+  DECLARE @CurrencyID int = SCOPE_IDENTITY()
+  INSERT dbo.cmp_cur_lg (CurrencyID, ConversionRate, DateRaised) SELECT CurrencyID, ConversionRate, getdate() FROM dbo.cmp_cur WHERE CurrencyID = @CurrencyID
+  SELECT @CurrencyID
 END
 GO
 
@@ -1041,7 +1203,12 @@ CREATE PROCEDURE dbo.oe_quo_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT
+    (SELECT count(*) FROM dbo.oe_quo WHERE DateRaised BETWEEN @WeekStart AND @YearEnd) AS QuotesWeek,
+    (SELECT count(*) FROM dbo.oe_quo WHERE DateRaised BETWEEN @MonthStart AND @YearEnd) AS QuotesMonth,
+    (SELECT count(*) FROM dbo.oe_quo WHERE DateRaised BETWEEN @YearStart AND @YearEnd) AS QuotesYear,
+    isnull((SELECT sum(Value) FROM dbo.oe_quo WHERE DateRaised BETWEEN @YearStart AND @YearEnd), 0) AS QuotesValueYear,
+    (SELECT count(*) FROM dbo.oe_quo WHERE Converted = 1 AND DateRaised BETWEEN @YearStart AND @YearEnd) AS ConvertedYear
 END
 GO
 
@@ -1658,7 +1825,13 @@ CREATE PROCEDURE dbo.rpt_desp_item
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Items shipped in the period, one row per item (one account when @AccountID is not 0).
+  SELECT l.ItemNumber, i.ItemDesc AS [Description], sum(l.Disp) AS Quantity,
+    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) / CASE WHEN sum(l.Disp) = 0 THEN 1 ELSE sum(l.Disp) END AS UnitPrice,
+    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS Net
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.DispDate BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR l.AccountID = @AccountID)
+  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY l.ItemNumber
 END
 GO
 
@@ -1669,7 +1842,11 @@ CREATE PROCEDURE dbo.rpt_desp_itemty
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Shipped sales by item category.
+  SELECT isnull(t.Category, '') AS Category, sum(l.Disp) AS Quantity, isnull(sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))), 0) AS Net
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID
+  WHERE l.DispDate BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.AccountID = @AccountID)
+  GROUP BY t.Category ORDER BY t.Category
 END
 GO
 
@@ -1682,7 +1859,15 @@ CREATE PROCEDURE dbo.rpt_desp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Invoiced lines in the period.
+  SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
+    i.ItemDesc AS [Description], l.Disp AS Quantity, l.UnitPrice, l.LineDiscount AS Discount,
+    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID
+  FROM dbo.ar_oe_lns l JOIN dbo.sj_jr_trn t ON l.InvoiceID = t.TransactionID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
+    LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE t.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
+    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+  ORDER BY t.DateRaised, l.WorkOrder
 END
 GO
 
@@ -1695,7 +1880,12 @@ CREATE PROCEDURE dbo.rpt_desp_load2
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Credit notes (sales returns) in the period.
+  SELECT r.DateRaised AS [Date], r.TransactionID AS NoteID, r.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name],
+    r.Net, r.Tax, r.Shipping, r.Net + r.Tax + r.Shipping AS Total
+  FROM dbo.sj_rj_trn r LEFT JOIN dbo.sl_acc cu ON r.AccountID = cu.AccountID
+  WHERE r.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR r.AccountID = @AccountID)
+  ORDER BY r.DateRaised
 END
 GO
 
@@ -1708,7 +1898,20 @@ CREATE PROCEDURE dbo.rpt_desp_load3
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Sales order lines raised in the period, open and shipped.
+  SELECT l.DateRaised AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
+    i.ItemDesc AS [Description], l.OrderQty AS Quantity, l.UnitPrice, l.ItemDiscount AS Discount,
+    l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0)) AS Net, l.StatusID, l.WorkOrderID
+  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
+    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+  UNION ALL
+  SELECT l.DateRaised, l.WorkOrder, l.AccountID, isnull(cu.AccountName, ''), l.ItemNumber, i.ItemDesc, l.OrderQty, l.UnitPrice, l.LineDiscount,
+    l.OrderQty * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)), l.StatusID, l.WorkOrderID
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
+    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+  ORDER BY 1, 2
 END
 GO
 
@@ -1719,7 +1922,11 @@ CREATE PROCEDURE dbo.rpt_desp_reg
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Invoiced sales by customer region.
+  SELECT isnull(r.Region, '') AS Region, isnull(sum(a.Net), 0) AS Net, isnull(sum(a.Shipping), 0) AS Shipping, isnull(sum(a.Tax), 0) AS Tax
+  FROM dbo.sj_jr_trn a JOIN dbo.sl_acc cu ON a.AccountID = cu.AccountID LEFT JOIN dbo.cu_rg r ON cu.RegionID = r.RegionID
+  WHERE a.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR a.AccountID = @AccountID)
+  GROUP BY r.Region ORDER BY r.Region
 END
 GO
 
@@ -1730,7 +1937,11 @@ CREATE PROCEDURE dbo.rpt_desp_ty
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Shipped sales by order type.
+  SELECT isnull(t.OrderType, '') AS OrderType, sum(l.Disp) AS Quantity, isnull(sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))), 0) AS Net
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.oe_ty t ON l.LineTypeID = t.OrderTypeID
+  WHERE l.DispDate BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.AccountID = @AccountID)
+  GROUP BY t.OrderType ORDER BY t.OrderType
 END
 GO
 
@@ -1741,7 +1952,11 @@ CREATE PROCEDURE dbo.rpt_desp_us
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Shipped sales by the user who took the order.
+  SELECT isnull(u.UserName, '') AS UserName, sum(l.Disp) AS Quantity, isnull(sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))), 0) AS Net
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.us_users u ON l.UserID = u.UserID
+  WHERE l.DispDate BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.AccountID = @AccountID)
+  GROUP BY u.UserName ORDER BY u.UserName
 END
 GO
 
@@ -1763,7 +1978,12 @@ CREATE PROCEDURE dbo.rpt_oer_load_ct
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Sales order lines received per day.
+  SELECT convert(date, d.DateRaised) AS [Date], count(*) AS Lines, sum(d.Value) AS Net
+  FROM (SELECT DateRaised, AccountID, OrderQty * UnitPrice AS Value FROM dbo.oe_lns
+        UNION ALL SELECT DateRaised, AccountID, OrderQty * UnitPrice FROM dbo.ar_oe_lns) d
+  WHERE d.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR d.AccountID = @AccountID)
+  GROUP BY convert(date, d.DateRaised) ORDER BY 1
 END
 GO
 
@@ -2037,7 +2257,17 @@ CREATE PROCEDURE dbo.sl_rpt_cc
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Credit control: customers whose oldest unpaid invoice is older than @days, then their invoices.
+  SELECT t.AccountID AS AccountNo, cu.AccountName AS [Name], sum(t.Remaining) AS BalanceValue, min(t.DateRaised) AS Oldest,
+    cu.CreditLimit, cur.CurrencySymbol
+  FROM dbo.sj_jr_trn t JOIN dbo.sl_acc cu ON t.AccountID = cu.AccountID LEFT JOIN dbo.cmp_cur cur ON cu.CurrencyID = cur.CurrencyID
+  WHERE t.Remaining <> 0 AND t.DateRaised < dateadd(day, -@days, getdate())
+  GROUP BY t.AccountID, cu.AccountName, cu.CreditLimit, cur.CurrencySymbol ORDER BY t.AccountID
+  SELECT t.AccountID AS AccountNo, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.Net + t.Tax + t.Shipping AS InvoiceValue, t.Remaining AS BalanceValue, t.TransactionID AS InvoiceID
+  FROM dbo.sj_jr_trn t
+  WHERE t.Remaining <> 0 AND t.DateRaised < dateadd(day, -@days, getdate())
+  ORDER BY t.AccountID, t.DateRaised
 END
 GO
 

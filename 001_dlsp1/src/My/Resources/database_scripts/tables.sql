@@ -11,7 +11,10 @@ CREATE TABLE dbo.add_adr (
   IsDefault bit NULL,
   SourceID int NULL,
   TelNo nvarchar(100) NULL,
-  TypeID int NULL
+  TypeID int NULL,
+  FaxNo nvarchar(100) NULL,
+  TypeName nvarchar(100) NULL,
+  UseName bit NULL
 )
 GO
 
@@ -391,7 +394,29 @@ CREATE TABLE dbo.cmp_dt (
   soCount int NULL,
   soPrefix nvarchar(100) NULL,
   soSize int NULL,
-  soSuffix nvarchar(100) NULL
+  soSuffix nvarchar(100) NULL,
+  AccountName nvarchar(100) NULL,
+  RegistrationNo nvarchar(50) NULL,
+  VatNo nvarchar(50) NULL,
+  FiscalYear datetime2(2) NULL,
+  ValMethodID int NULL,
+  Website nvarchar(255) NULL,
+  MassUnit nvarchar(20) NULL,
+  DimUnit nvarchar(20) NULL,
+  InvoiceShip bit NULL,
+  InvoiceRec bit NULL,
+  BalBrackets int NULL,
+  OrderPolicy int NULL,
+  RecordZeroTax bit NULL,
+  ImageDatabase bit NULL,
+  CurrencyID int NULL,
+  QuoText1 nvarchar(750) NULL,
+  InvText nvarchar(250) NULL,
+  InvText2 nvarchar(250) NULL,
+  POText nvarchar(250) NULL,
+  POText2 nvarchar(250) NULL,
+  CatalogText nvarchar(250) NULL,
+  DateRaised datetime2(2) NULL
 )
 GO
 
@@ -448,7 +473,8 @@ GO
 
 CREATE TABLE dbo.cu_rg (
   RegionID int IDENTITY(1,1) PRIMARY KEY,
-  Region nvarchar(100) NULL
+  Region nvarchar(100) NULL,
+  Code nvarchar(50) NULL
 )
 GO
 
@@ -457,7 +483,10 @@ CREATE TABLE dbo.disp_methods (
   CodeDescription nvarchar(100) NULL,
   LineID int NULL,
   PQty int NULL,
-  StatusID int NULL
+  StatusID int NULL,
+  Code nvarchar(50) NULL,
+  Value decimal(19,5) NULL,
+  LeadTime int NULL
 )
 GO
 
@@ -500,7 +529,8 @@ GO
 CREATE TABLE dbo.eq_ty (
   CategoryID int IDENTITY(1,1) PRIMARY KEY,
   Category nvarchar(100) NULL,
-  ParentCategoryID int NULL
+  ParentCategoryID int NULL,
+  Code nvarchar(50) NULL
 )
 GO
 
@@ -624,7 +654,8 @@ GO
 
 CREATE TABLE dbo.inv_brd (
   CodeID int IDENTITY(1,1) PRIMARY KEY,
-  CodeName nvarchar(100) NULL
+  CodeName nvarchar(100) NULL,
+  Code nvarchar(50) NULL
 )
 GO
 
@@ -649,7 +680,8 @@ GO
 CREATE TABLE dbo.inv_dc_ty (
   CodeID int IDENTITY(1,1) PRIMARY KEY,
   Code nvarchar(100) NULL,
-  CodeDescription nvarchar(100) NULL
+  CodeDescription nvarchar(100) NULL,
+  Value decimal(19,5) NULL
 )
 GO
 
@@ -728,7 +760,8 @@ GO
 
 CREATE TABLE dbo.inv_mat (
   MaterialID int IDENTITY(1,1) PRIMARY KEY,
-  Material nvarchar(100) NULL
+  Material nvarchar(100) NULL,
+  Code nvarchar(50) NULL
 )
 GO
 
@@ -744,7 +777,8 @@ GO
 CREATE TABLE dbo.inv_rj_ty (
   CodeID int IDENTITY(1,1) PRIMARY KEY,
   Code nvarchar(100) NULL,
-  CodeDescription nvarchar(100) NULL
+  CodeDescription nvarchar(100) NULL,
+  Value decimal(19,5) NULL
 )
 GO
 
@@ -813,7 +847,8 @@ GO
 
 CREATE TABLE dbo.inv_sz (
   CodeID int IDENTITY(1,1) PRIMARY KEY,
-  CodeName nvarchar(100) NULL
+  CodeName nvarchar(100) NULL,
+  Code nvarchar(50) NULL
 )
 GO
 
