@@ -419,7 +419,13 @@ CREATE PROCEDURE dbo.cu_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Price types, statuses and regions for the customer screens; @Count adds how many customers use each.
+  SELECT TypeID, TypeName AS [Type], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.TypeID = t.TypeID) ELSE 0 END AS Accounts
+  FROM dbo.inv_sp_ty t ORDER BY TypeName
+  SELECT convert(int, StatusID) AS StatusID, StatusName AS [Status], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.StatusID = s.StatusID) ELSE 0 END AS Accounts
+  FROM dbo.pro_st s WHERE s.Display = 1 ORDER BY StatusID
+  SELECT RegionID, Region, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.RegionID = r.RegionID) ELSE 0 END AS Accounts
+  FROM dbo.cu_rg r ORDER BY Region
 END
 GO
 
@@ -439,7 +445,10 @@ CREATE PROCEDURE dbo.cu_details_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.sl_acc SET AccountName = @AccountName, TypeID = @PriceTypeID, StatusID = @StatusID, RegionID = @RegionID,
+    CreditLimit = @CreditLimit, ShipMethodID = @ShipMethodID, TaxNo = @TaxNo, LocCodeID = @LocCodeID, Discount = @Discount,
+    Website = @Website, IsActive = @IsActive, LastUpdated = getdate()
+  WHERE AccountID = @AccountID
 END
 GO
 
@@ -449,7 +458,9 @@ CREATE PROCEDURE dbo.cu_newcontr_test
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The contract lines already held under this contract number for the account.
+  SELECT TransactionID, AccountID, ContractNo, ItemNumber, MinQty, UnitPrice, LeadTime, DefaultContract, uomID
+  FROM dbo.cu_con WHERE ContractNo = @ContractNo AND AccountID = @AccountID
 END
 GO
 
@@ -458,7 +469,13 @@ CREATE PROCEDURE dbo.cu_record_delete
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- 1: the account has a balance; 2: it has open sales lines; 99: deleted.
+  IF (SELECT isnull(Balance, 0) FROM dbo.sl_acc WHERE AccountID = @AccountID) <> 0 BEGIN SELECT 1 RETURN END
+  IF EXISTS (SELECT 1 FROM dbo.oe_lns WHERE AccountID = @AccountID) BEGIN SELECT 2 RETURN END
+  DELETE dbo.cu_con WHERE AccountID = @AccountID
+  DELETE dbo.add_adr WHERE AccountID = @AccountID AND SourceID = 3
+  DELETE dbo.sl_acc WHERE AccountID = @AccountID
+  SELECT 99
 END
 GO
 
@@ -478,7 +495,11 @@ CREATE PROCEDURE dbo.cu_record_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.sl_acc (AccountName, TypeID, CurrencyID, StatusID, RegionID, ShipMethodID, LocCodeID, CreditLimit, TaxNo, Website,
+    UserName, aPassWord, Balance, BBalance, rBalance, Discount, IsActive, DateRaised, LastUpdated)
+  VALUES (@AccountName, @TypeID, @CurrencyID, @StatusID, @RegionID, @ShipMethodID, @LocCodeID, @CreditLimit, @TaxNo, @Website,
+    @UserName, @Password, 0, 0, 0, 0, 1, getdate(), getdate())
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -591,7 +612,12 @@ CREATE PROCEDURE dbo.gl_jr_postupdate
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Marks one journal row posted under @JournalNo; @jrn names the journal (sj, pj, cn, dn).
+  IF @jrn = 'sj' UPDATE dbo.sj_jr_trn SET Posted = 1, JournalNo = @JournalNo, LedgerRecordID = isnull(@LedgerRecordID, LedgerRecordID) WHERE TransactionID = @TransactionID
+  ELSE IF @jrn = 'pj' UPDATE dbo.pj_jr_trn SET Posted = 1, JournalNo = @JournalNo, LedgerRecordID = isnull(@LedgerRecordID, LedgerRecordID) WHERE TransactionID = @TransactionID
+  ELSE IF @jrn = 'cn' UPDATE dbo.sj_rj_trn SET Posted = 1, JournalNo = @JournalNo, LedgerRecordID = isnull(@LedgerRecordID, LedgerRecordID) WHERE TransactionID = @TransactionID
+  ELSE IF @jrn = 'dn' UPDATE dbo.pj_rj_trn SET Posted = 1, JournalNo = @JournalNo, LedgerRecordID = isnull(@LedgerRecordID, LedgerRecordID) WHERE TransactionID = @TransactionID
+  ELSE RAISERROR('Unknown journal %s', 16, 1, @jrn)
 END
 GO
 
@@ -620,7 +646,14 @@ CREATE PROCEDURE dbo.gl_post_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- One general ledger line: debits positive, credits negative. @Ledger and @LedgerAccID name the
+  -- sub-ledger account behind it; an unposted line waits for the journal to be posted.
+  DECLARE @Value decimal(19,5) = CASE WHEN @DebitCredit = 'Debit' THEN @Amount ELSE -@Amount END
+  INSERT dbo.gl_acc_trn (AccountID, Value, JournalNo, Reference, DateRaised, Ledger, LedgerAccID, Posted, TrnTypeID, Rec)
+  VALUES (@AccountID, @Value, @JournalNo, @Reference, @DatePosted, @Ledger, @LedgerAccID, @Posted, @TrnTypeID, 0)
+  DECLARE @TransactionID int = SCOPE_IDENTITY()
+  IF @Posted = 1 UPDATE dbo.gl_acc SET Balance = isnull(Balance, 0) + @Value, LastUpdated = getdate() WHERE AccountID = @AccountID
+  SELECT @TransactionID
 END
 GO
 
@@ -749,7 +782,12 @@ CREATE PROCEDURE dbo.int_inv_avg_item_val
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Keeps a dated snapshot of the item's stock and average value (for valuations at a past date).
+  -- @AvgVal other than 0 sets the average value first.
+  IF isnull(@AvgVal, 0) <> 0 UPDATE dbo.inv_in SET AvgVal = @AvgVal WHERE ItemNumber = @ItemNumber
+  INSERT dbo.ar_inv_avg (ItemNumber, AvgVal, Stock, DateRaised)
+  SELECT @ItemNumber, isnull(i.AvgVal, 0), isnull((SELECT sum(LocStock + isnull(RStock, 0)) FROM dbo.inv_sf s WHERE s.ItemNumber = @ItemNumber), 0), getdate()
+  FROM dbo.inv_in i WHERE i.ItemNumber = @ItemNumber
 END
 GO
 
@@ -853,7 +891,25 @@ CREATE PROCEDURE dbo.inv_dc
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Moves stock in ('Credit') or out ('Debit') of one location and logs the movement signed.
+  -- A credit with a unit value re-averages the item's value; a branch other than 0 is logged as
+  -- an external movement. Returns 99, or 1 when the location does not exist.
+  DECLARE @signed int = CASE WHEN @LogType = 'Credit' THEN @Qty ELSE -@Qty END
+  IF NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationID) BEGIN SELECT 1 RETURN END
+  IF @LogType = 'Credit' AND isnull(@UnitCreditValue, 0) > 0 AND @Qty > 0 BEGIN
+    DECLARE @stock int = isnull((SELECT sum(LocStock + isnull(RStock, 0)) FROM dbo.inv_sf WHERE ItemNumber = @ItemNumber), 0)
+    UPDATE dbo.inv_in SET AvgVal = CASE WHEN @stock + @Qty <= 0 THEN @UnitCreditValue
+      ELSE (CASE WHEN @stock < 0 THEN 0 ELSE @stock END * isnull(AvgVal, 0) + @Qty * @UnitCreditValue) / (CASE WHEN @stock < 0 THEN 0 ELSE @stock END + @Qty) END
+    WHERE ItemNumber = @ItemNumber
+    EXEC dbo.int_inv_avg_item_val @ItemNumber, @Qty, @UnitCreditValue, 0
+  END
+  UPDATE dbo.inv_sf SET LocStock = isnull(LocStock, 0) + @signed, LastUpdated = getdate() WHERE LocationID = @LocationID
+  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, LotID, DateLogged)
+  SELECT @ItemNumber, @signed, @LocationID, @TransactionTypeID, @Reference, @KeyID, LotID, getdate() FROM dbo.inv_sf WHERE LocationID = @LocationID
+  IF isnull(@BranchID, 0) <> 0
+    INSERT dbo.ext_inv_mov (AccountID, BranchID, ItemNumber, Qty, LocationID, Reference, UnitValue, DateLogged)
+    SELECT 0, @BranchID, @ItemNumber, @signed, @LocationID, @Reference, isnull(AvgVal, 0), getdate() FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
+  SELECT 99
 END
 GO
 
@@ -867,7 +923,17 @@ CREATE PROCEDURE dbo.inv_dc_tr
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Moves @Qty of an item from @LocationID to @LocationIDTo. Returns 99, 1 when either location is
+  -- missing and 2 when the source holds too little.
+  IF NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationID) OR NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationIDTo)
+    BEGIN SELECT 1 RETURN END
+  IF (SELECT isnull(LocStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID) < @Qty BEGIN SELECT 2 RETURN END
+  UPDATE dbo.inv_sf SET LocStock = LocStock - @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
+  UPDATE dbo.inv_sf SET LocStock = isnull(LocStock, 0) + @Qty, LastUpdated = getdate() WHERE LocationID = @LocationIDTo
+  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, DateLogged)
+  VALUES (@ItemNumber, -@Qty, @LocationID, @TransactionTypeID, @Reference, @LocationIDTo, getdate()),
+         (@ItemNumber, @Qty, @LocationIDTo, @TransactionTypeID, @Reference, @LocationID, getdate())
+  SELECT 99
 END
 GO
 
@@ -914,7 +980,11 @@ CREATE PROCEDURE dbo.inv_no_locations
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Stocked items that have no stock location yet.
+  SELECT i.ItemNumber, i.ItemDesc AS [Description], i.SupplierDesc AS Description2
+  FROM dbo.inv_in i
+  WHERE isnull(i.NonStock, 0) = 0 AND NOT EXISTS (SELECT 1 FROM dbo.inv_sf s WHERE s.ItemNumber = i.ItemNumber)
+  ORDER BY i.ItemNumber
 END
 GO
 
@@ -1034,7 +1104,19 @@ CREATE PROCEDURE dbo.inv_stk_var
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A stock-take count: the location takes the counted quantity and the difference is kept
+  -- against the stock-take record @RecordID.
+  DECLARE @ItemNumber varchar(50), @old int
+  SELECT @ItemNumber = ItemNumber, @old = isnull(LocStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID
+  IF @ItemNumber IS NULL BEGIN SELECT 1 RETURN END
+  INSERT dbo.ar_inv_var (RecordID, ItemNumber, LocationID, Stock, Qty, UnitValue, DateRaised)
+  SELECT @RecordID, @ItemNumber, @LocationID, @old, @Qty, isnull(AvgVal, 0), getdate() FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
+  UPDATE dbo.inv_sf SET LocStock = @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
+  IF @Qty <> @old
+    INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, DateLogged)
+    VALUES (@ItemNumber, @Qty - @old, @LocationID, @TypeID, 'Stock take', @RecordID, getdate())
+  UPDATE dbo.inv_var SET ItemsCount = isnull(ItemsCount, 0) + 1 WHERE RecordID = @RecordID
+  SELECT 99
 END
 GO
 
@@ -1328,7 +1410,11 @@ CREATE PROCEDURE dbo.pj_inv_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.pj_jr_trn (LedgerRecordID, AccountID, InvoiceNo, Net, Tax, Shipping, ConversionRate, CurrencyID, ShipAddressID, ShipMethodID,
+    MultiRate, dsAddress, DateRaised, Posted, Remaining, Discount)
+  VALUES (@LedgerRecordID, @AccountID, @InvoiceNo, @Net, @Tax, @Shipping, @ConversionRate, @CurrencyID, @ShipAddressID, @ShipMethodID,
+    @MultiRate, @dsAddress, getdate(), 0, @Net + @Tax + @Shipping, 0)
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -1342,7 +1428,10 @@ CREATE PROCEDURE dbo.pj_lines_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Ties a received line to the supplier invoice with the price invoiced.
+  UPDATE dbo.ar_lns SET UnitPrice = @UnitPrice, InvoiceID = @InvoiceID, ShipMethodID = @ShipMethodID, ConversionRate = @ConversionRate,
+    SupplierID = @AccountID
+  WHERE TransactionID = @TransactionID
 END
 GO
 
@@ -1379,7 +1468,9 @@ CREATE PROCEDURE dbo.pl_attributes
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT TypeID, TypeName AS [Type] FROM dbo.su_types ORDER BY TypeName
+  SELECT convert(int, StatusID) AS StatusID, StatusName AS [Status] FROM dbo.pro_st WHERE Display = 1 ORDER BY StatusID
+  SELECT RegionID, Region FROM dbo.cu_rg ORDER BY Region
 END
 GO
 
@@ -1398,7 +1489,10 @@ CREATE PROCEDURE dbo.pl_details_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.pl_acc SET AccountName = @AccountName, StatusID = @StatusID, TypeID = @TypeID, CreditLimit = @CreditLimit,
+    ShipMethodID = @ShipMethodID, TaxNo = @TaxNo, LocCodeID = @LocCodeID, RegionID = @RegionID, Website = @Website,
+    IsActive = @IsActive, LastUpdated = getdate()
+  WHERE AccountID = @AccountID
 END
 GO
 
@@ -1436,7 +1530,14 @@ CREATE PROCEDURE dbo.pl_ledgerPost
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A credit raises what is owed to the supplier.
+  DECLARE @sign int = CASE WHEN @DebitCredit = 'Credit' THEN 1 ELSE -1 END
+  UPDATE dbo.pl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
+  WHERE AccountID = @AccountID
+  INSERT dbo.pl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate)
+  SELECT @AccountID, @DateRaised, @Reference, @sign * @Amount, @sign * @AmountB, Balance, @JournalNo, @TrnTypeID, @rValue, @ConversionRate
+  FROM dbo.pl_acc WHERE AccountID = @AccountID
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -1456,7 +1557,11 @@ CREATE PROCEDURE dbo.pl_record_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.pl_acc (AccountName, TypeID, CurrencyID, StatusID, RegionID, ShipMethodID, LocCodeID, CreditLimit, TaxNo, Website,
+    UserName, aPassWord, Balance, BBalance, rBalance, Discount, IsActive, DateRaised, LastUpdated)
+  VALUES (@AccountName, @TypeID, @CurrencyID, @StatusID, @RegionID, @ShipMethodID, @LocCodeID, @CreditLimit, @TaxNo, @Website,
+    @UserName, @Password, 0, 0, 0, 0, 1, getdate(), getdate())
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -1713,7 +1818,14 @@ CREATE PROCEDURE dbo.rj_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A return note: ledger 3 is a customer credit note, ledger 2 a supplier debit note.
+  IF @Ledger = 3
+    INSERT dbo.sj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining)
+    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping)
+  ELSE
+    INSERT dbo.pj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining)
+    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping)
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -1733,7 +1845,17 @@ CREATE PROCEDURE dbo.rj_items_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- One returned item: a customer return (ledger 3) goes back into stock at @LocationID, a
+  -- return to a supplier (ledger 2) leaves it.
+  IF @Ledger = 3 BEGIN
+    INSERT dbo.sj_rj_inv (NoteID, InvoiceID, ItemNumber, Qty, UnitPrice, Notes, LocationID, ConversionRate)
+    VALUES (@NoteID, @InvoiceID, @ItemNumber, @Qty, @UnitPrice, @Notes, @LocationID, @ConversionRate)
+    IF @LocationID > 0 EXEC dbo.inv_dc @ItemNumber, 'Credit', @Qty, @LocationID, @TransactionTypeID, @Reference, 0, 0, @NoteID
+  END ELSE BEGIN
+    INSERT dbo.pj_rj_inv (NoteID, InvoiceID, ItemNumber, Qty, UnitPrice, Notes, LocationID, ConversionRate)
+    VALUES (@NoteID, @InvoiceID, @ItemNumber, @Qty, @UnitPrice, @Notes, @LocationID, @ConversionRate)
+    IF @LocationID > 0 EXEC dbo.inv_dc @ItemNumber, 'Debit', @Qty, @LocationID, @TransactionTypeID, @Reference, 0, 0, @NoteID
+  END
 END
 GO
 
@@ -2069,7 +2191,8 @@ CREATE PROCEDURE dbo.sh_pack_sj_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.ar_oe_sh SET InvoiceID = @InvoiceID, Charges = @Charges, ConversionRate = @ConversionRate, MethodID = @ShipMethodID
+  WHERE RecordID = @RecordID
 END
 GO
 
@@ -2134,7 +2257,12 @@ CREATE PROCEDURE dbo.sj_inv_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A sales invoice journal row, open for its whole value until paid.
+  INSERT dbo.sj_jr_trn (LedgerRecordID, AccountID, InvoiceNo, Net, Shipping, Tax, ConversionRate, CurrencyID, ShipAddressID, ShipMethodID,
+    MultiRate, dsAddress, DateRaised, Posted, Remaining, Discount, BadValue)
+  VALUES (@LedgerRecordID, @AccountID, @InvoiceNo, @Net, @Shipping, @Tax, @ConversionRate, @CurrencyID, @ShipAddressID, @ShipMethodID,
+    @MultiRate, @dsAddress, getdate(), 0, @Net + @Tax + @Shipping, 0, 0)
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -2148,7 +2276,10 @@ CREATE PROCEDURE dbo.sj_inv_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Ties a shipped line to its invoice with the price and discount invoiced.
+  UPDATE dbo.ar_oe_lns SET UnitPrice = @UnitPrice, LineDiscount = @ItemDiscount, InvoiceID = @InvoiceID, ConversionRate = @ConversionRate,
+    DispMethodID = CASE WHEN DispMethodID < 0 THEN DispMethodID ELSE @ShipMethodID END
+  WHERE TransactionID = @TransactionID
 END
 GO
 
@@ -2215,7 +2346,15 @@ CREATE PROCEDURE dbo.sl_ledgerPost
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A debit raises what the customer owes. Amount is in the account's currency, AmountB in the base
+  -- currency; rValue is the part still open (invoices) and is kept as Remaining.
+  DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN 1 ELSE -1 END
+  UPDATE dbo.sl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
+  WHERE AccountID = @AccountID
+  INSERT dbo.sl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate)
+  SELECT @AccountID, @DateRaised, @Reference, @sign * @Amount, @sign * @AmountB, Balance, @JournalNo, @TrnTypeID, @rValue, @ConversionRate
+  FROM dbo.sl_acc WHERE AccountID = @AccountID
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -2232,7 +2371,18 @@ CREATE PROCEDURE dbo.sl_pl_contr_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- @Ledger 'SL' writes a customer contract, anything else a supplier one; a default contract
+  -- replaces the account's previous default for the item.
+  IF @Ledger = 'SL' BEGIN
+    IF @DefaultContract = 1 UPDATE dbo.cu_con SET DefaultContract = 0 WHERE AccountID = @AccountID AND ItemNumber = @ItemNumber
+    INSERT dbo.cu_con (AccountID, ContractNo, ItemNumber, MinQty, UnitPrice, LeadTime, DefaultContract, uomID, DateRaised, LastUpdated)
+    VALUES (@AccountID, @ContractNo, @ItemNumber, @MinQty, @UnitPrice, @LeadTime, @DefaultContract, @uomID, getdate(), getdate())
+  END ELSE BEGIN
+    IF @DefaultContract = 1 UPDATE dbo.su_con SET DefaultContract = 0 WHERE AccountID = @AccountID AND ItemNumber = @ItemNumber
+    INSERT dbo.su_con (AccountID, ContractNo, ItemNumber, MinQty, UnitPrice, LeadTime, DefaultContract, uomID, DateRaised, LastUpdated)
+    VALUES (@AccountID, @ContractNo, @ItemNumber, @MinQty, @UnitPrice, @LeadTime, @DefaultContract, @uomID, getdate(), getdate())
+  END
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -2248,7 +2398,17 @@ CREATE PROCEDURE dbo.sl_pl_contr_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  IF @Ledger = 'SL' BEGIN
+    IF @DefaultContract = 1
+      UPDATE c SET DefaultContract = 0 FROM dbo.cu_con c JOIN dbo.cu_con t ON c.AccountID = t.AccountID AND c.ItemNumber = t.ItemNumber WHERE t.TransactionID = @TransactionID
+    UPDATE dbo.cu_con SET ContractNo = @ContractNo, MinQty = @MinQty, UnitPrice = @UnitPrice, LeadTime = @LeadTime,
+      DefaultContract = @DefaultContract, uomID = @uomID, LastUpdated = getdate() WHERE TransactionID = @TransactionID
+  END ELSE BEGIN
+    IF @DefaultContract = 1
+      UPDATE c SET DefaultContract = 0 FROM dbo.su_con c JOIN dbo.su_con t ON c.AccountID = t.AccountID AND c.ItemNumber = t.ItemNumber WHERE t.TransactionID = @TransactionID
+    UPDATE dbo.su_con SET ContractNo = @ContractNo, MinQty = @MinQty, UnitPrice = @UnitPrice, LeadTime = @LeadTime,
+      DefaultContract = @DefaultContract, uomID = @uomID, LastUpdated = getdate() WHERE TransactionID = @TransactionID
+  END
 END
 GO
 

@@ -156,7 +156,8 @@ CREATE TABLE dbo.ar_lns (
   uomID int NULL,
   uomIDSKU int NULL,
   uomMultiple decimal(19,5) NULL,
-  WorkOrderID int NULL
+  WorkOrderID int NULL,
+  InvoiceID int NULL
 )
 GO
 
@@ -569,7 +570,8 @@ CREATE TABLE dbo.gl_acc_trn (
   Rec int NULL,
   Reference nvarchar(100) NULL,
   TrnTypeID int NULL,
-  Value decimal(19,5) NULL
+  Value decimal(19,5) NULL,
+  Posted bit NULL
 )
 GO
 
@@ -809,7 +811,8 @@ CREATE TABLE dbo.inv_sf (
   ReOrderQty int NULL,
   RStock int NULL,
   StockOrderX int NULL,
-  WarehouseID int NULL
+  WarehouseID int NULL,
+  UnitValue decimal(19,5) NULL
 )
 GO
 
@@ -1059,7 +1062,11 @@ CREATE TABLE dbo.pj_jr_trn (
   Posted bit NULL,
   Remaining decimal(19,5) NULL,
   Shipping decimal(19,5) NULL,
-  Tax decimal(19,5) NULL
+  Tax decimal(19,5) NULL,
+  ShipAddressID int NULL,
+  ShipMethodID int NULL,
+  MultiRate tinyint NULL,
+  dsAddress bit NULL
 )
 GO
 
@@ -1068,7 +1075,11 @@ CREATE TABLE dbo.pj_rj_inv (
   InvoiceID int NULL,
   Notes nvarchar(max) NULL,
   Qty int NULL,
-  UnitPrice decimal(19,5) NULL
+  UnitPrice decimal(19,5) NULL,
+  NoteID int NULL,
+  ItemNumber varchar(50) NULL,
+  LocationID int NULL,
+  ConversionRate decimal(19,6) NULL
 )
 GO
 
@@ -1078,7 +1089,15 @@ CREATE TABLE dbo.pj_rj_trn (
   DateRaised datetime2(2) NULL,
   Net decimal(19,5) NULL,
   Shipping decimal(19,5) NULL,
-  Tax decimal(19,5) NULL
+  Tax decimal(19,5) NULL,
+  LedgerRecordID int NULL,
+  Reference nvarchar(100) NULL,
+  Notes nvarchar(max) NULL,
+  ConversionRate decimal(19,6) NULL,
+  CurrencyID int NULL,
+  Posted bit NULL,
+  JournalNo int NULL,
+  Remaining decimal(19,5) NULL
 )
 GO
 
@@ -1114,7 +1133,8 @@ CREATE TABLE dbo.pl_acc (
   TaxNo nvarchar(100) NULL,
   TypeID int NULL,
   UserName nvarchar(100) NULL,
-  Website nvarchar(100) NULL
+  Website nvarchar(100) NULL,
+  LastLogin datetime2(2) NULL
 )
 GO
 
@@ -1127,7 +1147,9 @@ CREATE TABLE dbo.pl_trn (
   JournalNo int NULL,
   Reference nvarchar(100) NULL,
   TrnTypeID int NULL,
-  Value decimal(19,5) NULL
+  Value decimal(19,5) NULL,
+  ConversionRate decimal(19,6) NULL,
+  Remaining decimal(19,5) NULL
 )
 GO
 
@@ -1273,7 +1295,12 @@ CREATE TABLE dbo.sj_jr_trn (
   Posted bit NULL,
   Remaining decimal(19,5) NULL,
   Shipping decimal(19,5) NULL,
-  Tax decimal(19,5) NULL
+  Tax decimal(19,5) NULL,
+  CurrencyID int NULL,
+  ShipAddressID int NULL,
+  ShipMethodID int NULL,
+  MultiRate tinyint NULL,
+  dsAddress bit NULL
 )
 GO
 
@@ -1282,7 +1309,11 @@ CREATE TABLE dbo.sj_rj_inv (
   InvoiceID int NULL,
   Notes nvarchar(max) NULL,
   Qty int NULL,
-  UnitPrice decimal(19,5) NULL
+  UnitPrice decimal(19,5) NULL,
+  NoteID int NULL,
+  ItemNumber varchar(50) NULL,
+  LocationID int NULL,
+  ConversionRate decimal(19,6) NULL
 )
 GO
 
@@ -1292,7 +1323,15 @@ CREATE TABLE dbo.sj_rj_trn (
   DateRaised datetime2(2) NULL,
   Net decimal(19,5) NULL,
   Shipping decimal(19,5) NULL,
-  Tax decimal(19,5) NULL
+  Tax decimal(19,5) NULL,
+  LedgerRecordID int NULL,
+  Reference nvarchar(100) NULL,
+  Notes nvarchar(max) NULL,
+  ConversionRate decimal(19,6) NULL,
+  CurrencyID int NULL,
+  Posted bit NULL,
+  JournalNo int NULL,
+  Remaining decimal(19,5) NULL
 )
 GO
 
@@ -1328,7 +1367,8 @@ CREATE TABLE dbo.sl_acc (
   TaxNo nvarchar(100) NULL,
   TypeID int NULL,
   UserName nvarchar(100) NULL,
-  Website nvarchar(100) NULL
+  Website nvarchar(100) NULL,
+  LastLogin datetime2(2) NULL
 )
 GO
 
@@ -1341,7 +1381,9 @@ CREATE TABLE dbo.sl_trn (
   JournalNo int NULL,
   Reference nvarchar(100) NULL,
   TrnTypeID int NULL,
-  Value decimal(19,5) NULL
+  Value decimal(19,5) NULL,
+  ConversionRate decimal(19,6) NULL,
+  Remaining decimal(19,5) NULL
 )
 GO
 
