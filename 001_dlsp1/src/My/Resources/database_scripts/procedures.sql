@@ -581,7 +581,44 @@ CREATE PROCEDURE dbo.gl_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom)), @ago30 datetime2(2) = dateadd(day, -30, @todayFrom)
+  SELECT
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS SIJTodayVal,
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS SIJTodayCount,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS SIJYesterdayVal,
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS SIJYesterdayCount,
+    isnull((SELECT sum(Remaining) FROM dbo.sj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30), 0) AS InvoicesAgeing30Days,
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30) AS intInvoicesAgeing30DaysCount,
+    isnull((SELECT sum(Remaining) FROM dbo.sj_jr_trn WHERE Remaining <> 0), 0) AS TotalInvoicesAgeing,
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE Remaining <> 0) AS TotalInvoicesCount
+  SELECT
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS PIJTodayVal,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS PIJTodayCount,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS PIJYesterdayVal,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS PIJYesterdayCount,
+    isnull((SELECT sum(Remaining) FROM dbo.pj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30), 0) AS InvoicesAgeing30DaysPJ,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30) AS intInvoicesAgeing30DaysPJCount,
+    isnull((SELECT sum(Remaining) FROM dbo.pj_jr_trn WHERE Remaining <> 0), 0) AS TotalInvoicesAgeingPJ,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0) AS TotalInvoicesCountPJ
+  -- Bank lines: current-asset accounts that are not control accounts named in gl_defaults.
+  SELECT
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankDRToday,
+    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankDRTodayCount,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankDRYesterday,
+    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankDRYesterdayCount,
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankCRToday,
+    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankCRTodayCount,
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankCRYesterday,
+    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankCRYesterdayCount
+  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
+  WHERE g.AccountTypeID = 2 AND g.AccountID NOT IN (SELECT AccountID FROM dbo.gl_defaults WHERE AccountID IS NOT NULL)
+    AND t.DateRaised BETWEEN @yesterdayFrom AND @todayTill
+  SELECT
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE isnull(Posted, 0) = 0) AS SJToPost,
+    (SELECT count(*) FROM dbo.sj_rj_trn WHERE isnull(Posted, 0) = 0) AS SJRJToPost,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE isnull(Posted, 0) = 0) AS PJToPost,
+    (SELECT count(*) FROM dbo.pj_rj_trn WHERE isnull(Posted, 0) = 0) AS PJRJToPost,
+    (SELECT count(*) FROM dbo.oe_pos_trn WHERE isnull(Posted, 0) = 0) AS ToPostPrePayments
 END
 GO
 
@@ -589,7 +626,10 @@ CREATE PROCEDURE dbo.gl_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT TypeID, TypeDesc, LowerLimit, UpperLimit FROM dbo.gl_types ORDER BY TypeID
+  -- Types above 15 are the user's own (bank transaction types) and may be deleted.
+  SELECT CodeID, Code, CodeName, AccountID, convert(bit, CASE WHEN CodeID > 15 THEN 1 ELSE 0 END) AS CanDelete
+  FROM dbo.gl_trn_types ORDER BY CodeID
 END
 GO
 
@@ -600,7 +640,15 @@ CREATE PROCEDURE dbo.gl_cjr_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A bank account's cash journal with the running balance; Matched marks reconciled lines.
+  DECLARE @opening decimal(19,5) = isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0)
+  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference AS Narrative, isnull(ty.CodeName, '') AS [Description], isnull(ty.Code, '') AS [Type],
+    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS PaidIn, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS PaidOut, t.Value,
+    @opening + sum(t.Value) OVER (ORDER BY t.DateRaised, t.TransactionID ROWS UNBOUNDED PRECEDING) AS BalanceValue,
+    convert(bit, isnull(t.Rec, 0)) AS Matched, t.JournalNo AS Jr
+  FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
+  WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  ORDER BY t.DateRaised, t.TransactionID
 END
 GO
 
@@ -628,7 +676,15 @@ CREATE PROCEDURE dbo.gl_ledgerLog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT t.DateRaised AS [Date], t.Reference, t.JournalNo AS Jr, isnull(ty.CodeName, '') AS [Type],
+    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Debits, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Credits,
+    t.Value, t.Ledger, t.LedgerAccID, t.Posted, t.TransactionID
+  FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
+  WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  ORDER BY t.DateRaised, t.TransactionID
+  SELECT AccountID AS AccountNo, AccountName AS [Name], Balance AS BalanceValue,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0) AS OpeningBalance
+  FROM dbo.gl_acc WHERE AccountID = @AccountID
 END
 GO
 
@@ -662,7 +718,10 @@ CREATE PROCEDURE dbo.gl_rpt_bal
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT g.AccountID AS AccountNo, g.AccountName AS [Name], g.AccountTypeID, isnull(g.Balance, 0) AS BalanceValue,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value > 0), 0) AS Debits,
+    isnull(-(SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value < 0), 0) AS Credits
+  FROM dbo.gl_acc g WHERE g.AccountID = @AccountID
 END
 GO
 
@@ -672,7 +731,16 @@ CREATE PROCEDURE dbo.gl_rpt_balsh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Balance sheet at @tillDate: asset, liability and capital accounts (types 1 to 4), then the
+  -- profit for the period to be carried into capital.
+  SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
+  WHERE ty.TypeID <= 4
+  GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
+  SELECT -isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
+  WHERE g.AccountTypeID >= 5 AND t.DateRaised BETWEEN @fromDate AND @tillDate
 END
 GO
 
@@ -682,7 +750,13 @@ CREATE PROCEDURE dbo.gl_rpt_bd
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Bad debts written off in the period, customers then suppliers.
+  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BalanceValue, b.ODays AS [Days], b.JournalNo AS Jr
+  FROM dbo.gl_bd_lg b LEFT JOIN dbo.sl_acc c ON b.AccountID = c.AccountID LEFT JOIN dbo.sj_jr_trn t ON b.InvoiceID = t.TransactionID
+  WHERE b.Ledger = 3 AND b.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY b.DateRaised
+  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BalanceValue, b.ODays AS [Days], b.JournalNo AS Jr
+  FROM dbo.gl_bd_lg b LEFT JOIN dbo.pl_acc c ON b.AccountID = c.AccountID LEFT JOIN dbo.pj_jr_trn t ON b.InvoiceID = t.TransactionID
+  WHERE b.Ledger = 2 AND b.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY b.DateRaised
 END
 GO
 
@@ -693,7 +767,14 @@ CREATE PROCEDURE dbo.gl_rpt_gl_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Movements per account in the period, one account type or all (@TypeID 0).
+  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, g.AccountTypeID AS TypeID, ty.TypeDesc,
+    isnull(sum(CASE WHEN t.Value > 0 THEN t.Value END), 0) AS Debits, isnull(-sum(CASE WHEN t.Value < 0 THEN t.Value END), 0) AS Credits,
+    isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  WHERE @TypeID = 0 OR g.AccountTypeID = @TypeID
+  GROUP BY g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc ORDER BY g.AccountID
 END
 GO
 
@@ -703,7 +784,15 @@ CREATE PROCEDURE dbo.gl_rpt_prls_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Profit and loss for the period: income and expense accounts (types 5 and up), then the net result.
+  SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, -isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  WHERE ty.TypeID >= 5
+  GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
+  SELECT -isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
+  WHERE g.AccountTypeID >= 5 AND t.DateRaised BETWEEN @fromDate AND @tillDate
 END
 GO
 
@@ -715,7 +804,12 @@ CREATE PROCEDURE dbo.gl_rpt_stat
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Accounts of one type: movement in the period and since the start of the year.
+  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate), 0) AS BalanceValue,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @yrStart AND @tillDate), 0) AS YearToDate
+  FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
+  WHERE g.AccountTypeID = @AccountTypeID ORDER BY g.AccountID
 END
 GO
 
@@ -723,7 +817,12 @@ CREATE PROCEDURE dbo.gl_rpt_topost
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Journal rows still to be posted to the general ledger, per journal.
+  SELECT t.TransactionID, t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.sj_jr_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
+  SELECT t.TransactionID, t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.pj_jr_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
+  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.sj_rj_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
+  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.pj_rj_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
+  SELECT t.TransactionID, t.DateRaised AS [Date], t.SalesRef, t.AccountID AS AccountNo, t.Paid FROM dbo.oe_pos_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
 END
 GO
 
@@ -731,7 +830,15 @@ CREATE PROCEDURE dbo.gl_rpt_trading_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Trading account for the financial year so far: income and cost types, then gross profit.
+  DECLARE @yrStart datetime2(2) = isnull((SELECT TOP 1 FiscalYear FROM dbo.cmp_dt ORDER BY AccountID), datefromparts(year(getdate()), 1, 1))
+  SELECT ty.TypeID, ty.TypeDesc, -isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_types ty LEFT JOIN dbo.gl_acc g ON g.AccountTypeID = ty.TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised >= @yrStart
+  WHERE ty.TypeID BETWEEN 5 AND 7 GROUP BY ty.TypeID, ty.TypeDesc ORDER BY ty.TypeID
+  SELECT -isnull(sum(t.Value), 0) AS GrossProfit
+  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
+  WHERE g.AccountTypeID BETWEEN 5 AND 7 AND t.DateRaised >= @yrStart
 END
 GO
 
@@ -741,7 +848,13 @@ CREATE PROCEDURE dbo.gl_rpt_trb_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Trial balance at @tillDate.
+  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
+    CASE WHEN isnull(sum(t.Value), 0) > 0 THEN sum(t.Value) ELSE 0 END AS Debits,
+    CASE WHEN isnull(sum(t.Value), 0) < 0 THEN -sum(t.Value) ELSE 0 END AS Credits, isnull(sum(t.Value), 0) AS BalanceValue
+  FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
+  GROUP BY g.AccountID, g.AccountName, ty.TypeDesc ORDER BY g.AccountID
 END
 GO
 
@@ -1460,7 +1573,25 @@ CREATE PROCEDURE dbo.pl_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom))
+  SELECT
+    isnull((SELECT sum(OrQty * UnitPrice) FROM dbo.pro_cur WHERE BuildBuy = 1), 0) AS PurchasingCommitments,
+    isnull((SELECT sum(Rec * UnitPrice) FROM dbo.ar_lns WHERE BuildBuy = 1 AND isnull(InvoiceID, 0) = 0), 0) AS receivedNotInvoiced,
+    (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND isnull(InvoiceID, 0) = 0) AS receivedNotInvoicedCount,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS PIJTodayVal,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS PIJTodayCount,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS PIJYesterdayVal,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS PIJYesterdayCount,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 1 AND DateReq < @todayFrom) AS BackOrdersBuy
+  SELECT
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_rj_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS NewReturnsValueToday,
+    (SELECT count(*) FROM dbo.pj_rj_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS NewReturnsCountToday,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_rj_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS NewReturnsValueYesterday,
+    (SELECT count(*) FROM dbo.pj_rj_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS NewReturnsCountYesterday,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS NewInvoicesValueToday,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS NewInvoicesCountToday,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS NewInvoicesValueYesterday,
+    (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS NewInvoicesCountYesterday
 END
 GO
 
@@ -2308,7 +2439,21 @@ CREATE PROCEDURE dbo.sl_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom))
+  SELECT
+    isnull((SELECT -sum(Value) FROM dbo.sl_trn WHERE Value < 0 AND DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS ReceiptsToday,
+    isnull((SELECT -sum(Value) FROM dbo.sl_trn WHERE Value < 0 AND DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS ReceiptsYesterday,
+    (SELECT count(*) FROM dbo.ar_oe_sh WHERE isnull(InvoiceID, 0) = 0) AS ShipmentsNotInvoiced,
+    isnull((SELECT sum(Disp * UnitPrice * (1 - isnull(LineDiscount, 0))) FROM dbo.ar_oe_lns WHERE isnull(InvoiceID, 0) = 0), 0) AS IssuedNotInvoiced
+  SELECT
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_rj_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS NewReturnsValueToday,
+    (SELECT count(*) FROM dbo.sj_rj_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS NewReturnsCountToday,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_rj_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS NewReturnsValueYesterday,
+    (SELECT count(*) FROM dbo.sj_rj_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS NewReturnsCountYesterday,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS NewInvoicesValueToday,
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS NewInvoicesCountToday,
+    isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS NewInvoicesValueYesterday,
+    (SELECT count(*) FROM dbo.sj_jr_trn WHERE DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill) AS NewInvoicesCountYesterday
 END
 GO
 

@@ -949,7 +949,9 @@ CREATE TABLE dbo.oe_pos_trn (
   Paid decimal(19,5) NULL,
   Posted bit NULL,
   SalesRef nvarchar(100) NULL,
-  TrnTypeID int NULL
+  TrnTypeID int NULL,
+  UserID int NULL,
+  CurrencyID int NULL
 )
 GO
 
