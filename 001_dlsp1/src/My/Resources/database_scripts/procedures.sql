@@ -863,7 +863,16 @@ CREATE PROCEDURE dbo.gl_sh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The lines of one shipment (issue), as they go onto the invoice.
+  SELECT l.TransactionID, l.WorkOrderID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
+    l.UnitPrice, isnull(l.LineDiscount, 0) * 100 AS ItemDiscount, l.ContractNo, l.OrderPO, l.AccountID, cu.AccountName,
+    sh.RefNo, sh.RecordID AS RefID, sh.MethodID AS ShipMethodID, isnull(sh.Charges, 0) AS ShipmentCharges, l.ConversionRate,
+    isnull(ser.RecordNo, '') AS SerialNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple, l.AddressID, sh.dsAddress,
+    convert(bit, CASE WHEN isnull(l.InvoiceID, 0) > 0 THEN 1 ELSE 0 END) AS Loaded
+  FROM dbo.ar_oe_lns l JOIN dbo.ar_oe_sh sh ON l.IssueID = sh.RecordID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
+    LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_ser ser ON l.SerialID = ser.RecordID
+    LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
+  WHERE l.IssueID = @IssueID ORDER BY l.TransactionID
 END
 GO
 
@@ -1131,7 +1140,9 @@ CREATE PROCEDURE dbo.inv_rj_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Rejected quantity found when receiving a job, by reject type.
+  INSERT dbo.ar_rj (JobNoID, WorkOrderID, JobNo, ItemNumber, TypeID, CodeID, Qty, CompletedQty, AccountID, DateRaised)
+  SELECT JobNoID, WorkOrderID, JobNo, ItemNumber, @TypeID, @TypeID, @Qty, @QtyReceived, SupplierID, getdate() FROM dbo.pro_cur WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -1503,7 +1514,15 @@ CREATE PROCEDURE dbo.pj_dlx_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Received lines of a supplier not yet invoiced, for one delivery address and ship method;
+  -- @dsLine 1 picks the lines delivered direct to a customer.
+  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS POQuantity, l.UnitPrice,
+    l.PContractNo AS ContractNo, l.ShipMethodID, l.AddressID, convert(tinyint, isnull(l.dsLine, 0)) AS dsLine, l.ConversionRate, l.uomMultiple,
+    convert(decimal(19,5), 0) AS Applied
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.SupplierID = @AccountID AND l.BuildBuy = 1 AND isnull(l.InvoiceID, 0) = 0 AND isnull(l.AddressID, 0) = @AddressID
+    AND isnull(l.ShipMethodID, 0) = @ShipMethodID AND isnull(l.dsLine, 0) = @dsLine
+  ORDER BY l.DateCompleted
 END
 GO
 
@@ -1552,7 +1571,11 @@ CREATE PROCEDURE dbo.pj_os_index
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT a.AccountID AS AccountNo, a.AccountName AS [Name], sum(t.Remaining) AS BalanceValue, a.BBalance AS GLBalance,
+    a.CurrencyID, cur.CurrencySymbol, cur.ConversionRate, count(*) AS Invoices
+  FROM dbo.pj_jr_trn t JOIN dbo.pl_acc a ON t.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+  WHERE t.Remaining <> 0
+  GROUP BY a.AccountID, a.AccountName, a.BBalance, a.CurrencyID, cur.CurrencySymbol, cur.ConversionRate ORDER BY a.AccountID
 END
 GO
 
@@ -1562,7 +1585,14 @@ CREATE PROCEDURE dbo.pj_os_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
+    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate, t.AccountID AS AccountNo
+  FROM dbo.pj_jr_trn t
+  WHERE t.AccountID = @AccountID AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
+  ORDER BY t.DateRaised
+  SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
+  FROM dbo.pj_rj_trn r WHERE r.AccountID = @AccountID AND isnull(r.Remaining, 0) <> 0 ORDER BY r.DateRaised
 END
 GO
 
@@ -1632,7 +1662,16 @@ CREATE PROCEDURE dbo.pl_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice,
+    l.UnitPrice * isnull(l.uomMultiple, 1) AS POUnitPrice, l.Rec * l.UnitPrice AS LineTotal, l.PContractNo AS ContractNo,
+    l.DelNoteNo AS IssueNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
+  WHERE l.InvoiceID = @RecordID ORDER BY l.TransactionID
+  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], t.AccountID AS AccountNo, su.AccountName AS [Name], t.Net, t.Tax,
+    t.Shipping, t.Remaining, t.ConversionRate, t.CurrencyID, cur.CurrencySymbol, t.ShipAddressID, t.ShipMethodID, t.MultiRate, t.dsAddress,
+    t.Discount, t.Posted, t.JournalNo
+  FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc su ON t.AccountID = su.AccountID LEFT JOIN dbo.cmp_cur cur ON t.CurrencyID = cur.CurrencyID
+  WHERE t.TransactionID = @RecordID
 END
 GO
 
@@ -1643,7 +1682,15 @@ CREATE PROCEDURE dbo.pl_ledgerlog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], t.Reference AS [Description], t.JournalNo AS Jr,
+    CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Debit, CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Credit,
+    t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+  FROM dbo.pl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
+  WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  ORDER BY t.DateRaised, t.TransactionID
+  SELECT a.AccountID AS AccountNo, a.AccountName AS [Name], adr.Contact, adr.eMail, adr.TelNo, a.Balance AS BalanceValue
+  FROM dbo.pl_acc a LEFT JOIN dbo.add_adr adr ON adr.AccountID = a.AccountID AND adr.SourceID = 2 AND adr.TypeID = 1
+  WHERE a.AccountID = @AccountID
 END
 GO
 
@@ -1931,7 +1978,29 @@ CREATE PROCEDURE dbo.rec_ins
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Receives @QtyReceived of a purchase or production job into @LocationID: a completed line in
+  -- ar_lns, the stock credited at the job's unit cost, and the job's open quantity reduced by the
+  -- received and rejected quantities; a job with nothing left open is closed.
+  DECLARE @ItemNumber varchar(50), @UnitValue decimal(19,5), @JobNo nvarchar(100)
+  SELECT @ItemNumber = ItemNumber, @JobNo = JobNo,
+    @UnitValue = isnull(UnitPrice, 0) / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END / CASE WHEN isnull(ConversionRate, 0) = 0 THEN 1 ELSE ConversionRate END
+  FROM dbo.pro_cur WHERE JobNoID = @JobNoID
+  IF @ItemNumber IS NULL RETURN
+  IF @QtyReceived > 0 BEGIN
+    INSERT dbo.ar_lns (JobNoID, WorkOrderID, StatusID, JobNo, ItemNumber, Rec, UnitPrice, DateRaised, DateCompleted, DateReq, ParentItem, ParentJobNoID,
+      OrderQty, ConversionRate, BuildBuy, OrderSourceID, AckDate, SupplierID, CustomerID, PContractNo, AssyQty, LocationID, uomID, uomMultiple,
+      AddressID, LotID, SerialID, DelNoteNo, ShipMethodID, dsLine, StockOrderX)
+    SELECT JobNoID, WorkOrderID, 99, JobNo, ItemNumber, @QtyReceived, UnitPrice, DateRaised, getdate(), DateReq, ParentItem, ParentJobNoID,
+      OrderQty, ConversionRate, BuildBuy, OrderSourceID, AckDate, SupplierID, CustomerID, ContractNo, AssyQty, @LocationID, uomID, uomMultiple,
+      AddressID, @LotID, @SerialID, @AdviceNoteNo, ShipMethodID, dsLine, StockOrderX
+    FROM dbo.pro_cur WHERE JobNoID = @JobNoID
+    IF @LocationID > 0 EXEC dbo.inv_dc @ItemNumber, 'Credit', @QtyReceived, @LocationID, @TransactionTypeID, @JobNo, @UnitValue, 0, @JobNoID
+    IF @SerialID > 0 UPDATE dbo.inv_ser SET LocationID = @LocationID, StatusID = 34 WHERE RecordID = @SerialID
+    IF @LotID > 0 UPDATE dbo.inv_sf SET LotID = @LotID WHERE LocationID = @LocationID
+  END
+  UPDATE dbo.pro_cur SET ArQty = isnull(ArQty, 0) + @QtyReceived, OrQty = isnull(OrQty, 0) - @QtyReceived - isnull(@rejectQty, 0)
+  WHERE JobNoID = @JobNoID
+  DELETE dbo.pro_cur WHERE JobNoID = @JobNoID AND OrQty <= 0
 END
 GO
 
@@ -1999,7 +2068,25 @@ CREATE PROCEDURE dbo.rj_items_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Returned items of a ledger (3 customers, 2 suppliers) in the period; @Count sums them per item.
+  IF @Count = 1 BEGIN
+    SELECT x.ItemNumber, i.ItemDesc AS [Description], sum(x.Qty) AS Quantity, sum(x.Qty * x.UnitPrice) AS Net
+    FROM (SELECT n.ItemNumber, n.Qty, n.UnitPrice, r.AccountID, r.DateRaised FROM dbo.sj_rj_inv n JOIN dbo.sj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 3
+          UNION ALL SELECT n.ItemNumber, n.Qty, n.UnitPrice, r.AccountID, r.DateRaised FROM dbo.pj_rj_inv n JOIN dbo.pj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 2) x
+      LEFT JOIN dbo.inv_in i ON x.ItemNumber = i.ItemNumber
+    WHERE x.DateRaised BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR x.AccountID = @AccountID)
+    GROUP BY x.ItemNumber, i.ItemDesc ORDER BY x.ItemNumber
+    RETURN
+  END
+  SELECT x.DateRaised AS [Date], x.NoteID, x.NoteNo, x.AccountID AS AccountNo, x.ItemNumber, i.ItemDesc AS [Description], x.Qty AS Quantity,
+    x.UnitPrice, x.Qty * x.UnitPrice AS Net, x.InvoiceID, x.Notes
+  FROM (SELECT r.DateRaised, n.NoteID, r.Reference AS NoteNo, r.AccountID, n.ItemNumber, n.Qty, n.UnitPrice, n.InvoiceID, n.Notes
+        FROM dbo.sj_rj_inv n JOIN dbo.sj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 3
+        UNION ALL SELECT r.DateRaised, n.NoteID, r.Reference, r.AccountID, n.ItemNumber, n.Qty, n.UnitPrice, n.InvoiceID, n.Notes
+        FROM dbo.pj_rj_inv n JOIN dbo.pj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 2) x
+    LEFT JOIN dbo.inv_in i ON x.ItemNumber = i.ItemNumber
+  WHERE x.DateRaised BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR x.AccountID = @AccountID)
+  ORDER BY x.DateRaised
 END
 GO
 
@@ -2418,7 +2505,12 @@ CREATE PROCEDURE dbo.sj_os_index
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Customers with unpaid invoices.
+  SELECT a.AccountID AS AccountNo, a.AccountName AS [Name], sum(t.Remaining) AS BalanceValue, a.BBalance AS GLBalance,
+    a.CurrencyID, cur.CurrencySymbol, cur.ConversionRate, count(*) AS Invoices
+  FROM dbo.sj_jr_trn t JOIN dbo.sl_acc a ON t.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+  WHERE t.Remaining <> 0
+  GROUP BY a.AccountID, a.AccountName, a.BBalance, a.CurrencyID, cur.CurrencySymbol, cur.ConversionRate ORDER BY a.AccountID
 END
 GO
 
@@ -2428,7 +2520,16 @@ CREATE PROCEDURE dbo.sj_os_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A customer's unpaid invoices (older than @tillDays days when it is above 0), then the credit
+  -- notes not yet set against them.
+  SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
+    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate, t.AccountID AS AccountNo
+  FROM dbo.sj_jr_trn t
+  WHERE t.AccountID = @AccountID AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
+  ORDER BY t.DateRaised
+  SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
+  FROM dbo.sj_rj_trn r WHERE r.AccountID = @AccountID AND isnull(r.Remaining, 0) <> 0 ORDER BY r.DateRaised
 END
 GO
 
@@ -2462,7 +2563,18 @@ CREATE PROCEDURE dbo.sl_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- One sales invoice: its lines, then its header.
+  SELECT l.TransactionID, l.WorkOrderID, l.JobNoID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
+    l.UnitPrice, isnull(l.LineDiscount, 0) AS LineDiscount, l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS LineTotal,
+    l.ContractNo, l.OrderPO, sh.RefNo AS IssueNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.ar_oe_sh sh ON l.IssueID = sh.RecordID
+    LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
+  WHERE l.InvoiceID = @RecordID ORDER BY l.TransactionID
+  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], t.AccountID AS AccountNo, cu.AccountName AS [Name], t.Net, t.Tax,
+    t.Shipping, t.Remaining, t.ConversionRate, t.CurrencyID, cur.CurrencySymbol, t.ShipAddressID, t.ShipMethodID, t.MultiRate, t.dsAddress,
+    t.Discount, t.BadValue AS BadDebt, t.Posted, t.JournalNo
+  FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc cu ON t.AccountID = cu.AccountID LEFT JOIN dbo.cmp_cur cur ON t.CurrencyID = cur.CurrencyID
+  WHERE t.TransactionID = @RecordID
 END
 GO
 
@@ -2473,7 +2585,16 @@ CREATE PROCEDURE dbo.sl_ledgerlog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A customer's statement: ledger lines with the running balance, then the account's contact.
+  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], t.Reference AS [Description], t.JournalNo AS Jr,
+    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Debit, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Credit,
+    t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+  FROM dbo.sl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
+  WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  ORDER BY t.DateRaised, t.TransactionID
+  SELECT a.AccountID AS AccountNo, a.AccountName AS [Name], adr.Contact, adr.eMail, adr.TelNo, a.Balance AS BalanceValue
+  FROM dbo.sl_acc a LEFT JOIN dbo.add_adr adr ON adr.AccountID = a.AccountID AND adr.SourceID = 3 AND adr.TypeID = 1
+  WHERE a.AccountID = @AccountID
 END
 GO
 

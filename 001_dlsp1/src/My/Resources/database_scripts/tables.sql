@@ -262,7 +262,9 @@ CREATE TABLE dbo.ar_rj (
   JobNo nvarchar(100) NULL,
   JobNoID int NULL,
   Qty int NULL,
-  WorkOrderID int NULL
+  WorkOrderID int NULL,
+  TypeID int NULL,
+  AccountID int NULL
 )
 GO
 
@@ -1237,7 +1239,10 @@ CREATE TABLE dbo.pro_cur (
   uomID int NULL,
   uomMultiple decimal(19,5) NULL,
   WorkOrderID int NULL,
-  OrphanOrder bit NULL
+  OrphanOrder bit NULL,
+  LocationID int NULL,
+  LotID int NULL,
+  SerialID int NULL
 )
 GO
 
