@@ -530,7 +530,11 @@ CREATE PROCEDURE dbo.eq_img_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Stores an image: on an equipment record (@EquipID) or on an item image row (@RecordID).
+  IF @EquipID IS NOT NULL
+    UPDATE dbo.eq_ref SET ImageData = @EquipImage, ImageID = @ImageID, LastUpdated = getdate() WHERE RecordID = @EquipID
+  ELSE
+    UPDATE dbo.inv_image SET ImageData = @ItemImage, ImageID = @ImageID, LastUpdated = getdate() WHERE RecordID = @RecordID
 END
 GO
 
@@ -892,7 +896,41 @@ CREATE PROCEDURE dbo.int_add_jobno
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Opens a purchase or production job for @SAQ of an item. @JobNoID 0 takes a new ID from
+  -- pro_id; a given ID is kept (a sales line's WorkOrderID). A build item also opens a job for
+  -- each component of its bill of materials (source 200), each exploded in turn. The job's ID
+  -- comes back in @JobNoID.
+  IF isnull(@JobNoID, 0) = 0 BEGIN
+    INSERT dbo.pro_id (DateRaised) VALUES (getdate())
+    SET @JobNoID = SCOPE_IDENTITY()
+  END
+  INSERT dbo.pro_cur (JobNoID, WorkOrderID, JobNo, ItemNumber, ParentItem, ParentJobNoID, AssyQty, DateReq, OrderSourceID, CustomerID,
+    reservLine, OrderQty, OrQty, ArQty, RQty, RInvQty, BuildBuy, StatusID, DateRaised, UnitPrice, SupplierID, AccountID, ContractNo,
+    uomID, uomMultiple, ConversionRate, OrderLoaded, StockOrderX, OrphanOrder)
+  SELECT @JobNoID, @WorkOrderID, @JobNo, i.ItemNumber, @ParentItem, @ParentJobNoID, @AssyQty, @DateReq, @OrderSourceID, @CustomerID,
+    CASE WHEN @reserveLine > 0 THEN 1 ELSE 0 END, @SAQ, @SAQ, 0, 0, 0, i.BuildBuy, 1, getdate(),
+    isnull(c.UnitPrice, isnull(i.AvgVal, 0)), isnull(c.AccountID, 0), isnull(c.AccountID, 0), c.ContractNo,
+    isnull(c.uomID, i.uomID), 1, 1, 0, 0, 0
+  FROM dbo.inv_in i
+    OUTER APPLY (SELECT TOP 1 s.AccountID, s.UnitPrice, s.ContractNo, s.uomID FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
+  WHERE i.ItemNumber = @ItemNumber
+  IF @@ROWCOUNT = 0 BEGIN RAISERROR('Unknown item %s', 16, 1, @ItemNumber) RETURN END
+  IF (SELECT BuildBuy FROM dbo.inv_in WHERE ItemNumber = @ItemNumber) = 2 BEGIN
+    DECLARE @Child varchar(50), @Qty int, @n int = 0, @ChildNo nvarchar(255), @ChildID int, @ChildDate datetime2(2) = dateadd(day, -1, @DateReq)
+    DECLARE c CURSOR LOCAL FAST_FORWARD FOR SELECT ChildItem, Qty FROM dbo.bm_prs WHERE ItemNumber = @ItemNumber ORDER BY ChildItem
+    OPEN c
+    FETCH NEXT FROM c INTO @Child, @Qty
+    WHILE @@FETCH_STATUS = 0 BEGIN
+      SET @n = @n + 1
+      SET @ChildNo = @JobNo + '-' + convert(varchar(10), @n)
+      SET @ChildID = 0
+      DECLARE @ChildQty int = @Qty * @SAQ
+      EXEC dbo.int_add_jobno @WorkOrderID, @ChildNo, @Child, @ItemNumber, @JobNoID, @Qty, @ChildDate, 200, @CustomerID, 0, @ChildQty, @ChildID OUTPUT
+      FETCH NEXT FROM c INTO @Child, @Qty
+    END
+    CLOSE c
+    DEALLOCATE c
+  END
 END
 GO
 
@@ -921,7 +959,19 @@ CREATE PROCEDURE dbo.int_inv_dereserve2
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Gives a job's reserved stock back to its locations: one location (@DrLocationID above 0) or
+  -- all, @DrQty of it or everything (@DrQty -1). @UpdateOrder also puts the job back to open.
+  DECLARE @r TABLE (RecordID int, LocationID int, Qty int, isComp bit)
+  INSERT @r SELECT RecordID, LocationID, CASE WHEN @DrQty >= 0 AND @DrQty < Qty THEN @DrQty ELSE Qty END, isComp
+  FROM dbo.pln_resrv WHERE JobNoID = @JobNoID AND (isnull(@DrLocationID, 0) = 0 OR LocationID = @DrLocationID)
+  UPDATE s SET LocStock = isnull(s.LocStock, 0) + x.Qty, RStock = isnull(s.RStock, 0) - x.Qty, LastUpdated = getdate()
+  FROM dbo.inv_sf s JOIN (SELECT LocationID, sum(Qty) AS Qty FROM @r GROUP BY LocationID) x ON s.LocationID = x.LocationID
+  UPDATE p SET RQty = isnull(p.RQty, 0) - isnull((SELECT sum(Qty) FROM @r WHERE isnull(isComp, 0) = 0), 0),
+    RInvQty = isnull(p.RInvQty, 0) - isnull((SELECT sum(Qty) FROM @r WHERE isComp = 1), 0),
+    StatusID = CASE WHEN @UpdateOrder = 1 THEN 3 ELSE p.StatusID END
+  FROM dbo.pro_cur p WHERE p.JobNoID = @JobNoID
+  UPDATE v SET Qty = v.Qty - r.Qty FROM dbo.pln_resrv v JOIN @r r ON v.RecordID = r.RecordID
+  DELETE dbo.pln_resrv WHERE JobNoID = @JobNoID AND Qty <= 0
 END
 GO
 
@@ -930,7 +980,13 @@ CREATE PROCEDURE dbo.int_inv_ord_hdr
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- An item's order position: stock, reserved, on order and required by open sales lines.
+  SELECT i.ItemNumber, i.ItemDesc AS [Description],
+    isnull((SELECT sum(LocStock) FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber), 0) AS Stock,
+    isnull((SELECT sum(RStock) FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber), 0) AS Reserved,
+    isnull((SELECT sum(OrQty) FROM dbo.pro_cur WHERE ItemNumber = i.ItemNumber), 0) AS OnOrder,
+    isnull((SELECT sum(OrderQty) FROM dbo.oe_lns WHERE ItemNumber = i.ItemNumber), 0) AS Required
+  FROM dbo.inv_in i WHERE i.ItemNumber = @ItemNumber
 END
 GO
 
@@ -942,7 +998,16 @@ CREATE PROCEDURE dbo.int_inv_reserve
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Reserves @Qty of the stock at @LocationID for a job: it moves from the location's free stock
+  -- to its reserved stock. Returns 99, or 1 when the location holds too little.
+  DECLARE @ItemNumber varchar(50)
+  SELECT @ItemNumber = ItemNumber FROM dbo.inv_sf WHERE LocationID = @LocationID AND isnull(LocStock, 0) >= @Qty
+  IF @ItemNumber IS NULL BEGIN SELECT 1 RETURN END
+  UPDATE dbo.inv_sf SET LocStock = LocStock - @Qty, RStock = isnull(RStock, 0) + @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
+  INSERT dbo.pln_resrv (JobNoID, LocationID, ItemNumber, Qty, isComp, DateRaised) VALUES (@JobNoID, @LocationID, @ItemNumber, @Qty, @isComp, getdate())
+  IF @isComp = 1 UPDATE dbo.pro_cur SET RInvQty = isnull(RInvQty, 0) + @Qty WHERE JobNoID = @JobNoID
+  ELSE UPDATE dbo.pro_cur SET RQty = isnull(RQty, 0) + @Qty WHERE JobNoID = @JobNoID
+  SELECT 99
 END
 GO
 
@@ -951,7 +1016,14 @@ CREATE PROCEDURE dbo.inv_admin_edit_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The item code tables the screens edit; @Count adds how many items use each code.
+  SELECT MaterialID, Material, Code, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.MaterialID = m.MaterialID) ELSE 0 END AS Items FROM dbo.inv_mat m ORDER BY Material
+  SELECT CodeID, Code, CodeDescription, isnull(Value, 0) AS Cost FROM dbo.inv_dc_ty ORDER BY Code
+  SELECT CodeID, Code, CodeDescription FROM dbo.inv_rj_ty ORDER BY Code
+  SELECT uomID, uomDescription, uomMultiple, TypeID, parentID, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.uomID = u.uomID) ELSE 0 END AS Items FROM dbo.inv_uom u ORDER BY uomDescription
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.clrID = c.CodeID) ELSE 0 END AS Items FROM dbo.inv_clr c ORDER BY CodeName
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.SizeID = s.CodeID) ELSE 0 END AS Items FROM dbo.inv_sz s ORDER BY CodeName
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.BrdID = b.CodeID) ELSE 0 END AS Items FROM dbo.inv_brd b ORDER BY CodeName
 END
 GO
 
@@ -959,7 +1031,12 @@ CREATE PROCEDURE dbo.inv_admin_nonedit_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The fixed item code tables.
+  SELECT BuildBuyID, BuildBuy FROM dbo.inv_bb ORDER BY BuildBuyID
+  SELECT LocationTypeID, LocationCode FROM dbo.inv_loc_ty ORDER BY LocationTypeID
+  SELECT TypeID, TypeName FROM dbo.inv_sp_ty ORDER BY TypeID
+  SELECT TransactionTypeID, TransactionType FROM dbo.inv_trn_ty ORDER BY TransactionTypeID
+  SELECT BuildBuyID AS CodeID, BuildBuy AS CodeName FROM dbo.inv_bb ORDER BY BuildBuyID
 END
 GO
 
@@ -977,7 +1054,7 @@ CREATE PROCEDURE dbo.inv_build_m_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT ItemNumber, BuildInstr AS BuildDetails, RevisionNo, ProcessID, LastUpdated FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
 END
 GO
 
@@ -986,7 +1063,14 @@ CREATE PROCEDURE dbo.inv_cat_br_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The category tree below @CategoryID (0 gives the whole tree), parents before children.
+  ;WITH t AS (
+    SELECT CategoryID, ParentCategoryID, Category, 0 AS Lvl FROM dbo.inv_ty WHERE (@CategoryID = 0 AND isnull(ParentCategoryID, 0) = 0) OR CategoryID = @CategoryID
+    UNION ALL
+    SELECT c.CategoryID, c.ParentCategoryID, c.Category, t.Lvl + 1 FROM dbo.inv_ty c JOIN t ON c.ParentCategoryID = t.CategoryID)
+  SELECT CategoryID, isnull(ParentCategoryID, 0) AS ParentCategoryID, Category,
+    (SELECT count(*) FROM dbo.inv_in i WHERE i.CategoryID = t.CategoryID) AS Items
+  FROM t ORDER BY Lvl, Category
 END
 GO
 
@@ -996,7 +1080,13 @@ CREATE PROCEDURE dbo.inv_cat_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- An item's catalog page: its text, specification lines, prices of one price type and images.
+  SELECT i.ItemNumber, i.ItemDesc AS [Description], isnull(c.DisplayTitle, i.ItemDesc) AS DisplayTitle, c.DisplayDescription, c.BodyText, c.LastUpdated
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_cat c ON i.ItemNumber = c.ItemNumber WHERE i.ItemNumber = @ItemNumber
+  SELECT RecordID, LineDescription FROM dbo.inv_spec WHERE ItemNumber = @ItemNumber ORDER BY RecordID
+  SELECT s.QtyBreak AS MinQuantity, s.UnitPrice, isnull(u.uomDescription, '') AS Unit, s.LeadTime, s.RecordID
+  FROM dbo.inv_sp s LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID WHERE s.ItemNumber = @ItemNumber AND s.TypeID = @PriceTypeID ORDER BY s.QtyBreak
+  SELECT RecordID, ViewID, ImageID, FilePath AS RelativePath, CaptionText FROM dbo.inv_image WHERE ItemNumber = @ItemNumber ORDER BY ViewID
 END
 GO
 
@@ -1085,7 +1175,12 @@ CREATE PROCEDURE dbo.inv_details_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.inv_in SET nWeight = @Weight, gWeight = @GrossWeight, ReOrderLevel = @ReOrderLevel, ReOrderQty = @ReOrderQty, uomID = @BaseUnit,
+    NonStock = @NonStock, ItemDesc = @ItemDesc, SupplierDesc = @SupplierDesc, BuildBuy = @BuildBuy, LevelsID = @LevelsID,
+    CategoryID = @ItemTypeID, MaterialID = @ItemMaterialID, DimensionL = @SizeL, DimensionW = @SizeW, DimensionH = @SizeH,
+    EAN = CASE WHEN @EAN = 0 THEN NULL ELSE @EAN END, clrID = @ClrID, SizeID = @SizeID, BrdID = @brdID, LotReq = @LotReq, SerReq = @SerReq,
+    LastUpdated = getdate()
+  WHERE ItemNumber = @ItemNumber
 END
 GO
 
@@ -1094,7 +1189,11 @@ CREATE PROCEDURE dbo.inv_in_match
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Items whose number or description starts with the search text (the first ten).
+  SELECT TOP 10 i.ItemNumber, i.ItemDesc AS [Description], i.uomID
+  FROM dbo.inv_in i
+  WHERE i.ItemNumber LIKE @str + '%' OR i.ItemDesc LIKE @str + '%'
+  ORDER BY i.ItemNumber
 END
 GO
 
@@ -1117,7 +1216,16 @@ CREATE PROCEDURE dbo.inv_order_details
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchase and production orders of an item raised in the period, open and completed.
+  SELECT p.DateRaised AS [Date], p.JobNo AS [LineNo], p.DateReq AS [Required], p.OrderQty, p.OrQty AS OnOrder, p.ArQty AS Completed,
+    isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status], p.SupplierID AS AccountNo, p.JobNoID
+  FROM dbo.pro_cur p LEFT JOIN dbo.inv_bb bb ON p.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
+  WHERE p.ItemNumber = @ItemNumber AND p.DateRaised BETWEEN @fromDate AND @tillDate
+  UNION ALL
+  SELECT a.DateRaised, a.JobNo, a.DateReq, a.OrderQty, 0, a.Rec, isnull(bb.BuildBuy, ''), isnull(st.StatusName, ''), a.SupplierID, a.JobNoID
+  FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON a.StatusID = st.StatusID
+  WHERE a.ItemNumber = @ItemNumber AND a.DateRaised BETWEEN @fromDate AND @tillDate
+  ORDER BY 1
 END
 GO
 
@@ -1128,7 +1236,16 @@ CREATE PROCEDURE dbo.inv_order_details2
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Sales order lines of an item raised in the period, open and shipped.
+  SELECT l.DateRaised AS [Date], l.WorkOrder AS [LineNo], l.DateReq AS [Required], l.OrderQty, l.OrderQty AS OnOrder, 0 AS Shipped,
+    l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status], l.WorkOrderID
+  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
+  WHERE l.ItemNumber = @ItemNumber AND l.DateRaised BETWEEN @fromDate AND @tillDate
+  UNION ALL
+  SELECT l.DateRaised, l.WorkOrder, l.DateReq, l.OrderQty, 0, l.Disp, l.AccountID, isnull(cu.AccountName, ''), isnull(st.StatusName, ''), l.WorkOrderID
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
+  WHERE l.ItemNumber = @ItemNumber AND l.DateRaised BETWEEN @fromDate AND @tillDate
+  ORDER BY 1
 END
 GO
 
@@ -1152,7 +1269,12 @@ CREATE PROCEDURE dbo.inv_rpt_attrib
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Items of one category ('type'), colour ('class') or material ('mat') for the price list.
+  SELECT i.ItemNumber, i.ItemDesc AS [Description], i.SupplierDesc AS Description2, isnull(u.uomDescription, '') AS Unit
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  WHERE (@TypeClassMat = 'type' AND i.CategoryID = @typeclassmatID) OR (@TypeClassMat = 'class' AND i.clrID = @typeclassmatID)
+     OR (@TypeClassMat = 'mat' AND i.MaterialID = @typeclassmatID)
+  ORDER BY i.ItemNumber
 END
 GO
 
@@ -1163,7 +1285,16 @@ CREATE PROCEDURE dbo.inv_rpt_av
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Stock valuation at @tillDate at average cost; @filterBy names a category ('' for all).
+  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
+    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(v.AvgVal, isnull(i.AvgVal, 0)) AS UnitValue,
+    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+    OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
+    OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
+    OUTER APPLY (SELECT TOP 1 AvgVal FROM dbo.ar_inv_avg WHERE ItemNumber = i.ItemNumber AND DateRaised <= @tillDate ORDER BY DateRaised DESC) v
+  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
+  ORDER BY t.Category, i.ItemNumber
 END
 GO
 
@@ -1174,7 +1305,17 @@ CREATE PROCEDURE dbo.inv_rpt_fi
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- First in, first out: the stock left is valued at the latest receipt costs up to @tillDate.
+  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
+    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS UnitValue,
+    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+    OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
+    OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
+    OUTER APPLY (SELECT TOP 1 UnitPrice / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END AS UnitCost FROM dbo.ar_lns
+                 WHERE ItemNumber = i.ItemNumber AND DateCompleted <= @tillDate ORDER BY DateCompleted DESC) r
+  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
+  ORDER BY t.Category, i.ItemNumber
 END
 GO
 
@@ -1185,7 +1326,17 @@ CREATE PROCEDURE dbo.inv_rpt_li
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Last in, first out: the stock left is valued at the earliest receipt costs from @fromDate.
+  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
+    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS UnitValue,
+    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+    OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
+    OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
+    OUTER APPLY (SELECT TOP 1 UnitPrice / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END AS UnitCost FROM dbo.ar_lns
+                 WHERE ItemNumber = i.ItemNumber AND DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY DateCompleted) r
+  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
+  ORDER BY t.Category, i.ItemNumber
 END
 GO
 
@@ -1194,7 +1345,14 @@ CREATE PROCEDURE dbo.inv_source_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Where an item comes from: its sourcing fields, then the supplier contracts that offer it.
+  SELECT ItemNumber, ItemDesc AS [Description], BuildBuy, isnull(DefaultLeadTime, 0) AS DefaultLeadTime, Manufacturer,
+    isnull(Discontinued, 0) AS Discontinued, isnull(ReSetCostsOnOrderComp, 0) AS ReSetCostsOnOrderComp, AvgVal
+  FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
+  SELECT c.TransactionID, c.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], c.ContractNo, c.MinQty, c.UnitPrice, c.LeadTime,
+    c.DefaultContract, c.uomID, isnull(u.uomDescription, '') AS Unit, c.LastUpdated
+  FROM dbo.su_con c LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE c.ItemNumber = @ItemNumber ORDER BY c.DefaultContract DESC, c.UnitPrice
 END
 GO
 
@@ -1205,7 +1363,10 @@ CREATE PROCEDURE dbo.inv_sp_percent_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Raises (or lowers) the sale prices of one price type for every item of a category by @Percentage.
+  UPDATE s SET UnitPrice = round(s.UnitPrice * (1 + @Percentage / 100), 2), LastUpdated = getdate()
+  FROM dbo.inv_sp s JOIN dbo.inv_in i ON s.ItemNumber = i.ItemNumber
+  WHERE i.CategoryID = @CategoryID AND s.TypeID = @PriceTypeID
 END
 GO
 
@@ -1216,7 +1377,7 @@ CREATE PROCEDURE dbo.inv_sro_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.inv_in SET ReOrderLevel = @ReOrderLevel, ReOrderQty = @ReOrderQty, LastUpdated = getdate() WHERE ItemNumber = @ItemNumber
 END
 GO
 
@@ -1252,7 +1413,15 @@ CREATE PROCEDURE dbo.mas_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Production and purchasing completed this week, month and year to date.
+  SELECT
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS BuiltWeek,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS BuiltMonth,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS BuiltYear,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS ReceivedWeek,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS ReceivedMonth,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS ReceivedYear,
+    (SELECT count(*) FROM dbo.pro_cur) AS OpenJobs
 END
 GO
 
@@ -1262,7 +1431,17 @@ CREATE PROCEDURE dbo.mas_pln_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Master schedule: demand per item due in the period (sales lines and component jobs) against
+  -- stock and open orders.
+  SELECT d.ItemNumber, i.ItemDesc AS [Description], sum(d.Qty) AS Required,
+    isnull((SELECT sum(LocStock + isnull(RStock, 0)) FROM dbo.inv_sf s WHERE s.ItemNumber = d.ItemNumber), 0) AS Stock,
+    isnull((SELECT sum(OrQty) FROM dbo.pro_cur p WHERE p.ItemNumber = d.ItemNumber AND p.OrderSourceID < 200), 0) AS OnOrder,
+    isnull(bb.BuildBuy, '') AS BuildBuy, i.ReOrderLevel, i.ReOrderQty
+  FROM (SELECT ItemNumber, OrderQty AS Qty FROM dbo.oe_lns WHERE DateReq BETWEEN @fromDate AND @tillDate
+        UNION ALL SELECT ItemNumber, OrQty FROM dbo.pro_cur WHERE OrderSourceID = 200 AND DateReq BETWEEN @fromDate AND @tillDate) d
+    JOIN dbo.inv_in i ON d.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_bb bb ON i.BuildBuy = bb.BuildBuyID
+  GROUP BY d.ItemNumber, i.ItemDesc, bb.BuildBuy, i.ReOrderLevel, i.ReOrderQty
+  ORDER BY d.ItemNumber
 END
 GO
 
@@ -1840,7 +2019,17 @@ CREATE PROCEDURE dbo.pln_inv_sa_rem
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Releases every reservation held against an item.
+  DECLARE @JobNoID int
+  DECLARE c CURSOR LOCAL FAST_FORWARD FOR SELECT DISTINCT JobNoID FROM dbo.pln_resrv WHERE ItemNumber = @ItemNumber
+  OPEN c
+  FETCH NEXT FROM c INTO @JobNoID
+  WHILE @@FETCH_STATUS = 0 BEGIN
+    EXEC dbo.int_inv_dereserve2 @JobNoID, 0, 0, -1
+    FETCH NEXT FROM c INTO @JobNoID
+  END
+  CLOSE c
+  DEALLOCATE c
 END
 GO
 

@@ -1471,3 +1471,15 @@ CREATE TABLE dbo.app_lbl_gen (
   Label nvarchar(100) NULL
 )
 GO
+
+-- Stock reserved for a job at a location (inv_sf.RStock holds the location's total).
+CREATE TABLE dbo.pln_resrv (
+  RecordID int IDENTITY(1,1) PRIMARY KEY,
+  JobNoID int NULL,
+  LocationID int NULL,
+  ItemNumber varchar(50) NULL,
+  Qty int NULL,
+  isComp bit NULL,
+  DateRaised datetime2(2) NULL
+)
+GO
