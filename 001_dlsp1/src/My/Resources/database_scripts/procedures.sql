@@ -1450,7 +1450,11 @@ CREATE PROCEDURE dbo.oe_ack_load_count
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Open sales lines per customer (all customers when @AccountID is 0).
+  SELECT l.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines, sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
+  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
+  WHERE @AccountID = 0 OR l.AccountID = @AccountID
+  GROUP BY l.AccountID, a.AccountName ORDER BY l.AccountID
 END
 GO
 
@@ -1459,7 +1463,13 @@ CREATE PROCEDURE dbo.oe_ack_load_cu
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A customer's open sales lines.
+  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised, l.DateReq AS [Required], l.ItemNumber, i.ItemDesc AS [Description],
+    l.OrderQty AS Quantity, l.UnitPrice * isnull(l.ConversionRate, 1) AS UnitPrice, isnull(l.ItemDiscount, 0) * 100 AS ItemDiscount,
+    l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0)) AS Net, l.AckDate AS Acknowledged, l.CustOrderRef, l.ContractNo,
+    isnull(st.StatusName, '') AS [Status], l.StatusID, l.ShipMethodID, l.AccountID AS AccountNo, l.JobNoID
+  FROM dbo.oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
+  WHERE l.AccountID = @AccountID ORDER BY l.DateReq, l.WorkOrder
 END
 GO
 
@@ -1469,7 +1479,14 @@ CREATE PROCEDURE dbo.oe_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Order entry in the period: lines taken, shipped and still open.
+  SELECT
+    (SELECT count(*) FROM dbo.oe_lns WHERE DateRaised BETWEEN @fromDate AND @tillDate)
+      + (SELECT count(*) FROM dbo.ar_oe_lns WHERE DateRaised BETWEEN @fromDate AND @tillDate) AS LinesEntered,
+    (SELECT count(*) FROM dbo.ar_oe_lns WHERE DispDate BETWEEN @fromDate AND @tillDate) AS LinesShipped,
+    (SELECT count(*) FROM dbo.oe_lns) AS LinesOpen,
+    isnull((SELECT sum(OrderQty * UnitPrice * (1 - isnull(ItemDiscount, 0))) FROM dbo.oe_lns), 0) AS OpenValue,
+    isnull((SELECT sum(Disp * UnitPrice * (1 - isnull(LineDiscount, 0))) FROM dbo.ar_oe_lns WHERE DispDate BETWEEN @fromDate AND @tillDate), 0) AS ShippedValue
 END
 GO
 
@@ -1478,7 +1495,13 @@ CREATE PROCEDURE dbo.oe_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Order entry code tables: order types, ship methods, then the active special-price discount.
+  SELECT OrderTypeID, OrderType, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.oe_lns l WHERE l.OrderTypeID = t.OrderTypeID) ELSE 0 END AS Lines
+  FROM dbo.oe_ty t ORDER BY OrderTypeID
+  SELECT CodeID AS ShipMethodID, isnull(Code, '') AS ShipCode, CodeDescription AS ShipMethod, isnull(Value, 0) AS StdCharge,
+    isnull(Value, 0) AS Cost, isnull(LeadTime, 0) AS LeadTime, isnull(Code, '') AS Terms
+  FROM dbo.disp_methods ORDER BY CodeDescription
+  SELECT RecordID, Code, CodeDescription, isnull(Percentage, 0) AS Percentage, StatusID FROM dbo.oe_disc WHERE StatusID = 22
 END
 GO
 
@@ -1488,7 +1511,20 @@ CREATE PROCEDURE dbo.oe_contract_check
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The prices a customer can buy an item at: the account's contracts, then the item's sale prices
+  -- for the account's price type.
+  SELECT c.ContractNo, c.MinQty AS MinQuantity, c.UnitPrice * isnull(cur.ConversionRate, 1) AS UnitPrice, c.uomID, isnull(u.uomDescription, '') AS Unit,
+    isnull(u.uomMultiple, 1) AS uomMultiple, a.TypeID AS PriceTypeID, 'Contract' AS PriceType, isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+  FROM dbo.cu_con c JOIN dbo.sl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE c.AccountID = @AccountID AND c.ItemNumber = @ItemNumber
+  UNION ALL
+  SELECT '', s.QtyBreak, s.UnitPrice * isnull(cur.ConversionRate, 1), s.uomID, isnull(u.uomDescription, ''), isnull(u.uomMultiple, 1), s.TypeID,
+    isnull(ty.TypeName, ''), isnull(cur.CurrencySymbol, '')
+  FROM dbo.inv_sp s JOIN dbo.sl_acc a ON a.AccountID = @AccountID AND s.TypeID = a.TypeID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID LEFT JOIN dbo.inv_sp_ty ty ON s.TypeID = ty.TypeID
+  WHERE s.ItemNumber = @ItemNumber
+  ORDER BY 1 DESC, 2
 END
 GO
 
@@ -1503,7 +1539,9 @@ CREATE PROCEDURE dbo.oe_insert_pos_trn
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A payment taken with the order (cash sale), waiting to be posted to the bank.
+  INSERT dbo.oe_pos_trn (SalesRef, TrnTypeID, Paid, AccountID, UserID, CurrencyID, ConversionRate, DateRaised, Posted)
+  VALUES (@SalesRef, @TrnTypeID, @Paid, @AccountID, @UserID, @CurrencyID, @ConversionRate, getdate(), 0)
 END
 GO
 
@@ -1521,7 +1559,9 @@ CREATE PROCEDURE dbo.oe_insert_quo
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.oe_quo (AccountID, QNo, ShipMethodID, QName, StatusID, Value, ConversionRate, SourceID, CurrencyID, Converted, DateRaised, LastUpdated)
+  VALUES (@AccountID, @QNo, @ShipMethodID, @QName, @StatusID, @tv, @ConversionRate, @SourceID, @CurrencyID, @Converted, getdate(), getdate())
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -1548,7 +1588,21 @@ CREATE PROCEDURE dbo.oe_insert_wo
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- One sales order line. Its WorkOrderID comes from pro_id; order policy 1 also opens the job
+  -- that supplies it (same ID) unless the item is not stocked.
+  DECLARE @WorkOrderID int
+  INSERT dbo.pro_id (DateRaised) VALUES (getdate())
+  SET @WorkOrderID = SCOPE_IDENTITY()
+  INSERT dbo.oe_lns (WorkOrderID, WorkOrder, AccountID, UserID, ItemNumber, OrderTypeID, ContractNo, OrderQty, UnitPrice, ItemDiscount, DateReq,
+    DateRaised, ShipMethodID, AddressID, CustOrderRef, SalesOrder, ConversionRate, SourceID, uomID, uomMultiple, StatusID, JobNoID, OrderSourceID,
+    Disp, ShippedQty, StockOrderX)
+  VALUES (@WorkOrderID, @WorkOrder, @AccountID, @UserID, @ItemNumber, @ItemOrderTypeID, @ContractNo, @OrderQty, @UnitPrice, @ItemDiscount, @DateReq,
+    getdate(), @ShipMethodID, @AddressID, @CustOrderRef, @SalesOrderRef, @ConversionRate, @SourceID, @uomID, @uomMultiple, 1, 0, 201, 0, 0, 0)
+  IF @op = 1 AND EXISTS (SELECT 1 FROM dbo.inv_in WHERE ItemNumber = @ItemNumber AND isnull(NonStock, 0) = 0) BEGIN
+    DECLARE @JobNoID int = @WorkOrderID, @Parent nvarchar(50) = isnull((SELECT Label FROM dbo.app_lbl_gen WHERE Code = 'PARENTSALEITEM'), 'SALES ORDER')
+    EXEC dbo.int_add_jobno @WorkOrderID, @WorkOrder, @ItemNumber, @Parent, -1, 1, @DateReq, 201, @AccountID, 0, @OrderQty, @JobNoID OUTPUT
+    UPDATE dbo.oe_lns SET JobNoID = @JobNoID WHERE WorkOrderID = @WorkOrderID
+  END
 END
 GO
 
@@ -1557,7 +1611,17 @@ CREATE PROCEDURE dbo.oe_line_delete
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Removes an open sales line: its reservations, pick lines and its job (with the job's
+  -- components) go too; the line is kept in ar_lns_del.
+  DECLARE @JobNoID int = (SELECT JobNoID FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID)
+  IF isnull(@JobNoID, 0) > 0 BEGIN
+    EXEC dbo.int_inv_dereserve2 @JobNoID, 0, 0, -1
+    DELETE dbo.pro_cur WHERE (JobNoID = @JobNoID OR ParentJobNoID = @JobNoID) AND isnull(ArQty, 0) = 0
+  END
+  DELETE dbo.sh_pk WHERE LineID = @WorkOrderID AND isnull(BomMode, 0) = 0
+  INSERT dbo.ar_lns_del (ItemNumber, JobNo, OrderQty, DateRaised, DateReq, DelDate, BuildBuy)
+  SELECT ItemNumber, WorkOrder, OrderQty, DateRaised, DateReq, getdate(), 0 FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
+  DELETE dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
 END
 GO
 
@@ -1576,7 +1640,13 @@ CREATE PROCEDURE dbo.oe_line_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.oe_lns SET DateReq = @RequiredDate, OrderQty = @OrderQty, CustOrderRef = @CustOrderRef, UnitPrice = @UnitPrice,
+    ItemDiscount = @ItemDiscount, AckDate = @AckDate, ShipMethodID = @ShipMethodID, StatusID = @StatusID, ContractNo = @ContractNo,
+    OrderTypeID = @OrderTypeID
+  WHERE WorkOrderID = @WorkOrderID
+  -- The job behind the line follows its date and quantity while nothing is received yet.
+  UPDATE dbo.pro_cur SET DateReq = @RequiredDate, OrderQty = @OrderQty, OrQty = @OrderQty
+  WHERE JobNoID = (SELECT JobNoID FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID) AND OrderSourceID = 201 AND isnull(ArQty, 0) = 0
 END
 GO
 
@@ -1606,7 +1676,19 @@ CREATE PROCEDURE dbo.oe_quo_index_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Quotation headers: one quotation (@RecordID above 0), else those of a source (1 customers,
+  -- 2 prospects, 0 all) and account (0 all) raised in the period.
+  SELECT q.RecordID AS QuotationID, q.QNo AS QuoNo, q.QName, q.DateRaised, q.AccountID, q.AccountID AS AccountNo,
+    coalesce(a.AccountName, n.AccountName, '') AS Customer, q.StatusID, isnull(st.StatusName, '') AS [Status], q.Value, q.ShipMethodID,
+    q.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, q.ConversionRate, q.SourceID, q.Converted,
+    n.Contact, n.TelNo AS telNo, n.eMail, n.AddLine1, n.AddLine2, n.AddLine3, n.AddPostCode, n.AddCountry, n.RegionID, n.TaxLocationID, n.TypeID,
+    n.LastContacted AS Contacted
+  FROM dbo.oe_quo q LEFT JOIN dbo.sl_acc a ON q.AccountID = a.AccountID LEFT JOIN dbo.oe_quo_nc n ON q.RecordID = n.RecordID
+    LEFT JOIN dbo.pro_st st ON q.StatusID = st.StatusID LEFT JOIN dbo.cmp_cur cur ON q.CurrencyID = cur.CurrencyID
+  WHERE (@RecordID > 0 AND q.RecordID = @RecordID)
+     OR (isnull(@RecordID, 0) <= 0 AND q.DateRaised BETWEEN @fromDate AND @tillDate AND (@SourceID = 0 OR q.SourceID = @SourceID)
+         AND (@AccountID = 0 OR q.AccountID = @AccountID))
+  ORDER BY q.DateRaised DESC
 END
 GO
 
@@ -1620,7 +1702,8 @@ CREATE PROCEDURE dbo.oe_quo_itemsinsert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.oe_quo_ln (RecordID, ItemNumber, UnitPrice, Quantity, ItemDiscount, uomID)
+  VALUES (@RecordID, @ItemNumber, @UnitPrice, @Quantity, @ItemDiscount, @uomID)
 END
 GO
 
@@ -1629,7 +1712,12 @@ CREATE PROCEDURE dbo.oe_quo_itemsload
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT q.TransactionID, q.RecordID AS QuotationID, q.ItemNumber, i.ItemDesc AS [Description], q.Quantity,
+    q.UnitPrice * isnull(h.ConversionRate, 1) AS UnitPrice, isnull(q.ItemDiscount, 0) * 100 AS ItemDiscount, q.uomID,
+    isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple
+  FROM dbo.oe_quo_ln q JOIN dbo.oe_quo h ON q.RecordID = h.RecordID LEFT JOIN dbo.inv_in i ON q.ItemNumber = i.ItemNumber
+    LEFT JOIN dbo.inv_uom u ON q.uomID = u.uomID
+  WHERE q.RecordID = @RecordID ORDER BY q.TransactionID
 END
 GO
 
@@ -1650,7 +1738,9 @@ CREATE PROCEDURE dbo.oe_quo_nc_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The prospect behind a quotation without an account.
+  INSERT dbo.oe_quo_nc (RecordID, AccountName, eMail, TelNo, Contact, AddLine1, AddLine2, AddLine3, AddPostCode, AddCountry, RegionID, TaxLocationID, TypeID, DateRaised, LastContacted, Deleted)
+  VALUES (@RecordID, @CustomerName, @email, @TelNo, @Contact, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddCountry, @RegionID, @TaxLocationID, @TypeID, getdate(), getdate(), 0)
 END
 GO
 
@@ -1661,7 +1751,9 @@ CREATE PROCEDURE dbo.oe_quo_nc_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Records contact with a prospect; @Delete 1 closes the quotation.
+  UPDATE dbo.oe_quo_nc SET LastContacted = @LastContacted, Deleted = CASE WHEN @Delete = 1 THEN 1 ELSE isnull(Deleted, 0) END WHERE RecordID = @RecordID
+  IF @Delete = 1 UPDATE dbo.oe_quo SET StatusID = 13, LastUpdated = getdate() WHERE RecordID = @RecordID
 END
 GO
 
@@ -1671,7 +1763,13 @@ CREATE PROCEDURE dbo.oe_sp_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Best sellers in the period by value.
+  SELECT TOP 10 l.ItemNumber, i.ItemDesc AS [Description], sum(l.Disp) AS Quantity,
+    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) / CASE WHEN sum(l.Disp) = 0 THEN 1 ELSE sum(l.Disp) END AS UnitPrice,
+    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS Net
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.DispDate BETWEEN @fromDate AND @tillDate
+  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY Net DESC
 END
 GO
 
@@ -1681,7 +1779,13 @@ CREATE PROCEDURE dbo.oe_sp_act_sum2
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Best sellers in the period by quantity.
+  SELECT TOP 10 l.ItemNumber, i.ItemDesc AS [Description], sum(l.Disp) AS Quantity,
+    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) / CASE WHEN sum(l.Disp) = 0 THEN 1 ELSE sum(l.Disp) END AS UnitPrice,
+    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS Net
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.DispDate BETWEEN @fromDate AND @tillDate
+  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY Quantity DESC
 END
 GO
 

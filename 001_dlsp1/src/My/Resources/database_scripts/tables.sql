@@ -938,7 +938,11 @@ CREATE TABLE dbo.oe_lns (
   uomID int NULL,
   uomMultiple decimal(19,5) NULL,
   WorkOrder nvarchar(100) NULL,
-  ConversionRate decimal(19,6) NULL
+  ConversionRate decimal(19,6) NULL,
+  UserID int NULL,
+  CustOrderRef nvarchar(100) NULL,
+  SalesOrder nvarchar(100) NULL,
+  SourceID int NULL
 )
 GO
 
@@ -965,7 +969,12 @@ CREATE TABLE dbo.oe_quo (
   QName nvarchar(100) NULL,
   SourceID int NULL,
   StatusID int NULL,
-  Value decimal(19,5) NULL
+  Value decimal(19,5) NULL,
+  QNo nvarchar(50) NULL,
+  ShipMethodID int NULL,
+  ConversionRate decimal(19,6) NULL,
+  CurrencyID int NULL,
+  LastUpdated datetime2(2) NULL
 )
 GO
 
@@ -994,7 +1003,9 @@ CREATE TABLE dbo.oe_quo_nc (
   RegionID int NULL,
   TaxLocationID int NULL,
   TypeID int NULL,
-  LastContacted datetime2(2) NULL
+  LastContacted datetime2(2) NULL,
+  DateRaised datetime2(2) NULL,
+  Deleted bit NULL
 )
 GO
 
