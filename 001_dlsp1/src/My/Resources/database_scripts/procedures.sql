@@ -1045,7 +1045,15 @@ CREATE PROCEDURE dbo.inv_alt_sources_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The suppliers holding a contract for the item, cheapest first, then the item's last receipts.
+  SELECT c.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], c.ContractNo, c.MinQty, c.UnitPrice, c.LeadTime, c.DefaultContract,
+    c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple, isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+  FROM dbo.su_con c LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+    LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+  WHERE c.ItemNumber = @ItemNumber ORDER BY c.UnitPrice
+  SELECT TOP 10 l.DateCompleted AS [Date], l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], l.Rec AS Quantity, l.UnitPrice
+  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID
+  WHERE l.ItemNumber = @ItemNumber AND l.BuildBuy = 1 ORDER BY l.DateCompleted DESC
 END
 GO
 
@@ -2097,7 +2105,15 @@ CREATE PROCEDURE dbo.pln_add_assywo
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Adds an item to an assembly job as a new component job; @isOK returns 99, or 0 when the
+  -- assembly job does not exist.
+  DECLARE @WorkOrderID int, @JobNo nvarchar(255), @DateReq datetime2(2), @CustomerID int, @Parent varchar(50), @ChildID int = 0
+  SELECT @WorkOrderID = WorkOrderID, @JobNo = JobNo + '-' + convert(varchar(10), (SELECT count(*) + 1 FROM dbo.pro_cur c WHERE c.ParentJobNoID = @ParentJobID)),
+    @DateReq = dateadd(day, -1, DateReq), @CustomerID = CustomerID, @Parent = ItemNumber
+  FROM dbo.pro_cur WHERE JobNoID = @ParentJobID
+  IF @Parent IS NULL BEGIN SET @isOK = 0 RETURN END
+  EXEC dbo.int_add_jobno @WorkOrderID, @JobNo, @ItemNumber, @Parent, @ParentJobID, @AssyQty, @DateReq, 200, @CustomerID, 0, @OrderQty, @ChildID OUTPUT
+  SET @isOK = 99
 END
 GO
 
@@ -2114,7 +2130,9 @@ CREATE PROCEDURE dbo.pln_batch_alloc_rem
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Takes a job out of its production batch.
+  DELETE dbo.pro_batch WHERE JobNoID = @JobNoID
+  UPDATE dbo.pro_cur SET Batch = 0, BatchID = 0 WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2143,7 +2161,8 @@ CREATE PROCEDURE dbo.pln_job_status
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.pro_cur SET StatusID = @NewStatusID WHERE JobNoID = @JobNoID
+  UPDATE dbo.oe_lns SET StatusID = @NewStatusID WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2152,7 +2171,8 @@ CREATE PROCEDURE dbo.pln_job_unload
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Takes a job off its printed order so it can be changed and printed again.
+  UPDATE dbo.pro_cur SET OrderLoaded = 0, StatusID = 3 WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2161,7 +2181,25 @@ CREATE PROCEDURE dbo.pln_jobno_delete
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Deletes an open job with its component jobs: reservations are released and the job is kept
+  -- in ar_lns_del; a sales line it supplied is left without a job.
+  DECLARE @jobs TABLE (JobNoID int)
+  INSERT @jobs SELECT JobNoID FROM dbo.pro_cur WHERE JobNoID = @JobNoID OR ParentJobNoID = @JobNoID
+  DECLARE @id int
+  DECLARE c CURSOR LOCAL FAST_FORWARD FOR SELECT JobNoID FROM @jobs
+  OPEN c
+  FETCH NEXT FROM c INTO @id
+  WHILE @@FETCH_STATUS = 0 BEGIN
+    EXEC dbo.int_inv_dereserve2 @id, 0, 0, -1
+    FETCH NEXT FROM c INTO @id
+  END
+  CLOSE c
+  DEALLOCATE c
+  INSERT dbo.ar_lns_del (ItemNumber, JobNo, OrderQty, DateRaised, DateReq, DelDate, BuildBuy)
+  SELECT ItemNumber, JobNo, OrderQty, DateRaised, DateReq, getdate(), BuildBuy FROM dbo.pro_cur WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
+  DELETE dbo.pro_batch WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
+  DELETE dbo.pro_cur WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
+  UPDATE dbo.oe_lns SET JobNoID = 0 WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2171,7 +2209,13 @@ CREATE PROCEDURE dbo.pln_line_qtyupdate
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A new order quantity for a job; its components follow in proportion (AssyQty each).
+  -- Returns 99, or 1 when the quantity is below what was already received.
+  IF @NewQty < isnull((SELECT ArQty FROM dbo.pro_cur WHERE JobNoID = @JobNoID), 0) BEGIN SELECT 1 RETURN END
+  UPDATE dbo.pro_cur SET OrderQty = @NewQty, OrQty = @NewQty - isnull(ArQty, 0) WHERE JobNoID = @JobNoID
+  UPDATE dbo.pro_cur SET OrderQty = @NewQty * isnull(AssyQty, 1), OrQty = @NewQty * isnull(AssyQty, 1) - isnull(ArQty, 0)
+  WHERE ParentJobNoID = @JobNoID AND OrderSourceID = 200
+  SELECT 99
 END
 GO
 
@@ -2186,7 +2230,10 @@ CREATE PROCEDURE dbo.pln_line_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Updates a job; parameters left out (NULL) keep their value.
+  UPDATE dbo.pro_cur SET AckDate = isnull(@AckDate, AckDate), StatusID = isnull(@StatusID, StatusID), BuildBuy = isnull(@BuildBuy, BuildBuy),
+    reservLine = isnull(@reserveLine, reservLine), Batch = isnull(@isBatch, Batch), DateReq = isnull(@DateReq, DateReq)
+  WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2223,7 +2270,10 @@ CREATE PROCEDURE dbo.po_line_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.pro_cur SET OrderQty = @OrderQty, OrQty = @OrderQty - isnull(ArQty, 0), AckDate = @AckDate, UnitPrice = @UnitPrice,
+    AccountID = @AccountID, SupplierID = @AccountID, StatusID = @StatusID, ContractNo = @ContractNo, OrderLoaded = @OrderLoaded,
+    uomID = @uomID, DateReq = @DateReq
+  WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2233,7 +2283,13 @@ CREATE PROCEDURE dbo.po_ordersvalue_index
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Suppliers with open purchase lines and their value; @ShowPrintedList picks printed (1) or
+  -- not yet printed (0) lines, @AccountID one supplier (0 all).
+  SELECT p.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines,
+    sum(p.OrQty * p.UnitPrice / CASE WHEN isnull(p.uomMultiple, 0) = 0 THEN 1 ELSE p.uomMultiple END) AS [Value], isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+  FROM dbo.pro_cur p LEFT JOIN dbo.pl_acc a ON p.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+  WHERE p.BuildBuy = 1 AND isnull(p.OrderLoaded, 0) = @ShowPrintedList AND (@AccountID = 0 OR p.AccountID = @AccountID)
+  GROUP BY p.AccountID, a.AccountName, cur.CurrencySymbol ORDER BY p.AccountID
 END
 GO
 
@@ -2255,7 +2311,12 @@ CREATE PROCEDURE dbo.po_prtlines_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- A purchase order line as printed: supplier, price, delivery and status set, marked loaded.
+  UPDATE dbo.pro_cur SET OrderQty = @OrderQty, OrQty = @OrderQty - isnull(ArQty, 0), AckDate = @AckDate, ShipMethodID = @ShipMethodID,
+    UnitPrice = @UnitPrice, AccountID = @AccountID, SupplierID = @AccountID, StatusID = @StatusID, ContractNo = @ContractNo,
+    ConversionRate = @ConversionRate, uomID = @uomID, AddressID = @AddressID, dsLine = @dsLine, dsAccountID = @dsAccountID, DateReq = @DateReq,
+    OrderLoaded = 1
+  WHERE JobNoID = @JobNoID
 END
 GO
 
@@ -2648,7 +2709,13 @@ CREATE PROCEDURE dbo.sh_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Shipments in the period, then lines due and on pick lists.
+  SELECT sh.DateRaised AS [Date], sh.RefNo AS ShipNo, sh.AccountID AS AccountNo, isnull(a.AccountName, '') AS Customer,
+    isnull(m.CodeDescription, '') AS ShipMethod, sh.Lines, sh.Packs, sh.TrackNo AS TrackingNo, sh.AddressID, sh.RecordID, sh.StatusID AS TypeID
+  FROM dbo.ar_oe_sh sh LEFT JOIN dbo.sl_acc a ON sh.AccountID = a.AccountID LEFT JOIN dbo.disp_methods m ON sh.MethodID = m.CodeID
+  WHERE sh.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY sh.DateRaised DESC
+  SELECT (SELECT count(*) FROM dbo.oe_lns WHERE DateReq <= @tillDate) AS LinesDue,
+    (SELECT count(*) FROM dbo.sh_pk WHERE StatusID = 35) AS PickLines
 END
 GO
 
@@ -2664,7 +2731,43 @@ CREATE PROCEDURE dbo.sh_new_detail
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The pick list of a customer: open sales lines due by @tillDate plus @ForwardWindow days, for one
+  -- ship method and address (0 for any). @Refresh first rebuilds the pick lines: each line still
+  -- without one gets a pick at the location holding most of the item. @LinesFilter 1 keeps the
+  -- lines that have a pick.
+  DECLARE @till datetime2(2) = dateadd(day, isnull(@ForwardWindow, 0), @tillDate)
+  IF @Refresh = 1 BEGIN
+    INSERT dbo.sh_pk (ItemNumber, LineID, LocationID, OrderQty, PQty, RefNo, StatusID, BomMode, SerialID, LotID, DateRaised)
+    SELECT l.ItemNumber, l.WorkOrderID, s.LocationID, l.OrderQty,
+      CASE WHEN s.LocStock + isnull(r.Qty, 0) < l.OrderQty THEN s.LocStock + isnull(r.Qty, 0) ELSE l.OrderQty END,
+      l.WorkOrder, 35, 0, 0, s.LotID, getdate()
+    FROM dbo.oe_lns l
+      CROSS APPLY (SELECT TOP 1 f.LocationID, isnull(f.LocStock, 0) AS LocStock, f.LotID FROM dbo.inv_sf f WHERE f.ItemNumber = l.ItemNumber AND f.LocationTypeID = 1
+                   ORDER BY isnull(f.DefaultLoc, 0) DESC, f.LocStock DESC) s
+      OUTER APPLY (SELECT sum(Qty) AS Qty FROM dbo.pln_resrv v WHERE v.JobNoID = l.JobNoID AND v.LocationID = s.LocationID) r
+    WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+      AND (@AddressID = 0 OR l.AddressID = @AddressID) AND s.LocStock + isnull(r.Qty, 0) > 0
+      AND NOT EXISTS (SELECT 1 FROM dbo.sh_pk p WHERE p.LineID = l.WorkOrderID AND isnull(p.BomMode, 0) = 0)
+    UPDATE l SET StatusID = 35 FROM dbo.oe_lns l WHERE EXISTS (SELECT 1 FROM dbo.sh_pk p WHERE p.LineID = l.WorkOrderID AND isnull(p.BomMode, 0) = 0 AND p.StatusID = 35)
+  END
+  SELECT l.WorkOrderID, l.WorkOrderID AS SalesOrderID, l.JobNoID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description],
+    l.OrderQty AS OnOrder, isnull(p.PQty, 0) AS Pick, convert(bit, 0) AS Picked, convert(bit, CASE WHEN p.RowID IS NULL THEN 0 ELSE 1 END) AS Ship,
+    isnull(p.LocationID, 0) AS LocationID, isnull(f.Location, '') AS Location, isnull(w.PlantName, '') AS Warehouse, isnull(p.RowID, 0) AS PickID,
+    isnull(p.SerialID, 0) AS SerialID, isnull(ser.RecordNo, '') AS SerialNo, isnull(p.LotID, 0) AS LotID, isnull(lt.RecordNo, '') AS LotNo,
+    isnull(i.SerReq, 0) AS SerReq, isnull(i.LotReq, 0) AS LotReq,
+    convert(bit, CASE WHEN EXISTS (SELECT 1 FROM dbo.pln_resrv v WHERE v.JobNoID = l.JobNoID) THEN 1 ELSE 0 END) AS isReserved,
+    l.StatusID, isnull(st.StatusName, '') AS [Status], isnull(l.uomMultiple, 1) AS uomMultiple, isnull(u.uomDescription, '') AS Unit,
+    isnull(u.uomDescription, '') AS SaleUnit, l.ItemNumber AS BarKey, 201 AS OrderSourceID, l.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod,
+    a.AccountName, isnull(i.nWeight, 0) * l.OrderQty AS NetWeight, isnull(i.gWeight, 0) * l.OrderQty AS GrossWeight,
+    isnull(i.DimensionL, 0) * isnull(i.DimensionW, 0) * isnull(i.DimensionH, 0) * l.OrderQty AS Volume, l.AddressID
+  FROM dbo.oe_lns l JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
+    LEFT JOIN dbo.sh_pk p ON p.LineID = l.WorkOrderID AND isnull(p.BomMode, 0) = 0 LEFT JOIN dbo.inv_sf f ON p.LocationID = f.LocationID
+    LEFT JOIN dbo.plant_description w ON f.WarehouseID = w.PlantID LEFT JOIN dbo.inv_ser ser ON p.SerialID = ser.RecordID
+    LEFT JOIN dbo.inv_lt lt ON p.LotID = lt.RecordID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
+    LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID LEFT JOIN dbo.disp_methods m ON l.ShipMethodID = m.CodeID
+  WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+    AND (@AddressID = 0 OR l.AddressID = @AddressID) AND (isnull(@LinesFilter, 0) = 0 OR p.RowID IS NOT NULL)
+  ORDER BY l.DateReq, l.WorkOrder
 END
 GO
 
@@ -2689,7 +2792,11 @@ CREATE PROCEDURE dbo.sh_new_pack
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.ar_oe_sh (AccountID, RefNo, MethodID, Charges, AddressID, Lines, StatusID, NetWeight, GrossWeight, TrackNo, Packs, TypeGoods,
+    ConversionRate, Pallets, TotalVolume, NetVolume, dsAddress, DateRaised, InvoiceID)
+  VALUES (@AccountID, @RefNo, @MethodID, @Charges, @AddressID, @Lines, @StatusID, @NetWeight, @GrossWeight, @TrackNo, @Packs, @TypeGoods,
+    @ConversionRate, @Pallets, @TotalVolume, @NetVolume, @dsAddress, getdate(), 0)
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -2712,7 +2819,11 @@ CREATE PROCEDURE dbo.sh_pk_ser
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Serial numbers in stock at the location of a pick line, for choosing the one to ship.
+  SELECT ser.RecordID AS SerialID, ser.RecordNo AS SerialNo, ser.DateRaised, ser.OnPick
+  FROM dbo.sh_pk p JOIN dbo.inv_ser ser ON ser.ItemNumber = p.ItemNumber AND ser.LocationID = p.LocationID
+  WHERE p.RowID = @RowID AND ser.StatusID = 34 AND (isnull(ser.OnPick, 0) = 0 OR ser.RecordID = p.SerialID)
+  ORDER BY ser.RecordNo
 END
 GO
 
@@ -2730,7 +2841,24 @@ CREATE PROCEDURE dbo.sh_update_loc
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Issues @IssueQty of an item from a location for a job or sales line: reserved stock of the
+  -- job is used first, then free stock. The pick line goes and the movement is logged against the
+  -- shipment or job (@KeyID). Negative locations are not stock and only pass. Returns 99, or 1
+  -- when the location holds too little.
+  IF @LocationID < 0 BEGIN
+    DELETE dbo.sh_pk WHERE RowID = @PickID
+    SELECT 99 RETURN
+  END
+  DECLARE @reserved int = isnull((SELECT sum(Qty) FROM dbo.pln_resrv WHERE JobNoID = @JobNoID AND LocationID = @LocationID), 0)
+  DECLARE @fromReserved int = CASE WHEN @reserved >= @IssueQty THEN @IssueQty ELSE @reserved END
+  IF isnull((SELECT LocStock FROM dbo.inv_sf WHERE LocationID = @LocationID), 0) < @IssueQty - @fromReserved BEGIN SELECT 1 RETURN END
+  IF @fromReserved > 0 EXEC dbo.int_inv_dereserve2 @JobNoID, 0, @LocationID, @fromReserved
+  UPDATE dbo.inv_sf SET LocStock = LocStock - @IssueQty, LastUpdated = getdate() WHERE LocationID = @LocationID
+  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, LotID, DateLogged)
+  SELECT @ItemNumber, -@IssueQty, @LocationID, @TransactionTypeID, @UserReference, @KeyID, LotID, getdate() FROM dbo.inv_sf WHERE LocationID = @LocationID
+  IF @SerialID > 0 UPDATE dbo.inv_ser SET StatusID = 13, OnPick = 0, LocationID = -4 WHERE RecordID = @SerialID
+  DELETE dbo.sh_pk WHERE RowID = @PickID
+  SELECT 99
 END
 GO
 
@@ -2748,7 +2876,26 @@ CREATE PROCEDURE dbo.sh_update_oe
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Records a shipped (or issued) quantity against a sales line: a dispatched line in ar_oe_lns;
+  -- the open line shrinks and goes once complete. Returns 99, or 1 when the line is not open.
+  IF NOT EXISTS (SELECT 1 FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID) BEGIN SELECT 1 RETURN END
+  INSERT dbo.ar_oe_lns (WorkOrderID, WorkOrder, SalesOrder, AccountID, UserID, ItemNumber, LineTypeID, ContractNo, OrderQty, Disp, UnitPrice,
+    LineDiscount, DateReq, DateRaised, DispDate, DateShipped, StatusID, DispMethodID, IssueID, LocationID, LotID, SerialID, AddressID, dsAddress,
+    ConversionRate, JobNoID, SourceID, uomID, uomMultiple, uomIDSKU, AckDate, OrderPO, InvoiceID, CustOrderRef)
+  SELECT WorkOrderID, WorkOrder, SalesOrder, AccountID, UserID, ItemNumber, OrderTypeID, ContractNo, OrderQty, @Qty, UnitPrice,
+    ItemDiscount, DateReq, DateRaised, getdate(), getdate(), @StatusID, @MethodID, @RefID, @LocationID, @LotID, @SerialID, @AddressID, @dsAddress,
+    ConversionRate, JobNoID, SourceID, uomID, uomMultiple, uomID, AckDate, CustOrderRef, 0, CustOrderRef
+  FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
+  UPDATE dbo.oe_lns SET OrderQty = OrderQty - @Qty, ShippedQty = isnull(ShippedQty, 0) + @Qty, StatusID = 3 WHERE WorkOrderID = @WorkOrderID
+  DECLARE @JobNoID int = (SELECT JobNoID FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID AND OrderQty <= 0)
+  IF @JobNoID IS NOT NULL BEGIN
+    IF @JobNoID > 0 BEGIN
+      EXEC dbo.int_inv_dereserve2 @JobNoID, 0, 0, -1
+      DELETE dbo.pro_cur WHERE JobNoID = @JobNoID AND OrderSourceID = 201
+    END
+    DELETE dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
+  END
+  SELECT 99
 END
 GO
 

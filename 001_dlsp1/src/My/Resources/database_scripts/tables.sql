@@ -157,7 +157,8 @@ CREATE TABLE dbo.ar_lns (
   uomIDSKU int NULL,
   uomMultiple decimal(19,5) NULL,
   WorkOrderID int NULL,
-  InvoiceID int NULL
+  InvoiceID int NULL,
+  reservLine bit NULL
 )
 GO
 
@@ -224,7 +225,8 @@ CREATE TABLE dbo.ar_oe_lns (
   uomMultiple decimal(19,5) NULL,
   UserID int NULL,
   WorkOrder nvarchar(100) NULL,
-  WorkOrderID int NULL
+  WorkOrderID int NULL,
+  CustOrderRef nvarchar(100) NULL
 )
 GO
 
@@ -249,7 +251,9 @@ CREATE TABLE dbo.ar_oe_sh (
   StatusID int NULL,
   TotalVolume decimal(19,5) NULL,
   TrackNo nvarchar(100) NULL,
-  TypeGoods nvarchar(100) NULL
+  TypeGoods nvarchar(100) NULL,
+  NetVolume decimal(19,5) NULL,
+  UserID int NULL
 )
 GO
 
@@ -1253,7 +1257,9 @@ CREATE TABLE dbo.pro_cur (
   OrphanOrder bit NULL,
   LocationID int NULL,
   LotID int NULL,
-  SerialID int NULL
+  SerialID int NULL,
+  dsAccountID int NULL,
+  AckBy nvarchar(50) NULL
 )
 GO
 
@@ -1281,7 +1287,9 @@ CREATE TABLE dbo.sh_pk (
   PQty int NULL,
   RefNo nvarchar(100) NULL,
   StatusID int NULL,
-  SerialID int NULL
+  SerialID int NULL,
+  LotID int NULL,
+  DateRaised datetime2(2) NULL
 )
 GO
 
