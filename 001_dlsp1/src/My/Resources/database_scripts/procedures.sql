@@ -553,7 +553,9 @@ CREATE PROCEDURE dbo.eq_ref_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.eq_ref (TagNo, TagName, TypeID, CategoryID, Location, InputRange, OutputRange, Manufacturer, Supplier, DateInstalled, ElapsedHrs, NetCost, DateRaised, LastUpdated)
+  VALUES (@TagNo, @TagName, @TypeID, @TypeID, @Location, @InputRange, @OutputRange, @Manufacturer, @Supplier, @DateInstalled, @ElapsedHours, @NetCost, getdate(), getdate())
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -574,7 +576,10 @@ CREATE PROCEDURE dbo.eq_ref_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  UPDATE dbo.eq_ref SET TagNo = @TagNo, TagName = @TagName, Manufacturer = @Manufacturer, Supplier = @Supplier, DateInstalled = @DateInstalled,
+    ElapsedHrs = @ElapsedHrs, InputRange = @InputRange, OutputRange = @OutputRange, AdditionalDetails = @AdditionalDetails, TypeID = @EquipTypeID,
+    CategoryID = @EquipTypeID, Location = @Location, NetCost = @NetCost, LastUpdated = getdate()
+  WHERE RecordID = @RecordID
 END
 GO
 
@@ -2039,7 +2044,15 @@ CREATE PROCEDURE dbo.pl_rpt_dc
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Debit control: suppliers whose oldest unpaid invoice is older than @days, then their invoices.
+  SELECT t.AccountID AS AccountNo, a.AccountName AS [Name], sum(t.Remaining) AS BalanceValue, min(t.DateRaised) AS Oldest, cur.CurrencySymbol
+  FROM dbo.pj_jr_trn t JOIN dbo.pl_acc a ON t.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+  WHERE t.Remaining <> 0 AND t.DateRaised < dateadd(day, -@days, getdate())
+  GROUP BY t.AccountID, a.AccountName, cur.CurrencySymbol ORDER BY t.AccountID
+  SELECT t.AccountID AS AccountNo, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.Net + t.Tax + t.Shipping AS InvoiceValue, t.Remaining AS BalanceValue, t.TransactionID AS InvoiceID
+  FROM dbo.pj_jr_trn t WHERE t.Remaining <> 0 AND t.DateRaised < dateadd(day, -@days, getdate())
+  ORDER BY t.AccountID, t.DateRaised
 END
 GO
 
@@ -2047,7 +2060,10 @@ CREATE PROCEDURE dbo.plant_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Plant types, equipment types and the customers a consignment warehouse can belong to.
+  SELECT PlantTypeID, PlantType FROM (VALUES (1, N'Warehouse'), (2, N'Production'), (3, N'Consignment Warehouse')) t (PlantTypeID, PlantType)
+  SELECT CategoryID AS EquipTypeID, Category AS EquipType, ParentCategoryID FROM dbo.eq_ty ORDER BY Category
+  SELECT AccountID, AccountName FROM dbo.sl_acc WHERE isnull(IsActive, 1) = 1 ORDER BY AccountName
 END
 GO
 
@@ -2056,7 +2072,13 @@ CREATE PROCEDURE dbo.plant_details
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT p.PlantID, p.PlantName, p.Area, p.TypeID AS PlantTypeID,
+    CASE p.TypeID WHEN 1 THEN N'Warehouse' WHEN 2 THEN N'Production' WHEN 3 THEN N'Consignment Warehouse' ELSE N'' END AS PlantType,
+    p.Notes, p.LabourRate, p.ExpenseRate, p.AccountID, isnull(a.AccountName, '') AS AccountName, p.LastUpdated,
+    (SELECT count(DISTINCT Location) FROM dbo.inv_sf s WHERE s.WarehouseID = p.PlantID) AS LocationsCount,
+    (SELECT count(*) FROM dbo.inv_sf s WHERE s.WarehouseID = p.PlantID) AS ItemLocationsCount
+  FROM dbo.plant_description p LEFT JOIN dbo.sl_acc a ON p.AccountID = a.AccountID
+  WHERE p.PlantID = @PlantID
 END
 GO
 
@@ -2065,7 +2087,10 @@ CREATE PROCEDURE dbo.plant_details_wrc_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The work centres (equipment) located at a plant.
+  SELECT e.RecordID AS EquipID, e.TagNo, e.TagName, isnull(t.Category, '') AS EquipType, e.Location, e.ElapsedHrs, e.NetCost
+  FROM dbo.eq_ref e JOIN dbo.plant_description p ON e.Location = p.PlantName LEFT JOIN dbo.eq_ty t ON e.TypeID = t.CategoryID
+  WHERE p.PlantID = @PlantID ORDER BY e.TagNo
 END
 GO
 
@@ -2080,7 +2105,9 @@ CREATE PROCEDURE dbo.plant_index_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  INSERT dbo.plant_description (PlantName, Area, TypeID, Notes, LabourRate, ExpenseRate, AccountID, DateRaised, LastUpdated)
+  VALUES (@PlantName, @Area, @TypeID, @Notes, @LabourRate, @ExpenseRate, @ConsignmentCustomer, getdate(), getdate())
+  SELECT SCOPE_IDENTITY()
 END
 GO
 
@@ -2092,7 +2119,13 @@ CREATE PROCEDURE dbo.pln_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Planning dashboard: jobs completed this week, month and year, and jobs open and late.
+  SELECT
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS CompletedWeek,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS CompletedMonth,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS CompletedYear,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2) AS OpenJobs,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2 AND DateReq < @YearEnd) AS LateJobs
 END
 GO
 
@@ -2121,7 +2154,12 @@ CREATE PROCEDURE dbo.pln_assy_rmdr
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Orphan back orders: component jobs whose assembly job no longer exists.
+  SELECT p.JobNoID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc, p.OrQty AS OnOrder, p.RQty + isnull(p.RInvQty, 0) AS Reserved,
+    p.ParentItem, p.ParentJobNoID, p.DateReq AS [Required]
+  FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
+  WHERE p.OrderSourceID = 200 AND NOT EXISTS (SELECT 1 FROM dbo.pro_cur x WHERE x.JobNoID = p.ParentJobNoID)
+  ORDER BY p.JobNo
 END
 GO
 
@@ -2241,7 +2279,12 @@ CREATE PROCEDURE dbo.pln_pro_rawmat_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Raw material demand: open component jobs per item against stock.
+  SELECT p.ItemNumber, i.ItemDesc, sum(p.OrQty) AS Required, sum(isnull(p.RQty, 0) + isnull(p.RInvQty, 0)) AS Reserved,
+    isnull((SELECT sum(LocStock) FROM dbo.inv_sf s WHERE s.ItemNumber = p.ItemNumber), 0) AS Stock
+  FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
+  WHERE p.OrderSourceID = 200
+  GROUP BY p.ItemNumber, i.ItemDesc ORDER BY p.ItemNumber
 END
 GO
 
@@ -2252,7 +2295,32 @@ CREATE PROCEDURE dbo.pln_resrv_lines_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The components to issue for an assembly order: its component jobs with their pick locations.
+  -- @Refresh first gives each component without a pick line one at its reserved location, else
+  -- at the location holding most; @LinesFilter 1 keeps the components that have a pick.
+  IF @Refresh = 1
+    INSERT dbo.sh_pk (ItemNumber, LineID, LocationID, OrderQty, PQty, RefNo, StatusID, BomMode, SerialID, LotID, DateRaised)
+    SELECT p.ItemNumber, p.JobNoID, s.LocationID, p.OrQty, CASE WHEN s.Qty < p.OrQty THEN s.Qty ELSE p.OrQty END, p.JobNo, 35, 1, 0, s.LotID, getdate()
+    FROM dbo.pro_cur p
+      CROSS APPLY (SELECT TOP 1 f.LocationID, f.LotID,
+                     isnull(f.LocStock, 0) + isnull((SELECT sum(v.Qty) FROM dbo.pln_resrv v WHERE v.JobNoID = p.JobNoID AND v.LocationID = f.LocationID), 0) AS Qty
+                   FROM dbo.inv_sf f WHERE f.ItemNumber = p.ItemNumber AND f.LocationTypeID = 1
+                   ORDER BY CASE WHEN EXISTS (SELECT 1 FROM dbo.pln_resrv v WHERE v.JobNoID = p.JobNoID AND v.LocationID = f.LocationID) THEN 0 ELSE 1 END,
+                     f.LocStock DESC) s
+    WHERE p.WorkOrderID = @WorkOrderID AND p.OrderSourceID = 200 AND s.Qty > 0
+      AND NOT EXISTS (SELECT 1 FROM dbo.sh_pk k WHERE k.LineID = p.JobNoID AND k.BomMode = 1)
+  SELECT p.JobNoID, p.WorkOrderID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc, p.OrQty, p.OrQty AS OnOrder, isnull(k.PQty, 0) AS Pick,
+    isnull(k.RowID, 0) AS PickID, isnull(k.LocationID, 0) AS LocationID, isnull(f.Location, '') AS Location, isnull(w.PlantName, '') AS Warehouse,
+    isnull(k.SerialID, 0) AS SerialID, isnull(ser.RecordNo, '') AS SerialNo, isnull(k.LotID, 0) AS LotID, isnull(lt.RecordNo, '') AS LotNo,
+    isnull(i.SerReq, 0) AS SerReq, isnull(i.LotReq, 0) AS LotReq,
+    convert(bit, CASE WHEN EXISTS (SELECT 1 FROM dbo.pln_resrv v WHERE v.JobNoID = p.JobNoID) THEN 1 ELSE 0 END) AS isReserved,
+    p.OrderSourceID, isnull(p.uomMultiple, 1) AS uomMultiple, len(p.JobNo) - len(replace(p.JobNo, '-', '')) AS Depth
+  FROM dbo.pro_cur p JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
+    LEFT JOIN dbo.sh_pk k ON k.LineID = p.JobNoID AND k.BomMode = 1 LEFT JOIN dbo.inv_sf f ON k.LocationID = f.LocationID
+    LEFT JOIN dbo.plant_description w ON f.WarehouseID = w.PlantID LEFT JOIN dbo.inv_ser ser ON k.SerialID = ser.RecordID
+    LEFT JOIN dbo.inv_lt lt ON k.LotID = lt.RecordID
+  WHERE p.WorkOrderID = @WorkOrderID AND p.OrderSourceID = 200 AND (isnull(@LinesFilter, 0) = 0 OR k.RowID IS NOT NULL)
+  ORDER BY p.JobNo
 END
 GO
 
@@ -2451,7 +2519,11 @@ CREATE PROCEDURE dbo.rpt_bght_itemty
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchases received in the period by item category.
+  SELECT isnull(t.Category, '') AS Category, sum(l.Rec) AS Quantity, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  GROUP BY t.Category ORDER BY t.Category
 END
 GO
 
@@ -2464,7 +2536,13 @@ CREATE PROCEDURE dbo.rpt_bght_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchase lines received in the period, filtered by supplier, status and item when given.
+  SELECT l.DateCompleted AS [Date], l.JobNo AS [LineNo], l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], l.ItemNumber,
+    i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice, l.Rec * l.UnitPrice AS Net, l.DelNoteNo, l.JobNoID, l.InvoiceID
+  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (isnull(@AccountID, 0) = 0 OR l.SupplierID = @AccountID)
+    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+  ORDER BY l.DateCompleted
 END
 GO
 
@@ -2475,7 +2553,12 @@ CREATE PROCEDURE dbo.rpt_bght_load2
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchase invoices in the period.
+  SELECT t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], t.Net, t.Tax, t.Shipping,
+    t.Net + t.Tax + t.Shipping AS Total, t.TransactionID AS InvoiceID
+  FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
+  WHERE t.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR t.AccountID = @AccountID)
+  ORDER BY t.DateRaised
 END
 GO
 
@@ -2486,7 +2569,11 @@ CREATE PROCEDURE dbo.rpt_bght_load_ct
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchase lines received per day.
+  SELECT convert(date, l.DateCompleted) AS [Date], count(*) AS Lines, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  GROUP BY convert(date, l.DateCompleted) ORDER BY 1
 END
 GO
 
@@ -2497,7 +2584,11 @@ CREATE PROCEDURE dbo.rpt_bght_reg
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchases received in the period by supplier region.
+  SELECT isnull(r.Region, '') AS Region, sum(l.Rec) AS Quantity, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.cu_rg r ON a.RegionID = r.RegionID
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  GROUP BY r.Region ORDER BY r.Region
 END
 GO
 
@@ -2508,7 +2599,11 @@ CREATE PROCEDURE dbo.rpt_comp_batch_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Batched jobs completed in the period.
+  SELECT l.BatchID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS Quantity, l.DateCompleted AS [Date]
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE isnull(l.BatchID, 0) > 0 AND l.DateCompleted BETWEEN @fromDate AND @tillDate AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+  ORDER BY l.BatchID, l.JobNo
 END
 GO
 
@@ -2661,7 +2756,14 @@ CREATE PROCEDURE dbo.rpt_gp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Gross profit on the lines shipped in the period: sale value against average cost.
+  SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
+    l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS UnitPrice, isnull(i.AvgVal, 0) AS StandardCost,
+    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, l.Disp * (l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) - isnull(i.AvgVal, 0)) AS GrossProfit,
+    l.WorkOrderID, l.JobNoID
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.DispDate BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR l.AccountID = @AccountID)
+  ORDER BY l.DispDate
 END
 GO
 
@@ -2688,7 +2790,13 @@ CREATE PROCEDURE dbo.rpt_pro_batch_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Production batches raised in the period: each batched job with its batch.
+  SELECT b.BatchID, p.JobNoID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc AS [Description], b.Qty AS Quantity, p.OrQty AS OnOrder,
+    p.DateReq AS [Required], isnull(st.StatusName, '') AS [Status]
+  FROM dbo.pro_batch b JOIN dbo.pro_cur p ON b.JobNoID = p.JobNoID LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
+    LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
+  WHERE p.DateRaised BETWEEN @fromDate AND @tillDate AND (isnull(@ItemNumber, '') = '' OR p.ItemNumber = @ItemNumber)
+  ORDER BY b.BatchID, p.JobNo
 END
 GO
 
@@ -2699,7 +2807,12 @@ CREATE PROCEDURE dbo.rpt_receiving_items
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Items received in the period (one supplier when @AccountID is not 0).
+  SELECT l.ItemNumber, i.ItemDesc AS [Description], sum(l.Rec) AS Quantity,
+    sum(l.Rec * l.UnitPrice) / CASE WHEN sum(l.Rec) = 0 THEN 1 ELSE sum(l.Rec) END AS UnitPrice, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY l.ItemNumber
 END
 GO
 
@@ -3143,7 +3256,12 @@ CREATE PROCEDURE dbo.su_act_receiving
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Deliveries received per supplier in the period.
+  SELECT l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Deliveries, sum(l.Rec) AS Quantity,
+    sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @fromDate AND @tillDate
+  GROUP BY l.SupplierID, a.AccountName ORDER BY l.SupplierID
 END
 GO
 
@@ -3157,7 +3275,20 @@ CREATE PROCEDURE dbo.su_act_sum
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Purchasing dashboard. Called with the week/month/year bounds, or with one period.
+  IF @WeekStart IS NOT NULL
+    SELECT
+      (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @WeekStart AND @YearEnd) AS DeliveriesWeek,
+      (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @MonthStart AND @YearEnd) AS DeliveriesMonth,
+      (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @YearStart AND @YearEnd) AS DeliveriesYear,
+      isnull((SELECT sum(Net) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @YearStart AND @YearEnd), 0) AS InvoicedYear,
+      (SELECT count(*) FROM dbo.pl_acc WHERE DateRaised BETWEEN @YearStart AND @YearEnd) AS NewSuppliers
+  ELSE
+    SELECT
+      (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @fromDate AND @tillDate) AS Deliveries,
+      isnull((SELECT sum(Rec * UnitPrice) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @fromDate AND @tillDate), 0) AS Net,
+      (SELECT count(*) FROM dbo.pj_jr_trn WHERE DateRaised BETWEEN @fromDate AND @tillDate) AS Invoices,
+      (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 1 AND DateRaised BETWEEN @fromDate AND @tillDate) AS Orders
 END
 GO
 
@@ -3171,7 +3302,12 @@ CREATE PROCEDURE dbo.su_act_sum2
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Top suppliers by value received, for the same two calling forms as su_act_sum.
+  DECLARE @f datetime2(2) = isnull(@fromDate, @YearStart), @t datetime2(2) = isnull(@tillDate, @YearEnd)
+  SELECT TOP 10 l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Deliveries, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @f AND @t
+  GROUP BY l.SupplierID, a.AccountName ORDER BY Net DESC
 END
 GO
 
@@ -3186,7 +3322,12 @@ CREATE PROCEDURE dbo.user_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- Returns the new user's ID, or 0 when the name is taken.
+  IF EXISTS (SELECT 1 FROM dbo.us_users WHERE UserName = @UserName) BEGIN SELECT 0 RETURN END
+  DECLARE @NewID int = isnull((SELECT max(UserID) FROM dbo.us_users), 0) + 1
+  INSERT dbo.us_users (UserID, UserName, UserPassword, FirstName, LastName, RoleID, DateCreated, LastUpdated, TypeID)
+  VALUES (@NewID, @UserName, @UserPassword, @FirstName, @LastName, @RoleID, @DateStarted, getdate(), 0)
+  SELECT @NewID
 END
 GO
 
@@ -3201,7 +3342,10 @@ CREATE PROCEDURE dbo.user_update
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- An empty password keeps the current one.
+  UPDATE dbo.us_users SET UserName = @UserName, UserPassword = CASE WHEN isnull(@UserPassword, '') = '' THEN UserPassword ELSE @UserPassword END,
+    FirstName = @FirstName, LastName = @LastName, RoleID = @RoleID, DateCreated = @DateStarted, LastUpdated = getdate()
+  WHERE UserID = @UserID
 END
 GO
 
@@ -3211,7 +3355,10 @@ CREATE PROCEDURE dbo.user_verify
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  -- The user of that name; @updateLogin stamps the login time.
+  IF @updateLogin = 1 UPDATE dbo.us_users SET LastLogin = getdate() WHERE UserName = @UserName
+  SELECT u.UserID, u.UserName, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
+  FROM dbo.us_users u LEFT JOIN dbo.us_roles r ON u.RoleID = r.RoleID WHERE u.UserName = @UserName
 END
 GO
 
@@ -3219,6 +3366,8 @@ CREATE PROCEDURE dbo.users_load
 AS
 BEGIN
   SET NOCOUNT ON
-  RETURN
+  SELECT u.UserID, u.UserName, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.DateCreated AS DateStarted,
+    u.LastLogin, u.LastUpdated, u.TypeID
+  FROM dbo.us_users u LEFT JOIN dbo.us_roles r ON u.RoleID = r.RoleID ORDER BY u.UserName
 END
 GO

@@ -158,7 +158,8 @@ CREATE TABLE dbo.ar_lns (
   uomMultiple decimal(19,5) NULL,
   WorkOrderID int NULL,
   InvoiceID int NULL,
-  reservLine bit NULL
+  reservLine bit NULL,
+  CompletedQty int NULL
 )
 GO
 
@@ -529,7 +530,8 @@ CREATE TABLE dbo.eq_ref (
   Supplier nvarchar(100) NULL,
   TagName nvarchar(100) NULL,
   TagNo nvarchar(100) NULL,
-  TypeID int NULL
+  TypeID int NULL,
+  AdditionalDetails nvarchar(max) NULL
 )
 GO
 
@@ -1194,7 +1196,8 @@ CREATE TABLE dbo.plant_description (
   LastUpdated datetime2(2) NULL,
   Notes nvarchar(max) NULL,
   PlantName nvarchar(100) NULL,
-  TypeID int NULL
+  TypeID int NULL,
+  DateRaised datetime2(2) NULL
 )
 GO
 
