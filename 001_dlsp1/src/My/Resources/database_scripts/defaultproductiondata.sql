@@ -4,6 +4,7 @@ INSERT dbo.app_lbl_gen (Code, Label) VALUES
   ('PICKREMOVE', N'Removed from pick list'), ('BOREINSTATE', N'Back order reinstated'),
   ('BOMREMOVE', N'Removed from assembly'), ('BATCHADD', N'Added to batch'),
   ('QTYINCREASED', N'Quantity increased'), ('QTYDECREASED', N'Quantity decreased'),
+  ('BOMITEMADDED', N'Component added'), ('BOMITEMREMOVE', N'Component removed'), ('ACCOUNTDEL', N'Account deleted'),
   ('PARENTSALEITEM', N'SALES ORDER'), ('PARENTSTOCKORDERITEM', N'STOCK ORDER'),
   ('ORDERSOURCE100', N'Stock'), ('ORDERSOURCE200', N'Assembly'), ('ORDERSOURCE201', N'Sales')
 INSERT dbo.app_info (Property, Value, Value2, Value3) VALUES ('JR_AGE', 30, 30, getdate())
