@@ -84,11 +84,16 @@ Public Class SqlScriptTests
     End Sub
 
     <Fact>
-    Public Sub EveryTableAndFunctionTheInlineSqlNamesIsCreated()
+    Public Sub EveryTableColumnAndFunctionTheInlineSqlNamesIsCreated()
         Dim tables = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).Select(Function(t) t.SchemaObjectName.BaseIdentifier.Value)
         Dim functions = Statements("database_scripts", "udf_functions").OfType(Of CreateFunctionStatement).Select(Function(f) f.Name.BaseIdentifier.Value)
         Dim wantTables As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim wantFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim columns = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
+            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
+            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+        Dim sqlWords As New HashSet(Of String)({"where", "on", "set", "join", "left", "inner", "cross", "outer", "order", "group", "select", "values", "with", "union"}, StringComparer.OrdinalIgnoreCase)
+        Dim missingColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In DataLayerFiles()
             For Each run In LiteralRuns(file)
                 For Each m As Match In Regex.Matches(run, "\b(?:from|join|into|update|delete|insert)\s+(?:dbo\.)?([a-z]\w*_\w*)", RegexOptions.IgnoreCase)
@@ -96,6 +101,16 @@ Public Class SqlScriptTests
                 Next
                 For Each m As Match In Regex.Matches(run, "\bdbo\.(\w+)\s*\(", RegexOptions.IgnoreCase)
                     wantFunctions.Add(m.Groups(1).Value)
+                Next
+                ' alias.Column, with the alias taken from "from|join|update|into table alias" in the same run.
+                Dim aliases As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                For Each m As Match In Regex.Matches(run, "\b(?:from|join|update|into)\s+(?:dbo\.)?([@#]?[a-z]\w*)(?:\s+(?:as\s+)?([a-z]\w*))?", RegexOptions.IgnoreCase)
+                    aliases(m.Groups(1).Value) = m.Groups(1).Value
+                    If m.Groups(2).Success AndAlso Not sqlWords.Contains(m.Groups(2).Value) Then aliases(m.Groups(2).Value) = m.Groups(1).Value
+                Next
+                For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)", RegexOptions.IgnoreCase)
+                    Dim table As String = Nothing
+                    If aliases.TryGetValue(m.Groups(1).Value, table) AndAlso columns.ContainsKey(table) AndAlso Not columns(table).Contains(m.Groups(2).Value) Then missingColumns.Add(table & "." & m.Groups(2).Value)
                 Next
             Next
             ' Table names handed out as strings (TransactionsDB, rjDB).
@@ -107,6 +122,46 @@ Public Class SqlScriptTests
         Assert.Empty(wantTables.Except(tables, StringComparer.OrdinalIgnoreCase))
         Assert.Equal(11, wantFunctions.Count)
         Assert.Empty(wantFunctions.Except(functions, StringComparer.OrdinalIgnoreCase))
+        Assert.True(missingColumns.Count = 0, String.Join(", ", missingColumns))
+    End Sub
+
+    <Fact>
+    Public Sub EveryColumnTheScriptsNameExistsInItsTable()
+        ' A column a table lacks makes CREATE PROCEDURE or a seed INSERT fail, which stops the script.
+        Dim columns = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
+            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
+            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+        Dim faults As New List(Of String)
+        For Each proc In {"procedures", "udf_functions", "defaultproductiondata", "defaultaccountdata"}.SelectMany(Function(n) Statements("database_scripts", n))
+            Dim name = If(TryCast(proc, CreateProcedureStatement)?.ProcedureReference.Name, TryCast(proc, CreateFunctionStatement)?.Name)?.BaseIdentifier.Value
+            Dim statements As New StatementFinder
+            proc.Accept(statements)
+            For Each st In statements.Found
+                Dim refs As New ReferenceCollector
+                st.Accept(refs)
+                Dim tableOf As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                For Each t In refs.Tables.Where(Function(x) columns.ContainsKey(x.Item1))
+                    tableOf(If(t.Item2, t.Item1)) = t.Item1
+                    If t.Item2 Is Nothing Then tableOf(t.Item1) = t.Item1
+                Next
+                Dim check = Sub(table As String, column As String)
+                                If Not columns(table).Contains(column) Then faults.Add(name & ": " & table & "." & column)
+                            End Sub
+                For Each c In refs.Qualified.Where(Function(x) tableOf.ContainsKey(x.Item1))
+                    check(tableOf(c.Item1), c.Item2)
+                Next
+                For Each c In refs.Written.Where(Function(x) columns.ContainsKey(x.Item1))
+                    check(c.Item1, c.Item2)
+                Next
+                ' With one table and nothing else to read from, a bare name is that table's column.
+                If refs.Tables.Count = 1 AndAlso tableOf.Count > 0 AndAlso Not refs.OtherSources Then
+                    For Each c In refs.Bare.Where(Function(x) Not refs.OutputNames.Contains(x))
+                        check(refs.Tables(0).Item1, c)
+                    Next
+                End If
+            Next
+        Next
+        Assert.True(faults.Count = 0, String.Join(vbLf, faults.Distinct()))
     End Sub
 
     ' ---- reading the data layer's source ----
@@ -118,6 +173,7 @@ Public Class SqlScriptTests
         Public Positional As Integer = -1
         Public OutputPositions As New List(Of Integer)
         Public Where As String
+    
     End Class
 
     Private Shared Function DataLayerFiles() As IEnumerable(Of String)
@@ -223,4 +279,71 @@ Public Class SqlScriptTests
         Dim assigned = New Regex("\b" & arg & "\s*(?:As\s+String\s*)?=\s*""\s*(\w+)\s*""\s*(?:$|Then|Else|End|:)", RegexOptions.IgnoreCase)
         Return body.SelectMany(Function(l) assigned.Matches(l).Cast(Of Match)).Select(Function(m) m.Groups(1).Value).ToList()
     End Function
+    ' Every SELECT block (subqueries too) and every INSERT, UPDATE and DELETE.
+    Private Class StatementFinder
+        Inherits TSqlFragmentVisitor
+        Public Found As New List(Of TSqlFragment)
+        Public Overrides Sub Visit(node As QuerySpecification)
+            Found.Add(node)
+        End Sub
+        Public Overrides Sub Visit(node As InsertSpecification)
+            Found.Add(node)
+        End Sub
+        Public Overrides Sub Visit(node As UpdateSpecification)
+            Found.Add(node)
+        End Sub
+        Public Overrides Sub Visit(node As DeleteSpecification)
+            Found.Add(node)
+        End Sub
+    End Class
+
+    ' The tables a statement reads (name, alias), the columns it names with a prefix, the columns
+    ' it writes (INSERT column lists, UPDATE ... SET targets) and its bare column names.
+    Private Class ReferenceCollector
+        Inherits TSqlFragmentVisitor
+        Public Tables As New List(Of Tuple(Of String, String))
+        Public Qualified As New List(Of Tuple(Of String, String))
+        Public Written As New List(Of Tuple(Of String, String))
+        Public Bare As New List(Of String)
+        Public OutputNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Public OtherSources As Boolean
+        Public Overrides Sub Visit(node As NamedTableReference)
+            Tables.Add(Tuple.Create(node.SchemaObject.BaseIdentifier.Value, node.Alias?.Value))
+        End Sub
+        Public Overrides Sub Visit(node As QueryDerivedTable)
+            OtherSources = True
+        End Sub
+        Public Overrides Sub Visit(node As VariableTableReference)
+            OtherSources = True
+        End Sub
+        Public Overrides Sub Visit(node As SchemaObjectFunctionTableReference)
+            OtherSources = True
+        End Sub
+        Public Overrides Sub Visit(node As InlineDerivedTable)
+            OtherSources = True
+        End Sub
+        Public Overrides Sub Visit(node As SelectScalarExpression)
+            If node.ColumnName IsNot Nothing Then OutputNames.Add(node.ColumnName.Value)
+        End Sub
+        Public Overrides Sub Visit(node As ColumnReferenceExpression)
+            Dim ids = node.MultiPartIdentifier?.Identifiers
+            If ids Is Nothing Then Return
+            If ids.Count = 2 Then Qualified.Add(Tuple.Create(ids(0).Value, ids(1).Value))
+            If ids.Count = 1 AndAlso node.ColumnType = ColumnType.Regular Then Bare.Add(ids(0).Value)
+        End Sub
+        Public Overrides Sub Visit(node As InsertSpecification)
+            Dim target = TryCast(node.Target, NamedTableReference)
+            If target Is Nothing Then Return
+            For Each c In node.Columns
+                Written.Add(Tuple.Create(target.SchemaObject.BaseIdentifier.Value, c.MultiPartIdentifier.Identifiers.Last().Value))
+            Next
+        End Sub
+        Public Overrides Sub Visit(node As UpdateSpecification)
+            Dim target = TryCast(node.Target, NamedTableReference)
+            If target Is Nothing Then Return
+            For Each a In node.SetClauses.OfType(Of AssignmentSetClause).Where(Function(x) x.Column IsNot Nothing)
+                Written.Add(Tuple.Create(target.SchemaObject.BaseIdentifier.Value, a.Column.MultiPartIdentifier.Identifiers.Last().Value))
+            Next
+        End Sub
+    End Class
 End Class

@@ -1039,7 +1039,8 @@ CREATE TABLE dbo.oe_vcr_jr (
   DateRaised datetime2(2) NULL,
   EffectiveTill datetime2(2) NULL,
   Used bit NULL,
-  Value decimal(19,5) NULL
+  Value decimal(19,5) NULL,
+  AccountNo int NULL
 )
 GO
 
