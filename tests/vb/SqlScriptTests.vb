@@ -108,6 +108,14 @@ Public Class SqlScriptTests
                     aliases(m.Groups(1).Value) = m.Groups(1).Value
                     If m.Groups(2).Success AndAlso Not sqlWords.Contains(m.Groups(2).Value) Then aliases(m.Groups(2).Value) = m.Groups(1).Value
                 Next
+                ' The columns INSERT lists and UPDATE ... SET write.
+                Dim written = Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*)\s*\(([^)]*)\)", RegexOptions.IgnoreCase).Cast(Of Match).
+                    SelectMany(Function(m) m.Groups(2).Value.Split(","c).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Trim().Trim("["c, "]"c)))).
+                    Concat(Regex.Matches(run, "\bupdate\s+([a-z]\w*_\w*)\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase).Cast(Of Match).
+                    SelectMany(Function(m) Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*\[?(\w+)\]?\s*=").Cast(Of Match).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Groups(1).Value))))
+                For Each w In written.Where(Function(x) columns.ContainsKey(x.Item1) AndAlso Regex.IsMatch(x.Item2, "^\w+$"))
+                    If Not columns(w.Item1).Contains(w.Item2) Then missingColumns.Add(w.Item1 & "." & w.Item2)
+                Next
                 For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)", RegexOptions.IgnoreCase)
                     Dim table As String = Nothing
                     If aliases.TryGetValue(m.Groups(1).Value, table) AndAlso columns.ContainsKey(table) AndAlso Not columns(table).Contains(m.Groups(2).Value) Then missingColumns.Add(table & "." & m.Groups(2).Value)
