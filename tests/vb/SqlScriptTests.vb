@@ -38,7 +38,8 @@ Public Class SqlScriptTests
         Dim all = ScriptNames.Select(Function(n) Tuple.Create("database_scripts", n)).Concat({Tuple.Create("database_scripts_updates", "updateto1_3_1")})
         For Each s In all
             Dim text = Script(s.Item1, s.Item2)
-            Assert.False(String.IsNullOrWhiteSpace(text), s.Item2)
+            ' The resource holds the whole .sql file it refers to, line ends included.
+            Assert.Equal(IO.File.ReadAllText(Path.Combine(SourceFolder(), "My", "Resources", s.Item1, s.Item2 & ".sql")), text)
             Assert.False(Regex.IsMatch(text, "(?<!\r)\n"), s.Item2 & " has a line end without CR, which RunScript does not split")
             Assert.Empty(Regex.Matches(text, "^(?!GO\r$).*GO\r$", RegexOptions.Multiline Or RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(m) s.Item2 & ": " & m.Value))
             For Each piece In Batches(text)
@@ -184,14 +185,18 @@ Public Class SqlScriptTests
     
     End Class
 
-    Private Shared Function DataLayerFiles() As IEnumerable(Of String)
+    Private Shared Function SourceFolder() As String
         Dim dir = New DirectoryInfo(Path.GetDirectoryName(New Uri(GetType(SqlScriptTests).Assembly.CodeBase).LocalPath))
         Do Until Directory.Exists(Path.Combine(dir.FullName, "001_dlsp1", "src"))
             dir = dir.Parent
         Loop
+        Return Path.Combine(dir.FullName, "001_dlsp1", "src")
+    End Function
+
+    Private Shared Function DataLayerFiles() As IEnumerable(Of String)
         ' The OLE DB layer and the second contracts copy send nothing to SQL Server.
         Dim notDataLayer = {"DB.vb", "Settings.vb", "serviceDataContracts.vb", "Anypar.vb"}
-        Return Directory.GetFiles(Path.Combine(dir.FullName, "001_dlsp1", "src"), "*.vb").Where(Function(f) Not notDataLayer.Contains(Path.GetFileName(f)))
+        Return Directory.GetFiles(SourceFolder(), "*.vb").Where(Function(f) Not notDataLayer.Contains(Path.GetFileName(f)))
     End Function
 
     Private Shared Function CodeLines(file As String) As String()
