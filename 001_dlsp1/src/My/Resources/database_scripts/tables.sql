@@ -311,7 +311,8 @@ CREATE TABLE dbo.cmp_clabels (
   Code nvarchar(100) NULL,
   LabelD nvarchar(100) NULL,
   LabelUD nvarchar(100) NULL,
-  LastUpdated datetime2(2) NULL
+  LastUpdated datetime2(2) NULL,
+  TypeID int NULL
 )
 GO
 
