@@ -160,7 +160,7 @@ Partial Public Class DashboardPage
             If DBytes IsNot Nothing Then
                 Dim ms As New System.IO.MemoryStream
                 ms.Write(DBytes, 0, DBytes.Length)
-                Dim dImage As New Drawing.Bitmap(ms)
+                Dim dImage As New System.Drawing.Bitmap(ms)
                 ms.Close()
                 imgDefImage.Stretch = Media.Stretch.None
 
@@ -343,6 +343,10 @@ Partial Public Class DashboardPage
             Dim dataEntry As New CompanySettingsPage
             navService.Navigate(dataEntry)
         End If
+    End Sub
+
+    Private Sub lnkCompanyNav_Click(sender As Object, e As RoutedEventArgs)
+        MouseUp_NavCompanyPage(sender, Nothing)
     End Sub
 
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)
