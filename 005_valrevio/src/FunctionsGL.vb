@@ -22,4 +22,19 @@ Public Class FunctionsGL
     Next
     Return ""
   End Function
+
+  ''' <summary>
+  ''' Fills a journal picker with the journals raised from fromDate to the end of tillDate, newest
+  ''' first; a JournalFilter above 1 keeps that journal category only. The selected value is the
+  ''' journal number. gl is left holding the range.
+  ''' </summary>
+  Public Shared Sub loadJournalIndex(ByVal cmb As ComboBox, ByRef gl As gartara.serviceDataContracts.glData, ByVal fromDate As Date, ByVal tillDate As Date, ByVal JournalFilter As Integer)
+    gl.fromDate = fromDate.Date
+    gl.tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)
+    Dim au As gartara.IAccountsJ = ChannelFactoryAJ.CreateChannel
+    cmb.DisplayMemberPath = "TransactionName"
+    cmb.SelectedValuePath = "JournalNo"
+    cmb.ItemsSource = au.gjIndex(gl, JournalFilter, My.Settings.UserID, m_UserS).DefaultView
+    CType(au, System.ServiceModel.Channels.IChannel).Close()
+  End Sub
 End Class

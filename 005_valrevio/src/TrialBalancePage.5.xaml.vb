@@ -113,9 +113,9 @@ Partial Public Class TrialBalancePage
                 If foc Then
                     t = New Layout.Table.Table
 
-                    t.Borders = New Borders With {.Style = Drawing2D.DashStyle.Solid, .Width = 0.5, .Color = Color.White}
-                    t.CellPaddings = New Paddings With {.All = 5}
-                    t.CellBorders = New Borders With {.Style = Drawing2D.DashStyle.Solid, .Width = 0.5, .Color = Color.White}
+                    t.Borders = New Borders(0.5, Color.White, Drawing2D.DashStyle.Solid)
+                    t.CellPaddings = New Paddings(5)
+                    t.CellBorders = New Borders(0.5, Color.White, Drawing2D.DashStyle.Solid)
 
                     'If first Page = True then place it after Header. Otherwise, place it right on the top of the page
                     t.Left = 25

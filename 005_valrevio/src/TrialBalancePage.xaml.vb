@@ -9,7 +9,6 @@ Imports Microsoft.Win32
 Imports gartara.serviceDataContracts
 Imports pelrirex
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class TrialBalancePage
     Inherits System.Windows.Controls.Page
 

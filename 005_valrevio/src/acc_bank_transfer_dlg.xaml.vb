@@ -355,7 +355,7 @@ Public Class AccountTransferDialog
 
             e.Graphics.DrawString(My.Settings.AccountName, fp, System.Drawing.Brushes.Black, xCardLeft, yCardTop)
             yCardTop += cHft
-            e.Graphics.DrawString(Addresses.AddressString(dtCmpAdr, , adrFr), fh, System.Drawing.Brushes.Black, xCardLeft, yCardTop)
+            e.Graphics.DrawString(Addresses.AddressString(dtCmpAdr, "", adrFr, True), fh, System.Drawing.Brushes.Black, xCardLeft, yCardTop)
             yCardTop += cellHeight * CSng(AddressLinesInString)
             yCardTop += cellHeight
             e.Graphics.DrawString("Transaction No: " & m_JournalNo.ToString(), fh, System.Drawing.Brushes.Black, xCardLeft, yCardTop)

@@ -643,6 +643,17 @@ Partial Public Class BankOtherTransactionPage
 #End Region
 
 #Region "Historical Datarows"
+    ''' <summary>
+    ''' Lists the journals of this activity in cmbDays for the date dialog's range.
+    ''' </summary>
+    Private Sub loadPreviousTrnIndex(ByVal fromDate As Date, ByVal tillDate As Date)
+        Try
+            FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, getJournalCategory())
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Journal Index"), ex, False)
+        End Try
+    End Sub
+
     Private Sub getGeneralJournalLedgerTransactionDB(ByVal JournalNo As Integer)
         If lf = 0 Then Exit Sub
 

@@ -1,5 +1,5 @@
 Option Compare Text
-Imports gartara.IAccounts
+Imports gartara
 Imports System.ServiceModel
 Imports System.Data
 Imports System.Windows

@@ -354,13 +354,4 @@ Partial Class TrialBalancePage
         End Try
     End Sub
 
-    Public Sub InitializeComponent()
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = True
-        Dim resourceLocater As New System.Uri("/valrevio;component/emptor_mn/acc_gl_trial_bal.xaml", System.UriKind.Relative)
-        System.Windows.Application.LoadComponent(Me, resourceLocater)
-    End Sub
-
 End Class

@@ -753,7 +753,7 @@ Public Class InvoiceCopyPage
                     text.Style = s1
 
                     text.AddContent("ItemNumber")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     c = r.AddCell()
                     c.WidthPercentage = 15
@@ -761,7 +761,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Description")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
 
                     ' Header and body rows must add the same optional cells in the same order with
@@ -773,7 +773,7 @@ Public Class InvoiceCopyPage
                         text = c.AddText()
                         text.Style = s1
                         text.AddContent("ContractNo")
-                        c.VerticalAlignment = Layout.VerticalAlignment.Center
+                        c.VerticalAlignment = Layout.VerticalAlignment.Middle
                     End If
 
                     c = r.AddCell()
@@ -782,7 +782,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("PO Quantity")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
 
                     c = r.AddCell()
@@ -791,7 +791,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("PO Unit Price")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
 
                     c = r.AddCell()
@@ -800,7 +800,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("PO Unit")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     c = r.AddCell()
                     c.WidthPercentage = 6
@@ -808,7 +808,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Line Total")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     tableNew = False
                 End If
@@ -1311,7 +1311,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("ItemNumber")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     c = r.AddCell()
                     c.WidthPercentage = 12
@@ -1319,7 +1319,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Description")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     If ContractNo = True Then
                         c = r.AddCell()
@@ -1328,7 +1328,7 @@ Public Class InvoiceCopyPage
                         text = c.AddText()
                         text.Style = s1
                         text.AddContent("ContractNo")
-                        c.VerticalAlignment = Layout.VerticalAlignment.Center
+                        c.VerticalAlignment = Layout.VerticalAlignment.Middle
                     End If
 
                     c = r.AddCell()
@@ -1337,7 +1337,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Quantity")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     c = r.AddCell()
                     c.WidthPercentage = 7
@@ -1345,7 +1345,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Unit")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
 
                     c = r.AddCell()
@@ -1354,7 +1354,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Unit Price")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
 
                     If Discount = True Then
@@ -1364,7 +1364,7 @@ Public Class InvoiceCopyPage
                         text = c.AddText()
                         text.Style = s1
                         text.AddContent("Discount %")
-                        c.VerticalAlignment = Layout.VerticalAlignment.Center
+                        c.VerticalAlignment = Layout.VerticalAlignment.Middle
                     End If
 
 
@@ -1374,7 +1374,7 @@ Public Class InvoiceCopyPage
                     text = c.AddText()
                     text.Style = s1
                     text.AddContent("Line Total")
-                    c.VerticalAlignment = Layout.VerticalAlignment.Center
+                    c.VerticalAlignment = Layout.VerticalAlignment.Middle
 
                     tableNew = False
                 End If

@@ -37,36 +37,6 @@ Public Class JournalRecordsPage
   Dim bmpNotPosted As New BitmapImage
 #End Region
 
-#Region "page controls"
-  Friend WithEvents RootPage As JournalRecordsPage
-  Friend WithEvents chkMonthInterval As System.Windows.Controls.CheckBox
-  Friend WithEvents DatePickerTransaction As System.Windows.Controls.DatePicker
-  Friend WithEvents btnPreviousDay As System.Windows.Controls.Button
-  Friend WithEvents btnNextDay As System.Windows.Controls.Button
-  Friend WithEvents sepDate1 As System.Windows.Controls.Border
-  Friend WithEvents btnSelectNewDate As System.Windows.Controls.Button
-  Friend WithEvents chkDecimals As System.Windows.Controls.CheckBox
-  Friend WithEvents btnTransferToGeneralLedger As System.Windows.Controls.Button
-  Friend WithEvents txtButtonTransfer As System.Windows.Controls.TextBlock
-  Friend WithEvents btnCopyClipBoard As System.Windows.Controls.Button
-  Friend WithEvents btnPrintDatatable As System.Windows.Controls.Button
-  Friend WithEvents btnExcelDatatable As System.Windows.Controls.Button
-  Friend WithEvents btnOK As System.Windows.Controls.Button
-  Friend WithEvents btnHelp As System.Windows.Controls.Button
-  Friend WithEvents cmbMainFilter As System.Windows.Controls.ComboBox
-  Friend WithEvents txtSubTitle3 As System.Windows.Controls.TextBlock
-  Friend WithEvents cmbItemNo As System.Windows.Controls.ComboBox
-  Friend WithEvents ContentGrid As System.Windows.Controls.Grid
-  Friend WithEvents txtTransferValue As System.Windows.Controls.TextBlock
-  Friend WithEvents txtRowCount As System.Windows.Controls.TextBlock
-  Friend WithEvents txtPrevious As System.Windows.Controls.TextBlock
-  Friend WithEvents hypPrevious As System.Windows.Documents.Hyperlink
-  Friend WithEvents lblCurrentPage As System.Windows.Controls.TextBox
-  Friend WithEvents lblPageCount As System.Windows.Controls.TextBlock
-  Friend WithEvents txtNext As System.Windows.Controls.TextBlock
-  Friend WithEvents hypNext As System.Windows.Documents.Hyperlink
-  Friend WithEvents txtInterval As System.Windows.Controls.TextBlock
-#End Region
 
   Public Sub New(ByVal Ledger As String)
     InitializeComponent()

@@ -224,7 +224,7 @@ Partial Public Class PurchaseLedgerSummaryPage
 
     Private Sub HyperLink_StatementsSummaryPage(sender As Object, e As RoutedEventArgs)
         Dim nst As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim pgst As New StatementsSummaryPage("PL")
+        Dim pgst As New InvoiceAgeingPage("PL")
         With nst
             .Navigate(pgst)
         End With

@@ -404,7 +404,7 @@ Public Class ReturnNoteConfirmDialog
             Dim arena As Obmevel.PDF.Page = pdf.Pages.AddPage()
             arena.Graphics.Brush = New SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
             arena.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
-            arena.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Draw)
+            arena.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -437,7 +437,7 @@ Public Class ReturnNoteConfirmDialog
             arena.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
             arena.Graphics.DrawString(30, 180, "Date:  " & Now.ToString(settings.getDisplayDateformat) & "         No: " & m_NoteNo)
 
-            arena.Graphics.DrawRoundRect(20, 195, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Draw)
+            arena.Graphics.DrawRoundRect(20, 195, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2

@@ -403,7 +403,7 @@ Partial Public Class NoteJournalCopyPage
                     text = cell.AddText()
                     text.Style = styleSmallHeader
                     text.AddContent("Invoice No")
-                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     cell = row.AddCell()
                     cell.WidthPercentage = 7.0F
@@ -411,7 +411,7 @@ Partial Public Class NoteJournalCopyPage
                     text = cell.AddText()
                     text.Style = styleSmallHeader
                     text.AddContent("ItemNumber")
-                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     cell = row.AddCell()
                     cell.WidthPercentage = 12.0F
@@ -419,7 +419,7 @@ Partial Public Class NoteJournalCopyPage
                     text = cell.AddText()
                     text.Style = styleSmallHeader
                     text.AddContent("Description")
-                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     cell = row.AddCell()
                     cell.WidthPercentage = 5.0F
@@ -427,7 +427,7 @@ Partial Public Class NoteJournalCopyPage
                     text = cell.AddText()
                     text.Style = styleSmallHeader
                     text.AddContent("Quantity")
-                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    cell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     cell = row.AddCell()
                     cell.WidthPercentage = 7.0F

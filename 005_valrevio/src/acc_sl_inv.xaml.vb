@@ -1520,7 +1520,7 @@ Partial Public Class SalesInvoicePage
             Dim pg As Obmevel.PDF.Page = doc.Pages.AddPage
             pg.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
             pg.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
-            pg.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.FillAndStroke)
+            pg.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.FillStroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -1581,7 +1581,7 @@ Partial Public Class SalesInvoicePage
             pg.Graphics.Font = New System.Drawing.Font("Arial", 7, System.Drawing.FontStyle.Regular)
             pg.Graphics.DrawString(360, 180, m_InvoiceNo)
 
-            pg.Graphics.DrawRoundRect(20, 195, 282.5, 115, 5, 5, Obmevel.Drawing.PaintMode.FillAndStroke)
+            pg.Graphics.DrawRoundRect(20, 195, 282.5, 115, 5, 5, Obmevel.Drawing.PaintMode.FillStroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -1591,7 +1591,7 @@ Partial Public Class SalesInvoicePage
             txt.AddContent(Addresses.AddressString(dtToAdr, dtIndex.Rows(idx).Item("AccountName").ToString, adrTo, False))
             txt.AddContent(Chr(13))
             txt.Spacings.Bottom = 10
-            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
             txt.Width = 280
             txt.Measure(pg.Graphics)
 
@@ -1599,7 +1599,7 @@ Partial Public Class SalesInvoicePage
             txt.Top = 205
             txt.Draw(pg.Graphics)
 
-            pg.Graphics.DrawRoundRect(302.5, 195, 287.5, 115, 5, 5, Obmevel.Drawing.PaintMode.FillAndStroke)
+            pg.Graphics.DrawRoundRect(302.5, 195, 287.5, 115, 5, 5, Obmevel.Drawing.PaintMode.FillStroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -1610,7 +1610,7 @@ Partial Public Class SalesInvoicePage
             txt.AddContent(lblAddress.Tag, stl9)
             txt.AddContent(Chr(13))
             txt.Spacings.Bottom = 10
-            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
             txt.Width = 280
             txt.Measure(pg.Graphics)
 
@@ -1765,7 +1765,7 @@ Partial Public Class SalesInvoicePage
                     txt.Style = stl9
                     txt.AddContent(dtPreview.Rows(r)("LineNo").ToString)
 
-                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                 End If
                 cll = row.AddCell
                 cll.WidthPercentage = 9
@@ -1773,14 +1773,14 @@ Partial Public Class SalesInvoicePage
                 txt = cll.AddText()
                 txt.Style = stl9
                 txt.AddContent(dtPreview.Rows(r)("ItemNumber").ToString)
-                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                 cll = row.AddCell
                 cll.WidthPercentage = 11
                 cll.BackColor = System.Drawing.Color.White
                 txt = cll.AddText()
                 txt.Style = stl9
                 txt.AddContent(dtPreview.Rows(r)("Description").ToString)
-                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                 If hasContractNo Then
                     cll = row.AddCell
                     cll.WidthPercentage = 8
@@ -1803,14 +1803,14 @@ Partial Public Class SalesInvoicePage
                 txt = cll.AddText()
                 txt.Style = stl9
                 txt.AddContent(Convert.ToDecimal(dtPreview.Rows(r)("UnitPrice")).ToString("N2"))
-                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Far
+                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
                 cll = row.AddCell
                 cll.WidthPercentage = 5
                 cll.BackColor = System.Drawing.Color.White
                 txt = cll.AddText()
                 txt.Style = stl9
                 txt.AddContent(dtPreview.Rows(r)("Unit").ToString)
-                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Far
+                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
                 If hasDiscount Then
                     cll = row.AddCell
                     cll.WidthPercentage = 7
@@ -1818,7 +1818,7 @@ Partial Public Class SalesInvoicePage
                     txt = cll.AddText()
                     txt.Style = stl9
                     txt.AddContent(Convert.ToDecimal(dtPreview.Rows(r)("ItemDiscount")).ToString("N2"))
-                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Far
+                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
                 End If
                 cll = row.AddCell
                 cll.WidthPercentage = 7
@@ -1828,7 +1828,7 @@ Partial Public Class SalesInvoicePage
                 ' Line total = Quantity × UnitPrice × (1 − ItemDiscount / 100), so 2 at 50 with a
                 ' 10% discount gives 90.00.
                 txt.AddContent(Convert.ToDecimal(Convert.ToDecimal(dtPreview.Rows(r)("Quantity")) * Convert.ToDecimal(dtPreview.Rows(r)("UnitPrice")) * (1 - Convert.ToDecimal(dtPreview.Rows(r)("ItemDiscount")) / 100)).ToString("N2"))
-                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Far
+                txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
 
                 If hasSerialNo Then
                     If Not dtPreview.Rows(r)("SerialNo").ToString = "" Then
@@ -1839,7 +1839,7 @@ Partial Public Class SalesInvoicePage
                         txt.Style = stl9
                         txt.AddContent("Serial No:  ")
                         txt.AddContent(dtPreview.Rows(r)("SerialNo").ToString)
-                        txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+                        txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                     End If
                 End If
 
@@ -1894,7 +1894,7 @@ Partial Public Class SalesInvoicePage
             txt.AddContent("Amount Due:", stl9h)
             txt.AddContent(Chr(13))
             txt.Spacings.Bottom = 10
-            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Near
+            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
             txt.Width = 70
             txt.Measure(pg.Graphics)
 
@@ -1922,7 +1922,7 @@ Partial Public Class SalesInvoicePage
             txt.AddContent(Chr(13))
             txt.AddContent(txtOutstanding.Text, stl9)
             txt.Spacings.Bottom = 10
-            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Far
+            txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
             txt.Width = 70
             txt.Measure(pg.Graphics)
 
