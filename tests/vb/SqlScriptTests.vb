@@ -173,6 +173,81 @@ Public Class SqlScriptTests
         Assert.True(faults.Count = 0, String.Join(vbLf, faults.Distinct()))
     End Sub
 
+    <Fact>
+    Public Sub EveryCodeTheProgramFixesHasItsSeedRow()
+        ' The values gartara's code classes and the client's role list send, each against the seed
+        ' row that names it in a new database: the row stands under that value and reads as the member.
+        Dim faults As New List(Of String)
+        Dim check = Sub(table As String, idColumn As String, nameColumn As String, typeID As String, codes As IEnumerable(Of KeyValuePair(Of String, Integer)))
+                        Dim rows = SeedRows(table).Where(Function(r) typeID Is Nothing OrElse r("TypeID") = typeID).ToList()
+                        For Each code In codes
+                            Dim row = rows.FirstOrDefault(Function(r) r.ContainsKey(idColumn) AndAlso r(idColumn) = code.Value.ToString())
+                            If row Is Nothing Then
+                                faults.Add(table & ": no row " & code.Value & " for " & code.Key)
+                            ElseIf Not NamesAgree(code.Key, row(nameColumn)) Then
+                                faults.Add(table & ": row " & code.Value & " is " & row(nameColumn) & ", the program's " & code.Key)
+                            End If
+                        Next
+                    End Sub
+        check("gl_trn_types", "CodeID", "CodeName", Nothing, SharedValues(GetType(gartara.Enum2.glTrnTypes)))
+        check("inv_trn_ty", "TransactionTypeID", "TransactionType", Nothing, SharedValues(GetType(gartara.Enum2.InventoryTrnTypes)))
+        check("oe_ty", "OrderTypeID", "OrderType", Nothing, EnumValues(GetType(gartara.Enum2.SalesOrderTypes)))
+        check("inv_loc_ty", "LocationTypeID", "LocationCode", Nothing, EnumValues(GetType(gartara.Enum2.InventoryTypes)))
+        check("app_lbl_str3", "CodeID", "Label", "1", EnumValues(GetType(gartara.Enum2.NonStockLocations)))
+        check("app_lbl_str3", "CodeID", "Label", "3", EnumValues(GetType(gartara.Enum1.AddressTypes)))
+        check("pro_st", "StatusID", "StatusName", Nothing, EnumValues(GetType(gartara.Enum1.QuotationStatus)))
+        Dim roles = Enumerable.Range(0, 3).Select(Function(i) valrevio.UserRolesCache.RoleID(i)).ToList()
+        check("us_roles", "RoleID", "RoleName", Nothing, roles.Select(Function(id) New KeyValuePair(Of String, Integer)(valrevio.UserRolesCache.Name(id), id)))
+        ' The built-in user holds the role the permission checks let through.
+        Dim admin = SeedRows("us_users").Single(Function(r) r("TypeID") = "1")
+        If valrevio.UserRolesCache.Name(CInt(admin("RoleID"))) <> "Administrator" Then faults.Add("us_users: the built-in user has role " & admin("RoleID"))
+        Assert.True(faults.Count = 0, String.Join(vbLf, faults))
+    End Sub
+
+    ' ---- reading the seed rows and the code values ----
+
+    ' The rows the seed scripts insert into a table: column name to literal text.
+    Private Shared Function SeedRows(table As String) As List(Of Dictionary(Of String, String))
+        Dim rows As New List(Of Dictionary(Of String, String))
+        For Each ins In {"defaultproductiondata", "defaultaccountdata"}.SelectMany(Function(n) Statements("database_scripts", n)).OfType(Of InsertStatement)
+            Dim spec = ins.InsertSpecification
+            If Not String.Equals(DirectCast(spec.Target, NamedTableReference).SchemaObject.BaseIdentifier.Value, table, StringComparison.OrdinalIgnoreCase) Then Continue For
+            For Each values In DirectCast(spec.InsertSource, ValuesInsertSource).RowValues
+                Dim row As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                For i = 0 To spec.Columns.Count - 1
+                    row(spec.Columns(i).MultiPartIdentifier.Identifiers.Last().Value) = LiteralText(values.ColumnValues(i))
+                Next
+                rows.Add(row)
+            Next
+        Next
+        Return rows
+    End Function
+
+    Private Shared Function LiteralText(e As ScalarExpression) As String
+        Dim unary = TryCast(e, UnaryExpression)
+        If unary IsNot Nothing Then Return If(unary.UnaryExpressionType = UnaryExpressionType.Negative, "-", "") & LiteralText(unary.Expression)
+        Return TryCast(e, Literal)?.Value
+    End Function
+
+    ' The codes a class of shared functions returns (Enum2.glTrnTypes and the like), by function name.
+    Private Shared Function SharedValues(t As Type) As IEnumerable(Of KeyValuePair(Of String, Integer))
+        Return t.GetMethods(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly).Where(Function(m) m.GetParameters().Length = 0).
+            Select(Function(m) New KeyValuePair(Of String, Integer)(m.Name, CInt(m.Invoke(Nothing, Nothing))))
+    End Function
+
+    ' An enum's values under the first member declared for each (the others are aliases).
+    Private Shared Function EnumValues(t As Type) As IEnumerable(Of KeyValuePair(Of String, Integer))
+        Return t.GetFields(BindingFlags.Public Or BindingFlags.Static).GroupBy(Function(f) CInt(f.GetValue(Nothing))).
+            Select(Function(g) New KeyValuePair(Of String, Integer)(g.First().Name, g.Key))
+    End Function
+
+    ' A row's name reads as a member when each of its words begins with one of the member's words:
+    ' "Opening Balance" for OpeningBal, "Gross Profit" for ProfitLossGrossProfit.
+    Private Shared Function NamesAgree(member As String, name As String) As Boolean
+        Dim parts = Regex.Matches(member, "[A-Z]+(?![a-z])|[A-Z]?[a-z]+|[0-9]+").Cast(Of Match).Select(Function(m) m.Value.ToLowerInvariant()).ToList()
+        Return name.Split({" "c, "-"c}, StringSplitOptions.RemoveEmptyEntries).All(Function(w) parts.Any(Function(p) w.ToLowerInvariant().StartsWith(p)))
+    End Function
+
     ' ---- reading the data layer's source ----
 
     Private Class CallSite

@@ -15,22 +15,27 @@ INSERT dbo.app_lbl_str3 (TypeID, CodeID, Label) VALUES
   (3, 1, N'Invoice'), (3, 2, N'Purchasing'), (3, 3, N'Sales'), (3, 4, N'Shipping')
 INSERT dbo.app_lbl_views (CodeID, Label) VALUES (1, N'Main'), (2, N'Front'), (3, N'Back'), (4, N'Side'), (5, N'Detail')
 INSERT dbo.pro_st (StatusID, StatusName, Display, UserUpdate) VALUES
-  (1, N'New', 1, 0), (3, N'Open', 1, 1), (12, N'In Progress', 0, 0), (13, N'Closed', 0, 0),
-  (16, N'Converted', 0, 0), (20, N'On Hold', 1, 1), (22, N'Active', 0, 0), (23, N'Inactive', 0, 0),
-  (25, N'Acknowledged', 1, 1), (31, N'Orphaned', 1, 0), (34, N'Available', 0, 0), (35, N'On Pick List', 1, 0),
-  (99, N'Completed', 1, 0)
-INSERT dbo.inv_bb (BuildBuyID, BuildBuy) VALUES (1, N'Buy'), (2, N'Build')
+  (1, N'New', 1, 0), (2, N'Waiting Supplier', 1, 0), (3, N'Open', 1, 1), (5, N'Shipped', 0, 0), (12, N'In Progress', 0, 0),
+  (13, N'Closed', 0, 0), (16, N'Converted', 0, 0), (20, N'On Hold', 1, 1), (21, N'Invoiced', 0, 0), (22, N'Active', 0, 0),
+  (23, N'Inactive', 0, 0), (25, N'Acknowledged', 1, 1), (31, N'Orphaned', 1, 0), (34, N'Available', 0, 0),
+  (35, N'On Pick List', 1, 0), (99, N'Completed', 1, 0)
+-- BuildBuy of items, jobs and completed lines: 0 build, 1 buy, 2 from stock.
+INSERT dbo.inv_bb (BuildBuyID, BuildBuy) VALUES (0, N'Build'), (1, N'Buy'), (2, N'Stock')
 INSERT dbo.inv_loc_ty (LocationTypeID, LocationCode) VALUES (1, N'INV'), (2, N'QA'), (3, N'HLD'), (4, N'EXT')
+-- Enum2.InventoryTrnTypes (4 is not used).
 INSERT dbo.inv_trn_ty (TransactionTypeID, TransactionType) VALUES
-  (1, N'Receipt'), (2, N'Stock Issue'), (3, N'Warehouse Sales'), (4, N'Transfer'), (5, N'Debit'),
-  (6, N'Credit'), (7, N'Stock Take'), (8, N'Returns'), (9, N'Raw Material Issue'), (10, N'Order Completed')
+  (1, N'Stock Take'), (2, N'Stock Issue'), (3, N'Order Completed'), (5, N'Transfer'), (6, N'Ship'),
+  (7, N'Returns'), (8, N'Warehouse Sales'), (9, N'Distribution'), (10, N'Raw Material Issue')
 INSERT dbo.oe_ty (OrderTypeID, OrderType) VALUES (1, N'Sales Order'), (2, N'Distribution'), (3, N'Warranty'), (4, N'Service'), (5, N'Warehouse Sales')
 INSERT dbo.inv_uom (uomDescription, uomMultiple, LastUpdated, TypeID, parentID) VALUES (N'Each', 1, getdate(), 1, 1)
 INSERT dbo.inv_sp_ty (TypeName) VALUES (N'Standard')
 INSERT dbo.su_types (TypeName) VALUES (N'Standard')
 INSERT dbo.inv_ty (ParentCategoryID, Category) VALUES (0, N'General')
-INSERT dbo.us_roles (RoleName, DateRaised) VALUES (N'Administrator', getdate())
+-- The roles the program checks: 2 Administrator, 3 Operations, 4 Inventory.
+SET IDENTITY_INSERT dbo.us_roles ON
+INSERT dbo.us_roles (RoleID, RoleName, DateRaised) VALUES (2, N'Administrator', getdate()), (3, N'Operations', getdate()), (4, N'Inventory', getdate())
+SET IDENTITY_INSERT dbo.us_roles OFF
 GO
 -- The built-in user (TypeID 1), which UserUpdate never deletes.
-INSERT dbo.us_users (UserID, UserName, FirstName, LastName, RoleID, TypeID, DateCreated, LastUpdated) VALUES (1, N'admin', N'System', N'Administrator', 1, 1, getdate(), getdate())
+INSERT dbo.us_users (UserID, UserName, FirstName, LastName, RoleID, TypeID, DateCreated, LastUpdated) VALUES (1, N'admin', N'System', N'Administrator', 2, 1, getdate(), getdate())
 GO

@@ -324,7 +324,7 @@ BEGIN
   DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom))
   SELECT
     (SELECT count(*) FROM dbo.inv_in i WHERE i.BuildBuy = 1 AND i.ReOrderLevel > 0 AND i.ReOrderLevel > isnull((SELECT sum(s.LocStock) FROM dbo.inv_sf s WHERE s.ItemNumber = i.ItemNumber AND s.LocationTypeID = @LocTypeID), 0)) AS MinStockReOrderBuy,
-    (SELECT count(*) FROM dbo.inv_in i WHERE i.BuildBuy = 2 AND i.ReOrderLevel > 0 AND i.ReOrderLevel > isnull((SELECT sum(s.LocStock) FROM dbo.inv_sf s WHERE s.ItemNumber = i.ItemNumber AND s.LocationTypeID = @LocTypeID), 0)) AS MinStockReOrderBuild,
+    (SELECT count(*) FROM dbo.inv_in i WHERE i.BuildBuy = 0 AND i.ReOrderLevel > 0 AND i.ReOrderLevel > isnull((SELECT sum(s.LocStock) FROM dbo.inv_sf s WHERE s.ItemNumber = i.ItemNumber AND s.LocationTypeID = @LocTypeID), 0)) AS MinStockReOrderBuild,
     (SELECT count(*) FROM dbo.oe_lns WHERE DateReq < @todayFrom) AS ShippingLate,
     (SELECT count(*) FROM dbo.oe_lns WHERE DateReq BETWEEN @todayFrom AND dateadd(day, @ShippingWindow, @todayTill)) AS ShippingNext,
     (SELECT count(*) FROM dbo.ar_oe_sh WHERE DateRaised BETWEEN @todayFrom AND @todayTill) AS ShippingConsignmentsToday,
@@ -332,8 +332,8 @@ BEGIN
   SELECT
     (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 1 AND isnull(OrderLoaded, 0) = 0) AS buyNotPrinted,
     (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 1 AND OrderLoaded = 1) AS buyPrinted,
-    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2 AND isnull(OrderLoaded, 0) = 0) AS BuildNotPrinted,
-    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2 AND OrderLoaded = 1) AS BuildPrinted,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 0 AND isnull(OrderLoaded, 0) = 0) AS BuildNotPrinted,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 0 AND OrderLoaded = 1) AS BuildPrinted,
     (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @todayFrom AND @todayTill) AS ReceivedToday,
     (SELECT count(*) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @yesterdayFrom AND @yesterdayTill) AS ReceivedYesterday,
     (SELECT count(*) FROM dbo.oe_lns WHERE DateRaised BETWEEN @todayFrom AND @todayTill)
@@ -609,7 +609,7 @@ BEGIN
     (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30) AS intInvoicesAgeing30DaysPJCount,
     isnull((SELECT sum(Remaining) FROM dbo.pj_jr_trn WHERE Remaining <> 0), 0) AS TotalInvoicesAgeingPJ,
     (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0) AS TotalInvoicesCountPJ
-  -- Bank lines: current-asset accounts that are not control accounts named in gl_defaults.
+  -- Bank lines: bank and credit card accounts (types 9 and 10).
   SELECT
     isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankDRToday,
     count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankDRTodayCount,
@@ -620,7 +620,7 @@ BEGIN
     isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankCRYesterday,
     count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankCRYesterdayCount
   FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID = 2 AND g.AccountID NOT IN (SELECT AccountID FROM dbo.gl_defaults WHERE AccountID IS NOT NULL)
+  WHERE g.AccountTypeID BETWEEN 9 AND 10
     AND t.DateRaised BETWEEN @yesterdayFrom AND @todayTill
   SELECT
     (SELECT count(*) FROM dbo.sj_jr_trn WHERE isnull(Posted, 0) = 0) AS SJToPost,
@@ -740,16 +740,16 @@ CREATE PROCEDURE dbo.gl_rpt_balsh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Balance sheet at @tillDate: asset, liability and capital accounts (types 1 to 4), then the
+  -- Balance sheet at @tillDate: asset, liability and capital accounts (types 5 and up), then the
   -- profit for the period to be carried into capital.
   SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, isnull(sum(t.Value), 0) AS BalanceValue
   FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
-  WHERE ty.TypeID <= 4
+  WHERE ty.TypeID >= 5
   GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
   SELECT -isnull(sum(t.Value), 0) AS BalanceValue
   FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID >= 5 AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  WHERE g.AccountTypeID <= 4 AND t.DateRaised BETWEEN @fromDate AND @tillDate
 END
 GO
 
@@ -793,15 +793,15 @@ CREATE PROCEDURE dbo.gl_rpt_prls_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Profit and loss for the period: income and expense accounts (types 5 and up), then the net result.
+  -- Profit and loss for the period: income and expense accounts (types 1 to 4), then the net result.
   SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, -isnull(sum(t.Value), 0) AS BalanceValue
   FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  WHERE ty.TypeID >= 5
+  WHERE ty.TypeID <= 4
   GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
   SELECT -isnull(sum(t.Value), 0) AS BalanceValue
   FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID >= 5 AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  WHERE g.AccountTypeID <= 4 AND t.DateRaised BETWEEN @fromDate AND @tillDate
 END
 GO
 
@@ -839,15 +839,15 @@ CREATE PROCEDURE dbo.gl_rpt_trading_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Trading account for the financial year so far: income and cost types, then gross profit.
+  -- Trading account for the financial year so far: sales and cost of sales (types 1 and 3), then gross profit.
   DECLARE @yrStart datetime2(2) = isnull((SELECT TOP 1 FiscalYear FROM dbo.cmp_dt ORDER BY AccountID), datefromparts(year(getdate()), 1, 1))
   SELECT ty.TypeID, ty.TypeDesc, -isnull(sum(t.Value), 0) AS BalanceValue
   FROM dbo.gl_types ty LEFT JOIN dbo.gl_acc g ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised >= @yrStart
-  WHERE ty.TypeID BETWEEN 5 AND 7 GROUP BY ty.TypeID, ty.TypeDesc ORDER BY ty.TypeID
+  WHERE ty.TypeID IN (1, 3) GROUP BY ty.TypeID, ty.TypeDesc ORDER BY ty.TypeID
   SELECT -isnull(sum(t.Value), 0) AS GrossProfit
   FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID BETWEEN 5 AND 7 AND t.DateRaised >= @yrStart
+  WHERE g.AccountTypeID IN (1, 3) AND t.DateRaised >= @yrStart
 END
 GO
 
@@ -920,7 +920,7 @@ BEGIN
     OUTER APPLY (SELECT TOP 1 s.AccountID, s.UnitPrice, s.ContractNo, s.uomID FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
   WHERE i.ItemNumber = @ItemNumber
   IF @@ROWCOUNT = 0 BEGIN RAISERROR('Unknown item %s', 16, 1, @ItemNumber) RETURN END
-  IF (SELECT BuildBuy FROM dbo.inv_in WHERE ItemNumber = @ItemNumber) = 2 BEGIN
+  IF (SELECT BuildBuy FROM dbo.inv_in WHERE ItemNumber = @ItemNumber) = 0 BEGIN
     DECLARE @Child varchar(50), @Qty int, @n int = 0, @ChildNo nvarchar(255), @ChildID int, @ChildDate datetime2(2) = dateadd(day, -1, @DateReq)
     DECLARE c CURSOR LOCAL FAST_FORWARD FOR SELECT ChildItem, Qty FROM dbo.bm_prs WHERE ItemNumber = @ItemNumber ORDER BY ChildItem
     OPEN c
@@ -1428,9 +1428,9 @@ BEGIN
   SET NOCOUNT ON
   -- Production and purchasing completed this week, month and year to date.
   SELECT
-    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS BuiltWeek,
-    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS BuiltMonth,
-    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS BuiltYear,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 0 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS BuiltWeek,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 0 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS BuiltMonth,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 0 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS BuiltYear,
     isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS ReceivedWeek,
     isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS ReceivedMonth,
     isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 1 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS ReceivedYear,
@@ -1764,9 +1764,9 @@ CREATE PROCEDURE dbo.oe_quo_nc_update
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Records contact with a prospect; @Delete 1 closes the quotation.
-  UPDATE dbo.oe_quo_nc SET LastContacted = @LastContacted, Deleted = CASE WHEN @Delete = 1 THEN 1 ELSE isnull(Deleted, 0) END WHERE RecordID = @RecordID
-  IF @Delete = 1 UPDATE dbo.oe_quo SET StatusID = 13, LastUpdated = getdate() WHERE RecordID = @RecordID
+  -- Records contact with a prospect; @Delete 99 closes the quotation.
+  UPDATE dbo.oe_quo_nc SET LastContacted = @LastContacted, Deleted = CASE WHEN @Delete = 99 THEN 1 ELSE isnull(Deleted, 0) END WHERE RecordID = @RecordID
+  IF @Delete = 99 UPDATE dbo.oe_quo SET StatusID = 13, LastUpdated = getdate() WHERE RecordID = @RecordID
 END
 GO
 
@@ -1856,8 +1856,8 @@ CREATE PROCEDURE dbo.pj_lines_update
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Ties a received line to the supplier invoice with the price invoiced.
-  UPDATE dbo.ar_lns SET UnitPrice = @UnitPrice, InvoiceID = @InvoiceID, ShipMethodID = @ShipMethodID, ConversionRate = @ConversionRate,
+  -- Ties a received line to the supplier invoice with the price invoiced (status 21, invoiced).
+  UPDATE dbo.ar_lns SET StatusID = 21, UnitPrice = @UnitPrice, InvoiceID = @InvoiceID, ShipMethodID = @ShipMethodID, ConversionRate = @ConversionRate,
     SupplierID = @AccountID
   WHERE TransactionID = @TransactionID
 END
@@ -2121,11 +2121,11 @@ BEGIN
   SET NOCOUNT ON
   -- Planning dashboard: jobs completed this week, month and year, and jobs open and late.
   SELECT
-    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS CompletedWeek,
-    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS CompletedMonth,
-    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 2 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS CompletedYear,
-    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2) AS OpenJobs,
-    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 2 AND DateReq < @YearEnd) AS LateJobs
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 0 AND DateCompleted BETWEEN @WeekStart AND @YearEnd), 0) AS CompletedWeek,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 0 AND DateCompleted BETWEEN @MonthStart AND @YearEnd), 0) AS CompletedMonth,
+    isnull((SELECT sum(Rec) FROM dbo.ar_lns WHERE BuildBuy = 0 AND DateCompleted BETWEEN @YearStart AND @YearEnd), 0) AS CompletedYear,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 0) AS OpenJobs,
+    (SELECT count(*) FROM dbo.pro_cur WHERE BuildBuy = 0 AND DateReq < @YearEnd) AS LateJobs
 END
 GO
 
@@ -2412,7 +2412,7 @@ BEGIN
     INSERT dbo.ar_lns (JobNoID, WorkOrderID, StatusID, JobNo, ItemNumber, Rec, UnitPrice, DateRaised, DateCompleted, DateReq, ParentItem, ParentJobNoID,
       OrderQty, ConversionRate, BuildBuy, OrderSourceID, AckDate, SupplierID, CustomerID, PContractNo, AssyQty, LocationID, uomID, uomMultiple,
       AddressID, LotID, SerialID, DelNoteNo, ShipMethodID, dsLine, StockOrderX)
-    SELECT JobNoID, WorkOrderID, 99, JobNo, ItemNumber, @QtyReceived, UnitPrice, DateRaised, getdate(), DateReq, ParentItem, ParentJobNoID,
+    SELECT JobNoID, WorkOrderID, CASE WHEN BuildBuy = 1 THEN 20 ELSE 99 END, JobNo, ItemNumber, @QtyReceived, UnitPrice, DateRaised, getdate(), DateReq, ParentItem, ParentJobNoID,
       OrderQty, ConversionRate, BuildBuy, OrderSourceID, AckDate, SupplierID, CustomerID, ContractNo, AssyQty, @LocationID, uomID, uomMultiple,
       AddressID, @LotID, @SerialID, @AdviceNoteNo, ShipMethodID, dsLine, StockOrderX
     FROM dbo.pro_cur WHERE JobNoID = @JobNoID

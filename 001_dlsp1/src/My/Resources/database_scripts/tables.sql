@@ -649,7 +649,7 @@ GO
 
 CREATE TABLE dbo.inv_bb (
   BuildBuyID int NOT NULL PRIMARY KEY,
-  BuildBuy int NULL
+  BuildBuy nvarchar(100) NULL
 )
 GO
 
