@@ -112,6 +112,18 @@ Partial Public Class acc_ledger_trs_dlg
     End Function
 
     ''' <summary>
+    ''' The code the service's posting takes for the journal's table (sj, pj, cn or dn); the other
+    ''' journals have none.
+    ''' </summary>
+    Private Function getjournalNameAbrv() As String
+        If m_jr = gartara.ReportEnums.journalName.Sales Then Return StringsA.JRNNameSalesAbrv()
+        If m_jr = gartara.ReportEnums.journalName.Purchasing Then Return StringsA.JRNNamePurchasingAbrv()
+        If m_jr = gartara.ReportEnums.journalName.CreditNotes Then Return StringsA.JRNNameCreditNotesAbrv()
+        If m_jr = gartara.ReportEnums.journalName.DebitNotes Then Return StringsA.JRNNameDebitNotesAbrv()
+        Return ""
+    End Function
+
+    ''' <summary>
     ''' Both dates are Now. The return value is ignored in Page_Loaded; on failure, Return Nothing
     ''' yields False and dtTransactions keeps its previous contents.
     ''' </summary>
@@ -483,7 +495,7 @@ Partial Public Class acc_ledger_trs_dlg
                 ' Result convention: 1 means user validation failed, any other value of 0 or more
                 ' is a failure, and a negative value is success carrying the journal number. For
                 ' example, -1042 gives journal 1042.
-                iResults = glTrn.PostandUpdateJournal(dtTransactions, getjournalName, Now)
+                iResults = glTrn.PostandUpdateJournal(dtTransactions, getjournalNameAbrv, Now)
 
                 If iResults = 1 Then
 

@@ -292,6 +292,30 @@ Public Class ActivitySummaryPage
         e.Handled = True
     End Sub
 
+    ''' <summary>
+    ''' The accounts screens this summary leads to, by the Tag of the clicked link.
+    ''' </summary>
+    Private Sub Click_NavHub(sender As Object, e As RoutedEventArgs)
+        Dim pg As Page = Nothing
+        Select Case CType(sender, Hyperlink).Tag.ToString
+            Case "SL" : pg = New ActivitySummaryPage2
+            Case "PL" : pg = New PurchaseLedgerSummaryPage
+            Case "Bank" : pg = New AccountActivityPage
+            Case "GL" : pg = New GlAccountActivityPage
+            Case "Post" : pg = New AccGlPostPage
+            Case "GJ" : pg = New GeneralJournalPage
+            Case "Comparison" : pg = New AccountComparisonPage
+            Case "Defaults" : pg = New AccountDefaultsPage
+            Case "Attributes" : pg = New AccountAttributesPage
+            Case "Tax" : pg = New TaxLocationPage
+            Case "VAT" : pg = New VatReturnPage
+            Case "Currencies" : pg = New ForeignAgeingLossGainPage
+        End Select
+        Me.KeepAlive = True
+        NavigationService.Navigate(pg)
+        e.Handled = True
+    End Sub
+
     Private Sub MouseUp_NavPrePayments(sender As Object, e As MouseButtonEventArgs)
         NavigationService.Navigate(New PrePaymentsPage, True)
     End Sub

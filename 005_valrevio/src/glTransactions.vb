@@ -764,7 +764,7 @@ Public Class glTransactions
             dsTrans.Tables.Add(tmpLedgerRecord)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            postStatus = CInt(aj.postAccountRefunds(dsTrans, ReportEnums.journalName.Refunds, refundID, My.Settings.UserID, m_UserS))
+            postStatus = CInt(aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
             CType(aj, ServiceModel.Channels.IChannel).Close()
 
         Catch ex As Exception
