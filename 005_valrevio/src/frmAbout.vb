@@ -5,8 +5,8 @@ Public Class frmAbout
         Me.Text = "About " & My.Application.Info.Title.ToString
         ' Centres the form on the primary screen. The Double from / is rounded back to Integer on
         ' assignment.
-        Me.Left = (Screen.PrimaryScreen.Bounds.Width - Me.Width) / 2
-        Me.Top = (Screen.PrimaryScreen.Bounds.Height - Me.Height) / 2
+        Me.Left = (Forms.Screen.PrimaryScreen.Bounds.Width - Me.Width) / 2
+        Me.Top = (Forms.Screen.PrimaryScreen.Bounds.Height - Me.Height) / 2
         Me.lblProduct.Text = "Product: " & My.Application.Info.Description.ToString & "  v: " & My.Application.Info.Version.ToString
 
         Me.lblCompany.Text = "Manufacturer:  " & My.Application.Info.CompanyName.ToString
