@@ -31,15 +31,15 @@ Public Class StartTests
         End Try
     End Sub
 
-    Private Shared Function userVerifyRow(password As String) As DataTable
-        ' The row user_verify returns for a user: the password is stored as cmp_userp stores it.
+    Private Shared Function userVerifyRow(hash As Object) As DataTable
+        ' The row user_verify returns for a user.
         Dim dt As New DataTable
         dt.Columns.Add("UserID", GetType(Integer))
         dt.Columns.Add("UserName", GetType(String))
         dt.Columns.Add("UserPassword", GetType(String))
         dt.Columns.Add("RoleID", GetType(Integer))
         dt.Columns.Add("LastLogin", GetType(Date))
-        dt.Rows.Add(7, "ann", Auth.ComputeHash(password, "SHA1", Nothing), 3, New Date(2024, 5, 1))
+        dt.Rows.Add(7, "ann", hash, 3, New Date(2024, 5, 1))
         Return dt
     End Function
 
@@ -47,7 +47,7 @@ Public Class StartTests
     Public Sub RightPasswordSignsTheUserIn()
         Dim s = valrevio.My.MySettings.Default
         Try
-            Assert.True(SignIn.Accept(userVerifyRow("secret1"), "secret1"))
+            Assert.True(SignIn.Accept(userVerifyRow(Auth.ComputeHash("secret1", "SHA1", Nothing)), "secret1"))
             Assert.Equal(7, s.UserID)
             Assert.Equal("ann", s.UserName)
             Assert.Equal(3, s.RoleID)
@@ -62,9 +62,23 @@ Public Class StartTests
     <Fact>
     Public Sub WrongPasswordOrUnknownUserIsRefusedAndChangesNothing()
         Dim s = valrevio.My.MySettings.Default
-        Assert.False(SignIn.Accept(userVerifyRow("secret1"), "secret2"))
-        Assert.False(SignIn.Accept(userVerifyRow("secret1").Clone, "secret1"))
+        Assert.False(SignIn.Accept(userVerifyRow(Auth.ComputeHash("secret1", "SHA1", Nothing)), "secret2"))
+        Assert.False(SignIn.Accept(userVerifyRow(Auth.ComputeHash("secret1", "SHA1", Nothing)).Clone, "secret1"))
         Assert.Equal(0, s.UserID)
         Assert.Equal("", s.UserName)
+    End Sub
+
+    <Fact>
+    Public Sub UserWithoutPasswordSignsInWithAnEmptyOneOnly()
+        Dim s = valrevio.My.MySettings.Default
+        Try
+            Assert.False(SignIn.Accept(userVerifyRow(DBNull.Value), "secret1"))
+            Assert.Equal(0, s.UserID)
+            Assert.True(SignIn.Accept(userVerifyRow(DBNull.Value), ""))
+            Assert.Equal(7, s.UserID)
+        Finally
+            s.Reload()
+            globals1.m_UserS = ""
+        End Try
     End Sub
 End Class

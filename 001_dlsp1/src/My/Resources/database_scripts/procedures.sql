@@ -3355,9 +3355,10 @@ CREATE PROCEDURE dbo.user_verify
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The user of that name; @updateLogin stamps the login time.
+  -- The user of that name, with the password hash the client's sign-in checks; @updateLogin
+  -- stamps the login time.
   IF @updateLogin = 1 UPDATE dbo.us_users SET LastLogin = getdate() WHERE UserName = @UserName
-  SELECT u.UserID, u.UserName, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
+  SELECT u.UserID, u.UserName, u.UserPassword, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
   FROM dbo.us_users u LEFT JOIN dbo.us_roles r ON u.RoleID = r.RoleID WHERE u.UserName = @UserName
 END
 GO
