@@ -337,7 +337,7 @@ Partial Public Class ItemDetailsPage
         If _initialized = 0 Then Return
 
         DatePickerTransactionSales.IsEnabled = True
-        Dim newtabitem As TabItem = CType(MainTabControl.SelectedItem, TabItem)
+        Dim newtabitem As TabItem = CType(tab1.SelectedItem, TabItem)
         loadPage(newtabitem.Name.ToString)
         e.Handled = True
 
@@ -357,7 +357,7 @@ Partial Public Class ItemDetailsPage
 
         _initialized = 1
 
-        Dim newtabitem As TabItem = CType(MainTabControl.SelectedItem, TabItem)
+        Dim newtabitem As TabItem = CType(tab1.SelectedItem, TabItem)
         txtCaptionText.Text = newtabitem.Header
         loadPage(newtabitem.Name.ToString)
 
@@ -578,7 +578,7 @@ Partial Public Class ItemDetailsPage
                 keyX.SetValue("category", cmbCategory.SelectedIndex.ToString)
                 keyX.SetValue("material", cmbMaterial.SelectedIndex.ToString)
                 keyX.SetValue("bom", cmbBom.SelectedIndex.ToString)
-                keyX.SetValue("pos", MainTabControl.SelectedIndex.ToString)
+                keyX.SetValue("pos", tab1.SelectedIndex.ToString)
 
                 keyX.SetValue("uom", cmbUnitDesc.SelectedIndex.ToString)
                 keyX.SetValue("sz", cmbSize.SelectedIndex.ToString)
@@ -601,7 +601,7 @@ Partial Public Class ItemDetailsPage
                 keyxx.SetValue("category", cmbCategory.SelectedIndex.ToString)
                 keyxx.SetValue("material", cmbMaterial.SelectedIndex.ToString)
                 keyxx.SetValue("bom", cmbBom.SelectedIndex.ToString)
-                keyxx.SetValue("pos", MainTabControl.SelectedIndex.ToString)
+                keyxx.SetValue("pos", tab1.SelectedIndex.ToString)
 
                 keyxx.SetValue("uom", cmbUnitDesc.SelectedIndex.ToString)
                 keyxx.SetValue("sz", cmbSize.SelectedIndex.ToString)

@@ -345,7 +345,7 @@ Partial Public Class ItemSalePricesPage
             Me.fromDate = fa.DateFrom.SelectedDate
             Me.tillDate = fa.DateTo.SelectedDate
             Dim tabItem As TabItem = tab1.SelectedItem
-            loadPage(tabItem.Name.ToString, True)
+            loadPage(tabItem.Name.ToString, False)
         End If
     End Sub
 

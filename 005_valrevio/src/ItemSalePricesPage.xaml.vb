@@ -38,41 +38,6 @@ Partial Public Class ItemSalePricesPage
     Private m_ChartTypeRpt As String = ""
     Private dtUoM As DataTable
 
-    Friend WithEvents inv_item_saleprices As ItemSalePricesPage
-    Friend WithEvents btnViewAdditionalSearch As System.Windows.Controls.Button
-    Friend WithEvents cmbSearchIndex As System.Windows.Controls.ComboBox
-    Friend WithEvents btnFind As System.Windows.Controls.Button
-    Friend WithEvents btnRefresh As System.Windows.Controls.Button
-    Friend WithEvents btnCopyClipBoard As System.Windows.Controls.Button
-    Friend WithEvents btnPrintDatatable As System.Windows.Controls.Button
-    Friend WithEvents btnExcelDatatable As System.Windows.Controls.Button
-    Friend WithEvents btnOK As System.Windows.Controls.Button
-    Friend WithEvents btnHelp As System.Windows.Controls.Button
-    Friend WithEvents txtSelectedDesc2 As System.Windows.Controls.TextBox
-    Friend WithEvents txtStock As System.Windows.Controls.TextBlock
-    Friend WithEvents TabPageSalePrices As System.Windows.Controls.TabItem
-    Friend WithEvents btnInsertNewRecord As System.Windows.Controls.Button
-    Friend WithEvents dg1 As System.Windows.Controls.Grid
-    Friend WithEvents TabPageGraph As System.Windows.Controls.TabItem
-    Friend WithEvents btnPreviousDayChart As System.Windows.Controls.Button
-    Friend WithEvents btnNextDayChart As System.Windows.Controls.Button
-    Friend WithEvents cmbItemUsageChart As System.Windows.Controls.ComboBox
-    Friend WithEvents gridChart As System.Windows.Controls.Grid
-    Friend WithEvents TabPageLineNos As System.Windows.Controls.TabItem
-    Friend WithEvents chkMonthInterval As System.Windows.Controls.CheckBox
-    Friend WithEvents DatePickerTransaction As System.Windows.Controls.DatePicker
-    Friend WithEvents btnPreviousDay As System.Windows.Controls.Button
-    Friend WithEvents btnNextDay As System.Windows.Controls.Button
-    Friend WithEvents btnSelectNewDate2 As System.Windows.Controls.Button
-    Friend WithEvents cmbLineFilter As System.Windows.Controls.ComboBox
-    Friend WithEvents dgLineNos As System.Windows.Controls.Grid
-    Friend WithEvents txtPrevious As System.Windows.Controls.TextBlock
-    Friend WithEvents hypPrevious As System.Windows.Documents.Hyperlink
-    Friend WithEvents txtNext As System.Windows.Controls.TextBlock
-    Friend WithEvents hypNext As System.Windows.Documents.Hyperlink
-
-
-
     ''' <summary>
     ''' Because of Option Compare Text, the chart type comparisons here ignore case. Every type
     ''' except "sales" hides the sale prices tab, the line tab and the account filter. An unknown
@@ -132,7 +97,7 @@ Partial Public Class ItemSalePricesPage
 
         ' A kept-alive page coming back from ItemDetailsPage keeps its loaded state, so settings
         ' and data are not read again.
-        If Page.KeepAlive = True Then
+        If Me.KeepAlive = True Then
         Else
             Dim rk1 As Microsoft.Win32.RegistryKey
             statBarSettings()
@@ -381,7 +346,7 @@ Partial Public Class ItemSalePricesPage
         t1 = e.Source
 
         ' Keeps this page so that coming back skips the reload in Page_Loaded.
-        Page.KeepAlive = True
+        Me.KeepAlive = True
 
         cpNav = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
         cccc = New ItemDetailsPage(txtSelectedItem.Text)

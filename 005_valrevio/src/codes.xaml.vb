@@ -19,30 +19,6 @@ Partial Public Class ItemSalePricesPage
     Private _chartLoadState As Integer
     Private accountID As Integer ' 060510
 
-    Friend WithEvents txtSelectedItem As System.Windows.Controls.TextBox
-
-    Friend WithEvents txtSelectedItemDesc As System.Windows.Controls.TextBox
-
-    Friend WithEvents tab1 As System.Windows.Controls.TabControl
-
-    Friend WithEvents cmbCodes As System.Windows.Controls.ComboBox
-
-    Friend WithEvents chk6Months As System.Windows.Controls.CheckBox
-
-    Friend WithEvents DatePickerTransactionChart As System.Windows.Controls.DatePicker
-
-    Friend WithEvents btnSelectAccountFilter As System.Windows.Controls.Button
-
-    Friend WithEvents chart1 As Chart
-
-    Friend WithEvents txtChart1Title As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtChartSubTitle As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtCaptionText As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtInterval As System.Windows.Controls.TextBlock
-
 #End Region
 
     Private Sub cmbUnit_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)

@@ -1156,7 +1156,7 @@ Partial Public Class ConsignmentStockPage
                     tbt = tblCell.AddText
                     tbt.Style = bodyStyle
                     tbt.AddContent("ItemNumber")
-                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     tblCell = tblRow.AddCell()
                     tblCell.WidthPercentage = 15
@@ -1164,14 +1164,14 @@ Partial Public Class ConsignmentStockPage
                     tbt = tblCell.AddText
                     tbt.Style = bodyStyle
                     tbt.AddContent("Description")
-                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
                     tblCell = tblRow.AddCell()
                     tblCell.WidthPercentage = 6
                     tblCell.BackColor = System.Drawing.Color.FromArgb(250, 250, 250)
                     tbt = tblCell.AddText
                     tbt.Style = bodyStyle
                     tbt.AddContent("Unit")
-                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
                     If hh Then
                         tblCell = tblRow.AddCell()
                         tblCell.WidthPercentage = 7
@@ -1179,7 +1179,7 @@ Partial Public Class ConsignmentStockPage
                         tbt = tblCell.AddText
                         tbt.Style = bodyStyle
                         tbt.AddContent("Contract No")
-                        tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                        tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
                     End If
                     tblCell = tblRow.AddCell()
                     tblCell.WidthPercentage = 6
@@ -1187,7 +1187,7 @@ Partial Public Class ConsignmentStockPage
                     tbt = tblCell.AddText
                     tbt.Style = bodyStyle
                     tbt.AddContent("Stock")
-                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     tblCell = tblRow.AddCell()
                     tblCell.WidthPercentage = 6
@@ -1195,7 +1195,7 @@ Partial Public Class ConsignmentStockPage
                     tbt = tblCell.AddText
                     tbt.Style = bodyStyle
                     tbt.AddContent("Issued")
-                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     tblCell = tblRow.AddCell()
                     tblCell.WidthPercentage = 6
@@ -1203,7 +1203,7 @@ Partial Public Class ConsignmentStockPage
                     tbt = tblCell.AddText
                     tbt.Style = bodyStyle
                     tbt.AddContent("Remaining")
-                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Center
+                    tblCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     rt = False
                 End If

@@ -4,6 +4,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports mireto
 Imports pelrirex
+Imports pelrirex.StringsE
 
 Partial Class inv_find_location_win_dlg
     Inherits Window

@@ -4,6 +4,7 @@ Imports System.ServiceModel
 Imports gartara
 Imports gartara.serviceDataContracts
 Imports pelrirex
+Imports pelrirex.StringsE
 Imports mireto
 Partial Public Class ItemCostPage
     Inherits Page
@@ -95,7 +96,9 @@ Partial Public Class ItemCostPage
 
 #Region "Form Methods"
     Private Sub statBarSettings()
-
+        cmbCodes.SelectedValuePath = "CodeID"
+        cmbCodes.DisplayMemberPath = "Code"
+        cmbCodes.ItemsSource = Functions1.ProductionCostCode().DefaultView
     End Sub
 
     Private Sub btnHelp_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -209,6 +212,37 @@ Partial Public Class ItemCostPage
 
     Private Sub btnRefresh_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         getItemSetUp(txtSelectedItem.Text)
+    End Sub
+
+    ''' <summary>
+    ''' Loads the tab named: the item's cost codes, or its order lines over the picker's day or
+    ''' month (or the chosen From - To range while the picker is dimmed). resetDates starts the
+    ''' range again from today.
+    ''' </summary>
+    Private Sub loadPage(ByVal tabname As String, ByVal resetDates As Boolean)
+        If lf = 0 Then Exit Sub
+        If resetDates Then
+            fromDate = Now
+            tillDate = Now
+        End If
+        txtPrevious.Visibility = Visibility.Collapsed
+        txtNext.Visibility = Visibility.Collapsed
+        If tabname = "TabPageCosts" Then
+            txtInterval.Text = ""
+            loadDetails()
+        ElseIf tabname = "TabPageLineNos" Then
+            txtPrevious.Visibility = Visibility.Visible
+            txtNext.Visibility = Visibility.Visible
+            setDateFormat()
+            Dim gl As New glData
+            If settings.DateInterval(DatePickerTransaction, gl, CBool(chkMonthInterval.IsChecked), fromDate, tillDate) = False Then Exit Sub
+            pagerowstartcount = 0
+            pagerowendcount = 0
+            getItemOrderVarCostsDB(fromDate, tillDate, txtSelectedItem.Text)
+            setContentLineNos()
+            getLineCost()
+            txtInterval.Text = Strings2.DateCaption(fromDate, tillDate)
+        End If
     End Sub
 
     Private Sub getItemSetUp(ByVal itemno As String)
@@ -944,7 +978,7 @@ Partial Public Class ItemCostPage
             tillDate = frm.DateTo.SelectedDate
 
             Dim ti As TabItem = tab1.SelectedItem
-            loadPage(ti.Name.ToString, True)
+            loadPage(ti.Name.ToString, False)
 
         End If
 

@@ -80,7 +80,7 @@ Public Class inv_locations_edit_dlg
             setCaption()
         Else
             ToolBar1.Visibility = Windows.Visibility.Visible
-            loadLocationsSearch(StockReport.ItemLocations)
+            loadLocationsSearch(StockReport.ItemSearch)
             setCaption()
         End If
         Cursor = Cursors.Arrow

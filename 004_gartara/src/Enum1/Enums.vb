@@ -90,10 +90,10 @@ Public Class Enum1
         MaterialID = 13
         LotNos = 14
         ' The names the stock screens use, read from the columns and filter lists each one needs.
-        ' Item details and the find-location dialog list one item's locations (the latter with
-        ' Reserved and PickList); the locations dialog searches by location text, and a batch adds
-        ' rows of an item search, whose columns match the filtered reports.
-        ItemLocations = ItemNo
+        ' Item details and the find-location dialog list one item's locations with Reserved and
+        ' PickList; the locations dialog searches by location text, and a batch adds rows of an
+        ' item search, whose columns match the filtered reports.
+        ItemLocations = ItemNo_Detailed_OnPick
         LocationStock = ItemNo_Detailed_OnPick
         StoreLocations = LocationSearch
         RI_ItemIndex = ItemSearch
