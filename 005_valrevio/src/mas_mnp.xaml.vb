@@ -148,4 +148,62 @@ Partial Public Class ActivitySummaryPage3 : Inherits Page
     Private Sub hyperLinkBatch_Click(sender As Object, e As RoutedEventArgs)
         NavigationService.GetNavigationService(Me).Navigate(New StockOrderPage(False, True))
     End Sub
+
+    Private Sub hyperLinkStockOrders_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.GetNavigationService(Me).Navigate(New ProductionOrderPage("", 0))
+    End Sub
+
+    Private Sub hyperLinkOrderStatus_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.GetNavigationService(Me).Navigate(New ProdOrderStatPage(""))
+    End Sub
+
+    ''' <summary>
+    ''' The week and month to date received on the chosen day and on the same day a year before
+    ''' (mas_act_sum's ReceivedWeek and ReceivedMonth).
+    ''' </summary>
+    Private Sub loadActivitySummaryShipments()
+        showWeekMonthYears(Me, DatePickerTransaction, Function(op, gl) op.masActSum(gl, "cumulative", My.Settings.UserID, m_UserS), "Received",
+                           txtReceivedWeekThisYear, txtReceivedMonthThisYear, txtReceivedWeekPrevYear, txtReceivedMonthPrevYear)
+    End Sub
+
+    Private Function ValidateDatePickerSelectionChanged() As Boolean
+        Return newDay(DatePickerTransaction, New serviceDataContracts.glData, fromDatePrev, tillDatePrev)
+    End Function
+
+    ''' <summary>
+    ''' Puts the picker dp's day into gl and gives True when it differs from the day last loaded
+    ''' (fromPrev to tillPrev), which it then becomes; False when the picker holds no date or that day.
+    ''' </summary>
+    Friend Shared Function newDay(dp As DatePicker, ByRef gl As serviceDataContracts.glData, ByRef fromPrev As Date, ByRef tillPrev As Date) As Boolean
+        Dim fromDate, tillDate As Date
+        If Not settings.DateInterval(dp, gl, False, fromDate, tillDate) Then Return False
+        If fromDate = fromPrev AndAlso tillDate = tillPrev Then Return False
+        fromPrev = fromDate
+        tillPrev = tillDate
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Loads a cumulative summary for the picker dp's day and for the same day a year before, and shows
+    ''' the first row's prefix &amp; "Week" and prefix &amp; "Month" of each; an empty answer shows " - ".
+    ''' </summary>
+    Friend Shared Sub showWeekMonthYears(pg As System.Windows.Controls.Page, dp As DatePicker, load As Func(Of IOperations, serviceDataContracts.glData, DataSet), prefix As String,
+                                         weekThis As TextBlock, monthThis As TextBlock, weekPrev As TextBlock, monthPrev As TextBlock)
+        Dim gl As New serviceDataContracts.glData
+        If Not settings.DateInterval(dp, gl) Then Exit Sub
+        Dim glPrev As serviceDataContracts.glData = gl
+        glPrev.fromDate = gl.fromDate.AddYears(-1)
+        glPrev.tillDate = gl.tillDate.AddYears(-1)
+        Try
+            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            For Each yr In {Tuple.Create(load(op, gl), weekThis, monthThis), Tuple.Create(load(op, glPrev), weekPrev, monthPrev)}
+                Dim found As Boolean = yr.Item1.Tables.Count > 0 AndAlso yr.Item1.Tables(0).Rows.Count > 0
+                yr.Item2.Text = If(found, Convert.ToDecimal(yr.Item1.Tables(0).Rows(0)(prefix & "Week")).ToString("N0"), " - ")
+                yr.Item3.Text = If(found, Convert.ToDecimal(yr.Item1.Tables(0).Rows(0)(prefix & "Month")).ToString("N0"), " - ")
+            Next
+            CType(op, System.ServiceModel.ICommunicationObject).Close()
+        Catch ex As Exception
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(pg.Title), ex, False)
+        End Try
+    End Sub
 End Class

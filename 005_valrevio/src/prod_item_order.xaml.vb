@@ -36,16 +36,6 @@ Partial Public Class ProdItemOrderPage
     Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 
 
-    <System.Diagnostics.DebuggerNonUserCode()>
-    <System.CodeDom.Compiler.GeneratedCode("PresentationBuildTasks", "4.0.0.0")>
-    Public Sub InitializeComponent() Implements System.Windows.Markup.IComponentConnector.InitializeComponent
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = True
-        Dim resourceLocater As System.Uri = New System.Uri("/valrevio;component/emptor_mn/prod_item_order.xaml", System.UriKind.Relative)
-        System.Windows.Application.LoadComponent(Me, resourceLocater)
-    End Sub
 
 
 End Class

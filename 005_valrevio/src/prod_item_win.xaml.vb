@@ -21,16 +21,6 @@ Partial Public Class ProdItemOrderPage
     Private m_isCurrent As Boolean
     Private m_recordFound As Boolean
 
-    Friend WithEvents txtSelectedJobNo As System.Windows.Controls.TextBox
-    Friend WithEvents txtItemNumber As System.Windows.Controls.TextBox
-    Friend WithEvents lblOrderQty As System.Windows.Controls.TextBlock
-    Friend WithEvents txtOrderQty1 As System.Windows.Controls.TextBox
-    Friend WithEvents toolBar1 As System.Windows.Controls.ToolBar
-    Friend WithEvents chkAlwaysPrint As System.Windows.Controls.CheckBox
-    Friend WithEvents lvBom As System.Windows.Controls.ListView
-    Friend WithEvents lvBomCompleted As System.Windows.Controls.ListView
-    Friend WithEvents lvChangeLog As System.Windows.Controls.ListView
-    Friend WithEvents txtCaptionText As System.Windows.Controls.TextBlock
 
     Private Sub MouseUp_HyperBatchNo(ByVal sender As Object, _
         ByVal e As System.Windows.Input.MouseButtonEventArgs)

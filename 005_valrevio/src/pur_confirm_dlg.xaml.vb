@@ -326,7 +326,7 @@ Public Class PurchaseOrderConfirmDialog
         If chkDropShipCustomer.IsChecked = False Then
             fex.EntityType = ReportEnums.AddressEntities.Company
         Else
-            fex.EntityType = ReportEnums.AddressEntities.Supplier
+            fex.EntityType = ReportEnums.AddressEntities.Customer
         End If
         fex.TypeID = ReportEnums.AddressTypes.ShipToAddress
         ' The ship-to editor gets a copy of the current shipping addresses. After an update the

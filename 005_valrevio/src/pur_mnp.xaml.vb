@@ -153,6 +153,35 @@ Partial Public Class PurchasingMenuPage
         DrawChart1()
 
     End Sub
+    ''' <summary>
+    ''' The week's purchase lines printed (or, with chkDisplayReceivingActivity, received) up to the
+    ''' chosen day, day by day for the chart, and the two suppliers with the most received (su_act_sum2).
+    ''' A day already loaded is not loaded again. False when the picker holds no date or the load fails.
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        Dim gl As New serviceDataContracts.glData
+        If Not ActivitySummaryPage3.newDay(DatePickerTransaction, gl, fromDatePrev, tillDatePrev) Then Return DatePickerTransaction.SelectedDate.HasValue
+        Try
+            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            dsRecords = op.SupplierActivitySummary(gl, 0, If(chkDisplayReceivingActivity.IsChecked, "su_receiving", "su_printed"), My.Settings.UserID, m_UserS)
+            CType(op, System.ServiceModel.ICommunicationObject).Close()
+        Catch ex As Exception
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
+            Return False
+        End Try
+        clearData()
+        Dim accounts() As TextBlock = {txtSupplier1AccountID, txtSupplier2AccountID}
+        Dim values() As TextBlock = {txtSupplier1NetValue, txtSupplier2NetValue}
+        If dsRecords.Tables.Count > 1 Then
+            For i As Integer = 0 To Math.Min(2, dsRecords.Tables(1).Rows.Count) - 1
+                Dim dr As DataRow = dsRecords.Tables(1).Rows(i)
+                accounts(i).Text = dr("AccountNo").ToString & "  " & dr("Name").ToString
+                accounts(i).Tag = dr("AccountNo")
+                values(i).Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dr("Net")).ToString("N2")
+            Next
+        End If
+        Return True
+    End Function
     Private Sub clearData()
         Me.txtSupplier1AccountID.Foreground = System.Windows.Media.Brushes.Blue
         Me.txtSupplier1AccountID.Text = " - " ' account No & name

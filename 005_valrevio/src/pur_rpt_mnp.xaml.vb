@@ -199,6 +199,15 @@ Partial Public Class PurchasingReportMenuPage
         m_NavigationService.Navigate(reportPage)
     End Sub
 
+    ''' <summary>
+    ''' The deliveries of the week and month to date on the chosen day and on the same day a year
+    ''' before (su_act_sum's DeliveriesWeek and DeliveriesMonth).
+    ''' </summary>
+    Private Sub loadActivitySummary()
+        ActivitySummaryPage3.showWeekMonthYears(Me, DatePickerTransaction, Function(op, gl) op.SupplierActivitySummary(gl, 0, "cumulative", My.Settings.UserID, m_UserS), "Deliveries",
+                                                txtReceivedWeekThisYear, txtReceivedMonthThisYear, txtReceivedWeekPrevYear, txtReceivedMonthPrevYear)
+    End Sub
+
     Private Sub hyItemRptDeliveriesChart_Click(sender As Object, e As RoutedEventArgs)
         Dim m_NavigationService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim pricesPage As New ItemSalePricesPage("", "purchasing")
