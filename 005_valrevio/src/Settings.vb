@@ -234,6 +234,21 @@ Public Class settings
         Return True
     End Function
 
+    ''' <summary>
+    ''' The same interval from the report pages' WinForms picker (FlatDateTimePicker): its day, or
+    ''' its month when monthInterval is set. A picker disabled by a From - To choice keeps fromDate
+    ''' to tillDate. tillDate runs to 23:59:59.999.
+    ''' </summary>
+    Public Shared Sub DateInterval(dp As System.Windows.Forms.DateTimePicker, monthInterval As Boolean, ByRef fromDate As Date, ByRef tillDate As Date)
+        If dp.Enabled Then
+            Dim d As Date = dp.Value.Date
+            fromDate = If(monthInterval, New Date(d.Year, d.Month, 1), d)
+            tillDate = If(monthInterval, fromDate.AddMonths(1).AddDays(-1), d)
+        End If
+        fromDate = fromDate.Date
+        tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)
+    End Sub
+
     ''' <summary>The signed-in user's role, as the permission checks read it.</summary>
     Public Shared ReadOnly Property RoleID As Integer
         Get

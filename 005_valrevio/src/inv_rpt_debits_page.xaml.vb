@@ -266,6 +266,43 @@ Partial Public Class InventoryDebitsPage
     End Sub
 #End Region
 
+#Region "      ///////////////////////////// LOAD       /////////////////////////////////////////////////"
+    ''' <summary>
+    ''' Lists the stock debits logged for the selected branch in the picker's day or month, or in
+    ''' the range chosen in the interval dialog: each movement, or the debit and credit counts per
+    ''' item when Item count is ticked.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 OrElse cmbMainFilter.SelectedIndex < 0 Then Exit Sub
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        Try
+            Me.Cursor = Cursors.Wait
+            Dim gl As New gartara.serviceDataContracts.glData
+            gl.fromDate = fromDate
+            gl.tillDate = tillDate
+            Dim rpt As String = If(chkItemLogCount.IsChecked = True, "count", "items")
+            Dim op As gartara.IOperations = ChannelFactoryOp.CreateChannel()
+            Dim dt As DataTable = op.rptInvStockTransferLog(gl, dtBranchIndex.Rows(cmbMainFilter.SelectedIndex)("AccountID"), rpt, "Debit", My.Settings.UserID, m_UserS)
+            CType(op, System.ServiceModel.IClientChannel).Close()
+            dgv1.DataSource = dt
+            txtStock.Text = ""
+            If rpt = "items" Then
+                Dim total As Decimal = 0
+                For Each r As DataRow In dt.Rows
+                    If Not IsDBNull(r("UnitValue")) Then total += r("Quantity") * r("UnitValue")
+                Next
+                setTotalCost("Total Value", total)
+            End If
+            txtCaptionText.Text = Strings1.RecordsFound(dt.Rows.Count)
+            txtInterval.Text = Strings1.DateInterval(DateCaption(fromDate, tillDate))
+            Me.Cursor = Cursors.Arrow
+        Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, cmbMainFilter.Text), ex, False)
+        End Try
+    End Sub
+#End Region
+
 #Region "   //////////////////////////////////   STAT BAR CONTROL    /////////////////////////////////////////////////////"
     Private Sub setTotalCost(prefix As String, value As Decimal)
         txtStock.Text = ""

@@ -10,7 +10,7 @@ Public Class pdfFunctions
     Shared Sub StandardHeaderContinuation(ByVal text As Obmevel.Drawing.Layout.Text.Text, ByVal docName As String, ByVal docNo As String, ByRef pdfPage As Obmevel.PDF.Page)
         Dim wstyle As New Obmevel.Drawing.Layout.Style
 
-        wstyle.Font = New Font("Arial", 8, FontStyle.Regular)
+        wstyle.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
         wstyle.Brush = New SolidBrush(Color.Black)
         ' The passed text is replaced, so the caller's instance is never drawn or changed.
         text = New Obmevel.Drawing.Layout.Text.Text
@@ -33,7 +33,7 @@ Public Class pdfFunctions
     Shared Sub StandFooter(ByVal text As Obmevel.Drawing.Layout.Text.Text, ByVal pc As Integer, ByVal pt As Integer, ByRef pdfPage As Obmevel.PDF.Page, ByVal Lines As Integer)
         Dim wstyle As New Obmevel.Drawing.Layout.Style
 
-        wstyle.Font = New Font("Arial", 8, FontStyle.Regular)
+        wstyle.Font = New System.Drawing.Font("Arial", 8, FontStyle.Regular)
         wstyle.Brush = New SolidBrush(Color.Black)
         pdfPage.Graphics.Pen = New Pen(Color.Gray, 2)
         ' Footer rule 40 above the bottom edge; the two text rows sit below it at -35 and -25.
@@ -65,7 +65,7 @@ Public Class pdfFunctions
         text.Draw(pdfPage.Graphics)
         ' DrawString uses the graphics brush and font, not wstyle.
         pdfPage.Graphics.Brush = New SolidBrush(Color.Black)
-        pdfPage.Graphics.Font = New Font("Arial", 8)
+        pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 8)
         pdfPage.Graphics.DrawString(20, pdfPage.Height - 35, My.Settings.AccountName)
         Dim lnstr As String = ""
         ' The line count is left off when Lines is zero or negative.

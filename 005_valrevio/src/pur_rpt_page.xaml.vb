@@ -303,6 +303,23 @@ Partial Public Class PurchaseReportPage
         setPage()
         loadPage()
     End Sub
+    ''' <summary>
+    ''' Loads the selected filter for the picker's day or month, or for the range chosen in the
+    ''' dates dialog. The daily reports set their own totals, caption and interval.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 Then Exit Sub
+        ' The first filter when none was saved; lf keeps SelectionChanged from loading twice.
+        If cmbMainFilter.SelectedIndex < 0 Then lf = 0 : cmbMainFilter.SelectedIndex = 0 : lf = 1
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        Select Case m_rptType
+            Case SupplierReports.Invoices : txtStock.Text = getInvoicedData(fromDate, tillDate)
+            Case SupplierReports.ActivitySummary : txtStock.Text = getRankingdata(fromDate, tillDate)
+            Case Else : getDailyReports() : Return
+        End Select
+        txtCaptionText.Text = Strings1.RecordsFound(dgv1.Rows.Count)
+        txtInterval.Text = Strings1.DateInterval(DateCaption(fromDate, tillDate))
+    End Sub
     Private Sub setPage()
 
         If chkMonthInterval.IsChecked Xor True Then

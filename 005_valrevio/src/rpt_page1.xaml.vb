@@ -458,6 +458,55 @@ Partial Public Class ReportPage
         End If
     End Sub
 
+    ''' <summary>
+    ''' Loads the report kind for the picker's day or month, or for the range chosen in the dates
+    ''' dialog; the loader's text goes to the caption.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 Then Exit Sub
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        Me.Cursor = System.Windows.Input.Cursors.Wait
+        dgv1.Columns.Clear()
+        Dim caption As String = ""
+        Select Case m_rpt
+            Case ReportEnums.ReportKind.AccountsBadDebts
+                caption = getBadDebtsDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.AccountsInvoicePaymentsAllTypes
+                caption = getInvoicePaymentsAllTypesDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.DocumentsLog
+                caption = getdocumentsDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.InventoryLotNos
+                caption = getLotNoListDB(fromDate, tillDate, m_strkey)
+            Case ReportEnums.ReportKind.InventorySerialNos
+                caption = getSerialNoListDB(fromDate, tillDate, m_strkey)
+            Case ReportEnums.ReportKind.MASDeletedOrders
+                caption = getProductionDeletedOrdersDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.PurchaseLineDeliveries
+                caption = getPurchaseDeliveriesDB(AccountID2Cache, fromDate, tillDate)
+            Case ReportEnums.ReportKind.ProductionLinesCompleted
+                caption = getProductionLinesCompletedDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.ProductionRejects
+                chkViewAll.Visibility = Windows.Visibility.Visible
+                SetModeforProductionReport()
+                caption = getProductionRejectsDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.ReturnsDebitStockItems
+                caption = getPurchaseReturnsDB(AccountID2Cache, fromDate, tillDate)
+            Case ReportEnums.ReportKind.ReturnsCreditStockItems
+                caption = getSalesReturnsDB(AccountID2Cache, fromDate, tillDate)
+            Case ReportEnums.ReportKind.SalesConsignmentTransactions
+                caption = getConsignmentWarehouseTransactionsDB(fromDate, tillDate)
+            Case ReportEnums.ReportKind.SalesNewOrderLines
+                caption = newSalesOrderLinesDB(AccountID2Cache, fromDate, tillDate)
+            Case ReportEnums.ReportKind.SalesOrderLinesShipped
+                caption = OrderLinesShippedDB(AccountID2Cache, fromDate, tillDate)
+            Case ReportEnums.ReportKind.InventoryRecordDateCreated
+                caption = getIInventoryRecordDateCreatedDB(fromDate, tillDate)
+        End Select
+        txtCaptionText.Text = caption
+        txtInterval.Text = Strings1.DateInterval(DateCaption(fromDate, tillDate))
+        Me.Cursor = System.Windows.Input.Cursors.Arrow
+    End Sub
+
 #End Region
 
 #Region "dgv"

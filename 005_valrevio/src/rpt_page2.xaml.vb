@@ -257,8 +257,8 @@ Partial Public Class SalesReportPage
             ' The totals ListBox template binds to these two column names.
             dtTypeTotals.Columns.Add("strAttribute", GetType(String))
             dtTypeTotals.Columns.Add("strAttributeValue", GetType(String))
-            dtTypeTotals.Columns("ShipMethodID").ColumnMapping = Data.MappingType.Hidden
-            dtTypeTotals.Columns("ShipMethod").ColumnMapping = Data.MappingType.Hidden
+            dtTypeTotals.Columns("ShipMethodID").ColumnMapping = System.Data.MappingType.Hidden
+            dtTypeTotals.Columns("ShipMethod").ColumnMapping = System.Data.MappingType.Hidden
 
         Catch ex As Exception
 
@@ -282,8 +282,8 @@ Partial Public Class SalesReportPage
 
         dtTypeTotals.Columns.Add("strAttribute", GetType(String))
         dtTypeTotals.Columns.Add("strAttributeValue", GetType(String))
-        dtTypeTotals.Columns("OrderTypeID").ColumnMapping = Data.MappingType.Hidden
-        dtTypeTotals.Columns("OrderType").ColumnMapping = Data.MappingType.Hidden
+        dtTypeTotals.Columns("OrderTypeID").ColumnMapping = System.Data.MappingType.Hidden
+        dtTypeTotals.Columns("OrderType").ColumnMapping = System.Data.MappingType.Hidden
 
     End Sub
 
@@ -509,6 +509,17 @@ Partial Public Class SalesReportPage
 
     End Function
 
+    ''' <summary>
+    ''' Loads the report for the picker's day or month, or for the range chosen in the dates dialog.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 Then Exit Sub
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        Dim caption As String = getData(AccountID2Cache, fromDate, tillDate)
+        txtCaptionText.Text = pelrirex.Strings1.RecordsFound(dgv1.Rows.Count) & caption
+        txtInterval.Text = pelrirex.Strings1.DateInterval(DateCaption(fromDate, tillDate))
+    End Sub
+
     Private Sub btnSelectNewDate_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
 
         Dim G As New CmpFromToDialog
@@ -591,7 +602,7 @@ Partial Public Class SalesReportPage
 
             dgv1.Columns.Clear()
 
-            Dim dt As New Data.DataTable
+            Dim dt As New System.Data.DataTable
 
 
             Dim s As IOperations = ChannelFactoryOp.CreateChannel
@@ -655,7 +666,7 @@ Partial Public Class SalesReportPage
             Dim iTot As Decimal
             Dim TotValue As Decimal
 
-            Dim tmpTable As New Data.DataTable
+            Dim tmpTable As New System.Data.DataTable
 
             ' Clone copies only the columns, so the totals start empty on every reload.
             tmpTable = dtTypeTotals.Clone
@@ -725,7 +736,7 @@ Partial Public Class SalesReportPage
             p.fromDate = fromDate
             p.tillDate = tillDate
 
-            Dim dt As New Data.DataTable
+            Dim dt As New System.Data.DataTable
 
             Dim s As ISales = ChannelFactoryS.CreateChannel()
 
@@ -797,7 +808,7 @@ Partial Public Class SalesReportPage
             Dim iTot As Decimal
             Dim TotValue As Decimal
 
-            Dim tmpTable As New Data.DataTable
+            Dim tmpTable As New System.Data.DataTable
 
             tmpTable = dtTypeTotals.Clone
 

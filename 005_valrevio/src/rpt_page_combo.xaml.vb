@@ -420,6 +420,38 @@ Partial Public Class ReportComboPage
         End If
     End Sub
 
+    ''' <summary>
+    ''' Loads the report kind for the picker's day or month, or for the range chosen in the dates
+    ''' dialog. The transaction kinds send the TransactionTypeID of the selected filter row.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 Then Return
+        ' The first filter when none was saved; lf keeps SelectionChanged from loading twice.
+        If cmbMainFilter.SelectedIndex < 0 Then lf = 0 : cmbMainFilter.SelectedIndex = 0 : lf = 1
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        dgv1.Columns.Clear()
+        If m_rpt = RptCombo3.Production Then
+            getStandardCosts(fromDate, tillDate)
+            readDatasetStandardCosts()
+            Return
+        ElseIf m_rpt = RptCombo3.Sales Then
+            getGrossProfits(m_AccountID, fromDate, tillDate)
+            readDatasetGrossProfits()
+            Return
+        ElseIf m_rpt = RptCombo3.MasterSchedule Then
+            txtStock.Text = getMasterScheduleAllBackOrdersCompleted(fromDate, tillDate)
+        ElseIf m_rpt = RptCombo3.InventoryTransactions Then
+            txtStock.Text = getSalesOrdersLocationsDB(fromDate, tillDate)
+        ElseIf m_rpt = RptCombo3.Purchases Then
+            txtStock.Text = getReceivingLocationsDB(fromDate, tillDate)
+        ElseIf m_rpt = RptCombo3.InventoryTransactionsLineDetail Then
+            txtStock.Text = getInventoryItemTransactionsSummaryDB(fromDate, tillDate, CInt(cmbMainFilter.SelectedValue))
+        ElseIf m_rpt = RptCombo3.InventoryTransactionsItemDetail Then
+            txtStock.Text = getInventoryItemTransactionsLineDetailDB(fromDate, tillDate, CInt(cmbMainFilter.SelectedValue), m_key)
+        End If
+        Me.txtCaptionText.Text = RecordsFound(Me.dgv1.Rows.Count) & "   Interval: " & DateCaption(fromDate, tillDate)
+    End Sub
+
     Private Sub btnSelectNewDate_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim ff As New CmpFromToDialog
         ff.Top = (System.Windows.SystemParameters.PrimaryScreenHeight - ff.Height) / 2

@@ -518,7 +518,7 @@ Partial Public Class RptNoDatesPage
                     CType(ic, IChannel).Close()
                     Cursor = System.Windows.Input.Cursors.Arrow
                     If i = 0 Then
-                        lblCaptionText.Text = TrnFailedAtServer()
+                        lblCaptionText.Text = StringsE.TrnFailedAtServer()
                         Exit Sub
                     End If
                     For i1 As Integer = 0 To dgv1.Rows.Count - 1
@@ -543,7 +543,7 @@ Partial Public Class RptNoDatesPage
                     CType(ic, IChannel).Close()
                     Cursor = System.Windows.Input.Cursors.Arrow
                     If i = 0 Then
-                        lblCaptionText.Text = TrnFailedAtServer()
+                        lblCaptionText.Text = StringsE.TrnFailedAtServer()
                         Exit Sub
                     End If
                     lblCaptionText.Text = RecordUpdated()

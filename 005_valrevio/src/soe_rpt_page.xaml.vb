@@ -280,6 +280,26 @@ Partial Public Class SalesReportPage2
     End Sub
 
 
+    ''' <summary>
+    ''' Loads the selected filter for the picker's day or month, or for the range chosen in the
+    ''' dates dialog. The daily reports set their own totals, caption and interval.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 Then Exit Sub
+        ' The first filter when none was saved; lf keeps SelectionChanged from loading twice.
+        If cmbMainFilter.SelectedIndex < 0 Then lf = 0 : cmbMainFilter.SelectedIndex = 0 : lf = 1
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        If m_rptType = CustomerReports.Invoices Then
+            txtStock.Text = getInvoicedData(fromDate, tillDate)
+        ElseIf m_rptType = CustomerReports.ActivitySummary Then
+            txtStock.Text = getRankingdata(fromDate, tillDate)
+        Else
+            getDailyReports()
+            Exit Sub
+        End If
+        txtCaptionText.Text = Strings1.RecordsFound(dgv1.Rows.Count)
+        txtInterval.Text = Strings1.DateInterval(DateCaption(fromDate, tillDate))
+    End Sub
     Private Sub setPage()
         If chkMonthInterval.IsChecked = False Then 'page is in daily interval
             chkMonthInterval.Content = "Day"
@@ -362,7 +382,7 @@ Partial Public Class SalesReportPage2
         For intLoop As Integer = 0 To dt.Rows.Count - 1
             ' Balance holds display text built from the account's own currency symbol; the total
             ' below sums the numeric BalanceValue.
-            dt.Rows.Item(intLoop).Item("Balance") = Strings.BalanceSuffix(dt.Rows(intLoop).Item("CurrencySymbol"), dt.Rows(intLoop).Item("BalanceValue"), "")
+            dt.Rows.Item(intLoop).Item("Balance") = Strings2.BalanceSuffix(dt.Rows(intLoop).Item("CurrencySymbol"), dt.Rows(intLoop).Item("BalanceValue"), "")
             stockTake = stockTake + dt.Rows.Item(intLoop).Item("BalanceValue")
         Next
         ' Clears link columns left from the previous bind before binding the new table.
@@ -387,7 +407,7 @@ Partial Public Class SalesReportPage2
         dgv1.Columns.Insert(1, linkAccountNumber)
         dgv1.Columns.Item("Name").FillWeight = 250
         ' The total uses the local currency symbol, whatever the currencies of the rows.
-        txtStock.Text = Strings.BalanceSuffix(My.Settings.CurrencySymbol, stockTake, "")
+        txtStock.Text = Strings2.BalanceSuffix(My.Settings.CurrencySymbol, stockTake, "")
     End Sub
 
     Private Sub loadTabPageSales(fromdate As Date, tilldate As Date)
