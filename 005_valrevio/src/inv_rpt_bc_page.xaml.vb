@@ -46,6 +46,11 @@ Public Class CostCodesPage
         End If
     End Sub
     Private Sub statBarSettings()
+        ' The production cost codes; the selected CodeID is the code the list is loaded for.
+        cmbCodes.SelectedValuePath = "CodeID"
+        cmbCodes.ItemTemplate = CType(FindResource("cmbRejectCodes1"), DataTemplate)
+        cmbCodes.ItemsSource = Functions1.ProductionCostCode.DefaultView
+        cmbCodes.SelectedIndex = 0
     End Sub
     Private Sub mnuClose_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         If (NavigationService.CanGoBack) Then
