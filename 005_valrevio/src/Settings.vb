@@ -249,6 +249,30 @@ Public Class settings
         tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)
     End Sub
 
+    ''' <summary>
+    ''' What a hub's summary operation returns for day d (index 0), and for the same day a year
+    ''' before (index 1): the hubs' This Year and Previous Year columns. The operations count their
+    ''' weeks, months and weekly trends back from that day. The channel is closed afterwards;
+    ''' Nothing, with the error logged under the page's title, when a call fails or returns no table.
+    ''' </summary>
+    Public Shared Function YearOnYear(title As String, d As Date, channel As Object, load As Func(Of gartara.serviceDataContracts.glData, DataSet)) As DataSet()
+        Try
+            Dim years(1) As DataSet
+            For y As Integer = 0 To 1
+                Dim gl As New gartara.serviceDataContracts.glData
+                gl.tillDate = d.Date.AddYears(-y).AddDays(1).AddMilliseconds(-1)
+                gl.fromDate = gl.tillDate.Date
+                years(y) = load(gl)
+                If years(y).Tables.Count = 0 Then Return Nothing
+            Next
+            CType(channel, System.ServiceModel.ICommunicationObject).Close()
+            Return years
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(title), ex, False)
+            Return Nothing
+        End Try
+    End Function
+
     ''' <summary>The signed-in user's role, as the permission checks read it.</summary>
     Public Shared ReadOnly Property RoleID As Integer
         Get

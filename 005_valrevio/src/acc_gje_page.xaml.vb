@@ -237,6 +237,13 @@ Partial Public Class JournalEntryPage
         lv1.ItemsSource = dtPreview.DefaultView
     End Sub
 
+    ''' <summary>
+    ''' The journals raised from fromDate to tillDate, listed in cmbDays.
+    ''' </summary>
+    Private Sub loadPreviousTrnIndex(fromDate As Date, tillDate As Date)
+        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate)
+    End Sub
+
     Private Sub cmbDays_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If lf = 0 Then Exit Sub
         ' The combo's selected value is taken as the journal number to load.

@@ -114,6 +114,30 @@ Partial Public Class SoeMnpPage
         If Not loadActivitySummary() Then Exit Sub
         DrawChart1()
     End Sub
+    ''' <summary>
+    ''' Orders entered day by day in the week to the picked date for the chart (dsRecords, table 0),
+    ''' and from oe_act_sum the open orders' value and the lines shipped that day
+    ''' (activitySummaryOE).
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
+        Try
+            Dim gl As New gartara.serviceDataContracts.glData
+            gl.tillDate = DatePickerTransaction.SelectedDate.Value.Date.AddDays(1).AddMilliseconds(-1)
+            gl.fromDate = gl.tillDate.Date
+            Dim s As gartara.ISales = ChannelFactoryS.CreateChannel
+            dsRecords = s.activitySummaryOE(gl, My.Settings.UserID, m_UserS)
+            CType(s, System.ServiceModel.ICommunicationObject).Close()
+            Dim sums As DataRow = dsRecords.Tables(1).Rows(0)
+            txtSalesOrdersOpenNetValue.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(sums("OpenValue")).ToString("N2")
+            txtShipmentConsignmentsCountToday.Text = sums("LinesShipped").ToString
+            Return True
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title), ex, False)
+            Return False
+        End Try
+    End Function
+
     Private Sub DatePickerTransaction_SelectedDateChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         If lf = 0 Then Exit Sub
         loadPage()

@@ -151,6 +151,32 @@ Partial Public Class SalesQuotationsPage
     End Sub
 
 
+    ''' <summary>
+    ''' Quotations issued in the week to the picked date, day by day for the chart (ds), and their
+    ''' value for new and current accounts, this year and the year before (activitySummaryQuotes,
+    ''' all accounts).
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
+        Dim s As ISales = ChannelFactoryS.CreateChannel
+        Dim y() As DataSet = settings.YearOnYear(Title, DatePickerTransaction.SelectedDate.Value, s, Function(gl) s.activitySummaryQuotes(0, gl, My.Settings.UserID, m_UserS))
+        If y Is Nothing Then Return False
+        ds = y(0)
+        txtProspectiveThisYear.Text = quotedValue(y(0), "Prospective")
+        txtProspectivePrevYear.Text = quotedValue(y(1), "Prospective")
+        txtCurrentThisYear.Text = quotedValue(y(0), "Current")
+        txtCurrentPrevYear.Text = quotedValue(y(1), "Current")
+        Return True
+    End Function
+
+    Private Function quotedValue(week As DataSet, column As String) As String
+        Dim total As Decimal = 0
+        For Each r As DataRow In week.Tables(0).Rows
+            total += Convert.ToDecimal(r(column))
+        Next
+        Return My.Settings.CurrencySymbol & total.ToString("N2")
+    End Function
+
     Private Sub DatePickerTransaction_SelectedDateChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         If lf = 0 Then Exit Sub
         loadPage()

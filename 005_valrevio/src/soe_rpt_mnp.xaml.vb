@@ -201,6 +201,23 @@ Partial Public Class ActivitySummaryPage4
         senderLinkLabel.TextDecorations = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Sales invoiced in the week and the month to the picked date, this year and the year before
+    ''' (cu_act_sum through activitySummaryMainPage, all customers).
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
+        Dim s As ISales = ChannelFactoryS.CreateChannel
+        Dim y() As DataSet = settings.YearOnYear(Title, DatePickerTransaction.SelectedDate.Value, s, Function(gl) s.activitySummaryMainPage(gl, 0, My.Settings.UserID, m_UserS))
+        If y Is Nothing Then Return False
+        Dim fields() As TextBlock = {txtSalesWeekThisYear, txtSalesWeekPrevYear, txtSalesMonthThisYear, txtSalesMonthPrevYear}
+        For i As Integer = 0 To 3
+            Dim value As Object = y(i Mod 2).Tables(0).Rows(0)(If(i < 2, "InvoicedWeek", "InvoicedMonth"))
+            fields(i).Text = My.Settings.CurrencySymbol & Convert.ToDecimal(value).ToString("N2")
+        Next
+        Return True
+    End Function
+
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
 
         ' Ignores the change event raised while Page_Loaded sets the initial date.
