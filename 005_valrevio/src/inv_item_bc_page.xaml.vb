@@ -360,6 +360,27 @@ Partial Public Class ItemCostPage
     End Sub
 
 #End Region
+    ''' <summary>
+    ''' Loads the selected tab: the item's cost codes, or its order lines' standard costs in the
+    ''' picker's day or month, or the range chosen in the dates dialog. Without refresh, an
+    ''' interval already loaded is not fetched again.
+    ''' </summary>
+    Private Sub loadPage(tabName As String, refresh As Boolean)
+        If tabName = "TabPageCosts" Then
+            loadDetails()
+        ElseIf tabName = "TabPageLineNos" Then
+            Dim gl As New glData
+            If Not settings.DateInterval(DatePickerTransaction, gl, chkMonthInterval.IsChecked = True, fromDate, tillDate) Then Exit Sub
+            If Not refresh AndAlso fromDate = fromDatePrev AndAlso tillDate = tillDatePrev Then Exit Sub
+            getItemOrderVarCostsDB(fromDate, tillDate, txtSelectedItem.Text)
+            fromDatePrev = fromDate
+            tillDatePrev = tillDate
+            pagerowstartcount = 0 : pagerowendcount = 0
+            setContentLineNos()
+            getLineCost()
+        End If
+    End Sub
+
 #Region "Data Grid Cost Methods"
     Private Sub loadDetails()
         Try
