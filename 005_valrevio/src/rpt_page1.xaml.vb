@@ -1447,7 +1447,7 @@ Partial Public Class ReportPage
             cvar.tillDate = tillDate
 
             Dim client As ISales = ChannelFactoryS.CreateChannel()
-            ' m_strkey is passed as the ledger code for this report.
+            ' m_strkey is the item filter (OptionalItemNo): an item number, or empty for all items.
             Dim dt As DataTable = client.rptSalesShipmentsPeriod(cvar, 0, AccountID, m_strkey, 0, My.Settings.UserID, m_UserS).Tables(0)
             client.Close()
             dgv1.DataSource = dt
