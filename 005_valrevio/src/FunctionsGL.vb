@@ -28,7 +28,7 @@ Public Class FunctionsGL
   ''' first; a JournalFilter above 1 keeps that journal category only. The selected value is the
   ''' journal number. gl is left holding the range.
   ''' </summary>
-  Public Shared Sub loadJournalIndex(ByVal cmb As ComboBox, ByRef gl As gartara.serviceDataContracts.glData, ByVal fromDate As Date, ByVal tillDate As Date, ByVal JournalFilter As Integer)
+  Public Shared Sub loadJournalIndex(ByVal cmb As ComboBox, ByRef gl As gartara.serviceDataContracts.glData, ByVal fromDate As Date, ByVal tillDate As Date, Optional ByVal JournalFilter As Integer = 0)
     gl.fromDate = fromDate.Date
     gl.tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)
     Dim au As gartara.IAccountsJ = ChannelFactoryAJ.CreateChannel

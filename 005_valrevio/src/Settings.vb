@@ -234,6 +234,45 @@ Public Class settings
         Return True
     End Function
 
+    ''' <summary>
+    ''' The same interval from the report pages' WinForms picker (FlatDateTimePicker): its day, or
+    ''' its month when monthInterval is set. A picker disabled by a From - To choice keeps fromDate
+    ''' to tillDate. tillDate runs to 23:59:59.999.
+    ''' </summary>
+    Public Shared Sub DateInterval(dp As System.Windows.Forms.DateTimePicker, monthInterval As Boolean, ByRef fromDate As Date, ByRef tillDate As Date)
+        If dp.Enabled Then
+            Dim d As Date = dp.Value.Date
+            fromDate = If(monthInterval, New Date(d.Year, d.Month, 1), d)
+            tillDate = If(monthInterval, fromDate.AddMonths(1).AddDays(-1), d)
+        End If
+        fromDate = fromDate.Date
+        tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)
+    End Sub
+
+    ''' <summary>
+    ''' What a hub's summary operation returns for day d (index 0), and for the same day a year
+    ''' before (index 1): the hubs' This Year and Previous Year columns. The operations count their
+    ''' weeks, months and weekly trends back from that day. The channel is closed afterwards;
+    ''' Nothing, with the error logged under the page's title, when a call fails or returns no table.
+    ''' </summary>
+    Public Shared Function YearOnYear(title As String, d As Date, channel As Object, load As Func(Of gartara.serviceDataContracts.glData, DataSet)) As DataSet()
+        Try
+            Dim years(1) As DataSet
+            For y As Integer = 0 To 1
+                Dim gl As New gartara.serviceDataContracts.glData
+                gl.tillDate = d.Date.AddYears(-y).AddDays(1).AddMilliseconds(-1)
+                gl.fromDate = gl.tillDate.Date
+                years(y) = load(gl)
+                If years(y).Tables.Count = 0 Then Return Nothing
+            Next
+            CType(channel, System.ServiceModel.ICommunicationObject).Close()
+            Return years
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(title), ex, False)
+            Return Nothing
+        End Try
+    End Function
+
     ''' <summary>The signed-in user's role, as the permission checks read it.</summary>
     Public Shared ReadOnly Property RoleID As Integer
         Get

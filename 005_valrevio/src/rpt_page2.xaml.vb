@@ -509,6 +509,17 @@ Partial Public Class SalesReportPage
 
     End Function
 
+    ''' <summary>
+    ''' Loads the report for the picker's day or month, or for the range chosen in the dates dialog.
+    ''' </summary>
+    Private Sub loadPage()
+        If lf = 0 Then Exit Sub
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        Dim caption As String = getData(AccountID2Cache, fromDate, tillDate)
+        txtCaptionText.Text = pelrirex.Strings1.RecordsFound(dgv1.Rows.Count) & caption
+        txtInterval.Text = pelrirex.Strings1.DateInterval(DateCaption(fromDate, tillDate))
+    End Sub
+
     Private Sub btnSelectNewDate_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
 
         Dim G As New CmpFromToDialog
