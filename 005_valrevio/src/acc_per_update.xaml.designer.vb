@@ -95,6 +95,9 @@ Partial Public Class AccountPage
         _contentLoaded = True
 
         acc_per_update = Me
+        Name = "acc_per_update"
+        ' The chart styles and strFormat2 the code reads from Me.Resources.
+        Resources = New ResourceDictionary With {.Source = New Uri("/valrevio;component/Resources/Dictionary1.xaml", UriKind.Relative)}
         AddHandler acc_per_update.Loaded, AddressOf Page_Loaded
         AddHandler acc_per_update.Unloaded, AddressOf Page_UnLoaded
 
@@ -109,7 +112,7 @@ Partial Public Class AccountPage
         Grid.SetRow(toolBarPanel, 0)
         layoutRoot.Children.Add(toolBarPanel)
 
-        Dim btnAccountSearch As New Button()
+        Dim btnAccountSearch As New Button With {.Content = "Find"}
         AddHandler btnAccountSearch.Click, AddressOf btnAccount_Search
         toolBarPanel.Children.Add(btnAccountSearch)
 
@@ -118,34 +121,34 @@ Partial Public Class AccountPage
         AddHandler cmbSearchIndex.KeyDown, AddressOf cmbSearchIndex_KeyDown
         toolBarPanel.Children.Add(cmbSearchIndex)
 
-        btnNewRecordMode = New Button()
+        btnNewRecordMode = New Button With {.Content = "New"}
         AddHandler btnNewRecordMode.Click, AddressOf btnNewRecord_Click
         toolBarPanel.Children.Add(btnNewRecordMode)
 
         sepNewRecordMode = New Border()
         toolBarPanel.Children.Add(sepNewRecordMode)
 
-        btnRefresh = New Button()
+        btnRefresh = New Button With {.Content = "Refresh"}
         AddHandler btnRefresh.Click, AddressOf btnRefresh_Click
         toolBarPanel.Children.Add(btnRefresh)
 
-        btnCopyClipBoard = New Button()
+        btnCopyClipBoard = New Button With {.Content = "Copy"}
         AddHandler btnCopyClipBoard.Click, AddressOf btnCopyToClipBoard_Click
         toolBarPanel.Children.Add(btnCopyClipBoard)
 
-        btnPrintDatatable = New Button()
+        btnPrintDatatable = New Button With {.Content = "Print"}
         AddHandler btnPrintDatatable.Click, AddressOf btnPrintDatatable_Click
         toolBarPanel.Children.Add(btnPrintDatatable)
 
-        btnExcelDatatable = New Button()
+        btnExcelDatatable = New Button With {.Content = "Excel"}
         AddHandler btnExcelDatatable.Click, AddressOf btnExcelDatatable_Click
         toolBarPanel.Children.Add(btnExcelDatatable)
 
-        btnOK = New Button()
+        btnOK = New Button With {.Content = "OK"}
         AddHandler btnOK.Click, AddressOf btnOK_Click
         toolBarPanel.Children.Add(btnOK)
 
-        btnHelp = New Button()
+        btnHelp = New Button With {.Content = "Help"}
         AddHandler btnHelp.Click, AddressOf btnHelp_Click
         toolBarPanel.Children.Add(btnHelp)
 
@@ -157,7 +160,7 @@ Partial Public Class AccountPage
         txtAccountID = New TextBlock()
         headerPanel.Children.Add(txtAccountID)
 
-        txtAccountName = New TextBox()
+        txtAccountName = New TextBox With {.MinWidth = 250}
         AddHandler txtAccountName.MouseEnter, AddressOf MouseEnter_UpdateMode
         AddHandler txtAccountName.MouseLeave, AddressOf MouseLeave_UpdateModeLeave
         headerPanel.Children.Add(txtAccountName)
@@ -182,7 +185,7 @@ Partial Public Class AccountPage
         layoutRoot.Children.Add(TabControl1)
 
         ' Details tab
-        TabPageDetails = New TabItem()
+        TabPageDetails = New TabItem With {.Name = "TabPageDetails", .Header = "Details"}
         TabControl1.Items.Add(TabPageDetails)
 
         grid1 = New Grid()
@@ -191,13 +194,13 @@ Partial Public Class AccountPage
         Dim detailsPanel As New WrapPanel()
         grid1.Children.Add(detailsPanel)
 
-        lblAccountCreated = New TextBlock()
+        lblAccountCreated = New TextBlock With {.Text = "Created"}
         detailsPanel.Children.Add(lblAccountCreated)
 
         txtAccountCreated = New TextBox()
         detailsPanel.Children.Add(txtAccountCreated)
 
-        chkIsActive = New CheckBox()
+        chkIsActive = New CheckBox With {.Content = "Active"}
         detailsPanel.Children.Add(chkIsActive)
 
         cmbType = New ComboBox()
@@ -252,34 +255,34 @@ Partial Public Class AccountPage
         txtPassword = New TextBox()
         detailsPanel.Children.Add(txtPassword)
 
-        btnPassWordUpdate = New Button()
+        btnPassWordUpdate = New Button With {.Content = "Update Login"}
         AddHandler btnPassWordUpdate.Click, AddressOf btnPassWordUpdate_Click
         detailsPanel.Children.Add(btnPassWordUpdate)
 
-        btnDelete = New Button()
+        btnDelete = New Button With {.Content = "Delete"}
         AddHandler btnDelete.Click, AddressOf btnDelete_Click
         detailsPanel.Children.Add(btnDelete)
 
         sep2 = New Border()
         detailsPanel.Children.Add(sep2)
 
-        btnUpdate = New Button()
+        btnUpdate = New Button With {.Content = "Update"}
         AddHandler btnUpdate.Click, AddressOf btnUpdate_Click
         detailsPanel.Children.Add(btnUpdate)
 
         sep1 = New Border()
         detailsPanel.Children.Add(sep1)
 
-        btnSaveNew = New Button()
+        btnSaveNew = New Button With {.Content = "Save New"}
         AddHandler btnSaveNew.Click, AddressOf btnSaveNew_Click
         detailsPanel.Children.Add(btnSaveNew)
 
-        btnVerifyAccNameUnique = New Button()
+        btnVerifyAccNameUnique = New Button With {.Content = "Check Name"}
         AddHandler btnVerifyAccNameUnique.Click, AddressOf btnVerifyAccNameUnique_Click
         detailsPanel.Children.Add(btnVerifyAccNameUnique)
 
         ' Addresses tab
-        TabPageAddresses = New TabItem()
+        TabPageAddresses = New TabItem With {.Name = "TabPageAddresses", .Header = "Addresses"}
         TabControl1.Items.Add(TabPageAddresses)
 
         Dim addressesPanel As New StackPanel()
@@ -304,10 +307,14 @@ Partial Public Class AccountPage
         AddHandler cmbAddressIndexShip.SelectionChanged, AddressOf cmbAddressIndexShip_SelectionChanged
         addressesPanel.Children.Add(cmbAddressIndexShip)
 
+        Dim btnDefaultShipAddress As New Button With {.Content = "Make Default Ship Address"}
+        AddHandler btnDefaultShipAddress.Click, AddressOf Click_DefaultShippAddressUpdate
+        addressesPanel.Children.Add(btnDefaultShipAddress)
+
         txtShipAddress = New TextBox()
         addressesPanel.Children.Add(txtShipAddress)
 
-        Dim lblPurchasing As New TextBlock()
+        Dim lblPurchasing As New TextBlock With {.Text = "Purchasing address"}
         AddHandler lblPurchasing.MouseUp, AddressOf btnModifyPurchasing_MouseUp
         AddHandler lblPurchasing.MouseEnter, AddressOf MouseEnter_HyperLinkUnderline
         AddHandler lblPurchasing.MouseLeave, AddressOf MouseLeave_HyperLinkUnderline
@@ -316,7 +323,7 @@ Partial Public Class AccountPage
         txtPurchasing = New TextBox()
         addressesPanel.Children.Add(txtPurchasing)
 
-        Dim lblSales As New TextBlock()
+        Dim lblSales As New TextBlock With {.Text = "Sales address"}
         AddHandler lblSales.MouseUp, AddressOf btnModifySales_MouseUp
         AddHandler lblSales.MouseEnter, AddressOf MouseEnter_HyperLinkUnderline
         AddHandler lblSales.MouseLeave, AddressOf MouseLeave_HyperLinkUnderline
@@ -326,7 +333,7 @@ Partial Public Class AccountPage
         addressesPanel.Children.Add(txtSales)
 
         ' Price list tab
-        TabPagePriceList = New TabItem()
+        TabPagePriceList = New TabItem With {.Name = "TabPagePriceList", .Header = "Price List"}
         TabControl1.Items.Add(TabPagePriceList)
 
         Dim priceListPanel As New DockPanel()
@@ -336,31 +343,31 @@ Partial Public Class AccountPage
         DockPanel.SetDock(priceToolBarPanel, Dock.Top)
         priceListPanel.Children.Add(priceToolBarPanel)
 
-        btnDeleteAllPrices = New Button()
+        btnDeleteAllPrices = New Button With {.Content = "Delete All"}
         AddHandler btnDeleteAllPrices.Click, AddressOf btnDeleteAllPrices_Click
         priceToolBarPanel.Children.Add(btnDeleteAllPrices)
 
-        btnImportFile = New Button()
+        btnImportFile = New Button With {.Content = "Import"}
         AddHandler btnImportFile.Click, AddressOf btnImportFile_Click
         priceToolBarPanel.Children.Add(btnImportFile)
 
-        btnValidate = New Button()
+        btnValidate = New Button With {.Content = "Validate"}
         AddHandler btnValidate.Click, AddressOf btnValidateAll_Click
         priceToolBarPanel.Children.Add(btnValidate)
 
-        btnImportSave = New Button()
+        btnImportSave = New Button With {.Content = "Save Import"}
         AddHandler btnImportSave.Click, AddressOf btnImportSave_Click
         priceToolBarPanel.Children.Add(btnImportSave)
 
-        btnViewAdditionalSearch = New Button()
+        btnViewAdditionalSearch = New Button With {.Content = "Search"}
         AddHandler btnViewAdditionalSearch.Click, AddressOf btnViewAdditionalSearch_Click
         priceToolBarPanel.Children.Add(btnViewAdditionalSearch)
 
-        txtNewItem = New TextBox()
+        txtNewItem = New TextBox With {.MinWidth = 120}
         AddHandler txtNewItem.KeyDown, AddressOf txtNewItem_Keydown
         priceToolBarPanel.Children.Add(txtNewItem)
 
-        Dim btnGoItemAdd As New Button()
+        Dim btnGoItemAdd As New Button With {.Content = "Add"}
         AddHandler btnGoItemAdd.Click, AddressOf btnGoItemAdd_Click
         priceToolBarPanel.Children.Add(btnGoItemAdd)
 
@@ -368,7 +375,7 @@ Partial Public Class AccountPage
         priceListPanel.Children.Add(dgCatalog)
 
         ' Graph tab
-        TabPageGraph = New TabItem()
+        TabPageGraph = New TabItem With {.Name = "TabPageGraph", .Header = "Charts"}
         TabControl1.Items.Add(TabPageGraph)
 
         Dim graphPanel As New DockPanel()
@@ -386,11 +393,11 @@ Partial Public Class AccountPage
         AddHandler DatePickerTransactionChart.SelectedDateChanged, AddressOf DatePickerTransactionChart_SelectedDateChanged
         chartToolBarPanel.Children.Add(DatePickerTransactionChart)
 
-        btnPreviousDayChart = New Button()
+        btnPreviousDayChart = New Button With {.Content = "<"}
         AddHandler btnPreviousDayChart.Click, AddressOf btnPreviousDayChart_Click
         chartToolBarPanel.Children.Add(btnPreviousDayChart)
 
-        btnNextDayChart = New Button()
+        btnNextDayChart = New Button With {.Content = ">"}
         AddHandler btnNextDayChart.Click, AddressOf btnNextDayChart_Click
         chartToolBarPanel.Children.Add(btnNextDayChart)
 
@@ -404,11 +411,11 @@ Partial Public Class AccountPage
         Dim chartMenu As New ContextMenu()
         chart1.ContextMenu = chartMenu
 
-        Dim mnuChartCopy As New MenuItem()
+        Dim mnuChartCopy As New MenuItem With {.Header = "Copy Chart"}
         AddHandler mnuChartCopy.Click, AddressOf Click_chartCopyToClipBoard
         chartMenu.Items.Add(mnuChartCopy)
 
-        Dim mnuChartDataCopy As New MenuItem()
+        Dim mnuChartDataCopy As New MenuItem With {.Header = "Copy Chart Data"}
         AddHandler mnuChartDataCopy.Click, AddressOf Click_chartDataCopyToClipBoard
         chartMenu.Items.Add(mnuChartDataCopy)
 
@@ -432,7 +439,7 @@ Partial Public Class AccountPage
         txtPrevious = New TextBlock()
         pagingPanel.Children.Add(txtPrevious)
 
-        hypPrevious = New Hyperlink()
+        hypPrevious = New Hyperlink(New Run("Previous"))
         AddHandler hypPrevious.Click, AddressOf hypPrevious_Click
         txtPrevious.Inlines.Add(hypPrevious)
 
@@ -440,7 +447,7 @@ Partial Public Class AccountPage
         AddHandler lblCurrentPage.KeyDown, AddressOf lblCurrentPage_KeyDown
         pagingPanel.Children.Add(lblCurrentPage)
 
-        lblOF = New TextBlock()
+        lblOF = New TextBlock With {.Text = " of "}
         pagingPanel.Children.Add(lblOF)
 
         lblPageCount = New TextBlock()
@@ -452,7 +459,7 @@ Partial Public Class AccountPage
         txtNext = New TextBlock()
         pagingPanel.Children.Add(txtNext)
 
-        hypNext = New Hyperlink()
+        hypNext = New Hyperlink(New Run("Next"))
         AddHandler hypNext.Click, AddressOf hypNext_Click
         txtNext.Inlines.Add(hypNext)
 

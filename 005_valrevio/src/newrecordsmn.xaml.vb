@@ -125,6 +125,12 @@ Public Class NewRecordsPage
         ' Marks the click as handled so it does not bubble to parent elements.
         e.Handled = True
     End Sub
+    Private Sub Click_Nav_ImportItems(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        Me.NavigationService.Navigate(New ImportItemsPage)
+    End Sub
+    Private Sub Click_Nav_ImportSalePrices(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        Me.NavigationService.Navigate(New SalePriceImportPage)
+    End Sub
     Private Sub HyperLinkCredit_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Me.NavigationService.Navigate(New StockBatchPage("Credit", ""))
     End Sub
