@@ -122,6 +122,13 @@ Partial Public Class ManualWindow
                 If strURI.StartsWith("/manuals") Then
                     strURI = My.Application.Info.DirectoryPath + strURI
                 End If
+                ' The manual pages are installed beside the program; without them the status line
+                ' says so (Go Online reads them from the site instead).
+                If Path.IsPathRooted(strURI) AndAlso Not File.Exists(strURI) Then
+                    txtStatus.Text = "The user manual is not installed: " & strURI & " not found. Tick Go Online to read it from " & My.Settings.homeURL
+                    lf = 1
+                    Exit Sub
+                End If
 
             Else
                 ' Online, every non-http address is treated as relative to the configured site

@@ -333,6 +333,9 @@ Partial Public Class CompanySettingsPage
     Private Sub hyper_UsersIndexPage(sender As Object, e As System.Windows.RoutedEventArgs)
         NavigationService.GetNavigationService(Me).Navigate(New RolePermissionsPage)
     End Sub
+    Private Sub hyper_SettingsPage(sender As Object, e As System.Windows.RoutedEventArgs)
+        NavigationService.GetNavigationService(Me).Navigate(New SettingsPage)
+    End Sub
     Private Sub cmbBalance_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         e.Handled = True
     End Sub
