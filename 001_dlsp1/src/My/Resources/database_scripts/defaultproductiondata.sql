@@ -21,7 +21,9 @@ INSERT dbo.pro_st (StatusID, StatusName, Display, UserUpdate) VALUES
   (35, N'On Pick List', 1, 0), (99, N'Completed', 1, 0)
 -- BuildBuy of items, jobs and completed lines: 0 build, 1 buy, 2 from stock.
 INSERT dbo.inv_bb (BuildBuyID, BuildBuy) VALUES (0, N'Build'), (1, N'Buy'), (2, N'Stock')
-INSERT dbo.inv_loc_ty (LocationTypeID, LocationCode) VALUES (1, N'INV'), (2, N'QA'), (3, N'HLD'), (4, N'EXT')
+INSERT dbo.inv_loc_ty (LocationTypeID, LocationCode, LocationType) VALUES (1, N'INV', N'Inventory'), (2, N'QA', N'Quality Assurance'), (3, N'HLD', N'Hold'), (4, N'EXT', N'External')
+INSERT dbo.inv_lvl (LevelsID, Levels) VALUES (1, N'Top Level'), (2, N'Sub Assembly'), (3, N'Component'), (4, N'Raw Material')
+
 -- Enum2.InventoryTrnTypes (4 is not used).
 INSERT dbo.inv_trn_ty (TransactionTypeID, TransactionType) VALUES
   (1, N'Stock Take'), (2, N'Stock Issue'), (3, N'Order Completed'), (5, N'Transfer'), (6, N'Ship'),

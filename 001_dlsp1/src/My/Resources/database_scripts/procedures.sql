@@ -1021,14 +1021,16 @@ CREATE PROCEDURE dbo.inv_admin_edit_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The item code tables the screens edit; @Count adds how many items use each code.
-  SELECT MaterialID, Material, Code, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.MaterialID = m.MaterialID) ELSE 0 END AS Items FROM dbo.inv_mat m ORDER BY Material
-  SELECT CodeID, Code, CodeDescription, isnull(Value, 0) AS Cost FROM dbo.inv_dc_ty ORDER BY Code
-  SELECT CodeID, Code, CodeDescription FROM dbo.inv_rj_ty ORDER BY Code
-  SELECT uomID, uomDescription, uomMultiple, TypeID, parentID, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.uomID = u.uomID) ELSE 0 END AS Items FROM dbo.inv_uom u ORDER BY uomDescription
-  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.clrID = c.CodeID) ELSE 0 END AS Items FROM dbo.inv_clr c ORDER BY CodeName
-  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.SizeID = s.CodeID) ELSE 0 END AS Items FROM dbo.inv_sz s ORDER BY CodeName
-  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.BrdID = b.CodeID) ELSE 0 END AS Items FROM dbo.inv_brd b ORDER BY CodeName
+  -- The item code tables the screens edit; @Count adds how many records use each code (Count, Usage).
+  SELECT MaterialID, Material, Code, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.MaterialID = m.MaterialID) ELSE 0 END AS [Count] FROM dbo.inv_mat m ORDER BY Material
+  SELECT CodeID, Code, CodeDescription, isnull(Value, 0) AS Cost, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_bc b WHERE b.CodeID = d.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_dc_ty d ORDER BY Code
+  SELECT CodeID, Code, CodeDescription, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.ar_rj r WHERE r.CodeID = j.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_rj_ty j ORDER BY Code
+  SELECT uomID, uomDescription, uomMultiple, TypeID, parentID, uomDescription AS Unit, uomMultiple AS Multiple,
+    CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.uomID = u.uomID) ELSE 0 END AS Usage, LastUpdated
+  FROM dbo.inv_uom u ORDER BY uomDescription
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.clrID = c.CodeID) ELSE 0 END AS Usage, LastUpdated FROM dbo.inv_clr c ORDER BY CodeName
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.SizeID = s.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_sz s ORDER BY CodeName
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.BrdID = b.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_brd b ORDER BY CodeName
 END
 GO
 
@@ -1036,12 +1038,12 @@ CREATE PROCEDURE dbo.inv_admin_nonedit_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The fixed item code tables.
+  -- The fixed item code tables: build/buy, location types, sale price types, stock transaction types, BOM levels.
   SELECT BuildBuyID, BuildBuy FROM dbo.inv_bb ORDER BY BuildBuyID
-  SELECT LocationTypeID, LocationCode FROM dbo.inv_loc_ty ORDER BY LocationTypeID
-  SELECT TypeID, TypeName FROM dbo.inv_sp_ty ORDER BY TypeID
+  SELECT LocationTypeID, LocationCode, LocationType FROM dbo.inv_loc_ty ORDER BY LocationTypeID
+  SELECT TypeID, TypeName AS [Type] FROM dbo.inv_sp_ty ORDER BY TypeID
   SELECT TransactionTypeID, TransactionType FROM dbo.inv_trn_ty ORDER BY TransactionTypeID
-  SELECT BuildBuyID AS CodeID, BuildBuy AS CodeName FROM dbo.inv_bb ORDER BY BuildBuyID
+  SELECT LevelsID, Levels FROM dbo.inv_lvl ORDER BY LevelsID
 END
 GO
 
@@ -1067,7 +1069,8 @@ CREATE PROCEDURE dbo.inv_build_m_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT ItemNumber, BuildInstr AS BuildDetails, RevisionNo, ProcessID, LastUpdated FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
+  SELECT ItemNumber, isnull(BuildInstr, '') AS BuildInstr, isnull(RevisionNo, '') AS RevisionNo, isnull(ProcessID, 0) AS ProcessID, LastUpdated
+  FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
 END
 GO
 
@@ -1076,13 +1079,15 @@ CREATE PROCEDURE dbo.inv_cat_br_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The category tree below @CategoryID (0 gives the whole tree), parents before children.
+  -- The category tree below @CategoryID (0 gives the whole tree), parents before children, with
+  -- the number of sub-categories and of items in each.
   ;WITH t AS (
     SELECT CategoryID, ParentCategoryID, Category, 0 AS Lvl FROM dbo.inv_ty WHERE (@CategoryID = 0 AND isnull(ParentCategoryID, 0) = 0) OR CategoryID = @CategoryID
     UNION ALL
     SELECT c.CategoryID, c.ParentCategoryID, c.Category, t.Lvl + 1 FROM dbo.inv_ty c JOIN t ON c.ParentCategoryID = t.CategoryID)
   SELECT CategoryID, isnull(ParentCategoryID, 0) AS ParentCategoryID, Category,
-    (SELECT count(*) FROM dbo.inv_in i WHERE i.CategoryID = t.CategoryID) AS Items
+    (SELECT count(*) FROM dbo.inv_ty c WHERE c.ParentCategoryID = t.CategoryID) AS ChildCount,
+    (SELECT count(*) FROM dbo.inv_in i WHERE i.CategoryID = t.CategoryID) AS ItemCount
   FROM t ORDER BY Lvl, Category
 END
 GO
@@ -1093,13 +1098,22 @@ CREATE PROCEDURE dbo.inv_cat_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- An item's catalog page: its text, specification lines, prices of one price type and images.
-  SELECT i.ItemNumber, i.ItemDesc AS [Description], isnull(c.DisplayTitle, i.ItemDesc) AS DisplayTitle, c.DisplayDescription, c.BodyText, c.LastUpdated
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_cat c ON i.ItemNumber = c.ItemNumber WHERE i.ItemNumber = @ItemNumber
-  SELECT RecordID, LineDescription FROM dbo.inv_spec WHERE ItemNumber = @ItemNumber ORDER BY RecordID
+  -- An item's catalog page: the item with its code names, its catalog text, images, prices of one
+  -- price type and specification lines.
+  SELECT i.ItemNumber, i.ItemDesc, i.uomID, isnull(i.Discontinued, 0) AS Discontinued, i.CategoryID,
+    isnull(b.CodeName, '') AS Brand, isnull(c.CodeName, '') AS Colour, isnull(m.Material, '') AS Material,
+    isnull(i.nWeight, 0) AS [Weight], isnull(i.gWeight, 0) AS GrossWeight,
+    isnull(i.DimensionL, 0) AS [Length], isnull(i.DimensionW, 0) AS Width, isnull(i.DimensionH, 0) AS Height
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_brd b ON i.BrdID = b.CodeID LEFT JOIN dbo.inv_clr c ON i.clrID = c.CodeID
+    LEFT JOIN dbo.inv_mat m ON i.MaterialID = m.MaterialID
+  WHERE i.ItemNumber = @ItemNumber
+  SELECT ItemNumber, isnull(DisplayTitle, '') AS DisplayTitle, isnull(DisplayDescription, '') AS DisplayDescription, isnull(BodyText, '') AS BodyText, DateRaised, LastUpdated
+  FROM dbo.inv_cat WHERE ItemNumber = @ItemNumber
+  SELECT g.RecordID, g.ViewID, isnull(v.Label, '') AS [View], g.ImageID, g.FilePath AS RelativePath, g.CaptionText
+  FROM dbo.inv_image g LEFT JOIN dbo.app_lbl_views v ON g.ViewID = v.CodeID WHERE g.ItemNumber = @ItemNumber ORDER BY g.ViewID, g.RecordID
   SELECT s.QtyBreak AS MinQuantity, s.UnitPrice, isnull(u.uomDescription, '') AS Unit, s.LeadTime, s.RecordID
   FROM dbo.inv_sp s LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID WHERE s.ItemNumber = @ItemNumber AND s.TypeID = @PriceTypeID ORDER BY s.QtyBreak
-  SELECT RecordID, ViewID, ImageID, FilePath AS RelativePath, CaptionText FROM dbo.inv_image WHERE ItemNumber = @ItemNumber ORDER BY ViewID
+  SELECT RecordID, LineDescription FROM dbo.inv_spec WHERE ItemNumber = @ItemNumber ORDER BY RecordID
 END
 GO
 
@@ -1229,16 +1243,16 @@ CREATE PROCEDURE dbo.inv_order_details
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase and production orders of an item raised in the period, open and completed.
-  SELECT p.DateRaised AS [Date], p.JobNo AS [LineNo], p.DateReq AS [Required], p.OrderQty, p.OrQty AS OnOrder, p.ArQty AS Completed,
-    isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status], p.SupplierID AS AccountNo, p.JobNoID
+  -- Purchase and production orders of an item: the open ones, then those completed in the period.
+  SELECT p.JobNoID, p.JobNo, p.DateRaised, p.DateReq AS [Required], p.OrderQty AS Quantity, p.OrQty AS OnOrder,
+    p.OrderQty * isnull(p.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status],
+    p.SupplierID AS AccountNo, p.StockOrderX
   FROM dbo.pro_cur p LEFT JOIN dbo.inv_bb bb ON p.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
-  WHERE p.ItemNumber = @ItemNumber AND p.DateRaised BETWEEN @fromDate AND @tillDate
-  UNION ALL
-  SELECT a.DateRaised, a.JobNo, a.DateReq, a.OrderQty, 0, a.Rec, isnull(bb.BuildBuy, ''), isnull(st.StatusName, ''), a.SupplierID, a.JobNoID
-  FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON a.StatusID = st.StatusID
-  WHERE a.ItemNumber = @ItemNumber AND a.DateRaised BETWEEN @fromDate AND @tillDate
-  ORDER BY 1
+  WHERE p.ItemNumber = @ItemNumber ORDER BY p.DateReq
+  SELECT a.JobNoID, a.JobNo, a.DateRaised, a.DateCompleted AS Completed, a.OrderQty AS Quantity, isnull(a.OrQty, 0) AS OnOrder,
+    a.OrderQty * isnull(a.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], a.SupplierID AS AccountNo, a.StockOrderX
+  FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID
+  WHERE a.ItemNumber = @ItemNumber AND a.DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY a.DateCompleted
 END
 GO
 
@@ -1249,16 +1263,15 @@ CREATE PROCEDURE dbo.inv_order_details2
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Sales order lines of an item raised in the period, open and shipped.
-  SELECT l.DateRaised AS [Date], l.WorkOrder AS [LineNo], l.DateReq AS [Required], l.OrderQty, l.OrderQty AS OnOrder, 0 AS Shipped,
-    l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status], l.WorkOrderID
+  -- Sales order lines of an item: the open ones, then those shipped in the period.
+  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateReq AS [Required], l.OrderQty AS Quantity, isnull(l.OrQty, 0) AS OnOrder,
+    l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status]
   FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
-  WHERE l.ItemNumber = @ItemNumber AND l.DateRaised BETWEEN @fromDate AND @tillDate
-  UNION ALL
-  SELECT l.DateRaised, l.WorkOrder, l.DateReq, l.OrderQty, 0, l.Disp, l.AccountID, isnull(cu.AccountName, ''), isnull(st.StatusName, ''), l.WorkOrderID
-  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
-  WHERE l.ItemNumber = @ItemNumber AND l.DateRaised BETWEEN @fromDate AND @tillDate
-  ORDER BY 1
+  WHERE l.ItemNumber = @ItemNumber ORDER BY l.DateReq
+  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateShipped AS Completed, l.OrderQty AS Quantity, 0 AS OnOrder,
+    l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name]
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
+  WHERE l.ItemNumber = @ItemNumber AND l.DateShipped BETWEEN @fromDate AND @tillDate ORDER BY l.DateShipped
 END
 GO
 
@@ -1358,14 +1371,24 @@ CREATE PROCEDURE dbo.inv_source_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Where an item comes from: its sourcing fields, then the supplier contracts that offer it.
-  SELECT ItemNumber, ItemDesc AS [Description], BuildBuy, isnull(DefaultLeadTime, 0) AS DefaultLeadTime, Manufacturer,
-    isnull(Discontinued, 0) AS Discontinued, isnull(ReSetCostsOnOrderComp, 0) AS ReSetCostsOnOrderComp, AvgVal
-  FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
-  SELECT c.TransactionID, c.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], c.ContractNo, c.MinQty, c.UnitPrice, c.LeadTime,
-    c.DefaultContract, c.uomID, isnull(u.uomDescription, '') AS Unit, c.LastUpdated
-  FROM dbo.su_con c LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
-  WHERE c.ItemNumber = @ItemNumber ORDER BY c.DefaultContract DESC, c.UnitPrice
+  -- Where an item comes from: its sourcing fields with the default supplier contract, then its
+  -- fixed build costs, standard selling price (first break of price type 1) and similar items.
+  SELECT i.ItemNumber, isnull(a.AccountName, '') AS AccountName, isnull(cur.CurrencySymbol, '') AS CurrencySymbol,
+    isnull(c.UnitPrice, 0) AS UnitPrice, isnull(u.uomDescription, '') AS POUnit, isnull(i.DefaultLeadTime, 0) AS LeadTimeB,
+    isnull(i.ReSetCostsOnOrderComp, 0) AS ReSetCostsOnOrderComp, isnull(i.AvgVal, 0) AS AvgVal,
+    isnull(i.Discontinued, 0) AS Discontinued, isnull(i.Manufacturer, '') AS Manufacturer, i.BuildBuy
+  FROM dbo.inv_in i
+    OUTER APPLY (SELECT TOP 1 * FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
+    LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID
+    LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE i.ItemNumber = @ItemNumber
+  SELECT isnull((SELECT sum(b.Units * b.UnitValue) FROM dbo.inv_bc b WHERE b.ItemNumber = @ItemNumber), 0) AS OtherCostsFixed,
+    isnull(p.SSPUM, '') AS SSPUM, isnull(p.SSP, 0) AS SSP,
+    (SELECT count(*) FROM dbo.inv_sim s WHERE s.ItemNumber = @ItemNumber) AS SimilarCount
+  FROM (SELECT 1 AS One) x
+    OUTER APPLY (SELECT TOP 1 sp.UnitPrice AS SSP, u.uomDescription AS SSPUM FROM dbo.inv_sp sp LEFT JOIN dbo.inv_uom u ON sp.uomID = u.uomID
+      WHERE sp.ItemNumber = @ItemNumber AND sp.TypeID = 1 ORDER BY sp.QtyBreak) p
 END
 GO
 

@@ -755,9 +755,18 @@ GO
 
 CREATE TABLE dbo.inv_loc_ty (
   LocationTypeID int NOT NULL PRIMARY KEY,
-  LocationCode nvarchar(100) NULL
+  LocationCode nvarchar(100) NULL,
+  LocationType nvarchar(100) NULL
 )
 GO
+
+-- The bill-of-material levels an item is given (inv_in.LevelsID).
+CREATE TABLE dbo.inv_lvl (
+  LevelsID int NOT NULL PRIMARY KEY,
+  Levels nvarchar(75) NULL
+)
+GO
+
 
 CREATE TABLE dbo.inv_lt (
   RecordID int IDENTITY(1,1) PRIMARY KEY,
