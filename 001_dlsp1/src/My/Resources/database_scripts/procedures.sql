@@ -872,16 +872,22 @@ CREATE PROCEDURE dbo.gl_sh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The lines of one shipment (issue), as they go onto the invoice.
-  SELECT l.TransactionID, l.WorkOrderID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
-    l.UnitPrice, isnull(l.LineDiscount, 0) * 100 AS ItemDiscount, l.ContractNo, l.OrderPO, l.AccountID, cu.AccountName,
-    sh.RefNo, sh.RecordID AS RefID, sh.MethodID AS ShipMethodID, isnull(sh.Charges, 0) AS ShipmentCharges, l.ConversionRate,
-    isnull(ser.RecordNo, '') AS SerialNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple, l.AddressID, sh.dsAddress,
-    convert(bit, CASE WHEN isnull(l.InvoiceID, 0) > 0 THEN 1 ELSE 0 END) AS Loaded
-  FROM dbo.ar_oe_lns l JOIN dbo.ar_oe_sh sh ON l.IssueID = sh.RecordID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
-    LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_ser ser ON l.SerialID = ser.RecordID
-    LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
-  WHERE l.IssueID = @IssueID ORDER BY l.TransactionID
+  -- The sales invoice index: one row per shipment to invoice (StatusID 5, lines by RefID) and one
+  -- per account, ship method and address of shipped lines with no shipment (StatusID 34). A
+  -- positive @IssueID gives that shipment alone; Loaded 99 marks it invoiced.
+  SELECT sh.RecordID AS RefID, sh.RefNo, sh.RefNo AS Both, sh.AccountID, isnull(cu.AccountName, '') AS AccountName, isnull(cu.LocCodeID, 0) AS LocCodeID,
+    isnull(sh.AddressID, 0) AS AddressID, isnull(sh.dsAddress, 0) AS dsAddress, isnull(sh.MethodID, 0) AS ShipMethodID,
+    isnull(sh.Charges, 0) AS ShipmentCharges, sh.DateRaised AS DateShipped, 5 AS StatusID,
+    CASE WHEN isnull(sh.InvoiceID, 0) > 0 THEN 99 ELSE 0 END AS Loaded
+  FROM dbo.ar_oe_sh sh LEFT JOIN dbo.sl_acc cu ON sh.AccountID = cu.AccountID
+  WHERE (@IssueID > 0 AND sh.RecordID = @IssueID) OR (@IssueID <= 0 AND isnull(sh.InvoiceID, 0) = 0)
+  UNION ALL
+  SELECT 0, convert(nvarchar(50), min(l.SalesOrder)), convert(nvarchar(50), min(l.SalesOrder)), l.AccountID, isnull(min(cu.AccountName), ''), isnull(min(cu.LocCodeID), 0),
+    isnull(l.AddressID, 0), convert(bit, 0), isnull(l.DispMethodID, 0), 0, max(isnull(l.DateShipped, l.DispDate)), 34, 0
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
+  WHERE @IssueID <= 0 AND l.StatusID = 34 AND isnull(l.InvoiceID, 0) = 0
+  GROUP BY l.AccountID, l.AddressID, l.DispMethodID
+  ORDER BY DateShipped
 END
 GO
 
@@ -1834,11 +1840,16 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Received lines of a supplier not yet invoiced, for one delivery address and ship method;
-  -- @dsLine 1 picks the lines delivered direct to a customer.
-  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS POQuantity, l.UnitPrice,
-    l.PContractNo AS ContractNo, l.ShipMethodID, l.AddressID, convert(tinyint, isnull(l.dsLine, 0)) AS dsLine, l.ConversionRate, l.uomMultiple,
-    convert(decimal(19,5), 0) AS Applied
-  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  -- @dsLine 1 picks the lines delivered direct to a customer. Quantity and price are per purchase
+  -- unit (the invoice divides the price by uomMultiple again); ItemtaxCodeID is the item's own tax
+  -- code at the supplier's tax location.
+  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
+    convert(decimal(19,5), l.Rec / isnull(nullif(l.uomMultiple, 0), 1)) AS POQuantity,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS UnitPrice,
+    isnull(l.PContractNo, '') AS ContractNo, l.ShipMethodID, l.AddressID, convert(tinyint, isnull(l.dsLine, 0)) AS dsLine, l.ConversionRate,
+    isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, l.DateCompleted AS DateReceived,
+    isnull((SELECT TOP 1 tx.CodeID FROM dbo.inv_item_tx tx WHERE tx.ItemNumber = l.ItemNumber AND tx.LCodeID = a.LocCodeID), 0) AS ItemtaxCodeID
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID
   WHERE l.SupplierID = @AccountID AND l.BuildBuy = 1 AND isnull(l.InvoiceID, 0) = 0 AND isnull(l.AddressID, 0) = @AddressID
     AND isnull(l.ShipMethodID, 0) = @ShipMethodID AND isnull(l.dsLine, 0) = @dsLine
   ORDER BY l.DateCompleted
@@ -1904,11 +1915,17 @@ CREATE PROCEDURE dbo.pj_os_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
+  -- Unpaid invoices of an account (of every account when @AccountID is 0), older than @tillDays
+  -- days when it is above 0, with the tax code of a single-rate invoice; then the account's credit
+  -- notes not yet set against them.
   SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name],
     t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
-    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate, t.AccountID AS AccountNo
-  FROM dbo.pj_jr_trn t
-  WHERE t.AccountID = @AccountID AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
+    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
+    isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
+  FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.pj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.RecordID) x
+  WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
   FROM dbo.pj_rj_trn r WHERE r.AccountID = @AccountID AND isnull(r.Remaining, 0) <> 0 ORDER BY r.DateRaised
@@ -1981,16 +1998,26 @@ CREATE PROCEDURE dbo.pl_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice,
-    l.UnitPrice * isnull(l.uomMultiple, 1) AS POUnitPrice, l.Rec * l.UnitPrice AS LineTotal, l.PContractNo AS ContractNo,
-    l.DelNoteNo AS IssueNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple
+  -- One purchase invoice: its received lines (in purchase units; prices in base currency), its
+  -- header, its tax lines and its ship-to address.
+  SELECT l.JobNo AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
+    convert(decimal(19,5), l.Rec / isnull(nullif(l.uomMultiple, 0), 1)) AS POQuantity, isnull(u.uomDescription, '') AS POUnit,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS POUnitPrice,
+    convert(decimal(19,5), l.Rec * l.UnitPrice) AS LineTotal, isnull(l.PContractNo, '') AS ContractNo, isnull(l.DelNoteNo, '') AS IssueNo, l.JobNoID
   FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
   WHERE l.InvoiceID = @RecordID ORDER BY l.TransactionID
-  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], t.AccountID AS AccountNo, su.AccountName AS [Name], t.Net, t.Tax,
-    t.Shipping, t.Remaining, t.ConversionRate, t.CurrencyID, cur.CurrencySymbol, t.ShipAddressID, t.ShipMethodID, t.MultiRate, t.dsAddress,
-    t.Discount, t.Posted, t.JournalNo
+  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS InvoiceDate, t.AccountID, isnull(su.AccountName, '') AS AccountName, t.Net, t.Tax,
+    t.Shipping, t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, t.ConversionRate, t.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol,
+    isnull(t.ShipAddressID, 0) AS ShipAddressID, t.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod, t.MultiRate, isnull(t.dsAddress, 0) AS dsAddress,
+    isnull(t.Discount, 0) AS Discount, convert(decimal(19,5), 0) AS BadDebt, t.Posted, t.JournalNo
   FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc su ON t.AccountID = su.AccountID LEFT JOIN dbo.cmp_cur cur ON t.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
+  SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
+  FROM dbo.pj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.RecordID
+  SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
+    a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
+  FROM dbo.pj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
 END
 GO
 
@@ -2001,9 +2028,13 @@ CREATE PROCEDURE dbo.pl_ledgerlog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], t.Reference AS [Description], t.JournalNo AS Jr,
-    CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Debit, CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Credit,
-    t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+  -- An account's statement: ledger lines with the balance; Debit, Credit, Jr and Balance are text,
+  -- since the statement puts its brought-forward row ('' in each) on top and fills Balance itself.
+  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], isnull(t.Reference, '') AS [Description],
+    convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
+    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
+    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
+    convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.pl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -3096,13 +3127,17 @@ CREATE PROCEDURE dbo.sj_os_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A customer's unpaid invoices (older than @tillDays days when it is above 0), then the credit
+  -- Unpaid invoices of an account (of every account when @AccountID is 0), older than @tillDays
+  -- days when it is above 0, with the tax code of a single-rate invoice; then the account's credit
   -- notes not yet set against them.
   SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name],
     t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
-    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate, t.AccountID AS AccountNo
-  FROM dbo.sj_jr_trn t
-  WHERE t.AccountID = @AccountID AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
+    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
+    isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
+  FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc a ON t.AccountID = a.AccountID
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.sj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.RecordID) x
+  WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
   FROM dbo.sj_rj_trn r WHERE r.AccountID = @AccountID AND isnull(r.Remaining, 0) <> 0 ORDER BY r.DateRaised
@@ -3139,18 +3174,28 @@ CREATE PROCEDURE dbo.sl_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- One sales invoice: its lines, then its header.
-  SELECT l.TransactionID, l.WorkOrderID, l.JobNoID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
-    l.UnitPrice, isnull(l.LineDiscount, 0) AS LineDiscount, l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS LineTotal,
-    l.ContractNo, l.OrderPO, sh.RefNo AS IssueNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple
+  -- One sales invoice: its lines (shown column by column; prices in base currency per unit of
+  -- sale, discount as a fraction), its header, its tax lines and its ship-to address.
+  SELECT l.WorkOrder AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
+    convert(int, l.Disp / isnull(nullif(l.uomMultiple, 0), 1)) AS Quantity, isnull(u.uomDescription, '') AS Unit,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS UnitPrice, isnull(l.LineDiscount, 0) AS LineDiscount,
+    convert(decimal(19,5), l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS LineTotal,
+    isnull(l.ContractNo, '') AS ContractNo, isnull(l.OrderPO, '') AS OrderPO, isnull(sh.RefNo, '') AS IssueNo, l.WorkOrderID, l.JobNoID
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.ar_oe_sh sh ON l.IssueID = sh.RecordID
     LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
-  WHERE l.InvoiceID = @RecordID ORDER BY l.TransactionID
-  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], t.AccountID AS AccountNo, cu.AccountName AS [Name], t.Net, t.Tax,
-    t.Shipping, t.Remaining, t.ConversionRate, t.CurrencyID, cur.CurrencySymbol, t.ShipAddressID, t.ShipMethodID, t.MultiRate, t.dsAddress,
-    t.Discount, t.BadValue AS BadDebt, t.Posted, t.JournalNo
+  WHERE l.InvoiceID = @RecordID ORDER BY l.IssueID, l.TransactionID
+  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS InvoiceDate, t.AccountID, isnull(cu.AccountName, '') AS AccountName, t.Net, t.Tax,
+    t.Shipping, t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, t.ConversionRate, t.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol,
+    isnull(t.ShipAddressID, 0) AS ShipAddressID, t.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod, t.MultiRate, isnull(t.dsAddress, 0) AS dsAddress,
+    isnull(t.Discount, 0) AS Discount, isnull(t.BadValue, 0) AS BadDebt, t.Posted, t.JournalNo
   FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc cu ON t.AccountID = cu.AccountID LEFT JOIN dbo.cmp_cur cur ON t.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
+  SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
+  FROM dbo.sj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.RecordID
+  SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
+    a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
+  FROM dbo.sj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
 END
 GO
 
@@ -3161,10 +3206,13 @@ CREATE PROCEDURE dbo.sl_ledgerlog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A customer's statement: ledger lines with the running balance, then the account's contact.
-  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], t.Reference AS [Description], t.JournalNo AS Jr,
-    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Debit, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Credit,
-    t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+  -- An account's statement: ledger lines with the balance; Debit, Credit, Jr and Balance are text,
+  -- since the statement puts its brought-forward row ('' in each) on top and fills Balance itself.
+  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], isnull(t.Reference, '') AS [Description],
+    convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
+    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
+    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
+    convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.sl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
