@@ -153,6 +153,35 @@ Partial Public Class PurchasingMenuPage
         DrawChart1()
 
     End Sub
+    ''' <summary>
+    ''' The week's purchase lines printed (or, with chkDisplayReceivingActivity, received) up to the
+    ''' chosen day, day by day for the chart, and the two suppliers with the most received (su_act_sum2).
+    ''' A day already loaded is not loaded again. False when the picker holds no date or the load fails.
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        Dim gl As New serviceDataContracts.glData
+        If Not ActivitySummaryPage3.newDay(DatePickerTransaction, gl, fromDatePrev, tillDatePrev) Then Return DatePickerTransaction.SelectedDate.HasValue
+        Try
+            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            dsRecords = op.SupplierActivitySummary(gl, 0, If(chkDisplayReceivingActivity.IsChecked, "su_receiving", "su_printed"), My.Settings.UserID, m_UserS)
+            CType(op, System.ServiceModel.ICommunicationObject).Close()
+        Catch ex As Exception
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
+            Return False
+        End Try
+        clearData()
+        Dim accounts() As TextBlock = {txtSupplier1AccountID, txtSupplier2AccountID}
+        Dim values() As TextBlock = {txtSupplier1NetValue, txtSupplier2NetValue}
+        If dsRecords.Tables.Count > 1 Then
+            For i As Integer = 0 To Math.Min(2, dsRecords.Tables(1).Rows.Count) - 1
+                Dim dr As DataRow = dsRecords.Tables(1).Rows(i)
+                accounts(i).Text = dr("AccountNo").ToString & "  " & dr("Name").ToString
+                accounts(i).Tag = dr("AccountNo")
+                values(i).Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dr("Net")).ToString("N2")
+            Next
+        End If
+        Return True
+    End Function
     Private Sub clearData()
         Me.txtSupplier1AccountID.Foreground = System.Windows.Media.Brushes.Blue
         Me.txtSupplier1AccountID.Text = " - " ' account No & name
@@ -166,6 +195,41 @@ Partial Public Class PurchasingMenuPage
 
     End Sub
 
+
+    ''' <summary>
+    ''' The purchase lines committed (printed), or with the box ticked the deliveries received, day
+    ''' by day in the week to the picked date for the chart (dsRecords, table 0), and the two
+    ''' suppliers with the most received that day (table 1). The date already loaded is not fetched
+    ''' again, unless the box or Refresh has set fromDatePrev to Now.
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
+        Dim d As Date = DatePickerTransaction.SelectedDate.Value.Date
+        If d = tillDatePrev AndAlso fromDatePrev <= d Then Return True
+        Try
+            Dim gl As New serviceDataContracts.glData
+            gl.fromDate = d
+            gl.tillDate = d.AddDays(1).AddMilliseconds(-1)
+            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            dsRecords = op.SupplierActivitySummary(gl, 0, If(chkDisplayReceivingActivity.IsChecked = True, "su_receiving", "su_printed"), My.Settings.UserID, m_UserS)
+            CType(op, System.ServiceModel.ICommunicationObject).Close()
+            clearData()
+            Dim suppliers() As TextBlock = {txtSupplier1AccountID, txtSupplier2AccountID}
+            Dim values() As TextBlock = {txtSupplier1NetValue, txtSupplier2NetValue}
+            Dim top As DataTable = dsRecords.Tables(1)
+            For i As Integer = 0 To Math.Min(2, top.Rows.Count) - 1
+                suppliers(i).Text = top.Rows(i)("AccountNo").ToString & "  " & top.Rows(i)("Name").ToString
+                suppliers(i).Tag = top.Rows(i)("AccountNo")
+                values(i).Text = My.Settings.CurrencySymbol & Convert.ToDecimal(top.Rows(i)("Net")).ToString("N2")
+            Next
+            fromDatePrev = d
+            tillDatePrev = d
+            Return True
+        Catch ex As Exception
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
+            Return False
+        End Try
+    End Function
 
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs)
         If lf = 0 Then

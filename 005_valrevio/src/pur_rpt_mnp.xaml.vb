@@ -169,6 +169,22 @@ Partial Public Class PurchasingReportMenuPage
         tBlock.TextDecorations = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Deliveries received in the week and the month to the picked date, this year and the year
+    ''' before (su_act_sum through SupplierActivitySummary "cumulative").
+    ''' </summary>
+    Private Function loadActivitySummary() As Boolean
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
+        Dim op As IOperations = ChannelFactoryOp.CreateChannel
+        Dim y() As DataSet = settings.YearOnYear(Title, DatePickerTransaction.SelectedDate.Value, op, Function(gl) op.SupplierActivitySummary(gl, 0, "cumulative", My.Settings.UserID, m_UserS))
+        If y Is Nothing Then Return False
+        txtReceivedWeekThisYear.Text = y(0).Tables(0).Rows(0)("DeliveriesWeek").ToString
+        txtReceivedWeekPrevYear.Text = y(1).Tables(0).Rows(0)("DeliveriesWeek").ToString
+        txtReceivedMonthThisYear.Text = y(0).Tables(0).Rows(0)("DeliveriesMonth").ToString
+        txtReceivedMonthPrevYear.Text = y(1).Tables(0).Rows(0)("DeliveriesMonth").ToString
+        Return True
+    End Function
+
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs)
         ' The handler ignores changes until Page_Loaded has finished.
         If lf = 0 Then Exit Sub
@@ -197,6 +213,15 @@ Partial Public Class PurchasingReportMenuPage
         Dim m_NavigationService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim reportPage As New ReportPage(ReportEnums.ReportKind.purchasesReturns, 0, "")
         m_NavigationService.Navigate(reportPage)
+    End Sub
+
+    ''' <summary>
+    ''' The deliveries of the week and month to date on the chosen day and on the same day a year
+    ''' before (su_act_sum's DeliveriesWeek and DeliveriesMonth).
+    ''' </summary>
+    Private Sub loadActivitySummary()
+        ActivitySummaryPage3.showWeekMonthYears(Me, DatePickerTransaction, Function(op, gl) op.SupplierActivitySummary(gl, 0, "cumulative", My.Settings.UserID, m_UserS), "Deliveries",
+                                                txtReceivedWeekThisYear, txtReceivedMonthThisYear, txtReceivedWeekPrevYear, txtReceivedMonthPrevYear)
     End Sub
 
     Private Sub hyItemRptDeliveriesChart_Click(sender As Object, e As RoutedEventArgs)
