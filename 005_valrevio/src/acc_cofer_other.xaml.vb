@@ -628,10 +628,10 @@ Partial Public Class BankOtherTransactionPage
     End Sub
 
     ''' <summary>
-    ''' The journals raised from fromDate to tillDate, listed in cmbDays.
+    ''' The journals of this activity raised from fromDate to tillDate, listed in cmbDays.
     ''' </summary>
     Private Sub loadPreviousTrnIndex(fromDate As Date, tillDate As Date)
-        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate)
+        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, getJournalCategory())
     End Sub
 
     Private Sub btnSelectNewDate_Click(sender As Object, e As RoutedEventArgs)
@@ -650,17 +650,6 @@ Partial Public Class BankOtherTransactionPage
 #End Region
 
 #Region "Historical Datarows"
-    ''' <summary>
-    ''' Lists the journals of this activity in cmbDays for the date dialog's range.
-    ''' </summary>
-    Private Sub loadPreviousTrnIndex(ByVal fromDate As Date, ByVal tillDate As Date)
-        Try
-            FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, getJournalCategory())
-        Catch ex As Exception
-            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Journal Index"), ex, False)
-        End Try
-    End Sub
-
     Private Sub getGeneralJournalLedgerTransactionDB(ByVal JournalNo As Integer)
         If lf = 0 Then Exit Sub
 

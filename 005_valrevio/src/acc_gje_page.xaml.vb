@@ -278,17 +278,6 @@ Partial Public Class JournalEntryPage
         End If
     End Sub
 
-    ''' <summary>
-    ''' Lists the journals of every category in cmbDays for the date dialog's range.
-    ''' </summary>
-    Private Sub loadPreviousTrnIndex(ByVal fromDate As Date, ByVal tillDate As Date)
-        Try
-            FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, DocumentEnums.glJournalCategories.GeneralJournal)
-        Catch ex As Exception
-            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Journal Index"), ex, False)
-        End Try
-    End Sub
-
     Private Sub btnPrintDatatable_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         stdprint()
     End Sub

@@ -232,26 +232,6 @@ Partial Public Class AccountComparisonPage
             ErrorLog.WriteMsg(Me.Title & " , Error - Unable to read transactions", ex, False)
         End Try
     End Sub
-    ''' <summary>
-    ''' Loads the chosen account type's accounts for the picker's month, or for the From - To range
-    ''' while the picker is disabled, beside the same period a year earlier.
-    ''' </summary>
-    Private Sub loadPage()
-        If lf = 0 OrElse cmbFilter.SelectedIndex < 0 Then Exit Sub
-        If wfdateTimePicker.Enabled Then
-            fromDate = New Date(wfdateTimePicker.Value.Year, wfdateTimePicker.Value.Month, 1)
-            tillDate = fromDate.AddMonths(1).AddDays(-1)
-        End If
-        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
-        Try
-            Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
-            dgv1.DataSource = ws.loadglRpt2Yr(gl, dtAccountType.Rows(cmbFilter.SelectedIndex)("TypeID"), My.Settings.UserID, m_UserS).Tables(0)
-            CType(ws, System.ServiceModel.Channels.IChannel).Close()
-            readDataset()
-        Catch ex As Exception
-            ErrorLog.WriteMsg(Me.Title & " , Error - Unable to read transactions", ex, False)
-        End Try
-    End Sub
     Private Sub dgv1_DoubleClick(sender As Object, e As EventArgs) Handles dgv1.DoubleClick
         viewAccountTrans()
     End Sub

@@ -689,36 +689,6 @@ Partial Public Class AccountGlJournalPage
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Loads the account's postings for the picker's day or month, or for the From - To range while
-    ''' the picker is disabled, into the grid, with the debit and credit totals the printout shows.
-    ''' </summary>
-    Private Sub loadJournalDetails()
-        If lf = 0 Then Exit Sub
-        If wfdateTimeDayPicker.Enabled Then
-            Dim d As Date = wfdateTimeDayPicker.Value.Date
-            fromDate = If(chkMonthInterval.IsChecked = True, New Date(d.Year, d.Month, 1), d)
-            tillDate = If(chkMonthInterval.IsChecked = True, fromDate.AddMonths(1).AddDays(-1), d)
-        End If
-        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
-        Try
-            Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
-            dtRecords = ws.glAccountTransactions(m_AccountID, gl, My.Settings.UserID, m_UserS).Tables(0)
-            CType(ws, System.ServiceModel.Channels.IChannel).Close()
-            drTotal = 0
-            crTotal = 0
-            For Each r As DataRow In dtRecords.Rows
-                If IsNumeric(r("Debit")) Then drTotal += CDec(r("Debit"))
-                If IsNumeric(r("Credit")) Then crTotal += CDec(r("Credit"))
-            Next
-            dgvJournal.DataSource = dtRecords
-            txtInterval.Text = pelrirex.Strings1.DateInterval(Strings2.DateCaption(fromDate, tillDate))
-            txtCaptionText.Text = pelrirex.Strings1.RecordsFound(dtRecords.Rows.Count)
-        Catch ex As Exception
-            ErrorLog.WriteMsg(UnableToLoad(Title, "Account Transactions"), ex, False)
-        End Try
-    End Sub
-
     Private Sub Page_UnLoaded(sender As Object, e As RoutedEventArgs)
 
     End Sub
