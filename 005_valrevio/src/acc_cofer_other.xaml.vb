@@ -627,13 +627,6 @@ Partial Public Class BankOtherTransactionPage
         If cmbDays.SelectedIndex > 0 Then cmbDays.SelectedIndex -= 1
     End Sub
 
-    ''' <summary>
-    ''' The journals raised from fromDate to tillDate, listed in cmbDays.
-    ''' </summary>
-    Private Sub loadPreviousTrnIndex(fromDate As Date, tillDate As Date)
-        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate)
-    End Sub
-
     Private Sub btnSelectNewDate_Click(sender As Object, e As RoutedEventArgs)
         Dim d As CmpFromToDialog = New CmpFromToDialog()
         d.Top = (Windows.SystemParameters.PrimaryScreenHeight - d.Height) / 2

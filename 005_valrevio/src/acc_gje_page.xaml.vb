@@ -237,13 +237,6 @@ Partial Public Class JournalEntryPage
         lv1.ItemsSource = dtPreview.DefaultView
     End Sub
 
-    ''' <summary>
-    ''' The journals raised from fromDate to tillDate, listed in cmbDays.
-    ''' </summary>
-    Private Sub loadPreviousTrnIndex(fromDate As Date, tillDate As Date)
-        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate)
-    End Sub
-
     Private Sub cmbDays_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If lf = 0 Then Exit Sub
         ' The combo's selected value is taken as the journal number to load.
@@ -279,7 +272,7 @@ Partial Public Class JournalEntryPage
     End Sub
 
     ''' <summary>
-    ''' Lists the journals of every category in cmbDays for the date dialog's range.
+    ''' Lists the general journals in cmbDays for the date dialog's range.
     ''' </summary>
     Private Sub loadPreviousTrnIndex(ByVal fromDate As Date, ByVal tillDate As Date)
         Try

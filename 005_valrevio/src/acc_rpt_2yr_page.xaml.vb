@@ -184,25 +184,6 @@ Partial Public Class AccountComparisonPage
     Private Sub btnNext_Click(sender As Object, e As RoutedEventArgs)
         wfdateTimePicker.Value = wfdateTimePicker.Value.AddMonths(1)
     End Sub
-    ''' <summary>
-    ''' The GL accounts of the selected type for the picker's month, or for the range chosen in the
-    ''' dates dialog (loadglRpt2Yr); readDataset formats the grid and the caption.
-    ''' </summary>
-    Private Sub loadPage()
-        If lf = 0 OrElse cmbFilter.SelectedIndex < 0 Then Exit Sub
-        settings.DateInterval(wfdateTimePicker, True, fromDate, tillDate)
-        Try
-            Dim gl As New gartara.serviceDataContracts.glData
-            gl.fromDate = fromDate
-            gl.tillDate = tillDate
-            Dim acc As gartara.IAccounts = ChannelFactoryA.CreateChannel
-            dgv1.DataSource = acc.loadglRpt2Yr(gl, dtAccountType.Rows(cmbFilter.SelectedIndex)("TypeID"), My.Settings.UserID, m_UserS).Tables(0)
-            CType(acc, System.ServiceModel.ICommunicationObject).Close()
-            readDataset()
-        Catch ex As Exception
-            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, cmbFilter.Text), ex, False)
-        End Try
-    End Sub
 
     Private Sub readDataset()
         Try

@@ -214,37 +214,6 @@ Partial Public Class ItemCostPage
         getItemSetUp(txtSelectedItem.Text)
     End Sub
 
-    ''' <summary>
-    ''' Loads the tab named: the item's cost codes, or its order lines over the picker's day or
-    ''' month (or the chosen From - To range while the picker is dimmed). resetDates starts the
-    ''' range again from today.
-    ''' </summary>
-    Private Sub loadPage(ByVal tabname As String, ByVal resetDates As Boolean)
-        If lf = 0 Then Exit Sub
-        If resetDates Then
-            fromDate = Now
-            tillDate = Now
-        End If
-        txtPrevious.Visibility = Visibility.Collapsed
-        txtNext.Visibility = Visibility.Collapsed
-        If tabname = "TabPageCosts" Then
-            txtInterval.Text = ""
-            loadDetails()
-        ElseIf tabname = "TabPageLineNos" Then
-            txtPrevious.Visibility = Visibility.Visible
-            txtNext.Visibility = Visibility.Visible
-            setDateFormat()
-            Dim gl As New glData
-            If settings.DateInterval(DatePickerTransaction, gl, CBool(chkMonthInterval.IsChecked), fromDate, tillDate) = False Then Exit Sub
-            pagerowstartcount = 0
-            pagerowendcount = 0
-            getItemOrderVarCostsDB(fromDate, tillDate, txtSelectedItem.Text)
-            setContentLineNos()
-            getLineCost()
-            txtInterval.Text = Strings2.DateCaption(fromDate, tillDate)
-        End If
-    End Sub
-
     Private Sub getItemSetUp(ByVal itemno As String)
 
         cmbSearchIndex.Focus()

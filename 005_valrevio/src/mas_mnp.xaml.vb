@@ -112,31 +112,6 @@ Partial Public Class ActivitySummaryPage3 : Inherits Page
         If Not ValidateDatePickerSelectionChanged() Then Exit Sub
         loadActivitySummaryShipments()
     End Sub
-    ''' <summary>
-    ''' False when the picker holds no date, or the date whose summary is already shown.
-    ''' </summary>
-    Private Function ValidateDatePickerSelectionChanged() As Boolean
-        Return DatePickerTransaction.SelectedDate.HasValue AndAlso DatePickerTransaction.SelectedDate.Value.Date <> tillDatePrev.Date
-    End Function
-
-    ''' <summary>
-    ''' Received into stock in the week and the month to the picked date, this year and the year
-    ''' before (mas_act_sum through masActSum "cumulative"); the date shown is kept in fromDatePrev
-    ''' and tillDatePrev.
-    ''' </summary>
-    Private Sub loadActivitySummaryShipments()
-        If Not DatePickerTransaction.SelectedDate.HasValue Then Exit Sub
-        Dim op As IOperations = ChannelFactoryOp.CreateChannel
-        Dim y() As DataSet = settings.YearOnYear(Title, DatePickerTransaction.SelectedDate.Value, op, Function(gl) op.masActSum(gl, "cumulative", My.Settings.UserID, m_UserS))
-        If y Is Nothing Then Exit Sub
-        Dim rows() As DataRow = {y(0).Tables(0).Rows(0), y(1).Tables(0).Rows(0)}
-        txtReceivedWeekThisYear.Text = rows(0)("ReceivedWeek").ToString
-        txtReceivedWeekPrevYear.Text = rows(1)("ReceivedWeek").ToString
-        txtReceivedMonthThisYear.Text = rows(0)("ReceivedMonth").ToString
-        txtReceivedMonthPrevYear.Text = rows(1)("ReceivedMonth").ToString
-        tillDatePrev = DatePickerTransaction.SelectedDate.Value.Date
-        fromDatePrev = tillDatePrev
-    End Sub
 
     Private Sub Page_UnLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
 

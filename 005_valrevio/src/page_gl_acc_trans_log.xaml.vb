@@ -627,46 +627,6 @@ Partial Public Class AccountGlJournalPage
         End If
     End Sub
 
-    ''' <summary>
-    ''' The account's ledger lines in the picker's day or month, or in the range chosen in the dates
-    ''' dialog (glAccountTransactions): debits, credits and a running balance from the balance
-    ''' before the first day, with the debit and credit totals.
-    ''' </summary>
-    Private Sub loadJournalDetails()
-        If lf = 0 Then Exit Sub
-        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
-        Try
-            Dim gl As New gartara.serviceDataContracts.glData
-            gl.fromDate = fromDate
-            gl.tillDate = tillDate
-            Dim acc As gartara.IAccounts = ChannelFactoryA.CreateChannel
-            Dim ds As DataSet = acc.glAccountTransactions(m_AccountID, gl, My.Settings.UserID, m_UserS)
-            CType(acc, System.ServiceModel.ICommunicationObject).Close()
-            Dim balance As Decimal = 0
-            If ds.Tables(1).Rows.Count > 0 Then balance = ds.Tables(1).Rows(0)("OpeningBalance")
-            dtRecords = New DataTable
-            dtRecords.Columns.Add("Date", GetType(Date))
-            For Each name As String In {"Type", "Jr", "Description", "Narrative", "Debit", "Credit", "Balance"}
-                dtRecords.Columns.Add(name, GetType(String))
-            Next
-            dtRecords.Columns.Add("BalanceValue", GetType(Decimal))
-            drTotal = 0
-            crTotal = 0
-            For Each r As DataRow In ds.Tables(0).Rows
-                balance += r("Value")
-                drTotal += r("Debits")
-                crTotal += r("Credits")
-                dtRecords.Rows.Add(r("Date"), r("Type"), r("Jr"), r("Reference"), "", Convert.ToDecimal(r("Debits")).ToString("N2"),
-                                   Convert.ToDecimal(r("Credits")).ToString("N2"), Strings2.BalanceSuffix(My.Settings.CurrencySymbol, balance, ""), balance)
-            Next
-            dgvJournal.DataSource = dtRecords
-            txtCaptionText.Text = pelrirex.Strings1.RecordsFound(dtRecords.Rows.Count)
-            txtInterval.Text = pelrirex.Strings1.DateInterval(Strings2.DateCaption(fromDate, tillDate))
-        Catch ex As Exception
-            ErrorLog.WriteMsg(UnableToLoad(Title, "Journal"), ex, False)
-        End Try
-    End Sub
-
     Private Sub getBalance()
         Try
             ' Copy gives this page its own table, separate from the one returned.

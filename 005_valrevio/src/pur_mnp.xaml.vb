@@ -196,41 +196,6 @@ Partial Public Class PurchasingMenuPage
     End Sub
 
 
-    ''' <summary>
-    ''' The purchase lines committed (printed), or with the box ticked the deliveries received, day
-    ''' by day in the week to the picked date for the chart (dsRecords, table 0), and the two
-    ''' suppliers with the most received that day (table 1). The date already loaded is not fetched
-    ''' again, unless the box or Refresh has set fromDatePrev to Now.
-    ''' </summary>
-    Private Function loadActivitySummary() As Boolean
-        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
-        Dim d As Date = DatePickerTransaction.SelectedDate.Value.Date
-        If d = tillDatePrev AndAlso fromDatePrev <= d Then Return True
-        Try
-            Dim gl As New serviceDataContracts.glData
-            gl.fromDate = d
-            gl.tillDate = d.AddDays(1).AddMilliseconds(-1)
-            Dim op As IOperations = ChannelFactoryOp.CreateChannel
-            dsRecords = op.SupplierActivitySummary(gl, 0, If(chkDisplayReceivingActivity.IsChecked = True, "su_receiving", "su_printed"), My.Settings.UserID, m_UserS)
-            CType(op, System.ServiceModel.ICommunicationObject).Close()
-            clearData()
-            Dim suppliers() As TextBlock = {txtSupplier1AccountID, txtSupplier2AccountID}
-            Dim values() As TextBlock = {txtSupplier1NetValue, txtSupplier2NetValue}
-            Dim top As DataTable = dsRecords.Tables(1)
-            For i As Integer = 0 To Math.Min(2, top.Rows.Count) - 1
-                suppliers(i).Text = top.Rows(i)("AccountNo").ToString & "  " & top.Rows(i)("Name").ToString
-                suppliers(i).Tag = top.Rows(i)("AccountNo")
-                values(i).Text = My.Settings.CurrencySymbol & Convert.ToDecimal(top.Rows(i)("Net")).ToString("N2")
-            Next
-            fromDatePrev = d
-            tillDatePrev = d
-            Return True
-        Catch ex As Exception
-            ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
-            Return False
-        End Try
-    End Function
-
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs)
         If lf = 0 Then
             Exit Sub

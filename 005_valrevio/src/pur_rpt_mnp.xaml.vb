@@ -169,22 +169,6 @@ Partial Public Class PurchasingReportMenuPage
         tBlock.TextDecorations = Nothing
     End Sub
 
-    ''' <summary>
-    ''' Deliveries received in the week and the month to the picked date, this year and the year
-    ''' before (su_act_sum through SupplierActivitySummary "cumulative").
-    ''' </summary>
-    Private Function loadActivitySummary() As Boolean
-        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
-        Dim op As IOperations = ChannelFactoryOp.CreateChannel
-        Dim y() As DataSet = settings.YearOnYear(Title, DatePickerTransaction.SelectedDate.Value, op, Function(gl) op.SupplierActivitySummary(gl, 0, "cumulative", My.Settings.UserID, m_UserS))
-        If y Is Nothing Then Return False
-        txtReceivedWeekThisYear.Text = y(0).Tables(0).Rows(0)("DeliveriesWeek").ToString
-        txtReceivedWeekPrevYear.Text = y(1).Tables(0).Rows(0)("DeliveriesWeek").ToString
-        txtReceivedMonthThisYear.Text = y(0).Tables(0).Rows(0)("DeliveriesMonth").ToString
-        txtReceivedMonthPrevYear.Text = y(1).Tables(0).Rows(0)("DeliveriesMonth").ToString
-        Return True
-    End Function
-
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs)
         ' The handler ignores changes until Page_Loaded has finished.
         If lf = 0 Then Exit Sub
