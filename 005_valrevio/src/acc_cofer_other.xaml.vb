@@ -627,13 +627,6 @@ Partial Public Class BankOtherTransactionPage
         If cmbDays.SelectedIndex > 0 Then cmbDays.SelectedIndex -= 1
     End Sub
 
-    ''' <summary>
-    ''' The journals of this activity raised from fromDate to tillDate, listed in cmbDays.
-    ''' </summary>
-    Private Sub loadPreviousTrnIndex(fromDate As Date, tillDate As Date)
-        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, getJournalCategory())
-    End Sub
-
     Private Sub btnSelectNewDate_Click(sender As Object, e As RoutedEventArgs)
         Dim d As CmpFromToDialog = New CmpFromToDialog()
         d.Top = (Windows.SystemParameters.PrimaryScreenHeight - d.Height) / 2
@@ -650,6 +643,17 @@ Partial Public Class BankOtherTransactionPage
 #End Region
 
 #Region "Historical Datarows"
+    ''' <summary>
+    ''' Lists the journals of this activity in cmbDays for the date dialog's range.
+    ''' </summary>
+    Private Sub loadPreviousTrnIndex(ByVal fromDate As Date, ByVal tillDate As Date)
+        Try
+            FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, getJournalCategory())
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Journal Index"), ex, False)
+        End Try
+    End Sub
+
     Private Sub getGeneralJournalLedgerTransactionDB(ByVal JournalNo As Integer)
         If lf = 0 Then Exit Sub
 

@@ -237,13 +237,6 @@ Partial Public Class JournalEntryPage
         lv1.ItemsSource = dtPreview.DefaultView
     End Sub
 
-    ''' <summary>
-    ''' The journals raised from fromDate to tillDate, listed in cmbDays.
-    ''' </summary>
-    Private Sub loadPreviousTrnIndex(fromDate As Date, tillDate As Date)
-        FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate)
-    End Sub
-
     Private Sub cmbDays_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If lf = 0 Then Exit Sub
         ' The combo's selected value is taken as the journal number to load.
@@ -276,6 +269,17 @@ Partial Public Class JournalEntryPage
         If dateSelect.DialogResult = True Then
             loadPreviousTrnIndex(dateSelect.DateFrom.SelectedDate, dateSelect.DateTo.SelectedDate)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Lists the general journals in cmbDays for the date dialog's range.
+    ''' </summary>
+    Private Sub loadPreviousTrnIndex(ByVal fromDate As Date, ByVal tillDate As Date)
+        Try
+            FunctionsGL.loadJournalIndex(cmbDays, gl, fromDate, tillDate, DocumentEnums.glJournalCategories.GeneralJournal)
+        Catch ex As Exception
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Journal Index"), ex, False)
+        End Try
     End Sub
 
     Private Sub btnPrintDatatable_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
