@@ -353,6 +353,10 @@ Partial Public Class DashboardPage
         NavigationService.Navigate(New NewRecordsPage)
     End Sub
 
+    Private Sub lnkAccountsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ActivitySummaryPage)
+    End Sub
+
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)
         ' These handlers are attached only to TextBlocks in the XAML, so the cast holds as long as
         ' that stays true.
