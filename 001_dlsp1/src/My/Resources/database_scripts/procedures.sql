@@ -385,9 +385,11 @@ CREATE PROCEDURE dbo.cu_act_sales
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Shipments per customer in the period.
+  -- Shipments per customer in the period, with the net value of the lines shipped.
   SELECT sh.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], count(*) AS Shipments, sum(sh.Lines) AS Lines,
-    isnull(sum(sh.Charges), 0) AS Charges
+    isnull(sum(sh.Charges), 0) AS Charges,
+    isnull((SELECT sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) FROM dbo.ar_oe_lns l JOIN dbo.ar_oe_sh s2 ON l.IssueID = s2.RecordID
+      WHERE s2.AccountID = sh.AccountID AND s2.DateRaised BETWEEN @fromDate AND @tillDate), 0) AS Net
   FROM dbo.ar_oe_sh sh LEFT JOIN dbo.sl_acc cu ON sh.AccountID = cu.AccountID
   WHERE sh.DateRaised BETWEEN @fromDate AND @tillDate
   GROUP BY sh.AccountID, cu.AccountName ORDER BY sh.AccountID
@@ -419,12 +421,12 @@ CREATE PROCEDURE dbo.cu_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Price types, statuses and regions for the customer screens; @Count adds how many customers use each.
-  SELECT TypeID, TypeName AS [Type], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.TypeID = t.TypeID) ELSE 0 END AS Accounts
+  -- Price types, statuses and regions for the customer screens; @Count adds how many customers use each (Count).
+  SELECT TypeID, TypeName AS [Type], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.TypeID = t.TypeID) ELSE 0 END AS [Count]
   FROM dbo.inv_sp_ty t ORDER BY TypeName
-  SELECT convert(int, StatusID) AS StatusID, StatusName AS [Status], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.StatusID = s.StatusID) ELSE 0 END AS Accounts
+  SELECT convert(int, StatusID) AS StatusID, StatusName AS [Status], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.StatusID = s.StatusID) ELSE 0 END AS [Count]
   FROM dbo.pro_st s WHERE s.Display = 1 ORDER BY StatusID
-  SELECT RegionID, Region, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.RegionID = r.RegionID) ELSE 0 END AS Accounts
+  SELECT RegionID, Region, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.RegionID = r.RegionID) ELSE 0 END AS [Count]
   FROM dbo.cu_rg r ORDER BY Region
 END
 GO
@@ -649,12 +651,14 @@ CREATE PROCEDURE dbo.gl_cjr_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A bank account's cash journal with the running balance; Matched marks reconciled lines.
+  -- A bank account's cash journal with the running balance; Matched marks reconciled lines. The
+  -- reconciliation screen adds PaidIn, PaidOut and Balance (text) at ordinals 5 to 7 itself, and
+  -- writes '' into Jr.
   DECLARE @opening decimal(19,5) = isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0)
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference AS Narrative, isnull(ty.CodeName, '') AS [Description], isnull(ty.Code, '') AS [Type],
-    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS PaidIn, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS PaidOut, t.Value,
+  SELECT t.DateRaised AS [Date], isnull(ty.Code, '') AS [Type], isnull(ty.CodeName, '') AS [Description], isnull(t.Reference, '') AS Narrative,
+    convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
     @opening + sum(t.Value) OVER (ORDER BY t.DateRaised, t.TransactionID ROWS UNBOUNDED PRECEDING) AS BalanceValue,
-    convert(bit, isnull(t.Rec, 0)) AS Matched, t.JournalNo AS Jr
+    convert(bit, isnull(t.Rec, 0)) AS Matched, t.Value, t.TransactionID
   FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -991,13 +995,27 @@ CREATE PROCEDURE dbo.int_inv_ord_hdr
 AS
 BEGIN
   SET NOCOUNT ON
-  -- An item's order position: stock, reserved, on order and required by open sales lines.
+  -- An item's stock and order position in stock units: TS total stock, TSINV stock in inventory
+  -- (type 1) locations, OS stock in the other locations, RS reserved, OP on pick lists and OPR the
+  -- part of it that is reserved; BO open back orders (purchase and production, stock orders aside),
+  -- cReq the back orders raised for parent assemblies, BOCOMP already completed against them, SO
+  -- stock orders, Req open sales lines.
   SELECT i.ItemNumber, i.ItemDesc AS [Description],
-    isnull((SELECT sum(LocStock) FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber), 0) AS Stock,
-    isnull((SELECT sum(RStock) FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber), 0) AS Reserved,
-    isnull((SELECT sum(OrQty) FROM dbo.pro_cur WHERE ItemNumber = i.ItemNumber), 0) AS OnOrder,
-    isnull((SELECT sum(OrderQty) FROM dbo.oe_lns WHERE ItemNumber = i.ItemNumber), 0) AS Required
-  FROM dbo.inv_in i WHERE i.ItemNumber = @ItemNumber
+    isnull(s.TS, 0) AS TS, isnull(s.TSINV, 0) AS TSINV, isnull(s.TS, 0) - isnull(s.TSINV, 0) AS OS, isnull(s.RS, 0) AS RS,
+    isnull((SELECT sum(p.PQty) FROM dbo.sh_pk p WHERE p.ItemNumber = i.ItemNumber AND p.StatusID = 35), 0) AS OP,
+    isnull((SELECT sum(p.PQty) FROM dbo.sh_pk p WHERE p.ItemNumber = i.ItemNumber AND p.StatusID = 35
+      AND EXISTS (SELECT 1 FROM dbo.pln_resrv r WHERE r.JobNoID = p.LineID)), 0) AS OPR,
+    isnull(o.BO, 0) AS BO, isnull(o.cReq, 0) AS cReq, isnull(o.BOCOMP, 0) AS BOCOMP, isnull(o.SO, 0) AS SO,
+    isnull((SELECT sum(l.OrderQty * isnull(l.uomMultiple, 1)) FROM dbo.oe_lns l WHERE l.ItemNumber = i.ItemNumber AND isnull(l.StatusID, 0) <> 99), 0) AS Req
+  FROM dbo.inv_in i
+    OUTER APPLY (SELECT sum(f.LocStock) AS TS, sum(CASE WHEN f.LocationTypeID = 1 THEN f.LocStock ELSE 0 END) AS TSINV, sum(f.RStock) AS RS
+      FROM dbo.inv_sf f WHERE f.ItemNumber = i.ItemNumber) s
+    OUTER APPLY (SELECT sum(CASE WHEN isnull(c.OrderSourceID, 0) <> 100 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS BO,
+        sum(CASE WHEN c.OrderSourceID = 200 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS cReq,
+        sum(CASE WHEN isnull(c.OrderSourceID, 0) <> 100 THEN isnull(c.RecQty, 0) ELSE 0 END) AS BOCOMP,
+        sum(CASE WHEN c.OrderSourceID = 100 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS SO
+      FROM dbo.pro_cur c WHERE c.ItemNumber = i.ItemNumber) o
+  WHERE i.ItemNumber = @ItemNumber
 END
 GO
 
@@ -1537,12 +1555,13 @@ CREATE PROCEDURE dbo.oe_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Order entry code tables: order types, ship methods, then the active special-price discount.
+  -- Order entry code tables: order types, ship methods (Count: accounts using each), then the active special-price discount.
   SELECT OrderTypeID, OrderType, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.oe_lns l WHERE l.OrderTypeID = t.OrderTypeID) ELSE 0 END AS Lines
   FROM dbo.oe_ty t ORDER BY OrderTypeID
   SELECT CodeID AS ShipMethodID, isnull(Code, '') AS ShipCode, CodeDescription AS ShipMethod, isnull(Value, 0) AS StdCharge,
-    isnull(Value, 0) AS Cost, isnull(LeadTime, 0) AS LeadTime, isnull(Code, '') AS Terms
-  FROM dbo.disp_methods ORDER BY CodeDescription
+    isnull(Value, 0) AS Cost, isnull(LeadTime, 0) AS LeadTime, isnull(Code, '') AS Terms,
+    CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.ShipMethodID = m.CodeID) + (SELECT count(*) FROM dbo.pl_acc a WHERE a.ShipMethodID = m.CodeID) ELSE 0 END AS [Count]
+  FROM dbo.disp_methods m ORDER BY CodeDescription
   SELECT RecordID, Code, CodeDescription, isnull(Percentage, 0) AS Percentage, StatusID FROM dbo.oe_disc WHERE StatusID = 22
 END
 GO
@@ -2702,14 +2721,15 @@ CREATE PROCEDURE dbo.rpt_desp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Invoiced lines in the period.
+  -- Invoiced lines in the period (all of them invoiced, so StatusID 21 asks for every line).
   SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Disp AS Quantity, l.UnitPrice, l.LineDiscount AS Discount,
-    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID
+    i.ItemDesc AS [Description], l.Disp AS Quantity, l.UnitPrice, isnull(l.LineDiscount, 0) AS Discount,
+    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID,
+    isnull(l.ContractNo, '') AS ContractNo, l.ConversionRate, l.uomMultiple
   FROM dbo.ar_oe_lns l JOIN dbo.sj_jr_trn t ON l.InvoiceID = t.TransactionID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
     LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE t.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
-    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+    AND (isnull(@StatusID, 0) IN (0, 21) OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
   ORDER BY t.DateRaised, l.WorkOrder
 END
 GO
@@ -2741,20 +2761,17 @@ CREATE PROCEDURE dbo.rpt_desp_load3
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Sales order lines raised in the period, open and shipped.
-  SELECT l.DateRaised AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.OrderQty AS Quantity, l.UnitPrice, l.ItemDiscount AS Discount,
-    l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0)) AS Net, l.StatusID, l.WorkOrderID
-  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
-  WHERE l.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
-    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
-  UNION ALL
-  SELECT l.DateRaised, l.WorkOrder, l.AccountID, isnull(cu.AccountName, ''), l.ItemNumber, i.ItemDesc, l.OrderQty, l.UnitPrice, l.LineDiscount,
-    l.OrderQty * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)), l.StatusID, l.WorkOrderID
+  -- Sales order lines shipped in the period, with their order type and value (LineValue, which
+  -- the report totals by OrderType).
+  SELECT l.WorkOrder AS [LineNo], isnull(l.DateShipped, l.DispDate) AS [Date], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name],
+    l.ItemNumber, isnull(i.ItemDesc, '') AS [Description], l.Disp AS Quantity, l.UnitPrice, isnull(l.LineDiscount, 0) AS Discount,
+    isnull(ty.OrderType, '') AS OrderType, convert(decimal(19,5), l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS LineValue,
+    l.StatusID, l.WorkOrderID, l.uomMultiple
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
-  WHERE l.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
+    LEFT JOIN dbo.oe_ty ty ON ty.OrderTypeID = isnull(l.OrderTypeID, l.LineTypeID)
+  WHERE isnull(l.DateShipped, l.DispDate) BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
     AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
-  ORDER BY 1, 2
+  ORDER BY 2, 1
 END
 GO
 
