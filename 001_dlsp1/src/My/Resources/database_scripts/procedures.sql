@@ -352,13 +352,15 @@ CREATE PROCEDURE dbo.cp_details
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT AccountID, AccountName, RegistrationNo, VatNo, FiscalYear, ValMethodID, ImagePath AS CatalogImagePath, Website AS WebSite,
+  -- The company record the settings and the company screen read, with its currency symbol.
+  SELECT d.AccountID, d.AccountName, RegistrationNo, VatNo, FiscalYear, ValMethodID, ImagePath AS CatalogImagePath, Website AS WebSite,
     MassUnit AS massUnit, DimUnit AS dimensionUnit, isnull(InvoiceShip, 0) AS InvoiceShip, isnull(InvoiceRec, 0) AS InvoiceRec,
     isnull(BalBrackets, 0) AS BalBrackets, isnull(OrderPolicy, 0) AS OrderPolicy, isnull(RecordZeroTax, 0) AS RecordZeroTax,
-    isnull(ImageDatabase, 0) AS ImageDatabase, CurrencyID, QuoText1 AS QuotationText1, InvText AS SalesInvoiceText,
+    isnull(ImageDatabase, 0) AS ImageDatabase, d.CurrencyID, QuoText1 AS QuotationText1, InvText AS SalesInvoiceText,
     InvText2 AS SalesInvoiceText2, POText AS PurchaseOrderText, POText2 AS PurchaseOrderText2, CatalogText AS CatalogShippingText,
-    Logo, defBarcode, defBarWidth, DateRaised, LastUpdated
-  FROM dbo.cmp_dt WHERE AccountID = @AccountID
+    Logo, isnull(defBarcode, '') AS defBarcode, isnull(defBarWidth, 0) AS defBarWidth, d.DateRaised, d.LastUpdated,
+    isnull(cur.CurrencySymbol, '') AS CurrencySymbol, isnull(mailSMTPAlways, 0) AS SMTPAlways
+  FROM dbo.cmp_dt d LEFT JOIN dbo.cmp_cur cur ON d.CurrencyID = cur.CurrencyID WHERE d.AccountID = @AccountID
 END
 GO
 
@@ -460,9 +462,12 @@ CREATE PROCEDURE dbo.cu_newcontr_test
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The contract lines already held under this contract number for the account.
-  SELECT TransactionID, AccountID, ContractNo, ItemNumber, MinQty, UnitPrice, LeadTime, DefaultContract, uomID
-  FROM dbo.cu_con WHERE ContractNo = @ContractNo AND AccountID = @AccountID
+  -- The contract lines already held under this contract number for the account, with the item
+  -- description and unit multiple the order import copies from them.
+  SELECT c.TransactionID, c.AccountID, c.ContractNo, c.ItemNumber, isnull(i.ItemDesc, '') AS ItemDesc, c.MinQty, c.UnitPrice, isnull(c.LeadTime, 0) AS LeadTime,
+    c.DefaultContract, c.uomID, isnull(u.uomMultiple, 1) AS uomMultiple
+  FROM dbo.cu_con c LEFT JOIN dbo.inv_in i ON c.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE c.ContractNo = @ContractNo AND c.AccountID = @AccountID
 END
 GO
 
@@ -1076,9 +1081,11 @@ CREATE PROCEDURE dbo.inv_alt_sources_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The suppliers holding a contract for the item, cheapest first, then the item's last receipts.
-  SELECT c.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], c.ContractNo, c.MinQty, c.UnitPrice, c.LeadTime, c.DefaultContract,
-    c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple, isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+  -- The supplier contracts for the item, cheapest first (the screen edits and saves them by
+  -- TransactionID), then the item's last receipts.
+  SELECT c.TransactionID, c.AccountID, c.AccountID AS AccountNo, isnull(a.AccountName, '') AS Supplier, isnull(cur.Currency, '') AS Currency,
+    isnull(c.ContractNo, '') AS ContractNo, c.MinQty AS MinQuantity, c.UnitPrice, isnull(c.LeadTime, 0) AS LeadTime, isnull(c.DefaultContract, 0) AS DefaultContract,
+    c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, c.LastUpdated
   FROM dbo.su_con c LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
     LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
   WHERE c.ItemNumber = @ItemNumber ORDER BY c.UnitPrice
@@ -1510,11 +1517,12 @@ CREATE PROCEDURE dbo.oe_ack_load_count
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Open sales lines per customer (all customers when @AccountID is 0).
-  SELECT l.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines, sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
-  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
+  -- Current orders by item: open sales lines per item (of one customer when @AccountID is not 0).
+  SELECT l.ItemNumber, isnull(i.ItemDesc, '') AS [Description], count(*) AS Lines, sum(l.OrderQty) AS Quantity,
+    sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
+  FROM dbo.oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE @AccountID = 0 OR l.AccountID = @AccountID
-  GROUP BY l.AccountID, a.AccountName ORDER BY l.AccountID
+  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY l.ItemNumber
 END
 GO
 
@@ -1523,13 +1531,12 @@ CREATE PROCEDURE dbo.oe_ack_load_cu
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A customer's open sales lines.
-  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised, l.DateReq AS [Required], l.ItemNumber, i.ItemDesc AS [Description],
-    l.OrderQty AS Quantity, l.UnitPrice * isnull(l.ConversionRate, 1) AS UnitPrice, isnull(l.ItemDiscount, 0) * 100 AS ItemDiscount,
-    l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0)) AS Net, l.AckDate AS Acknowledged, l.CustOrderRef, l.ContractNo,
-    isnull(st.StatusName, '') AS [Status], l.StatusID, l.ShipMethodID, l.AccountID AS AccountNo, l.JobNoID
-  FROM dbo.oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
-  WHERE l.AccountID = @AccountID ORDER BY l.DateReq, l.WorkOrder
+  -- Current orders by customer: open sales lines per customer (one customer when @AccountID is not 0).
+  SELECT l.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines,
+    sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
+  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
+  WHERE @AccountID = 0 OR l.AccountID = @AccountID
+  GROUP BY l.AccountID, a.AccountName ORDER BY l.AccountID
 END
 GO
 
@@ -1572,20 +1579,21 @@ CREATE PROCEDURE dbo.oe_contract_check
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The prices a customer can buy an item at: the account's contracts, then the item's sale prices
-  -- for the account's price type.
-  SELECT c.ContractNo, c.MinQty AS MinQuantity, c.UnitPrice * isnull(cur.ConversionRate, 1) AS UnitPrice, c.uomID, isnull(u.uomDescription, '') AS Unit,
-    isnull(u.uomMultiple, 1) AS uomMultiple, a.TypeID AS PriceTypeID, 'Contract' AS PriceType, isnull(cur.CurrencySymbol, '') AS CurrencySymbol
-  FROM dbo.cu_con c JOIN dbo.sl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
-    LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
-  WHERE c.AccountID = @AccountID AND c.ItemNumber = @ItemNumber
+  -- The prices a customer can buy an item at: the account's contracts (PriceTypeID 0, which the
+  -- order screens look up first), then the item's sale prices of every price type (the screens
+  -- pick the account's type, or the one chosen for a quotation without an account), lowest
+  -- quantity break first.
+  DECLARE @Symbol nvarchar(20) = isnull((SELECT TOP 1 cur.CurrencySymbol FROM dbo.sl_acc a JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID WHERE a.AccountID = @AccountID),
+    isnull((SELECT TOP 1 CurrencySymbol FROM dbo.cmp_cur WHERE BaseCurrency = 1), ''))
+  SELECT c.ContractNo, c.MinQty AS MinQuantity, c.UnitPrice, c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple,
+    0 AS PriceTypeID, 'Contract' AS PriceType, @Symbol AS CurrencySymbol, isnull(c.LeadTime, 0) AS LeadTime
+  FROM dbo.cu_con c LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE @AccountID > 0 AND c.AccountID = @AccountID AND c.ItemNumber = @ItemNumber
   UNION ALL
-  SELECT '', s.QtyBreak, s.UnitPrice * isnull(cur.ConversionRate, 1), s.uomID, isnull(u.uomDescription, ''), isnull(u.uomMultiple, 1), s.TypeID,
-    isnull(ty.TypeName, ''), isnull(cur.CurrencySymbol, '')
-  FROM dbo.inv_sp s JOIN dbo.sl_acc a ON a.AccountID = @AccountID AND s.TypeID = a.TypeID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
-    LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID LEFT JOIN dbo.inv_sp_ty ty ON s.TypeID = ty.TypeID
+  SELECT '', s.QtyBreak, s.UnitPrice, s.uomID, isnull(u.uomDescription, ''), isnull(u.uomMultiple, 1), s.TypeID, isnull(ty.TypeName, ''), @Symbol, isnull(s.LeadTime, 0)
+  FROM dbo.inv_sp s LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID LEFT JOIN dbo.inv_sp_ty ty ON s.TypeID = ty.TypeID
   WHERE s.ItemNumber = @ItemNumber
-  ORDER BY 1 DESC, 2
+  ORDER BY PriceTypeID, MinQuantity
 END
 GO
 
@@ -1737,18 +1745,22 @@ CREATE PROCEDURE dbo.oe_quo_index_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Quotation headers: one quotation (@RecordID above 0), else those of a source (1 customers,
-  -- 2 prospects, 0 all) and account (0 all) raised in the period.
-  SELECT q.RecordID AS QuotationID, q.QNo AS QuoNo, q.QName, q.DateRaised, q.AccountID, q.AccountID AS AccountNo,
-    coalesce(a.AccountName, n.AccountName, '') AS Customer, q.StatusID, isnull(st.StatusName, '') AS [Status], q.Value, q.ShipMethodID,
-    q.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, q.ConversionRate, q.SourceID, q.Converted,
+  -- Quotation headers. @SourceID carries the list asked for (Enum1.Quotations): one quotation when
+  -- @RecordID is above 0, else 2 prospective (oe_quo.SourceID 2) and 3 customer (SourceID 1)
+  -- quotations raised in the period, 4 one account's quotations, 5 and 6 the templates (SourceID 99).
+  SELECT q.RecordID AS QuotationID, q.QName, q.QNo AS QuoNo, q.QNo AS [No], q.QName AS QuoName, q.QName AS [Name], q.DateRaised,
+    q.AccountID, q.AccountID AS AccountNo, coalesce(a.AccountName, n.AccountName, '') AS Customer, q.StatusID, isnull(st.StatusName, '') AS [Status],
+    q.Value, q.Value AS TotalValue, q.ShipMethodID, q.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, q.ConversionRate, q.SourceID, q.Converted,
     n.Contact, n.TelNo AS telNo, n.eMail, n.AddLine1, n.AddLine2, n.AddLine3, n.AddPostCode, n.AddCountry, n.RegionID, n.TaxLocationID, n.TypeID,
     n.LastContacted AS Contacted
   FROM dbo.oe_quo q LEFT JOIN dbo.sl_acc a ON q.AccountID = a.AccountID LEFT JOIN dbo.oe_quo_nc n ON q.RecordID = n.RecordID
     LEFT JOIN dbo.pro_st st ON q.StatusID = st.StatusID LEFT JOIN dbo.cmp_cur cur ON q.CurrencyID = cur.CurrencyID
   WHERE (@RecordID > 0 AND q.RecordID = @RecordID)
-     OR (isnull(@RecordID, 0) <= 0 AND q.DateRaised BETWEEN @fromDate AND @tillDate AND (@SourceID = 0 OR q.SourceID = @SourceID)
-         AND (@AccountID = 0 OR q.AccountID = @AccountID))
+     OR (isnull(@RecordID, 0) <= 0 AND (
+          (@SourceID IN (1, 2) AND q.SourceID = 2 AND q.DateRaised BETWEEN @fromDate AND @tillDate)
+       OR (@SourceID = 3 AND q.SourceID = 1 AND q.DateRaised BETWEEN @fromDate AND @tillDate)
+       OR (@SourceID = 4 AND q.SourceID = 1 AND q.AccountID = @AccountID)
+       OR (@SourceID IN (5, 6) AND q.SourceID = 99)))
   ORDER BY q.DateRaised DESC
 END
 GO
@@ -1773,11 +1785,11 @@ CREATE PROCEDURE dbo.oe_quo_itemsload
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT q.TransactionID, q.RecordID AS QuotationID, q.ItemNumber, i.ItemDesc AS [Description], q.Quantity,
-    q.UnitPrice * isnull(h.ConversionRate, 1) AS UnitPrice, isnull(q.ItemDiscount, 0) * 100 AS ItemDiscount, q.uomID,
-    isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple
-  FROM dbo.oe_quo_ln q JOIN dbo.oe_quo h ON q.RecordID = h.RecordID LEFT JOIN dbo.inv_in i ON q.ItemNumber = i.ItemNumber
-    LEFT JOIN dbo.inv_uom u ON q.uomID = u.uomID
+  -- A quotation's lines: prices in base currency and discounts as fractions, as stored (the
+  -- screens convert and scale them).
+  SELECT q.TransactionID, q.RecordID AS QuotationID, q.ItemNumber, q.ItemNumber AS ItemNo, isnull(i.ItemDesc, '') AS [Description], q.Quantity,
+    q.UnitPrice, isnull(q.ItemDiscount, 0) AS ItemDiscount, q.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple
+  FROM dbo.oe_quo_ln q LEFT JOIN dbo.inv_in i ON q.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON q.uomID = u.uomID
   WHERE q.RecordID = @RecordID ORDER BY q.TransactionID
 END
 GO
@@ -2145,9 +2157,9 @@ CREATE PROCEDURE dbo.plant_details
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT p.PlantID, p.PlantName, p.Area, p.TypeID AS PlantTypeID,
+  SELECT p.PlantID, p.PlantName, p.Area, p.TypeID, p.TypeID AS PlantTypeID,
     CASE p.TypeID WHEN 1 THEN N'Warehouse' WHEN 2 THEN N'Production' WHEN 3 THEN N'Consignment Warehouse' ELSE N'' END AS PlantType,
-    p.Notes, p.LabourRate, p.ExpenseRate, p.AccountID, isnull(a.AccountName, '') AS AccountName, p.LastUpdated,
+    p.Notes, p.LabourRate, p.ExpenseRate, p.AccountID, isnull(a.AccountName, '') AS AccountName, p.LastUpdated, p.DateRaised,
     (SELECT count(DISTINCT Location) FROM dbo.inv_sf s WHERE s.WarehouseID = p.PlantID) AS LocationsCount,
     (SELECT count(*) FROM dbo.inv_sf s WHERE s.WarehouseID = p.PlantID) AS ItemLocationsCount
   FROM dbo.plant_description p LEFT JOIN dbo.sl_acc a ON p.AccountID = a.AccountID
@@ -2424,13 +2436,17 @@ CREATE PROCEDURE dbo.po_ordersvalue_index
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Suppliers with open purchase lines and their value; @ShowPrintedList picks printed (1) or
-  -- not yet printed (0) lines, @AccountID one supplier (0 all).
+  -- Outstanding purchase lines per supplier and delivery (address, ship method, drop-ship flag)
+  -- with their value in base currency; @ShowPrintedList picks printed (1) or not yet printed (0)
+  -- lines, @AccountID one supplier (0 all).
   SELECT p.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines,
-    sum(p.OrQty * p.UnitPrice / CASE WHEN isnull(p.uomMultiple, 0) = 0 THEN 1 ELSE p.uomMultiple END) AS [Value], isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+    sum((p.OrQty - isnull(p.RInvQty, 0)) * p.UnitPrice) AS NetValue, convert(bit, isnull(a.IsActive, 1)) AS IsActive,
+    isnull(p.AddressID, 0) AS AddressID, isnull(p.ShipMethodID, 0) AS ShipMethodID, isnull(p.dsLine, 0) AS dsLine,
+    isnull(cur.CurrencySymbol, '') AS CurrencySymbol
   FROM dbo.pro_cur p LEFT JOIN dbo.pl_acc a ON p.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
-  WHERE p.BuildBuy = 1 AND isnull(p.OrderLoaded, 0) = @ShowPrintedList AND (@AccountID = 0 OR p.AccountID = @AccountID)
-  GROUP BY p.AccountID, a.AccountName, cur.CurrencySymbol ORDER BY p.AccountID
+  WHERE p.BuildBuy = 1 AND isnull(p.StockOrderX, 0) = 0 AND isnull(p.OrderLoaded, 0) = @ShowPrintedList AND p.OrQty - isnull(p.RInvQty, 0) > 0
+    AND (@AccountID = 0 OR p.AccountID = @AccountID)
+  GROUP BY p.AccountID, a.AccountName, a.IsActive, p.AddressID, p.ShipMethodID, p.dsLine, cur.CurrencySymbol ORDER BY p.AccountID
 END
 GO
 
