@@ -210,8 +210,9 @@ CREATE PROCEDURE dbo.bm_assy_nos
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Where used: the assemblies that list @ItemNumber as a component.
-  SELECT p.ItemNumber, i.ItemDesc, i.Discontinued, p.Qty AS Quantity, p.LastUpdated
+  -- Where used: the assemblies that list @ItemNumber as a component (Reference is the assembly
+  -- the where-used list links to and removes from).
+  SELECT p.ItemNumber AS Reference, p.ItemNumber, i.ItemDesc, i.Discontinued, p.Qty AS Quantity, p.LastUpdated
   FROM dbo.bm_prs p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
   WHERE p.ChildItem = @ItemNumber ORDER BY p.ItemNumber
 END
@@ -616,16 +617,16 @@ BEGIN
     (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30) AS intInvoicesAgeing30DaysPJCount,
     isnull((SELECT sum(Remaining) FROM dbo.pj_jr_trn WHERE Remaining <> 0), 0) AS TotalInvoicesAgeingPJ,
     (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0) AS TotalInvoicesCountPJ
-  -- Bank lines: bank and credit card accounts (types 9 and 10).
+  -- Bank lines: bank and credit card accounts (types 9 and 10); debits are stored negative.
   SELECT
-    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankDRToday,
-    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankDRTodayCount,
-    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankDRYesterday,
-    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankDRYesterdayCount,
-    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankCRToday,
-    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankCRTodayCount,
-    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankCRYesterday,
-    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankCRYesterdayCount
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankDRToday,
+    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankDRTodayCount,
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankDRYesterday,
+    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankDRYesterdayCount,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankCRToday,
+    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankCRTodayCount,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankCRYesterday,
+    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankCRYesterdayCount
   FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
   WHERE g.AccountTypeID BETWEEN 9 AND 10
     AND t.DateRaised BETWEEN @yesterdayFrom AND @todayTill
@@ -642,7 +643,7 @@ CREATE PROCEDURE dbo.gl_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT TypeID, TypeDesc, LowerLimit, UpperLimit FROM dbo.gl_types ORDER BY TypeID
+  SELECT TypeID, TypeDesc, TypeDesc AS [Description], LowerLimit, UpperLimit FROM dbo.gl_types ORDER BY TypeID
   -- Types above 15 are the user's own (bank transaction types) and may be deleted.
   SELECT CodeID, Code, CodeName, AccountID, convert(bit, CASE WHEN CodeID > 15 THEN 1 ELSE 0 END) AS CanDelete
   FROM dbo.gl_trn_types ORDER BY CodeID
@@ -695,7 +696,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   SELECT t.DateRaised AS [Date], t.Reference, t.JournalNo AS Jr, isnull(ty.CodeName, '') AS [Type],
-    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Debits, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Credits,
+    CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Debits, CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Credits,
     t.Value, t.Ledger, t.LedgerAccID, t.Posted, t.TransactionID
   FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
@@ -720,9 +721,9 @@ CREATE PROCEDURE dbo.gl_post_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  -- One general ledger line: debits positive, credits negative. @Ledger and @LedgerAccID name the
+  -- One general ledger line: debits negative, credits positive (as the screens and reports read them). @Ledger and @LedgerAccID name the
   -- sub-ledger account behind it; an unposted line waits for the journal to be posted.
-  DECLARE @Value decimal(19,5) = CASE WHEN @DebitCredit = 'Debit' THEN @Amount ELSE -@Amount END
+  DECLARE @Value decimal(19,5) = CASE WHEN @DebitCredit = 'Debit' THEN -@Amount ELSE @Amount END
   INSERT dbo.gl_acc_trn (AccountID, Value, JournalNo, Reference, DateRaised, Ledger, LedgerAccID, Posted, TrnTypeID, Rec)
   VALUES (@AccountID, @Value, @JournalNo, @Reference, @DatePosted, @Ledger, @LedgerAccID, @Posted, @TrnTypeID, 0)
   DECLARE @TransactionID int = SCOPE_IDENTITY()
@@ -737,8 +738,8 @@ AS
 BEGIN
   SET NOCOUNT ON
   SELECT g.AccountID AS AccountNo, g.AccountName AS [Name], g.AccountTypeID, isnull(g.Balance, 0) AS BalanceValue,
-    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value > 0), 0) AS Debits,
-    isnull(-(SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value < 0), 0) AS Credits
+    isnull(-(SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value < 0), 0) AS Debits,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value > 0), 0) AS Credits
   FROM dbo.gl_acc g WHERE g.AccountID = @AccountID
 END
 GO
@@ -749,16 +750,55 @@ CREATE PROCEDURE dbo.gl_rpt_balsh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Balance sheet at @tillDate: asset, liability and capital accounts (types 5 and up), then the
-  -- profit for the period to be carried into capital.
-  SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, isnull(sum(t.Value), 0) AS BalanceValue
-  FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
-    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
-  WHERE ty.TypeID >= 5
-  GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
-  SELECT -isnull(sum(t.Value), 0) AS BalanceValue
-  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID <= 4 AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  -- Balance sheet at @tillDate in the statement layout the screen draws: assets in Debit,
+  -- liabilities and capital in Credit (balances are stored with debits negative), headings H1, the
+  -- closing stock and work in progress at average cost (CS, WIPSTOCK, editable), the totals the
+  -- screen adjusts when they are edited (CATOTAL, WORKINGCAPITAL, WORKINGCAPITAL2, NETASSETS) and
+  -- the capital total (TOTALS) last, which takes in the profit not yet closed from the profit and
+  -- loss accounts (types 1 to 4) with the closing stock. Heading and total rows have no AccountID
+  -- and AccountTypeID -1.
+  DECLARE @r TABLE (RowNo int IDENTITY(1,1), Category nvarchar(100), AccountID nvarchar(20), Account nvarchar(100), Debit nvarchar(50),
+    Credit nvarchar(50), BalanceValue decimal(19,5), ClosingBalance decimal(19,5), AccountTypeID int, Tag nvarchar(20))
+  DECLARE @b TABLE (AccountID int, AccountName nvarchar(100), AccountTypeID int, Bal decimal(19,5))
+  INSERT @b (AccountID, AccountName, AccountTypeID, Bal)
+  SELECT g.AccountID, g.AccountName, g.AccountTypeID, isnull(sum(t.Value), 0)
+  FROM dbo.gl_acc g LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
+  GROUP BY g.AccountID, g.AccountName, g.AccountTypeID
+  DECLARE @stock decimal(19,5) = isnull((SELECT sum(f.LocStock * isnull(i.AvgVal, 0)) FROM dbo.inv_sf f JOIN dbo.inv_in i ON f.ItemNumber = i.ItemNumber), 0)
+  DECLARE @fixed decimal(19,5) = isnull((SELECT -sum(Bal) FROM @b WHERE AccountTypeID = 5), 0)
+  DECLARE @current decimal(19,5) = isnull((SELECT -sum(Bal) FROM @b WHERE AccountTypeID IN (6, 9)), 0) + @stock
+  DECLARE @liabilities decimal(19,5) = isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID IN (7, 10)), 0)
+  DECLARE @profit decimal(19,5) = isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID BETWEEN 1 AND 4), 0) + @stock
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Fixed Assets', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, convert(nvarchar(50), -Bal), '', Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID = 5 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Current Assets', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, convert(nvarchar(50), -Bal), '', Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID IN (6, 9) ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Closing Stock', '', '', convert(nvarchar(50), @stock), '', -@stock, -@stock, -1, 'CS'),
+    (N'Closing Work in Progress', '', '', convert(nvarchar(50), convert(decimal(19,5), 0)), '', 0, 0, -1, 'WIPSTOCK'),
+    (N'Total Current Assets', '', '', convert(nvarchar(50), @current), '', -@current, -@current, -1, 'CATOTAL'),
+    (N'Current Liabilities', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, '', convert(nvarchar(50), Bal), Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID IN (7, 10) ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Working Capital', '', '', convert(nvarchar(50), @current - @liabilities), '', 0, 0, -1, 'WORKINGCAPITAL'),
+    (N'Fixed Assets and Working Capital', '', '', convert(nvarchar(50), @fixed + @current - @liabilities), '', 0, 0, -1, 'WORKINGCAPITAL2'),
+    (N'Net Assets', '', '', convert(nvarchar(50), @fixed + @current - @liabilities), '', 0, 0, -1, 'NETASSETS'),
+    (N'Capital and Reserves', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, '', convert(nvarchar(50), Bal), Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID = 8 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Profit for the Period', '', '', '', convert(nvarchar(50), @profit), @profit, @profit, -1, ''),
+    (N'Total Capital and Reserves', '', '', '', convert(nvarchar(50), isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID = 8), 0) + @profit), 0, 0, -1, 'TOTALS')
+  SELECT Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag FROM @r ORDER BY RowNo
 END
 GO
 
@@ -769,10 +809,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Bad debts written off in the period, customers then suppliers.
-  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BalanceValue, b.ODays AS [Days], b.JournalNo AS Jr
+  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BadDebt, b.ODays AS [Days], b.JournalNo
   FROM dbo.gl_bd_lg b LEFT JOIN dbo.sl_acc c ON b.AccountID = c.AccountID LEFT JOIN dbo.sj_jr_trn t ON b.InvoiceID = t.TransactionID
   WHERE b.Ledger = 3 AND b.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY b.DateRaised
-  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BalanceValue, b.ODays AS [Days], b.JournalNo AS Jr
+  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BadDebt, b.ODays AS [Days], b.JournalNo
   FROM dbo.gl_bd_lg b LEFT JOIN dbo.pl_acc c ON b.AccountID = c.AccountID LEFT JOIN dbo.pj_jr_trn t ON b.InvoiceID = t.TransactionID
   WHERE b.Ledger = 2 AND b.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY b.DateRaised
 END
@@ -785,13 +825,16 @@ CREATE PROCEDURE dbo.gl_rpt_gl_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Movements per account in the period, one account type or all (@TypeID 0).
-  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, g.AccountTypeID AS TypeID, ty.TypeDesc,
-    isnull(sum(CASE WHEN t.Value > 0 THEN t.Value END), 0) AS Debits, isnull(-sum(CASE WHEN t.Value < 0 THEN t.Value END), 0) AS Credits,
-    isnull(sum(t.Value), 0) AS BalanceValue
+  -- The accounts of one type (0 all, 910 bank and credit card, types 9 and 10) with their debits
+  -- and credits in the period (debits are stored negative) and their balance at @tillDate;
+  -- Balance is left for the screens to fill with the formatted balance.
+  SELECT g.AccountID AS [No], g.AccountID AS AccountNo, g.AccountName AS Account, g.AccountTypeID AS TypeID, ty.TypeDesc,
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised >= @fromDate THEN t.Value END), 0) AS Debits,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised >= @fromDate THEN t.Value END), 0) AS Credits,
+    isnull(sum(t.Value), 0) AS BalanceValue, convert(nvarchar(50), '') AS Balance
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
-    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  WHERE @TypeID = 0 OR g.AccountTypeID = @TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
+  WHERE @TypeID = 0 OR g.AccountTypeID = @TypeID OR (@TypeID = 910 AND g.AccountTypeID IN (9, 10))
   GROUP BY g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc ORDER BY g.AccountID
 END
 GO
@@ -802,15 +845,47 @@ CREATE PROCEDURE dbo.gl_rpt_prls_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Profit and loss for the period: income and expense accounts (types 1 to 4), then the net result.
-  SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, -isnull(sum(t.Value), 0) AS BalanceValue
+  -- Profit and loss for the period in the statement layout the screen draws and posts from: one
+  -- row per account of types 1 to 4 with its ClosingBalance for the period (debits negative,
+  -- credits positive) shown in Debit or Credit, and headings and totals tagged H1, DP and DPCR
+  -- (direct costs, debit and credit), CS and WIPSTOCK (closing stock and work in progress, at
+  -- average cost, editable), COS, GP and NP. Heading and total rows have no AccountID and
+  -- AccountTypeID -1; the screen fills COS, GP and NP from the ClosingBalance of the rows.
+  DECLARE @r TABLE (RowNo int IDENTITY(1,1), Category nvarchar(100), AccountID nvarchar(20), Account nvarchar(100), Debit nvarchar(50),
+    Credit nvarchar(50), BalanceValue decimal(19,5), ClosingBalance decimal(19,5), AccountTypeID int, Tag nvarchar(20))
+  DECLARE @b TABLE (AccountID int, AccountName nvarchar(100), AccountTypeID int, TypeDesc nvarchar(100), Bal decimal(19,5))
+  INSERT @b (AccountID, AccountName, AccountTypeID, TypeDesc, Bal)
+  SELECT g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc, isnull(sum(t.Value), 0)
   FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  WHERE ty.TypeID <= 4
-  GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
-  SELECT -isnull(sum(t.Value), 0) AS BalanceValue
-  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID <= 4 AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  WHERE g.AccountTypeID BETWEEN 1 AND 4
+  GROUP BY g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc
+  DECLARE @stock decimal(19,5) = isnull((SELECT sum(f.LocStock * isnull(i.AvgVal, 0)) FROM dbo.inv_sf f JOIN dbo.inv_in i ON f.ItemNumber = i.ItemNumber), 0)
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Sales', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
+    CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID = 1 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Cost of Sales', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
+    CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, CASE WHEN Bal < 0 THEN 'DP' ELSE 'DPCR' END
+  FROM @b WHERE AccountTypeID = 3 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Closing Stock', '', '', '', convert(nvarchar(50), @stock), @stock, @stock, -1, 'CS'),
+    (N'Closing Work in Progress', '', '', '', convert(nvarchar(50), convert(decimal(19,5), 0)), 0, 0, -1, 'WIPSTOCK'),
+    (N'Cost of Sales', '', '', '', '', 0, 0, -1, 'COS'),
+    (N'Gross Profit', '', '', '', '', 0, 0, -1, 'GP'),
+    (N'Other Income and Overheads', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
+    CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID IN (2, 4) ORDER BY AccountTypeID, AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Net Profit', '', '', '', '', 0, 0, -1, 'NP')
+  SELECT Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag FROM @r ORDER BY RowNo
 END
 GO
 
@@ -835,12 +910,16 @@ CREATE PROCEDURE dbo.gl_rpt_topost
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Journal rows still to be posted to the general ledger, per journal.
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.sj_jr_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.pj_jr_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.sj_rj_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.pj_rj_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.SalesRef, t.AccountID AS AccountNo, t.Paid FROM dbo.oe_pos_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
+  -- What still waits to be posted to the general ledger, one row per journal: the primary
+  -- journals (TypeID 1: sales and purchase invoices, credit notes CRN, debit notes DBN, cash
+  -- sales) and the general ledger lines held back unposted (TypeID 2); SummaryTotal is the value
+  -- waiting, 0 when all is posted.
+  SELECT 'SALES' AS Code, 1 AS TypeID, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE isnull(Posted, 0) = 0), 0) AS SummaryTotal
+  UNION ALL SELECT 'PURCHASING', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'CRN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'DBN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'CASHSALES', 1, isnull((SELECT sum(Paid) FROM dbo.oe_pos_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'JNL', 2, isnull((SELECT sum(abs(Value)) FROM dbo.gl_acc_trn WHERE isnull(Posted, 0) = 0), 0)
 END
 GO
 
@@ -866,13 +945,15 @@ CREATE PROCEDURE dbo.gl_rpt_trb_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Trial balance at @tillDate.
-  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
-    CASE WHEN isnull(sum(t.Value), 0) > 0 THEN sum(t.Value) ELSE 0 END AS Debits,
-    CASE WHEN isnull(sum(t.Value), 0) < 0 THEN -sum(t.Value) ELSE 0 END AS Credits, isnull(sum(t.Value), 0) AS BalanceValue
+  -- Trial balance at @tillDate, one row per account in the layout the trial balance screen fills:
+  -- the screen puts each BalanceValue (debits stored negative) into Debit or Credit and adds its
+  -- own TOTALS row, so AccountID, Debit and Credit are text.
+  SELECT isnull(ty.TypeDesc, '') AS Category, convert(nvarchar(20), g.AccountID) AS AccountID, g.AccountName AS Account,
+    convert(nvarchar(50), '') AS Debit, convert(nvarchar(50), '') AS Credit, isnull(sum(t.Value), 0) AS BalanceValue,
+    isnull(sum(t.Value), 0) AS ClosingBalance, g.AccountTypeID, convert(nvarchar(20), '') AS Tag
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
-  GROUP BY g.AccountID, g.AccountName, ty.TypeDesc ORDER BY g.AccountID
+  GROUP BY g.AccountTypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY g.AccountTypeID, g.AccountID
 END
 GO
 
@@ -1342,16 +1423,21 @@ CREATE PROCEDURE dbo.inv_rpt_av
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Stock valuation at @tillDate at average cost; @filterBy names a category ('' for all).
-  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
-    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(v.AvgVal, isnull(i.AvgVal, 0)) AS UnitValue,
-    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)) AS [Value]
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  -- Stock valuation at @tillDate, average cost; summed by the grouping
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END AS Summary,
+    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
+    convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)))) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
+    LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
     OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
     OUTER APPLY (SELECT TOP 1 AvgVal FROM dbo.ar_inv_avg WHERE ItemNumber = i.ItemNumber AND DateRaised <= @tillDate ORDER BY DateRaised DESC) v
-  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
-  ORDER BY t.Category, i.ItemNumber
+  WHERE isnull(i.NonStock, 0) = 0
+  GROUP BY CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END
+  ORDER BY 1
 END
 GO
 
@@ -1362,17 +1448,22 @@ CREATE PROCEDURE dbo.inv_rpt_fi
 AS
 BEGIN
   SET NOCOUNT ON
-  -- First in, first out: the stock left is valued at the latest receipt costs up to @tillDate.
-  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
-    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS UnitValue,
-    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS [Value]
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  -- Stock valuation at @tillDate, first in, first out: the stock left at the latest receipt cost; summed by the grouping
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END AS Summary,
+    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
+    convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
+    LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
     OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
-    OUTER APPLY (SELECT TOP 1 UnitPrice / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END AS UnitCost FROM dbo.ar_lns
+    OUTER APPLY (SELECT TOP 1 UnitPrice AS UnitCost FROM dbo.ar_lns
                  WHERE ItemNumber = i.ItemNumber AND DateCompleted <= @tillDate ORDER BY DateCompleted DESC) r
-  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
-  ORDER BY t.Category, i.ItemNumber
+  WHERE isnull(i.NonStock, 0) = 0
+  GROUP BY CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END
+  ORDER BY 1
 END
 GO
 
@@ -1383,17 +1474,22 @@ CREATE PROCEDURE dbo.inv_rpt_li
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Last in, first out: the stock left is valued at the earliest receipt costs from @fromDate.
-  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
-    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS UnitValue,
-    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS [Value]
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  -- Stock valuation at @tillDate, last in, first out: the stock left at the earliest receipt cost from @fromDate; summed by the grouping
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END AS Summary,
+    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
+    convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
+    LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
     OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
-    OUTER APPLY (SELECT TOP 1 UnitPrice / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END AS UnitCost FROM dbo.ar_lns
+    OUTER APPLY (SELECT TOP 1 UnitPrice AS UnitCost FROM dbo.ar_lns
                  WHERE ItemNumber = i.ItemNumber AND DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY DateCompleted) r
-  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
-  ORDER BY t.Category, i.ItemNumber
+  WHERE isnull(i.NonStock, 0) = 0
+  GROUP BY CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END
+  ORDER BY 1
 END
 GO
 
@@ -1498,17 +1594,13 @@ CREATE PROCEDURE dbo.mas_pln_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Master schedule: demand per item due in the period (sales lines and component jobs) against
-  -- stock and open orders.
-  SELECT d.ItemNumber, i.ItemDesc AS [Description], sum(d.Qty) AS Required,
-    isnull((SELECT sum(LocStock + isnull(RStock, 0)) FROM dbo.inv_sf s WHERE s.ItemNumber = d.ItemNumber), 0) AS Stock,
-    isnull((SELECT sum(OrQty) FROM dbo.pro_cur p WHERE p.ItemNumber = d.ItemNumber AND p.OrderSourceID < 200), 0) AS OnOrder,
-    isnull(bb.BuildBuy, '') AS BuildBuy, i.ReOrderLevel, i.ReOrderQty
-  FROM (SELECT ItemNumber, OrderQty AS Qty FROM dbo.oe_lns WHERE DateReq BETWEEN @fromDate AND @tillDate
-        UNION ALL SELECT ItemNumber, OrQty FROM dbo.pro_cur WHERE OrderSourceID = 200 AND DateReq BETWEEN @fromDate AND @tillDate) d
-    JOIN dbo.inv_in i ON d.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_bb bb ON i.BuildBuy = bb.BuildBuyID
-  GROUP BY d.ItemNumber, i.ItemDesc, bb.BuildBuy, i.ReOrderLevel, i.ReOrderQty
-  ORDER BY d.ItemNumber
+  -- Master schedule: the stock orders (order source 100) required in the period, in the shape of
+  -- the suggested-orders list (Suggested 0 here).
+  SELECT p.DateRaised AS Raised, p.JobNo AS [LineNo], p.ItemNumber, isnull(i.ItemDesc, '') AS [Description], 0 AS Suggested,
+    p.OrderQty AS Quantity, isnull(st.StatusName, '') AS [Status], p.JobNoID
+  FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
+  WHERE p.OrderSourceID = 100 AND p.DateReq BETWEEN @fromDate AND @tillDate
+  ORDER BY p.DateReq, p.JobNo
 END
 GO
 
@@ -2241,7 +2333,7 @@ BEGIN
   SET NOCOUNT ON
   -- Orphan back orders: component jobs whose assembly job no longer exists.
   SELECT p.JobNoID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc, p.OrQty AS OnOrder, p.RQty + isnull(p.RInvQty, 0) AS Reserved,
-    p.ParentItem, p.ParentJobNoID, p.DateReq AS [Required]
+    p.ParentItem, p.ParentJobNoID, isnull(p.CustomerID, 0) AS CustomerNo, p.DateReq AS [Required]
   FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
   WHERE p.OrderSourceID = 200 AND NOT EXISTS (SELECT 1 FROM dbo.pro_cur x WHERE x.JobNoID = p.ParentJobNoID)
   ORDER BY p.JobNo
@@ -2625,10 +2717,13 @@ CREATE PROCEDURE dbo.rpt_bght_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase lines received in the period, filtered by supplier, status and item when given.
+  -- Purchase lines received in the period, filtered by supplier, status and item when given,
+  -- with the supplier invoice they went on.
   SELECT l.DateCompleted AS [Date], l.JobNo AS [LineNo], l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice, l.Rec * l.UnitPrice AS Net, l.DelNoteNo, l.JobNoID, l.InvoiceID
+    i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice, l.Rec * l.UnitPrice AS Net, isnull(l.PContractNo, '') AS ContractNo,
+    l.ConversionRate, isnull(t.InvoiceNo, '') AS InvoiceNo, l.DelNoteNo, l.JobNoID, l.InvoiceID
   FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+    LEFT JOIN dbo.pj_jr_trn t ON l.InvoiceID = t.TransactionID
   WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (isnull(@AccountID, 0) = 0 OR l.SupplierID = @AccountID)
     AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
   ORDER BY l.DateCompleted
@@ -2843,10 +2938,12 @@ CREATE PROCEDURE dbo.rpt_gp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Gross profit on the lines shipped in the period: sale value against average cost.
+  -- Gross profit on the lines shipped in the period: sale value (NetSale) against average cost
+  -- (DirectCost).
   SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
     l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS UnitPrice, isnull(i.AvgVal, 0) AS StandardCost,
-    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, l.Disp * (l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) - isnull(i.AvgVal, 0)) AS GrossProfit,
+    l.Disp * isnull(i.AvgVal, 0) AS DirectCost, l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS NetSale,
+    l.Disp * (l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) - isnull(i.AvgVal, 0)) AS GrossProfit,
     l.WorkOrderID, l.JobNoID
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE l.DispDate BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR l.AccountID = @AccountID)
@@ -3186,8 +3283,8 @@ BEGIN
   SET NOCOUNT ON
   DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom))
   SELECT
-    isnull((SELECT -sum(Value) FROM dbo.sl_trn WHERE Value < 0 AND DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS ReceiptsToday,
-    isnull((SELECT -sum(Value) FROM dbo.sl_trn WHERE Value < 0 AND DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS ReceiptsYesterday,
+    isnull((SELECT sum(Value) FROM dbo.sl_trn WHERE Value > 0 AND DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS ReceiptsToday,
+    isnull((SELECT sum(Value) FROM dbo.sl_trn WHERE Value > 0 AND DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS ReceiptsYesterday,
     (SELECT count(*) FROM dbo.ar_oe_sh WHERE isnull(InvoiceID, 0) = 0) AS ShipmentsNotInvoiced,
     isnull((SELECT sum(Disp * UnitPrice * (1 - isnull(LineDiscount, 0))) FROM dbo.ar_oe_lns WHERE isnull(InvoiceID, 0) = 0), 0) AS IssuedNotInvoiced
   SELECT
@@ -3243,8 +3340,8 @@ BEGIN
   -- since the statement puts its brought-forward row ('' in each) on top and fills Balance itself.
   SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], isnull(t.Reference, '') AS [Description],
     convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
-    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
-    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
+    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
+    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
     convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.sl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
@@ -3269,9 +3366,9 @@ CREATE PROCEDURE dbo.sl_ledgerPost
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A debit raises what the customer owes. Amount is in the account's currency, AmountB in the base
+  -- A debit raises what the customer owes; debits are stored negative, credits positive. Amount is in the account's currency, AmountB in the base
   -- currency; rValue is the part still open (invoices) and is kept as Remaining.
-  DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN 1 ELSE -1 END
+  DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN -1 ELSE 1 END
   UPDATE dbo.sl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
   WHERE AccountID = @AccountID
   INSERT dbo.sl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate)
