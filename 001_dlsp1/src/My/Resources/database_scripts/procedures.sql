@@ -2718,9 +2718,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Purchase lines received in the period, filtered by supplier, status and item when given,
-  -- with the supplier invoice they went on.
+  -- with the supplier invoice they went on, in purchase units (quantity and price).
   SELECT l.DateCompleted AS [Date], l.JobNo AS [LineNo], l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice, l.Rec * l.UnitPrice AS Net, isnull(l.PContractNo, '') AS ContractNo,
+    i.ItemDesc AS [Description], l.Rec / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity, l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) AS UnitPrice,
+    l.Rec * l.UnitPrice AS Net, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, isnull(l.PContractNo, '') AS ContractNo,
     l.ConversionRate, isnull(t.InvoiceNo, '') AS InvoiceNo, l.DelNoteNo, l.JobNoID, l.InvoiceID
   FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
     LEFT JOIN dbo.pj_jr_trn t ON l.InvoiceID = t.TransactionID
@@ -2737,12 +2738,12 @@ CREATE PROCEDURE dbo.rpt_bght_load2
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase invoices in the period.
-  SELECT t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], t.Net, t.Tax, t.Shipping,
-    t.Net + t.Tax + t.Shipping AS Total, t.TransactionID AS InvoiceID
-  FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
-  WHERE t.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR t.AccountID = @AccountID)
-  ORDER BY t.DateRaised
+  -- Top purchase prices: the items received in the period at each unit price, dearest first
+  -- (one supplier when @AccountID is not 0).
+  SELECT l.ItemNumber, isnull(i.ItemDesc, '') AS [Description], sum(l.Rec) AS Quantity, l.UnitPrice, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  GROUP BY l.ItemNumber, i.ItemDesc, l.UnitPrice ORDER BY l.UnitPrice DESC, l.ItemNumber
 END
 GO
 
@@ -2768,10 +2769,10 @@ CREATE PROCEDURE dbo.rpt_bght_reg
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchases received in the period by supplier region.
-  SELECT isnull(r.Region, '') AS Region, sum(l.Rec) AS Quantity, sum(l.Rec * l.UnitPrice) AS Net
-  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.cu_rg r ON a.RegionID = r.RegionID
-  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  -- Purchase invoices of the period by supplier region.
+  SELECT isnull(r.Region, '') AS Region, isnull(sum(t.Net), 0) AS Net, isnull(sum(t.Shipping), 0) AS Shipping, isnull(sum(t.Tax), 0) AS Tax
+  FROM dbo.pj_jr_trn t JOIN dbo.pl_acc a ON t.AccountID = a.AccountID LEFT JOIN dbo.cu_rg r ON a.RegionID = r.RegionID
+  WHERE t.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR t.AccountID = @AccountID)
   GROUP BY r.Region ORDER BY r.Region
 END
 GO
@@ -2832,11 +2833,13 @@ CREATE PROCEDURE dbo.rpt_desp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Invoiced lines in the period (all of them invoiced, so StatusID 21 asks for every line).
+  -- Invoiced lines in the period (all of them invoiced, so StatusID 21 asks for every line), in
+  -- units of sale (quantity and price), which the returns screen turns back into stock units.
   SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Disp AS Quantity, l.UnitPrice, isnull(l.LineDiscount, 0) AS Discount,
+    i.ItemDesc AS [Description], l.Disp / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity, l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) AS UnitPrice,
+    isnull(l.LineDiscount, 0) AS Discount,
     l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID,
-    isnull(l.ContractNo, '') AS ContractNo, l.ConversionRate, l.uomMultiple
+    isnull(l.ContractNo, '') AS ContractNo, l.ConversionRate, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple
   FROM dbo.ar_oe_lns l JOIN dbo.sj_jr_trn t ON l.InvoiceID = t.TransactionID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
     LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE t.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
@@ -3031,7 +3034,8 @@ BEGIN
   -- The pick list of a customer: open sales lines due by @tillDate plus @ForwardWindow days, for one
   -- ship method and address (0 for any). @Refresh first rebuilds the pick lines: each line still
   -- without one gets a pick at the location holding most of the item. @LinesFilter 1 keeps the
-  -- lines that have a pick.
+  -- lines that have a pick. Then the sales orders of those lines (the screen's filter list), the
+  -- ship-to address (@AddressID, else the account's default shipping address) and the account.
   DECLARE @till datetime2(2) = dateadd(day, isnull(@ForwardWindow, 0), @tillDate)
   IF @Refresh = 1 BEGIN
     INSERT dbo.sh_pk (ItemNumber, LineID, LocationID, OrderQty, PQty, RefNo, StatusID, BomMode, SerialID, LotID, DateRaised)
@@ -3065,6 +3069,17 @@ BEGIN
   WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
     AND (@AddressID = 0 OR l.AddressID = @AddressID) AND (isnull(@LinesFilter, 0) = 0 OR p.RowID IS NOT NULL)
   ORDER BY l.DateReq, l.WorkOrder
+  SELECT DISTINCT isnull(l.SalesOrder, '') AS SalesOrderID
+  FROM dbo.oe_lns l
+  WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+    AND (@AddressID = 0 OR l.AddressID = @AddressID)
+  ORDER BY 1
+  SELECT TOP 1 a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
+    a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
+  FROM dbo.add_adr a
+  WHERE (@AddressID > 0 AND a.AddressID = @AddressID) OR (isnull(@AddressID, 0) <= 0 AND a.AccountID = @AccountID AND a.SourceID = 3 AND a.TypeID = 4)
+  ORDER BY a.IsDefault DESC, a.AddressID
+  SELECT a.AccountID, a.AccountName FROM dbo.sl_acc a WHERE a.AccountID = @AccountID
 END
 GO
 
@@ -3556,9 +3571,9 @@ CREATE PROCEDURE dbo.user_verify
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The user of that name; @updateLogin stamps the login time.
+  -- The user of that name with the password hash sign-in checks; @updateLogin stamps the login time.
   IF @updateLogin = 1 UPDATE dbo.us_users SET LastLogin = getdate() WHERE UserName = @UserName
-  SELECT u.UserID, u.UserName, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
+  SELECT u.UserID, u.UserName, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin, u.LastUpdated, u.UserPassword, u.ImageID, u.UserImage
   FROM dbo.us_users u LEFT JOIN dbo.us_roles r ON u.RoleID = r.RoleID WHERE u.UserName = @UserName
 END
 GO
