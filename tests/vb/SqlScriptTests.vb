@@ -174,6 +174,23 @@ Public Class SqlScriptTests
     End Sub
 
     <Fact>
+    Public Sub EveryProcedureTheDataLayerFillsFromReturnsRows()
+        ' A procedure that a data adapter fills from without a result set hands the screens an
+        ' empty DataSet, whose Tables(n) they then index.
+        Dim results = Statements("database_scripts", "procedures").OfType(Of CreateProcedureStatement).ToDictionary(
+            Function(p) p.ProcedureReference.Name.BaseIdentifier.Value,
+            Function(p)
+                Dim found As New ResultSelects
+                p.StatementList.Accept(found)
+                Return found.Count
+            End Function, StringComparer.OrdinalIgnoreCase)
+        Dim fills = DataLayerCalls().Where(Function(s) s.Fills).ToList()
+        Assert.True(fills.Count > 80)
+        Dim faults = fills.SelectMany(Function(s) s.Names.Where(Function(n) results.ContainsKey(n) AndAlso results(n) = 0).Select(Function(n) s.Where & ": " & n))
+        Assert.Empty(faults)
+    End Sub
+
+    <Fact>
     Public Sub EveryCodeTheProgramFixesHasItsSeedRow()
         ' The values gartara's code classes and the client's role list send, each against the seed
         ' row that names it in a new database: the row stands under that value and reads as the member.
@@ -256,6 +273,7 @@ Public Class SqlScriptTests
         Public Outputs As New List(Of String)
         Public Positional As Integer = -1
         Public OutputPositions As New List(Of Integer)
+        Public Fills As Boolean
         Public Where As String
     
     End Class
@@ -322,13 +340,14 @@ Public Class SqlScriptTests
                 Dim current As New Dictionary(Of String, CallSite)(StringComparer.OrdinalIgnoreCase)
                 Dim lastParameter As String = Nothing
                 Dim hasOutput = body.Any(Function(l) Regex.IsMatch(l, "Direction\s*=\s*ParameterDirection\.(?:Input)?Output"))
+                Dim fills = body.Any(Function(l) l.Contains(".Fill("))
                 For k = 0 To body.Length - 1
                     Dim where = Path.GetFileName(file) & ":" & (start + k + 1)
                     Dim starts = create.Matches(body(k)).Cast(Of Match).Select(Function(m) Tuple.Create(m.Groups(1).Value, m.Groups(2).Value)).ToList()
                     Dim ct = commandText.Match(body(k))
                     If ct.Success Then starts.Add(Tuple.Create(ct.Groups(1).Value, ct.Groups(2).Value))
                     For Each c In starts
-                        Dim site As New CallSite With {.Where = where, .Names = ProcedureNames(c.Item2.Trim(), body)}
+                        Dim site As New CallSite With {.Where = where, .Names = ProcedureNames(c.Item2.Trim(), body), .Fills = fills}
                         current(c.Item1) = site
                         If site.Names.Count > 0 Then sites.Add(site)
                     Next
@@ -367,6 +386,25 @@ Public Class SqlScriptTests
         Dim assigned = New Regex("\b" & arg & "\s*(?:As\s+String\s*)?=\s*""\s*(\w+)\s*""\s*(?:$|Then|Else|End|:)", RegexOptions.IgnoreCase)
         Return body.SelectMany(Function(l) assigned.Matches(l).Cast(Of Match)).Select(Function(m) m.Groups(1).Value).ToList()
     End Function
+    ' The statements that send rows back: SELECTs that neither set variables nor feed an INSERT or
+    ' a cursor.
+    Private Class ResultSelects
+        Inherits TSqlFragmentVisitor
+        Public Count As Integer
+        Public Overrides Sub ExplicitVisit(node As SelectStatement)
+            Dim query = node.QueryExpression
+            Do While TypeOf query Is BinaryQueryExpression
+                query = DirectCast(query, BinaryQueryExpression).FirstQueryExpression
+            Loop
+            Dim spec = TryCast(query, QuerySpecification)
+            If node.Into Is Nothing AndAlso spec IsNot Nothing AndAlso Not spec.SelectElements.OfType(Of SelectSetVariable).Any() Then Count += 1
+        End Sub
+        Public Overrides Sub ExplicitVisit(node As InsertStatement)
+        End Sub
+        Public Overrides Sub ExplicitVisit(node As DeclareCursorStatement)
+        End Sub
+    End Class
+
     ' Every SELECT block (subqueries too) and every INSERT, UPDATE and DELETE.
     Private Class StatementFinder
         Inherits TSqlFragmentVisitor
