@@ -340,6 +340,18 @@ Public Class InventoryMainPage
         Dim MyPage As New StockBatchPage("Credit", "")
         ns.Navigate(MyPage)
     End Sub
+    ''' <summary>The hub's links to the inventory screens that open without an item, named by Tag.</summary>
+    Private Sub HyperLinkNavPage_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
+        Dim ns As System.Windows.Navigation.NavigationService = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
+        Select Case CType(sender, Hyperlink).Tag.ToString
+            Case "stocktakes" : ns.Navigate(New StockTakePage2)
+            Case "warehouses" : ns.Navigate(New InventoryIndexPage)
+            Case "receiving" : ns.Navigate(New InventoryReceivingPage)
+            Case "assemblies" : ns.Navigate(New InventoryAssyIndexPage)
+            Case "importitems" : ns.Navigate(New ImportItemsPage)
+            Case "importprices" : ns.Navigate(New SalePriceImportPage)
+        End Select
+    End Sub
     Private Sub HyperLinkNavBasicList_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Dim ns As System.Windows.Navigation.NavigationService = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
         Dim MyPage As New InventoryCatalogPage("inv")

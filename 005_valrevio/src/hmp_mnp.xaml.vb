@@ -349,6 +349,14 @@ Partial Public Class DashboardPage
         MouseUp_NavCompanyPage(sender, Nothing)
     End Sub
 
+    Private Sub lnkInventoryNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New InventoryMainPage)
+    End Sub
+
+    Private Sub lnkPlantAssetsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New PlantAssetsMainPage)
+    End Sub
+
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)
         ' These handlers are attached only to TextBlocks in the XAML, so the cast holds as long as
         ' that stays true.

@@ -110,8 +110,7 @@ Partial Public Class PlantAssetsMainPage
             Dim cf As gartara.ICompany
             cf = ChannelFactoryC.CreateChannel
 
-            ' Each returned item needs myType and myCount, the members the two grid columns bind
-            ' to.
+            ' The list shows each category (Category) with its count of equipment tags (EquipmentTags).
             Me.lvJr.DataContext = cf.PlantEquipSummaryload("equip_type", My.Settings.UserID, m_UserS)
 
             CType(cf, ICommunicationObject).Close()
@@ -134,6 +133,9 @@ Partial Public Class PlantAssetsMainPage
 
     End Sub
 #End Region
+    Private Sub lnkItems_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        NavigationService.GetNavigationService(Me).Navigate(New PlantAssetsImportPage)
+    End Sub
     Private Sub loadLogo()
     End Sub
     Private Sub Page_UnLoaded(sender As Object, e As System.Windows.RoutedEventArgs)
