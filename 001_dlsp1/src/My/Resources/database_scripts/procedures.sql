@@ -872,16 +872,22 @@ CREATE PROCEDURE dbo.gl_sh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The lines of one shipment (issue), as they go onto the invoice.
-  SELECT l.TransactionID, l.WorkOrderID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
-    l.UnitPrice, isnull(l.LineDiscount, 0) * 100 AS ItemDiscount, l.ContractNo, l.OrderPO, l.AccountID, cu.AccountName,
-    sh.RefNo, sh.RecordID AS RefID, sh.MethodID AS ShipMethodID, isnull(sh.Charges, 0) AS ShipmentCharges, l.ConversionRate,
-    isnull(ser.RecordNo, '') AS SerialNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple, l.AddressID, sh.dsAddress,
-    convert(bit, CASE WHEN isnull(l.InvoiceID, 0) > 0 THEN 1 ELSE 0 END) AS Loaded
-  FROM dbo.ar_oe_lns l JOIN dbo.ar_oe_sh sh ON l.IssueID = sh.RecordID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
-    LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_ser ser ON l.SerialID = ser.RecordID
-    LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
-  WHERE l.IssueID = @IssueID ORDER BY l.TransactionID
+  -- The sales invoice index: one row per shipment to invoice (StatusID 5, lines by RefID) and one
+  -- per account, ship method and address of shipped lines with no shipment (StatusID 34). A
+  -- positive @IssueID gives that shipment alone; Loaded 99 marks it invoiced.
+  SELECT sh.RecordID AS RefID, sh.RefNo, sh.RefNo AS Both, sh.AccountID, isnull(cu.AccountName, '') AS AccountName, isnull(cu.LocCodeID, 0) AS LocCodeID,
+    isnull(sh.AddressID, 0) AS AddressID, isnull(sh.dsAddress, 0) AS dsAddress, isnull(sh.MethodID, 0) AS ShipMethodID,
+    isnull(sh.Charges, 0) AS ShipmentCharges, sh.DateRaised AS DateShipped, 5 AS StatusID,
+    CASE WHEN isnull(sh.InvoiceID, 0) > 0 THEN 99 ELSE 0 END AS Loaded
+  FROM dbo.ar_oe_sh sh LEFT JOIN dbo.sl_acc cu ON sh.AccountID = cu.AccountID
+  WHERE (@IssueID > 0 AND sh.RecordID = @IssueID) OR (@IssueID <= 0 AND isnull(sh.InvoiceID, 0) = 0)
+  UNION ALL
+  SELECT 0, convert(nvarchar(50), min(l.SalesOrder)), convert(nvarchar(50), min(l.SalesOrder)), l.AccountID, isnull(min(cu.AccountName), ''), isnull(min(cu.LocCodeID), 0),
+    isnull(l.AddressID, 0), convert(bit, 0), isnull(l.DispMethodID, 0), 0, max(isnull(l.DateShipped, l.DispDate)), 34, 0
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
+  WHERE @IssueID <= 0 AND l.StatusID = 34 AND isnull(l.InvoiceID, 0) = 0
+  GROUP BY l.AccountID, l.AddressID, l.DispMethodID
+  ORDER BY DateShipped
 END
 GO
 
@@ -1021,14 +1027,16 @@ CREATE PROCEDURE dbo.inv_admin_edit_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The item code tables the screens edit; @Count adds how many items use each code.
-  SELECT MaterialID, Material, Code, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.MaterialID = m.MaterialID) ELSE 0 END AS Items FROM dbo.inv_mat m ORDER BY Material
-  SELECT CodeID, Code, CodeDescription, isnull(Value, 0) AS Cost FROM dbo.inv_dc_ty ORDER BY Code
-  SELECT CodeID, Code, CodeDescription FROM dbo.inv_rj_ty ORDER BY Code
-  SELECT uomID, uomDescription, uomMultiple, TypeID, parentID, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.uomID = u.uomID) ELSE 0 END AS Items FROM dbo.inv_uom u ORDER BY uomDescription
-  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.clrID = c.CodeID) ELSE 0 END AS Items FROM dbo.inv_clr c ORDER BY CodeName
-  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.SizeID = s.CodeID) ELSE 0 END AS Items FROM dbo.inv_sz s ORDER BY CodeName
-  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.BrdID = b.CodeID) ELSE 0 END AS Items FROM dbo.inv_brd b ORDER BY CodeName
+  -- The item code tables the screens edit; @Count adds how many records use each code (Count, Usage).
+  SELECT MaterialID, Material, Code, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.MaterialID = m.MaterialID) ELSE 0 END AS [Count] FROM dbo.inv_mat m ORDER BY Material
+  SELECT CodeID, Code, CodeDescription, isnull(Value, 0) AS Cost, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_bc b WHERE b.CodeID = d.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_dc_ty d ORDER BY Code
+  SELECT CodeID, Code, CodeDescription, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.ar_rj r WHERE r.CodeID = j.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_rj_ty j ORDER BY Code
+  SELECT uomID, uomDescription, uomMultiple, TypeID, parentID, uomDescription AS Unit, uomMultiple AS Multiple,
+    CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.uomID = u.uomID) ELSE 0 END AS Usage, LastUpdated
+  FROM dbo.inv_uom u ORDER BY uomDescription
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.clrID = c.CodeID) ELSE 0 END AS Usage, LastUpdated FROM dbo.inv_clr c ORDER BY CodeName
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.SizeID = s.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_sz s ORDER BY CodeName
+  SELECT CodeID, Code, CodeName, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.inv_in i WHERE i.BrdID = b.CodeID) ELSE 0 END AS [Count] FROM dbo.inv_brd b ORDER BY CodeName
 END
 GO
 
@@ -1036,12 +1044,12 @@ CREATE PROCEDURE dbo.inv_admin_nonedit_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The fixed item code tables.
+  -- The fixed item code tables: build/buy, location types, sale price types, stock transaction types, BOM levels.
   SELECT BuildBuyID, BuildBuy FROM dbo.inv_bb ORDER BY BuildBuyID
-  SELECT LocationTypeID, LocationCode FROM dbo.inv_loc_ty ORDER BY LocationTypeID
-  SELECT TypeID, TypeName FROM dbo.inv_sp_ty ORDER BY TypeID
+  SELECT LocationTypeID, LocationCode, LocationType FROM dbo.inv_loc_ty ORDER BY LocationTypeID
+  SELECT TypeID, TypeName AS [Type] FROM dbo.inv_sp_ty ORDER BY TypeID
   SELECT TransactionTypeID, TransactionType FROM dbo.inv_trn_ty ORDER BY TransactionTypeID
-  SELECT BuildBuyID AS CodeID, BuildBuy AS CodeName FROM dbo.inv_bb ORDER BY BuildBuyID
+  SELECT LevelsID, Levels FROM dbo.inv_lvl ORDER BY LevelsID
 END
 GO
 
@@ -1067,7 +1075,8 @@ CREATE PROCEDURE dbo.inv_build_m_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT ItemNumber, BuildInstr AS BuildDetails, RevisionNo, ProcessID, LastUpdated FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
+  SELECT ItemNumber, isnull(BuildInstr, '') AS BuildInstr, isnull(RevisionNo, '') AS RevisionNo, isnull(ProcessID, 0) AS ProcessID, LastUpdated
+  FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
 END
 GO
 
@@ -1076,13 +1085,15 @@ CREATE PROCEDURE dbo.inv_cat_br_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The category tree below @CategoryID (0 gives the whole tree), parents before children.
+  -- The category tree below @CategoryID (0 gives the whole tree), parents before children, with
+  -- the number of sub-categories and of items in each.
   ;WITH t AS (
     SELECT CategoryID, ParentCategoryID, Category, 0 AS Lvl FROM dbo.inv_ty WHERE (@CategoryID = 0 AND isnull(ParentCategoryID, 0) = 0) OR CategoryID = @CategoryID
     UNION ALL
     SELECT c.CategoryID, c.ParentCategoryID, c.Category, t.Lvl + 1 FROM dbo.inv_ty c JOIN t ON c.ParentCategoryID = t.CategoryID)
   SELECT CategoryID, isnull(ParentCategoryID, 0) AS ParentCategoryID, Category,
-    (SELECT count(*) FROM dbo.inv_in i WHERE i.CategoryID = t.CategoryID) AS Items
+    (SELECT count(*) FROM dbo.inv_ty c WHERE c.ParentCategoryID = t.CategoryID) AS ChildCount,
+    (SELECT count(*) FROM dbo.inv_in i WHERE i.CategoryID = t.CategoryID) AS ItemCount
   FROM t ORDER BY Lvl, Category
 END
 GO
@@ -1093,13 +1104,22 @@ CREATE PROCEDURE dbo.inv_cat_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- An item's catalog page: its text, specification lines, prices of one price type and images.
-  SELECT i.ItemNumber, i.ItemDesc AS [Description], isnull(c.DisplayTitle, i.ItemDesc) AS DisplayTitle, c.DisplayDescription, c.BodyText, c.LastUpdated
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_cat c ON i.ItemNumber = c.ItemNumber WHERE i.ItemNumber = @ItemNumber
-  SELECT RecordID, LineDescription FROM dbo.inv_spec WHERE ItemNumber = @ItemNumber ORDER BY RecordID
+  -- An item's catalog page: the item with its code names, its catalog text, images, prices of one
+  -- price type and specification lines.
+  SELECT i.ItemNumber, i.ItemDesc, i.uomID, isnull(i.Discontinued, 0) AS Discontinued, i.CategoryID,
+    isnull(b.CodeName, '') AS Brand, isnull(c.CodeName, '') AS Colour, isnull(m.Material, '') AS Material,
+    isnull(i.nWeight, 0) AS [Weight], isnull(i.gWeight, 0) AS GrossWeight,
+    isnull(i.DimensionL, 0) AS [Length], isnull(i.DimensionW, 0) AS Width, isnull(i.DimensionH, 0) AS Height
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_brd b ON i.BrdID = b.CodeID LEFT JOIN dbo.inv_clr c ON i.clrID = c.CodeID
+    LEFT JOIN dbo.inv_mat m ON i.MaterialID = m.MaterialID
+  WHERE i.ItemNumber = @ItemNumber
+  SELECT ItemNumber, isnull(DisplayTitle, '') AS DisplayTitle, isnull(DisplayDescription, '') AS DisplayDescription, isnull(BodyText, '') AS BodyText, DateRaised, LastUpdated
+  FROM dbo.inv_cat WHERE ItemNumber = @ItemNumber
+  SELECT g.RecordID, g.ViewID, isnull(v.Label, '') AS [View], g.ImageID, g.FilePath AS RelativePath, g.CaptionText
+  FROM dbo.inv_image g LEFT JOIN dbo.app_lbl_views v ON g.ViewID = v.CodeID WHERE g.ItemNumber = @ItemNumber ORDER BY g.ViewID, g.RecordID
   SELECT s.QtyBreak AS MinQuantity, s.UnitPrice, isnull(u.uomDescription, '') AS Unit, s.LeadTime, s.RecordID
   FROM dbo.inv_sp s LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID WHERE s.ItemNumber = @ItemNumber AND s.TypeID = @PriceTypeID ORDER BY s.QtyBreak
-  SELECT RecordID, ViewID, ImageID, FilePath AS RelativePath, CaptionText FROM dbo.inv_image WHERE ItemNumber = @ItemNumber ORDER BY ViewID
+  SELECT RecordID, LineDescription FROM dbo.inv_spec WHERE ItemNumber = @ItemNumber ORDER BY RecordID
 END
 GO
 
@@ -1229,16 +1249,16 @@ CREATE PROCEDURE dbo.inv_order_details
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase and production orders of an item raised in the period, open and completed.
-  SELECT p.DateRaised AS [Date], p.JobNo AS [LineNo], p.DateReq AS [Required], p.OrderQty, p.OrQty AS OnOrder, p.ArQty AS Completed,
-    isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status], p.SupplierID AS AccountNo, p.JobNoID
+  -- Purchase and production orders of an item: the open ones, then those completed in the period.
+  SELECT p.JobNoID, p.JobNo, p.DateRaised, p.DateReq AS [Required], p.OrderQty AS Quantity, p.OrQty AS OnOrder,
+    p.OrderQty * isnull(p.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status],
+    p.SupplierID AS AccountNo, p.StockOrderX
   FROM dbo.pro_cur p LEFT JOIN dbo.inv_bb bb ON p.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
-  WHERE p.ItemNumber = @ItemNumber AND p.DateRaised BETWEEN @fromDate AND @tillDate
-  UNION ALL
-  SELECT a.DateRaised, a.JobNo, a.DateReq, a.OrderQty, 0, a.Rec, isnull(bb.BuildBuy, ''), isnull(st.StatusName, ''), a.SupplierID, a.JobNoID
-  FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON a.StatusID = st.StatusID
-  WHERE a.ItemNumber = @ItemNumber AND a.DateRaised BETWEEN @fromDate AND @tillDate
-  ORDER BY 1
+  WHERE p.ItemNumber = @ItemNumber ORDER BY p.DateReq
+  SELECT a.JobNoID, a.JobNo, a.DateRaised, a.DateCompleted AS Completed, a.OrderQty AS Quantity, isnull(a.OrQty, 0) AS OnOrder,
+    a.OrderQty * isnull(a.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], a.SupplierID AS AccountNo, a.StockOrderX
+  FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID
+  WHERE a.ItemNumber = @ItemNumber AND a.DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY a.DateCompleted
 END
 GO
 
@@ -1249,16 +1269,15 @@ CREATE PROCEDURE dbo.inv_order_details2
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Sales order lines of an item raised in the period, open and shipped.
-  SELECT l.DateRaised AS [Date], l.WorkOrder AS [LineNo], l.DateReq AS [Required], l.OrderQty, l.OrderQty AS OnOrder, 0 AS Shipped,
-    l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status], l.WorkOrderID
+  -- Sales order lines of an item: the open ones, then those shipped in the period.
+  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateReq AS [Required], l.OrderQty AS Quantity, isnull(l.OrQty, 0) AS OnOrder,
+    l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status]
   FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
-  WHERE l.ItemNumber = @ItemNumber AND l.DateRaised BETWEEN @fromDate AND @tillDate
-  UNION ALL
-  SELECT l.DateRaised, l.WorkOrder, l.DateReq, l.OrderQty, 0, l.Disp, l.AccountID, isnull(cu.AccountName, ''), isnull(st.StatusName, ''), l.WorkOrderID
-  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
-  WHERE l.ItemNumber = @ItemNumber AND l.DateRaised BETWEEN @fromDate AND @tillDate
-  ORDER BY 1
+  WHERE l.ItemNumber = @ItemNumber ORDER BY l.DateReq
+  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateShipped AS Completed, l.OrderQty AS Quantity, 0 AS OnOrder,
+    l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name]
+  FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
+  WHERE l.ItemNumber = @ItemNumber AND l.DateShipped BETWEEN @fromDate AND @tillDate ORDER BY l.DateShipped
 END
 GO
 
@@ -1358,14 +1377,24 @@ CREATE PROCEDURE dbo.inv_source_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Where an item comes from: its sourcing fields, then the supplier contracts that offer it.
-  SELECT ItemNumber, ItemDesc AS [Description], BuildBuy, isnull(DefaultLeadTime, 0) AS DefaultLeadTime, Manufacturer,
-    isnull(Discontinued, 0) AS Discontinued, isnull(ReSetCostsOnOrderComp, 0) AS ReSetCostsOnOrderComp, AvgVal
-  FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
-  SELECT c.TransactionID, c.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], c.ContractNo, c.MinQty, c.UnitPrice, c.LeadTime,
-    c.DefaultContract, c.uomID, isnull(u.uomDescription, '') AS Unit, c.LastUpdated
-  FROM dbo.su_con c LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
-  WHERE c.ItemNumber = @ItemNumber ORDER BY c.DefaultContract DESC, c.UnitPrice
+  -- Where an item comes from: its sourcing fields with the default supplier contract, then its
+  -- fixed build costs, standard selling price (first break of price type 1) and similar items.
+  SELECT i.ItemNumber, isnull(a.AccountName, '') AS AccountName, isnull(cur.CurrencySymbol, '') AS CurrencySymbol,
+    isnull(c.UnitPrice, 0) AS UnitPrice, isnull(u.uomDescription, '') AS POUnit, isnull(i.DefaultLeadTime, 0) AS LeadTimeB,
+    isnull(i.ReSetCostsOnOrderComp, 0) AS ReSetCostsOnOrderComp, isnull(i.AvgVal, 0) AS AvgVal,
+    isnull(i.Discontinued, 0) AS Discontinued, isnull(i.Manufacturer, '') AS Manufacturer, i.BuildBuy
+  FROM dbo.inv_in i
+    OUTER APPLY (SELECT TOP 1 * FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
+    LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID
+    LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE i.ItemNumber = @ItemNumber
+  SELECT isnull((SELECT sum(b.Units * b.UnitValue) FROM dbo.inv_bc b WHERE b.ItemNumber = @ItemNumber), 0) AS OtherCostsFixed,
+    isnull(p.SSPUM, '') AS SSPUM, isnull(p.SSP, 0) AS SSP,
+    (SELECT count(*) FROM dbo.inv_sim s WHERE s.ItemNumber = @ItemNumber) AS SimilarCount
+  FROM (SELECT 1 AS One) x
+    OUTER APPLY (SELECT TOP 1 sp.UnitPrice AS SSP, u.uomDescription AS SSPUM FROM dbo.inv_sp sp LEFT JOIN dbo.inv_uom u ON sp.uomID = u.uomID
+      WHERE sp.ItemNumber = @ItemNumber AND sp.TypeID = 1 ORDER BY sp.QtyBreak) p
 END
 GO
 
@@ -1811,11 +1840,16 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Received lines of a supplier not yet invoiced, for one delivery address and ship method;
-  -- @dsLine 1 picks the lines delivered direct to a customer.
-  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS POQuantity, l.UnitPrice,
-    l.PContractNo AS ContractNo, l.ShipMethodID, l.AddressID, convert(tinyint, isnull(l.dsLine, 0)) AS dsLine, l.ConversionRate, l.uomMultiple,
-    convert(decimal(19,5), 0) AS Applied
-  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  -- @dsLine 1 picks the lines delivered direct to a customer. Quantity and price are per purchase
+  -- unit (the invoice divides the price by uomMultiple again); ItemtaxCodeID is the item's own tax
+  -- code at the supplier's tax location.
+  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
+    convert(decimal(19,5), l.Rec / isnull(nullif(l.uomMultiple, 0), 1)) AS POQuantity,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS UnitPrice,
+    isnull(l.PContractNo, '') AS ContractNo, l.ShipMethodID, l.AddressID, convert(tinyint, isnull(l.dsLine, 0)) AS dsLine, l.ConversionRate,
+    isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, l.DateCompleted AS DateReceived,
+    isnull((SELECT TOP 1 tx.CodeID FROM dbo.inv_item_tx tx WHERE tx.ItemNumber = l.ItemNumber AND tx.LCodeID = a.LocCodeID), 0) AS ItemtaxCodeID
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID
   WHERE l.SupplierID = @AccountID AND l.BuildBuy = 1 AND isnull(l.InvoiceID, 0) = 0 AND isnull(l.AddressID, 0) = @AddressID
     AND isnull(l.ShipMethodID, 0) = @ShipMethodID AND isnull(l.dsLine, 0) = @dsLine
   ORDER BY l.DateCompleted
@@ -1881,11 +1915,17 @@ CREATE PROCEDURE dbo.pj_os_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
+  -- Unpaid invoices of an account (of every account when @AccountID is 0), older than @tillDays
+  -- days when it is above 0, with the tax code of a single-rate invoice; then the account's credit
+  -- notes not yet set against them.
   SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name],
     t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
-    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate, t.AccountID AS AccountNo
-  FROM dbo.pj_jr_trn t
-  WHERE t.AccountID = @AccountID AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
+    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
+    isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
+  FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.pj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.RecordID) x
+  WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
   FROM dbo.pj_rj_trn r WHERE r.AccountID = @AccountID AND isnull(r.Remaining, 0) <> 0 ORDER BY r.DateRaised
@@ -1958,16 +1998,26 @@ CREATE PROCEDURE dbo.pl_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice,
-    l.UnitPrice * isnull(l.uomMultiple, 1) AS POUnitPrice, l.Rec * l.UnitPrice AS LineTotal, l.PContractNo AS ContractNo,
-    l.DelNoteNo AS IssueNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple
+  -- One purchase invoice: its received lines (in purchase units; prices in base currency), its
+  -- header, its tax lines and its ship-to address.
+  SELECT l.JobNo AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
+    convert(decimal(19,5), l.Rec / isnull(nullif(l.uomMultiple, 0), 1)) AS POQuantity, isnull(u.uomDescription, '') AS POUnit,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS POUnitPrice,
+    convert(decimal(19,5), l.Rec * l.UnitPrice) AS LineTotal, isnull(l.PContractNo, '') AS ContractNo, isnull(l.DelNoteNo, '') AS IssueNo, l.JobNoID
   FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
   WHERE l.InvoiceID = @RecordID ORDER BY l.TransactionID
-  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], t.AccountID AS AccountNo, su.AccountName AS [Name], t.Net, t.Tax,
-    t.Shipping, t.Remaining, t.ConversionRate, t.CurrencyID, cur.CurrencySymbol, t.ShipAddressID, t.ShipMethodID, t.MultiRate, t.dsAddress,
-    t.Discount, t.Posted, t.JournalNo
+  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS InvoiceDate, t.AccountID, isnull(su.AccountName, '') AS AccountName, t.Net, t.Tax,
+    t.Shipping, t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, t.ConversionRate, t.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol,
+    isnull(t.ShipAddressID, 0) AS ShipAddressID, t.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod, t.MultiRate, isnull(t.dsAddress, 0) AS dsAddress,
+    isnull(t.Discount, 0) AS Discount, convert(decimal(19,5), 0) AS BadDebt, t.Posted, t.JournalNo
   FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc su ON t.AccountID = su.AccountID LEFT JOIN dbo.cmp_cur cur ON t.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
+  SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
+  FROM dbo.pj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.RecordID
+  SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
+    a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
+  FROM dbo.pj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
 END
 GO
 
@@ -1978,9 +2028,13 @@ CREATE PROCEDURE dbo.pl_ledgerlog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], t.Reference AS [Description], t.JournalNo AS Jr,
-    CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Debit, CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Credit,
-    t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+  -- An account's statement: ledger lines with the balance; Debit, Credit, Jr and Balance are text,
+  -- since the statement puts its brought-forward row ('' in each) on top and fills Balance itself.
+  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], isnull(t.Reference, '') AS [Description],
+    convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
+    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
+    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
+    convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.pl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -3073,13 +3127,17 @@ CREATE PROCEDURE dbo.sj_os_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A customer's unpaid invoices (older than @tillDays days when it is above 0), then the credit
+  -- Unpaid invoices of an account (of every account when @AccountID is 0), older than @tillDays
+  -- days when it is above 0, with the tax code of a single-rate invoice; then the account's credit
   -- notes not yet set against them.
   SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
+    t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name],
     t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
-    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate, t.AccountID AS AccountNo
-  FROM dbo.sj_jr_trn t
-  WHERE t.AccountID = @AccountID AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
+    t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
+    isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
+  FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc a ON t.AccountID = a.AccountID
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.sj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.RecordID) x
+  WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
   FROM dbo.sj_rj_trn r WHERE r.AccountID = @AccountID AND isnull(r.Remaining, 0) <> 0 ORDER BY r.DateRaised
@@ -3116,18 +3174,28 @@ CREATE PROCEDURE dbo.sl_inv_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- One sales invoice: its lines, then its header.
-  SELECT l.TransactionID, l.WorkOrderID, l.JobNoID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
-    l.UnitPrice, isnull(l.LineDiscount, 0) AS LineDiscount, l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS LineTotal,
-    l.ContractNo, l.OrderPO, sh.RefNo AS IssueNo, isnull(u.uomDescription, '') AS Unit, l.uomMultiple
+  -- One sales invoice: its lines (shown column by column; prices in base currency per unit of
+  -- sale, discount as a fraction), its header, its tax lines and its ship-to address.
+  SELECT l.WorkOrder AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
+    convert(int, l.Disp / isnull(nullif(l.uomMultiple, 0), 1)) AS Quantity, isnull(u.uomDescription, '') AS Unit,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS UnitPrice, isnull(l.LineDiscount, 0) AS LineDiscount,
+    convert(decimal(19,5), l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS LineTotal,
+    isnull(l.ContractNo, '') AS ContractNo, isnull(l.OrderPO, '') AS OrderPO, isnull(sh.RefNo, '') AS IssueNo, l.WorkOrderID, l.JobNoID
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.ar_oe_sh sh ON l.IssueID = sh.RecordID
     LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID
-  WHERE l.InvoiceID = @RecordID ORDER BY l.TransactionID
-  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], t.AccountID AS AccountNo, cu.AccountName AS [Name], t.Net, t.Tax,
-    t.Shipping, t.Remaining, t.ConversionRate, t.CurrencyID, cur.CurrencySymbol, t.ShipAddressID, t.ShipMethodID, t.MultiRate, t.dsAddress,
-    t.Discount, t.BadValue AS BadDebt, t.Posted, t.JournalNo
+  WHERE l.InvoiceID = @RecordID ORDER BY l.IssueID, l.TransactionID
+  SELECT t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS InvoiceDate, t.AccountID, isnull(cu.AccountName, '') AS AccountName, t.Net, t.Tax,
+    t.Shipping, t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, t.ConversionRate, t.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol,
+    isnull(t.ShipAddressID, 0) AS ShipAddressID, t.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod, t.MultiRate, isnull(t.dsAddress, 0) AS dsAddress,
+    isnull(t.Discount, 0) AS Discount, isnull(t.BadValue, 0) AS BadDebt, t.Posted, t.JournalNo
   FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc cu ON t.AccountID = cu.AccountID LEFT JOIN dbo.cmp_cur cur ON t.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
+  SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
+  FROM dbo.sj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.RecordID
+  SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
+    a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
+  FROM dbo.sj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
 END
 GO
 
@@ -3138,10 +3206,13 @@ CREATE PROCEDURE dbo.sl_ledgerlog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A customer's statement: ledger lines with the running balance, then the account's contact.
-  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], t.Reference AS [Description], t.JournalNo AS Jr,
-    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Debit, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Credit,
-    t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+  -- An account's statement: ledger lines with the balance; Debit, Credit, Jr and Balance are text,
+  -- since the statement puts its brought-forward row ('' in each) on top and fills Balance itself.
+  SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], isnull(t.Reference, '') AS [Description],
+    convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
+    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
+    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
+    convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.sl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -3355,9 +3426,10 @@ CREATE PROCEDURE dbo.user_verify
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The user of that name; @updateLogin stamps the login time.
+  -- The user of that name, with the password hash the client's sign-in checks; @updateLogin
+  -- stamps the login time.
   IF @updateLogin = 1 UPDATE dbo.us_users SET LastLogin = getdate() WHERE UserName = @UserName
-  SELECT u.UserID, u.UserName, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
+  SELECT u.UserID, u.UserName, u.UserPassword, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
   FROM dbo.us_users u LEFT JOIN dbo.us_roles r ON u.RoleID = r.RoleID WHERE u.UserName = @UserName
 END
 GO
