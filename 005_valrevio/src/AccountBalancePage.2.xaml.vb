@@ -134,7 +134,7 @@ Partial Public Class AccountBalancePage
             tText.AddContent(vbCr)
 
             tText.Spacings.Bottom = 10
-            tText.Alignment = TextAlignment.Start
+            tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
             tText.Width = 280
             tText.Measure(tPage.Graphics)
             tText.Left = 30
@@ -205,7 +205,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("Item")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
 
                     tCell = tRow.AddCell
@@ -214,7 +214,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("Description")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     If containsContractNumbers Then
                         tCell = tRow.AddCell
@@ -223,7 +223,7 @@ Partial Public Class AccountBalancePage
                         tText = tCell.AddText
                         tText.Style = tStyleGen
                         tText.AddContent("ContractNo")
-                        tCell.VerticalAlignment = VerticalAlignment.Middle
+                        tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
                     End If
 
                     tCell = tRow.AddCell
@@ -232,7 +232,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("On Order")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     'qty TU
                     tCell = tRow.AddCell
@@ -241,7 +241,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("Unit")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     tCell = tRow.AddCell
                     tCell.WidthPercentage = 7
@@ -249,7 +249,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("Required")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     tCell = tRow.AddCell
                     tCell.WidthPercentage = 8
@@ -257,7 +257,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("Status")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     tCell = tRow.AddCell
                     tCell.WidthPercentage = 9
@@ -265,7 +265,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent("Acknowledged")
-                    tCell.VerticalAlignment = VerticalAlignment.Middle
+                    tCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
 
                     isFirstHeader = False
                 End If
@@ -285,7 +285,7 @@ Partial Public Class AccountBalancePage
                     tText.Style = tStyleGenFont8Med
                 End If
                 tText.AddContent(m_dtData.Rows(r)("ItemNumber").ToString)
-                tText.Alignment = TextAlignment.Start
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
                 tCell = tRow.AddCell
                 tCell.WidthPercentage = 12
@@ -293,7 +293,7 @@ Partial Public Class AccountBalancePage
                 tText = tCell.AddText
                 tText.Style = tStyleGen
                 tText.AddContent(m_dtData.Rows(r)("Description").ToString)
-                tText.Alignment = TextAlignment.Start
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
                 If containsContractNumbers Then
                     tCell = tRow.AddCell
@@ -302,7 +302,7 @@ Partial Public Class AccountBalancePage
                     tText = tCell.AddText
                     tText.Style = tStyleGen
                     tText.AddContent(m_dtData.Rows(r)("ContractNo").ToString)
-                    tText.Alignment = TextAlignment.Start
+                    tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                 End If
 
                 tCell = tRow.AddCell
@@ -313,7 +313,7 @@ Partial Public Class AccountBalancePage
                 ' Throws on DBNull or non-numeric values, which aborts the whole PDF. A fractional
                 ' quantity is rounded to even, e.g. 2.5 prints as 2.
                 tText.AddContent(Convert.ToInt32(m_dtData.Rows(r)("OnOrder")).ToString)
-                tText.Alignment = TextAlignment.End
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
 
                 tCell = tRow.AddCell
                 tCell.WidthPercentage = 5
@@ -321,7 +321,7 @@ Partial Public Class AccountBalancePage
                 tText = tCell.AddText
                 tText.Style = tStyleGen
                 tText.AddContent(m_dtData.Rows(r)("Unit").ToString)
-                tText.Alignment = TextAlignment.Start
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
                 tCell = tRow.AddCell
                 tCell.WidthPercentage = 7
@@ -331,7 +331,7 @@ Partial Public Class AccountBalancePage
                 ' Parsed from its string form with the current culture, so an empty or unparsable
                 ' Required value throws and no PDF is produced.
                 tText.AddContent(Date.Parse(m_dtData.Rows(r)("Required").ToString).ToString("d MMM yyyy"))
-                tText.Alignment = TextAlignment.Start
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
                 tCell = tRow.AddCell
                 tCell.WidthPercentage = 8
@@ -339,7 +339,7 @@ Partial Public Class AccountBalancePage
                 tText = tCell.AddText
                 tText.Style = tStyleGen
                 tText.AddContent(m_dtData.Rows(r)("Status").ToString)
-                tText.Alignment = TextAlignment.Start
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
                 tCell = tRow.AddCell
                 tCell.WidthPercentage = 9
@@ -347,7 +347,7 @@ Partial Public Class AccountBalancePage
                 tText = tCell.AddText
                 tText.Style = tStyleGen
                 tText.AddContent(m_dtData.Rows(r)("Acknowledged").ToString)
-                tText.Alignment = TextAlignment.Start
+                tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
 
                 '------------------------
@@ -365,7 +365,7 @@ Partial Public Class AccountBalancePage
                     tText.AddContent("catalog: ")
                     tText.Style = tStyleGen
                     tText.AddContent(m_dtData.Rows(r)("Catalog").ToString)
-                    tText.Alignment = TextAlignment.Start
+                    tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
                     ' Selection 1 leaves four blank lines under the catalog text and other
                     ' selections two, as space for signing.
@@ -399,7 +399,7 @@ Partial Public Class AccountBalancePage
 
                     For specr As Integer = 0 To dtFiltered.Rows.Count - 1
                         tText.AddContent("  " & Chr(149) & "  " & dtFiltered.Rows(specr)("LineDescription").ToString & vbCr)
-                        tText.Alignment = TextAlignment.Start
+                        tText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                     Next
 
                     tText.AddContent(vbCr)

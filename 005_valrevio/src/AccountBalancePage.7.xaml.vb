@@ -13,6 +13,7 @@ Imports gartara.serviceDataContracts
 Imports gartara
 Imports valrevio.globals1
 Imports pelrirex
+Imports pelrirex.StringsE
 
 Partial Public Class AccountBalancePage
     Inherits System.Windows.Controls.Page

@@ -44,92 +44,6 @@ Partial Public Class AccountBalancePage
     Private m_spDiscountPercentage As Decimal
     Private m_spDiscID As Integer
 
-    Friend WithEvents soe_page As AccountBalancePage
-    Friend WithEvents cmbSearchIndex As ComboBox
-    Friend WithEvents chkPreview As CheckBox
-    Friend WithEvents btnAccountNew As Button
-    Friend WithEvents btnSpecialDiscounts As Button
-    Friend WithEvents lblBtnSpecialDiscount As TextBlock
-    Friend WithEvents btnVouchers As Button
-    Friend WithEvents btnRefresh As Button
-    Friend WithEvents btnCopyClipBoard As Button
-    Friend WithEvents btnPrintDatatable As Button
-    Friend WithEvents btnExcelDatatable As Button
-    Friend WithEvents btnOK As Button
-    Friend WithEvents btnHelp As Button
-    Friend WithEvents stackPanel1 As StackPanel
-    Friend WithEvents txtAccountID As TextBlock
-    Friend WithEvents txtBalance As TextBlock
-    Friend WithEvents txtCreditLimit As TextBlock
-    Friend WithEvents lblDiscount As TextBlock
-    Friend WithEvents imgUser As Image
-    Friend WithEvents txtUserName As TextBox
-    Friend WithEvents imgCurrencyUpdate As Image
-    Friend WithEvents txtCurrencyUpdate As TextBlock
-    Friend WithEvents TabControl1 As TabControl
-    Friend WithEvents TabPageCustomerDetails As TabItem
-    Friend WithEvents txtAccountNoImport As TextBox
-    Friend WithEvents txtUserNameImport As TextBox
-    Friend WithEvents txtAccountNameImport As TextBox
-    Friend WithEvents chkLoadAddress As CheckBox
-    Friend WithEvents lblInvoiceAdr As TextBlock
-    Friend WithEvents txtInvoiceAddress As TextBox
-    Friend WithEvents lblShippingAdr As TextBlock
-    Friend WithEvents cmbAddressIndexShip As ComboBox
-    Friend WithEvents txtShipAddress As TextBox
-    Friend WithEvents TabPageOrderPreview As TabItem
-    Friend WithEvents cmbNewItem As ComboBox
-    Friend WithEvents btnImportFile As Button
-    Friend WithEvents cmbTemplate As ComboBox
-    Friend WithEvents DataGridPreview As DataGrid
-    Friend WithEvents lblRowPreview As TextBlock
-    Friend WithEvents btnPreviousPreview As Button
-    Friend WithEvents btnNextPreview As Button
-    Friend WithEvents btnRemovePreview As Button
-    Friend WithEvents btnGetItemDefaultSalePrices As Button
-    Friend WithEvents bntModifyItemSalesPrice As Button
-    Friend WithEvents bntViewStockBom As Button
-    Friend WithEvents lbltotal As TextBlock
-    Friend WithEvents txtTotal As TextBlock
-    Friend WithEvents lblTotalDiscount As TextBlock
-    Friend WithEvents txtTotalDiscount As TextBlock
-    Friend WithEvents btnSaveAsQuotation1 As Button
-    Friend WithEvents btnValidate As Button
-    Friend WithEvents btnConfirmWorkOrder As Button
-    Friend WithEvents TabPageQuote As TabItem
-    Friend WithEvents lblQuoIndex As TextBlock
-    Friend WithEvents dgQuotation As DataGrid
-    Friend WithEvents TabPageCurrentOrders As TabItem
-    Friend WithEvents btnPDFOrderStatus As Button
-    Friend WithEvents btneMail As Button
-    Friend WithEvents btnPickNow As Button
-    Friend WithEvents chkCurrentOrderDisplayPrices As CheckBox
-    Friend WithEvents txtCurrentValue As TextBlock
-    Friend WithEvents dgCurrent As DataGrid
-    Friend WithEvents Required As DataGridTemplateColumn
-    Friend WithEvents UnitPriceCurrentOrdersColumn As DataGridTemplateColumn
-    Friend WithEvents Acknowledged As DataGridTemplateColumn
-    Friend WithEvents lblAckIndex As TextBlock
-    Friend WithEvents btnPrevAck As Button
-    Friend WithEvents btnNextAck As Button
-    Friend WithEvents btnRemoveAckOrder As Button
-    Friend WithEvents bnBackOrderCosts As Button
-    Friend WithEvents TabPageOrderHistory As TabItem
-    Friend WithEvents chkMonthInterval As CheckBox
-    Friend WithEvents DatePickerTransaction As DatePicker
-    Friend WithEvents btnPreviousDay As Button
-    Friend WithEvents btnNextDay As Button
-    Friend WithEvents txtOrderHistoryValue As TextBlock
-    Friend WithEvents dgHistory As DataGrid
-    Friend WithEvents TabPageContactLog As TabItem
-    Friend WithEvents lblNotesIndex As TextBlock
-    Friend WithEvents btnRefreshCRM As Button
-    Friend WithEvents dgContact As DataGrid
-    Friend WithEvents txtCrmNote As TextBox
-    Friend WithEvents txtCrmContact As TextBox
-    Friend WithEvents btnSaveCRM As Button
-    Friend WithEvents lblpdfFilepath As TextBlock
-    Friend WithEvents lblPDFfilename As TextBlock
 
     ''' <summary>
     ''' When KeepAlive is set, component initialisation and the account id assignment are both
@@ -436,7 +350,7 @@ Partial Public Class AccountBalancePage
         prvAddress.m_AccountID = m_accountiD
         prvAddress.m_AccountName = txtAccountName.Text
         prvAddress.EntityType = gartara.ReportEnums.Source.Customer
-        prvAddress.TypeID = AddressTypes.Purchasing
+        prvAddress.TypeID = gartara.ReportEnums.AddressTypes.Purchasing
         ' The dialog works on a copy, so this page's address table changes only through loadAddr.
         prvAddress.dtAddresses = _toAddressTable.Copy
         ' ShowDialog returns a nullable Boolean. Addresses reload only when it is True and the

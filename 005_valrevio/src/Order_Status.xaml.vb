@@ -12,11 +12,6 @@ Partial Public Class AccountBalancePage
     Private _companyAddressTable As DataTable
     Private m_accountiD As Integer
 
-    Friend WithEvents txtAccountName As System.Windows.Controls.TextBox
-    Friend WithEvents cmbOrderStatusSelect As System.Windows.Controls.ComboBox
-    Friend WithEvents chkAlwaysEmail As System.Windows.Controls.CheckBox
-    Friend WithEvents ProgressBar1 As System.Windows.Controls.ProgressBar
-    Friend WithEvents lblStatus As System.Windows.Controls.TextBlock
 
     ' This procedure opens the document file with its associated program
     Private Sub MouseUp_HyperLinkPDF(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)

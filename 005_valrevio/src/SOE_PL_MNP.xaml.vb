@@ -83,7 +83,7 @@ Public Class SoePlMnpPage
         txtHostName.Text = My.Settings.ipAddress.ToString + " " + My.Settings.hostName.ToString
         imgStatusBarAppType.Stretch = Media.Stretch.None
         imgStatusBarAppType.Source = ImageCache.ServerImage18()
-        imgStatusBarAppType.ToolTip = AppType()
+        imgStatusBarAppType.ToolTip = StringsSrv.AppType()
     End Sub
 
     Private Sub mnuExit_Click(sender As Object, e As RoutedEventArgs)

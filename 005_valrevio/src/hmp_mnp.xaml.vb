@@ -353,6 +353,26 @@ Partial Public Class DashboardPage
         NavigationService.Navigate(New NewRecordsPage)
     End Sub
 
+    Private Sub lnkSalesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SoeMnpPage)
+    End Sub
+
+    Private Sub lnkQuotationsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SalesQuotationsPage)
+    End Sub
+
+    Private Sub lnkSalePricesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SoePlMnpPage)
+    End Sub
+
+    Private Sub lnkSalesReportsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ActivitySummaryPage4)
+    End Sub
+
+    Private Sub lnkShippingNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New DispMnpPage)
+    End Sub
+
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)
         ' These handlers are attached only to TextBlocks in the XAML, so the cast holds as long as
         ' that stays true.

@@ -1019,7 +1019,7 @@ Partial Public Class SalesOrderConfirmDialog
                     tx1.Style = Headingstyle
                     tx1.AddContent("Unit")
                     Tablecell.VerticalAlignment = VerticalAlignment.Top
-                    Tablecell.HorizontalAlignment = HorizontalAlignment.Left
+                    tx1.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
                     Tablecell = Tablerow.AddCell
                     Tablecell.WidthPercentage = 8.0F
                     Tablecell.BackColor = Color.FromArgb(250, 250, 250)

@@ -168,7 +168,7 @@ Partial Public Class QuotePage  'create new quotation
             cmbTemplate.SelectedValuePath = "QuotationID"
             ' The list is empty when the server returns no templates. The combo is then marked
             ' yellow.
-            cmbTemplate.ItemsSource = mySalesF.QuotationHdrs(gl, ReportEnums.Quotations.Template, -99, 0, My.Settings.UserID, m_UserS).DefaultView
+            cmbTemplate.ItemsSource = mySalesF.QuotationHdrs(gl, ReportEnums.Quotations.Templates, -99, 0, My.Settings.UserID, m_UserS).DefaultView
             CType(mySalesF, IClientChannel).Close()
             If cmbTemplate.Items.Count = 0 Then
                 cmbTemplate.Background = Brushes.Yellow
@@ -587,7 +587,7 @@ Partial Public Class QuotePage  'create new quotation
     Private Sub btnTemplateIndex_Click(sender As Object, e As RoutedEventArgs)
         KeepAlive = True
         Dim ns As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim e8a As New TemplateIndexPage(ReportEnums.Quotations.Template)
+        Dim e8a As New TemplateIndexPage(ReportEnums.Quotations.Templates)
         ns.Navigate(e8a)
     End Sub
 

@@ -791,7 +791,7 @@ Public Class QuotationConfirmDialog
             ' draw background for header 
             page.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
             page.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
-            page.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Both)
+            page.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.FillStroke)
 
             ' header
             txt = New Obmevel.Drawing.Layout.Text.Text
@@ -831,7 +831,7 @@ Public Class QuotationConfirmDialog
             page.Graphics.DrawString(312, 180, "Quotation No: " & QuotationNo.ToString)
 
             'inline box : to customers 
-            page.Graphics.DrawRoundRect(20, 195, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Both)
+            page.Graphics.DrawRoundRect(20, 195, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.FillStroke)
 
 
             ' customer address
@@ -929,7 +929,7 @@ Public Class QuotationConfirmDialog
                     txt.Style = addressStyle
                     txt.AddContent("Quantity")
                     ttCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
-                    ttCell.HorizontalAlignment = Obmevel.Drawing.Layout.HorizontalAlignment.Left
+                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
 
 
                     ttCell = ttRow.AddCell
@@ -939,7 +939,7 @@ Public Class QuotationConfirmDialog
                     txt.Style = addressStyle
                     txt.AddContent("Unit Price")
                     ttCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
-                    ttCell.HorizontalAlignment = Obmevel.Drawing.Layout.HorizontalAlignment.Right
+                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
                     If blnHasDiscounts Then
                         ttCell = ttRow.AddCell
                         ttCell.WidthPercentage = 6
@@ -964,7 +964,7 @@ Public Class QuotationConfirmDialog
                     txt.Style = addressStyle
                     txt.AddContent("Line Total")
                     ttCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
-                    ttCell.HorizontalAlignment = Obmevel.Drawing.Layout.HorizontalAlignment.Right
+                    txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
                     blnOverFlow = False
                 End If
 

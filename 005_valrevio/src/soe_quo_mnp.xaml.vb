@@ -136,6 +136,10 @@ Partial Public Class SalesQuotationsPage
         e.Handled = True
     End Sub
 
+    Private Sub HyperLink_New_Quotation_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.GetNavigationService(Me).Navigate(New QuotePage)
+    End Sub
+
     Private Sub HyperLink_New_Template_Click(sender As Object, e As RoutedEventArgs)
 
         NavigationService.GetNavigationService(Me).Navigate(New AccountBalancePage(0))

@@ -237,8 +237,8 @@ Public Class SalesVoucherConfirmDialog
     Private Function eMailSend(ByVal sendDocument As Boolean) As Boolean
 
         ' do client to company E mail address validation
-        If emailer.ValidateEmail(dtCmpAdr.Rows(adrFr).Item("eMail").ToString, ReportEnums.AddressTypes.eMail, _
-                                  dtToAdr.Rows(adrTo).Item("eMail").ToString, m_CustomerName, ReportEnums.AddressTypes.Purchases) = True Then
+        If emailer.ValidateEmail(dtCmpAdr.Rows(adrFr).Item("eMail").ToString, ReportEnums.AddressTypes.Purchases, _
+                                  dtToAdr.Rows(adrTo).Item("eMail").ToString, m_CustomerName, ReportEnums.AddressTypes.eMail) = True Then
             ' proceed
         Else
             Return False
