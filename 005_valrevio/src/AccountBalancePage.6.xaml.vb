@@ -202,7 +202,7 @@ Partial Public Class AccountBalancePage
             Dim drv As DataRowView = dgQuotation.SelectedItem
             Me.Cursor = Cursors.Wait
             Dim proxy As ISales = ChannelFactoryS.CreateChannel
-            proxy.QuotationCurrentHdrUpdate(drv("QuotationID"), drv("Name").ToString, drv("StatusID"), My.Settings.UserID, m_UserS)
+            proxy.QuotationCurrentHdrUpdate(drv("QuotationID"), drv("QName").ToString, drv("StatusID"), My.Settings.UserID, m_UserS)
             proxy.Close()
 
             m_dtData.AcceptChanges()
@@ -238,11 +238,11 @@ Partial Public Class AccountBalancePage
                     ' percentage: 0.15 becomes 15.
                     dtLines.Rows(0)("ItemDiscount") = CType(dt.Rows(r)("ItemDiscount"), Decimal) * 100D
                     ' PriceType records the quotation number the line came from.
-                    dtLines.Rows(0)("PriceType") = drv("No").ToString()
+                    dtLines.Rows(0)("PriceType") = drv("QuoNo").ToString()
                 End If
             Next
             dtLines.AcceptChanges()
-            lblStatus.Text = drv("No").ToString & " Loaded"
+            lblStatus.Text = drv("QuoNo").ToString & " Loaded"
             ' The quotation's ship method replaces the account's, so later dialogs use it.
             _headerTable.Rows(0)("ShipMethodID") = drv("ShipMethodID")
             findTotalValue()
