@@ -695,14 +695,23 @@ CREATE PROCEDURE dbo.gl_ledgerLog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT t.DateRaised AS [Date], t.Reference, t.JournalNo AS Jr, isnull(ty.CodeName, '') AS [Type],
-    CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Debits, CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Credits,
-    t.Value, t.Ledger, t.LedgerAccID, t.Posted, t.TransactionID
-  FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
-  WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  ORDER BY t.DateRaised, t.TransactionID
-  SELECT AccountID AS AccountNo, AccountName AS [Name], Balance AS BalanceValue,
-    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0) AS OpeningBalance
+  -- A general ledger account's lines in the period with the running balance (debits are stored
+  -- negative): Debit, Credit and Balance as the text the account log shows, D or C after the
+  -- balance. Then the account with its opening balance.
+  DECLARE @opening decimal(19,5) = isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0)
+  SELECT x.[Date], x.[Type], x.[Description], x.Narrative, x.Jr, x.Debit, x.Credit,
+    convert(nvarchar(30), convert(decimal(19,2), abs(x.BalanceValue))) + CASE WHEN x.BalanceValue < 0 THEN ' D' WHEN x.BalanceValue > 0 THEN ' C' ELSE '' END AS Balance,
+    x.BalanceValue, x.Value, x.Ledger, x.LedgerAccID, x.Posted, x.TransactionID
+  FROM (SELECT t.DateRaised AS [Date], isnull(ty.Code, '') AS [Type], isnull(ty.CodeName, '') AS [Description], isnull(t.Reference, '') AS Narrative,
+      convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
+      CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), -t.Value)) ELSE '' END AS Debit,
+      CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), t.Value)) ELSE '' END AS Credit,
+      @opening + sum(t.Value) OVER (ORDER BY t.DateRaised, t.TransactionID ROWS UNBOUNDED PRECEDING) AS BalanceValue,
+      t.Value, t.Ledger, t.LedgerAccID, t.Posted, t.TransactionID
+    FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
+    WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate) x
+  ORDER BY x.[Date], x.TransactionID
+  SELECT AccountID AS AccountNo, AccountName AS [Name], Balance AS BalanceValue, @opening AS OpeningBalance
   FROM dbo.gl_acc WHERE AccountID = @AccountID
 END
 GO
@@ -897,9 +906,12 @@ CREATE PROCEDURE dbo.gl_rpt_stat
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Accounts of one type: movement in the period and since the start of the year.
-  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
+  -- Accounts of one type over two years: movement in the period, the same period a year before
+  -- and since the start of the year (AccountID opens the account's journal).
+  SELECT g.AccountID, g.AccountName AS Account, ty.TypeDesc,
     isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate), 0) AS BalanceValue,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID
+      AND t.DateRaised BETWEEN dateadd(year, -1, @fromDate) AND dateadd(year, -1, @tillDate)), 0) AS PreviousYear,
     isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @yrStart AND @tillDate), 0) AS YearToDate
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
   WHERE g.AccountTypeID = @AccountTypeID ORDER BY g.AccountID
