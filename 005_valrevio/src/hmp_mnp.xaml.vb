@@ -349,12 +349,40 @@ Partial Public Class DashboardPage
         MouseUp_NavCompanyPage(sender, Nothing)
     End Sub
 
+    Private Sub lnkInventoryNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New InventoryMainPage)
+    End Sub
+
+    Private Sub lnkPlantAssetsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New PlantAssetsMainPage)
+    End Sub
+
     Private Sub lnkNewRecordsNav_Click(sender As Object, e As RoutedEventArgs)
         NavigationService.Navigate(New NewRecordsPage)
     End Sub
 
     Private Sub lnkAccountsNav_Click(sender As Object, e As RoutedEventArgs)
         NavigationService.Navigate(New ActivitySummaryPage)
+    End Sub
+
+    Private Sub lnkSalesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SoeMnpPage)
+    End Sub
+
+    Private Sub lnkQuotationsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SalesQuotationsPage)
+    End Sub
+
+    Private Sub lnkSalePricesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SoePlMnpPage)
+    End Sub
+
+    Private Sub lnkSalesReportsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ActivitySummaryPage4)
+    End Sub
+
+    Private Sub lnkShippingNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New DispMnpPage)
     End Sub
 
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)

@@ -210,8 +210,9 @@ CREATE PROCEDURE dbo.bm_assy_nos
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Where used: the assemblies that list @ItemNumber as a component.
-  SELECT p.ItemNumber, i.ItemDesc, i.Discontinued, p.Qty AS Quantity, p.LastUpdated
+  -- Where used: the assemblies that list @ItemNumber as a component (Reference is the assembly
+  -- the where-used list links to and removes from).
+  SELECT p.ItemNumber AS Reference, p.ItemNumber, i.ItemDesc, i.Discontinued, p.Qty AS Quantity, p.LastUpdated
   FROM dbo.bm_prs p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
   WHERE p.ChildItem = @ItemNumber ORDER BY p.ItemNumber
 END
@@ -352,13 +353,15 @@ CREATE PROCEDURE dbo.cp_details
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT AccountID, AccountName, RegistrationNo, VatNo, FiscalYear, ValMethodID, ImagePath AS CatalogImagePath, Website AS WebSite,
+  -- The company record the settings and the company screen read, with its currency symbol.
+  SELECT d.AccountID, d.AccountName, RegistrationNo, VatNo, FiscalYear, ValMethodID, ImagePath AS CatalogImagePath, Website AS WebSite,
     MassUnit AS massUnit, DimUnit AS dimensionUnit, isnull(InvoiceShip, 0) AS InvoiceShip, isnull(InvoiceRec, 0) AS InvoiceRec,
     isnull(BalBrackets, 0) AS BalBrackets, isnull(OrderPolicy, 0) AS OrderPolicy, isnull(RecordZeroTax, 0) AS RecordZeroTax,
-    isnull(ImageDatabase, 0) AS ImageDatabase, CurrencyID, QuoText1 AS QuotationText1, InvText AS SalesInvoiceText,
+    isnull(ImageDatabase, 0) AS ImageDatabase, d.CurrencyID, QuoText1 AS QuotationText1, InvText AS SalesInvoiceText,
     InvText2 AS SalesInvoiceText2, POText AS PurchaseOrderText, POText2 AS PurchaseOrderText2, CatalogText AS CatalogShippingText,
-    Logo, defBarcode, defBarWidth, DateRaised, LastUpdated
-  FROM dbo.cmp_dt WHERE AccountID = @AccountID
+    Logo, isnull(defBarcode, '') AS defBarcode, isnull(defBarWidth, 0) AS defBarWidth, d.DateRaised, d.LastUpdated,
+    isnull(cur.CurrencySymbol, '') AS CurrencySymbol, isnull(mailSMTPAlways, 0) AS SMTPAlways
+  FROM dbo.cmp_dt d LEFT JOIN dbo.cmp_cur cur ON d.CurrencyID = cur.CurrencyID WHERE d.AccountID = @AccountID
 END
 GO
 
@@ -385,9 +388,11 @@ CREATE PROCEDURE dbo.cu_act_sales
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Shipments per customer in the period.
+  -- Shipments per customer in the period, with the net value of the lines shipped.
   SELECT sh.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], count(*) AS Shipments, sum(sh.Lines) AS Lines,
-    isnull(sum(sh.Charges), 0) AS Charges
+    isnull(sum(sh.Charges), 0) AS Charges,
+    isnull((SELECT sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) FROM dbo.ar_oe_lns l JOIN dbo.ar_oe_sh s2 ON l.IssueID = s2.RecordID
+      WHERE s2.AccountID = sh.AccountID AND s2.DateRaised BETWEEN @fromDate AND @tillDate), 0) AS Net
   FROM dbo.ar_oe_sh sh LEFT JOIN dbo.sl_acc cu ON sh.AccountID = cu.AccountID
   WHERE sh.DateRaised BETWEEN @fromDate AND @tillDate
   GROUP BY sh.AccountID, cu.AccountName ORDER BY sh.AccountID
@@ -419,12 +424,12 @@ CREATE PROCEDURE dbo.cu_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Price types, statuses and regions for the customer screens; @Count adds how many customers use each.
-  SELECT TypeID, TypeName AS [Type], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.TypeID = t.TypeID) ELSE 0 END AS Accounts
+  -- Price types, statuses and regions for the customer screens; @Count adds how many customers use each (Count).
+  SELECT TypeID, TypeName AS [Type], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.TypeID = t.TypeID) ELSE 0 END AS [Count]
   FROM dbo.inv_sp_ty t ORDER BY TypeName
-  SELECT convert(int, StatusID) AS StatusID, StatusName AS [Status], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.StatusID = s.StatusID) ELSE 0 END AS Accounts
+  SELECT convert(int, StatusID) AS StatusID, StatusName AS [Status], CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.StatusID = s.StatusID) ELSE 0 END AS [Count]
   FROM dbo.pro_st s WHERE s.Display = 1 ORDER BY StatusID
-  SELECT RegionID, Region, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.RegionID = r.RegionID) ELSE 0 END AS Accounts
+  SELECT RegionID, Region, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.RegionID = r.RegionID) ELSE 0 END AS [Count]
   FROM dbo.cu_rg r ORDER BY Region
 END
 GO
@@ -458,9 +463,12 @@ CREATE PROCEDURE dbo.cu_newcontr_test
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The contract lines already held under this contract number for the account.
-  SELECT TransactionID, AccountID, ContractNo, ItemNumber, MinQty, UnitPrice, LeadTime, DefaultContract, uomID
-  FROM dbo.cu_con WHERE ContractNo = @ContractNo AND AccountID = @AccountID
+  -- The contract lines already held under this contract number for the account, with the item
+  -- description and unit multiple the order import copies from them.
+  SELECT c.TransactionID, c.AccountID, c.ContractNo, c.ItemNumber, isnull(i.ItemDesc, '') AS ItemDesc, c.MinQty, c.UnitPrice, isnull(c.LeadTime, 0) AS LeadTime,
+    c.DefaultContract, c.uomID, isnull(u.uomMultiple, 1) AS uomMultiple
+  FROM dbo.cu_con c LEFT JOIN dbo.inv_in i ON c.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE c.ContractNo = @ContractNo AND c.AccountID = @AccountID
 END
 GO
 
@@ -609,16 +617,16 @@ BEGIN
     (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0 AND DateRaised >= @ago30) AS intInvoicesAgeing30DaysPJCount,
     isnull((SELECT sum(Remaining) FROM dbo.pj_jr_trn WHERE Remaining <> 0), 0) AS TotalInvoicesAgeingPJ,
     (SELECT count(*) FROM dbo.pj_jr_trn WHERE Remaining <> 0) AS TotalInvoicesCountPJ
-  -- Bank lines: bank and credit card accounts (types 9 and 10).
+  -- Bank lines: bank and credit card accounts (types 9 and 10); debits are stored negative.
   SELECT
-    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankDRToday,
-    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankDRTodayCount,
-    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankDRYesterday,
-    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankDRYesterdayCount,
-    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankCRToday,
-    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankCRTodayCount,
-    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankCRYesterday,
-    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankCRYesterdayCount
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankDRToday,
+    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankDRTodayCount,
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankDRYesterday,
+    count(CASE WHEN t.Value < 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankDRYesterdayCount,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN t.Value END), 0) AS bankCRToday,
+    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @todayFrom AND @todayTill THEN 1 END) AS bankCRTodayCount,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN t.Value END), 0) AS bankCRYesterday,
+    count(CASE WHEN t.Value > 0 AND t.DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill THEN 1 END) AS bankCRYesterdayCount
   FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
   WHERE g.AccountTypeID BETWEEN 9 AND 10
     AND t.DateRaised BETWEEN @yesterdayFrom AND @todayTill
@@ -635,7 +643,7 @@ CREATE PROCEDURE dbo.gl_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT TypeID, TypeDesc, LowerLimit, UpperLimit FROM dbo.gl_types ORDER BY TypeID
+  SELECT TypeID, TypeDesc, TypeDesc AS [Description], LowerLimit, UpperLimit FROM dbo.gl_types ORDER BY TypeID
   -- Types above 15 are the user's own (bank transaction types) and may be deleted.
   SELECT CodeID, Code, CodeName, AccountID, convert(bit, CASE WHEN CodeID > 15 THEN 1 ELSE 0 END) AS CanDelete
   FROM dbo.gl_trn_types ORDER BY CodeID
@@ -649,12 +657,14 @@ CREATE PROCEDURE dbo.gl_cjr_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A bank account's cash journal with the running balance; Matched marks reconciled lines.
+  -- A bank account's cash journal with the running balance; Matched marks reconciled lines. The
+  -- reconciliation screen adds PaidIn, PaidOut and Balance (text) at ordinals 5 to 7 itself, and
+  -- writes '' into Jr.
   DECLARE @opening decimal(19,5) = isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0)
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference AS Narrative, isnull(ty.CodeName, '') AS [Description], isnull(ty.Code, '') AS [Type],
-    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS PaidIn, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS PaidOut, t.Value,
+  SELECT t.DateRaised AS [Date], isnull(ty.Code, '') AS [Type], isnull(ty.CodeName, '') AS [Description], isnull(t.Reference, '') AS Narrative,
+    convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
     @opening + sum(t.Value) OVER (ORDER BY t.DateRaised, t.TransactionID ROWS UNBOUNDED PRECEDING) AS BalanceValue,
-    convert(bit, isnull(t.Rec, 0)) AS Matched, t.JournalNo AS Jr
+    convert(bit, isnull(t.Rec, 0)) AS Matched, t.Value, t.TransactionID
   FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -685,14 +695,23 @@ CREATE PROCEDURE dbo.gl_ledgerLog_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT t.DateRaised AS [Date], t.Reference, t.JournalNo AS Jr, isnull(ty.CodeName, '') AS [Type],
-    CASE WHEN t.Value > 0 THEN t.Value ELSE 0 END AS Debits, CASE WHEN t.Value < 0 THEN -t.Value ELSE 0 END AS Credits,
-    t.Value, t.Ledger, t.LedgerAccID, t.Posted, t.TransactionID
-  FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
-  WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  ORDER BY t.DateRaised, t.TransactionID
-  SELECT AccountID AS AccountNo, AccountName AS [Name], Balance AS BalanceValue,
-    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0) AS OpeningBalance
+  -- A general ledger account's lines in the period with the running balance (debits are stored
+  -- negative): Debit, Credit and Balance as the text the account log shows, D or C after the
+  -- balance. Then the account with its opening balance.
+  DECLARE @opening decimal(19,5) = isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised < @fromDate), 0)
+  SELECT x.[Date], x.[Type], x.[Description], x.Narrative, x.Jr, x.Debit, x.Credit,
+    convert(nvarchar(30), convert(decimal(19,2), abs(x.BalanceValue))) + CASE WHEN x.BalanceValue < 0 THEN ' D' WHEN x.BalanceValue > 0 THEN ' C' ELSE '' END AS Balance,
+    x.BalanceValue, x.Value, x.Ledger, x.LedgerAccID, x.Posted, x.TransactionID
+  FROM (SELECT t.DateRaised AS [Date], isnull(ty.Code, '') AS [Type], isnull(ty.CodeName, '') AS [Description], isnull(t.Reference, '') AS Narrative,
+      convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
+      CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), -t.Value)) ELSE '' END AS Debit,
+      CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), t.Value)) ELSE '' END AS Credit,
+      @opening + sum(t.Value) OVER (ORDER BY t.DateRaised, t.TransactionID ROWS UNBOUNDED PRECEDING) AS BalanceValue,
+      t.Value, t.Ledger, t.LedgerAccID, t.Posted, t.TransactionID
+    FROM dbo.gl_acc_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
+    WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate) x
+  ORDER BY x.[Date], x.TransactionID
+  SELECT AccountID AS AccountNo, AccountName AS [Name], Balance AS BalanceValue, @opening AS OpeningBalance
   FROM dbo.gl_acc WHERE AccountID = @AccountID
 END
 GO
@@ -711,9 +730,9 @@ CREATE PROCEDURE dbo.gl_post_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  -- One general ledger line: debits positive, credits negative. @Ledger and @LedgerAccID name the
+  -- One general ledger line: debits negative, credits positive (as the screens and reports read them). @Ledger and @LedgerAccID name the
   -- sub-ledger account behind it; an unposted line waits for the journal to be posted.
-  DECLARE @Value decimal(19,5) = CASE WHEN @DebitCredit = 'Debit' THEN @Amount ELSE -@Amount END
+  DECLARE @Value decimal(19,5) = CASE WHEN @DebitCredit = 'Debit' THEN -@Amount ELSE @Amount END
   INSERT dbo.gl_acc_trn (AccountID, Value, JournalNo, Reference, DateRaised, Ledger, LedgerAccID, Posted, TrnTypeID, Rec)
   VALUES (@AccountID, @Value, @JournalNo, @Reference, @DatePosted, @Ledger, @LedgerAccID, @Posted, @TrnTypeID, 0)
   DECLARE @TransactionID int = SCOPE_IDENTITY()
@@ -728,8 +747,8 @@ AS
 BEGIN
   SET NOCOUNT ON
   SELECT g.AccountID AS AccountNo, g.AccountName AS [Name], g.AccountTypeID, isnull(g.Balance, 0) AS BalanceValue,
-    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value > 0), 0) AS Debits,
-    isnull(-(SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value < 0), 0) AS Credits
+    isnull(-(SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value < 0), 0) AS Debits,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn WHERE AccountID = g.AccountID AND Value > 0), 0) AS Credits
   FROM dbo.gl_acc g WHERE g.AccountID = @AccountID
 END
 GO
@@ -740,16 +759,55 @@ CREATE PROCEDURE dbo.gl_rpt_balsh_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Balance sheet at @tillDate: asset, liability and capital accounts (types 5 and up), then the
-  -- profit for the period to be carried into capital.
-  SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, isnull(sum(t.Value), 0) AS BalanceValue
-  FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
-    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
-  WHERE ty.TypeID >= 5
-  GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
-  SELECT -isnull(sum(t.Value), 0) AS BalanceValue
-  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID <= 4 AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  -- Balance sheet at @tillDate in the statement layout the screen draws: assets in Debit,
+  -- liabilities and capital in Credit (balances are stored with debits negative), headings H1, the
+  -- closing stock and work in progress at average cost (CS, WIPSTOCK, editable), the totals the
+  -- screen adjusts when they are edited (CATOTAL, WORKINGCAPITAL, WORKINGCAPITAL2, NETASSETS) and
+  -- the capital total (TOTALS) last, which takes in the profit not yet closed from the profit and
+  -- loss accounts (types 1 to 4) with the closing stock. Heading and total rows have no AccountID
+  -- and AccountTypeID -1.
+  DECLARE @r TABLE (RowNo int IDENTITY(1,1), Category nvarchar(100), AccountID nvarchar(20), Account nvarchar(100), Debit nvarchar(50),
+    Credit nvarchar(50), BalanceValue decimal(19,5), ClosingBalance decimal(19,5), AccountTypeID int, Tag nvarchar(20))
+  DECLARE @b TABLE (AccountID int, AccountName nvarchar(100), AccountTypeID int, Bal decimal(19,5))
+  INSERT @b (AccountID, AccountName, AccountTypeID, Bal)
+  SELECT g.AccountID, g.AccountName, g.AccountTypeID, isnull(sum(t.Value), 0)
+  FROM dbo.gl_acc g LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
+  GROUP BY g.AccountID, g.AccountName, g.AccountTypeID
+  DECLARE @stock decimal(19,5) = isnull((SELECT sum(f.LocStock * isnull(i.AvgVal, 0)) FROM dbo.inv_sf f JOIN dbo.inv_in i ON f.ItemNumber = i.ItemNumber), 0)
+  DECLARE @fixed decimal(19,5) = isnull((SELECT -sum(Bal) FROM @b WHERE AccountTypeID = 5), 0)
+  DECLARE @current decimal(19,5) = isnull((SELECT -sum(Bal) FROM @b WHERE AccountTypeID IN (6, 9)), 0) + @stock
+  DECLARE @liabilities decimal(19,5) = isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID IN (7, 10)), 0)
+  DECLARE @profit decimal(19,5) = isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID BETWEEN 1 AND 4), 0) + @stock
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Fixed Assets', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, convert(nvarchar(50), -Bal), '', Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID = 5 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Current Assets', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, convert(nvarchar(50), -Bal), '', Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID IN (6, 9) ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Closing Stock', '', '', convert(nvarchar(50), @stock), '', -@stock, -@stock, -1, 'CS'),
+    (N'Closing Work in Progress', '', '', convert(nvarchar(50), convert(decimal(19,5), 0)), '', 0, 0, -1, 'WIPSTOCK'),
+    (N'Total Current Assets', '', '', convert(nvarchar(50), @current), '', -@current, -@current, -1, 'CATOTAL'),
+    (N'Current Liabilities', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, '', convert(nvarchar(50), Bal), Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID IN (7, 10) ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Working Capital', '', '', convert(nvarchar(50), @current - @liabilities), '', 0, 0, -1, 'WORKINGCAPITAL'),
+    (N'Fixed Assets and Working Capital', '', '', convert(nvarchar(50), @fixed + @current - @liabilities), '', 0, 0, -1, 'WORKINGCAPITAL2'),
+    (N'Net Assets', '', '', convert(nvarchar(50), @fixed + @current - @liabilities), '', 0, 0, -1, 'NETASSETS'),
+    (N'Capital and Reserves', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, '', convert(nvarchar(50), Bal), Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID = 8 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Profit for the Period', '', '', '', convert(nvarchar(50), @profit), @profit, @profit, -1, ''),
+    (N'Total Capital and Reserves', '', '', '', convert(nvarchar(50), isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID = 8), 0) + @profit), 0, 0, -1, 'TOTALS')
+  SELECT Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag FROM @r ORDER BY RowNo
 END
 GO
 
@@ -760,10 +818,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Bad debts written off in the period, customers then suppliers.
-  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BalanceValue, b.ODays AS [Days], b.JournalNo AS Jr
+  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BadDebt, b.ODays AS [Days], b.JournalNo
   FROM dbo.gl_bd_lg b LEFT JOIN dbo.sl_acc c ON b.AccountID = c.AccountID LEFT JOIN dbo.sj_jr_trn t ON b.InvoiceID = t.TransactionID
   WHERE b.Ledger = 3 AND b.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY b.DateRaised
-  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BalanceValue, b.ODays AS [Days], b.JournalNo AS Jr
+  SELECT b.DateRaised AS [Date], b.AccountID AS AccountNo, isnull(c.AccountName, '') AS [Name], b.InvoiceID, t.InvoiceNo, b.ClosedValue AS BadDebt, b.ODays AS [Days], b.JournalNo
   FROM dbo.gl_bd_lg b LEFT JOIN dbo.pl_acc c ON b.AccountID = c.AccountID LEFT JOIN dbo.pj_jr_trn t ON b.InvoiceID = t.TransactionID
   WHERE b.Ledger = 2 AND b.DateRaised BETWEEN @fromDate AND @tillDate ORDER BY b.DateRaised
 END
@@ -776,13 +834,16 @@ CREATE PROCEDURE dbo.gl_rpt_gl_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Movements per account in the period, one account type or all (@TypeID 0).
-  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, g.AccountTypeID AS TypeID, ty.TypeDesc,
-    isnull(sum(CASE WHEN t.Value > 0 THEN t.Value END), 0) AS Debits, isnull(-sum(CASE WHEN t.Value < 0 THEN t.Value END), 0) AS Credits,
-    isnull(sum(t.Value), 0) AS BalanceValue
+  -- The accounts of one type (0 all, 910 bank and credit card, types 9 and 10) with their debits
+  -- and credits in the period (debits are stored negative) and their balance at @tillDate;
+  -- Balance is left for the screens to fill with the formatted balance.
+  SELECT g.AccountID AS [No], g.AccountID AS AccountNo, g.AccountName AS Account, g.AccountTypeID AS TypeID, ty.TypeDesc,
+    isnull(-sum(CASE WHEN t.Value < 0 AND t.DateRaised >= @fromDate THEN t.Value END), 0) AS Debits,
+    isnull(sum(CASE WHEN t.Value > 0 AND t.DateRaised >= @fromDate THEN t.Value END), 0) AS Credits,
+    isnull(sum(t.Value), 0) AS BalanceValue, convert(nvarchar(50), '') AS Balance
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
-    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  WHERE @TypeID = 0 OR g.AccountTypeID = @TypeID
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
+  WHERE @TypeID = 0 OR g.AccountTypeID = @TypeID OR (@TypeID = 910 AND g.AccountTypeID IN (9, 10))
   GROUP BY g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc ORDER BY g.AccountID
 END
 GO
@@ -793,15 +854,47 @@ CREATE PROCEDURE dbo.gl_rpt_prls_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Profit and loss for the period: income and expense accounts (types 1 to 4), then the net result.
-  SELECT ty.TypeID, ty.TypeDesc, g.AccountID AS AccountNo, g.AccountName AS Account, -isnull(sum(t.Value), 0) AS BalanceValue
+  -- Profit and loss for the period in the statement layout the screen draws and posts from: one
+  -- row per account of types 1 to 4 with its ClosingBalance for the period (debits negative,
+  -- credits positive) shown in Debit or Credit, and headings and totals tagged H1, DP and DPCR
+  -- (direct costs, debit and credit), CS and WIPSTOCK (closing stock and work in progress, at
+  -- average cost, editable), COS, GP and NP. Heading and total rows have no AccountID and
+  -- AccountTypeID -1; the screen fills COS, GP and NP from the ClosingBalance of the rows.
+  DECLARE @r TABLE (RowNo int IDENTITY(1,1), Category nvarchar(100), AccountID nvarchar(20), Account nvarchar(100), Debit nvarchar(50),
+    Credit nvarchar(50), BalanceValue decimal(19,5), ClosingBalance decimal(19,5), AccountTypeID int, Tag nvarchar(20))
+  DECLARE @b TABLE (AccountID int, AccountName nvarchar(100), AccountTypeID int, TypeDesc nvarchar(100), Bal decimal(19,5))
+  INSERT @b (AccountID, AccountName, AccountTypeID, TypeDesc, Bal)
+  SELECT g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc, isnull(sum(t.Value), 0)
   FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
-  WHERE ty.TypeID <= 4
-  GROUP BY ty.TypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY ty.TypeID, g.AccountID
-  SELECT -isnull(sum(t.Value), 0) AS BalanceValue
-  FROM dbo.gl_acc_trn t JOIN dbo.gl_acc g ON t.AccountID = g.AccountID
-  WHERE g.AccountTypeID <= 4 AND t.DateRaised BETWEEN @fromDate AND @tillDate
+  WHERE g.AccountTypeID BETWEEN 1 AND 4
+  GROUP BY g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc
+  DECLARE @stock decimal(19,5) = isnull((SELECT sum(f.LocStock * isnull(i.AvgVal, 0)) FROM dbo.inv_sf f JOIN dbo.inv_in i ON f.ItemNumber = i.ItemNumber), 0)
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Sales', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
+    CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID = 1 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Cost of Sales', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
+    CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, CASE WHEN Bal < 0 THEN 'DP' ELSE 'DPCR' END
+  FROM @b WHERE AccountTypeID = 3 ORDER BY AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Closing Stock', '', '', '', convert(nvarchar(50), @stock), @stock, @stock, -1, 'CS'),
+    (N'Closing Work in Progress', '', '', '', convert(nvarchar(50), convert(decimal(19,5), 0)), 0, 0, -1, 'WIPSTOCK'),
+    (N'Cost of Sales', '', '', '', '', 0, 0, -1, 'COS'),
+    (N'Gross Profit', '', '', '', '', 0, 0, -1, 'GP'),
+    (N'Other Income and Overheads', '', '', '', '', 0, 0, -1, 'H1')
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
+    CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, ''
+  FROM @b WHERE AccountTypeID IN (2, 4) ORDER BY AccountTypeID, AccountID
+  INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
+  VALUES (N'Net Profit', '', '', '', '', 0, 0, -1, 'NP')
+  SELECT Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag FROM @r ORDER BY RowNo
 END
 GO
 
@@ -813,9 +906,12 @@ CREATE PROCEDURE dbo.gl_rpt_stat
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Accounts of one type: movement in the period and since the start of the year.
-  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
+  -- Accounts of one type over two years: movement in the period, the same period a year before
+  -- and since the start of the year (AccountID opens the account's journal).
+  SELECT g.AccountID, g.AccountName AS Account, ty.TypeDesc,
     isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate), 0) AS BalanceValue,
+    isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID
+      AND t.DateRaised BETWEEN dateadd(year, -1, @fromDate) AND dateadd(year, -1, @tillDate)), 0) AS PreviousYear,
     isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @yrStart AND @tillDate), 0) AS YearToDate
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
   WHERE g.AccountTypeID = @AccountTypeID ORDER BY g.AccountID
@@ -826,12 +922,16 @@ CREATE PROCEDURE dbo.gl_rpt_topost
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Journal rows still to be posted to the general ledger, per journal.
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.sj_jr_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.pj_jr_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.sj_rj_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.Reference, t.AccountID AS AccountNo, t.Net, t.Tax, t.Shipping FROM dbo.pj_rj_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
-  SELECT t.TransactionID, t.DateRaised AS [Date], t.SalesRef, t.AccountID AS AccountNo, t.Paid FROM dbo.oe_pos_trn t WHERE isnull(t.Posted, 0) = 0 ORDER BY t.DateRaised
+  -- What still waits to be posted to the general ledger, one row per journal: the primary
+  -- journals (TypeID 1: sales and purchase invoices, credit notes CRN, debit notes DBN, cash
+  -- sales) and the general ledger lines held back unposted (TypeID 2); SummaryTotal is the value
+  -- waiting, 0 when all is posted.
+  SELECT 'SALES' AS Code, 1 AS TypeID, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE isnull(Posted, 0) = 0), 0) AS SummaryTotal
+  UNION ALL SELECT 'PURCHASING', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'CRN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'DBN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'CASHSALES', 1, isnull((SELECT sum(Paid) FROM dbo.oe_pos_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'JNL', 2, isnull((SELECT sum(abs(Value)) FROM dbo.gl_acc_trn WHERE isnull(Posted, 0) = 0), 0)
 END
 GO
 
@@ -857,13 +957,15 @@ CREATE PROCEDURE dbo.gl_rpt_trb_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Trial balance at @tillDate.
-  SELECT g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
-    CASE WHEN isnull(sum(t.Value), 0) > 0 THEN sum(t.Value) ELSE 0 END AS Debits,
-    CASE WHEN isnull(sum(t.Value), 0) < 0 THEN -sum(t.Value) ELSE 0 END AS Credits, isnull(sum(t.Value), 0) AS BalanceValue
+  -- Trial balance at @tillDate, one row per account in the layout the trial balance screen fills:
+  -- the screen puts each BalanceValue (debits stored negative) into Debit or Credit and adds its
+  -- own TOTALS row, so AccountID, Debit and Credit are text.
+  SELECT isnull(ty.TypeDesc, '') AS Category, convert(nvarchar(20), g.AccountID) AS AccountID, g.AccountName AS Account,
+    convert(nvarchar(50), '') AS Debit, convert(nvarchar(50), '') AS Credit, isnull(sum(t.Value), 0) AS BalanceValue,
+    isnull(sum(t.Value), 0) AS ClosingBalance, g.AccountTypeID, convert(nvarchar(20), '') AS Tag
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
-  GROUP BY g.AccountID, g.AccountName, ty.TypeDesc ORDER BY g.AccountID
+  GROUP BY g.AccountTypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY g.AccountTypeID, g.AccountID
 END
 GO
 
@@ -991,13 +1093,27 @@ CREATE PROCEDURE dbo.int_inv_ord_hdr
 AS
 BEGIN
   SET NOCOUNT ON
-  -- An item's order position: stock, reserved, on order and required by open sales lines.
+  -- An item's stock and order position in stock units: TS total stock, TSINV stock in inventory
+  -- (type 1) locations, OS stock in the other locations, RS reserved, OP on pick lists and OPR the
+  -- part of it that is reserved; BO open back orders (purchase and production, stock orders aside),
+  -- cReq the back orders raised for parent assemblies, BOCOMP already completed against them, SO
+  -- stock orders, Req open sales lines.
   SELECT i.ItemNumber, i.ItemDesc AS [Description],
-    isnull((SELECT sum(LocStock) FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber), 0) AS Stock,
-    isnull((SELECT sum(RStock) FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber), 0) AS Reserved,
-    isnull((SELECT sum(OrQty) FROM dbo.pro_cur WHERE ItemNumber = i.ItemNumber), 0) AS OnOrder,
-    isnull((SELECT sum(OrderQty) FROM dbo.oe_lns WHERE ItemNumber = i.ItemNumber), 0) AS Required
-  FROM dbo.inv_in i WHERE i.ItemNumber = @ItemNumber
+    isnull(s.TS, 0) AS TS, isnull(s.TSINV, 0) AS TSINV, isnull(s.TS, 0) - isnull(s.TSINV, 0) AS OS, isnull(s.RS, 0) AS RS,
+    isnull((SELECT sum(p.PQty) FROM dbo.sh_pk p WHERE p.ItemNumber = i.ItemNumber AND p.StatusID = 35), 0) AS OP,
+    isnull((SELECT sum(p.PQty) FROM dbo.sh_pk p WHERE p.ItemNumber = i.ItemNumber AND p.StatusID = 35
+      AND EXISTS (SELECT 1 FROM dbo.pln_resrv r WHERE r.JobNoID = p.LineID)), 0) AS OPR,
+    isnull(o.BO, 0) AS BO, isnull(o.cReq, 0) AS cReq, isnull(o.BOCOMP, 0) AS BOCOMP, isnull(o.SO, 0) AS SO,
+    isnull((SELECT sum(l.OrderQty * isnull(l.uomMultiple, 1)) FROM dbo.oe_lns l WHERE l.ItemNumber = i.ItemNumber AND isnull(l.StatusID, 0) <> 99), 0) AS Req
+  FROM dbo.inv_in i
+    OUTER APPLY (SELECT sum(f.LocStock) AS TS, sum(CASE WHEN f.LocationTypeID = 1 THEN f.LocStock ELSE 0 END) AS TSINV, sum(f.RStock) AS RS
+      FROM dbo.inv_sf f WHERE f.ItemNumber = i.ItemNumber) s
+    OUTER APPLY (SELECT sum(CASE WHEN isnull(c.OrderSourceID, 0) <> 100 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS BO,
+        sum(CASE WHEN c.OrderSourceID = 200 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS cReq,
+        sum(CASE WHEN isnull(c.OrderSourceID, 0) <> 100 THEN isnull(c.RecQty, 0) ELSE 0 END) AS BOCOMP,
+        sum(CASE WHEN c.OrderSourceID = 100 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS SO
+      FROM dbo.pro_cur c WHERE c.ItemNumber = i.ItemNumber) o
+  WHERE i.ItemNumber = @ItemNumber
 END
 GO
 
@@ -1058,9 +1174,11 @@ CREATE PROCEDURE dbo.inv_alt_sources_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The suppliers holding a contract for the item, cheapest first, then the item's last receipts.
-  SELECT c.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], c.ContractNo, c.MinQty, c.UnitPrice, c.LeadTime, c.DefaultContract,
-    c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple, isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+  -- The supplier contracts for the item, cheapest first (the screen edits and saves them by
+  -- TransactionID), then the item's last receipts.
+  SELECT c.TransactionID, c.AccountID, c.AccountID AS AccountNo, isnull(a.AccountName, '') AS Supplier, isnull(cur.Currency, '') AS Currency,
+    isnull(c.ContractNo, '') AS ContractNo, c.MinQty AS MinQuantity, c.UnitPrice, isnull(c.LeadTime, 0) AS LeadTime, isnull(c.DefaultContract, 0) AS DefaultContract,
+    c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, c.LastUpdated
   FROM dbo.su_con c LEFT JOIN dbo.pl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
     LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
   WHERE c.ItemNumber = @ItemNumber ORDER BY c.UnitPrice
@@ -1317,16 +1435,21 @@ CREATE PROCEDURE dbo.inv_rpt_av
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Stock valuation at @tillDate at average cost; @filterBy names a category ('' for all).
-  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
-    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(v.AvgVal, isnull(i.AvgVal, 0)) AS UnitValue,
-    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)) AS [Value]
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  -- Stock valuation at @tillDate, average cost; summed by the grouping
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END AS Summary,
+    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
+    convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)))) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
+    LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
     OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
     OUTER APPLY (SELECT TOP 1 AvgVal FROM dbo.ar_inv_avg WHERE ItemNumber = i.ItemNumber AND DateRaised <= @tillDate ORDER BY DateRaised DESC) v
-  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
-  ORDER BY t.Category, i.ItemNumber
+  WHERE isnull(i.NonStock, 0) = 0
+  GROUP BY CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END
+  ORDER BY 1
 END
 GO
 
@@ -1337,17 +1460,22 @@ CREATE PROCEDURE dbo.inv_rpt_fi
 AS
 BEGIN
   SET NOCOUNT ON
-  -- First in, first out: the stock left is valued at the latest receipt costs up to @tillDate.
-  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
-    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS UnitValue,
-    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS [Value]
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  -- Stock valuation at @tillDate, first in, first out: the stock left at the latest receipt cost; summed by the grouping
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END AS Summary,
+    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
+    convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
+    LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
     OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
-    OUTER APPLY (SELECT TOP 1 UnitPrice / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END AS UnitCost FROM dbo.ar_lns
+    OUTER APPLY (SELECT TOP 1 UnitPrice AS UnitCost FROM dbo.ar_lns
                  WHERE ItemNumber = i.ItemNumber AND DateCompleted <= @tillDate ORDER BY DateCompleted DESC) r
-  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
-  ORDER BY t.Category, i.ItemNumber
+  WHERE isnull(i.NonStock, 0) = 0
+  GROUP BY CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END
+  ORDER BY 1
 END
 GO
 
@@ -1358,17 +1486,22 @@ CREATE PROCEDURE dbo.inv_rpt_li
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Last in, first out: the stock left is valued at the earliest receipt costs from @fromDate.
-  SELECT isnull(t.Category, '') AS Category, i.ItemNumber, i.ItemDesc AS [Description], isnull(u.uomDescription, '') AS Unit,
-    isnull(s.Stock, 0) - isnull(m.Moved, 0) AS Stock, isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS UnitValue,
-    (isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)) AS [Value]
-  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
+  -- Stock valuation at @tillDate, last in, first out: the stock left at the earliest receipt cost from @fromDate; summed by the grouping
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END AS Summary,
+    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
+    convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
+  FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
+    LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
     OUTER APPLY (SELECT sum(LocStock + isnull(RStock, 0)) AS Stock FROM dbo.inv_sf WHERE ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(Qty) AS Moved FROM dbo.ar_inv_mov WHERE ItemNumber = i.ItemNumber AND DateLogged > @tillDate) m
-    OUTER APPLY (SELECT TOP 1 UnitPrice / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END AS UnitCost FROM dbo.ar_lns
+    OUTER APPLY (SELECT TOP 1 UnitPrice AS UnitCost FROM dbo.ar_lns
                  WHERE ItemNumber = i.ItemNumber AND DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY DateCompleted) r
-  WHERE isnull(i.NonStock, 0) = 0 AND (isnull(@filterBy, '') IN ('', 'all') OR t.Category = @filterBy)
-  ORDER BY t.Category, i.ItemNumber
+  WHERE isnull(i.NonStock, 0) = 0
+  GROUP BY CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
+      ELSE 'All Items' END
+  ORDER BY 1
 END
 GO
 
@@ -1473,17 +1606,13 @@ CREATE PROCEDURE dbo.mas_pln_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Master schedule: demand per item due in the period (sales lines and component jobs) against
-  -- stock and open orders.
-  SELECT d.ItemNumber, i.ItemDesc AS [Description], sum(d.Qty) AS Required,
-    isnull((SELECT sum(LocStock + isnull(RStock, 0)) FROM dbo.inv_sf s WHERE s.ItemNumber = d.ItemNumber), 0) AS Stock,
-    isnull((SELECT sum(OrQty) FROM dbo.pro_cur p WHERE p.ItemNumber = d.ItemNumber AND p.OrderSourceID < 200), 0) AS OnOrder,
-    isnull(bb.BuildBuy, '') AS BuildBuy, i.ReOrderLevel, i.ReOrderQty
-  FROM (SELECT ItemNumber, OrderQty AS Qty FROM dbo.oe_lns WHERE DateReq BETWEEN @fromDate AND @tillDate
-        UNION ALL SELECT ItemNumber, OrQty FROM dbo.pro_cur WHERE OrderSourceID = 200 AND DateReq BETWEEN @fromDate AND @tillDate) d
-    JOIN dbo.inv_in i ON d.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_bb bb ON i.BuildBuy = bb.BuildBuyID
-  GROUP BY d.ItemNumber, i.ItemDesc, bb.BuildBuy, i.ReOrderLevel, i.ReOrderQty
-  ORDER BY d.ItemNumber
+  -- Master schedule: the stock orders (order source 100) required in the period, in the shape of
+  -- the suggested-orders list (Suggested 0 here).
+  SELECT p.DateRaised AS Raised, p.JobNo AS [LineNo], p.ItemNumber, isnull(i.ItemDesc, '') AS [Description], 0 AS Suggested,
+    p.OrderQty AS Quantity, isnull(st.StatusName, '') AS [Status], p.JobNoID
+  FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
+  WHERE p.OrderSourceID = 100 AND p.DateReq BETWEEN @fromDate AND @tillDate
+  ORDER BY p.DateReq, p.JobNo
 END
 GO
 
@@ -1492,11 +1621,12 @@ CREATE PROCEDURE dbo.oe_ack_load_count
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Open sales lines per customer (all customers when @AccountID is 0).
-  SELECT l.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines, sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
-  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
+  -- Current orders by item: open sales lines per item (of one customer when @AccountID is not 0).
+  SELECT l.ItemNumber, isnull(i.ItemDesc, '') AS [Description], count(*) AS Lines, sum(l.OrderQty) AS Quantity,
+    sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
+  FROM dbo.oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE @AccountID = 0 OR l.AccountID = @AccountID
-  GROUP BY l.AccountID, a.AccountName ORDER BY l.AccountID
+  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY l.ItemNumber
 END
 GO
 
@@ -1505,13 +1635,12 @@ CREATE PROCEDURE dbo.oe_ack_load_cu
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A customer's open sales lines.
-  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised, l.DateReq AS [Required], l.ItemNumber, i.ItemDesc AS [Description],
-    l.OrderQty AS Quantity, l.UnitPrice * isnull(l.ConversionRate, 1) AS UnitPrice, isnull(l.ItemDiscount, 0) * 100 AS ItemDiscount,
-    l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0)) AS Net, l.AckDate AS Acknowledged, l.CustOrderRef, l.ContractNo,
-    isnull(st.StatusName, '') AS [Status], l.StatusID, l.ShipMethodID, l.AccountID AS AccountNo, l.JobNoID
-  FROM dbo.oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
-  WHERE l.AccountID = @AccountID ORDER BY l.DateReq, l.WorkOrder
+  -- Current orders by customer: open sales lines per customer (one customer when @AccountID is not 0).
+  SELECT l.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines,
+    sum(l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0))) AS Net
+  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
+  WHERE @AccountID = 0 OR l.AccountID = @AccountID
+  GROUP BY l.AccountID, a.AccountName ORDER BY l.AccountID
 END
 GO
 
@@ -1537,12 +1666,13 @@ CREATE PROCEDURE dbo.oe_attributes_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Order entry code tables: order types, ship methods, then the active special-price discount.
+  -- Order entry code tables: order types, ship methods (Count: accounts using each), then the active special-price discount.
   SELECT OrderTypeID, OrderType, CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.oe_lns l WHERE l.OrderTypeID = t.OrderTypeID) ELSE 0 END AS Lines
   FROM dbo.oe_ty t ORDER BY OrderTypeID
   SELECT CodeID AS ShipMethodID, isnull(Code, '') AS ShipCode, CodeDescription AS ShipMethod, isnull(Value, 0) AS StdCharge,
-    isnull(Value, 0) AS Cost, isnull(LeadTime, 0) AS LeadTime, isnull(Code, '') AS Terms
-  FROM dbo.disp_methods ORDER BY CodeDescription
+    isnull(Value, 0) AS Cost, isnull(LeadTime, 0) AS LeadTime, isnull(Code, '') AS Terms,
+    CASE WHEN @Count = 1 THEN (SELECT count(*) FROM dbo.sl_acc a WHERE a.ShipMethodID = m.CodeID) + (SELECT count(*) FROM dbo.pl_acc a WHERE a.ShipMethodID = m.CodeID) ELSE 0 END AS [Count]
+  FROM dbo.disp_methods m ORDER BY CodeDescription
   SELECT RecordID, Code, CodeDescription, isnull(Percentage, 0) AS Percentage, StatusID FROM dbo.oe_disc WHERE StatusID = 22
 END
 GO
@@ -1553,20 +1683,21 @@ CREATE PROCEDURE dbo.oe_contract_check
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The prices a customer can buy an item at: the account's contracts, then the item's sale prices
-  -- for the account's price type.
-  SELECT c.ContractNo, c.MinQty AS MinQuantity, c.UnitPrice * isnull(cur.ConversionRate, 1) AS UnitPrice, c.uomID, isnull(u.uomDescription, '') AS Unit,
-    isnull(u.uomMultiple, 1) AS uomMultiple, a.TypeID AS PriceTypeID, 'Contract' AS PriceType, isnull(cur.CurrencySymbol, '') AS CurrencySymbol
-  FROM dbo.cu_con c JOIN dbo.sl_acc a ON c.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
-    LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
-  WHERE c.AccountID = @AccountID AND c.ItemNumber = @ItemNumber
+  -- The prices a customer can buy an item at: the account's contracts (PriceTypeID 0, which the
+  -- order screens look up first), then the item's sale prices of every price type (the screens
+  -- pick the account's type, or the one chosen for a quotation without an account), lowest
+  -- quantity break first.
+  DECLARE @Symbol nvarchar(20) = isnull((SELECT TOP 1 cur.CurrencySymbol FROM dbo.sl_acc a JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID WHERE a.AccountID = @AccountID),
+    isnull((SELECT TOP 1 CurrencySymbol FROM dbo.cmp_cur WHERE BaseCurrency = 1), ''))
+  SELECT c.ContractNo, c.MinQty AS MinQuantity, c.UnitPrice, c.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple,
+    0 AS PriceTypeID, 'Contract' AS PriceType, @Symbol AS CurrencySymbol, isnull(c.LeadTime, 0) AS LeadTime
+  FROM dbo.cu_con c LEFT JOIN dbo.inv_uom u ON c.uomID = u.uomID
+  WHERE @AccountID > 0 AND c.AccountID = @AccountID AND c.ItemNumber = @ItemNumber
   UNION ALL
-  SELECT '', s.QtyBreak, s.UnitPrice * isnull(cur.ConversionRate, 1), s.uomID, isnull(u.uomDescription, ''), isnull(u.uomMultiple, 1), s.TypeID,
-    isnull(ty.TypeName, ''), isnull(cur.CurrencySymbol, '')
-  FROM dbo.inv_sp s JOIN dbo.sl_acc a ON a.AccountID = @AccountID AND s.TypeID = a.TypeID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
-    LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID LEFT JOIN dbo.inv_sp_ty ty ON s.TypeID = ty.TypeID
+  SELECT '', s.QtyBreak, s.UnitPrice, s.uomID, isnull(u.uomDescription, ''), isnull(u.uomMultiple, 1), s.TypeID, isnull(ty.TypeName, ''), @Symbol, isnull(s.LeadTime, 0)
+  FROM dbo.inv_sp s LEFT JOIN dbo.inv_uom u ON s.uomID = u.uomID LEFT JOIN dbo.inv_sp_ty ty ON s.TypeID = ty.TypeID
   WHERE s.ItemNumber = @ItemNumber
-  ORDER BY 1 DESC, 2
+  ORDER BY PriceTypeID, MinQuantity
 END
 GO
 
@@ -1718,18 +1849,22 @@ CREATE PROCEDURE dbo.oe_quo_index_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Quotation headers: one quotation (@RecordID above 0), else those of a source (1 customers,
-  -- 2 prospects, 0 all) and account (0 all) raised in the period.
-  SELECT q.RecordID AS QuotationID, q.QNo AS QuoNo, q.QName, q.DateRaised, q.AccountID, q.AccountID AS AccountNo,
-    coalesce(a.AccountName, n.AccountName, '') AS Customer, q.StatusID, isnull(st.StatusName, '') AS [Status], q.Value, q.ShipMethodID,
-    q.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, q.ConversionRate, q.SourceID, q.Converted,
+  -- Quotation headers. @SourceID carries the list asked for (Enum1.Quotations): one quotation when
+  -- @RecordID is above 0, else 2 prospective (oe_quo.SourceID 2) and 3 customer (SourceID 1)
+  -- quotations raised in the period, 4 one account's quotations, 5 and 6 the templates (SourceID 99).
+  SELECT q.RecordID AS QuotationID, q.QName, q.QNo AS QuoNo, q.QNo AS [No], q.QName AS QuoName, q.QName AS [Name], q.DateRaised,
+    q.AccountID, q.AccountID AS AccountNo, coalesce(a.AccountName, n.AccountName, '') AS Customer, q.StatusID, isnull(st.StatusName, '') AS [Status],
+    q.Value, q.Value AS TotalValue, q.ShipMethodID, q.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, q.ConversionRate, q.SourceID, q.Converted,
     n.Contact, n.TelNo AS telNo, n.eMail, n.AddLine1, n.AddLine2, n.AddLine3, n.AddPostCode, n.AddCountry, n.RegionID, n.TaxLocationID, n.TypeID,
     n.LastContacted AS Contacted
   FROM dbo.oe_quo q LEFT JOIN dbo.sl_acc a ON q.AccountID = a.AccountID LEFT JOIN dbo.oe_quo_nc n ON q.RecordID = n.RecordID
     LEFT JOIN dbo.pro_st st ON q.StatusID = st.StatusID LEFT JOIN dbo.cmp_cur cur ON q.CurrencyID = cur.CurrencyID
   WHERE (@RecordID > 0 AND q.RecordID = @RecordID)
-     OR (isnull(@RecordID, 0) <= 0 AND q.DateRaised BETWEEN @fromDate AND @tillDate AND (@SourceID = 0 OR q.SourceID = @SourceID)
-         AND (@AccountID = 0 OR q.AccountID = @AccountID))
+     OR (isnull(@RecordID, 0) <= 0 AND (
+          (@SourceID IN (1, 2) AND q.SourceID = 2 AND q.DateRaised BETWEEN @fromDate AND @tillDate)
+       OR (@SourceID = 3 AND q.SourceID = 1 AND q.DateRaised BETWEEN @fromDate AND @tillDate)
+       OR (@SourceID = 4 AND q.SourceID = 1 AND q.AccountID = @AccountID)
+       OR (@SourceID IN (5, 6) AND q.SourceID = 99)))
   ORDER BY q.DateRaised DESC
 END
 GO
@@ -1754,11 +1889,11 @@ CREATE PROCEDURE dbo.oe_quo_itemsload
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT q.TransactionID, q.RecordID AS QuotationID, q.ItemNumber, i.ItemDesc AS [Description], q.Quantity,
-    q.UnitPrice * isnull(h.ConversionRate, 1) AS UnitPrice, isnull(q.ItemDiscount, 0) * 100 AS ItemDiscount, q.uomID,
-    isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple
-  FROM dbo.oe_quo_ln q JOIN dbo.oe_quo h ON q.RecordID = h.RecordID LEFT JOIN dbo.inv_in i ON q.ItemNumber = i.ItemNumber
-    LEFT JOIN dbo.inv_uom u ON q.uomID = u.uomID
+  -- A quotation's lines: prices in base currency and discounts as fractions, as stored (the
+  -- screens convert and scale them).
+  SELECT q.TransactionID, q.RecordID AS QuotationID, q.ItemNumber, q.ItemNumber AS ItemNo, isnull(i.ItemDesc, '') AS [Description], q.Quantity,
+    q.UnitPrice, isnull(q.ItemDiscount, 0) AS ItemDiscount, q.uomID, isnull(u.uomDescription, '') AS Unit, isnull(u.uomMultiple, 1) AS uomMultiple
+  FROM dbo.oe_quo_ln q LEFT JOIN dbo.inv_in i ON q.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON q.uomID = u.uomID
   WHERE q.RecordID = @RecordID ORDER BY q.TransactionID
 END
 GO
@@ -2126,9 +2261,9 @@ CREATE PROCEDURE dbo.plant_details
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT p.PlantID, p.PlantName, p.Area, p.TypeID AS PlantTypeID,
+  SELECT p.PlantID, p.PlantName, p.Area, p.TypeID, p.TypeID AS PlantTypeID,
     CASE p.TypeID WHEN 1 THEN N'Warehouse' WHEN 2 THEN N'Production' WHEN 3 THEN N'Consignment Warehouse' ELSE N'' END AS PlantType,
-    p.Notes, p.LabourRate, p.ExpenseRate, p.AccountID, isnull(a.AccountName, '') AS AccountName, p.LastUpdated,
+    p.Notes, p.LabourRate, p.ExpenseRate, p.AccountID, isnull(a.AccountName, '') AS AccountName, p.LastUpdated, p.DateRaised,
     (SELECT count(DISTINCT Location) FROM dbo.inv_sf s WHERE s.WarehouseID = p.PlantID) AS LocationsCount,
     (SELECT count(*) FROM dbo.inv_sf s WHERE s.WarehouseID = p.PlantID) AS ItemLocationsCount
   FROM dbo.plant_description p LEFT JOIN dbo.sl_acc a ON p.AccountID = a.AccountID
@@ -2210,7 +2345,7 @@ BEGIN
   SET NOCOUNT ON
   -- Orphan back orders: component jobs whose assembly job no longer exists.
   SELECT p.JobNoID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc, p.OrQty AS OnOrder, p.RQty + isnull(p.RInvQty, 0) AS Reserved,
-    p.ParentItem, p.ParentJobNoID, p.DateReq AS [Required]
+    p.ParentItem, p.ParentJobNoID, isnull(p.CustomerID, 0) AS CustomerNo, p.DateReq AS [Required]
   FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
   WHERE p.OrderSourceID = 200 AND NOT EXISTS (SELECT 1 FROM dbo.pro_cur x WHERE x.JobNoID = p.ParentJobNoID)
   ORDER BY p.JobNo
@@ -2405,13 +2540,17 @@ CREATE PROCEDURE dbo.po_ordersvalue_index
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Suppliers with open purchase lines and their value; @ShowPrintedList picks printed (1) or
-  -- not yet printed (0) lines, @AccountID one supplier (0 all).
+  -- Outstanding purchase lines per supplier and delivery (address, ship method, drop-ship flag)
+  -- with their value in base currency; @ShowPrintedList picks printed (1) or not yet printed (0)
+  -- lines, @AccountID one supplier (0 all).
   SELECT p.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines,
-    sum(p.OrQty * p.UnitPrice / CASE WHEN isnull(p.uomMultiple, 0) = 0 THEN 1 ELSE p.uomMultiple END) AS [Value], isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+    sum((p.OrQty - isnull(p.RInvQty, 0)) * p.UnitPrice) AS NetValue, convert(bit, isnull(a.IsActive, 1)) AS IsActive,
+    isnull(p.AddressID, 0) AS AddressID, isnull(p.ShipMethodID, 0) AS ShipMethodID, isnull(p.dsLine, 0) AS dsLine,
+    isnull(cur.CurrencySymbol, '') AS CurrencySymbol
   FROM dbo.pro_cur p LEFT JOIN dbo.pl_acc a ON p.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
-  WHERE p.BuildBuy = 1 AND isnull(p.OrderLoaded, 0) = @ShowPrintedList AND (@AccountID = 0 OR p.AccountID = @AccountID)
-  GROUP BY p.AccountID, a.AccountName, cur.CurrencySymbol ORDER BY p.AccountID
+  WHERE p.BuildBuy = 1 AND isnull(p.StockOrderX, 0) = 0 AND isnull(p.OrderLoaded, 0) = @ShowPrintedList AND p.OrQty - isnull(p.RInvQty, 0) > 0
+    AND (@AccountID = 0 OR p.AccountID = @AccountID)
+  GROUP BY p.AccountID, a.AccountName, a.IsActive, p.AddressID, p.ShipMethodID, p.dsLine, cur.CurrencySymbol ORDER BY p.AccountID
 END
 GO
 
@@ -2590,10 +2729,14 @@ CREATE PROCEDURE dbo.rpt_bght_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase lines received in the period, filtered by supplier, status and item when given.
+  -- Purchase lines received in the period, filtered by supplier, status and item when given,
+  -- with the supplier invoice they went on, in purchase units (quantity and price).
   SELECT l.DateCompleted AS [Date], l.JobNo AS [LineNo], l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Rec AS Quantity, l.UnitPrice, l.Rec * l.UnitPrice AS Net, l.DelNoteNo, l.JobNoID, l.InvoiceID
+    i.ItemDesc AS [Description], l.Rec / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity, l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) AS UnitPrice,
+    l.Rec * l.UnitPrice AS Net, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, isnull(l.PContractNo, '') AS ContractNo,
+    l.ConversionRate, isnull(t.InvoiceNo, '') AS InvoiceNo, l.DelNoteNo, l.JobNoID, l.InvoiceID
   FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+    LEFT JOIN dbo.pj_jr_trn t ON l.InvoiceID = t.TransactionID
   WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (isnull(@AccountID, 0) = 0 OR l.SupplierID = @AccountID)
     AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
   ORDER BY l.DateCompleted
@@ -2607,12 +2750,12 @@ CREATE PROCEDURE dbo.rpt_bght_load2
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase invoices in the period.
-  SELECT t.DateRaised AS [Date], t.InvoiceNo, t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], t.Net, t.Tax, t.Shipping,
-    t.Net + t.Tax + t.Shipping AS Total, t.TransactionID AS InvoiceID
-  FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
-  WHERE t.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR t.AccountID = @AccountID)
-  ORDER BY t.DateRaised
+  -- Top purchase prices: the items received in the period at each unit price, dearest first
+  -- (one supplier when @AccountID is not 0).
+  SELECT l.ItemNumber, isnull(i.ItemDesc, '') AS [Description], sum(l.Rec) AS Quantity, l.UnitPrice, sum(l.Rec * l.UnitPrice) AS Net
+  FROM dbo.ar_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
+  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  GROUP BY l.ItemNumber, i.ItemDesc, l.UnitPrice ORDER BY l.UnitPrice DESC, l.ItemNumber
 END
 GO
 
@@ -2638,10 +2781,10 @@ CREATE PROCEDURE dbo.rpt_bght_reg
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchases received in the period by supplier region.
-  SELECT isnull(r.Region, '') AS Region, sum(l.Rec) AS Quantity, sum(l.Rec * l.UnitPrice) AS Net
-  FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.cu_rg r ON a.RegionID = r.RegionID
-  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
+  -- Purchase invoices of the period by supplier region.
+  SELECT isnull(r.Region, '') AS Region, isnull(sum(t.Net), 0) AS Net, isnull(sum(t.Shipping), 0) AS Shipping, isnull(sum(t.Tax), 0) AS Tax
+  FROM dbo.pj_jr_trn t JOIN dbo.pl_acc a ON t.AccountID = a.AccountID LEFT JOIN dbo.cu_rg r ON a.RegionID = r.RegionID
+  WHERE t.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR t.AccountID = @AccountID)
   GROUP BY r.Region ORDER BY r.Region
 END
 GO
@@ -2702,14 +2845,17 @@ CREATE PROCEDURE dbo.rpt_desp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Invoiced lines in the period.
+  -- Invoiced lines in the period (all of them invoiced, so StatusID 21 asks for every line), in
+  -- units of sale (quantity and price), which the returns screen turns back into stock units.
   SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Disp AS Quantity, l.UnitPrice, l.LineDiscount AS Discount,
-    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID
+    i.ItemDesc AS [Description], l.Disp / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity, l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) AS UnitPrice,
+    isnull(l.LineDiscount, 0) AS Discount,
+    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID,
+    isnull(l.ContractNo, '') AS ContractNo, l.ConversionRate, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple
   FROM dbo.ar_oe_lns l JOIN dbo.sj_jr_trn t ON l.InvoiceID = t.TransactionID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
     LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE t.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
-    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
+    AND (isnull(@StatusID, 0) IN (0, 21) OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
   ORDER BY t.DateRaised, l.WorkOrder
 END
 GO
@@ -2741,20 +2887,17 @@ CREATE PROCEDURE dbo.rpt_desp_load3
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Sales order lines raised in the period, open and shipped.
-  SELECT l.DateRaised AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.OrderQty AS Quantity, l.UnitPrice, l.ItemDiscount AS Discount,
-    l.OrderQty * l.UnitPrice * (1 - isnull(l.ItemDiscount, 0)) AS Net, l.StatusID, l.WorkOrderID
-  FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
-  WHERE l.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
-    AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
-  UNION ALL
-  SELECT l.DateRaised, l.WorkOrder, l.AccountID, isnull(cu.AccountName, ''), l.ItemNumber, i.ItemDesc, l.OrderQty, l.UnitPrice, l.LineDiscount,
-    l.OrderQty * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)), l.StatusID, l.WorkOrderID
+  -- Sales order lines shipped in the period, with their order type and value (LineValue, which
+  -- the report totals by OrderType).
+  SELECT l.WorkOrder AS [LineNo], isnull(l.DateShipped, l.DispDate) AS [Date], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name],
+    l.ItemNumber, isnull(i.ItemDesc, '') AS [Description], l.Disp AS Quantity, l.UnitPrice, isnull(l.LineDiscount, 0) AS Discount,
+    isnull(ty.OrderType, '') AS OrderType, convert(decimal(19,5), l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS LineValue,
+    l.StatusID, l.WorkOrderID, l.uomMultiple
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
-  WHERE l.DateRaised BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
+    LEFT JOIN dbo.oe_ty ty ON ty.OrderTypeID = isnull(l.OrderTypeID, l.LineTypeID)
+  WHERE isnull(l.DateShipped, l.DispDate) BETWEEN @from AND @till AND (isnull(@AccountID, 0) = 0 OR l.AccountID = @AccountID)
     AND (isnull(@StatusID, 0) = 0 OR l.StatusID = @StatusID) AND (isnull(@ItemNumber, '') = '' OR l.ItemNumber = @ItemNumber)
-  ORDER BY 1, 2
+  ORDER BY 2, 1
 END
 GO
 
@@ -2810,10 +2953,12 @@ CREATE PROCEDURE dbo.rpt_gp_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Gross profit on the lines shipped in the period: sale value against average cost.
+  -- Gross profit on the lines shipped in the period: sale value (NetSale) against average cost
+  -- (DirectCost).
   SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, l.ItemNumber, i.ItemDesc AS [Description], l.Disp AS Quantity,
     l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS UnitPrice, isnull(i.AvgVal, 0) AS StandardCost,
-    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, l.Disp * (l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) - isnull(i.AvgVal, 0)) AS GrossProfit,
+    l.Disp * isnull(i.AvgVal, 0) AS DirectCost, l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS NetSale,
+    l.Disp * (l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) - isnull(i.AvgVal, 0)) AS GrossProfit,
     l.WorkOrderID, l.JobNoID
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
   WHERE l.DispDate BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR l.AccountID = @AccountID)
@@ -2901,7 +3046,8 @@ BEGIN
   -- The pick list of a customer: open sales lines due by @tillDate plus @ForwardWindow days, for one
   -- ship method and address (0 for any). @Refresh first rebuilds the pick lines: each line still
   -- without one gets a pick at the location holding most of the item. @LinesFilter 1 keeps the
-  -- lines that have a pick.
+  -- lines that have a pick. Then the sales orders of those lines (the screen's filter list), the
+  -- ship-to address (@AddressID, else the account's default shipping address) and the account.
   DECLARE @till datetime2(2) = dateadd(day, isnull(@ForwardWindow, 0), @tillDate)
   IF @Refresh = 1 BEGIN
     INSERT dbo.sh_pk (ItemNumber, LineID, LocationID, OrderQty, PQty, RefNo, StatusID, BomMode, SerialID, LotID, DateRaised)
@@ -2935,6 +3081,17 @@ BEGIN
   WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
     AND (@AddressID = 0 OR l.AddressID = @AddressID) AND (isnull(@LinesFilter, 0) = 0 OR p.RowID IS NOT NULL)
   ORDER BY l.DateReq, l.WorkOrder
+  SELECT DISTINCT isnull(l.SalesOrder, '') AS SalesOrderID
+  FROM dbo.oe_lns l
+  WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+    AND (@AddressID = 0 OR l.AddressID = @AddressID)
+  ORDER BY 1
+  SELECT TOP 1 a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
+    a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
+  FROM dbo.add_adr a
+  WHERE (@AddressID > 0 AND a.AddressID = @AddressID) OR (isnull(@AddressID, 0) <= 0 AND a.AccountID = @AccountID AND a.SourceID = 3 AND a.TypeID = 4)
+  ORDER BY a.IsDefault DESC, a.AddressID
+  SELECT a.AccountID, a.AccountName FROM dbo.sl_acc a WHERE a.AccountID = @AccountID
 END
 GO
 
@@ -3153,8 +3310,8 @@ BEGIN
   SET NOCOUNT ON
   DECLARE @todayTill datetime2(2) = dateadd(second, -1, dateadd(day, 1, @todayFrom))
   SELECT
-    isnull((SELECT -sum(Value) FROM dbo.sl_trn WHERE Value < 0 AND DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS ReceiptsToday,
-    isnull((SELECT -sum(Value) FROM dbo.sl_trn WHERE Value < 0 AND DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS ReceiptsYesterday,
+    isnull((SELECT sum(Value) FROM dbo.sl_trn WHERE Value > 0 AND DateRaised BETWEEN @todayFrom AND @todayTill), 0) AS ReceiptsToday,
+    isnull((SELECT sum(Value) FROM dbo.sl_trn WHERE Value > 0 AND DateRaised BETWEEN @yesterdayFrom AND @yesterdayTill), 0) AS ReceiptsYesterday,
     (SELECT count(*) FROM dbo.ar_oe_sh WHERE isnull(InvoiceID, 0) = 0) AS ShipmentsNotInvoiced,
     isnull((SELECT sum(Disp * UnitPrice * (1 - isnull(LineDiscount, 0))) FROM dbo.ar_oe_lns WHERE isnull(InvoiceID, 0) = 0), 0) AS IssuedNotInvoiced
   SELECT
@@ -3210,8 +3367,8 @@ BEGIN
   -- since the statement puts its brought-forward row ('' in each) on top and fills Balance itself.
   SELECT t.TransactionID, t.DateRaised AS [Date], isnull(ty.CodeName, '') AS [Type], isnull(t.Reference, '') AS [Description],
     convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
-    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
-    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
+    CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
+    CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
     convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.sl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
@@ -3236,9 +3393,9 @@ CREATE PROCEDURE dbo.sl_ledgerPost
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A debit raises what the customer owes. Amount is in the account's currency, AmountB in the base
+  -- A debit raises what the customer owes; debits are stored negative, credits positive. Amount is in the account's currency, AmountB in the base
   -- currency; rValue is the part still open (invoices) and is kept as Remaining.
-  DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN 1 ELSE -1 END
+  DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN -1 ELSE 1 END
   UPDATE dbo.sl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
   WHERE AccountID = @AccountID
   INSERT dbo.sl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate)
@@ -3429,7 +3586,8 @@ BEGIN
   -- The user of that name, with the password hash the client's sign-in checks; @updateLogin
   -- stamps the login time.
   IF @updateLogin = 1 UPDATE dbo.us_users SET LastLogin = getdate() WHERE UserName = @UserName
-  SELECT u.UserID, u.UserName, u.UserPassword, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin
+  SELECT u.UserID, u.UserName, u.UserPassword, u.FirstName, u.LastName, u.RoleID, isnull(r.RoleName, '') AS RoleName, u.TypeID, u.LastLogin,
+    u.LastUpdated, u.ImageID, u.UserImage
   FROM dbo.us_users u LEFT JOIN dbo.us_roles r ON u.RoleID = r.RoleID WHERE u.UserName = @UserName
 END
 GO
