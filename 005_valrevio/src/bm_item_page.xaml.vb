@@ -272,7 +272,7 @@ Partial Public Class BomItemPage
         ' DialogResult and it is disposed afterwards.
         If mydialog.DialogResult = System.Windows.Forms.DialogResult.OK Then
             If mydialog.find = True Then
-                getItemSetUp(mydialog.findItem())
+                getItemSetUp(mydialog.findItem)
             End If
         End If
         mydialog.Dispose()

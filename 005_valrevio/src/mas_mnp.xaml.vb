@@ -185,26 +185,19 @@ Partial Public Class ActivitySummaryPage3 : Inherits Page
     End Function
 
     ''' <summary>
-    ''' Loads a cumulative summary for the picker dp's day and for the same day a year before, and shows
-    ''' the first row's prefix &amp; "Week" and prefix &amp; "Month" of each; an empty answer shows " - ".
+    ''' Loads a cumulative summary for the picker dp's day and for the same day a year before
+    ''' (settings.YearOnYear), and shows the first row's prefix &amp; "Week" and prefix &amp; "Month" of
+    ''' each; an empty answer shows " - ".
     ''' </summary>
     Friend Shared Sub showWeekMonthYears(pg As System.Windows.Controls.Page, dp As DatePicker, load As Func(Of IOperations, serviceDataContracts.glData, DataSet), prefix As String,
                                          weekThis As TextBlock, monthThis As TextBlock, weekPrev As TextBlock, monthPrev As TextBlock)
-        Dim gl As New serviceDataContracts.glData
-        If Not settings.DateInterval(dp, gl) Then Exit Sub
-        Dim glPrev As serviceDataContracts.glData = gl
-        glPrev.fromDate = gl.fromDate.AddYears(-1)
-        glPrev.tillDate = gl.tillDate.AddYears(-1)
-        Try
-            Dim op As IOperations = ChannelFactoryOp.CreateChannel
-            For Each yr In {Tuple.Create(load(op, gl), weekThis, monthThis), Tuple.Create(load(op, glPrev), weekPrev, monthPrev)}
-                Dim found As Boolean = yr.Item1.Tables.Count > 0 AndAlso yr.Item1.Tables(0).Rows.Count > 0
-                yr.Item2.Text = If(found, Convert.ToDecimal(yr.Item1.Tables(0).Rows(0)(prefix & "Week")).ToString("N0"), " - ")
-                yr.Item3.Text = If(found, Convert.ToDecimal(yr.Item1.Tables(0).Rows(0)(prefix & "Month")).ToString("N0"), " - ")
-            Next
-            CType(op, System.ServiceModel.ICommunicationObject).Close()
-        Catch ex As Exception
-            ErrorLog.WriteMsg(StringsE.UnableToLoad(pg.Title), ex, False)
-        End Try
+        If Not dp.SelectedDate.HasValue Then Exit Sub
+        Dim op As IOperations = ChannelFactoryOp.CreateChannel
+        Dim y() As DataSet = settings.YearOnYear(pg.Title, dp.SelectedDate.Value, op, Function(gl) load(op, gl))
+        For Each yr In {Tuple.Create(0, weekThis, monthThis), Tuple.Create(1, weekPrev, monthPrev)}
+            Dim found As Boolean = y IsNot Nothing AndAlso y(yr.Item1).Tables(0).Rows.Count > 0
+            yr.Item2.Text = If(found, Convert.ToDecimal(y(yr.Item1).Tables(0).Rows(0)(prefix & "Week")).ToString("N0"), " - ")
+            yr.Item3.Text = If(found, Convert.ToDecimal(y(yr.Item1).Tables(0).Rows(0)(prefix & "Month")).ToString("N0"), " - ")
+        Next
     End Sub
 End Class
