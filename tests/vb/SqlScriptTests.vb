@@ -29,7 +29,7 @@ Public Class SqlScriptTests
         Return result
     End Function
 
-    Private Shared Function Statements(baseName As String, name As String) As IEnumerable(Of TSqlStatement)
+    Friend Shared Function Statements(baseName As String, name As String) As IEnumerable(Of TSqlStatement)
         Return Batches(Script(baseName, name)).SelectMany(Function(b) Parse(b, name).Batches.SelectMany(Function(x) x.Statements))
     End Function
 

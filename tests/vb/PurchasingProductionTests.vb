@@ -1,0 +1,45 @@
+Imports Microsoft.SqlServer.TransactSql.ScriptDom
+Imports Xunit
+
+''' <summary>
+''' The purchasing and production screens read their summaries and batch lists by column name:
+''' the procedures behind them return those columns.
+''' </summary>
+Public Class PurchasingProductionTests
+
+    <Fact>
+    Public Sub ProceduresReturnWhatThePurchasingAndProductionScreensRead()
+        Dim reads As New Dictionary(Of String, String()) From {
+            {"su_act_sum", {"DeliveriesWeek", "DeliveriesMonth"}},
+            {"su_act_sum2", {"AccountNo", "Name", "Net"}},
+            {"mas_act_sum", {"ReceivedWeek", "ReceivedMonth"}},
+            {"pln_act_sum", {"CompletedWeek", "CompletedMonth"}},
+            {"rpt_pro_batch_load", {"BatchID", "JobNoID"}},
+            {"rpt_comp_batch_load", {"BatchID", "JobNoID"}}}
+        For Each proc In SqlScriptTests.Statements("database_scripts", "procedures").OfType(Of CreateProcedureStatement)()
+            Dim name As String = proc.ProcedureReference.Name.BaseIdentifier.Value
+            If Not reads.ContainsKey(name) Then Continue For
+            Dim selected As New SelectedNames
+            proc.Accept(selected)
+            For Each column In reads(name)
+                Assert.True(selected.Names.Contains(column), name & " returns no " & column)
+            Next
+            reads.Remove(name)
+        Next
+        Assert.Empty(reads.Keys)
+    End Sub
+
+    ' The names of the columns the procedure's SELECT lists return.
+    Private Class SelectedNames
+        Inherits TSqlFragmentVisitor
+        Public Names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Public Overrides Sub Visit(node As SelectScalarExpression)
+            Dim column = TryCast(node.Expression, ColumnReferenceExpression)
+            If node.ColumnName IsNot Nothing Then
+                Names.Add(node.ColumnName.Value)
+            ElseIf column IsNot Nothing Then
+                Names.Add(column.MultiPartIdentifier.Identifiers.Last().Value)
+            End If
+        End Sub
+    End Class
+End Class
