@@ -98,6 +98,17 @@ Partial Public Class MnGpWindow
         Call New DatabaseBackupWindow().ShowDialog()
     End Sub
 
+    Private Sub mnuCompanySettings_Click(sender As Object, e As RoutedEventArgs)
+        ' The company hub (CompanySettingsPage: users, roles, program settings), for the signed-in
+        ' administrator only, as the Dashboard's company link.
+        If Not signedIn Then Exit Sub
+        If UserPermissions.NavigateCompanyAdministration Then
+            Navigate(New Uri("cmp_mnp.xaml", UriKind.Relative))
+        Else
+            UserPermissions.PermissionDenied()
+        End If
+    End Sub
+
     Private Sub mnuAdminHelp_Click(sender As Object, e As RoutedEventArgs)
         Dim frmHelp As New ManualWindow(UserManual.HomePage, Title)
         frmHelp.WindowStartupLocation = WindowStartupLocation.CenterScreen
