@@ -2,8 +2,8 @@ Imports Microsoft.SqlServer.TransactSql.ScriptDom
 Imports Xunit
 
 ''' <summary>
-''' The purchasing and production screens read their summaries and batch lists by column name:
-''' the procedures behind them return those columns.
+''' The purchasing and production screens read their summaries, batch lists and the components
+''' to issue by column name: the procedures behind them return those columns.
 ''' </summary>
 Public Class PurchasingProductionTests
 
@@ -15,7 +15,9 @@ Public Class PurchasingProductionTests
             {"mas_act_sum", {"ReceivedWeek", "ReceivedMonth"}},
             {"pln_act_sum", {"CompletedWeek", "CompletedMonth"}},
             {"rpt_pro_batch_load", {"BatchID", "JobNoID"}},
-            {"rpt_comp_batch_load", {"BatchID", "JobNoID"}}}
+            {"rpt_comp_batch_load", {"BatchID", "JobNoID"}},
+            {"pln_resrv_lines_load", {"LineNo", "ItemNumber", "Description", "Status", "Depth", "Pick", "PickID", "OnOrder", "JobNoID", "WorkOrderID",
+                                      "LocationID", "Location", "Warehouse", "LotID", "LotNo", "LotReq", "SerialID", "SerReq", "isReserved", "OrderSourceID"}}}
         For Each proc In SqlScriptTests.Statements("database_scripts", "procedures").OfType(Of CreateProcedureStatement)()
             Dim name As String = proc.ProcedureReference.Name.BaseIdentifier.Value
             If Not reads.ContainsKey(name) Then Continue For

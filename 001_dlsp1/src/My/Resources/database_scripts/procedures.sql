@@ -2498,16 +2498,16 @@ BEGIN
                      f.LocStock DESC) s
     WHERE p.WorkOrderID = @WorkOrderID AND p.OrderSourceID = 200 AND s.Qty > 0
       AND NOT EXISTS (SELECT 1 FROM dbo.sh_pk k WHERE k.LineID = p.JobNoID AND k.BomMode = 1)
-  SELECT p.JobNoID, p.WorkOrderID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc, p.OrQty, p.OrQty AS OnOrder, isnull(k.PQty, 0) AS Pick,
+  SELECT p.JobNoID, p.WorkOrderID, p.JobNo AS [LineNo], p.ItemNumber, i.ItemDesc AS [Description], isnull(st.StatusName, '') AS [Status], p.OrQty, p.OrQty AS OnOrder, isnull(k.PQty, 0) AS Pick,
     isnull(k.RowID, 0) AS PickID, isnull(k.LocationID, 0) AS LocationID, isnull(f.Location, '') AS Location, isnull(w.PlantName, '') AS Warehouse,
     isnull(k.SerialID, 0) AS SerialID, isnull(ser.RecordNo, '') AS SerialNo, isnull(k.LotID, 0) AS LotID, isnull(lt.RecordNo, '') AS LotNo,
     isnull(i.SerReq, 0) AS SerReq, isnull(i.LotReq, 0) AS LotReq,
     convert(bit, CASE WHEN EXISTS (SELECT 1 FROM dbo.pln_resrv v WHERE v.JobNoID = p.JobNoID) THEN 1 ELSE 0 END) AS isReserved,
-    p.OrderSourceID, isnull(p.uomMultiple, 1) AS uomMultiple, len(p.JobNo) - len(replace(p.JobNo, '-', '')) AS Depth
+    p.OrderSourceID, isnull(p.uomMultiple, 1) AS uomMultiple, convert(varchar(50), len(p.JobNo) - len(replace(p.JobNo, '-', ''))) AS Depth
   FROM dbo.pro_cur p JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
     LEFT JOIN dbo.sh_pk k ON k.LineID = p.JobNoID AND k.BomMode = 1 LEFT JOIN dbo.inv_sf f ON k.LocationID = f.LocationID
     LEFT JOIN dbo.plant_description w ON f.WarehouseID = w.PlantID LEFT JOIN dbo.inv_ser ser ON k.SerialID = ser.RecordID
-    LEFT JOIN dbo.inv_lt lt ON k.LotID = lt.RecordID
+    LEFT JOIN dbo.inv_lt lt ON k.LotID = lt.RecordID LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
   WHERE p.WorkOrderID = @WorkOrderID AND p.OrderSourceID = 200 AND (isnull(@LinesFilter, 0) = 0 OR k.RowID IS NOT NULL)
   ORDER BY p.JobNo
 END
