@@ -3,7 +3,7 @@ Imports System.ServiceModel.Channels
 Imports System.Windows.Navigation
 
 ''' <summary>
-''' The main window (My.Windows.MnGpWindow), opened by Application_startUp. It signs the user in,
+''' The main window (My.Windows.mn_gp), opened by Application_startUp. It signs the user in,
 ''' connects and loads the company, then shows DashboardPage, in which every page navigates. Its
 ''' menu opens the administration windows that no page opens.
 ''' </summary>

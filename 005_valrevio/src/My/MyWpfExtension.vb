@@ -68,14 +68,44 @@ Namespace My
         ''' <summary>
         ''' Module used to define the properties that are available in the My.Windows Namespace
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection( _
-            "System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
             ''' <summary>
-            ''' The compiler adds one property per window type in the project, named after the type,
-            ''' with its backing field m_<type>, built on Create__Instance__ and Dispose__Instance__.
+            ''' These are the backing fields for the properties below, one per window type. They are
+            ''' public, so writing them directly skips the Nothing-only rule that the setters
+            ''' enforce.
             ''' </summary>
+            Public m_soe_import_records_select As soe_import_records_select
+            Public m_soe_import_records_paste As soe_import_records_paste
+            Public m_cu_admin_import_record_select_dlg As cu_admin_import_record_select_dlg
+            Public m_soe_quo_confirm_dlg As QuotationConfirmDialog
+            Public m_pur_backorder_confirm_dlg As PurchaseOrderConfirmDialog
+            Public m_soe_confirm_dlg As SalesOrderConfirmDialog
+            Public m_import_items_select_dlg As import_items_select_dlg
+            Public m_import_items_image_select_dlg As import_items_image_select_dlg
+            Public m_inv_import_stock_select As inv_import_stock_select
+            Public m_cmp_from_to_dlg As CmpFromToDialog
+            Public m_acc_catalog_import_select As acc_catalog_import_select
+            Public m_acc_bank_recon_import_select_dlg As acc_bank_recon_import_select_dlg
+            Public m_cmp_address_edit_dlg As AddressEditWindow
+            Public m_cmp_return_string_dlg As cmp_return_string_dlg
+            Public m_inv_locations_edit_dlg As inv_locations_edit_dlg
+
+
+            Public m_mn_gp As MnGpWindow
+
+
+            Public m_database_server As database_server
+
+
+            Public m_database_backup As DatabaseBackupWindow
+
+
+            Public m_database_update As DatabaseUpdateWindow
+
+
+            Public m_inv_stocktake_dlg As InvStocktakeDlg
+
             <Global.System.Diagnostics.DebuggerHidden()> _
             <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
             Public Sub New()
@@ -166,6 +196,254 @@ Namespace My
             End Function
 
 
+            Public Property acc_bank_recon_import_select_dlg() As acc_bank_recon_import_select_dlg
+                Get
+                    ' Assigning the result back caches the window, so every read returns the same
+                    ' instance until the property is set to Nothing.
+                    Me.m_acc_bank_recon_import_select_dlg = Create__Instance__(Me.m_acc_bank_recon_import_select_dlg)
+                    Return Me.m_acc_bank_recon_import_select_dlg
+                End Get
+                Set(ByVal value As acc_bank_recon_import_select_dlg)
+                    ' This check comes first so that assigning the current instance, or assigning
+                    ' Nothing when nothing is cached, does nothing and raises no error.
+                    If value Is Me.m_acc_bank_recon_import_select_dlg Then Return
+                    ' Only Nothing is accepted, so a window built elsewhere cannot be installed
+                    ' through this property.
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    ' After this, the next read of the property constructs a fresh window. A WPF
+                    ' window cannot be shown again once it has been closed, so a closed one must
+                    ' be released this way before the property can return a usable dialog.
+                    Me.Dispose__Instance__(Me.m_acc_bank_recon_import_select_dlg)
+                End Set
+            End Property
+
+            Public Property acc_catalog_import_select() As acc_catalog_import_select
+                Get
+                    Me.m_acc_catalog_import_select = Create__Instance__(Me.m_acc_catalog_import_select)
+                    Return Me.m_acc_catalog_import_select
+                End Get
+                Set(ByVal value As acc_catalog_import_select)
+                    If value Is Me.m_acc_catalog_import_select Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_acc_catalog_import_select)
+                End Set
+            End Property
+
+            Public Property cmp_address_edit_dlg() As AddressEditWindow
+                Get
+                    Me.m_cmp_address_edit_dlg = Create__Instance__(Me.m_cmp_address_edit_dlg)
+                    Return Me.m_cmp_address_edit_dlg
+                End Get
+                Set(ByVal value As AddressEditWindow)
+                    If value Is Me.m_cmp_address_edit_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_cmp_address_edit_dlg)
+                End Set
+            End Property
+
+            Public Property cmp_from_to_dlg() As CmpFromToDialog
+                Get
+                    Me.m_cmp_from_to_dlg = Create__Instance__(Me.m_cmp_from_to_dlg)
+                    Return Me.m_cmp_from_to_dlg
+                End Get
+                Set(ByVal value As CmpFromToDialog)
+                    If value Is Me.m_cmp_from_to_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_cmp_from_to_dlg)
+                End Set
+            End Property
+
+            Public Property cmp_return_string_dlg() As cmp_return_string_dlg
+                Get
+                    Me.m_cmp_return_string_dlg = Create__Instance__(Me.m_cmp_return_string_dlg)
+                    Return Me.m_cmp_return_string_dlg
+                End Get
+                Set(ByVal value As cmp_return_string_dlg)
+                    If value Is Me.m_cmp_return_string_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_cmp_return_string_dlg)
+                End Set
+            End Property
+
+            Public Property cu_admin_import_record_select_dlg() As cu_admin_import_record_select_dlg
+                Get
+                    Me.m_cu_admin_import_record_select_dlg = Create__Instance__(Me.m_cu_admin_import_record_select_dlg)
+                    Return Me.m_cu_admin_import_record_select_dlg
+                End Get
+                Set(ByVal value As cu_admin_import_record_select_dlg)
+                    If value Is Me.m_cu_admin_import_record_select_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_cu_admin_import_record_select_dlg)
+                End Set
+            End Property
+
+            Public Property database_backup() As DatabaseBackupWindow
+                Get
+                    Me.m_database_backup = Create__Instance__(Me.m_database_backup)
+                    Return Me.m_database_backup
+                End Get
+                Set(ByVal value As DatabaseBackupWindow)
+                    If value Is Me.m_database_backup Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_database_backup)
+                End Set
+            End Property
+
+            Public Property database_server() As database_server
+                Get
+                    Me.m_database_server = Create__Instance__(Me.m_database_server)
+                    Return Me.m_database_server
+                End Get
+                Set(ByVal value As database_server)
+                    If value Is Me.m_database_server Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_database_server)
+                End Set
+            End Property
+
+            Public Property database_update() As DatabaseUpdateWindow
+                Get
+                    Me.m_database_update = Create__Instance__(Me.m_database_update)
+                    Return Me.m_database_update
+                End Get
+                Set(ByVal value As DatabaseUpdateWindow)
+                    If value Is Me.m_database_update Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_database_update)
+                End Set
+            End Property
+
+            Public Property import_items_image_select_dlg() As import_items_image_select_dlg
+                Get
+                    Me.m_import_items_image_select_dlg = Create__Instance__(Me.m_import_items_image_select_dlg)
+                    Return Me.m_import_items_image_select_dlg
+                End Get
+                Set(ByVal value As import_items_image_select_dlg)
+                    If value Is Me.m_import_items_image_select_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_import_items_image_select_dlg)
+                End Set
+            End Property
+
+            Public Property import_items_select_dlg() As import_items_select_dlg
+                Get
+                    Me.m_import_items_select_dlg = Create__Instance__(Me.m_import_items_select_dlg)
+                    Return Me.m_import_items_select_dlg
+                End Get
+                Set(ByVal value As import_items_select_dlg)
+                    If value Is Me.m_import_items_select_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_import_items_select_dlg)
+                End Set
+            End Property
+
+            Public Property inv_import_stock_select() As inv_import_stock_select
+                Get
+                    Me.m_inv_import_stock_select = Create__Instance__(Me.m_inv_import_stock_select)
+                    Return Me.m_inv_import_stock_select
+                End Get
+                Set(ByVal value As inv_import_stock_select)
+                    If value Is Me.m_inv_import_stock_select Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_inv_import_stock_select)
+                End Set
+            End Property
+
+            Public Property inv_locations_edit_dlg() As inv_locations_edit_dlg
+                Get
+                    Me.m_inv_locations_edit_dlg = Create__Instance__(Me.m_inv_locations_edit_dlg)
+                    Return Me.m_inv_locations_edit_dlg
+                End Get
+                Set(ByVal value As inv_locations_edit_dlg)
+                    If value Is Me.m_inv_locations_edit_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_inv_locations_edit_dlg)
+                End Set
+            End Property
+
+            Public Property inv_stocktake_dlg() As InvStocktakeDlg
+                Get
+                    Me.m_inv_stocktake_dlg = Create__Instance__(Me.m_inv_stocktake_dlg)
+                    Return Me.m_inv_stocktake_dlg
+                End Get
+                Set(ByVal value As InvStocktakeDlg)
+                    If value Is Me.m_inv_stocktake_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_inv_stocktake_dlg)
+                End Set
+            End Property
+
+            Public Property mn_gp() As MnGpWindow
+                Get
+                    Me.m_mn_gp = Create__Instance__(Me.m_mn_gp)
+                    Return Me.m_mn_gp
+                End Get
+                Set(ByVal value As MnGpWindow)
+                    If value Is Me.m_mn_gp Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_mn_gp)
+                End Set
+            End Property
+
+            Public Property pur_backorder_confirm_dlg() As PurchaseOrderConfirmDialog
+                Get
+                    Me.m_pur_backorder_confirm_dlg = Create__Instance__(Me.m_pur_backorder_confirm_dlg)
+                    Return Me.m_pur_backorder_confirm_dlg
+                End Get
+                Set(ByVal value As PurchaseOrderConfirmDialog)
+                    If value Is Me.m_pur_backorder_confirm_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_pur_backorder_confirm_dlg)
+                End Set
+            End Property
+
+            Public Property soe_confirm_dlg() As SalesOrderConfirmDialog
+                Get
+                    Me.m_soe_confirm_dlg = Create__Instance__(Me.m_soe_confirm_dlg)
+                    Return Me.m_soe_confirm_dlg
+                End Get
+                Set(ByVal value As SalesOrderConfirmDialog)
+                    If value Is Me.m_soe_confirm_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_soe_confirm_dlg)
+                End Set
+            End Property
+
+            Public Property soe_import_records_paste() As soe_import_records_paste
+                Get
+                    Me.m_soe_import_records_paste = Create__Instance__(Me.m_soe_import_records_paste)
+                    Return Me.m_soe_import_records_paste
+                End Get
+                Set(ByVal value As soe_import_records_paste)
+                    If value Is Me.m_soe_import_records_paste Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_soe_import_records_paste)
+                End Set
+            End Property
+
+            Public Property soe_import_records_select() As soe_import_records_select
+                Get
+                    Me.m_soe_import_records_select = Create__Instance__(Me.m_soe_import_records_select)
+                    Return Me.m_soe_import_records_select
+                End Get
+                Set(ByVal value As soe_import_records_select)
+                    If value Is Me.m_soe_import_records_select Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_soe_import_records_select)
+                End Set
+            End Property
+
+            Public Property soe_quo_confirm_dlg() As QuotationConfirmDialog
+                Get
+                    Me.m_soe_quo_confirm_dlg = Create__Instance__(Me.m_soe_quo_confirm_dlg)
+                    Return Me.m_soe_quo_confirm_dlg
+                End Get
+                Set(ByVal value As QuotationConfirmDialog)
+                    If value Is Me.m_soe_quo_confirm_dlg Then Return
+                    If value IsNot Nothing Then Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    Me.Dispose__Instance__(Me.m_soe_quo_confirm_dlg)
+                End Set
+            End Property
         End Class
     End Module
 End Namespace
