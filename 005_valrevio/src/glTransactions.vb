@@ -749,7 +749,7 @@ Public Class glTransactions
     End Function
 
     ''' <summary>
-    ''' Sends only the staged lines as "Table1", with refundID, under the Refunds journal name. No
+    ''' Sends only the staged lines as "Table1", with refundID, under the journal jr names. No
     ''' posting date is sent.
     ''' </summary>
     Public Function PostAccountRefunds(jr As ReportEnums.journalName, refundID As Integer) As Integer

@@ -382,9 +382,6 @@ Public Class Enum1
         BankPrePayments = 5 'Bank Prepayments
         SalesVouchers = 6
         SalesDiscounts = 7
-        ' RefundPaymentUpdate1 knows only the sales and purchase ledgers; Refunds, sent by
-        ' glTransactions.PostAccountRefunds, matches neither.
-        Refunds = 8
         Sales_Ledger = Sales
         jrSalesJr = Sales
         tmx = Sales
