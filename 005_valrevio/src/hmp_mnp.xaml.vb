@@ -385,6 +385,105 @@ Partial Public Class DashboardPage
         NavigationService.Navigate(New DispMnpPage)
     End Sub
 
+    Private Sub lnkSettingsNav_Click(sender As Object, e As RoutedEventArgs)
+        If UserPermissions.NavigateCompanyAdministration Then
+            NavigationService.Navigate(New SettingsPage)
+        End If
+    End Sub
+
+    Private Sub lnkImportItemsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ImportItemsPage)
+    End Sub
+
+    Private Sub lnkImportSalePricesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New SalePriceImportPage)
+    End Sub
+
+    Private Sub lnkImportPlantAssetsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New PlantAssetsImportPage)
+    End Sub
+
+    Private Sub lnkStockTakesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New StockTakePage2)
+    End Sub
+
+    Private Sub lnkAssembliesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New InventoryAssyIndexPage)
+    End Sub
+
+    Private Sub lnkReceivingNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New InventoryReceivingPage)
+    End Sub
+
+    Private Sub lnkStockValuationNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New StockValuationPage)
+    End Sub
+
+    Private Sub lnkCostCodesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New CostCodesPage)
+    End Sub
+
+    Private Sub lnkNewQuotationNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New QuotePage)
+    End Sub
+
+    Private Sub lnkPickListsNav_Click(sender As Object, e As RoutedEventArgs)
+        ' A pick list is made for a sales order chosen on this page.
+        NavigationService.Navigate(New SalesOrdersPage(0))
+    End Sub
+
+    Private Sub lnkStockOrdersNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ProductionOrderPage("", 0))
+    End Sub
+
+    Private Sub lnkOrderStatusNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ProdOrderStatPage(""))
+    End Sub
+
+    Private Sub lnkSalesChartsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New TrendChartPage(ReportEnums.ChartMainCategories.Sales))
+    End Sub
+
+    Private Sub lnkJournalsToPostNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New AccGlPostPage)
+    End Sub
+
+    Private Sub lnkGeneralJournalNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New GeneralJournalPage)
+    End Sub
+
+    Private Sub lnkAccountComparisonNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New AccountComparisonPage)
+    End Sub
+
+    Private Sub lnkAccountDefaultsNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New AccountDefaultsPage)
+    End Sub
+
+    Private Sub lnkAccountAttributesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New AccountAttributesPage)
+    End Sub
+
+    Private Sub lnkTaxNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New TaxLocationPage)
+    End Sub
+
+    Private Sub lnkVatReturnNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New VatReturnPage)
+    End Sub
+
+    Private Sub lnkCurrenciesNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New ForeignAgeingLossGainPage)
+    End Sub
+
+    Private Sub lnkAgeingSLNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New AgeingInvoicesPage("SL"))
+    End Sub
+
+    Private Sub lnkAgeingPLNav_Click(sender As Object, e As RoutedEventArgs)
+        NavigationService.Navigate(New AgeingInvoicesPage("PL"))
+    End Sub
+
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As MouseEventArgs)
         ' These handlers are attached only to TextBlocks in the XAML, so the cast holds as long as
         ' that stays true.
