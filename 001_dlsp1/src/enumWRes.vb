@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Status codes that oeDB returns in place of a record count or ID. Each lies between 1 and 98,
-''' the band the client reads as a failure; 99 means success.
+''' within the band below 99 that the client reads as a failure; 99 means success.
 ''' </summary>
 Public Enum enumWRes As Integer
     NoDebtorAccount = 1
