@@ -1956,13 +1956,11 @@ CREATE PROCEDURE dbo.oe_sp_act_sum2
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Best sellers in the period by quantity.
-  SELECT TOP 10 l.ItemNumber, i.ItemDesc AS [Description], sum(l.Disp) AS Quantity,
-    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) / CASE WHEN sum(l.Disp) = 0 THEN 1 ELSE sum(l.Disp) END AS UnitPrice,
-    sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS Net
-  FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
-  WHERE l.DispDate BETWEEN @fromDate AND @tillDate
-  GROUP BY l.ItemNumber, i.ItemDesc ORDER BY Quantity DESC
+  -- Top sale prices: the items shipped in the period at each net unit price, dearest first.
+  SELECT x.ItemNumber, i.ItemDesc AS [Description], sum(x.Disp) AS Quantity, x.UnitPrice, sum(x.Disp * x.UnitPrice) AS Net
+  FROM (SELECT ItemNumber, Disp, UnitPrice * (1 - isnull(LineDiscount, 0)) AS UnitPrice FROM dbo.ar_oe_lns
+        WHERE DispDate BETWEEN @fromDate AND @tillDate) x LEFT JOIN dbo.inv_in i ON x.ItemNumber = i.ItemNumber
+  GROUP BY x.ItemNumber, i.ItemDesc, x.UnitPrice ORDER BY x.UnitPrice DESC, x.ItemNumber
 END
 GO
 
