@@ -1941,7 +1941,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Best sellers in the period by value.
-  SELECT TOP 10 l.ItemNumber, i.ItemDesc AS [Description], sum(l.Disp) AS Quantity,
+  SELECT l.ItemNumber, i.ItemDesc AS [Description], sum(l.Disp) AS Quantity,
     sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) / CASE WHEN sum(l.Disp) = 0 THEN 1 ELSE sum(l.Disp) END AS UnitPrice,
     sum(l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0))) AS Net
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
