@@ -33,6 +33,13 @@ Public Class SqlScriptTests
         Return Batches(Script(baseName, name)).SelectMany(Function(b) Parse(b, name).Batches.SelectMany(Function(x) x.Statements))
     End Function
 
+    ' Each table the tables script creates, with its column names.
+    Private Shared Function TableColumns() As Dictionary(Of String, HashSet(Of String))
+        Return Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
+            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
+            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+    End Function
+
     <Fact>
     Public Sub EveryScriptParsesPieceByPieceAsRunScriptSendsIt()
         Dim all = ScriptNames.Select(Function(n) Tuple.Create("database_scripts", n)).Concat({Tuple.Create("database_scripts_updates", "updateto1_3_1")})
@@ -86,13 +93,10 @@ Public Class SqlScriptTests
 
     <Fact>
     Public Sub EveryTableColumnAndFunctionTheInlineSqlNamesIsCreated()
-        Dim tables = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).Select(Function(t) t.SchemaObjectName.BaseIdentifier.Value)
+        Dim columns = TableColumns()
         Dim functions = Statements("database_scripts", "udf_functions").OfType(Of CreateFunctionStatement).Select(Function(f) f.Name.BaseIdentifier.Value)
         Dim wantTables As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim wantFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        Dim columns = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
-            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
-            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
         Dim sqlWords As New HashSet(Of String)({"where", "on", "set", "join", "left", "inner", "cross", "outer", "order", "group", "select", "values", "with", "union"}, StringComparer.OrdinalIgnoreCase)
         Dim missingColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In DataLayerFiles()
@@ -128,7 +132,7 @@ Public Class SqlScriptTests
             Next
         Next
         Assert.True(wantTables.Count > 100)
-        Assert.Empty(wantTables.Except(tables, StringComparer.OrdinalIgnoreCase))
+        Assert.Empty(wantTables.Except(columns.Keys, StringComparer.OrdinalIgnoreCase))
         Assert.Equal(11, wantFunctions.Count)
         Assert.Empty(wantFunctions.Except(functions, StringComparer.OrdinalIgnoreCase))
         Assert.True(missingColumns.Count = 0, String.Join(", ", missingColumns))
@@ -137,9 +141,7 @@ Public Class SqlScriptTests
     <Fact>
     Public Sub EveryColumnTheScriptsNameExistsInItsTable()
         ' A column a table lacks makes CREATE PROCEDURE or a seed INSERT fail, which stops the script.
-        Dim columns = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
-            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
-            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+        Dim columns = TableColumns()
         Dim faults As New List(Of String)
         For Each proc In {"procedures", "udf_functions", "defaultproductiondata", "defaultaccountdata"}.SelectMany(Function(n) Statements("database_scripts", n))
             Dim name = If(TryCast(proc, CreateProcedureStatement)?.ProcedureReference.Name, TryCast(proc, CreateFunctionStatement)?.Name)?.BaseIdentifier.Value
