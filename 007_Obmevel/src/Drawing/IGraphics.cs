@@ -24,7 +24,6 @@ namespace Obmevel.Drawing
         void RestoreClip();
         void SaveState();
         void RestoreState();
-        void Transform(System.Drawing.Drawing2D.Matrix matrix);
         void RotateAxes(float xCenter, float yCenter, float angle);
 
         float CharWidth(char ch);
