@@ -11,7 +11,6 @@ namespace Obmevel.Drawing.Imaging.Converters
     public interface IConverter
     {
         ConverterType Type { get; }
-        Image Convert(Image image);
         MemoryStream Store(Image image);
         bool Equals(IConverter converter);
     }
@@ -40,11 +39,6 @@ namespace Obmevel.Drawing.Imaging.Converters
         public ConverterType Type
         {
             get { return ConverterType.RGB; }
-        }
-
-        public Image Convert(Image image)
-        {
-            return image;
         }
 
         public MemoryStream Store(Image image)
