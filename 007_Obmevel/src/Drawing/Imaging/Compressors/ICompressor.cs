@@ -42,7 +42,7 @@ namespace Obmevel.Drawing.Imaging.Compressors
 
         public FlateCompressor(Compression.Flate.Engine engine)
         {
-            _engine = engine ?? new Compression.Flate.Engine();
+            _engine = engine;
         }
 
         public CompressorType Type
@@ -52,7 +52,7 @@ namespace Obmevel.Drawing.Imaging.Compressors
 
         public MemoryStream Compress(Image image, IConverter converter)
         {
-            MemoryStream samples = (converter ?? new RGBConverter()).Store(image);
+            MemoryStream samples = converter.Store(image);
             samples.Position = 0;
             return _engine.Deflate(samples);
         }
