@@ -20,7 +20,7 @@ Partial Public Class SalesVouchersPage
             Dim channel As gartara.ISales = ChannelFactoryS.CreateChannel
             Dim dt As DataTable = channel.VoucherJournalLoad(gl, m_AccountID, 0, My.Settings.UserID, m_UserS)
             CType(channel, ICommunicationObject).Close()
-            showRecords(dt, dgVouchers, lblStatus, "RecordID")
+            showRecords(dt, dgVouchers, lblStatus)
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
         End Try
