@@ -24,7 +24,6 @@ Partial Public Class AccountTransactionsPage
     End Sub
 
     Private Sub Page_Loaded(sender As Object, e As RoutedEventArgs)
-        If KeepAlive Then Exit Sub
         Title = Functions1.EntityHeader(m_Ledger) & " Transactions"
         WindowTitle = Title
         getHeader()

@@ -11,7 +11,6 @@ Partial Public Class PrePaymentsPage
     Private lf As Integer = 0
 
     Private Sub Page_Loaded(sender As Object, e As RoutedEventArgs)
-        If KeepAlive Then Exit Sub
         DatePickerTransaction.SelectedDate = Now
         lf = 1
         loadPayments()

@@ -21,7 +21,6 @@ Partial Public Class TaxInvoiceTaxPage
     End Sub
 
     Private Sub Page_Loaded(sender As Object, e As RoutedEventArgs)
-        If KeepAlive Then Exit Sub
         Title = If(m_Ledger = "PL", "Purchase", "Sales") & " Invoice Tax"
         WindowTitle = Title
         DatePickerTransaction.SelectedDate = Now
