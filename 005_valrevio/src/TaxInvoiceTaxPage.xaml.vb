@@ -3,7 +3,8 @@ Imports gartara
 
 ''' <summary>
 ''' The month's tax on purchase ("PL") or sales ("SL") invoices and notes, by tax location and tax
-''' code, with the lines behind the selected total; a total can be marked paid or not paid.
+''' code, with the month's tax lines of the selected total's source (rptTxDetail filters by source
+''' only); a total can be marked paid or not paid.
 ''' </summary>
 Partial Public Class TaxInvoiceTaxPage
 
