@@ -219,11 +219,8 @@ Partial Public Class AccountComparisonPage
     ''' </summary>
     Private Sub loadPage()
         If lf = 0 OrElse cmbFilter.SelectedIndex < 0 Then Exit Sub
-        If wfdateTimePicker.Enabled Then
-            fromDate = New Date(wfdateTimePicker.Value.Year, wfdateTimePicker.Value.Month, 1)
-            tillDate = fromDate.AddMonths(1).AddDays(-1)
-        End If
-        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
+        settings.DateInterval(wfdateTimePicker, True, fromDate, tillDate)
+        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate, .tillDate = tillDate}
         Try
             Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
             dgv1.DataSource = ws.loadglRpt2Yr(gl, dtAccountType.Rows(cmbFilter.SelectedIndex)("TypeID"), My.Settings.UserID, m_UserS).Tables(0)

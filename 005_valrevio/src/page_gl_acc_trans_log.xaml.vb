@@ -655,12 +655,8 @@ Partial Public Class AccountGlJournalPage
     ''' </summary>
     Private Sub loadJournalDetails()
         If lf = 0 Then Exit Sub
-        If wfdateTimeDayPicker.Enabled Then
-            Dim d As Date = wfdateTimeDayPicker.Value.Date
-            fromDate = If(chkMonthInterval.IsChecked = True, New Date(d.Year, d.Month, 1), d)
-            tillDate = If(chkMonthInterval.IsChecked = True, fromDate.AddMonths(1).AddDays(-1), d)
-        End If
-        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
+        settings.DateInterval(wfdateTimeDayPicker, chkMonthInterval.IsChecked = True, fromDate, tillDate)
+        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate, .tillDate = tillDate}
         Try
             Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
             dtRecords = ws.glAccountTransactions(m_AccountID, gl, My.Settings.UserID, m_UserS).Tables(0)
