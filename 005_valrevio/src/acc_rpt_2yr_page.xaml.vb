@@ -184,7 +184,6 @@ Partial Public Class AccountComparisonPage
     Private Sub btnNext_Click(sender As Object, e As RoutedEventArgs)
         wfdateTimePicker.Value = wfdateTimePicker.Value.AddMonths(1)
     End Sub
-
     Private Sub readDataset()
         Try
             For i = 0 To dgv1.Columns.Count - 1

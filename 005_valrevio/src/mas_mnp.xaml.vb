@@ -112,7 +112,6 @@ Partial Public Class ActivitySummaryPage3 : Inherits Page
         If Not ValidateDatePickerSelectionChanged() Then Exit Sub
         loadActivitySummaryShipments()
     End Sub
-
     Private Sub Page_UnLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
 
     End Sub
