@@ -134,7 +134,7 @@ Partial Public Class ItemCatalogImagePage
         If Me.NavigationService.CanGoBack Then
             Me.NavigationService.GoBack()
         Else
-            ' With no back history, opens the home page in a new window.
+            ' With no back history, opens the home page in this window.
             Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
     End Sub

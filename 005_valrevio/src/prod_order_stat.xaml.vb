@@ -161,7 +161,7 @@ Partial Public Class ProdOrderStatPage
         frmHelp.Show()
     End Sub
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs)
-        ' With no page to go back to, a new window opens the main page.
+        ' With no page to go back to, the main page opens in this window.
         If (NavigationService.CanGoBack) Then
             NavigationService.GoBack()
         Else

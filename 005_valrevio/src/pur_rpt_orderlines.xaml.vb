@@ -94,7 +94,7 @@ Partial Public Class PurchaseOrderLinesPage
         If NavigationService.CanGoBack Then
             NavigationService.GoBack()
         Else
-            ' Without back history, a new navigation window is created for the home page.
+            ' Without back history, the home page opens in this window.
             Me.NavigationService.Navigate(New Uri("hmp_mnp.xaml", UriKind.Relative))
         End If
 
