@@ -968,7 +968,7 @@ Partial Public Class ItemCostPage
             tillDate = frm.DateTo.SelectedDate
 
             Dim ti As TabItem = tab1.SelectedItem
-            loadPage(ti.Name.ToString, False)
+            loadPage(ti.Name.ToString, True)
 
         End If
 
