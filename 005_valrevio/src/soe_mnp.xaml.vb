@@ -120,11 +120,9 @@ Partial Public Class SoeMnpPage
     ''' (activitySummaryOE).
     ''' </summary>
     Private Function loadActivitySummary() As Boolean
-        If Not DatePickerTransaction.SelectedDate.HasValue Then Return False
+        Dim gl As New gartara.serviceDataContracts.glData
+        If Not settings.DateInterval(DatePickerTransaction, gl) Then Return False
         Try
-            Dim gl As New gartara.serviceDataContracts.glData
-            gl.tillDate = DatePickerTransaction.SelectedDate.Value.Date.AddDays(1).AddMilliseconds(-1)
-            gl.fromDate = gl.tillDate.Date
             Dim s As gartara.ISales = ChannelFactoryS.CreateChannel
             dsRecords = s.activitySummaryOE(gl, My.Settings.UserID, m_UserS)
             CType(s, System.ServiceModel.ICommunicationObject).Close()
