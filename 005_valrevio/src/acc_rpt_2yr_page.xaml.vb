@@ -184,7 +184,6 @@ Partial Public Class AccountComparisonPage
     Private Sub btnNext_Click(sender As Object, e As RoutedEventArgs)
         wfdateTimePicker.Value = wfdateTimePicker.Value.AddMonths(1)
     End Sub
-
     Private Sub readDataset()
         Try
             For i = 0 To dgv1.Columns.Count - 1
@@ -219,11 +218,8 @@ Partial Public Class AccountComparisonPage
     ''' </summary>
     Private Sub loadPage()
         If lf = 0 OrElse cmbFilter.SelectedIndex < 0 Then Exit Sub
-        If wfdateTimePicker.Enabled Then
-            fromDate = New Date(wfdateTimePicker.Value.Year, wfdateTimePicker.Value.Month, 1)
-            tillDate = fromDate.AddMonths(1).AddDays(-1)
-        End If
-        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
+        settings.DateInterval(wfdateTimePicker, True, fromDate, tillDate)
+        Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate, .tillDate = tillDate}
         Try
             Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
             dgv1.DataSource = ws.loadglRpt2Yr(gl, dtAccountType.Rows(cmbFilter.SelectedIndex)("TypeID"), My.Settings.UserID, m_UserS).Tables(0)
