@@ -33,11 +33,18 @@ Public Class SqlScriptTests
         Return Batches(Script(baseName, name)).SelectMany(Function(b) Parse(b, name).Batches.SelectMany(Function(x) x.Statements))
     End Function
 
-    ' Each table the tables script creates, with its column names.
+    ' Each table and view the tables script creates, with its column names.
     Private Shared Function TableColumns() As Dictionary(Of String, HashSet(Of String))
-        Return Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
+        Dim all = Statements("database_scripts", "tables")
+        Dim result = all.OfType(Of CreateTableStatement).ToDictionary(
             Function(t) t.SchemaObjectName.BaseIdentifier.Value,
             Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+        For Each v In all.OfType(Of CreateViewStatement)
+            Dim names = DirectCast(v.SelectStatement.QueryExpression, QuerySpecification).SelectElements.OfType(Of SelectScalarExpression).
+                Select(Function(e) If(e.ColumnName?.Value, DirectCast(e.Expression, ColumnReferenceExpression).MultiPartIdentifier.Identifiers.Last().Value))
+            result(v.SchemaObjectName.BaseIdentifier.Value) = New HashSet(Of String)(names, StringComparer.OrdinalIgnoreCase)
+        Next
+        Return result
     End Function
 
     <Fact>

@@ -23,12 +23,12 @@ BEGIN
   DECLARE @NewID int
   IF @IsDefault = 1
     UPDATE dbo.add_adr SET IsDefault = 0 WHERE AccountID = @AccountID AND SourceID = @SourceID AND TypeID = @TypeID
-  INSERT dbo.add_adr (SourceID, AccountID, AddLine1, AddLine2, AddLine3, AddPostCode, AddLine4, TelNo, eMail, FaxNo, Contact, IsDefault, TypeName, TypeID, UseName)
-  VALUES (@SourceID, @AccountID, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddLine4, @TelNo, @eMail, @FaxNo, @Contact, @IsDefault, @TypeName, @TypeID, 0)
+  INSERT dbo.add_adr (SourceID, AccountID, AddLine1, AddLine2, AddLine3, AddPostCode, AddLine4, TelNo, eMail, FaxNo, Contact, IsDefault, TypeName, TypeID, UseName, LastUpdated)
+  VALUES (@SourceID, @AccountID, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddLine4, @TelNo, @eMail, @FaxNo, @Contact, @IsDefault, @TypeName, @TypeID, 0, getdate())
   SET @NewID = SCOPE_IDENTITY()
   IF @CopyAll = 1
-    INSERT dbo.add_adr (SourceID, AccountID, AddLine1, AddLine2, AddLine3, AddPostCode, AddLine4, TelNo, eMail, FaxNo, Contact, IsDefault, TypeName, TypeID, UseName)
-    SELECT @SourceID, @AccountID, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddLine4, @TelNo, @eMail, @FaxNo, @Contact, 1, @TypeName, t.CodeID, 0
+    INSERT dbo.add_adr (SourceID, AccountID, AddLine1, AddLine2, AddLine3, AddPostCode, AddLine4, TelNo, eMail, FaxNo, Contact, IsDefault, TypeName, TypeID, UseName, LastUpdated)
+    SELECT @SourceID, @AccountID, @AddLine1, @AddLine2, @AddLine3, @AddPostCode, @AddLine4, @TelNo, @eMail, @FaxNo, @Contact, 1, @TypeName, t.CodeID, 0, getdate()
     FROM dbo.app_lbl_str3 t
     WHERE t.TypeID = 3 AND t.CodeID <> @TypeID
       AND NOT EXISTS (SELECT 1 FROM dbo.add_adr a WHERE a.AccountID = @AccountID AND a.SourceID = @SourceID AND a.TypeID = t.CodeID)
@@ -43,7 +43,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   SELECT AddressID, TypeID, TypeName AS [Name], AddLine1 AS Street, AddLine2 AS Line2, AddLine3 AS Line3,
-    AddPostCode AS PostCode, AddLine4 AS Country, TelNo, eMail, FaxNo, Contact, IsDefault, isnull(UseName, 0) AS UseName
+    AddPostCode AS PostCode, AddLine4 AS Country, TelNo, eMail, FaxNo, Contact, IsDefault, isnull(UseName, 0) AS UseName, LastUpdated
   FROM dbo.add_adr WHERE SourceID = @SourceID AND AccountID = @AccountID ORDER BY TypeID, AddressID
 END
 GO
@@ -54,7 +54,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   SELECT AddressID, SourceID, AccountID, TypeID, TypeName AS [Name], AddLine1 AS Street, AddLine2 AS Line2, AddLine3 AS Line3,
-    AddPostCode AS PostCode, AddLine4 AS Country, TelNo, eMail, FaxNo, Contact, IsDefault, isnull(UseName, 0) AS UseName
+    AddPostCode AS PostCode, AddLine4 AS Country, TelNo, eMail, FaxNo, Contact, IsDefault, isnull(UseName, 0) AS UseName, LastUpdated
   FROM dbo.add_adr WHERE AddressID = @AddressID
 END
 GO
@@ -84,11 +84,11 @@ BEGIN
     UPDATE dbo.add_adr SET IsDefault = 0 WHERE AccountID = @AccountID AND SourceID = @SourceID AND TypeID = @TypeID
   UPDATE dbo.add_adr SET AddLine1 = @AddLine1, AddLine2 = @AddLine2, AddLine3 = @AddLine3, AddPostCode = @AddPostCode,
     AddLine4 = @AddLine4, TelNo = @TelNo, eMail = @eMail, FaxNo = @FaxNo, Contact = @Contact, IsDefault = @IsDefault,
-    TypeName = @TypeName, TypeID = @TypeID, UseName = @UseName
+    TypeName = @TypeName, TypeID = @TypeID, UseName = @UseName, LastUpdated = getdate()
   WHERE AddressID = @AddressID
   IF @CopyAll = 1
     UPDATE dbo.add_adr SET AddLine1 = @AddLine1, AddLine2 = @AddLine2, AddLine3 = @AddLine3, AddPostCode = @AddPostCode,
-      AddLine4 = @AddLine4, TelNo = @TelNo, eMail = @eMail, FaxNo = @FaxNo, Contact = @Contact
+      AddLine4 = @AddLine4, TelNo = @TelNo, eMail = @eMail, FaxNo = @FaxNo, Contact = @Contact, LastUpdated = getdate()
     WHERE AccountID = @AccountID AND SourceID = @SourceID AND AddressID <> @AddressID
 END
 GO
@@ -504,9 +504,9 @@ AS
 BEGIN
   SET NOCOUNT ON
   INSERT dbo.sl_acc (AccountName, TypeID, CurrencyID, StatusID, RegionID, ShipMethodID, LocCodeID, CreditLimit, TaxNo, Website,
-    UserName, aPassWord, Balance, BBalance, rBalance, Discount, IsActive, DateRaised, LastUpdated)
+    UserName, aPassWord, Balance, BBalance, rBalance, Discount, IsActive, DateRaised, LastUpdated, ConversionRate)
   VALUES (@AccountName, @TypeID, @CurrencyID, @StatusID, @RegionID, @ShipMethodID, @LocCodeID, @CreditLimit, @TaxNo, @Website,
-    @UserName, @Password, 0, 0, 0, 0, 1, getdate(), getdate())
+    @UserName, @Password, 0, 0, 0, 0, 1, getdate(), getdate(), (SELECT ConversionRate FROM dbo.cmp_cur WHERE CurrencyID = @CurrencyID))
   SELECT SCOPE_IDENTITY()
 END
 GO
@@ -1012,18 +1012,19 @@ BEGIN
   -- Opens a purchase or production job for @SAQ of an item. @JobNoID 0 takes a new ID from
   -- pro_id; a given ID is kept (a sales line's WorkOrderID). A build item also opens a job for
   -- each component of its bill of materials (source 200), each exploded in turn. The job's ID
-  -- comes back in @JobNoID.
+  -- comes back in @JobNoID. bomKey is the top job of the tree and bomDepth the level below it.
   IF isnull(@JobNoID, 0) = 0 BEGIN
     INSERT dbo.pro_id (DateRaised) VALUES (getdate())
     SET @JobNoID = SCOPE_IDENTITY()
   END
   INSERT dbo.pro_cur (JobNoID, WorkOrderID, JobNo, ItemNumber, ParentItem, ParentJobNoID, AssyQty, DateReq, OrderSourceID, CustomerID,
     reservLine, OrderQty, OrQty, ArQty, RQty, RInvQty, BuildBuy, StatusID, DateRaised, UnitPrice, SupplierID, AccountID, ContractNo,
-    uomID, uomMultiple, ConversionRate, OrderLoaded, StockOrderX, OrphanOrder)
+    uomID, uomMultiple, ConversionRate, OrderLoaded, StockOrderX, OrphanOrder, bomKey, bomDepth)
   SELECT @JobNoID, @WorkOrderID, @JobNo, i.ItemNumber, @ParentItem, @ParentJobNoID, @AssyQty, @DateReq, @OrderSourceID, @CustomerID,
     CASE WHEN @reserveLine > 0 THEN 1 ELSE 0 END, @SAQ, @SAQ, 0, 0, 0, i.BuildBuy, 1, getdate(),
     isnull(c.UnitPrice, isnull(i.AvgVal, 0)), isnull(c.AccountID, 0), isnull(c.AccountID, 0), c.ContractNo,
-    isnull(c.uomID, i.uomID), 1, 1, 0, 0, 0
+    isnull(c.uomID, i.uomID), 1, 1, 0, 0, 0,
+    isnull((SELECT p.bomKey FROM dbo.pro_cur p WHERE p.JobNoID = @ParentJobNoID), @JobNoID), isnull((SELECT p.bomDepth + 1 FROM dbo.pro_cur p WHERE p.JobNoID = @ParentJobNoID), 0)
   FROM dbo.inv_in i
     OUTER APPLY (SELECT TOP 1 s.AccountID, s.UnitPrice, s.ContractNo, s.uomID FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
   WHERE i.ItemNumber = @ItemNumber
@@ -1768,9 +1769,9 @@ BEGIN
   SET @WorkOrderID = SCOPE_IDENTITY()
   INSERT dbo.oe_lns (WorkOrderID, WorkOrder, AccountID, UserID, ItemNumber, OrderTypeID, ContractNo, OrderQty, UnitPrice, ItemDiscount, DateReq,
     DateRaised, ShipMethodID, AddressID, CustOrderRef, SalesOrder, ConversionRate, SourceID, uomID, uomMultiple, StatusID, JobNoID, OrderSourceID,
-    Disp, ShippedQty, StockOrderX)
+    Disp, ShippedQty, StockOrderX, OrderPO, ArQty)
   VALUES (@WorkOrderID, @WorkOrder, @AccountID, @UserID, @ItemNumber, @ItemOrderTypeID, @ContractNo, @OrderQty, @UnitPrice, @ItemDiscount, @DateReq,
-    getdate(), @ShipMethodID, @AddressID, @CustOrderRef, @SalesOrderRef, @ConversionRate, @SourceID, @uomID, @uomMultiple, 1, 0, 201, 0, 0, 0)
+    getdate(), @ShipMethodID, @AddressID, @CustOrderRef, @SalesOrderRef, @ConversionRate, @SourceID, @uomID, @uomMultiple, 1, 0, 201, 0, 0, 0, @CustOrderRef, 0)
   IF @op = 1 AND EXISTS (SELECT 1 FROM dbo.inv_in WHERE ItemNumber = @ItemNumber AND isnull(NonStock, 0) = 0) BEGIN
     DECLARE @JobNoID int = @WorkOrderID, @Parent nvarchar(50) = isnull((SELECT Label FROM dbo.app_lbl_gen WHERE Code = 'PARENTSALEITEM'), 'SALES ORDER')
     EXEC dbo.int_add_jobno @WorkOrderID, @WorkOrder, @ItemNumber, @Parent, -1, 1, @DateReq, 201, @AccountID, 0, @OrderQty, @JobNoID OUTPUT
@@ -1792,8 +1793,8 @@ BEGIN
     DELETE dbo.pro_cur WHERE (JobNoID = @JobNoID OR ParentJobNoID = @JobNoID) AND isnull(ArQty, 0) = 0
   END
   DELETE dbo.sh_pk WHERE LineID = @WorkOrderID AND isnull(BomMode, 0) = 0
-  INSERT dbo.ar_lns_del (ItemNumber, JobNo, OrderQty, DateRaised, DateReq, DelDate, BuildBuy)
-  SELECT ItemNumber, WorkOrder, OrderQty, DateRaised, DateReq, getdate(), 0 FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
+  INSERT dbo.ar_lns_del (ItemNumber, JobNo, OrderQty, DateRaised, DateReq, DelDate, BuildBuy, AccountID)
+  SELECT ItemNumber, WorkOrder, OrderQty, DateRaised, DateReq, getdate(), 0, AccountID FROM dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
   DELETE dbo.oe_lns WHERE WorkOrderID = @WorkOrderID
 END
 GO
@@ -1813,7 +1814,15 @@ CREATE PROCEDURE dbo.oe_line_update
 AS
 BEGIN
   SET NOCOUNT ON
-  UPDATE dbo.oe_lns SET DateReq = @RequiredDate, OrderQty = @OrderQty, CustOrderRef = @CustOrderRef, UnitPrice = @UnitPrice,
+  -- The current-orders grid marks its call 'lineupdatex' with quantity -1 and placeholders: it
+  -- changes the acknowledged date only. The order line page sends the price as it shows it (per
+  -- sale unit, in the customer's currency); it is stored as oe_insert_wo stores it.
+  IF @CustOrderRef = 'lineupdatex' BEGIN
+    UPDATE dbo.oe_lns SET AckDate = @AckDate WHERE WorkOrderID = @WorkOrderID
+    RETURN
+  END
+  UPDATE dbo.oe_lns SET DateReq = @RequiredDate, OrderQty = @OrderQty, CustOrderRef = @CustOrderRef, OrderPO = @CustOrderRef,
+    UnitPrice = @UnitPrice / CASE WHEN isnull(ConversionRate, 0) = 0 THEN 1 ELSE ConversionRate END / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END,
     ItemDiscount = @ItemDiscount, AckDate = @AckDate, ShipMethodID = @ShipMethodID, StatusID = @StatusID, ContractNo = @ContractNo,
     OrderTypeID = @OrderTypeID
   WHERE WorkOrderID = @WorkOrderID
@@ -1856,7 +1865,7 @@ BEGIN
     q.AccountID, q.AccountID AS AccountNo, coalesce(a.AccountName, n.AccountName, '') AS Customer, q.StatusID, isnull(st.StatusName, '') AS [Status],
     q.Value, q.Value AS TotalValue, q.ShipMethodID, q.CurrencyID, isnull(cur.CurrencySymbol, '') AS CurrencySymbol, q.ConversionRate, q.SourceID, q.Converted,
     n.Contact, n.TelNo AS telNo, n.eMail, n.AddLine1, n.AddLine2, n.AddLine3, n.AddPostCode, n.AddCountry, n.RegionID, n.TaxLocationID, n.TypeID,
-    n.LastContacted AS Contacted
+    coalesce(n.LastContacted, q.LastUpdated) AS Contacted
   FROM dbo.oe_quo q LEFT JOIN dbo.sl_acc a ON q.AccountID = a.AccountID LEFT JOIN dbo.oe_quo_nc n ON q.RecordID = n.RecordID
     LEFT JOIN dbo.pro_st st ON q.StatusID = st.StatusID LEFT JOIN dbo.cmp_cur cur ON q.CurrencyID = cur.CurrencyID
   WHERE (@RecordID > 0 AND q.RecordID = @RecordID)
@@ -1928,8 +1937,10 @@ CREATE PROCEDURE dbo.oe_quo_nc_update
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Records contact with a prospect; @Delete 99 closes the quotation.
+  -- Records contact with a prospect, or on a customer's quotation (no oe_quo_nc row) in
+  -- oe_quo.LastUpdated, which oe_quo_index_load returns as Contacted; @Delete 99 closes the quotation.
   UPDATE dbo.oe_quo_nc SET LastContacted = @LastContacted, Deleted = CASE WHEN @Delete = 99 THEN 1 ELSE isnull(Deleted, 0) END WHERE RecordID = @RecordID
+  IF @@ROWCOUNT = 0 UPDATE dbo.oe_quo SET LastUpdated = @LastContacted WHERE RecordID = @RecordID
   IF @Delete = 99 UPDATE dbo.oe_quo SET StatusID = 13, LastUpdated = getdate() WHERE RecordID = @RecordID
 END
 GO
@@ -2219,9 +2230,9 @@ AS
 BEGIN
   SET NOCOUNT ON
   INSERT dbo.pl_acc (AccountName, TypeID, CurrencyID, StatusID, RegionID, ShipMethodID, LocCodeID, CreditLimit, TaxNo, Website,
-    UserName, aPassWord, Balance, BBalance, rBalance, Discount, IsActive, DateRaised, LastUpdated)
+    UserName, aPassWord, Balance, BBalance, rBalance, Discount, IsActive, DateRaised, LastUpdated, ConversionRate)
   VALUES (@AccountName, @TypeID, @CurrencyID, @StatusID, @RegionID, @ShipMethodID, @LocCodeID, @CreditLimit, @TaxNo, @Website,
-    @UserName, @Password, 0, 0, 0, 0, 1, getdate(), getdate())
+    @UserName, @Password, 0, 0, 0, 0, 1, getdate(), getdate(), (SELECT ConversionRate FROM dbo.cmp_cur WHERE CurrencyID = @CurrencyID))
   SELECT SCOPE_IDENTITY()
 END
 GO
@@ -2420,8 +2431,8 @@ BEGIN
   END
   CLOSE c
   DEALLOCATE c
-  INSERT dbo.ar_lns_del (ItemNumber, JobNo, OrderQty, DateRaised, DateReq, DelDate, BuildBuy)
-  SELECT ItemNumber, JobNo, OrderQty, DateRaised, DateReq, getdate(), BuildBuy FROM dbo.pro_cur WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
+  INSERT dbo.ar_lns_del (ItemNumber, JobNo, OrderQty, DateRaised, DateReq, DelDate, BuildBuy, AccountID)
+  SELECT ItemNumber, JobNo, OrderQty, DateRaised, DateReq, getdate(), BuildBuy, AccountID FROM dbo.pro_cur WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
   DELETE dbo.pro_batch WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
   DELETE dbo.pro_cur WHERE JobNoID IN (SELECT JobNoID FROM @jobs)
   UPDATE dbo.oe_lns SET JobNoID = 0 WHERE JobNoID = @JobNoID
@@ -2613,6 +2624,7 @@ BEGIN
   END
   UPDATE dbo.pro_cur SET ArQty = isnull(ArQty, 0) + @QtyReceived, OrQty = isnull(OrQty, 0) - @QtyReceived - isnull(@rejectQty, 0)
   WHERE JobNoID = @JobNoID
+  UPDATE dbo.oe_lns SET ArQty = isnull(ArQty, 0) + @QtyReceived WHERE JobNoID = @JobNoID
   DELETE dbo.pro_cur WHERE JobNoID = @JobNoID AND OrQty <= 0
 END
 GO

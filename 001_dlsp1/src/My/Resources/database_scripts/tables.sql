@@ -14,7 +14,8 @@ CREATE TABLE dbo.add_adr (
   TypeID int NULL,
   FaxNo nvarchar(100) NULL,
   TypeName nvarchar(100) NULL,
-  UseName bit NULL
+  UseName bit NULL,
+  LastUpdated datetime2(2) NULL
 )
 GO
 
@@ -179,7 +180,8 @@ CREATE TABLE dbo.ar_lns_del (
   DelDate datetime2(2) NULL,
   ItemNumber varchar(50) NULL,
   JobNo nvarchar(100) NULL,
-  OrderQty int NULL
+  OrderQty int NULL,
+  AccountID int NULL
 )
 GO
 
@@ -285,7 +287,7 @@ CREATE TABLE dbo.ar_vcr_jr (
   Posted bit NULL,
   Reference nvarchar(100) NULL,
   UsageDate datetime2(2) NULL,
-  Used bit NULL,
+  Used decimal(19,5) NULL,
   Value decimal(19,5) NULL
 )
 GO
@@ -917,15 +919,10 @@ CREATE TABLE dbo.oe_disc (
 )
 GO
 
-CREATE TABLE dbo.oe_disc_jr (
-  TransactionID int IDENTITY(1,1) PRIMARY KEY,
-  AccountID int NULL,
-  CodeID int NULL,
-  RecordID int NULL,
-  StatusID int NULL,
-  Value decimal(19,5) NULL,
-  DateRaised datetime2(2) NULL
-)
+-- The special discounts themselves: activating one (StatusID 22) sets the others to 23 here.
+CREATE VIEW dbo.oe_disc_jr AS
+SELECT RecordID, Code, CodeDescription, DateRaised, LastUpdated, Percentage, StatusID, TotalCost
+FROM dbo.oe_disc
 GO
 
 CREATE TABLE dbo.oe_lns (
@@ -958,7 +955,9 @@ CREATE TABLE dbo.oe_lns (
   UserID int NULL,
   CustOrderRef nvarchar(100) NULL,
   SalesOrder nvarchar(100) NULL,
-  SourceID int NULL
+  SourceID int NULL,
+  OrderPO nvarchar(100) NULL,
+  ArQty int NULL
 )
 GO
 
@@ -1037,20 +1036,8 @@ CREATE TABLE dbo.oe_vcr (
   CodeID int NULL,
   DateRaised datetime2(2) NULL,
   EffectiveTill datetime2(2) NULL,
-  Used bit NULL,
+  Used decimal(19,5) NULL,
   Value decimal(19,5) NULL
-)
-GO
-
-CREATE TABLE dbo.oe_vcr_jr (
-  RecordID int IDENTITY(1,1) PRIMARY KEY,
-  Code nvarchar(100) NULL,
-  CodeDescription nvarchar(100) NULL,
-  DateRaised datetime2(2) NULL,
-  EffectiveTill datetime2(2) NULL,
-  Used bit NULL,
-  Value decimal(19,5) NULL,
-  AccountNo int NULL
 )
 GO
 
@@ -1061,9 +1048,15 @@ CREATE TABLE dbo.oe_vcr_ty (
   CodeDescription nvarchar(100) NULL,
   DateRaised datetime2(2) NULL,
   LastUpdated datetime2(2) NULL,
-  Used bit NULL,
+  Used decimal(19,5) NULL,
   Value decimal(19,5) NULL
 )
+GO
+
+-- The vouchers issued (oe_vcr) with their type, as the voucher check reads them.
+CREATE VIEW dbo.oe_vcr_jr AS
+SELECT v.RecordID, ty.Code, ty.CodeDescription, v.DateRaised, v.EffectiveTill, v.Used, v.Value, v.AccountID AS AccountNo
+FROM dbo.oe_vcr v LEFT JOIN dbo.oe_vcr_ty ty ON v.CodeID = ty.CodeID
 GO
 
 CREATE TABLE dbo.pj_jr_py (
@@ -1273,7 +1266,9 @@ CREATE TABLE dbo.pro_cur (
   LotID int NULL,
   SerialID int NULL,
   dsAccountID int NULL,
-  AckBy nvarchar(50) NULL
+  AckBy nvarchar(50) NULL,
+  bomKey int NULL,
+  bomDepth int NULL
 )
 GO
 
