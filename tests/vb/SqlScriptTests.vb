@@ -115,11 +115,15 @@ Public Class SqlScriptTests
                     wantFunctions.Add(m.Groups(1).Value)
                 Next
                 ' alias.Column, with the alias taken from "from|join|update|into table alias" in the same run.
-                Dim aliases As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                ' An alias that names several tables in one run (two Selects, both "oe") is read as the
+                ' table named in the reference's own Select, else in the next, else in the last before.
+                Dim aliases As New List(Of Tuple(Of String, String, Integer))
                 For Each m As Match In Regex.Matches(run, "\b(?:from|join|update|into)\s+(?:dbo\.)?([@#]?[a-z]\w*)(?:\s+(?:as\s+)?([a-z]\w*))?", RegexOptions.IgnoreCase)
-                    aliases(m.Groups(1).Value) = m.Groups(1).Value
-                    If m.Groups(2).Success AndAlso Not sqlWords.Contains(m.Groups(2).Value) Then aliases(m.Groups(2).Value) = m.Groups(1).Value
+                    aliases.Add(Tuple.Create(m.Groups(1).Value, m.Groups(1).Value, m.Index))
+                    If m.Groups(2).Success AndAlso Not sqlWords.Contains(m.Groups(2).Value) Then aliases.Add(Tuple.Create(m.Groups(2).Value, m.Groups(1).Value, m.Index))
                 Next
+                Dim selects = Regex.Matches(run, "\bselect\b", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(x) x.Index).ToList()
+                Dim segment = Function(at As Integer) selects.Where(Function(x) x <= at).DefaultIfEmpty(-1).Max()
                 ' The columns INSERT lists and UPDATE ... SET write.
                 Dim written = Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*)\s*\(([^)]*)\)", RegexOptions.IgnoreCase).Cast(Of Match).
                     SelectMany(Function(m) m.Groups(2).Value.Split(","c).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Trim().Trim("["c, "]"c)))).
@@ -129,8 +133,11 @@ Public Class SqlScriptTests
                     If Not columns(w.Item1).Contains(w.Item2) Then missingColumns.Add(w.Item1 & "." & w.Item2)
                 Next
                 For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)", RegexOptions.IgnoreCase)
-                    Dim table As String = Nothing
-                    If aliases.TryGetValue(m.Groups(1).Value, table) AndAlso columns.ContainsKey(table) AndAlso Not columns(table).Contains(m.Groups(2).Value) Then missingColumns.Add(table & "." & m.Groups(2).Value)
+                    Dim named = aliases.Where(Function(a) String.Equals(a.Item1, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase)).ToList()
+                    If named.Count = 0 Then Continue For
+                    Dim own = named.Where(Function(a) segment(a.Item3) = segment(m.Index)).ToList()
+                    Dim table = If(own.FirstOrDefault(), If(named.FirstOrDefault(Function(a) a.Item3 > m.Index), named.Last())).Item2
+                    If columns.ContainsKey(table) AndAlso Not columns(table).Contains(m.Groups(2).Value) Then missingColumns.Add(table & "." & m.Groups(2).Value)
                 Next
             Next
             ' Table names handed out as strings (TransactionsDB, rjDB).
