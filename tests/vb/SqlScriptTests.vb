@@ -217,9 +217,11 @@ Public Class SqlScriptTests
         check("pro_st", "StatusID", "StatusName", Nothing, EnumValues(GetType(gartara.Enum1.QuotationStatus)))
         Dim roles = Enumerable.Range(0, 3).Select(Function(i) valrevio.UserRolesCache.RoleID(i)).ToList()
         check("us_roles", "RoleID", "RoleName", Nothing, roles.Select(Function(id) New KeyValuePair(Of String, Integer)(valrevio.UserRolesCache.Name(id), id)))
-        ' The built-in user holds the role the permission checks let through.
+        ' The built-in user holds the role the permission checks let through, under the name the
+        ' sign-in window offers a new database.
         Dim admin = SeedRows("us_users").Single(Function(r) r("TypeID") = "1")
         If valrevio.UserRolesCache.Name(CInt(admin("RoleID"))) <> "Administrator" Then faults.Add("us_users: the built-in user has role " & admin("RoleID"))
+        If admin("UserName") <> valrevio.My.MySettings.Default.NoCompanyUserName Then faults.Add("us_users: the built-in user is " & admin("UserName") & ", the sign-in offers " & valrevio.My.MySettings.Default.NoCompanyUserName)
         Assert.True(faults.Count = 0, String.Join(vbLf, faults))
     End Sub
 

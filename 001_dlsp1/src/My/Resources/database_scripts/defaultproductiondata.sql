@@ -38,6 +38,6 @@ SET IDENTITY_INSERT dbo.us_roles ON
 INSERT dbo.us_roles (RoleID, RoleName, DateRaised) VALUES (2, N'Administrator', getdate()), (3, N'Operations', getdate()), (4, N'Inventory', getdate())
 SET IDENTITY_INSERT dbo.us_roles OFF
 GO
--- The built-in user (TypeID 1), which UserUpdate never deletes.
-INSERT dbo.us_users (UserID, UserName, FirstName, LastName, RoleID, TypeID, DateCreated, LastUpdated) VALUES (1, N'admin', N'System', N'Administrator', 2, 1, getdate(), getdate())
+-- The built-in user (TypeID 1), which UserUpdate never deletes, under the name the sign-in offers a new database.
+INSERT dbo.us_users (UserID, UserName, FirstName, LastName, RoleID, TypeID, DateCreated, LastUpdated) VALUES (1, N'Administrator', N'System', N'Administrator', 2, 1, getdate(), getdate())
 GO
