@@ -353,15 +353,18 @@ CREATE PROCEDURE dbo.cp_details
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The company record the settings and the company screen read, with its currency symbol.
+  -- The company record the settings and the company screen read, with its currency symbol. A
+  -- database holds one company: 0 (the AccountID of a machine or user that never loaded it)
+  -- answers that one. A bar width never set is the program's default, 0.01.
   SELECT d.AccountID, d.AccountName, RegistrationNo, VatNo, FiscalYear, ValMethodID, ImagePath AS CatalogImagePath, Website AS WebSite,
     MassUnit AS massUnit, DimUnit AS dimensionUnit, isnull(InvoiceShip, 0) AS InvoiceShip, isnull(InvoiceRec, 0) AS InvoiceRec,
     isnull(BalBrackets, 0) AS BalBrackets, isnull(OrderPolicy, 0) AS OrderPolicy, isnull(RecordZeroTax, 0) AS RecordZeroTax,
     isnull(ImageDatabase, 0) AS ImageDatabase, d.CurrencyID, QuoText1 AS QuotationText1, InvText AS SalesInvoiceText,
     InvText2 AS SalesInvoiceText2, POText AS PurchaseOrderText, POText2 AS PurchaseOrderText2, CatalogText AS CatalogShippingText,
-    Logo, isnull(defBarcode, '') AS defBarcode, isnull(defBarWidth, 0) AS defBarWidth, d.DateRaised, d.LastUpdated,
+    Logo, isnull(defBarcode, '') AS defBarcode, isnull(defBarWidth, 0.01) AS defBarWidth, d.DateRaised, d.LastUpdated,
     isnull(cur.CurrencySymbol, '') AS CurrencySymbol, isnull(mailSMTPAlways, 0) AS SMTPAlways
-  FROM dbo.cmp_dt d LEFT JOIN dbo.cmp_cur cur ON d.CurrencyID = cur.CurrencyID WHERE d.AccountID = @AccountID
+  FROM dbo.cmp_dt d LEFT JOIN dbo.cmp_cur cur ON d.CurrencyID = cur.CurrencyID
+  WHERE d.AccountID = CASE WHEN @AccountID = 0 THEN (SELECT min(AccountID) FROM dbo.cmp_dt) ELSE @AccountID END
 END
 GO
 

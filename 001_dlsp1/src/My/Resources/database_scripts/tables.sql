@@ -356,7 +356,7 @@ CREATE TABLE dbo.cmp_dt (
   crSize int NULL,
   crSuffix nvarchar(100) NULL,
   defBarcode nvarchar(100) NULL,
-  defBarWidth int NULL,
+  defBarWidth decimal(19,5) NULL,
   drCount int NULL,
   drPrefix nvarchar(100) NULL,
   drSize int NULL,
