@@ -16,6 +16,28 @@ Partial Public Class MnGpWindow
         ' The last user to sign in on this machine, or the name a new company starts with.
         txtUserName.Text = If(My.Settings.UserName <> "", My.Settings.UserName, My.Settings.NoCompanyUserName)
         txtPassword.Focus()
+        If My.Settings.isServer Then setUpDatabase()
+    End Sub
+
+    Private Sub setUpDatabase()
+        ' On the server, before sign-in: dl_config.runDatabaseSetUp updates the current database to
+        ' the program's version, or creates it in the server's data folder when the server has none
+        ' of that name. Sign-in stays closed when it does not enable the program.
+        Dim config As New dl_config
+        Try
+            Dim srv As New Microsoft.SqlServer.Management.Smo.Server(DataLayerStore.settingsDL.DBInstance)
+            Dim db = srv.Databases.Cast(Of Microsoft.SqlServer.Management.Smo.Database).FirstOrDefault(Function(d) Not d.IsSystemObject AndAlso settingsDB1.DBFileName(d.Name).ToUpper = DataLayerStore.settingsDL.CurrentDB)
+            ' As the database windows, the connection string points at the database found first.
+            If db IsNot Nothing Then DataLayerStore.settingsDL.writeConnectionString(db.PrimaryFilePath, DataLayerStore.settingsDL.CurrentDB)
+            config.runDatabaseSetUp(DataLayerStore.settingsDL.CurrentDB, If(srv.DefaultFile <> "", srv.DefaultFile, srv.MasterDBPath), db IsNot Nothing)
+        Catch ex As Exception
+            ErrorLog.WriteMsg(Title & ", Error - unable to set up the database", ex, False)
+            Exit Sub
+        End Try
+        If Not config.EnableApp Then
+            txtSignInMsg.Text = "The database is not ready: " & config.StatusMsg
+            btnSignIn.IsEnabled = False
+        End If
     End Sub
 
     Private Sub btnSignIn_Click(sender As Object, e As RoutedEventArgs)
