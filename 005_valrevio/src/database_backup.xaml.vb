@@ -197,9 +197,10 @@ Partial Public Class DatabaseBackupWindow
     Private Sub getbackupSettings()
         Try
             filepathbk = ""
-            'Gets settings from the registry
+            'Gets settings from the registry; the key is created when missing, so a machine that
+            ' never saved a schedule shows the defaults below, which the close then saves.
             Dim regKey As Microsoft.Win32.RegistryKey
-            regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\database_backup", True)
+            regKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\Beltevex\database_backup")
             If Not regKey Is Nothing Then
                 ' Defaults when a value is absent are automatic backup on, every 1 day at 18:00,
                 ' and keep files 30 days.
@@ -451,8 +452,8 @@ Partial Public Class DatabaseBackupWindow
             Dim digrafmaFile As New RelocateFile
             ' These logical names must exist in the backup set being restored, or the server
             ' rejects the move.
-            databaseFile.LogicalFileName = settingsDL.CurrentDB & ".dbf"
-            digrafmaFile.LogicalFileName = settingsDL.CurrentDB & "_log.ldf"
+            databaseFile.LogicalFileName = settingsDL.CurrentDB
+            digrafmaFile.LogicalFileName = settingsDL.CurrentDB & "_Log"
 
             databaseFile.PhysicalFileName = currentDatabaseFilePath
 
