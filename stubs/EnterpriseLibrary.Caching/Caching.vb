@@ -25,9 +25,14 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Caching
             m_Cache = New MemoryCache(name)
         End Sub
 
-        ''' <summary>Adds the item or replaces the one under the same key.</summary>
+        ''' <summary>Adds the item or replaces the one under the same key; Nothing (a company
+        ''' without a logo) leaves the key out, so the next call asks again.</summary>
         Public Sub Add(key As String, value As Object)
-            m_Cache.Set(key, value, ObjectCache.InfiniteAbsoluteExpiration)
+            If value Is Nothing Then
+                m_Cache.Remove(key)
+            Else
+                m_Cache.Set(key, value, ObjectCache.InfiniteAbsoluteExpiration)
+            End If
         End Sub
 
         Public Function Contains(key As String) As Boolean
