@@ -222,6 +222,25 @@ Public Class SqlScriptTests
         Dim admin = SeedRows("us_users").Single(Function(r) r("TypeID") = "1")
         If valrevio.UserRolesCache.Name(CInt(admin("RoleID"))) <> "Administrator" Then faults.Add("us_users: the built-in user has role " & admin("RoleID"))
         If admin("UserName") <> valrevio.My.MySettings.Default.NoCompanyUserName Then faults.Add("us_users: the built-in user is " & admin("UserName") & ", the sign-in offers " & valrevio.My.MySettings.Default.NoCompanyUserName)
+        ' Each check of UserPermissions is a page of the role permissions tree, held by a seeded role.
+        Dim pages = SeedRows("us_page")
+        Dim rolep = SeedRows("us_rolep")
+        For Each m In GetType(valrevio.UserPermissions).GetMethods(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly).Where(Function(x) x.ReturnType Is GetType(Boolean))
+            Dim page = pages.FirstOrDefault(Function(r) r("Code") = m.Name)
+            If page Is Nothing Then
+                faults.Add("us_page: no row for " & m.Name)
+            ElseIf Not rolep.Any(Function(r) r("CodeID") = page("CodeID") AndAlso roles.Contains(CInt(r("RoleID")))) Then
+                faults.Add("us_rolep: no role holds " & m.Name)
+            End If
+        Next
+        ' Each caption of CLabels is a row of the Custom Labels tab, under its name, with its default.
+        Dim captions = Regex.Matches(IO.File.ReadAllText(Path.Combine(SourceFolder(), "..", "..", "005_valrevio", "src", "CLabels.vb")), "Function (\w+)\(\) As String\s+Return Label\(""(\w+)"", ""([^""]*)""\)").Cast(Of Match).ToList()
+        Assert.Equal(GetType(valrevio.CLabels).GetMethods(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly).Length, captions.Count)
+        Dim labels = SeedRows("cmp_clabels")
+        For Each c In captions
+            If c.Groups(1).Value <> c.Groups(2).Value Then faults.Add("CLabels." & c.Groups(1).Value & " reads the label " & c.Groups(2).Value)
+            If Not labels.Any(Function(r) r("Code") = c.Groups(1).Value AndAlso r("LabelD") = c.Groups(3).Value AndAlso {"1", "2", "3", "4"}.Contains(r("TypeID"))) Then faults.Add("cmp_clabels: no row " & c.Groups(1).Value & " " & c.Groups(3).Value)
+        Next
         Assert.True(faults.Count = 0, String.Join(vbLf, faults))
     End Sub
 

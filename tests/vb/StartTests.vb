@@ -81,4 +81,24 @@ Public Class StartTests
             globals1.m_UserS = ""
         End Try
     End Sub
+
+    <Fact>
+    Public Sub CaptionIsTheCompanysLabelElseTheDefault()
+        ' The Custom Labels tab's rows as CustomLabelsLoad returns them, once loaded.
+        Dim labels As New DataTable
+        labels.Columns.Add("Code")
+        labels.Columns.Add("DefaultLabel")
+        labels.Columns.Add("CustomLabel")
+        labels.Rows.Add("ShipCharge", "Shipping Charge", "Freight")
+        labels.Rows.Add("ShipMethod", "Ship Method", DBNull.Value)
+        Dim cache = Microsoft.Practices.EnterpriseLibrary.Caching.CacheFactory.GetCacheManager("Strings")
+        cache.Add("dtCustomLabels", labels)
+        Try
+            Assert.Equal("Freight", CLabels.ShipCharge)
+            Assert.Equal("Ship Method", CLabels.ShipMethod)
+            Assert.Equal("Packs", CLabels.ShipPacks)
+        Finally
+            cache.Remove("dtCustomLabels")
+        End Try
+    End Sub
 End Class

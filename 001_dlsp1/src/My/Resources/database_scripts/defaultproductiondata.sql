@@ -37,6 +37,34 @@ INSERT dbo.inv_ty (ParentCategoryID, Category) VALUES (0, N'General')
 SET IDENTITY_INSERT dbo.us_roles ON
 INSERT dbo.us_roles (RoleID, RoleName, DateRaised) VALUES (2, N'Administrator', getdate()), (3, N'Operations', getdate()), (4, N'Inventory', getdate())
 SET IDENTITY_INSERT dbo.us_roles OFF
+-- The captions of CLabels (Code is its function's name; TypeID 1 Shipping, 2 Accounts, 3 Sales, 4 Purchasing),
+-- which the Custom Labels tab lets the company rename (LabelUD).
+INSERT dbo.cmp_clabels (Code, LabelD, TypeID, LastUpdated) VALUES
+  (N'AccountInvoiceStatement', N'Invoice Statement', 2, getdate()),
+  (N'AccountStatement', N'Account Statement', 2, getdate()),
+  (N'BalanceBroughtForward', N'Balance Brought Forward', 2, getdate()),
+  (N'BankInvoicePayment', N'Invoice Payment', 2, getdate()), (N'BankOtherPayments', N'Other Payments', 2, getdate()),
+  (N'BankOtherReceipts', N'Other Receipts', 2, getdate()), (N'CreditNote', N'Credit Note', 2, getdate()),
+  (N'DebitNote', N'Debit Note', 2, getdate()), (N'InvoiceToAddress', N'Invoice To', 3, getdate()),
+  (N'PackingSlip', N'Packing Slip', 1, getdate()), (N'PurchaseOrder', N'Purchase Order', 4, getdate()),
+  (N'PurchaseOrderStatus', N'Purchase Order Status', 4, getdate()),
+  (N'PurchasingReceivingNote', N'Goods Received Note', 4, getdate()),
+  (N'SalesConsignment', N'Consignment Note', 1, getdate()), (N'SalesInvoiceTitle', N'Sales Invoice', 2, getdate()),
+  (N'SalesOrderAcknowledgmentPDF', N'Sales Order Acknowledgment', 3, getdate()),
+  (N'SalesOrderReceipt', N'Sales Order Receipt', 3, getdate()),
+  (N'SalesOrderStatus', N'Sales Order Status', 3, getdate()), (N'SalesQuotation', N'Quotation', 3, getdate()),
+  (N'ShipCharge', N'Shipping Charge', 1, getdate()), (N'ShipMethod', N'Ship Method', 1, getdate()),
+  (N'ShipNotification', N'Shipping Notification', 1, getdate()), (N'ShipPacks', N'Packs', 1, getdate()),
+  (N'ShipPallets', N'Pallets', 1, getdate()), (N'ShipToAddress', N'Ship To', 1, getdate()),
+  (N'ShipTrackNo', N'Tracking No', 1, getdate()), (N'ShipTypeOfGoods', N'Type of Goods', 1, getdate())
+GO
+-- The checks of UserPermissions, by name, and the roles they let through (the Role Permissions tree).
+INSERT dbo.us_page (CodeID, Code, CodeName) VALUES
+  (1, N'CompanySettingsUpdate', N'Company settings update'), (2, N'CurrencySettingsUpdate', N'Currency settings update'),
+  (3, N'TaxSettingsUpdate', N'Tax settings update'), (4, N'isAdministrator', N'Administrator'), (5, N'isInventory', N'Inventory role: dispatch records refused'),
+  (6, N'UserSettingsUpdate', N'User settings update'), (7, N'BankAndGLUpdates', N'Bank and GL updates'),
+  (8, N'NavigateCompanyAdministration', N'Company administration')
+INSERT dbo.us_rolep (CodeID, RoleID) VALUES (1, 2), (2, 2), (3, 2), (4, 2), (6, 2), (7, 2), (8, 2), (5, 4)
 GO
 -- The built-in user (TypeID 1), which UserUpdate never deletes, under the name the sign-in offers a new database.
 INSERT dbo.us_users (UserID, UserName, FirstName, LastName, RoleID, TypeID, DateCreated, LastUpdated) VALUES (1, N'Administrator', N'System', N'Administrator', 2, 1, getdate(), getdate())
