@@ -645,7 +645,8 @@ BEGIN
   SET NOCOUNT ON
   SELECT TypeID, TypeDesc, TypeDesc AS [Description], LowerLimit, UpperLimit FROM dbo.gl_types ORDER BY TypeID
   -- Types above 15 are the user's own (bank transaction types) and may be deleted.
-  SELECT CodeID, Code, CodeName, AccountID, convert(bit, CASE WHEN CodeID > 15 THEN 1 ELSE 0 END) AS CanDelete
+  -- AccountNo is the bank account a payment type posts to (the prepayment defaults page edits it).
+  SELECT CodeID, Code, CodeName, AccountID AS AccountNo, convert(bit, CASE WHEN CodeID > 15 THEN 1 ELSE 0 END) AS CanDelete
   FROM dbo.gl_trn_types ORDER BY CodeID
 END
 GO
@@ -732,9 +733,14 @@ BEGIN
   SET NOCOUNT ON
   -- One general ledger line: debits negative, credits positive (as the screens and reports read them). @Ledger and @LedgerAccID name the
   -- sub-ledger account behind it; an unposted line waits for the journal to be posted.
+  -- Balance is the account's running balance in date order (DateRaised, then TransactionID), over every line as the account log and the
+  -- cash journal sum them; the brought-forward figure reads it. A line dated before lines already held moves their Balance by its Value.
   DECLARE @Value decimal(19,5) = CASE WHEN @DebitCredit = 'Debit' THEN -@Amount ELSE @Amount END
-  INSERT dbo.gl_acc_trn (AccountID, Value, JournalNo, Reference, DateRaised, Ledger, LedgerAccID, Posted, TrnTypeID, Rec)
-  VALUES (@AccountID, @Value, @JournalNo, @Reference, @DatePosted, @Ledger, @LedgerAccID, @Posted, @TrnTypeID, 0)
+  DECLARE @Balance decimal(19,5) = @Value + isnull((SELECT TOP 1 Balance FROM dbo.gl_acc_trn WHERE AccountID = @AccountID AND DateRaised <= @DatePosted
+    ORDER BY DateRaised DESC, TransactionID DESC), 0)
+  UPDATE dbo.gl_acc_trn SET Balance = Balance + @Value WHERE AccountID = @AccountID AND DateRaised > @DatePosted
+  INSERT dbo.gl_acc_trn (AccountID, Value, JournalNo, Reference, DateRaised, Ledger, LedgerAccID, Posted, TrnTypeID, Rec, Balance)
+  VALUES (@AccountID, @Value, @JournalNo, @Reference, @DatePosted, @Ledger, @LedgerAccID, @Posted, @TrnTypeID, 0, @Balance)
   DECLARE @TransactionID int = SCOPE_IDENTITY()
   IF @Posted = 1 UPDATE dbo.gl_acc SET Balance = isnull(Balance, 0) + @Value, LastUpdated = getdate() WHERE AccountID = @AccountID
   SELECT @TransactionID
@@ -2005,10 +2011,13 @@ CREATE PROCEDURE dbo.pj_inv_insert
 AS
 BEGIN
   SET NOCOUNT ON
+  -- The page sends the totals in the account's currency; the row holds them in base currency (divided by the rate), as payments, copies
+  -- and statements read them, multiplying by ConversionRate for the account's figure.
+  DECLARE @rate decimal(19,6) = isnull(nullif(@ConversionRate, 0), 1)
   INSERT dbo.pj_jr_trn (LedgerRecordID, AccountID, InvoiceNo, Net, Tax, Shipping, ConversionRate, CurrencyID, ShipAddressID, ShipMethodID,
     MultiRate, dsAddress, DateRaised, Posted, Remaining, Discount)
-  VALUES (@LedgerRecordID, @AccountID, @InvoiceNo, @Net, @Tax, @Shipping, @ConversionRate, @CurrencyID, @ShipAddressID, @ShipMethodID,
-    @MultiRate, @dsAddress, getdate(), 0, @Net + @Tax + @Shipping, 0)
+  VALUES (@LedgerRecordID, @AccountID, @InvoiceNo, @Net / @rate, @Tax / @rate, @Shipping / @rate, @ConversionRate, @CurrencyID, @ShipAddressID, @ShipMethodID,
+    @MultiRate, @dsAddress, getdate(), 0, (@Net + @Tax + @Shipping) / @rate, 0)
   SELECT SCOPE_IDENTITY()
 END
 GO
@@ -2057,7 +2066,7 @@ BEGIN
     t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
     isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
   FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
-    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.pj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.RecordID) x
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.pj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.TransactionID) x
   WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
@@ -2147,7 +2156,7 @@ BEGIN
     LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
   SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
-  FROM dbo.pj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.RecordID
+  FROM dbo.pj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.TransactionID
   SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
     a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
   FROM dbo.pj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
@@ -2167,7 +2176,7 @@ BEGIN
     convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
     CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
     CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
-    convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+    convert(nvarchar(50), '') AS Balance, t.Balance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.pl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -2195,10 +2204,23 @@ BEGIN
   DECLARE @sign int = CASE WHEN @DebitCredit = 'Credit' THEN 1 ELSE -1 END
   UPDATE dbo.pl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
   WHERE AccountID = @AccountID
-  INSERT dbo.pl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate)
-  SELECT @AccountID, @DateRaised, @Reference, @sign * @Amount, @sign * @AmountB, Balance, @JournalNo, @TrnTypeID, @rValue, @ConversionRate
+  -- Balance is the running balance in the account's currency in date order (DateRaised, then TransactionID), as the statement and its
+  -- brought-forward figure read it; a line dated before lines already held moves their Balance by its Value.
+  DECLARE @Value decimal(19,5) = @sign * @Amount
+  DECLARE @Balance decimal(19,5) = @Value + isnull((SELECT TOP 1 Balance FROM dbo.pl_trn WHERE AccountID = @AccountID AND DateRaised <= @DateRaised
+    ORDER BY DateRaised DESC, TransactionID DESC), 0)
+  UPDATE dbo.pl_trn SET Balance = Balance + @Value WHERE AccountID = @AccountID AND DateRaised > @DateRaised
+  INSERT dbo.pl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate, Balance)
+  SELECT @AccountID, @DateRaised, @Reference, @Value, @sign * @AmountB, Balance, @JournalNo, @TrnTypeID, @rValue, @ConversionRate, @Balance
   FROM dbo.pl_acc WHERE AccountID = @AccountID
-  SELECT SCOPE_IDENTITY()
+  DECLARE @TransactionID int = SCOPE_IDENTITY()
+  -- A Debit with an unapplied part (a payment on account, the rest of a return note) is held in pl_trn_rtn, in the account's
+  -- currency, until it is set against invoices or refunded; rBalance is what the account holds there.
+  IF @DebitCredit = 'Debit' AND @rValue > 0
+    INSERT dbo.pl_trn_rtn (AccountID, Value, DateRaised, JrNo, ConversionRate, Reference, TrnTypeID)
+    VALUES (@AccountID, @rValue, @DateRaised, @JournalNo, @ConversionRate, @Reference, @TrnTypeID)
+  UPDATE dbo.pl_acc SET rBalance = isnull((SELECT sum(Value) FROM dbo.pl_trn_rtn WHERE AccountID = @AccountID), 0) WHERE AccountID = @AccountID
+  SELECT @TransactionID
 END
 GO
 
@@ -2631,13 +2653,14 @@ CREATE PROCEDURE dbo.rj_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A return note: ledger 3 is a customer credit note, ledger 2 a supplier debit note.
+  -- A return note: ledger 3 is a customer credit note, ledger 2 a supplier debit note. Its number (@Reference) is kept as Reference
+  -- and as InvoiceNo, which the returns journal and the note copy read.
   IF @Ledger = 3
-    INSERT dbo.sj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining)
-    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping)
+    INSERT dbo.sj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining, InvoiceNo)
+    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping, @Reference)
   ELSE
-    INSERT dbo.pj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining)
-    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping)
+    INSERT dbo.pj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining, InvoiceNo)
+    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping, @Reference)
   SELECT SCOPE_IDENTITY()
 END
 GO
@@ -2659,14 +2682,17 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- One returned item: a customer return (ledger 3) goes back into stock at @LocationID, a
-  -- return to a supplier (ledger 2) leaves it.
+  -- return to a supplier (ledger 2) leaves it. InvoiceNo is the number of the invoice it came on
+  -- ('' for none), which the note copy prints and links.
   IF @Ledger = 3 BEGIN
-    INSERT dbo.sj_rj_inv (NoteID, InvoiceID, ItemNumber, Qty, UnitPrice, Notes, LocationID, ConversionRate)
-    VALUES (@NoteID, @InvoiceID, @ItemNumber, @Qty, @UnitPrice, @Notes, @LocationID, @ConversionRate)
+    INSERT dbo.sj_rj_inv (NoteID, InvoiceID, ItemNumber, Qty, UnitPrice, Notes, LocationID, ConversionRate, InvoiceNo)
+    VALUES (@NoteID, @InvoiceID, @ItemNumber, @Qty, @UnitPrice, @Notes, @LocationID, @ConversionRate,
+      isnull((SELECT InvoiceNo FROM dbo.sj_jr_trn WHERE TransactionID = @InvoiceID), ''))
     IF @LocationID > 0 EXEC dbo.inv_dc @ItemNumber, 'Credit', @Qty, @LocationID, @TransactionTypeID, @Reference, 0, 0, @NoteID
   END ELSE BEGIN
-    INSERT dbo.pj_rj_inv (NoteID, InvoiceID, ItemNumber, Qty, UnitPrice, Notes, LocationID, ConversionRate)
-    VALUES (@NoteID, @InvoiceID, @ItemNumber, @Qty, @UnitPrice, @Notes, @LocationID, @ConversionRate)
+    INSERT dbo.pj_rj_inv (NoteID, InvoiceID, ItemNumber, Qty, UnitPrice, Notes, LocationID, ConversionRate, InvoiceNo)
+    VALUES (@NoteID, @InvoiceID, @ItemNumber, @Qty, @UnitPrice, @Notes, @LocationID, @ConversionRate,
+      isnull((SELECT InvoiceNo FROM dbo.pj_jr_trn WHERE TransactionID = @InvoiceID), ''))
     IF @LocationID > 0 EXEC dbo.inv_dc @ItemNumber, 'Debit', @Qty, @LocationID, @TransactionTypeID, @Reference, 0, 0, @NoteID
   END
 END
@@ -3237,11 +3263,13 @@ CREATE PROCEDURE dbo.sj_inv_insert
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A sales invoice journal row, open for its whole value until paid.
+  -- A sales invoice journal row, open for its whole value until paid. The page sends the totals in the account's currency; the row
+  -- holds them in base currency (divided by the rate), as payments, copies and statements read them, multiplying by ConversionRate.
+  DECLARE @rate decimal(19,6) = isnull(nullif(@ConversionRate, 0), 1)
   INSERT dbo.sj_jr_trn (LedgerRecordID, AccountID, InvoiceNo, Net, Shipping, Tax, ConversionRate, CurrencyID, ShipAddressID, ShipMethodID,
     MultiRate, dsAddress, DateRaised, Posted, Remaining, Discount, BadValue)
-  VALUES (@LedgerRecordID, @AccountID, @InvoiceNo, @Net, @Shipping, @Tax, @ConversionRate, @CurrencyID, @ShipAddressID, @ShipMethodID,
-    @MultiRate, @dsAddress, getdate(), 0, @Net + @Tax + @Shipping, 0, 0)
+  VALUES (@LedgerRecordID, @AccountID, @InvoiceNo, @Net / @rate, @Shipping / @rate, @Tax / @rate, @ConversionRate, @CurrencyID, @ShipAddressID, @ShipMethodID,
+    @MultiRate, @dsAddress, getdate(), 0, (@Net + @Tax + @Shipping) / @rate, 0, 0)
   SELECT SCOPE_IDENTITY()
 END
 GO
@@ -3256,8 +3284,11 @@ CREATE PROCEDURE dbo.sj_inv_update
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Ties a shipped line to its invoice with the price and discount invoiced.
-  UPDATE dbo.ar_oe_lns SET UnitPrice = @UnitPrice, LineDiscount = @ItemDiscount, InvoiceID = @InvoiceID, ConversionRate = @ConversionRate,
+  -- Ties a shipped line to its invoice with the price and discount invoiced (status 21, invoiced). The invoice page sends the price it
+  -- showed, per unit of sale in the account's currency (loadShippingRefDetails); the line keeps it in base currency per stock unit, as
+  -- sl_inv_load and the despatch reports read it.
+  UPDATE dbo.ar_oe_lns SET StatusID = 21, UnitPrice = @UnitPrice / (isnull(nullif(@ConversionRate, 0), 1) * isnull(nullif(uomMultiple, 0), 1)),
+    LineDiscount = @ItemDiscount, InvoiceID = @InvoiceID, ConversionRate = @ConversionRate,
     DispMethodID = CASE WHEN DispMethodID < 0 THEN DispMethodID ELSE @ShipMethodID END
   WHERE TransactionID = @TransactionID
 END
@@ -3291,7 +3322,7 @@ BEGIN
     t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
     isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
   FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc a ON t.AccountID = a.AccountID
-    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.sj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.RecordID) x
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.sj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.TransactionID) x
   WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
@@ -3347,7 +3378,7 @@ BEGIN
     LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
   SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
-  FROM dbo.sj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.RecordID
+  FROM dbo.sj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.TransactionID
   SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
     a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
   FROM dbo.sj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
@@ -3367,7 +3398,7 @@ BEGIN
     convert(nvarchar(20), isnull(t.JournalNo, 0)) AS Jr,
     CASE WHEN t.Value < 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Debit,
     CASE WHEN t.Value > 0 THEN convert(nvarchar(30), convert(decimal(19,2), abs(t.Value))) ELSE '' END AS Credit,
-    convert(nvarchar(50), '') AS Balance, t.BBalance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
+    convert(nvarchar(50), '') AS Balance, t.Balance AS BalanceValue, t.Remaining, abs(t.Value) AS OriginalAmount, datediff(day, t.DateRaised, getdate()) AS [Days]
   FROM dbo.sl_trn t LEFT JOIN dbo.gl_trn_types ty ON t.TrnTypeID = ty.CodeID
   WHERE t.AccountID = @AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
   ORDER BY t.DateRaised, t.TransactionID
@@ -3396,10 +3427,23 @@ BEGIN
   DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN -1 ELSE 1 END
   UPDATE dbo.sl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
   WHERE AccountID = @AccountID
-  INSERT dbo.sl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate)
-  SELECT @AccountID, @DateRaised, @Reference, @sign * @Amount, @sign * @AmountB, Balance, @JournalNo, @TrnTypeID, @rValue, @ConversionRate
+  -- Balance is the running balance in the account's currency in date order (DateRaised, then TransactionID), as the statement and its
+  -- brought-forward figure read it; a line dated before lines already held moves their Balance by its Value.
+  DECLARE @Value decimal(19,5) = @sign * @Amount
+  DECLARE @Balance decimal(19,5) = @Value + isnull((SELECT TOP 1 Balance FROM dbo.sl_trn WHERE AccountID = @AccountID AND DateRaised <= @DateRaised
+    ORDER BY DateRaised DESC, TransactionID DESC), 0)
+  UPDATE dbo.sl_trn SET Balance = Balance + @Value WHERE AccountID = @AccountID AND DateRaised > @DateRaised
+  INSERT dbo.sl_trn (AccountID, DateRaised, Reference, Value, BValue, BBalance, JournalNo, TrnTypeID, Remaining, ConversionRate, Balance)
+  SELECT @AccountID, @DateRaised, @Reference, @Value, @sign * @AmountB, Balance, @JournalNo, @TrnTypeID, @rValue, @ConversionRate, @Balance
   FROM dbo.sl_acc WHERE AccountID = @AccountID
-  SELECT SCOPE_IDENTITY()
+  DECLARE @TransactionID int = SCOPE_IDENTITY()
+  -- A Credit with an unapplied part (a payment on account, the rest of a return note) is held in sl_trn_rtn, in the account's
+  -- currency, until it is set against invoices or refunded; rBalance is what the account holds there.
+  IF @DebitCredit = 'Credit' AND @rValue > 0
+    INSERT dbo.sl_trn_rtn (AccountID, Value, DateRaised, JrNo, ConversionRate, Reference, TrnTypeID)
+    VALUES (@AccountID, @rValue, @DateRaised, @JournalNo, @ConversionRate, @Reference, @TrnTypeID)
+  UPDATE dbo.sl_acc SET rBalance = isnull((SELECT sum(Value) FROM dbo.sl_trn_rtn WHERE AccountID = @AccountID), 0) WHERE AccountID = @AccountID
+  SELECT @TransactionID
 END
 GO
 

@@ -580,7 +580,8 @@ CREATE TABLE dbo.gl_acc_trn (
   Reference nvarchar(100) NULL,
   TrnTypeID int NULL,
   Value decimal(19,5) NULL,
-  Posted bit NULL
+  Posted bit NULL,
+  Balance decimal(19,5) NULL
 )
 GO
 
@@ -1111,7 +1112,8 @@ CREATE TABLE dbo.pj_rj_inv (
   NoteID int NULL,
   ItemNumber varchar(50) NULL,
   LocationID int NULL,
-  ConversionRate decimal(19,6) NULL
+  ConversionRate decimal(19,6) NULL,
+  InvoiceNo nvarchar(100) NULL
 )
 GO
 
@@ -1129,18 +1131,27 @@ CREATE TABLE dbo.pj_rj_trn (
   CurrencyID int NULL,
   Posted bit NULL,
   JournalNo int NULL,
-  Remaining decimal(19,5) NULL
+  Remaining decimal(19,5) NULL,
+  InvoiceNo nvarchar(100) NULL
 )
 GO
 
 CREATE TABLE dbo.pj_tx_trn (
-  RecordID int IDENTITY(1,1) PRIMARY KEY,
+  TransactionID int IDENTITY(1,1) PRIMARY KEY,
   CodeID int NULL,
   LCodeID int NULL,
   Tax decimal(19,5) NULL,
   Taxable decimal(19,5) NULL,
   TaxRate decimal(19,5) NULL,
-  InvoiceID int NULL
+  InvoiceID int NULL,
+  LedgerRecordID int NULL,
+  JournalNo int NULL,
+  SourceID int NULL,
+  CurrencyID int NULL,
+  ConversionRate decimal(19,6) NULL,
+  DateRaised datetime2(2) NULL,
+  AccountID int NULL,
+  Paid bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -1181,7 +1192,8 @@ CREATE TABLE dbo.pl_trn (
   TrnTypeID int NULL,
   Value decimal(19,5) NULL,
   ConversionRate decimal(19,6) NULL,
-  Remaining decimal(19,5) NULL
+  Remaining decimal(19,5) NULL,
+  Balance decimal(19,5) NULL
 )
 GO
 
@@ -1194,7 +1206,8 @@ CREATE TABLE dbo.pl_trn_rtn (
   DateRaised datetime2(2) NULL,
   JrNo int NULL,
   ConversionRate decimal(19,6) NULL,
-  Reference nvarchar(100) NULL
+  Reference nvarchar(100) NULL,
+  TrnTypeID int NULL
 )
 GO
 
@@ -1353,7 +1366,8 @@ CREATE TABLE dbo.sj_rj_inv (
   NoteID int NULL,
   ItemNumber varchar(50) NULL,
   LocationID int NULL,
-  ConversionRate decimal(19,6) NULL
+  ConversionRate decimal(19,6) NULL,
+  InvoiceNo nvarchar(100) NULL
 )
 GO
 
@@ -1371,18 +1385,27 @@ CREATE TABLE dbo.sj_rj_trn (
   CurrencyID int NULL,
   Posted bit NULL,
   JournalNo int NULL,
-  Remaining decimal(19,5) NULL
+  Remaining decimal(19,5) NULL,
+  InvoiceNo nvarchar(100) NULL
 )
 GO
 
 CREATE TABLE dbo.sj_tx_trn (
-  RecordID int IDENTITY(1,1) PRIMARY KEY,
+  TransactionID int IDENTITY(1,1) PRIMARY KEY,
   InvoiceID int NULL,
   CodeID int NULL,
   LCodeID int NULL,
   Tax decimal(19,5) NULL,
   Taxable decimal(19,5) NULL,
-  TaxRate decimal(19,5) NULL
+  TaxRate decimal(19,5) NULL,
+  LedgerRecordID int NULL,
+  JournalNo int NULL,
+  SourceID int NULL,
+  CurrencyID int NULL,
+  ConversionRate decimal(19,6) NULL,
+  DateRaised datetime2(2) NULL,
+  AccountID int NULL,
+  Paid bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -1423,7 +1446,8 @@ CREATE TABLE dbo.sl_trn (
   TrnTypeID int NULL,
   Value decimal(19,5) NULL,
   ConversionRate decimal(19,6) NULL,
-  Remaining decimal(19,5) NULL
+  Remaining decimal(19,5) NULL,
+  Balance decimal(19,5) NULL
 )
 GO
 
@@ -1436,7 +1460,8 @@ CREATE TABLE dbo.sl_trn_rtn (
   DateRaised datetime2(2) NULL,
   JrNo int NULL,
   ConversionRate decimal(19,6) NULL,
-  Reference nvarchar(100) NULL
+  Reference nvarchar(100) NULL,
+  TrnTypeID int NULL
 )
 GO
 
