@@ -107,23 +107,33 @@ Public Class SqlScriptTests
                 For Each m As Match In Regex.Matches(run, "\bdbo\.(\w+)\s*\(", RegexOptions.IgnoreCase)
                     wantFunctions.Add(m.Groups(1).Value)
                 Next
-                ' alias.Column, with the alias taken from "from|join|update|into table alias" in the same run.
+                ' alias.Column, with the alias taken from "from|join|update|into table alias" in the same run;
+                ' a table named at run time ({name}) stands for each table that name hands out.
                 Dim aliases As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                For Each m As Match In Regex.Matches(run, "\b(?:from|join|update|into)\s+(?:dbo\.)?([@#]?[a-z]\w*)(?:\s+(?:as\s+)?([a-z]\w*))?", RegexOptions.IgnoreCase)
+                For Each m As Match In Regex.Matches(run, "\b(?:from|join|update|into)\s+(?:dbo\.)?([@#]?[a-z]\w*|\{\w+\})(?:\s+(?:as\s+)?([a-z]\w*))?", RegexOptions.IgnoreCase)
                     aliases(m.Groups(1).Value) = m.Groups(1).Value
                     If m.Groups(2).Success AndAlso Not sqlWords.Contains(m.Groups(2).Value) Then aliases(m.Groups(2).Value) = m.Groups(1).Value
                 Next
                 ' The columns INSERT lists and UPDATE ... SET write.
-                Dim written = Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*)\s*\(([^)]*)\)", RegexOptions.IgnoreCase).Cast(Of Match).
+                Dim written = Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*|\{\w+\})\s*\(([^)]*)\)", RegexOptions.IgnoreCase).Cast(Of Match).
                     SelectMany(Function(m) m.Groups(2).Value.Split(","c).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Trim().Trim("["c, "]"c)))).
-                    Concat(Regex.Matches(run, "\bupdate\s+([a-z]\w*_\w*)\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase).Cast(Of Match).
+                    Concat(Regex.Matches(run, "\bupdate\s+([a-z]\w*_\w*|\{\w+\})\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase).Cast(Of Match).
                     SelectMany(Function(m) Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*\[?(\w+)\]?\s*=").Cast(Of Match).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Groups(1).Value))))
-                For Each w In written.Where(Function(x) columns.ContainsKey(x.Item1) AndAlso Regex.IsMatch(x.Item2, "^\w+$"))
-                    If Not columns(w.Item1).Contains(w.Item2) Then missingColumns.Add(w.Item1 & "." & w.Item2)
+                Dim tablesOf = Function(t As String) If(t.StartsWith("{"), TableNamesOf(file, t.Trim("{"c, "}"c)), {t}).Where(Function(x) columns.ContainsKey(x))
+                ' PostInvoiceBankPayment's Discount update names journalTableSelect, whose note tables
+                ' ("cn", "dn") its callers, passing "sj" or "pj", never reach.
+                written = written.Where(Function(x) Not (x.Item1 = "{journalTableSelect}" AndAlso x.Item2 = "Discount"))
+                For Each w In written.Where(Function(x) Regex.IsMatch(x.Item2, "^\w+$"))
+                    For Each t In tablesOf(w.Item1).Where(Function(x) Not columns(x).Contains(w.Item2))
+                        missingColumns.Add(t & "." & w.Item2)
+                    Next
                 Next
                 For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)", RegexOptions.IgnoreCase)
                     Dim table As String = Nothing
-                    If aliases.TryGetValue(m.Groups(1).Value, table) AndAlso columns.ContainsKey(table) AndAlso Not columns(table).Contains(m.Groups(2).Value) Then missingColumns.Add(table & "." & m.Groups(2).Value)
+                    If Not aliases.TryGetValue(m.Groups(1).Value, table) Then Continue For
+                    For Each t In tablesOf(table).Where(Function(x) Not columns(x).Contains(m.Groups(2).Value))
+                        missingColumns.Add(t & "." & m.Groups(2).Value)
+                    Next
                 Next
             Next
             ' Table names handed out as strings (TransactionsDB, rjDB).
@@ -299,16 +309,19 @@ Public Class SqlScriptTests
         Return IO.File.ReadAllLines(file).Select(Function(l) Regex.Replace(l, "^((?:[^""']|""[^""]*"")*)'.*$", "$1")).ToArray()
     End Function
 
-    ' The string literals of each statement, literals joined by & forming one run.
+    ' The string literals of each statement, literals joined by & or + forming one run. A name
+    ' joined in between (a variable, or a function called on one argument list) stays as {name}.
     Private Shared Iterator Function LiteralRuns(file As String) As IEnumerable(Of String)
         Dim statement = ""
         For Each line In CodeLines(file).Concat({""})
             Dim s = line.Trim()
-            If statement.Length > 0 AndAlso Not s.StartsWith("&") AndAlso Not Regex.IsMatch(statement, "[&_,(]\s*$") Then
+            If statement.Length > 0 AndAlso Not s.StartsWith("&") AndAlso Not Regex.IsMatch(statement, "[&+_,(]\s*$") Then
                 Dim run As String = Nothing, lastEnd = 0
                 For Each m As Match In Regex.Matches(statement, """((?:[^""]|"""")*)""")
-                    If run IsNot Nothing AndAlso statement.Substring(lastEnd, m.Index - lastEnd).Contains("&") Then
-                        run &= " " & m.Groups(1).Value
+                    Dim between = statement.Substring(lastEnd, m.Index - lastEnd)
+                    If run IsNot Nothing AndAlso Regex.IsMatch(between, "[&+]") Then
+                        Dim name = Regex.Match(between, "^\s*[&+]\s*(?:_\s+)?(\w+)\s*(?:\([^()]*\))?\s*[&+]")
+                        run &= " " & If(name.Success, "{" & name.Groups(1).Value & "} ", "") & m.Groups(1).Value
                     Else
                         If run IsNot Nothing Then Yield run
                         run = m.Groups(1).Value
@@ -320,6 +333,17 @@ Public Class SqlScriptTests
             End If
             statement &= " " & s
         Next
+    End Function
+
+    ' The table names a name in the SQL can hand out: the one-word literals the file assigns to it
+    ' and, for a function, those its body assigns or returns.
+    Private Shared Function TableNamesOf(file As String, name As String) As IEnumerable(Of String)
+        Dim text = String.Join(vbLf, CodeLines(file))
+        Dim literal = "\s*""\s*(\w+)\s*"""
+        Dim body = Regex.Match(text, "\bFunction\s+" & name & "\b(.*?)\bEnd\s+Function", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Groups(1).Value
+        Return Regex.Matches(text, "\b" & name & "\s*=" & literal, RegexOptions.IgnoreCase).Cast(Of Match).
+            Concat(Regex.Matches(body, "(?:\bReturn|\w+\s*=)" & literal, RegexOptions.IgnoreCase).Cast(Of Match)).
+            Select(Function(m) m.Groups(1).Value).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
     End Function
 
     ' Each command a method builds: the procedure names its text may hold (a literal, or the
