@@ -2654,13 +2654,17 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- A return note: ledger 3 is a customer credit note, ledger 2 a supplier debit note. Its number (@Reference) is kept as Reference
-  -- and as InvoiceNo, which the returns journal and the note copy read.
+  -- and as InvoiceNo, which the returns journal and the note copy read. The page sends the totals in the account's currency; the row
+  -- holds them in base currency, as the note copy (multiplying by ConversionRate) and the returns journal transfer read them.
+  DECLARE @rate decimal(19,6) = isnull(nullif(@ConversionRate, 0), 1)
   IF @Ledger = 3
     INSERT dbo.sj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining, InvoiceNo)
-    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping, @Reference)
+    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net / @rate, @Tax / @rate, @Shipping / @rate, @Notes, @ConversionRate, @CurrencyID, getdate(), 0,
+      (@Net + @Tax + @Shipping) / @rate, @Reference)
   ELSE
     INSERT dbo.pj_rj_trn (LedgerRecordID, AccountID, Reference, Net, Tax, Shipping, Notes, ConversionRate, CurrencyID, DateRaised, Posted, Remaining, InvoiceNo)
-    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net, @Tax, @Shipping, @Notes, @ConversionRate, @CurrencyID, getdate(), 0, @Net + @Tax + @Shipping, @Reference)
+    VALUES (@LedgerRecordID, @AccountID, @Reference, @Net / @rate, @Tax / @rate, @Shipping / @rate, @Notes, @ConversionRate, @CurrencyID, getdate(), 0,
+      (@Net + @Tax + @Shipping) / @rate, @Reference)
   SELECT SCOPE_IDENTITY()
 END
 GO
