@@ -3427,7 +3427,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- A debit raises what the customer owes; debits are stored negative, credits positive. Amount is in the account's currency, AmountB in the base
-  -- currency; rValue is the part still open (invoices) and is kept as Remaining.
+  -- currency; rValue is the part of a credit not yet applied (0 for invoices) and is kept as Remaining.
   DECLARE @sign int = CASE WHEN @DebitCredit = 'Debit' THEN -1 ELSE 1 END
   UPDATE dbo.sl_acc SET Balance = isnull(Balance, 0) + @sign * @Amount, BBalance = isnull(BBalance, 0) + @sign * @AmountB, LastUpdated = getdate()
   WHERE AccountID = @AccountID
