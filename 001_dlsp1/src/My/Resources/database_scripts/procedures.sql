@@ -585,7 +585,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   UPDATE dbo.eq_ref SET TagNo = @TagNo, TagName = @TagName, Manufacturer = @Manufacturer, Supplier = @Supplier, DateInstalled = @DateInstalled,
-    ElapsedHrs = @ElapsedHrs, InputRange = @InputRange, OutputRange = @OutputRange, AdditionalDetails = @AdditionalDetails, TypeID = @EquipTypeID,
+    ElapsedHrs = @ElapsedHrs, InputRange = @InputRange, OutputRange = @OutputRange, AddDetails = @AdditionalDetails, TypeID = @EquipTypeID,
     CategoryID = @EquipTypeID, Location = @Location, NetCost = @NetCost, LastUpdated = getdate()
   WHERE RecordID = @RecordID
 END

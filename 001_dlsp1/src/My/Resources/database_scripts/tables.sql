@@ -531,8 +531,7 @@ CREATE TABLE dbo.eq_ref (
   Supplier nvarchar(100) NULL,
   TagName nvarchar(100) NULL,
   TagNo nvarchar(100) NULL,
-  TypeID int NULL,
-  AdditionalDetails nvarchar(max) NULL
+  TypeID int NULL
 )
 GO
 
