@@ -1355,7 +1355,7 @@ Partial Public Class BatchItemMaintenancePage
                             If act_indx < 0 Then
                                 dra.SetColumnError("ColourName", "not defined")
                             Else
-                                dra.Item("CodeID") = dtComboCodes.Rows(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 5 Then
@@ -1371,7 +1371,7 @@ Partial Public Class BatchItemMaintenancePage
                             If act_indx < 0 Then
                                 dra.SetColumnError("SizeCode", "not defined")
                             Else
-                                dra.Item("CodeID") = dtComboCodes.Rows(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 6 Then
@@ -1387,7 +1387,7 @@ Partial Public Class BatchItemMaintenancePage
                             If act_indx < 0 Then
                                 dra.SetColumnError("Brand", "not defined")
                             Else
-                                dra.Item("CodeID") = dtComboCodes.Rows(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 7 Then

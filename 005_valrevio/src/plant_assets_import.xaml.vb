@@ -541,7 +541,7 @@ Partial Public Class PlantAssetsImportPage
                         dr.SetColumnError("Category", "Type not defined")
                         Me.categoryError = CInt(Me.categoryError = 1)
                     Else
-                        dr("EquipTypeID") = dtType.Rows(p).Item("CategoryID")
+                        dr("EquipTypeID") = TypeView(p).Item("CategoryID")
                     End If
                 End If
 
