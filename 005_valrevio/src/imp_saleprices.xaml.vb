@@ -455,8 +455,8 @@ Partial Public Class SalePriceImportPage
                                     m.Groups(2).Value.ToString.TrimEnd,
                                     m.Groups(3).Value.TrimEnd,
                                     m.Groups(4).Value.TrimEnd,
-                                    m.Groups(5).Value.TrimEnd,
-                                    m.Groups(6).Value.TrimEnd
+                                    1,
+                                    txtLeadTime.Text
                                 }
                             dtRecords.LoadDataRow(LNarray, False)
                         End If
