@@ -43,6 +43,7 @@ Public Class ImportItemLocationsPage
         ' backup file.
         If KeepAlive = True Then Exit Sub
 
+        loadAttributes() 'attributes for location types
         ' This must run before the registry read, which sets cmbWarehouses.SelectedIndex, and
         ' before tableSchema, which fills the grid's warehouse column from dtWareHouse.
         getPlantIndex()
@@ -67,7 +68,6 @@ Public Class ImportItemLocationsPage
         End Try
 
         tableSchema() 'table and grid schema
-        loadAttributes() 'attributes for location types
         ' readData clears dtRecords and then reads the backup file that saveData wrote on unload.
         ' It must come after tableSchema has built the columns.
         readData() 'include the backup file if available
