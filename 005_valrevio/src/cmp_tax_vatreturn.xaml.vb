@@ -103,9 +103,13 @@ Public Class VatReturnPage
 
     Private Sub btnPrintDatatable_Click(sender As System.Object, e As RoutedEventArgs)
         If PrinterSettings.InstalledPrinters.Count <= 0 Then MsgBox("No installed printers found", vbOKOnly, Title) : Exit Sub
+        Dim rpt As New PrintGrids
+        rpt.SourceTable = dtRecords.Copy
+        rpt.PrintDatatable(Title, caption2Print, "", "", False, True, True)
     End Sub
 
     Private Sub btnExcelDatatable_Click(sender As System.Object, e As RoutedEventArgs)
+        Call New ExcelPrintData().CopyToExcel(dtRecords, Title & " " & caption2Print)
     End Sub
     Private Sub loadPage()
         If lf = 0 Then : Exit Sub : End If
@@ -119,6 +123,25 @@ Public Class VatReturnPage
             fromDate = Date.Parse(CStr(dtAccountPeriods.Rows(cmbSelectedPeriod.SelectedIndex).Item("PeriodStart")))
             tillDate = Date.Parse(CStr(dtAccountPeriods.Rows(cmbSelectedPeriod.SelectedIndex).Item("PeriodEnd")))
         End If
+        ' The boxes from the period's sales and purchase tax totals; PeriodEnd is the last day at
+        ' midnight, so the interval runs to its end.
+        glLedgerHeader = New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
+        Try
+            Dim ws As IAccounts = ChannelFactoryA.CreateChannel
+            dtRecords = VatReturnBoxes.Boxes(ws.rpTaxLocationsSummary(glLedgerHeader, 999, ReportEnums.Source.Sales, My.Settings.UserID, m_UserS),
+                                             ws.rpTaxLocationsSummary(glLedgerHeader, 999, ReportEnums.Source.Purchases, My.Settings.UserID, m_UserS))
+            CType(ws, IChannel).Close()
+        Catch ex As Exception
+            ErrorLog.WriteMsg(UnableToLoad(Me.Title), ex, False)
+            Exit Sub
+        End Try
+        Dim boxes() As TextBox = {txtVatOnSales, txtVatDueOnECAcquisitions, txtTotalVATdue, txtVATReclaimedonPurchases, txtNetVATPayCustoms,
+                                  txtTotalSalesExcludingVAT, txtTotalPurchasesExcludingVAT, txtTotalECSuppliesExcludingVAT, txtTotalECAcquisitionsExcludingVAT}
+        For i As Integer = 0 To boxes.Length - 1
+            boxes(i).Text = CDec(dtRecords.Rows(i)("Amount")).ToString("N2")
+        Next
+        caption2Print = Strings1.DateInterval(Strings2.DateCaption(glLedgerHeader.fromDate, glLedgerHeader.tillDate))
+        txtTaxReturnPeriod.Text = caption2Print
     End Sub
 
 

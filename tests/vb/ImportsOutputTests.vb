@@ -11,4 +11,24 @@ Public Class ImportsOutputTests
         Assert.Equal(2, mapi.SendMailPopup("Invoice 1001", "Our invoice is attached"))
     End Sub
 
+    <Fact>
+    Public Sub VatReturnBoxesNetNotesAgainstInvoicesAndLeaveTheEcBoxesAtZero()
+        Dim sales = TaxSummary({"1000.00000", "200.00000", 3}, {"100.00000", "20.00000", 32}, {"50.00000", "10.00000", 31})
+        Dim purchases = TaxSummary({"400.00000", "80.00000", 2}, {"150.00000", "30.00000", 22})
+        Dim boxes = valrevio.VatReturnBoxes.Boxes(sales, purchases).Rows.Cast(Of Data.DataRow).Select(Function(r) CDec(r("Amount"))).ToArray()
+        Assert.Equal({190D, 0D, 190D, 50D, 140D, 950D, 250D, 0D, 0D}, boxes)
+    End Sub
+
+    ' Rows as rpTaxLocationsSummary with source 999 returns them: Taxable and Tax as text.
+    Private Shared Function TaxSummary(ParamArray rows As Object()()) As Data.DataTable
+        Dim dt As New Data.DataTable
+        dt.Columns.Add("Taxable", GetType(String))
+        dt.Columns.Add("Tax", GetType(String))
+        dt.Columns.Add("SourceID", GetType(Integer))
+        For Each r In rows
+            dt.Rows.Add(r)
+        Next
+        Return dt
+    End Function
+
 End Class
