@@ -1368,12 +1368,12 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Purchase and production orders of an item: the open ones, then those completed in the period.
-  SELECT p.JobNoID, p.JobNo, p.DateRaised, p.DateReq AS [Required], p.OrderQty AS Quantity, p.OrQty AS OnOrder,
+  SELECT p.JobNoID, p.JobNo AS [LineNo], p.DateRaised AS [Date], p.DateReq AS [Required], p.OrderQty, p.OrQty AS OnOrder,
     p.OrderQty * isnull(p.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status],
     p.SupplierID AS AccountNo, p.StockOrderX
   FROM dbo.pro_cur p LEFT JOIN dbo.inv_bb bb ON p.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
   WHERE p.ItemNumber = @ItemNumber ORDER BY p.DateReq
-  SELECT a.JobNoID, a.JobNo, a.DateRaised, a.DateCompleted AS Completed, a.OrderQty AS Quantity, isnull(a.OrQty, 0) AS OnOrder,
+  SELECT a.JobNoID, a.JobNo AS [LineNo], a.DateRaised, a.DateCompleted AS Completed, a.OrderQty AS Quantity, isnull(a.OrQty, 0) AS OnOrder,
     a.OrderQty * isnull(a.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], a.SupplierID AS AccountNo, a.StockOrderX
   FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID
   WHERE a.ItemNumber = @ItemNumber AND a.DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY a.DateCompleted
@@ -1388,11 +1388,11 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Sales order lines of an item: the open ones, then those shipped in the period.
-  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateReq AS [Required], l.OrderQty AS Quantity, isnull(l.OrQty, 0) AS OnOrder,
+  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised AS [Date], l.DateReq AS [Required], l.OrderQty, isnull(l.OrQty, 0) AS OnOrder,
     l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status]
   FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
   WHERE l.ItemNumber = @ItemNumber ORDER BY l.DateReq
-  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateShipped AS Completed, l.OrderQty AS Quantity, 0 AS OnOrder,
+  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised, l.DateShipped AS Completed, l.OrderQty AS Quantity, 0 AS OnOrder,
     l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name]
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
   WHERE l.ItemNumber = @ItemNumber AND l.DateShipped BETWEEN @fromDate AND @tillDate ORDER BY l.DateShipped
@@ -1564,18 +1564,21 @@ CREATE PROCEDURE dbo.inv_stk_var
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A stock-take count: the location takes the counted quantity and the difference is kept
-  -- against the stock-take record @RecordID.
-  DECLARE @ItemNumber varchar(50), @old int
-  SELECT @ItemNumber = ItemNumber, @old = isnull(LocStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID
+  -- A stock-take count: @Qty is the counted stock of the location (LocStock + RStock, the stock
+  -- the count list shows). The location's free stock takes the count less what is reserved; the
+  -- line keeps the count as Stock and the adjustment as Qty, and the record's AdjustValue adds
+  -- the adjustment's value.
+  DECLARE @ItemNumber varchar(50), @old int, @RStock int, @UnitValue decimal(19,5)
+  SELECT @ItemNumber = ItemNumber, @RStock = isnull(RStock, 0), @old = isnull(LocStock, 0) + isnull(RStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID
   IF @ItemNumber IS NULL BEGIN SELECT 1 RETURN END
+  SELECT @UnitValue = isnull(AvgVal, 0) FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
   INSERT dbo.ar_inv_var (RecordID, ItemNumber, LocationID, Stock, Qty, UnitValue, DateRaised)
-  SELECT @RecordID, @ItemNumber, @LocationID, @old, @Qty, isnull(AvgVal, 0), getdate() FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
-  UPDATE dbo.inv_sf SET LocStock = @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
+  VALUES (@RecordID, @ItemNumber, @LocationID, @Qty, @Qty - @old, isnull(@UnitValue, 0), getdate())
+  UPDATE dbo.inv_sf SET LocStock = @Qty - @RStock, LastUpdated = getdate() WHERE LocationID = @LocationID
   IF @Qty <> @old
     INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, DateLogged)
     VALUES (@ItemNumber, @Qty - @old, @LocationID, @TypeID, 'Stock take', @RecordID, getdate())
-  UPDATE dbo.inv_var SET ItemsCount = isnull(ItemsCount, 0) + 1 WHERE RecordID = @RecordID
+  UPDATE dbo.inv_var SET ItemsCount = isnull(ItemsCount, 0) + 1, AdjustValue = AdjustValue + (@Qty - @old) * isnull(@UnitValue, 0) WHERE RecordID = @RecordID
   SELECT 99
 END
 GO

@@ -710,7 +710,7 @@ GO
 
 CREATE TABLE dbo.inv_in (
   ItemNumber varchar(50) NOT NULL PRIMARY KEY,
-  AvgVal decimal(19,5) NULL,
+  AvgVal decimal(19,5) NOT NULL DEFAULT 0,
   BrdID int NULL,
   BuildBuy int NULL,
   CategoryID int NULL,
@@ -718,11 +718,11 @@ CREATE TABLE dbo.inv_in (
   clrID int NULL,
   DateRaised datetime2(2) NULL,
   DefaultImageID int NULL,
-  DefaultLeadTime int NULL,
+  DefaultLeadTime int NOT NULL DEFAULT 0,
   DimensionH decimal(19,5) NULL,
   DimensionL decimal(19,5) NULL,
   DimensionW decimal(19,5) NULL,
-  Discontinued bit NULL,
+  Discontinued bit NOT NULL DEFAULT 0,
   EAN bigint NULL,
   gWeight decimal(19,5) NULL,
   ItemDesc nvarchar(100) NULL,
@@ -815,7 +815,7 @@ GO
 
 CREATE TABLE dbo.inv_sf (
   LocationID int IDENTITY(1,1) PRIMARY KEY,
-  DefaultLoc bit NULL,
+  DefaultLoc bit NOT NULL DEFAULT 0,
   ItemNumber varchar(50) NULL,
   LastUpdated datetime2(2) NULL,
   Location nvarchar(100) NULL,
@@ -901,7 +901,8 @@ CREATE TABLE dbo.inv_var (
   DateRaised datetime2(2) NULL,
   ItemsCount int NULL,
   RecordName nvarchar(100) NULL,
-  StatusID int NULL
+  StatusID int NULL,
+  AdjustValue decimal(19,5) NOT NULL DEFAULT 0
 )
 GO
 
