@@ -234,7 +234,7 @@ BEGIN
     FROM dbo.bm_prs p JOIN b ON p.ItemNumber = b.ItemNumber)
   SELECT convert(varchar(50), b.Depth) AS Depth, b.ItemNumber, i.ItemDesc AS [Description], b.Quantity, b.Total,
     convert(decimal(19,2), isnull(i.AvgVal, 0)) AS UnitValue, isnull(u.uomDescription, '') AS Unit, b.ParentItem, b.Path,
-    b.LastUpdated, replicate('.', b.Depth - 1) + convert(varchar(10), b.Depth) AS Levels
+    b.LastUpdated, replicate('.', b.Depth - 1) + convert(varchar(10), b.Depth) AS [Level]
   FROM b LEFT JOIN dbo.inv_in i ON b.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
   ORDER BY b.Path
 END
@@ -247,7 +247,7 @@ BEGIN
   SET NOCOUNT ON
   SELECT '1' AS Depth, p.ChildItem AS ItemNumber, i.ItemDesc AS [Description], p.Qty AS Quantity, p.Qty AS Total,
     convert(decimal(19,2), isnull(i.AvgVal, 0)) AS UnitValue, isnull(u.uomDescription, '') AS Unit, p.ItemNumber AS ParentItem,
-    p.ItemNumber + '/' + p.ChildItem AS Path, p.LastUpdated, '1' AS Levels, i.ItemDesc, i.Discontinued
+    p.ItemNumber + '/' + p.ChildItem AS Path, p.LastUpdated, '1' AS [Level], i.ItemDesc, i.Discontinued
   FROM dbo.bm_prs p LEFT JOIN dbo.inv_in i ON p.ChildItem = i.ItemNumber LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
   WHERE p.ItemNumber = @ItemNumber ORDER BY p.ChildItem
 END

@@ -830,7 +830,8 @@ CREATE TABLE dbo.inv_sf (
   RStock int NULL,
   StockOrderX int NULL,
   WarehouseID int NULL,
-  UnitValue decimal(19,5) NULL
+  UnitValue decimal(19,5) NULL,
+  RecordID AS LotID -- the lot the location holds, as completing a lot (LotHeaderUpdate) selects it
 )
 GO
 
