@@ -345,7 +345,9 @@ Public Class InventoryMainPage
         Dim ns As System.Windows.Navigation.NavigationService = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
         Select Case CType(sender, Hyperlink).Tag.ToString
             Case "stocktakes" : ns.Navigate(New StockTakePage2)
+            Case "items" : ns.Navigate(New ItemDetailsPage("newrecordmode"))
             Case "warehouses" : ns.Navigate(New InventoryIndexPage)
+            Case "consignment" : ns.Navigate(New WarehouseIndexPage)
             Case "receiving" : ns.Navigate(New InventoryReceivingPage)
             Case "assemblies" : ns.Navigate(New InventoryAssyIndexPage)
             Case "importitems" : ns.Navigate(New ImportItemsPage)

@@ -110,7 +110,7 @@ Partial Public Class WarehouseIndexPage
 
     Private Sub loadPage()
         Try
-            dtindex = AttributeCache.WarehouseIndex(PlantTypes.Warehouse)
+            dtindex = AttributeCache.WarehouseIndex(PlantTypes.ConsignmentWarehouse)
             ' SelectedValuePath below relies on this column staying in the table; it is only
             ' marked hidden.
             dtindex.Columns("PlantID").ColumnMapping = MappingType.Hidden
@@ -148,7 +148,7 @@ Partial Public Class WarehouseIndexPage
         Dim NavigationService As NavigationService = NavigationService.GetNavigationService(Me)
         ' With no row selected, CInt(Nothing) gives 0, the same id the New Warehouse button
         ' passes.
-        Dim nextPage = New PlantSetupPage(CInt(lv1.SelectedValue), PlantTypes.Warehouse)
+        Dim nextPage = New PlantSetupPage(CInt(lv1.SelectedValue), PlantTypes.ConsignmentWarehouse)
         Navigationservice.Navigate(nextPage)
 
         ' mark as done
@@ -158,7 +158,7 @@ Partial Public Class WarehouseIndexPage
     Private Sub HyperLinkCustomerAccountID_Click(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         Dim a As TextBlock = CType(e.Source, TextBlock)
         Dim cid As Integer = Convert.ToInt32(a.Tag)
-        ' A CustomerID of 0 means no customer account is linked, so nothing opens.
+        ' An AccountNo of 0 means no customer account is linked, so nothing opens.
         If cid = 0 Then Return
 
         ' load account history
@@ -172,7 +172,7 @@ Partial Public Class WarehouseIndexPage
 
         ' This will show a new record form
         Dim NavigationService As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim nextPage = New PlantSetupPage(0, PlantTypes.Warehouse)
+        Dim nextPage = New PlantSetupPage(0, PlantTypes.ConsignmentWarehouse)
         Navigationservice.Navigate(nextPage)
         e.Handled = True
     End Sub
@@ -187,7 +187,7 @@ Partial Public Class WarehouseIndexPage
 
     Private Sub Click_Nav_ImportLocations(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim NavigationService As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim nextPage = New ImportItemLocationsPage(CInt(PlantTypes.Warehouse))
+        Dim nextPage = New ImportItemLocationsPage(CInt(PlantTypes.ConsignmentWarehouse))
         NavigationService.Navigate(nextPage)
         e.Handled = True
     End Sub

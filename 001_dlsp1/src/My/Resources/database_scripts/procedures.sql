@@ -1093,7 +1093,7 @@ CREATE PROCEDURE dbo.int_inv_ord_hdr
 AS
 BEGIN
   SET NOCOUNT ON
-  -- An item's stock and order position in stock units: TS total stock, TSINV stock in inventory
+  -- An item's stock and order position in stock units: TS total stock (free and reserved), TSINV stock in inventory
   -- (type 1) locations, OS stock in the other locations, RS reserved, OP on pick lists and OPR the
   -- part of it that is reserved; BO open back orders (purchase and production, stock orders aside),
   -- cReq the back orders raised for parent assemblies, BOCOMP already completed against them, SO
@@ -1106,7 +1106,7 @@ BEGIN
     isnull(o.BO, 0) AS BO, isnull(o.cReq, 0) AS cReq, isnull(o.BOCOMP, 0) AS BOCOMP, isnull(o.SO, 0) AS SO,
     isnull((SELECT sum(l.OrderQty * isnull(l.uomMultiple, 1)) FROM dbo.oe_lns l WHERE l.ItemNumber = i.ItemNumber AND isnull(l.StatusID, 0) <> 99), 0) AS Req
   FROM dbo.inv_in i
-    OUTER APPLY (SELECT sum(f.LocStock) AS TS, sum(CASE WHEN f.LocationTypeID = 1 THEN f.LocStock ELSE 0 END) AS TSINV, sum(f.RStock) AS RS
+    OUTER APPLY (SELECT sum(isnull(f.LocStock, 0) + isnull(f.RStock, 0)) AS TS, sum(CASE WHEN f.LocationTypeID = 1 THEN isnull(f.LocStock, 0) + isnull(f.RStock, 0) ELSE 0 END) AS TSINV, sum(f.RStock) AS RS
       FROM dbo.inv_sf f WHERE f.ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(CASE WHEN isnull(c.OrderSourceID, 0) <> 100 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS BO,
         sum(CASE WHEN c.OrderSourceID = 200 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS cReq,
