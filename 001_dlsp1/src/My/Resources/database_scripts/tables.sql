@@ -658,7 +658,7 @@ CREATE TABLE dbo.inv_bc (
   CodeID int NULL,
   ItemNumber varchar(50) NULL,
   LastUpdated datetime2(2) NULL,
-  Units int NULL,
+  Units decimal(19,5) NULL,
   UnitValue decimal(19,5) NULL
 )
 GO
