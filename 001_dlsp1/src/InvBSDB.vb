@@ -1369,7 +1369,8 @@ Public Class InvBsDB
 
         com = New SqlCommand(query, Con, tran)
         ' These parameters take their values from the named source columns of each row during
-        ' sa.Update. dt needs ItemNumber, RelativePath, ImageID, ViewID and CaptionText columns.
+        ' sa.Update. dt needs ItemNumber, RelativePath, ImageID, ViewID and CaptionText columns, and
+        ' ImageData when the images are kept in the database.
         com.Parameters.Add("@ItemNumber", SqlDbType.VarChar, 50, "ItemNumber")
         com.Parameters.Add("@FilePath", SqlDbType.NVarChar, 250, "RelativePath")
 
@@ -1377,6 +1378,7 @@ Public Class InvBsDB
 
         com.Parameters.Add("@ViewID", SqlDbType.Int, 50, "ViewID")
         com.Parameters.Add("@CaptionText", SqlDbType.NVarChar, 250, "CaptionText")
+        If SaveImageToDatabase = True Then com.Parameters.Add("@ImageData", SqlDbType.VarBinary, -1, "ImageData")
         com.CommandType = CommandType.Text
         sa.UpdateCommand = com
         Try

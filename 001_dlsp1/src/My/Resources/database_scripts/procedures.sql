@@ -1286,16 +1286,21 @@ CREATE PROCEDURE dbo.inv_dc_tr
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Moves @Qty of an item from @LocationID to @LocationIDTo. Returns 99, 1 when either location is
-  -- missing and 2 when the source holds too little.
+  -- Moves @Qty of an item from @LocationID to @LocationIDTo, with the source's lot: the destination
+  -- takes that lot and both moves are logged against it. Returns 99, 1 when either location is
+  -- missing, 2 when the source holds too little and 5 when the destination holds another lot.
   IF NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationID) OR NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationIDTo)
     BEGIN SELECT 1 RETURN END
   IF (SELECT isnull(LocStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID) < @Qty BEGIN SELECT 2 RETURN END
+  DECLARE @LotID int = (SELECT isnull(LotID, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID)
+  IF @LotID > 0 AND EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationIDTo AND LotID > 0 AND LotID <> @LotID)
+    BEGIN SELECT 5 RETURN END
   UPDATE dbo.inv_sf SET LocStock = LocStock - @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
-  UPDATE dbo.inv_sf SET LocStock = isnull(LocStock, 0) + @Qty, LastUpdated = getdate() WHERE LocationID = @LocationIDTo
-  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, DateLogged)
-  VALUES (@ItemNumber, -@Qty, @LocationID, @TransactionTypeID, @Reference, @LocationIDTo, getdate()),
-         (@ItemNumber, @Qty, @LocationIDTo, @TransactionTypeID, @Reference, @LocationID, getdate())
+  UPDATE dbo.inv_sf SET LocStock = isnull(LocStock, 0) + @Qty, LotID = CASE WHEN @LotID > 0 THEN @LotID ELSE LotID END, LastUpdated = getdate()
+  WHERE LocationID = @LocationIDTo
+  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, LotID, DateLogged)
+  VALUES (@ItemNumber, -@Qty, @LocationID, @TransactionTypeID, @Reference, @LocationIDTo, @LotID, getdate()),
+         (@ItemNumber, @Qty, @LocationIDTo, @TransactionTypeID, @Reference, @LocationID, @LotID, getdate())
   SELECT 99
 END
 GO
@@ -1436,10 +1441,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Stock valuation at @tillDate, average cost; summed by the grouping
-  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items. Two
+  -- columns, the grouping and its value, under StockValuationPage's two headers.
   SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
       ELSE 'All Items' END AS Summary,
-    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
     convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)))) AS [Value]
   FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
     LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
@@ -1461,10 +1466,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Stock valuation at @tillDate, first in, first out: the stock left at the latest receipt cost; summed by the grouping
-  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items. Two
+  -- columns, the grouping and its value, under StockValuationPage's two headers.
   SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
       ELSE 'All Items' END AS Summary,
-    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
     convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
   FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
     LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
@@ -1487,10 +1492,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Stock valuation at @tillDate, last in, first out: the stock left at the earliest receipt cost from @fromDate; summed by the grouping
-  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items. Two
+  -- columns, the grouping and its value, under StockValuationPage's two headers.
   SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
       ELSE 'All Items' END AS Summary,
-    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
     convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
   FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
     LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
