@@ -1193,7 +1193,7 @@ CREATE PROCEDURE dbo.inv_build_m_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT ItemNumber, isnull(BuildInstr, '') AS BuildInstr, isnull(RevisionNo, '') AS RevisionNo, isnull(ProcessID, 0) AS ProcessID, LastUpdated
+  SELECT ItemNumber, isnull(BuildInstr, '') AS BuildInstr, isnull(RevisionNo, '') AS RevisionNo, isnull(ProcessID, '') AS ProcessID, LastUpdated
   FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
 END
 GO

@@ -789,7 +789,7 @@ CREATE TABLE dbo.inv_prod (
   ItemNumber varchar(50) NOT NULL PRIMARY KEY,
   BuildInstr nvarchar(max) NULL,
   LastUpdated datetime2(2) NULL,
-  ProcessID int NULL,
+  ProcessID nvarchar(50) NULL,
   RevisionNo nvarchar(100) NULL
 )
 GO
