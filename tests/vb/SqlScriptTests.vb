@@ -40,6 +40,23 @@ Public Class SqlScriptTests
             Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
     End Function
 
+    ' Each statement of the fragment that reads only tables the script creates: its bare column
+    ' names (output names aside) that none of those tables has.
+    Private Shared Function BareNameFaults(fragment As TSqlFragment, columns As Dictionary(Of String, HashSet(Of String))) As IEnumerable(Of String)
+        Dim statements As New StatementFinder
+        fragment.Accept(statements)
+        Dim faults As New List(Of String)
+        For Each st In statements.Found
+            Dim refs As New ReferenceCollector
+            st.Accept(refs)
+            If refs.Tables.Count = 0 OrElse refs.OtherSources OrElse Not refs.Tables.All(Function(x) columns.ContainsKey(x.Item1)) Then Continue For
+            For Each c In refs.Bare.Where(Function(x) Not refs.OutputNames.Contains(x) AndAlso Not refs.Tables.Any(Function(x2) columns(x2.Item1).Contains(x)))
+                faults.Add(String.Join("/", refs.Tables.Select(Function(x) x.Item1).Distinct()) & "." & c)
+            Next
+        Next
+        Return faults
+    End Function
+
     <Fact>
     Public Sub EveryScriptParsesPieceByPieceAsRunScriptSendsIt()
         Dim all = ScriptNames.Select(Function(n) Tuple.Create("database_scripts", n)).Concat({Tuple.Create("database_scripts_updates", "updateto1_3_1")})
@@ -101,6 +118,10 @@ Public Class SqlScriptTests
         Dim missingColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In DataLayerFiles()
             For Each run In LiteralRuns(file)
+                ' A run that parses whole: a bare column name is a column of a table the statement reads.
+                Dim errors As IList(Of ParseError) = Nothing
+                Dim parsed = New TSql160Parser(False).Parse(New StringReader(run), errors)
+                If errors.Count = 0 Then missingColumns.UnionWith(BareNameFaults(parsed, columns))
                 For Each m As Match In Regex.Matches(run, "\b(?:from|join|into|update|delete|insert)\s+(?:dbo\.)?([a-z]\w*_\w*)", RegexOptions.IgnoreCase)
                     wantTables.Add(m.Groups(1).Value)
                 Next

@@ -179,7 +179,8 @@ CREATE TABLE dbo.ar_lns_del (
   DelDate datetime2(2) NULL,
   ItemNumber varchar(50) NULL,
   JobNo nvarchar(100) NULL,
-  OrderQty int NULL
+  OrderQty int NULL,
+  AccountID int NULL
 )
 GO
 
