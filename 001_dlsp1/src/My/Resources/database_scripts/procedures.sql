@@ -234,7 +234,7 @@ BEGIN
     FROM dbo.bm_prs p JOIN b ON p.ItemNumber = b.ItemNumber)
   SELECT convert(varchar(50), b.Depth) AS Depth, b.ItemNumber, i.ItemDesc AS [Description], b.Quantity, b.Total,
     convert(decimal(19,2), isnull(i.AvgVal, 0)) AS UnitValue, isnull(u.uomDescription, '') AS Unit, b.ParentItem, b.Path,
-    b.LastUpdated, replicate('.', b.Depth - 1) + convert(varchar(10), b.Depth) AS Levels
+    b.LastUpdated, replicate('.', b.Depth - 1) + convert(varchar(10), b.Depth) AS [Level]
   FROM b LEFT JOIN dbo.inv_in i ON b.ItemNumber = i.ItemNumber LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
   ORDER BY b.Path
 END
@@ -247,7 +247,7 @@ BEGIN
   SET NOCOUNT ON
   SELECT '1' AS Depth, p.ChildItem AS ItemNumber, i.ItemDesc AS [Description], p.Qty AS Quantity, p.Qty AS Total,
     convert(decimal(19,2), isnull(i.AvgVal, 0)) AS UnitValue, isnull(u.uomDescription, '') AS Unit, p.ItemNumber AS ParentItem,
-    p.ItemNumber + '/' + p.ChildItem AS Path, p.LastUpdated, '1' AS Levels, i.ItemDesc, i.Discontinued
+    p.ItemNumber + '/' + p.ChildItem AS Path, p.LastUpdated, '1' AS [Level], i.ItemDesc, i.Discontinued
   FROM dbo.bm_prs p LEFT JOIN dbo.inv_in i ON p.ChildItem = i.ItemNumber LEFT JOIN dbo.inv_uom u ON i.uomID = u.uomID
   WHERE p.ItemNumber = @ItemNumber ORDER BY p.ChildItem
 END
@@ -1103,7 +1103,7 @@ CREATE PROCEDURE dbo.int_inv_ord_hdr
 AS
 BEGIN
   SET NOCOUNT ON
-  -- An item's stock and order position in stock units: TS total stock, TSINV stock in inventory
+  -- An item's stock and order position in stock units: TS total stock (free and reserved), TSINV stock in inventory
   -- (type 1) locations, OS stock in the other locations, RS reserved, OP on pick lists and OPR the
   -- part of it that is reserved; BO open back orders (purchase and production, stock orders aside),
   -- cReq the back orders raised for parent assemblies, BOCOMP already completed against them, SO
@@ -1116,7 +1116,7 @@ BEGIN
     isnull(o.BO, 0) AS BO, isnull(o.cReq, 0) AS cReq, isnull(o.BOCOMP, 0) AS BOCOMP, isnull(o.SO, 0) AS SO,
     isnull((SELECT sum(l.OrderQty * isnull(l.uomMultiple, 1)) FROM dbo.oe_lns l WHERE l.ItemNumber = i.ItemNumber AND isnull(l.StatusID, 0) <> 99), 0) AS Req
   FROM dbo.inv_in i
-    OUTER APPLY (SELECT sum(f.LocStock) AS TS, sum(CASE WHEN f.LocationTypeID = 1 THEN f.LocStock ELSE 0 END) AS TSINV, sum(f.RStock) AS RS
+    OUTER APPLY (SELECT sum(isnull(f.LocStock, 0) + isnull(f.RStock, 0)) AS TS, sum(CASE WHEN f.LocationTypeID = 1 THEN isnull(f.LocStock, 0) + isnull(f.RStock, 0) ELSE 0 END) AS TSINV, sum(f.RStock) AS RS
       FROM dbo.inv_sf f WHERE f.ItemNumber = i.ItemNumber) s
     OUTER APPLY (SELECT sum(CASE WHEN isnull(c.OrderSourceID, 0) <> 100 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS BO,
         sum(CASE WHEN c.OrderSourceID = 200 THEN c.OrQty * isnull(c.uomMultiple, 1) ELSE 0 END) AS cReq,
@@ -1203,7 +1203,7 @@ CREATE PROCEDURE dbo.inv_build_m_load
 AS
 BEGIN
   SET NOCOUNT ON
-  SELECT ItemNumber, isnull(BuildInstr, '') AS BuildInstr, isnull(RevisionNo, '') AS RevisionNo, isnull(ProcessID, 0) AS ProcessID, LastUpdated
+  SELECT ItemNumber, isnull(BuildInstr, '') AS BuildInstr, isnull(RevisionNo, '') AS RevisionNo, isnull(ProcessID, '') AS ProcessID, LastUpdated
   FROM dbo.inv_prod WHERE ItemNumber = @ItemNumber
 END
 GO
@@ -1296,16 +1296,21 @@ CREATE PROCEDURE dbo.inv_dc_tr
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Moves @Qty of an item from @LocationID to @LocationIDTo. Returns 99, 1 when either location is
-  -- missing and 2 when the source holds too little.
+  -- Moves @Qty of an item from @LocationID to @LocationIDTo, with the source's lot: the destination
+  -- takes that lot and both moves are logged against it. Returns 99, 1 when either location is
+  -- missing, 2 when the source holds too little and 5 when the destination holds another lot.
   IF NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationID) OR NOT EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationIDTo)
     BEGIN SELECT 1 RETURN END
   IF (SELECT isnull(LocStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID) < @Qty BEGIN SELECT 2 RETURN END
+  DECLARE @LotID int = (SELECT isnull(LotID, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID)
+  IF @LotID > 0 AND EXISTS (SELECT 1 FROM dbo.inv_sf WHERE LocationID = @LocationIDTo AND LotID > 0 AND LotID <> @LotID)
+    BEGIN SELECT 5 RETURN END
   UPDATE dbo.inv_sf SET LocStock = LocStock - @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
-  UPDATE dbo.inv_sf SET LocStock = isnull(LocStock, 0) + @Qty, LastUpdated = getdate() WHERE LocationID = @LocationIDTo
-  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, DateLogged)
-  VALUES (@ItemNumber, -@Qty, @LocationID, @TransactionTypeID, @Reference, @LocationIDTo, getdate()),
-         (@ItemNumber, @Qty, @LocationIDTo, @TransactionTypeID, @Reference, @LocationID, getdate())
+  UPDATE dbo.inv_sf SET LocStock = isnull(LocStock, 0) + @Qty, LotID = CASE WHEN @LotID > 0 THEN @LotID ELSE LotID END, LastUpdated = getdate()
+  WHERE LocationID = @LocationIDTo
+  INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, LotID, DateLogged)
+  VALUES (@ItemNumber, -@Qty, @LocationID, @TransactionTypeID, @Reference, @LocationIDTo, @LotID, getdate()),
+         (@ItemNumber, @Qty, @LocationIDTo, @TransactionTypeID, @Reference, @LocationID, @LotID, getdate())
   SELECT 99
 END
 GO
@@ -1378,12 +1383,12 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Purchase and production orders of an item: the open ones, then those completed in the period.
-  SELECT p.JobNoID, p.JobNo, p.DateRaised, p.DateReq AS [Required], p.OrderQty AS Quantity, p.OrQty AS OnOrder,
+  SELECT p.JobNoID, p.JobNo AS [LineNo], p.DateRaised AS [Date], p.DateReq AS [Required], p.OrderQty, p.OrQty AS OnOrder,
     p.OrderQty * isnull(p.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], isnull(st.StatusName, '') AS [Status],
     p.SupplierID AS AccountNo, p.StockOrderX
   FROM dbo.pro_cur p LEFT JOIN dbo.inv_bb bb ON p.BuildBuy = bb.BuildBuyID LEFT JOIN dbo.pro_st st ON p.StatusID = st.StatusID
   WHERE p.ItemNumber = @ItemNumber ORDER BY p.DateReq
-  SELECT a.JobNoID, a.JobNo, a.DateRaised, a.DateCompleted AS Completed, a.OrderQty AS Quantity, isnull(a.OrQty, 0) AS OnOrder,
+  SELECT a.JobNoID, a.JobNo AS [LineNo], a.DateRaised, a.DateCompleted AS Completed, a.OrderQty AS Quantity, isnull(a.OrQty, 0) AS OnOrder,
     a.OrderQty * isnull(a.uomMultiple, 1) AS QuantitySKU, isnull(bb.BuildBuy, '') AS [Type], a.SupplierID AS AccountNo, a.StockOrderX
   FROM dbo.ar_lns a LEFT JOIN dbo.inv_bb bb ON a.BuildBuy = bb.BuildBuyID
   WHERE a.ItemNumber = @ItemNumber AND a.DateCompleted BETWEEN @fromDate AND @tillDate ORDER BY a.DateCompleted
@@ -1398,11 +1403,11 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Sales order lines of an item: the open ones, then those shipped in the period.
-  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateReq AS [Required], l.OrderQty AS Quantity, isnull(l.OrQty, 0) AS OnOrder,
+  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised AS [Date], l.DateReq AS [Required], l.OrderQty, isnull(l.OrQty, 0) AS OnOrder,
     l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], isnull(st.StatusName, '') AS [Status]
   FROM dbo.oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
   WHERE l.ItemNumber = @ItemNumber ORDER BY l.DateReq
-  SELECT l.WorkOrderID, l.WorkOrder, l.DateRaised, l.DateShipped AS Completed, l.OrderQty AS Quantity, 0 AS OnOrder,
+  SELECT l.WorkOrderID, l.WorkOrder AS [LineNo], l.DateRaised, l.DateShipped AS Completed, l.OrderQty AS Quantity, 0 AS OnOrder,
     l.OrderQty * isnull(l.uomMultiple, 1) AS QuantitySKU, l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name]
   FROM dbo.ar_oe_lns l LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
   WHERE l.ItemNumber = @ItemNumber AND l.DateShipped BETWEEN @fromDate AND @tillDate ORDER BY l.DateShipped
@@ -1446,10 +1451,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Stock valuation at @tillDate, average cost; summed by the grouping
-  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items. Two
+  -- columns, the grouping and its value, under StockValuationPage's two headers.
   SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
       ELSE 'All Items' END AS Summary,
-    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
     convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(v.AvgVal, isnull(i.AvgVal, 0)))) AS [Value]
   FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
     LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
@@ -1471,10 +1476,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Stock valuation at @tillDate, first in, first out: the stock left at the latest receipt cost; summed by the grouping
-  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items. Two
+  -- columns, the grouping and its value, under StockValuationPage's two headers.
   SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
       ELSE 'All Items' END AS Summary,
-    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
     convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
   FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
     LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
@@ -1497,10 +1502,10 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Stock valuation at @tillDate, last in, first out: the stock left at the earliest receipt cost from @fromDate; summed by the grouping
-  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items.
+  -- in @filterBy: Type (item category), Material, BM (bill-of-material level), else all items. Two
+  -- columns, the grouping and its value, under StockValuationPage's two headers.
   SELECT CASE @filterBy WHEN 'Type' THEN isnull(t.Category, '') WHEN 'Material' THEN isnull(mt.Material, '') WHEN 'BM' THEN isnull(lv.Levels, '')
       ELSE 'All Items' END AS Summary,
-    count(*) AS Items, sum(isnull(s.Stock, 0) - isnull(m.Moved, 0)) AS Stock,
     convert(decimal(19,2), sum((isnull(s.Stock, 0) - isnull(m.Moved, 0)) * isnull(r.UnitCost, isnull(i.AvgVal, 0)))) AS [Value]
   FROM dbo.inv_in i LEFT JOIN dbo.inv_ty t ON i.CategoryID = t.CategoryID LEFT JOIN dbo.inv_mat mt ON i.MaterialID = mt.MaterialID
     LEFT JOIN dbo.inv_lvl lv ON i.LevelsID = lv.LevelsID
@@ -1574,18 +1579,21 @@ CREATE PROCEDURE dbo.inv_stk_var
 AS
 BEGIN
   SET NOCOUNT ON
-  -- A stock-take count: the location takes the counted quantity and the difference is kept
-  -- against the stock-take record @RecordID.
-  DECLARE @ItemNumber varchar(50), @old int
-  SELECT @ItemNumber = ItemNumber, @old = isnull(LocStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID
+  -- A stock-take count: @Qty is the counted stock of the location (LocStock + RStock, the stock
+  -- the count list shows). The location's free stock takes the count less what is reserved; the
+  -- line keeps the count as Stock and the adjustment as Qty, and the record's AdjustValue adds
+  -- the adjustment's value.
+  DECLARE @ItemNumber varchar(50), @old int, @RStock int, @UnitValue decimal(19,5)
+  SELECT @ItemNumber = ItemNumber, @RStock = isnull(RStock, 0), @old = isnull(LocStock, 0) + isnull(RStock, 0) FROM dbo.inv_sf WHERE LocationID = @LocationID
   IF @ItemNumber IS NULL BEGIN SELECT 1 RETURN END
+  SELECT @UnitValue = isnull(AvgVal, 0) FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
   INSERT dbo.ar_inv_var (RecordID, ItemNumber, LocationID, Stock, Qty, UnitValue, DateRaised)
-  SELECT @RecordID, @ItemNumber, @LocationID, @old, @Qty, isnull(AvgVal, 0), getdate() FROM dbo.inv_in WHERE ItemNumber = @ItemNumber
-  UPDATE dbo.inv_sf SET LocStock = @Qty, LastUpdated = getdate() WHERE LocationID = @LocationID
+  VALUES (@RecordID, @ItemNumber, @LocationID, @Qty, @Qty - @old, isnull(@UnitValue, 0), getdate())
+  UPDATE dbo.inv_sf SET LocStock = @Qty - @RStock, LastUpdated = getdate() WHERE LocationID = @LocationID
   IF @Qty <> @old
     INSERT dbo.ar_inv_mov (ItemNumber, Qty, LocationID, TypeID, Reference, KeyID, DateLogged)
     VALUES (@ItemNumber, @Qty - @old, @LocationID, @TypeID, 'Stock take', @RecordID, getdate())
-  UPDATE dbo.inv_var SET ItemsCount = isnull(ItemsCount, 0) + 1 WHERE RecordID = @RecordID
+  UPDATE dbo.inv_var SET ItemsCount = isnull(ItemsCount, 0) + 1, AdjustValue = AdjustValue + (@Qty - @old) * isnull(@UnitValue, 0) WHERE RecordID = @RecordID
   SELECT 99
 END
 GO
