@@ -24,7 +24,7 @@ Public Class InvSRODB
         ' all location types. @LocTyID is bound either way as TinyInt, so the ID must lie in 0 to
         ' 255.
         If LocationTypeID > 0 Then
-            locsql = " and sf.LocationTypeID=@LocTyID "
+            locsql = " and LocationTypeID=@LocTyID "
         End If
         Dim wsql As String = ""
         If ShowAllTriggers Then

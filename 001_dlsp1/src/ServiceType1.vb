@@ -1840,7 +1840,7 @@ Public Class ServiceType1
     End Function
     Public Function JobNoUnLoad(JobNoID As Integer, UserID As Integer, userS As String) As Integer Implements IOperations.JobNoUnLoad
 
-        Return plnUpdatesDB.deleteJobNo(JobNoID, UserID, userS)
+        Return plnUpdatesDB.JobNoUnload(JobNoID)
     End Function
 
 

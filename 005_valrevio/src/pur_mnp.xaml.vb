@@ -155,7 +155,8 @@ Partial Public Class PurchasingMenuPage
     End Sub
     ''' <summary>
     ''' The week's purchase lines printed (or, with chkDisplayReceivingActivity, received) up to the
-    ''' chosen day, day by day for the chart, and the two suppliers with the most received (su_act_sum2).
+    ''' chosen day, day by day for the chart, the two suppliers with the most received (su_act_sum2)
+    ''' and the open value of the orders not printed and printed.
     ''' A day already loaded is not loaded again. False when the picker holds no date or the load fails.
     ''' </summary>
     Private Function loadActivitySummary() As Boolean
@@ -179,6 +180,10 @@ Partial Public Class PurchasingMenuPage
                 accounts(i).Tag = dr("AccountNo")
                 values(i).Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dr("Net")).ToString("N2")
             Next
+        End If
+        If dsRecords.Tables.Count > 2 AndAlso dsRecords.Tables(2).Rows.Count > 0 Then
+            txtSupplierOpenValue.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dsRecords.Tables(2).Rows(0)("OpenValue")).ToString("N2")
+            txtSupplierCommitted.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dsRecords.Tables(2).Rows(0)("Committed")).ToString("N2")
         End If
         Return True
     End Function

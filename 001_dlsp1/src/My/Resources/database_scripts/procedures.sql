@@ -1012,7 +1012,9 @@ BEGIN
   -- Opens a purchase or production job for @SAQ of an item. @JobNoID 0 takes a new ID from
   -- pro_id; a given ID is kept (a sales line's WorkOrderID). A build item also opens a job for
   -- each component of its bill of materials (source 200), each exploded in turn. The job's ID
-  -- comes back in @JobNoID.
+  -- comes back in @JobNoID. UnitPrice is per base unit in base currency, as the purchase screens
+  -- read it: the contract's price per its unit (uomMultiple base units) in the supplier's
+  -- currency (ConversionRate), or the item's average value.
   IF isnull(@JobNoID, 0) = 0 BEGIN
     INSERT dbo.pro_id (DateRaised) VALUES (getdate())
     SET @JobNoID = SCOPE_IDENTITY()
@@ -1022,10 +1024,13 @@ BEGIN
     uomID, uomMultiple, ConversionRate, OrderLoaded, StockOrderX, OrphanOrder)
   SELECT @JobNoID, @WorkOrderID, @JobNo, i.ItemNumber, @ParentItem, @ParentJobNoID, @AssyQty, @DateReq, @OrderSourceID, @CustomerID,
     CASE WHEN @reserveLine > 0 THEN 1 ELSE 0 END, @SAQ, @SAQ, 0, 0, 0, i.BuildBuy, 1, getdate(),
-    isnull(c.UnitPrice, isnull(i.AvgVal, 0)), isnull(c.AccountID, 0), isnull(c.AccountID, 0), c.ContractNo,
-    isnull(c.uomID, i.uomID), 1, 1, 0, 0, 0
+    isnull(c.UnitPrice / isnull(nullif(u.uomMultiple, 0), 1) / isnull(nullif(cur.ConversionRate, 0), 1), isnull(i.AvgVal, 0)),
+    isnull(c.AccountID, 0), isnull(c.AccountID, 0), c.ContractNo, isnull(c.uomID, i.uomID), isnull(nullif(u.uomMultiple, 0), 1),
+    isnull(nullif(cur.ConversionRate, 0), 1), 0, 0, 0
   FROM dbo.inv_in i
     OUTER APPLY (SELECT TOP 1 s.AccountID, s.UnitPrice, s.ContractNo, s.uomID FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
+    LEFT JOIN dbo.inv_uom u ON u.uomID = isnull(c.uomID, i.uomID) LEFT JOIN dbo.pl_acc a ON a.AccountID = c.AccountID
+    LEFT JOIN dbo.cmp_cur cur ON cur.CurrencyID = a.CurrencyID
   WHERE i.ItemNumber = @ItemNumber
   IF @@ROWCOUNT = 0 BEGIN RAISERROR('Unknown item %s', 16, 1, @ItemNumber) RETURN END
   IF (SELECT BuildBuy FROM dbo.inv_in WHERE ItemNumber = @ItemNumber) = 0 BEGIN
@@ -2435,8 +2440,9 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- A new order quantity for a job; its components follow in proportion (AssyQty each).
-  -- Returns 99, or 1 when the quantity is below what was already received.
-  IF @NewQty < isnull((SELECT ArQty FROM dbo.pro_cur WHERE JobNoID = @JobNoID), 0) BEGIN SELECT 1 RETURN END
+  -- Returns 99, or 0 (what the order page reads as failure) when the quantity is below what was
+  -- already received.
+  IF @NewQty < isnull((SELECT ArQty FROM dbo.pro_cur WHERE JobNoID = @JobNoID), 0) BEGIN SELECT 0 RETURN END
   UPDATE dbo.pro_cur SET OrderQty = @NewQty, OrQty = @NewQty - isnull(ArQty, 0) WHERE JobNoID = @JobNoID
   UPDATE dbo.pro_cur SET OrderQty = @NewQty * isnull(AssyQty, 1), OrQty = @NewQty * isnull(AssyQty, 1) - isnull(ArQty, 0)
   WHERE ParentJobNoID = @JobNoID AND OrderSourceID = 200
@@ -2525,7 +2531,14 @@ CREATE PROCEDURE dbo.po_line_update
 AS
 BEGIN
   SET NOCOUNT ON
-  UPDATE dbo.pro_cur SET OrderQty = @OrderQty, OrQty = @OrderQty - isnull(ArQty, 0), AckDate = @AckDate, UnitPrice = @UnitPrice,
+  -- @UnitPrice is the price the purchase lines show, per @uomID in the supplier's currency; it is
+  -- kept per base unit in base currency with the unit's multiple and the supplier's rate. A line
+  -- without a supplier (@AccountID 0) shows and keeps its price as it is.
+  DECLARE @multiple decimal(19,5) = isnull((SELECT nullif(uomMultiple, 0) FROM dbo.inv_uom WHERE uomID = @uomID), 1)
+  DECLARE @rate decimal(19,6) = isnull((SELECT nullif(cur.ConversionRate, 0) FROM dbo.pl_acc a JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+                                        WHERE a.AccountID = @AccountID AND @AccountID > 0), 1)
+  UPDATE dbo.pro_cur SET OrderQty = @OrderQty, OrQty = @OrderQty - isnull(ArQty, 0), AckDate = @AckDate,
+    UnitPrice = CASE WHEN @AccountID > 0 THEN @UnitPrice / @multiple / @rate ELSE @UnitPrice END, uomMultiple = @multiple, ConversionRate = @rate,
     AccountID = @AccountID, SupplierID = @AccountID, StatusID = @StatusID, ContractNo = @ContractNo, OrderLoaded = @OrderLoaded,
     uomID = @uomID, DateReq = @DateReq
   WHERE JobNoID = @JobNoID
@@ -2540,15 +2553,18 @@ BEGIN
   SET NOCOUNT ON
   -- Outstanding purchase lines per supplier and delivery (address, ship method, drop-ship flag)
   -- with their value in base currency; @ShowPrintedList picks printed (1) or not yet printed (0)
-  -- lines, @AccountID one supplier (0 all).
+  -- lines, @AccountID one supplier (0 all). Code is the delivery address's post code, as in the
+  -- sales order list.
   SELECT p.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Lines,
     sum((p.OrQty - isnull(p.RInvQty, 0)) * p.UnitPrice) AS NetValue, convert(bit, isnull(a.IsActive, 1)) AS IsActive,
     isnull(p.AddressID, 0) AS AddressID, isnull(p.ShipMethodID, 0) AS ShipMethodID, isnull(p.dsLine, 0) AS dsLine,
-    isnull(cur.CurrencySymbol, '') AS CurrencySymbol
+    isnull(cur.CurrencySymbol, '') AS CurrencySymbol, isnull(m.CodeDescription, '') AS ShipMethod, isnull(adr.AddPostCode, '') AS Code
   FROM dbo.pro_cur p LEFT JOIN dbo.pl_acc a ON p.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
+    LEFT JOIN dbo.disp_methods m ON p.ShipMethodID = m.CodeID LEFT JOIN dbo.add_adr adr ON p.AddressID = adr.AddressID
   WHERE p.BuildBuy = 1 AND isnull(p.StockOrderX, 0) = 0 AND isnull(p.OrderLoaded, 0) = @ShowPrintedList AND p.OrQty - isnull(p.RInvQty, 0) > 0
     AND (@AccountID = 0 OR p.AccountID = @AccountID)
-  GROUP BY p.AccountID, a.AccountName, a.IsActive, p.AddressID, p.ShipMethodID, p.dsLine, cur.CurrencySymbol ORDER BY p.AccountID
+  GROUP BY p.AccountID, a.AccountName, a.IsActive, p.AddressID, p.ShipMethodID, p.dsLine, cur.CurrencySymbol, m.CodeDescription, adr.AddPostCode
+  ORDER BY p.AccountID
 END
 GO
 
@@ -2571,9 +2587,14 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- A purchase order line as printed: supplier, price, delivery and status set, marked loaded.
+  -- @UnitPrice is the printed price per @uomID in the supplier's currency (@ConversionRate); it is
+  -- kept per base unit in base currency with the unit's multiple.
+  DECLARE @multiple decimal(19,5) = isnull((SELECT nullif(uomMultiple, 0) FROM dbo.inv_uom WHERE uomID = @uomID), 1)
+  DECLARE @rate decimal(19,6) = isnull(nullif(@ConversionRate, 0), 1)
   UPDATE dbo.pro_cur SET OrderQty = @OrderQty, OrQty = @OrderQty - isnull(ArQty, 0), AckDate = @AckDate, ShipMethodID = @ShipMethodID,
-    UnitPrice = @UnitPrice, AccountID = @AccountID, SupplierID = @AccountID, StatusID = @StatusID, ContractNo = @ContractNo,
-    ConversionRate = @ConversionRate, uomID = @uomID, AddressID = @AddressID, dsLine = @dsLine, dsAccountID = @dsAccountID, DateReq = @DateReq,
+    UnitPrice = @UnitPrice / @multiple / @rate, uomMultiple = @multiple, AccountID = @AccountID, SupplierID = @AccountID,
+    StatusID = @StatusID, ContractNo = @ContractNo,
+    ConversionRate = @rate, uomID = @uomID, AddressID = @AddressID, dsLine = @dsLine, dsAccountID = @dsAccountID, DateReq = @DateReq,
     OrderLoaded = 1
   WHERE JobNoID = @JobNoID
 END
@@ -2592,11 +2613,11 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Receives @QtyReceived of a purchase or production job into @LocationID: a completed line in
-  -- ar_lns, the stock credited at the job's unit cost, and the job's open quantity reduced by the
-  -- received and rejected quantities; a job with nothing left open is closed.
+  -- ar_lns, the stock credited at the job's unit cost (UnitPrice, already per base unit in base
+  -- currency), and the job's open quantity reduced by the received and rejected quantities; a job
+  -- with nothing left open is closed.
   DECLARE @ItemNumber varchar(50), @UnitValue decimal(19,5), @JobNo nvarchar(100)
-  SELECT @ItemNumber = ItemNumber, @JobNo = JobNo,
-    @UnitValue = isnull(UnitPrice, 0) / CASE WHEN isnull(uomMultiple, 0) = 0 THEN 1 ELSE uomMultiple END / CASE WHEN isnull(ConversionRate, 0) = 0 THEN 1 ELSE ConversionRate END
+  SELECT @ItemNumber = ItemNumber, @JobNo = JobNo, @UnitValue = isnull(UnitPrice, 0)
   FROM dbo.pro_cur WHERE JobNoID = @JobNoID
   IF @ItemNumber IS NULL RETURN
   IF @QtyReceived > 0 BEGIN
@@ -2764,11 +2785,13 @@ CREATE PROCEDURE dbo.rpt_bght_load_ct
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Purchase lines received per day.
-  SELECT convert(date, l.DateCompleted) AS [Date], count(*) AS Lines, sum(l.Rec * l.UnitPrice) AS Net
-  FROM dbo.ar_lns l
-  WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR l.SupplierID = @AccountID)
-  GROUP BY convert(date, l.DateCompleted) ORDER BY 1
+  -- New orders printed: the printed purchase lines raised in the period, per item, with their open
+  -- quantity and value (as the purchasing hub's printed chart counts them).
+  SELECT p.ItemNumber, isnull(i.ItemDesc, '') AS [Description], sum(p.OrQty - isnull(p.RInvQty, 0)) AS Quantity,
+    sum((p.OrQty - isnull(p.RInvQty, 0)) * p.UnitPrice) AS Net
+  FROM dbo.pro_cur p LEFT JOIN dbo.inv_in i ON p.ItemNumber = i.ItemNumber
+  WHERE p.BuildBuy = 1 AND p.OrderLoaded = 1 AND p.DateRaised BETWEEN @DateFrom AND @DateTill AND (@AccountID = 0 OR p.AccountID = @AccountID)
+  GROUP BY p.ItemNumber, i.ItemDesc ORDER BY p.ItemNumber
 END
 GO
 
@@ -3041,12 +3064,14 @@ CREATE PROCEDURE dbo.sh_new_detail
 AS
 BEGIN
   SET NOCOUNT ON
-  -- The pick list of a customer: open sales lines due by @tillDate plus @ForwardWindow days, for one
-  -- ship method and address (0 for any). @Refresh first rebuilds the pick lines: each line still
-  -- without one gets a pick at the location holding most of the item. @LinesFilter 1 keeps the
-  -- lines that have a pick. Then the sales orders of those lines (the screen's filter list), the
-  -- ship-to address (@AddressID, else the account's default shipping address) and the account.
-  DECLARE @till datetime2(2) = dateadd(day, isnull(@ForwardWindow, 0), @tillDate)
+  -- The pick list of a customer: open sales lines due by @tillDate plus @ForwardWindow days (0 or
+  -- less: any date, as the sales order list reads it), for one ship method and address (0 for
+  -- any). @Refresh first rebuilds the pick lines: each line still without one gets a pick at the
+  -- location holding most of the item. @LinesFilter 1 keeps the lines that have a pick. Picked,
+  -- Ship and BarKey are the page's own columns and not returned. Then the sales orders of those
+  -- lines (the screen's filter list), the ship-to address (@AddressID, else the account's default
+  -- shipping address) and the account.
+  DECLARE @till datetime2(2) = CASE WHEN @ForwardWindow > 0 THEN dateadd(day, @ForwardWindow, @tillDate) END
   IF @Refresh = 1 BEGIN
     INSERT dbo.sh_pk (ItemNumber, LineID, LocationID, OrderQty, PQty, RefNo, StatusID, BomMode, SerialID, LotID, DateRaised)
     SELECT l.ItemNumber, l.WorkOrderID, s.LocationID, l.OrderQty,
@@ -3056,19 +3081,19 @@ BEGIN
       CROSS APPLY (SELECT TOP 1 f.LocationID, isnull(f.LocStock, 0) AS LocStock, f.LotID FROM dbo.inv_sf f WHERE f.ItemNumber = l.ItemNumber AND f.LocationTypeID = 1
                    ORDER BY isnull(f.DefaultLoc, 0) DESC, f.LocStock DESC) s
       OUTER APPLY (SELECT sum(Qty) AS Qty FROM dbo.pln_resrv v WHERE v.JobNoID = l.JobNoID AND v.LocationID = s.LocationID) r
-    WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+    WHERE l.AccountID = @AccountID AND (@till IS NULL OR l.DateReq <= @till) AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
       AND (@AddressID = 0 OR l.AddressID = @AddressID) AND s.LocStock + isnull(r.Qty, 0) > 0
       AND NOT EXISTS (SELECT 1 FROM dbo.sh_pk p WHERE p.LineID = l.WorkOrderID AND isnull(p.BomMode, 0) = 0)
     UPDATE l SET StatusID = 35 FROM dbo.oe_lns l WHERE EXISTS (SELECT 1 FROM dbo.sh_pk p WHERE p.LineID = l.WorkOrderID AND isnull(p.BomMode, 0) = 0 AND p.StatusID = 35)
   END
   SELECT l.WorkOrderID, l.WorkOrderID AS SalesOrderID, l.JobNoID, l.WorkOrder AS [LineNo], l.ItemNumber, i.ItemDesc AS [Description],
-    l.OrderQty AS OnOrder, isnull(p.PQty, 0) AS Pick, convert(bit, 0) AS Picked, convert(bit, CASE WHEN p.RowID IS NULL THEN 0 ELSE 1 END) AS Ship,
+    l.OrderQty AS OnOrder, isnull(p.PQty, 0) AS Pick,
     isnull(p.LocationID, 0) AS LocationID, isnull(f.Location, '') AS Location, isnull(w.PlantName, '') AS Warehouse, isnull(p.RowID, 0) AS PickID,
     isnull(p.SerialID, 0) AS SerialID, isnull(ser.RecordNo, '') AS SerialNo, isnull(p.LotID, 0) AS LotID, isnull(lt.RecordNo, '') AS LotNo,
     isnull(i.SerReq, 0) AS SerReq, isnull(i.LotReq, 0) AS LotReq,
     convert(bit, CASE WHEN EXISTS (SELECT 1 FROM dbo.pln_resrv v WHERE v.JobNoID = l.JobNoID) THEN 1 ELSE 0 END) AS isReserved,
     l.StatusID, isnull(st.StatusName, '') AS [Status], isnull(l.uomMultiple, 1) AS uomMultiple, isnull(u.uomDescription, '') AS Unit,
-    isnull(u.uomDescription, '') AS SaleUnit, l.ItemNumber AS BarKey, 201 AS OrderSourceID, l.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod,
+    isnull(u.uomDescription, '') AS SaleUnit, 201 AS OrderSourceID, l.ShipMethodID, isnull(m.CodeDescription, '') AS ShipMethod,
     a.AccountName, isnull(i.nWeight, 0) * l.OrderQty AS NetWeight, isnull(i.gWeight, 0) * l.OrderQty AS GrossWeight,
     isnull(i.DimensionL, 0) * isnull(i.DimensionW, 0) * isnull(i.DimensionH, 0) * l.OrderQty AS Volume, l.AddressID
   FROM dbo.oe_lns l JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber LEFT JOIN dbo.sl_acc a ON l.AccountID = a.AccountID
@@ -3076,12 +3101,12 @@ BEGIN
     LEFT JOIN dbo.plant_description w ON f.WarehouseID = w.PlantID LEFT JOIN dbo.inv_ser ser ON p.SerialID = ser.RecordID
     LEFT JOIN dbo.inv_lt lt ON p.LotID = lt.RecordID LEFT JOIN dbo.pro_st st ON l.StatusID = st.StatusID
     LEFT JOIN dbo.inv_uom u ON l.uomID = u.uomID LEFT JOIN dbo.disp_methods m ON l.ShipMethodID = m.CodeID
-  WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+  WHERE l.AccountID = @AccountID AND (@till IS NULL OR l.DateReq <= @till) AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
     AND (@AddressID = 0 OR l.AddressID = @AddressID) AND (isnull(@LinesFilter, 0) = 0 OR p.RowID IS NOT NULL)
   ORDER BY l.DateReq, l.WorkOrder
   SELECT DISTINCT isnull(l.SalesOrder, '') AS SalesOrderID
   FROM dbo.oe_lns l
-  WHERE l.AccountID = @AccountID AND l.DateReq <= @till AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
+  WHERE l.AccountID = @AccountID AND (@till IS NULL OR l.DateReq <= @till) AND (@ShipMethodID = 0 OR l.ShipMethodID = @ShipMethodID)
     AND (@AddressID = 0 OR l.AddressID = @AddressID)
   ORDER BY 1
   SELECT TOP 1 a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
@@ -3141,11 +3166,15 @@ CREATE PROCEDURE dbo.sh_pk_ser
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Serial numbers in stock at the location of a pick line, for choosing the one to ship.
-  SELECT ser.RecordID AS SerialID, ser.RecordNo AS SerialNo, ser.DateRaised, ser.OnPick
-  FROM dbo.sh_pk p JOIN dbo.inv_ser ser ON ser.ItemNumber = p.ItemNumber AND ser.LocationID = p.LocationID
-  WHERE p.RowID = @RowID AND ser.StatusID = 34 AND (isnull(ser.OnPick, 0) = 0 OR ser.RecordID = p.SerialID)
-  ORDER BY ser.RecordNo
+  -- Serialises a pick line: a pick of N units becomes N picks of one unit each at the same
+  -- location, so that each unit can take its own serial number; the new picks start without one.
+  DECLARE @n int = isnull((SELECT PQty FROM dbo.sh_pk WHERE RowID = @RowID), 0)
+  WHILE @n > 1 BEGIN
+    INSERT dbo.sh_pk (ItemNumber, LineID, LocationID, OrderQty, PQty, RefNo, StatusID, BomMode, SerialID, LotID, DateRaised)
+    SELECT ItemNumber, LineID, LocationID, OrderQty, 1, RefNo, StatusID, BomMode, 0, LotID, getdate() FROM dbo.sh_pk WHERE RowID = @RowID
+    SET @n = @n - 1
+  END
+  UPDATE dbo.sh_pk SET PQty = 1 WHERE RowID = @RowID AND PQty > 1
 END
 GO
 
@@ -3528,12 +3557,17 @@ CREATE PROCEDURE dbo.su_act_sum2
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Top suppliers by value received, for the same two calling forms as su_act_sum.
+  -- Top suppliers by value received, for the same two calling forms as su_act_sum. Then the open
+  -- value of the orders not printed and of those printed (the totals of the purchase order index
+  -- pages, po_ordersvalue_index).
   DECLARE @f datetime2(2) = isnull(@fromDate, @YearStart), @t datetime2(2) = isnull(@tillDate, @YearEnd)
   SELECT TOP 10 l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], count(*) AS Deliveries, sum(l.Rec * l.UnitPrice) AS Net
   FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID
   WHERE l.BuildBuy = 1 AND l.DateCompleted BETWEEN @f AND @t
   GROUP BY l.SupplierID, a.AccountName ORDER BY Net DESC
+  SELECT isnull(sum(CASE WHEN isnull(OrderLoaded, 0) = 0 THEN (OrQty - isnull(RInvQty, 0)) * UnitPrice END), 0) AS OpenValue,
+    isnull(sum(CASE WHEN OrderLoaded = 1 THEN (OrQty - isnull(RInvQty, 0)) * UnitPrice END), 0) AS Committed
+  FROM dbo.pro_cur WHERE BuildBuy = 1 AND isnull(StockOrderX, 0) = 0 AND OrQty - isnull(RInvQty, 0) > 0
 END
 GO
 
