@@ -2668,10 +2668,10 @@ BEGIN
   IF @QtyReceived > 0 BEGIN
     INSERT dbo.ar_lns (JobNoID, WorkOrderID, StatusID, JobNo, ItemNumber, Rec, UnitPrice, DateRaised, DateCompleted, DateReq, ParentItem, ParentJobNoID,
       OrderQty, ConversionRate, BuildBuy, OrderSourceID, AckDate, SupplierID, CustomerID, PContractNo, AssyQty, LocationID, uomID, uomMultiple,
-      AddressID, LotID, SerialID, DelNoteNo, ShipMethodID, dsLine, StockOrderX)
+      AddressID, LotID, SerialID, DelNoteNo, ShipMethodID, dsLine, StockOrderX, bomKey, bomDepth)
     SELECT JobNoID, WorkOrderID, CASE WHEN BuildBuy = 1 THEN 20 ELSE 99 END, JobNo, ItemNumber, @QtyReceived, UnitPrice, DateRaised, getdate(), DateReq, ParentItem, ParentJobNoID,
       OrderQty, ConversionRate, BuildBuy, OrderSourceID, AckDate, SupplierID, CustomerID, ContractNo, AssyQty, @LocationID, uomID, uomMultiple,
-      AddressID, @LotID, @SerialID, @AdviceNoteNo, ShipMethodID, dsLine, StockOrderX
+      AddressID, @LotID, @SerialID, @AdviceNoteNo, ShipMethodID, dsLine, StockOrderX, bomKey, bomDepth
     FROM dbo.pro_cur WHERE JobNoID = @JobNoID
     IF @LocationID > 0 EXEC dbo.inv_dc @ItemNumber, 'Credit', @QtyReceived, @LocationID, @TransactionTypeID, @JobNo, @UnitValue, 0, @JobNoID
     IF @SerialID > 0 UPDATE dbo.inv_ser SET LocationID = @LocationID, StatusID = 34 WHERE RecordID = @SerialID
