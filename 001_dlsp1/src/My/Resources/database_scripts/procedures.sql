@@ -854,22 +854,26 @@ CREATE PROCEDURE dbo.gl_rpt_prls_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Profit and loss for the period in the statement layout the screen draws and posts from: one
-  -- row per account of types 1 to 4 with its ClosingBalance for the period (debits negative,
-  -- credits positive) shown in Debit or Credit, and headings and totals tagged H1, DP and DPCR
-  -- (direct costs, debit and credit), CS and WIPSTOCK (closing stock and work in progress, at
-  -- average cost, editable), COS, GP and NP. Heading and total rows have no AccountID and
-  -- AccountTypeID -1; the screen fills COS, GP and NP from the ClosingBalance of the rows.
+  -- Profit and loss as of @tillDate in the statement layout the screen draws and posts from: one
+  -- row per account of types 1 to 4 with its ClosingBalance at @tillDate (debits negative,
+  -- credits positive; summed to @tillDate as the balance sheet sums its profit for the period)
+  -- shown in Debit or Credit, and headings and totals tagged H1, DP and DPCR (direct costs, debit
+  -- and credit), CS and WIPSTOCK (closing stock and work in progress, at average cost, editable),
+  -- COS (direct costs less closing stock, in Debit), GP and NP (gross and net profit, in Credit,
+  -- negative for a loss). Heading and total rows have no AccountID and AccountTypeID -1.
   DECLARE @r TABLE (RowNo int IDENTITY(1,1), Category nvarchar(100), AccountID nvarchar(20), Account nvarchar(100), Debit nvarchar(50),
     Credit nvarchar(50), BalanceValue decimal(19,5), ClosingBalance decimal(19,5), AccountTypeID int, Tag nvarchar(20))
   DECLARE @b TABLE (AccountID int, AccountName nvarchar(100), AccountTypeID int, TypeDesc nvarchar(100), Bal decimal(19,5))
   INSERT @b (AccountID, AccountName, AccountTypeID, TypeDesc, Bal)
   SELECT g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc, isnull(sum(t.Value), 0)
   FROM dbo.gl_acc g JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
-    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate
+    LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
   WHERE g.AccountTypeID BETWEEN 1 AND 4
   GROUP BY g.AccountID, g.AccountName, g.AccountTypeID, ty.TypeDesc
   DECLARE @stock decimal(19,5) = isnull((SELECT sum(f.LocStock * isnull(i.AvgVal, 0)) FROM dbo.inv_sf f JOIN dbo.inv_in i ON f.ItemNumber = i.ItemNumber), 0)
+  DECLARE @cos decimal(19,5) = isnull((SELECT -sum(Bal) FROM @b WHERE AccountTypeID = 3), 0) - @stock
+  DECLARE @gp decimal(19,5) = isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID = 1), 0) - @cos
+  DECLARE @np decimal(19,5) = @gp + isnull((SELECT sum(Bal) FROM @b WHERE AccountTypeID IN (2, 4)), 0)
   INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
   VALUES (N'Sales', '', '', '', '', 0, 0, -1, 'H1')
   INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
@@ -885,15 +889,15 @@ BEGIN
   INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
   VALUES (N'Closing Stock', '', '', '', convert(nvarchar(50), @stock), @stock, @stock, -1, 'CS'),
     (N'Closing Work in Progress', '', '', '', convert(nvarchar(50), convert(decimal(19,5), 0)), 0, 0, -1, 'WIPSTOCK'),
-    (N'Cost of Sales', '', '', '', '', 0, 0, -1, 'COS'),
-    (N'Gross Profit', '', '', '', '', 0, 0, -1, 'GP'),
+    (N'Cost of Sales', '', '', convert(nvarchar(50), @cos), '', 0, 0, -1, 'COS'),
+    (N'Gross Profit', '', '', '', convert(nvarchar(50), @gp), 0, 0, -1, 'GP'),
     (N'Other Income and Overheads', '', '', '', '', 0, 0, -1, 'H1')
   INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
   SELECT AccountName, convert(nvarchar(20), AccountID), AccountName, CASE WHEN Bal < 0 THEN convert(nvarchar(50), -Bal) ELSE '' END,
     CASE WHEN Bal >= 0 THEN convert(nvarchar(50), Bal) ELSE '' END, Bal, Bal, AccountTypeID, ''
   FROM @b WHERE AccountTypeID IN (2, 4) ORDER BY AccountTypeID, AccountID
   INSERT @r (Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag)
-  VALUES (N'Net Profit', '', '', '', '', 0, 0, -1, 'NP')
+  VALUES (N'Net Profit', '', '', '', convert(nvarchar(50), @np), 0, 0, -1, 'NP')
   SELECT Category, AccountID, Account, Debit, Credit, BalanceValue, ClosingBalance, AccountTypeID, Tag FROM @r ORDER BY RowNo
 END
 GO
@@ -907,8 +911,9 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Accounts of one type over two years: movement in the period, the same period a year before
-  -- and since the start of the year (AccountID opens the account's journal).
-  SELECT g.AccountID, g.AccountName AS Account, ty.TypeDesc,
+  -- and since the start of the year (a double click opens the journal of the row's AccountID, a
+  -- click on AccountNo the account).
+  SELECT g.AccountID, g.AccountID AS AccountNo, g.AccountName AS Account, ty.TypeDesc,
     isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID AND t.DateRaised BETWEEN @fromDate AND @tillDate), 0) AS BalanceValue,
     isnull((SELECT sum(Value) FROM dbo.gl_acc_trn t WHERE t.AccountID = g.AccountID
       AND t.DateRaised BETWEEN dateadd(year, -1, @fromDate) AND dateadd(year, -1, @tillDate)), 0) AS PreviousYear,
@@ -924,14 +929,15 @@ BEGIN
   SET NOCOUNT ON
   -- What still waits to be posted to the general ledger, one row per journal: the primary
   -- journals (TypeID 1: sales and purchase invoices, credit notes CRN, debit notes DBN, cash
-  -- sales) and the general ledger lines held back unposted (TypeID 2); SummaryTotal is the value
-  -- waiting, 0 when all is posted.
+  -- sales) and the sales voucher and promotion discount journals (TypeID 2: SVCR, SPROMO);
+  -- SummaryTotal is the value waiting, 0 when all is posted.
   SELECT 'SALES' AS Code, 1 AS TypeID, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE isnull(Posted, 0) = 0), 0) AS SummaryTotal
   UNION ALL SELECT 'PURCHASING', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'CRN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'DBN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'CASHSALES', 1, isnull((SELECT sum(Paid) FROM dbo.oe_pos_trn WHERE isnull(Posted, 0) = 0), 0)
-  UNION ALL SELECT 'JNL', 2, isnull((SELECT sum(abs(Value)) FROM dbo.gl_acc_trn WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'SVCR', 2, isnull((SELECT sum(Value) FROM dbo.ar_vcr_jr WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'SPROMO', 2, isnull((SELECT sum(Value) FROM dbo.ar_discsp_jr WHERE isnull(Posted, 0) = 0), 0)
 END
 GO
 
@@ -957,15 +963,17 @@ CREATE PROCEDURE dbo.gl_rpt_trb_load
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Trial balance at @tillDate, one row per account in the layout the trial balance screen fills:
-  -- the screen puts each BalanceValue (debits stored negative) into Debit or Credit and adds its
-  -- own TOTALS row, so AccountID, Debit and Credit are text.
+  -- Trial balance at @tillDate, one row per account with a balance, in the layout the trial
+  -- balance screen fills: the screen puts each BalanceValue (debits stored negative) into Debit or
+  -- Credit and adds its own TOTALS row only when no row has a zero BalanceValue, so AccountID,
+  -- Debit and Credit are text and accounts whose balance is zero are left out.
   SELECT isnull(ty.TypeDesc, '') AS Category, convert(nvarchar(20), g.AccountID) AS AccountID, g.AccountName AS Account,
     convert(nvarchar(50), '') AS Debit, convert(nvarchar(50), '') AS Credit, isnull(sum(t.Value), 0) AS BalanceValue,
     isnull(sum(t.Value), 0) AS ClosingBalance, g.AccountTypeID, convert(nvarchar(20), '') AS Tag
   FROM dbo.gl_acc g LEFT JOIN dbo.gl_types ty ON g.AccountTypeID = ty.TypeID
     LEFT JOIN dbo.gl_acc_trn t ON t.AccountID = g.AccountID AND t.DateRaised <= @tillDate
-  GROUP BY g.AccountTypeID, ty.TypeDesc, g.AccountID, g.AccountName ORDER BY g.AccountTypeID, g.AccountID
+  GROUP BY g.AccountTypeID, ty.TypeDesc, g.AccountID, g.AccountName HAVING isnull(sum(t.Value), 0) <> 0
+  ORDER BY g.AccountTypeID, g.AccountID
 END
 GO
 
