@@ -9,13 +9,13 @@ INSERT dbo.gl_types (TypeID, TypeDesc, LowerLimit, UpperLimit) VALUES
   (10, N'Credit Card', 2900, 2999)
 -- Codes 1 to 14 are Enum2.glTrnTypes; up to 15 they are the program's own, above 15 the user's
 -- bank transaction types.
-INSERT dbo.gl_trn_types (CodeID, Code, CodeName, DateRaised) VALUES
-  (1, 'SUM', N'Summary Transfer', getdate()), (2, 'BDT', N'Bad Debt', getdate()), (3, 'JNL', N'Journal', getdate()),
-  (4, 'INV', N'Invoice', getdate()), (5, 'OPB', N'Opening Balance', getdate()), (6, 'GPR', N'Gross Profit', getdate()),
-  (7, 'NPR', N'Net Profit', getdate()), (8, 'TRF', N'Transfer', getdate()), (9, 'EPD', N'Early Payment Discount', getdate()),
-  (10, 'RVP', N'Reverse Payment', getdate()), (11, 'VCR', N'Sales Voucher', getdate()), (12, 'RTN', N'Return Note', getdate()),
-  (13, 'REF', N'Refund', getdate()), (14, 'XPY', N'XPay', getdate()), (15, 'DSC', N'Sales Discount', getdate()),
-  (16, 'PAY', N'Payment', getdate())
+INSERT dbo.gl_trn_types (CodeID, Code, CodeName) VALUES
+  (1, 'SUM', N'Summary Transfer'), (2, 'BDT', N'Bad Debt'), (3, 'JNL', N'Journal'),
+  (4, 'INV', N'Invoice'), (5, 'OPB', N'Opening Balance'), (6, 'GPR', N'Gross Profit'),
+  (7, 'NPR', N'Net Profit'), (8, 'TRF', N'Transfer'), (9, 'EPD', N'Early Payment Discount'),
+  (10, 'RVP', N'Reverse Payment'), (11, 'VCR', N'Sales Voucher'), (12, 'RTN', N'Return Note'),
+  (13, 'REF', N'Refund'), (14, 'XPY', N'XPay'), (15, 'DSC', N'Sales Discount'),
+  (16, 'PAY', N'Payment')
 INSERT dbo.gl_acc (AccountID, AccountName, AccountTypeID, Balance, IsActive, DateCreated, LastUpdated) VALUES
   (1001, N'Stock', 6, 0, 1, getdate(), getdate()), (1002, N'Work in Progress', 6, 0, 1, getdate(), getdate()),
   (1100, N'Debtors Control', 6, 0, 1, getdate(), getdate()), (1200, N'Bank Current Account', 9, 0, 1, getdate(), getdate()),

@@ -562,7 +562,7 @@ CREATE TABLE dbo.gl_acc (
   AccountName nvarchar(100) NULL,
   AccountTypeID int NULL,
   AddDescription nvarchar(max) NULL,
-  Balance decimal(19,5) NULL,
+  Balance decimal(19,5) NULL DEFAULT 0,
   DateCreated datetime2(2) NULL,
   IsActive bit NULL,
   LastUpdated datetime2(2) NULL
@@ -602,7 +602,7 @@ CREATE TABLE dbo.gl_bl_template (
   RecordID int IDENTITY(1,1) PRIMARY KEY,
   AccountID int NULL,
   Amount decimal(19,5) NULL,
-  Ledger int NULL,
+  Ledger varchar(50) NULL,
   Reference nvarchar(100) NULL,
   TemplateID int NULL
 )
@@ -633,9 +633,7 @@ CREATE TABLE dbo.gl_trn_types (
   CodeID int NOT NULL PRIMARY KEY,
   AccountID int NULL,
   Code nvarchar(100) NULL,
-  CodeName nvarchar(100) NULL,
-  DateRaised datetime2(2) NULL,
-  Reference nvarchar(100) NULL
+  CodeName nvarchar(100) NULL
 )
 GO
 
