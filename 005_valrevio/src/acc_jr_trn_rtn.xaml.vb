@@ -861,11 +861,11 @@ Public Class JournalRecordsPage
     End If
     Dim journal As ReportEnums.journalName
 
-    ' Any source other than 2 (PL) posts to the Sales journal.
+    ' Any source other than 2 (PL) posts to the Credit Notes journal.
     If getSourceID() = 2 Then
-      journal = ReportEnums.journalName.Purchases
+      journal = ReportEnums.journalName.DebitNotes
     Else
-      journal = ReportEnums.journalName.Sales
+      journal = ReportEnums.journalName.CreditNotes
     End If
     Dim frm As New acc_ledger_trs_dlg(False, journal)
     frm.Top = (SystemParameters.PrimaryScreenHeight - frm.Height) / 2
