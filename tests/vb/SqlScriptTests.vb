@@ -40,6 +40,14 @@ Public Class SqlScriptTests
             Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
     End Function
 
+    ' Each table's columns of a number type, which take no text but a number's.
+    Private Shared Function NumberColumns() As Dictionary(Of String, HashSet(Of String))
+        Dim numbers = {SqlDataTypeOption.Int, SqlDataTypeOption.BigInt, SqlDataTypeOption.SmallInt, SqlDataTypeOption.TinyInt, SqlDataTypeOption.Decimal, SqlDataTypeOption.Numeric, SqlDataTypeOption.Money, SqlDataTypeOption.Float, SqlDataTypeOption.Real}
+        Return Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
+            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
+            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Where(Function(c) TypeOf c.DataType Is SqlDataTypeReference AndAlso numbers.Contains(DirectCast(c.DataType, SqlDataTypeReference).SqlDataTypeOption)).Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+    End Function
+
     <Fact>
     Public Sub EveryScriptParsesPieceByPieceAsRunScriptSendsIt()
         Dim all = ScriptNames.Select(Function(n) Tuple.Create("database_scripts", n)).Concat({Tuple.Create("database_scripts_updates", "updateto1_3_1")})
@@ -99,6 +107,12 @@ Public Class SqlScriptTests
         Dim wantFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim sqlWords As New HashSet(Of String)({"where", "on", "set", "join", "left", "inner", "cross", "outer", "order", "group", "select", "values", "with", "union"}, StringComparer.OrdinalIgnoreCase)
         Dim missingColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim numbers = NumberColumns()
+        Dim textInNumbers As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim checkText = Sub(table As String, column As String, value As String)
+                            Dim text = Regex.Match(value.Trim(), "^N?'([^']*)'$")
+                            If text.Success AndAlso numbers.ContainsKey(table) AndAlso numbers(table).Contains(column) AndAlso Not Decimal.TryParse(text.Groups(1).Value, Nothing) Then textInNumbers.Add(table & "." & column & " " & value.Trim())
+                        End Sub
         For Each file In DataLayerFiles()
             For Each run In LiteralRuns(file)
                 For Each m As Match In Regex.Matches(run, "\b(?:from|join|into|update|delete|insert)\s+(?:dbo\.)?([a-z]\w*_\w*)", RegexOptions.IgnoreCase)
@@ -125,6 +139,20 @@ Public Class SqlScriptTests
                     Dim table As String = Nothing
                     If aliases.TryGetValue(m.Groups(1).Value, table) AndAlso columns.ContainsKey(table) AndAlso Not columns(table).Contains(m.Groups(2).Value) Then missingColumns.Add(table & "." & m.Groups(2).Value)
                 Next
+                ' Text, not a number, that an INSERT writes into a number column or a comparison
+                ' sets against one fails to convert.
+                For Each m As Match In Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*)\s*\(([^)]*)\)\s*values\s*\(([^)]*)\)", RegexOptions.IgnoreCase)
+                    Dim names = m.Groups(2).Value.Split(","c), values = m.Groups(3).Value.Split(","c)
+                    If names.Length = values.Length Then
+                        For i = 0 To names.Length - 1
+                            checkText(m.Groups(1).Value, names(i).Trim().Trim("["c, "]"c), values(i))
+                        Next
+                    End If
+                Next
+                For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)\]?\s*(?:=|<>)\s*(N?'[^']*')", RegexOptions.IgnoreCase)
+                    Dim table As String = Nothing
+                    If aliases.TryGetValue(m.Groups(1).Value, table) Then checkText(table, m.Groups(2).Value, m.Groups(3).Value)
+                Next
             Next
             ' Table names handed out as strings (TransactionsDB, rjDB).
             For Each m As Match In Regex.Matches(IO.File.ReadAllText(file), "\bReturn\s+""([a-z]+_\w+)""")
@@ -136,6 +164,7 @@ Public Class SqlScriptTests
         Assert.Equal(11, wantFunctions.Count)
         Assert.Empty(wantFunctions.Except(functions, StringComparer.OrdinalIgnoreCase))
         Assert.True(missingColumns.Count = 0, String.Join(", ", missingColumns))
+        Assert.True(textInNumbers.Count = 0, String.Join(", ", textInNumbers))
     End Sub
 
     <Fact>
