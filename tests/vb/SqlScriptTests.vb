@@ -113,8 +113,35 @@ Public Class SqlScriptTests
                             Dim text = Regex.Match(value.Trim(), "^N?'([^']*)'$")
                             If text.Success AndAlso numbers.ContainsKey(table) AndAlso numbers(table).Contains(column) AndAlso Not Decimal.TryParse(text.Groups(1).Value, Nothing) Then textInNumbers.Add(table & "." & column & " " & value.Trim())
                         End Sub
+        Dim ambiguous As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In DataLayerFiles()
+            ' The table variables the file's SQL declares, with their columns.
+            Dim declared As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
             For Each run In LiteralRuns(file)
+                For Each m As Match In Regex.Matches(run, "\bdeclare\s+(@\w+)\s+table\s*\(((?:[^()]|\([^()]*\))*)\)", RegexOptions.IgnoreCase)
+                    declared(m.Groups(1).Value) = New HashSet(Of String)(Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*([a-z]\w*)\s+[a-z]", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(c) c.Groups(1).Value), StringComparer.OrdinalIgnoreCase)
+                Next
+            Next
+            For Each run In LiteralRuns(file)
+                ' A bare column that two of a SELECT's sources hold is ambiguous, and the batch
+                ' fails (a select list with a subquery is not read).
+                For Each part In Regex.Split(run, "\bselect\b", RegexOptions.IgnoreCase).Skip(1)
+                    Dim depth = 0, cut = part.Length
+                    For k = 0 To part.Length - 1
+                        depth += If(part(k) = "("c, 1, If(part(k) = ")"c, -1, 0))
+                        If depth < 0 Then cut = k : Exit For
+                    Next
+                    Dim query = part.Substring(0, cut)
+                    Dim fromAt = Regex.Match(query, "\bfrom\b", RegexOptions.IgnoreCase)
+                    If Not fromAt.Success Then Continue For
+                    Dim sources = Regex.Matches(query.Substring(fromAt.Index), "\b(?:from|join)\s+(?:dbo\.)?(@?\w+)", RegexOptions.IgnoreCase).Cast(Of Match).
+                        Select(Function(s) If(declared.ContainsKey(s.Groups(1).Value), declared(s.Groups(1).Value), If(columns.ContainsKey(s.Groups(1).Value), columns(s.Groups(1).Value), Nothing))).ToList()
+                    If sources.Count < 2 OrElse sources.Contains(Nothing) Then Continue For
+                    Dim bare = Regex.Replace(query.Substring(0, fromAt.Index), "'[^']*'|\w+\.\[?\w+\]?|\[[^\]]*\]|\bas\s+\w+|\w+\s*\(", " ", RegexOptions.IgnoreCase)
+                    For Each w As Match In Regex.Matches(bare, "\b[a-z]\w*", RegexOptions.IgnoreCase)
+                        If sources.Where(Function(s) s.Contains(w.Value)).Count() > 1 Then ambiguous.Add(Path.GetFileName(file) & ": " & w.Value)
+                    Next
+                Next
                 For Each m As Match In Regex.Matches(run, "\b(?:from|join|into|update|delete|insert)\s+(?:dbo\.)?([a-z]\w*_\w*)", RegexOptions.IgnoreCase)
                     wantTables.Add(m.Groups(1).Value)
                 Next
@@ -165,6 +192,7 @@ Public Class SqlScriptTests
         Assert.Empty(wantFunctions.Except(functions, StringComparer.OrdinalIgnoreCase))
         Assert.True(missingColumns.Count = 0, String.Join(", ", missingColumns))
         Assert.True(textInNumbers.Count = 0, String.Join(", ", textInNumbers))
+        Assert.True(ambiguous.Count = 0, "ambiguous: " & String.Join(", ", ambiguous))
     End Sub
 
     <Fact>
