@@ -64,6 +64,14 @@ Public Class SqlScriptTests
         Return faults
     End Function
 
+    ' Each table's columns of a number type, which take no text but a number's.
+    Private Shared Function NumberColumns() As Dictionary(Of String, HashSet(Of String))
+        Dim numbers = {SqlDataTypeOption.Int, SqlDataTypeOption.BigInt, SqlDataTypeOption.SmallInt, SqlDataTypeOption.TinyInt, SqlDataTypeOption.Decimal, SqlDataTypeOption.Numeric, SqlDataTypeOption.Money, SqlDataTypeOption.Float, SqlDataTypeOption.Real}
+        Return Statements("database_scripts", "tables").OfType(Of CreateTableStatement).ToDictionary(
+            Function(t) t.SchemaObjectName.BaseIdentifier.Value,
+            Function(t) New HashSet(Of String)(t.Definition.ColumnDefinitions.Where(Function(c) TypeOf c.DataType Is SqlDataTypeReference AndAlso numbers.Contains(DirectCast(c.DataType, SqlDataTypeReference).SqlDataTypeOption)).Select(Function(c) c.ColumnIdentifier.Value), StringComparer.OrdinalIgnoreCase), StringComparer.OrdinalIgnoreCase)
+    End Function
+
     <Fact>
     Public Sub EveryScriptParsesPieceByPieceAsRunScriptSendsIt()
         Dim all = ScriptNames.Select(Function(n) Tuple.Create("database_scripts", n)).Concat({Tuple.Create("database_scripts_updates", "updateto1_3_1")})
@@ -123,12 +131,45 @@ Public Class SqlScriptTests
         Dim wantFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim sqlWords As New HashSet(Of String)({"where", "on", "set", "join", "left", "inner", "cross", "outer", "order", "group", "select", "values", "with", "union"}, StringComparer.OrdinalIgnoreCase)
         Dim missingColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim numbers = NumberColumns()
+        Dim textInNumbers As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim checkText = Sub(table As String, column As String, value As String)
+                            Dim text = Regex.Match(value.Trim(), "^N?'([^']*)'$")
+                            If text.Success AndAlso numbers.ContainsKey(table) AndAlso numbers(table).Contains(column) AndAlso Not Decimal.TryParse(text.Groups(1).Value, Nothing) Then textInNumbers.Add(table & "." & column & " " & value.Trim())
+                        End Sub
+        Dim ambiguous As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In DataLayerFiles()
+            ' The table variables the file's SQL declares, with their columns.
+            Dim declared As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
+            For Each run In LiteralRuns(file)
+                For Each m As Match In Regex.Matches(run, "\bdeclare\s+(@\w+)\s+table\s*\(((?:[^()]|\([^()]*\))*)\)", RegexOptions.IgnoreCase)
+                    declared(m.Groups(1).Value) = New HashSet(Of String)(Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*([a-z]\w*)\s+[a-z]", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(c) c.Groups(1).Value), StringComparer.OrdinalIgnoreCase)
+                Next
+            Next
             For Each run In LiteralRuns(file)
                 ' A run that parses whole: a bare column name is a column of a table the statement reads.
                 Dim errors As IList(Of ParseError) = Nothing
                 Dim parsed = New TSql160Parser(False).Parse(New StringReader(run), errors)
                 If errors.Count = 0 Then missingColumns.UnionWith(BareNameFaults(parsed, columns))
+                ' A bare column that two of a SELECT's sources hold is ambiguous, and the batch
+                ' fails (a select list with a subquery is not read).
+                For Each part In Regex.Split(run, "\bselect\b", RegexOptions.IgnoreCase).Skip(1)
+                    Dim depth = 0, cut = part.Length
+                    For k = 0 To part.Length - 1
+                        depth += If(part(k) = "("c, 1, If(part(k) = ")"c, -1, 0))
+                        If depth < 0 Then cut = k : Exit For
+                    Next
+                    Dim query = part.Substring(0, cut)
+                    Dim fromAt = Regex.Match(query, "\bfrom\b", RegexOptions.IgnoreCase)
+                    If Not fromAt.Success Then Continue For
+                    Dim sources = Regex.Matches(query.Substring(fromAt.Index), "\b(?:from|join)\s+(?:dbo\.)?(@?\w+)", RegexOptions.IgnoreCase).Cast(Of Match).
+                        Select(Function(s) If(declared.ContainsKey(s.Groups(1).Value), declared(s.Groups(1).Value), If(columns.ContainsKey(s.Groups(1).Value), columns(s.Groups(1).Value), Nothing))).ToList()
+                    If sources.Count < 2 OrElse sources.Contains(Nothing) Then Continue For
+                    Dim bare = Regex.Replace(query.Substring(0, fromAt.Index), "'[^']*'|\w+\.\[?\w+\]?|\[[^\]]*\]|\bas\s+\w+|\w+\s*\(", " ", RegexOptions.IgnoreCase)
+                    For Each w As Match In Regex.Matches(bare, "\b[a-z]\w*", RegexOptions.IgnoreCase)
+                        If sources.Where(Function(s) s.Contains(w.Value)).Count() > 1 Then ambiguous.Add(Path.GetFileName(file) & ": " & w.Value)
+                    Next
+                Next
                 For Each m As Match In Regex.Matches(run, "\b(?:from|join|into|update|delete|insert)\s+(?:dbo\.)?([a-z]\w*_\w*)", RegexOptions.IgnoreCase)
                     wantTables.Add(m.Groups(1).Value)
                 Next
@@ -146,6 +187,12 @@ Public Class SqlScriptTests
                 Next
                 Dim selects = Regex.Matches(run, "\bselect\b", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(x) x.Index).ToList()
                 Dim segment = Function(at As Integer) selects.Where(Function(x) x <= at).DefaultIfEmpty(-1).Max()
+                Dim aliasTable = Function(name As String, at As Integer) As String
+                                     Dim named = aliases.Where(Function(a) String.Equals(a.Item1, name, StringComparison.OrdinalIgnoreCase)).ToList()
+                                     If named.Count = 0 Then Return Nothing
+                                     Dim own = named.Where(Function(a) segment(a.Item3) = segment(at)).ToList()
+                                     Return If(own.FirstOrDefault(), If(named.FirstOrDefault(Function(a) a.Item3 > at), named.Last())).Item2
+                                 End Function
                 ' The columns INSERT lists and UPDATE ... SET write.
                 Dim written = Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*|\{\w+\})\s*\(([^)]*)\)", RegexOptions.IgnoreCase).Cast(Of Match).
                     SelectMany(Function(m) m.Groups(2).Value.Split(","c).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Trim().Trim("["c, "]"c)))).
@@ -161,13 +208,25 @@ Public Class SqlScriptTests
                     Next
                 Next
                 For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)", RegexOptions.IgnoreCase)
-                    Dim named = aliases.Where(Function(a) String.Equals(a.Item1, m.Groups(1).Value, StringComparison.OrdinalIgnoreCase)).ToList()
-                    If named.Count = 0 Then Continue For
-                    Dim own = named.Where(Function(a) segment(a.Item3) = segment(m.Index)).ToList()
-                    Dim table = If(own.FirstOrDefault(), If(named.FirstOrDefault(Function(a) a.Item3 > m.Index), named.Last())).Item2
+                    Dim table = aliasTable(m.Groups(1).Value, m.Index)
+                    If table Is Nothing Then Continue For
                     For Each t In tablesOf(table).Where(Function(x) Not columns(x).Contains(m.Groups(2).Value))
                         missingColumns.Add(t & "." & m.Groups(2).Value)
                     Next
+                Next
+                ' Text, not a number, that an INSERT writes into a number column or a comparison
+                ' sets against one fails to convert.
+                For Each m As Match In Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*)\s*\(([^)]*)\)\s*values\s*\(([^)]*)\)", RegexOptions.IgnoreCase)
+                    Dim names = m.Groups(2).Value.Split(","c), values = m.Groups(3).Value.Split(","c)
+                    If names.Length = values.Length Then
+                        For i = 0 To names.Length - 1
+                            checkText(m.Groups(1).Value, names(i).Trim().Trim("["c, "]"c), values(i))
+                        Next
+                    End If
+                Next
+                For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)\]?\s*(?:=|<>)\s*(N?'[^']*')", RegexOptions.IgnoreCase)
+                    Dim table = aliasTable(m.Groups(1).Value, m.Index)
+                    If table IsNot Nothing Then checkText(table, m.Groups(2).Value, m.Groups(3).Value)
                 Next
             Next
             ' Table names handed out as strings (TransactionsDB, rjDB).
@@ -180,6 +239,8 @@ Public Class SqlScriptTests
         Assert.Equal(11, wantFunctions.Count)
         Assert.Empty(wantFunctions.Except(functions, StringComparer.OrdinalIgnoreCase))
         Assert.True(missingColumns.Count = 0, String.Join(", ", missingColumns))
+        Assert.True(textInNumbers.Count = 0, String.Join(", ", textInNumbers))
+        Assert.True(ambiguous.Count = 0, "ambiguous: " & String.Join(", ", ambiguous))
     End Sub
 
     <Fact>
@@ -364,8 +425,8 @@ Public Class SqlScriptTests
         Return IO.File.ReadAllLines(file).Select(Function(l) Regex.Replace(l, "^((?:[^""']|""[^""]*"")*)'.*$", "$1")).ToArray()
     End Function
 
-    ' The string literals of each statement, literals joined by & or + forming one run. A name
-    ' joined in between (a variable, or a function called on one argument list) stays as {name}.
+    ' The string literals of each statement, literals joined by & or + forming one run, as the
+    ' program joins them. A name joined in between (a variable, or a function called on one argument list) stays as {name}.
     Private Shared Iterator Function LiteralRuns(file As String) As IEnumerable(Of String)
         Dim statement = ""
         For Each line In CodeLines(file).Concat({""})
@@ -376,7 +437,7 @@ Public Class SqlScriptTests
                     Dim between = statement.Substring(lastEnd, m.Index - lastEnd)
                     If run IsNot Nothing AndAlso Regex.IsMatch(between, "[&+]") Then
                         Dim name = Regex.Match(between, "^\s*[&+]\s*(?:_\s+)?(\w+)\s*(?:\([^()]*\))?\s*[&+]")
-                        run &= " " & If(name.Success, "{" & name.Groups(1).Value & "} ", "") & m.Groups(1).Value
+                        run &= If(name.Success, " {" & name.Groups(1).Value & "} ", "") & m.Groups(1).Value
                     Else
                         If run IsNot Nothing Then Yield run
                         run = m.Groups(1).Value
