@@ -2016,11 +2016,11 @@ BEGIN
   SET NOCOUNT ON
   -- Received lines of a supplier not yet invoiced, for one delivery address and ship method;
   -- @dsLine 1 picks the lines delivered direct to a customer. Quantity and price are per purchase
-  -- unit (the invoice divides the price by uomMultiple again); ItemtaxCodeID is the item's own tax
-  -- code at the supplier's tax location.
+  -- unit and the price in the supplier's currency, as the invoice totals it (updateReceiving divides
+  -- it by uomMultiple again); ItemtaxCodeID is the item's own tax code at the supplier's tax location.
   SELECT l.TransactionID, l.JobNoID, l.JobNo AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
     convert(decimal(19,5), l.Rec / isnull(nullif(l.uomMultiple, 0), 1)) AS POQuantity,
-    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS UnitPrice,
+    convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) * isnull(nullif(l.ConversionRate, 0), 1)) AS UnitPrice,
     isnull(l.PContractNo, '') AS ContractNo, l.ShipMethodID, l.AddressID, convert(tinyint, isnull(l.dsLine, 0)) AS dsLine, l.ConversionRate,
     isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, l.DateCompleted AS DateReceived,
     isnull((SELECT TOP 1 tx.CodeID FROM dbo.inv_item_tx tx WHERE tx.ItemNumber = l.ItemNumber AND tx.LCodeID = a.LocCodeID), 0) AS ItemtaxCodeID
@@ -2068,8 +2068,9 @@ CREATE PROCEDURE dbo.pj_lines_update
 AS
 BEGIN
   SET NOCOUNT ON
-  -- Ties a received line to the supplier invoice with the price invoiced (status 21, invoiced).
-  UPDATE dbo.ar_lns SET StatusID = 21, UnitPrice = @UnitPrice, InvoiceID = @InvoiceID, ShipMethodID = @ShipMethodID, ConversionRate = @ConversionRate,
+  -- Ties a received line to the supplier invoice with the price invoiced (status 21, invoiced),
+  -- sent per base unit in the invoice's currency and stored in base currency.
+  UPDATE dbo.ar_lns SET StatusID = 21, UnitPrice = @UnitPrice / isnull(nullif(@ConversionRate, 0), 1), InvoiceID = @InvoiceID, ShipMethodID = @ShipMethodID, ConversionRate = @ConversionRate,
     SupplierID = @AccountID
   WHERE TransactionID = @TransactionID
 END

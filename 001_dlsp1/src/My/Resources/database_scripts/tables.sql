@@ -74,7 +74,7 @@ CREATE TABLE dbo.ar_discsp_jr (
   CurrencyID int NULL,
   DateRaised datetime2(2) NULL,
   JrNo int NULL,
-  Posted bit NULL,
+  Posted bit NOT NULL DEFAULT 0,
   Reference nvarchar(100) NULL,
   Value decimal(19,5) NULL
 )
@@ -284,7 +284,7 @@ CREATE TABLE dbo.ar_vcr_jr (
   CurrencyID int NULL,
   IssueID int NULL,
   JrNo int NULL,
-  Posted bit NULL,
+  Posted bit NOT NULL DEFAULT 0,
   Reference nvarchar(100) NULL,
   UsageDate datetime2(2) NULL,
   Used decimal(19,5) NULL,
