@@ -939,13 +939,14 @@ BEGIN
   -- What still waits to be posted to the general ledger, one row per journal: the primary
   -- journals (TypeID 1: sales and purchase invoices, credit notes CRN, debit notes DBN, cash
   -- sales) and the sales voucher and promotion discount journals (TypeID 2: SVCR, SPROMO);
-  -- SummaryTotal is the value waiting, 0 when all is posted.
+  -- SummaryTotal is the value waiting, 0 when all is posted (for vouchers the amounts used, which
+  -- the voucher posting totals, not the vouchers' face values).
   SELECT 'SALES' AS Code, 1 AS TypeID, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_jr_trn WHERE isnull(Posted, 0) = 0), 0) AS SummaryTotal
   UNION ALL SELECT 'PURCHASING', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_jr_trn WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'CRN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.sj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'DBN', 1, isnull((SELECT sum(Net + Tax + Shipping) FROM dbo.pj_rj_trn WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'CASHSALES', 1, isnull((SELECT sum(Paid) FROM dbo.oe_pos_trn WHERE isnull(Posted, 0) = 0), 0)
-  UNION ALL SELECT 'SVCR', 2, isnull((SELECT sum(Value) FROM dbo.ar_vcr_jr WHERE isnull(Posted, 0) = 0), 0)
+  UNION ALL SELECT 'SVCR', 2, isnull((SELECT sum(Used) FROM dbo.ar_vcr_jr WHERE isnull(Posted, 0) = 0), 0)
   UNION ALL SELECT 'SPROMO', 2, isnull((SELECT sum(Value) FROM dbo.ar_discsp_jr WHERE isnull(Posted, 0) = 0), 0)
 END
 GO
