@@ -1033,20 +1033,21 @@ BEGIN
   -- comes back in @JobNoID. bomKey is the top job of the tree and bomDepth the level below it.
   -- UnitPrice is per base unit in base currency, as the purchase screens
   -- read it: the contract's price per its unit (uomMultiple base units) in the supplier's
-  -- currency (ConversionRate), or the item's average value.
+  -- currency (ConversionRate), or the item's average value. A new job is not drop-shipped and has
+  -- no delivery address or ship method yet (0), as the job's purchasing details read them.
   IF isnull(@JobNoID, 0) = 0 BEGIN
     INSERT dbo.pro_id (DateRaised) VALUES (getdate())
     SET @JobNoID = SCOPE_IDENTITY()
   END
   INSERT dbo.pro_cur (JobNoID, WorkOrderID, JobNo, ItemNumber, ParentItem, ParentJobNoID, AssyQty, DateReq, OrderSourceID, CustomerID,
     reservLine, OrderQty, OrQty, ArQty, RQty, RInvQty, BuildBuy, StatusID, DateRaised, UnitPrice, SupplierID, AccountID, ContractNo,
-    uomID, uomMultiple, ConversionRate, OrderLoaded, StockOrderX, OrphanOrder, bomKey, bomDepth)
+    uomID, uomMultiple, ConversionRate, OrderLoaded, StockOrderX, OrphanOrder, bomKey, bomDepth, dsLine, AddressID, ShipMethodID)
   SELECT @JobNoID, @WorkOrderID, @JobNo, i.ItemNumber, @ParentItem, @ParentJobNoID, @AssyQty, @DateReq, @OrderSourceID, @CustomerID,
     CASE WHEN @reserveLine > 0 THEN 1 ELSE 0 END, @SAQ, @SAQ, 0, 0, 0, i.BuildBuy, 1, getdate(),
     isnull(c.UnitPrice / isnull(nullif(u.uomMultiple, 0), 1) / isnull(nullif(cur.ConversionRate, 0), 1), isnull(i.AvgVal, 0)),
     isnull(c.AccountID, 0), isnull(c.AccountID, 0), c.ContractNo, isnull(c.uomID, i.uomID), isnull(nullif(u.uomMultiple, 0), 1),
     isnull(nullif(cur.ConversionRate, 0), 1), 0, 0, 0,
-    isnull((SELECT p.bomKey FROM dbo.pro_cur p WHERE p.JobNoID = @ParentJobNoID), @JobNoID), isnull((SELECT p.bomDepth + 1 FROM dbo.pro_cur p WHERE p.JobNoID = @ParentJobNoID), 0)
+    isnull((SELECT p.bomKey FROM dbo.pro_cur p WHERE p.JobNoID = @ParentJobNoID), @JobNoID), isnull((SELECT p.bomDepth + 1 FROM dbo.pro_cur p WHERE p.JobNoID = @ParentJobNoID), 0), 0, 0, 0
   FROM dbo.inv_in i
     OUTER APPLY (SELECT TOP 1 s.AccountID, s.UnitPrice, s.ContractNo, s.uomID FROM dbo.su_con s WHERE s.ItemNumber = i.ItemNumber ORDER BY s.DefaultContract DESC, s.UnitPrice) c
     LEFT JOIN dbo.inv_uom u ON u.uomID = isnull(c.uomID, i.uomID) LEFT JOIN dbo.pl_acc a ON a.AccountID = c.AccountID
