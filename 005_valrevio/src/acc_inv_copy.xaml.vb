@@ -502,9 +502,9 @@ Public Class InvoiceCopyPage
             End If
 
             e.Graphics.DrawString("Tax:", fnt6, System.Drawing.Brushes.Black, leftmargin, topmargin)
-            ' The base column divides by the rate, so an invoice-currency 100 at rate 1.25 prints
-            ' as 80.
-            e.Graphics.DrawString(My.Settings.CurrencySymbol + (CType(ds.Tables(1).Rows(0).Item("Tax"), Decimal) / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
+            ' The journal holds Tax in base currency, printed as is here; the foreign column above
+            ' multiplies it by the rate.
+            e.Graphics.DrawString(My.Settings.CurrencySymbol + (CType(ds.Tables(1).Rows(0).Item("Tax"), Decimal)).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
             e.Graphics.DrawString(foreignTax, fnt6, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
 
             topmargin = topmargin + fntHt1 * 2

@@ -353,15 +353,15 @@ Public Class AgeingInvoicesPage
   End Sub
 
   ''' <summary>
-  ''' Converts each remaining amount to the base currency by dividing it by its rate. For example,
-  ''' 200 remaining at rate 1.25 adds 160. The row count follows the total in brackets.
+  ''' Adds up the remaining amounts, which the invoice journals hold in base currency (the statement
+  ''' and payment pages multiply them by the rate for the account's figure). The row count follows
+  ''' the total in brackets.
   ''' </summary>
   Private Sub setCaptionText()
     Dim currSymb As String = My.Settings.CurrencySymbol
     Dim totalAmnt As Decimal
     For i = 0 To (dgv1.Rows.Count - 1)
-      ' Needs the hidden ConversionRate column in the grid. Removing it breaks this total.
-      totalAmnt = (dgv1.Rows(i).Cells("Remaining").Value / dgv1.Rows(i).Cells("ConversionRate").Value) + totalAmnt
+      totalAmnt = (dgv1.Rows(i).Cells("Remaining").Value) + totalAmnt
     Next
     txtStock.Text = (currSymb & totalAmnt.ToString("N2") & " (" & dgv1.Rows.Count.ToString() & ")")
     txtCaptionText.Text = Strings1.RecordsFound(dgv1.Rows.Count)
