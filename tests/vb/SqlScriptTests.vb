@@ -269,13 +269,9 @@ Public Class SqlScriptTests
                 For Each c In refs.Written.Where(Function(x) columns.ContainsKey(x.Item1))
                     check(c.Item1, c.Item2)
                 Next
-                ' With one table and nothing else to read from, a bare name is that table's column.
-                If refs.Tables.Count = 1 AndAlso tableOf.Count > 0 AndAlso Not refs.OtherSources Then
-                    For Each c In refs.Bare.Where(Function(x) Not refs.OutputNames.Contains(x))
-                        check(refs.Tables(0).Item1, c)
-                    Next
-                End If
             Next
+            ' Reading only the script's tables, a bare name is a column of one of them.
+            faults.AddRange(BareNameFaults(proc, columns).Select(Function(f) name & ": " & f))
         Next
         Assert.True(faults.Count = 0, String.Join(vbLf, faults.Distinct()))
     End Sub
