@@ -1627,10 +1627,10 @@ Public Class InvBsDB
             & " order by img.ItemNumber, img.ViewID "
 
 
-        ' With a filter, the item and description columns are left out and ViewID, LastUpdated and
-        ' RecordID are added. Without one, images of every item present in inv_in are listed.
+        ' With a filter, the item and description columns are left out and ViewID, LastUpdated, RecordID and
+        ' ImageData are added. Without one, images of every item present in inv_in are listed.
         If OptionalItemNumberFilter <> "" Then
-            sql = " Select isnull(vw.Label,dbo.str_label_gen('NF')) as [View],isnull(img.FilePath,'') as RelativePath,img.ImageID as [ImageID],img.CaptionText,img.ViewID,img.LastUpdated,img.RecordID " _
+            sql = " Select isnull(vw.Label,dbo.str_label_gen('NF')) as [View],isnull(img.FilePath,'') as RelativePath,img.ImageID as [ImageID],img.CaptionText,img.ViewID,img.LastUpdated,img.RecordID,img.ImageData " _
              & " from inv_image img " _
              & " left join app_lbl_views vw on img.ViewID=vw.CodeID " _
              & " where img.ItemNumber=@ItemNumber " _

@@ -600,7 +600,7 @@ Public Class oeDB
              "  Select oe.WorkOrder as RecordNo,oe.AccountID, isnull(sl.AccountName,dbo.str_label_gen('NF')) as AccountName, oe.OrderPO,oe.SalesOrder," & _
              "oe.ItemNumber, isnull(i.ItemDesc,dbo.str_label_gen('NF')) as [Description],oe.ContractNo, oe.OrderQty,isnull(m.RQty,0)+isnull(m.RINVQty,0) as " & _
              "[Reserved],isnull(m.RINVQty,0) as RINVQty,isnull(m.OrQty,0) as [OrQty],oe.ArQty as [Completed],oe.UnitPrice*oe.ConversionRate*oe.uomMultiple as UnitPrice," & _
-             "oe.ItemDiscount*100 as ItemDiscount,oe.DateReq,oe.DateRaised, oe.AckDate,oe.ShipMethodID,isnull(cur.CurrencySymbol,dbo.str_label_gen('NF')) as " & _
+             "oe.ItemDiscount*100 as ItemDiscount,oe.DateReq,replace(convert(varchar(5),oe.DateReq,108),':','') as TimeRequired,oe.DateRaised, oe.AckDate,oe.ShipMethodID,isnull(cur.CurrencySymbol,dbo.str_label_gen('NF')) as " & _
              "CurrencySymbol,oe.AddressID,convert(int,oe.OrderTypeID) as OrderTypeID,oe.JobNoID,convert(int,oe.StatusID) as StatusID,oe.WorkOrderID as RecordID," & _
              "isnull(uom.uomDescription,dbo.str_label_gen('NF')) as UnitSKU,oe.uomMultiple,isnull((Select uom.uomDescription  from inv_uom uom where uom.uomID=oe.uomID),dbo.str_label_gen('NF')) as SaleUnit   from oe_lns oe  left join sl_acc sl on " & _
              "oe.AccountID=sl.AccountID  left join cmp_cur cur on sl.CurrencyID=cur.CurrencyID  left join pro_cur m on oe.JobNoID=m.JobNoID  join inv_in i on " & _
@@ -608,7 +608,7 @@ Public Class oeDB
              "  End " & _
              " If (@isCurrent=0) Begin  Select  Top 1 oe.WorkOrder as RecordNo,oe.AccountID, isnull(sl.AccountName,dbo.str_label_gen('NF')) as AccountName, oe.OrderPO,oe.SalesOrder,oe.ItemNumber," & _
              " isnull(i.ItemDesc,dbo.str_label_gen('NF')) as [Description],oe.ContractNo, oe.OrderQty,oe.UnitPrice*oe.ConversionRate*oe.uomMultiple as UnitPrice," & _
-             "oe.StatusID,oe.LineDiscount*100 as ItemDiscount,oe.DateReq,oe.DateRaised, oe.AckDate,oe.DispMethodID as ShipMethodID,isnull(cur.CurrencySymbol," & _
+             "oe.StatusID,oe.LineDiscount*100 as ItemDiscount,oe.DateReq,replace(convert(varchar(5),oe.DateReq,108),':','') as TimeRequired,oe.DateRaised, oe.AckDate,oe.DispMethodID as ShipMethodID,isnull(cur.CurrencySymbol," & _
              "dbo.str_label_gen('NF')) as CurrencySymbol,oe.AddressID,oe.JobNoID,convert(int,oe.LineTypeID) as OrderTypeID,oe.WorkOrderID as RecordID," & _
              "isnull(uom.uomDescription,dbo.str_label_gen('NF')) as UnitSKU,oe.uomMultiple,isnull((Select uom.uomDescription  " & _
              "from inv_uom uom where uom.uomID=oe.uomID),dbo.str_label_gen('NF')) as SaleUnit,oe.dsAddress   " & _

@@ -813,6 +813,11 @@ Partial Public Class SalesInvoicePage
                 dtPreview.Columns.Add("CurrencySymbol", GetType(String))
             End If
             dtPreview.Columns("CurrencySymbol").ColumnMapping = MappingType.Hidden
+            ' The grid's Line Total, as the printout gives it; it follows edits of price and discount.
+            If Not dtPreview.Columns.Contains("lineTotal") Then
+                dtPreview.Columns.Add("lineTotal", GetType(Decimal), "Quantity*UnitPrice*(1-ItemDiscount/100)")
+            End If
+            dtPreview.Columns("lineTotal").ColumnMapping = MappingType.Hidden
 
             For i = 0 To dtPreview.Rows.Count - 1
                 dtPreview.Rows(i).Item("CurrencySymbol") = m_CurrencySymbol

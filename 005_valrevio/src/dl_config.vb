@@ -436,7 +436,7 @@ Public Class dl_config
             Return False
         End Try
 
-        Return False
+        Return True
     End Function
 
     Private Function CreateSqlExpressDatabase(filepath As String, dbname As String) As Boolean

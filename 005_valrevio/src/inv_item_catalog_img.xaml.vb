@@ -729,7 +729,7 @@ Partial Public Class ItemCatalogImagePage
             If Not My.Settings.ImageDatabase Then
                 dtRecords.Rows(i)("ThumbNail") = getImage(dtRecords.Rows(i)("RelativePath"), dtRecords.Rows(i)("ImageID"))
             Else
-                dtRecords.Rows(i)("ThumbNail") = getImageDB()
+                dtRecords.Rows(i)("ThumbNail") = getImageDB(dtRecords.DefaultView(i))
             End If
 
         Next
@@ -783,9 +783,9 @@ Partial Public Class ItemCatalogImagePage
         e.Handled = True
     End Sub
 
-    Private Function getImageDB() As BitmapImage
+    Private Function getImageDB(Optional rowView As DataRowView = Nothing) As BitmapImage
         Try
-            Dim rowView As DataRowView = dgp.SelectedItem
+            If rowView Is Nothing Then rowView = dgp.SelectedItem
 
             Dim imageSource As BitmapImage
             If Not rowView("ImageID").ToString.Length = 0 Then
