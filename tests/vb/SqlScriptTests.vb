@@ -138,6 +138,12 @@ Public Class SqlScriptTests
                             If text.Success AndAlso numbers.ContainsKey(table) AndAlso numbers(table).Contains(column) AndAlso Not Decimal.TryParse(text.Groups(1).Value, Nothing) Then textInNumbers.Add(table & "." & column & " " & value.Trim())
                         End Sub
         Dim ambiguous As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        ' A column that an UPDATE adds to itself (Used=Used+@x) stays NULL once NULL: it needs a
+        ' DEFAULT, or each INSERT into its table (data layer, procedures, seed rows) writes it.
+        Dim inserts = New Regex("\binsert\s+(?:into\s+)?(?:dbo\.)?([a-z]\w*_\w*|\{\w+\})\s*\(([^)]*)\)", RegexOptions.IgnoreCase)
+        Dim insertLists = {"procedures", "defaultaccountdata", "defaultproductiondata"}.SelectMany(Function(n) inserts.Matches(Script("database_scripts", n)).Cast(Of Match)).
+            Select(Function(m) Tuple.Create(m.Groups(1).Value, m.Groups(2).Value)).ToList()
+        Dim addedTo As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In DataLayerFiles()
             ' The table variables the file's SQL declares, with their columns.
             Dim declared As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
@@ -207,6 +213,14 @@ Public Class SqlScriptTests
                         missingColumns.Add(t & "." & w.Item2)
                     Next
                 Next
+                For Each m As Match In Regex.Matches(run, "\bupdate\s+([a-z]\w*_\w*|\{\w+\})\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase)
+                    For Each c As Match In Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*(\w+)\s*=\s*\1\s*[-+]", RegexOptions.IgnoreCase)
+                        addedTo.UnionWith(tablesOf(m.Groups(1).Value).Where(Function(t) columns(t).Contains(c.Groups(1).Value)).Select(Function(t) t & "." & c.Groups(1).Value))
+                    Next
+                Next
+                For Each m As Match In inserts.Matches(run)
+                    insertLists.AddRange(tablesOf(m.Groups(1).Value).Select(Function(t) Tuple.Create(t, m.Groups(2).Value)))
+                Next
                 For Each m As Match In Regex.Matches(run, "\b([a-z]\w*)\.\[?([a-z]\w*)", RegexOptions.IgnoreCase)
                     Dim table = aliasTable(m.Groups(1).Value, m.Index)
                     If table Is Nothing Then Continue For
@@ -241,6 +255,11 @@ Public Class SqlScriptTests
         Assert.True(missingColumns.Count = 0, String.Join(", ", missingColumns))
         Assert.True(textInNumbers.Count = 0, String.Join(", ", textInNumbers))
         Assert.True(ambiguous.Count = 0, "ambiguous: " & String.Join(", ", ambiguous))
+        Dim defaults = Statements("database_scripts", "tables").OfType(Of CreateTableStatement).SelectMany(Function(t) t.Definition.ColumnDefinitions.
+            Where(Function(c) c.DefaultConstraint IsNot Nothing).Select(Function(c) t.SchemaObjectName.BaseIdentifier.Value & "." & c.ColumnIdentifier.Value))
+        Dim unstarted = addedTo.Where(Function(tc) Not defaults.Contains(tc, StringComparer.OrdinalIgnoreCase) AndAlso insertLists.Any(Function(i) tc.StartsWith(i.Item1 & ".", StringComparison.OrdinalIgnoreCase) AndAlso
+            Not Regex.IsMatch(i.Item2, "\b" & tc.Split("."c)(1) & "\b", RegexOptions.IgnoreCase)))
+        Assert.True(Not unstarted.Any(), "no start value: " & String.Join(", ", unstarted))
     End Sub
 
     <Fact>

@@ -915,7 +915,7 @@ CREATE TABLE dbo.oe_disc (
   LastUpdated datetime2(2) NULL,
   Percentage decimal(19,5) NULL,
   StatusID int NULL,
-  TotalCost decimal(19,5) NULL
+  TotalCost decimal(19,5) NULL DEFAULT 0
 )
 GO
 
