@@ -2932,11 +2932,16 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Invoiced lines in the period (all of them invoiced, so StatusID 21 asks for every line), in
-  -- units of sale (quantity and price), which the returns screen turns back into stock units.
+  -- units of sale (quantity and price), which the returns screen turns back into stock units. For
+  -- one account, price and Net are in its currency (the line's base price times the invoice's
+  -- rate), as the returns screen and the account's order history show them with its symbol; for
+  -- every account (@AccountID 0) they stay in base currency.
   SELECT l.DispDate AS [Date], l.WorkOrder AS [LineNo], l.AccountID AS AccountNo, isnull(cu.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Disp / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity, l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) AS UnitPrice,
+    i.ItemDesc AS [Description], l.Disp / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity,
+    l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) * CASE WHEN isnull(@AccountID, 0) = 0 THEN 1 ELSE isnull(nullif(l.ConversionRate, 0), 1) END AS UnitPrice,
     isnull(l.LineDiscount, 0) AS Discount,
-    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) AS Net, t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID,
+    l.Disp * l.UnitPrice * (1 - isnull(l.LineDiscount, 0)) * CASE WHEN isnull(@AccountID, 0) = 0 THEN 1 ELSE isnull(nullif(l.ConversionRate, 0), 1) END AS Net,
+    t.InvoiceNo, l.InvoiceID, l.WorkOrderID, l.StatusID,
     isnull(l.ContractNo, '') AS ContractNo, l.ConversionRate, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple
   FROM dbo.ar_oe_lns l JOIN dbo.sj_jr_trn t ON l.InvoiceID = t.TransactionID LEFT JOIN dbo.sl_acc cu ON l.AccountID = cu.AccountID
     LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
