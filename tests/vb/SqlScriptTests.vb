@@ -288,6 +288,10 @@ Public Class SqlScriptTests
                 For Each c In refs.Written.Where(Function(x) columns.ContainsKey(x.Item1))
                     check(c.Item1, c.Item2)
                 Next
+                ' A tax table's InvoiceID also holds a note's own ID and the invoice's discount and
+                ' bad-debt rows: a statement picking tax rows by it names their SourceID as well.
+                If refs.Tables.Any(Function(x) x.Item1 Like "[ps]j_tx_trn") AndAlso refs.Qualified.Any(Function(x) x.Item2 = "InvoiceID") AndAlso
+                    Not refs.Qualified.Any(Function(x) x.Item2 = "SourceID") Then faults.Add(name & ": tax rows by InvoiceID alone")
             Next
             ' Reading only the script's tables, a bare name is a column of one of them.
             faults.AddRange(BareNameFaults(proc, columns).Select(Function(f) name & ": " & f))

@@ -2097,15 +2097,15 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Unpaid invoices of an account (of every account when @AccountID is 0), older than @tillDays
-  -- days when it is above 0, with the tax code of a single-rate invoice; then the account's credit
-  -- notes not yet set against them.
+  -- days when it is above 0, with the tax code of a single-rate invoice (from its own tax rows,
+  -- SourceID 2); then the account's credit notes not yet set against them.
   SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
     t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name],
     t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
     t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
     isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
   FROM dbo.pj_jr_trn t LEFT JOIN dbo.pl_acc a ON t.AccountID = a.AccountID
-    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.pj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.TransactionID) x
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.pj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID AND tx.SourceID = 2 ORDER BY tx.TransactionID) x
   WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
@@ -2180,7 +2180,8 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- One purchase invoice: its received lines (in purchase units; prices in base currency), its
-  -- header, its tax lines and its ship-to address.
+  -- header, its own tax lines (SourceID 2: the tax table's InvoiceID also holds debit notes' own IDs
+  -- and the invoice's payment-discount rows) and its ship-to address.
   SELECT l.JobNo AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
     convert(decimal(19,5), l.Rec / isnull(nullif(l.uomMultiple, 0), 1)) AS POQuantity, isnull(u.uomDescription, '') AS POUnit,
     convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS POUnitPrice,
@@ -2195,7 +2196,7 @@ BEGIN
     LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
   SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
-  FROM dbo.pj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.TransactionID
+  FROM dbo.pj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID AND x.SourceID = 2 ORDER BY x.TransactionID
   SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
     a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
   FROM dbo.pj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
@@ -3387,15 +3388,15 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Unpaid invoices of an account (of every account when @AccountID is 0), older than @tillDays
-  -- days when it is above 0, with the tax code of a single-rate invoice; then the account's credit
-  -- notes not yet set against them.
+  -- days when it is above 0, with the tax code of a single-rate invoice (from its own tax rows,
+  -- SourceID 3); then the account's credit notes not yet set against them.
   SELECT t.TransactionID, t.TransactionID AS InvoiceID, t.InvoiceNo, t.DateRaised AS [Date], datediff(day, t.DateRaised, getdate()) AS [Days],
     t.AccountID AS AccountNo, isnull(a.AccountName, '') AS [Name],
     t.Net + t.Tax + t.Shipping AS OriginalAmount, t.Remaining, convert(decimal(19,5), 0) AS Applied, convert(decimal(19,5), 0) AS Discount,
     t.Net, t.Tax, t.Shipping, t.ConversionRate, t.CurrencyID, t.MultiRate,
     isnull(x.TaxRate, 0) AS TaxRate, isnull(x.CodeID, 0) AS CodeID, isnull(x.LCodeID, 0) AS LCodeID
   FROM dbo.sj_jr_trn t LEFT JOIN dbo.sl_acc a ON t.AccountID = a.AccountID
-    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.sj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID ORDER BY tx.TransactionID) x
+    OUTER APPLY (SELECT TOP 1 tx.TaxRate, tx.CodeID, tx.LCodeID FROM dbo.sj_tx_trn tx WHERE tx.InvoiceID = t.TransactionID AND tx.SourceID = 3 ORDER BY tx.TransactionID) x
   WHERE (@AccountID = 0 OR t.AccountID = @AccountID) AND t.Remaining <> 0 AND (@tillDays <= 0 OR t.DateRaised <= dateadd(day, -@tillDays, getdate()))
   ORDER BY t.DateRaised
   SELECT r.TransactionID AS NoteID, r.Reference AS NoteNo, r.DateRaised AS [Date], r.Remaining AS rtnBalance, r.ConversionRate
@@ -3434,7 +3435,9 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- One sales invoice: its lines (shown column by column; prices in base currency per unit of
-  -- sale, discount as a fraction), its header, its tax lines and its ship-to address.
+  -- sale, discount as a fraction), its header, its own tax lines (SourceID 3: the tax table's
+  -- InvoiceID also holds credit notes' own IDs and the invoice's payment-discount and bad-debt rows)
+  -- and its ship-to address.
   SELECT l.WorkOrder AS [LineNo], l.ItemNumber, isnull(i.ItemDesc, '') AS [Description],
     convert(int, l.Disp / isnull(nullif(l.uomMultiple, 0), 1)) AS Quantity, isnull(u.uomDescription, '') AS Unit,
     convert(decimal(19,5), l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1)) AS UnitPrice, isnull(l.LineDiscount, 0) AS LineDiscount,
@@ -3451,7 +3454,7 @@ BEGIN
     LEFT JOIN dbo.disp_methods m ON t.ShipMethodID = m.CodeID
   WHERE t.TransactionID = @RecordID
   SELECT x.CodeID AS TaxCodeID, x.LCodeID AS LocationCodeID, isnull(c.Code, '') AS TaxCode, x.TaxRate, x.Taxable, x.Tax
-  FROM dbo.sj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID ORDER BY x.TransactionID
+  FROM dbo.sj_tx_trn x LEFT JOIN dbo.cmp_code c ON x.CodeID = c.CodeID WHERE x.InvoiceID = @RecordID AND x.SourceID = 3 ORDER BY x.TransactionID
   SELECT a.AddressID, a.AccountID, a.TypeID, a.TypeName AS [Name], a.AddLine1 AS Street, a.AddLine2 AS Line2, a.AddLine3 AS Line3,
     a.AddPostCode AS PostCode, a.AddLine4 AS Country, a.TelNo, a.eMail, a.FaxNo, a.Contact, a.IsDefault, isnull(a.UseName, 0) AS UseName
   FROM dbo.sj_jr_trn t JOIN dbo.add_adr a ON a.AddressID = t.ShipAddressID WHERE t.TransactionID = @RecordID
