@@ -2294,7 +2294,8 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Debit control: suppliers whose oldest unpaid invoice is older than @days, then their invoices.
-  SELECT t.AccountID AS AccountNo, a.AccountName AS [Name], sum(t.Remaining) AS BalanceValue, min(t.DateRaised) AS Oldest, cur.CurrencySymbol
+  -- The balance is in the supplier's currency, beside its symbol: each invoice's base Remaining times its rate.
+  SELECT t.AccountID AS AccountNo, a.AccountName AS [Name], sum(t.Remaining * isnull(nullif(t.ConversionRate, 0), 1)) AS BalanceValue, min(t.DateRaised) AS Oldest, cur.CurrencySymbol
   FROM dbo.pj_jr_trn t JOIN dbo.pl_acc a ON t.AccountID = a.AccountID LEFT JOIN dbo.cmp_cur cur ON a.CurrencyID = cur.CurrencyID
   WHERE t.Remaining <> 0 AND t.DateRaised < dateadd(day, -@days, getdate())
   GROUP BY t.AccountID, a.AccountName, cur.CurrencySymbol ORDER BY t.AccountID
@@ -3583,7 +3584,8 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Credit control: customers whose oldest unpaid invoice is older than @days, then their invoices.
-  SELECT t.AccountID AS AccountNo, cu.AccountName AS [Name], sum(t.Remaining) AS BalanceValue, min(t.DateRaised) AS Oldest,
+  -- The balance is in the customer's currency, beside its symbol: each invoice's base Remaining times its rate.
+  SELECT t.AccountID AS AccountNo, cu.AccountName AS [Name], sum(t.Remaining * isnull(nullif(t.ConversionRate, 0), 1)) AS BalanceValue, min(t.DateRaised) AS Oldest,
     cu.CreditLimit, cur.CurrencySymbol
   FROM dbo.sj_jr_trn t JOIN dbo.sl_acc cu ON t.AccountID = cu.AccountID LEFT JOIN dbo.cmp_cur cur ON cu.CurrencyID = cur.CurrencyID
   WHERE t.Remaining <> 0 AND t.DateRaised < dateadd(day, -@days, getdate())
