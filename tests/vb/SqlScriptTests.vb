@@ -141,6 +141,7 @@ Public Class SqlScriptTests
         ' A column that an UPDATE adds to itself (Used=Used+@x) stays NULL once NULL: it needs a
         ' DEFAULT, or each INSERT into its table (data layer, procedures, seed rows) writes it.
         Dim inserts = New Regex("\binsert\s+(?:into\s+)?(?:dbo\.)?([a-z]\w*_\w*|\{\w+\})\s*\(([^)]*)\)", RegexOptions.IgnoreCase)
+        Dim updates = New Regex("\bupdate\s+([a-z]\w*_\w*|\{\w+\})\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase)
         Dim insertLists = {"procedures", "defaultaccountdata", "defaultproductiondata"}.SelectMany(Function(n) inserts.Matches(Script("database_scripts", n)).Cast(Of Match)).
             Select(Function(m) Tuple.Create(m.Groups(1).Value, m.Groups(2).Value)).ToList()
         Dim addedTo As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -200,9 +201,9 @@ Public Class SqlScriptTests
                                      Return If(own.FirstOrDefault(), If(named.FirstOrDefault(Function(a) a.Item3 > at), named.Last())).Item2
                                  End Function
                 ' The columns INSERT lists and UPDATE ... SET write.
-                Dim written = Regex.Matches(run, "\binsert\s+(?:into\s+)?([a-z]\w*_\w*|\{\w+\})\s*\(([^)]*)\)", RegexOptions.IgnoreCase).Cast(Of Match).
+                Dim written = inserts.Matches(run).Cast(Of Match).
                     SelectMany(Function(m) m.Groups(2).Value.Split(","c).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Trim().Trim("["c, "]"c)))).
-                    Concat(Regex.Matches(run, "\bupdate\s+([a-z]\w*_\w*|\{\w+\})\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase).Cast(Of Match).
+                    Concat(updates.Matches(run).Cast(Of Match).
                     SelectMany(Function(m) Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*\[?(\w+)\]?\s*=").Cast(Of Match).Select(Function(c) Tuple.Create(m.Groups(1).Value, c.Groups(1).Value))))
                 Dim tablesOf = Function(t As String) If(t.StartsWith("{"), TableNamesOf(file, t.Trim("{"c, "}"c)), {t}).Where(Function(x) columns.ContainsKey(x))
                 ' PostInvoiceBankPayment's Discount update names journalTableSelect, whose note tables
@@ -213,7 +214,7 @@ Public Class SqlScriptTests
                         missingColumns.Add(t & "." & w.Item2)
                     Next
                 Next
-                For Each m As Match In Regex.Matches(run, "\bupdate\s+([a-z]\w*_\w*|\{\w+\})\s+set\s+(.*?)(?=\bwhere\b|\bfrom\b|$)", RegexOptions.IgnoreCase)
+                For Each m As Match In updates.Matches(run)
                     For Each c As Match In Regex.Matches(m.Groups(2).Value, "(?:^|,)\s*(\w+)\s*=\s*\1\s*[-+]", RegexOptions.IgnoreCase)
                         addedTo.UnionWith(tablesOf(m.Groups(1).Value).Where(Function(t) columns(t).Contains(c.Groups(1).Value)).Select(Function(t) t & "." & c.Groups(1).Value))
                     Next
