@@ -2770,20 +2770,24 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Returned items of a ledger (3 customers, 2 suppliers) in the period; @Count sums them per item.
+  -- Note lines hold prices in the account's currency: for one account they stay so, for every
+  -- account (@AccountID 0) each is divided by its note's rate, giving base currency.
   IF @Count = 1 BEGIN
-    SELECT x.ItemNumber, i.ItemDesc AS [Description], sum(x.Qty) AS Quantity, sum(x.Qty * x.UnitPrice) AS Net
-    FROM (SELECT n.ItemNumber, n.Qty, n.UnitPrice, r.AccountID, r.DateRaised FROM dbo.sj_rj_inv n JOIN dbo.sj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 3
-          UNION ALL SELECT n.ItemNumber, n.Qty, n.UnitPrice, r.AccountID, r.DateRaised FROM dbo.pj_rj_inv n JOIN dbo.pj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 2) x
+    SELECT x.ItemNumber, i.ItemDesc AS [Description], sum(x.Qty) AS Quantity,
+      sum(x.Qty * x.UnitPrice / CASE WHEN @AccountID = 0 THEN isnull(nullif(x.ConversionRate, 0), 1) ELSE 1 END) AS Net
+    FROM (SELECT n.ItemNumber, n.Qty, n.UnitPrice, n.ConversionRate, r.AccountID, r.DateRaised FROM dbo.sj_rj_inv n JOIN dbo.sj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 3
+          UNION ALL SELECT n.ItemNumber, n.Qty, n.UnitPrice, n.ConversionRate, r.AccountID, r.DateRaised FROM dbo.pj_rj_inv n JOIN dbo.pj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 2) x
       LEFT JOIN dbo.inv_in i ON x.ItemNumber = i.ItemNumber
     WHERE x.DateRaised BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR x.AccountID = @AccountID)
     GROUP BY x.ItemNumber, i.ItemDesc ORDER BY x.ItemNumber
     RETURN
   END
   SELECT x.DateRaised AS [Date], x.NoteID, x.NoteNo, x.AccountID AS AccountNo, x.ItemNumber, i.ItemDesc AS [Description], x.Qty AS Quantity,
-    x.UnitPrice, x.Qty * x.UnitPrice AS Net, x.InvoiceID, x.Notes
-  FROM (SELECT r.DateRaised, n.NoteID, r.Reference AS NoteNo, r.AccountID, n.ItemNumber, n.Qty, n.UnitPrice, n.InvoiceID, n.Notes
+    x.UnitPrice / CASE WHEN @AccountID = 0 THEN isnull(nullif(x.ConversionRate, 0), 1) ELSE 1 END AS UnitPrice,
+    x.Qty * x.UnitPrice / CASE WHEN @AccountID = 0 THEN isnull(nullif(x.ConversionRate, 0), 1) ELSE 1 END AS Net, x.InvoiceID, x.Notes
+  FROM (SELECT r.DateRaised, n.NoteID, r.Reference AS NoteNo, r.AccountID, n.ItemNumber, n.Qty, n.UnitPrice, n.ConversionRate, n.InvoiceID, n.Notes
         FROM dbo.sj_rj_inv n JOIN dbo.sj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 3
-        UNION ALL SELECT r.DateRaised, n.NoteID, r.Reference, r.AccountID, n.ItemNumber, n.Qty, n.UnitPrice, n.InvoiceID, n.Notes
+        UNION ALL SELECT r.DateRaised, n.NoteID, r.Reference, r.AccountID, n.ItemNumber, n.Qty, n.UnitPrice, n.ConversionRate, n.InvoiceID, n.Notes
         FROM dbo.pj_rj_inv n JOIN dbo.pj_rj_trn r ON n.NoteID = r.TransactionID WHERE @Ledger = 2) x
     LEFT JOIN dbo.inv_in i ON x.ItemNumber = i.ItemNumber
   WHERE x.DateRaised BETWEEN @fromDate AND @tillDate AND (@AccountID = 0 OR x.AccountID = @AccountID)
@@ -2816,10 +2820,14 @@ AS
 BEGIN
   SET NOCOUNT ON
   -- Purchase lines received in the period, filtered by supplier, status and item when given,
-  -- with the supplier invoice they went on, in purchase units (quantity and price).
+  -- with the supplier invoice they went on, in purchase units (quantity and price). For one
+  -- supplier, price and Net are in its currency (the line's base price times the invoice's rate),
+  -- as the returns screen shows them with its symbol; for every supplier (@AccountID 0) they stay
+  -- in base currency.
   SELECT l.DateCompleted AS [Date], l.JobNo AS [LineNo], l.SupplierID AS AccountNo, isnull(a.AccountName, '') AS [Name], l.ItemNumber,
-    i.ItemDesc AS [Description], l.Rec / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity, l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) AS UnitPrice,
-    l.Rec * l.UnitPrice AS Net, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, isnull(l.PContractNo, '') AS ContractNo,
+    i.ItemDesc AS [Description], l.Rec / isnull(nullif(l.uomMultiple, 0), 1) AS Quantity,
+    l.UnitPrice * isnull(nullif(l.uomMultiple, 0), 1) * CASE WHEN isnull(@AccountID, 0) = 0 THEN 1 ELSE isnull(nullif(l.ConversionRate, 0), 1) END AS UnitPrice,
+    l.Rec * l.UnitPrice * CASE WHEN isnull(@AccountID, 0) = 0 THEN 1 ELSE isnull(nullif(l.ConversionRate, 0), 1) END AS Net, isnull(nullif(l.uomMultiple, 0), 1) AS uomMultiple, isnull(l.PContractNo, '') AS ContractNo,
     l.ConversionRate, isnull(t.InvoiceNo, '') AS InvoiceNo, l.DelNoteNo, l.JobNoID, l.InvoiceID
   FROM dbo.ar_lns l LEFT JOIN dbo.pl_acc a ON l.SupplierID = a.AccountID LEFT JOIN dbo.inv_in i ON l.ItemNumber = i.ItemNumber
     LEFT JOIN dbo.pj_jr_trn t ON l.InvoiceID = t.TransactionID
