@@ -60,7 +60,7 @@ namespace Obmevel.PDF
         private void Grow()
         {
             // A GrowCapacity of 0 means the array doubles; otherwise it grows by that fixed step.
-            if (_growCapacity == 0) _capacity += _capacity;
+            if (_growCapacity == 0) _capacity += (_capacity > 0 ? _capacity : 1);
             else _capacity += _growCapacity;
 
             Annot[] newBuffer = new Annot[_capacity];
