@@ -74,9 +74,8 @@ namespace Obmevel.PDF.Atoms
 		{
 			if(_growCapacity == 0)
 			{
-				// Doubling from a capacity of zero stays at zero, so a collection built with
-				// capacity 0 cannot grow this way.
-				_capacity += _capacity;
+				// Doubling from a capacity of zero would stay at zero, so that case grows by one.
+				_capacity += (_capacity > 0) ? _capacity : 1;
 			}
 			else
 			{
@@ -293,9 +292,8 @@ namespace Obmevel.PDF.Atoms
 				Grow();
 			}
 
-			// Shifts by length, the end position in the source, not by the number copied; this
-			// matches the count only when offset is zero.
-			ShiftRight(index, length);
+			// Shifts by the number of elements copied from the source.
+			ShiftRight(index, length - i);
 
 			for(; i < length; i++)
 			{
