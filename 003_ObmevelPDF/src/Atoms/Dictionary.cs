@@ -123,7 +123,7 @@ namespace Obmevel.PDF.Atoms
 			public EntryCollection(int capacity)
 			{
 				_capacity     = capacity;
-				// Zero means Grow doubles the capacity; a capacity of zero therefore never grows.
+				// Zero means Grow doubles the capacity; a capacity of zero first grows to one slot.
 				_growCapacity = 0;
 				_buffer       = new Entry[capacity];
 				_size         = 0;
@@ -173,7 +173,7 @@ namespace Obmevel.PDF.Atoms
 				// For a grow step of 5 and capacity 10 the next capacity is 15; for zero it is 20.
 				if(_growCapacity == 0)
 				{
-					_capacity += _capacity;
+					_capacity += (_capacity > 0) ? _capacity : 1;
 				}
 				else
 				{
@@ -407,9 +407,8 @@ namespace Obmevel.PDF.Atoms
 					Grow();
 				}
 
-				// Shifts by the source end position, which equals the number of copied entries
-				// only when offset is zero.
-				ShiftRight(index, length);
+				// Shifts by the number of copied entries.
+				ShiftRight(index, length - i);
 
 				for(; i < length; i++)
 				{
