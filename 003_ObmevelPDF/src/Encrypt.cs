@@ -178,8 +178,8 @@ namespace Obmevel.PDF
       ec.Add(new Name("Length"), new Integer(128));
       ec.Add(new Name("R"), new Integer(3));
       ec.Add(new Name("V"), new Integer(2));
-      // Must agree with the value hashed in CreateKeys. There, Print also sets 0x800, which is not
-      // set here.
+      // Must agree with the value hashed in CreateKeys. There, Print also sets 0x800, but that bit
+      // is already set in 0xFFFFFFC0, so both values are the same.
       uint p = 0xFFFFFFC0;
       if (_document.Permissions.Print)
       {
