@@ -494,16 +494,16 @@ namespace Obmevel.PDF {
             _font.Size=_fontSize;
             _font.Style=_internalFont.Style;
             // The font is written only when GetFont returned a font. The underline and strikeout
-            // checks below read _font without a null check.
+            // checks below are skipped when there is no font.
             _textOperator.Font(_font,_font.InternalStyle);
           }
 
           // The underline and strikeout style bits start marks here. The marks are drawn by the
           // End methods when the position moves or the font, state or graphics change.
-          if((_font.Style&FontStyle.Underline)==FontStyle.Underline) {
+          if(_font!=null&&(_font.Style&FontStyle.Underline)==FontStyle.Underline) {
             StartUnderline();
           }
-          if((_font.Style&FontStyle.Strikeout)==FontStyle.Strikeout) {
+          if(_font!=null&&(_font.Style&FontStyle.Strikeout)==FontStyle.Strikeout) {
             StartStrikeout();
           }
         }
@@ -548,10 +548,10 @@ namespace Obmevel.PDF {
             _textOperator.Font(_font,_font.InternalStyle);
           }
 
-          if((_font.Style&FontStyle.Underline)==FontStyle.Underline) {
+          if(_font!=null&&(_font.Style&FontStyle.Underline)==FontStyle.Underline) {
             StartUnderline();
           }
-          if((_font.Style&FontStyle.Strikeout)==FontStyle.Strikeout) {
+          if(_font!=null&&(_font.Style&FontStyle.Strikeout)==FontStyle.Strikeout) {
             StartStrikeout();
           }
         }
@@ -1267,7 +1267,7 @@ namespace Obmevel.PDF {
           for(pos=0;pos<length;pos++) {
             char ch=text[pos];
             chars[pos2]=ch;
-            sw+=CharWidth(ch);
+            if(ch!=' ')sw+=CharWidth(ch);
             pos2++;
             if(ch==' ') {
               _textOperator.Position(x2,y2);
