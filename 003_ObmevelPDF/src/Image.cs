@@ -237,14 +237,14 @@ namespace Obmevel.PDF
 					Dictionary decodeParms = new Dictionary();
 					decodeParms.WrapBound = 1;
 					// K -1 selects pure two-dimensional coding. Columns and Rows must match the
-					// bitmap size for the decoder to split rows correctly, and Blackls1 true makes
+					// bitmap size for the decoder to split rows correctly, and BlackIs1 true makes
 					// 1 bits black.
 					decodeParms.Content.Add(new Name("K"), new Atoms.Integer(-1));
 					decodeParms.Content.Add(new Name("Columns"), new Atoms.Integer(_internalImage.Width));
 					decodeParms.Content.Add(new Name("Rows"), new Atoms.Integer(_internalImage.Height));
 					decodeParms.Content.Add(new Name("EndOfLine"), new Atoms.Boolean(false));
 					decodeParms.Content.Add(new Name("EncodedByteAlign"), new Atoms.Boolean(false));
-					decodeParms.Content.Add(new Name("Blackls1"), new Atoms.Boolean(true));
+					decodeParms.Content.Add(new Name("BlackIs1"), new Atoms.Boolean(true));
 					entries.Add(new Name("DecodeParms"), decodeParms);
 				break;
 
@@ -316,6 +316,12 @@ namespace Obmevel.PDF
 					range.Content.Add(new Atoms.Integer(b));
 					range.Content.Add(new Atoms.Integer(b));
 				}
+				else if(_compressor.Type == CompressorType.Ccitt)
+				{
+					s = (((r * 3) + (g * 6) + b) / 10) >= 128 ? 1 : 0;
+					range.Content.Add(new Atoms.Integer(s));
+					range.Content.Add(new Atoms.Integer(s));
+				}
 				else
 				{
 					switch(_converter.Type)
@@ -338,7 +344,11 @@ namespace Obmevel.PDF
 						break;
 	
 						case ConverterType.BlackWhite:
+							// A 1-bit sample is 1 (white) where the converter's luma is above its
+							// level, or at or below it when the converter inverts.
+							BWConverter bw = _converter as BWConverter;
 							s = ((r * 3) + (g * 6) + b) / 10;
+							s = (bw != null ? (s > bw.Level) != bw.Invert : s >= 128) ? 1 : 0;
 							range.Content.Add(new Atoms.Integer(s));
 							range.Content.Add(new Atoms.Integer(s));
 						break;
