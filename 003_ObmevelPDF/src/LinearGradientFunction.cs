@@ -88,8 +88,9 @@ namespace Obmevel.PDF
 					Color cs = _colors[stage];
 					Color ce = _colors[stage + 1];
 
-					// Calculate positions on the gradient lines
-					int end = (int) (_positions[stage + 1] * length);
+					// Calculate positions on the gradient lines. Position 1 is the last sample,
+					// so a ramp ending there leaves that sample to the end colour below.
+					int end = (int) (_positions[stage + 1] * (length - 1));
 					int max = end - start;
 					if(max == 0)
 					{
@@ -98,20 +99,20 @@ namespace Obmevel.PDF
 					}
 
 					// Calculate colors for every step of the ramp
-					float difr = (ce.R - cs.R) / max;
-					float difg = (ce.G - cs.G) / max;
-					float difb = (ce.B - cs.B) / max;
-					byte r = cs.R;
-					byte g = cs.G;
-					byte b = cs.B;
+					float difr = (ce.R - cs.R) / (float) max;
+					float difg = (ce.G - cs.G) / (float) max;
+					float difb = (ce.B - cs.B) / (float) max;
+					float r = cs.R;
+					float g = cs.G;
+					float b = cs.B;
 					
 					// Filling the ramp with the gradient of colors
 					while(start < end)
 					{
-						gradient[start] = Color.FromArgb(r, g, b);
-						r = (byte) (r + difr);
-						g = (byte) (g + difg);
-						b = (byte) (b + difb);
+						gradient[start] = Color.FromArgb((int) r, (int) g, (int) b);
+						r = r + difr;
+						g = g + difg;
+						b = b + difb;
 						start++;
 					}
 
