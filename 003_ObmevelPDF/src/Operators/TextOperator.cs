@@ -303,16 +303,17 @@ namespace Obmevel.PDF.Operators
                     }
                     else
                     {
-                        // Td works in text space, so the device offset is divided by the scale and
-                        // corrected for the italic shear. For example, with M11 1.15 a shift of
-                        // 11.5 becomes 10.
+                        // Td works in text space, so the device offset is corrected for the italic
+                        // shear and then divided by the scale. For example, with M11 1.15 a shift
+                        // of 11.5 becomes 10.
                         shiftX = _matrix.Dx - _oldXPos;
                         shiftY = _matrix.Dy - _oldYPos;
 
-                        if (_matrix.M11 != 0.0) shiftX = shiftX / _matrix.M11;
                         if (_matrix.M22 != 0.0) shiftY = shiftY / _matrix.M22;
 
                         shiftX = shiftX - (shiftY * _matrix.M21);
+
+                        if (_matrix.M11 != 0.0) shiftX = shiftX / _matrix.M11;
 
                         int xInt = Convert.ToInt32(shiftX * 1000);
                         int yInt = Convert.ToInt32(shiftY * 1000);
@@ -364,8 +365,9 @@ namespace Obmevel.PDF.Operators
                             isBracket = true;
                         }
                             
-                        // Symbolic fonts get octal escapes. Other codes are written raw, and a
-                        // parenthesis or backslash in the text is not escaped.
+                        // Symbolic fonts get octal escapes. Other codes are written raw: the
+                        // encoding gives them 65..90 and 97..122 only, so none is a parenthesis or
+                        // backslash that would need escaping.
                         if(_font.Symbolic)
                             _writer.Write(@"\" + Obmevel.Utils.Converter.ToOctal(charCode));                            
                         else 
