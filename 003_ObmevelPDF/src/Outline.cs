@@ -94,8 +94,8 @@ namespace Obmevel.PDF
             get
             {
                 // Walks only direct children. A closed child or a leaf counts as one entry, and an
-                // open child with children adds its own Count. For example, three leaves plus one
-                // open child whose Count is 2 give 5.
+                // open child with children adds one plus its own Count. For example, three leaves plus one
+                // open child whose Count is 2 give 6.
                 int count = 0;
                 for (int i = 0, size = _content.Size; i < size; i++)
                 {
@@ -106,7 +106,7 @@ namespace Obmevel.PDF
                     }
                     else
                     {
-                        count += child.Count;
+                        count += 1 + child.Count;
                     }
                 }
                 // A closed outline reports a negative count, so the same magnitude also carries
