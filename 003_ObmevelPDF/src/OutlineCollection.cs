@@ -35,8 +35,7 @@ namespace Obmevel.PDF
         public OutlineCollection(int capacity)
         {
             _owner = null;
-            // A capacity of zero would make Grow keep the capacity at zero when doubling, and the
-            // first Add would then fail.
+            // A capacity of zero is allowed; Grow starts from one when doubling a zero capacity.
             _capacity = capacity;
             _growCapacity = 0;
             _buffer = new Outline[_capacity];
@@ -129,7 +128,7 @@ namespace Obmevel.PDF
             if (_growCapacity == 0)
             {
                 // A zero GrowCapacity doubles the buffer, so a capacity of 10 becomes 20, then 40.
-                _capacity += _capacity;
+                _capacity += _capacity > 0 ? _capacity : 1;
             }
             else
             {
