@@ -236,9 +236,14 @@ namespace Obmevel.PDF
                 m = offset + size;
             }
             while (_size + m - n > _capacity) Grow();
-            // Pages added as a range are not given a Parent or registered with the document.
+            // Pages added as a range are given a Parent and registered with the document.
             while (n < m)
             {
+                if (_owner != null)
+                {
+                    buffer[n].Parent = _owner;
+                    _owner.Document.Add(buffer[n]);
+                }
                 _buffer[_size] = buffer[n];
                 _size++;
                 n++;
@@ -303,9 +308,14 @@ namespace Obmevel.PDF
             }
             while (_size + m - n > _capacity) Grow();
             ShiftRight(index, m - n);
-            // Pages inserted as a range get no Parent or document registration.
+            // Pages inserted as a range get a Parent and document registration.
             while (n < m)
             {
+                if (_owner != null)
+                {
+                    buffer[n].Parent = _owner;
+                    _owner.Document.Add(buffer[n]);
+                }
                 _buffer[index] = buffer[n];
                 index++;
                 n++;
