@@ -90,7 +90,7 @@ namespace Obmevel.PDF
                     dictionaryDecodeParms.Content.Add(new Obmevel.PDF.Atoms.Name("Rows"), new Obmevel.PDF.Atoms.Integer(_internalImage.Height));
                     dictionaryDecodeParms.Content.Add(new Obmevel.PDF.Atoms.Name("EndOfLine"), new Obmevel.PDF.Atoms.Boolean(false));
                     dictionaryDecodeParms.Content.Add(new Obmevel.PDF.Atoms.Name("EncodedByteAlign"), new Obmevel.PDF.Atoms.Boolean(false));
-                    dictionaryDecodeParms.Content.Add(new Obmevel.PDF.Atoms.Name("Blackls1"), new Obmevel.PDF.Atoms.Boolean(true));
+                    dictionaryDecodeParms.Content.Add(new Obmevel.PDF.Atoms.Name("BlackIs1"), new Obmevel.PDF.Atoms.Boolean(true));
                     entryCollection.Add(new PDF.Atoms.Name("DecodeParms"), dictionaryDecodeParms);
                     break;
                 // CompressorType.None still writes a Flate filter; the colour space and bit depth
