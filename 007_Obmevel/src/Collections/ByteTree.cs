@@ -300,8 +300,8 @@ namespace Obmevel.Collections
 
         /// <summary>
         /// Returns the nodes exactly level steps below the root, left to right; level 0 gives just
-        /// the root. A level past the deepest gives an empty collection. Adding the collected nodes
-        /// to temp re-sets their Parent to temp's null Owner.
+        /// the root. A level past the deepest gives an empty collection. Collected nodes get their
+        /// Parent set back to the node that holds them once they are added to temp.
         /// </summary>
         public ByteTree.NodeCollection Scan(int level)
         {
@@ -319,6 +319,7 @@ namespace Obmevel.Collections
                         ByteTree.NodeCollection collection = node.Content;
                         for (int k = 0, to = collection.Size; k < to; k++) {
                             temp.Add(collection[k]);
+                            collection[k].Parent = node;
                         }
                         j++;
                     }
