@@ -100,7 +100,7 @@ namespace Obmevel.Drawing.Imaging.Converters
                 // The cast relies on a converter reporting ConverterType.BW always being a
                 // BWConverter.
                 BWConverter wb = (BWConverter)converter;
-                if (_level == wb.Level)
+                if (_level == wb.Level && _invert == wb.Invert)
                     return true;
             }
 
