@@ -285,7 +285,7 @@ namespace Obmevel.Drawing.Layout.Grid
 
                         float ancellHeight = ancell.Top + ancell.Height;
                         if (ancell.Spacings != null)
-                            ancellHeight += ancell.Spacings.Top + ancell.Spacings.Bottom;
+                            ancellHeight += ancell.Spacings.Bottom;
 
                         if (maxHeight < ancellHeight)
                             maxHeight = ancellHeight;
@@ -301,7 +301,7 @@ namespace Obmevel.Drawing.Layout.Grid
 
                     ancell.Height = maxHeight - ancell.Top;
                     if (ancell.Spacings != null)
-                        ancell.Height -= ancell.Spacings.Top + ancell.Spacings.Bottom;
+                        ancell.Height -= ancell.Spacings.Bottom;
 
                     ancell.Align();
                 }
