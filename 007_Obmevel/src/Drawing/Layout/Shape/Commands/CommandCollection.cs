@@ -67,7 +67,7 @@ namespace Obmevel.Drawing.Layout.Shape.Commands
             // With GrowCapacity 0 the capacity doubles, so 10 becomes 20; otherwise the delta is
             // added, so with 5, 10 becomes 15.
             if (_growCapacity == 0)
-                _capacity += _capacity;
+                _capacity += _capacity > 0 ? _capacity : 1;
             else
                 _capacity += _growCapacity;
 
