@@ -257,6 +257,8 @@ namespace Obmevel.Drawing.Layout.Text
                 _left, _top, _width, _height, _borders);
 
             graphics.RestoreClip();
+
+            graphics.State = savedState;
         }
     }
 }
