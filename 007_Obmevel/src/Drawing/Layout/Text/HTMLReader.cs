@@ -149,59 +149,63 @@ namespace Obmevel.Drawing.Layout.Text
 										// Ignore wrong size definitions
 										if ( svalue != null && svalue.Length > 0 )
 										{
-											switch ( svalue[ 0 ] )
+											try
 											{
-												case '+':
-													{
-														if ( svalue.Length > 1 )
-														{
-															svalue	= svalue.Substring(1, svalue.Length - 1);
-															if ( normalize )
-															{
-																size	= _baseFontSize + (int) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
-															}
-															else
-															{
-																size	+= (float) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
-															}
-														}
-													} break;
-												case '-':
-													{
-														if ( svalue.Length > 1 )
-														{
-															svalue	= svalue.Substring(1, svalue.Length - 1);
-															if ( normalize )
-															{
-																size	= _baseFontSize - (int) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
-															}
-															else
-															{
-																size	-= (float) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
-															}
-														}
-													} break;
-												default:
-													{
-														size	= (float) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
-													} break;
-											}
-											if ( normalize )
-											{
-												if ( size < 0 )
+												switch ( svalue[ 0 ] )
 												{
-													size	= 0;
+													case '+':
+														{
+															if ( svalue.Length > 1 )
+															{
+																svalue	= svalue.Substring(1, svalue.Length - 1);
+																if ( normalize )
+																{
+																	size	= _baseFontSize + (int) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
+																}
+																else
+																{
+																	size	+= (float) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
+																}
+															}
+														} break;
+													case '-':
+														{
+															if ( svalue.Length > 1 )
+															{
+																svalue	= svalue.Substring(1, svalue.Length - 1);
+																if ( normalize )
+																{
+																	size	= _baseFontSize - (int) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
+																}
+																else
+																{
+																	size	-= (float) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
+																}
+															}
+														} break;
+													default:
+														{
+															size	= (float) Convert.ToDouble(svalue, Obmevel.HTML.Utils.NumberFormatInfo);
+														} break;
 												}
-												if ( size > 7 )
+												if ( normalize )
 												{
-													size	= 7;
+													if ( size < 0 )
+													{
+														size	= 0;
+													}
+													if ( size > 7 )
+													{
+														size	= 7;
+													}
+													size	= _fontSizes[ (int) size ];
 												}
-												size	= _fontSizes[ (int) size ];
+												else if ( size <= 0 )
+												{
+													size	= 12;
+												}
 											}
-											else if ( size <= 0 )
-											{
-												size	= 12;
-											}
+											catch ( FormatException ) {}
 										}
 										
 										color	= Obmevel.HTML.Utils.GetAttribute(stag, "color", color);
