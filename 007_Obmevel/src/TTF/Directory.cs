@@ -322,7 +322,7 @@ namespace Obmevel.TTF
             {
                 Grow();
             }
-            ShiftRight(index, s);
+            ShiftRight(index, s - t);
             for (; t < s; t++)
             {
                 _buffer[index] = buffer[t];
