@@ -300,7 +300,7 @@ namespace Obmevel.TTF
                                 }
                                 else
                                 {
-                                    _glyphWidths.Add(p, 1000);
+                                    _glyphWidths.Add(p, nlongs > 0 ? ValueToPoints(_tableHMtx.Metrics[nlongs - 1].AdvanceWidth, false) : 1000);
                                 }
                                 _glyphIds.Add(p, g);
                             }
@@ -315,15 +315,16 @@ namespace Obmevel.TTF
                     {
                         char p = (char)n;
                         int g = _tableCMap.Mac.GlyphIdArray[n];
-                        if (g >= nlongs)
+                        int m = g;
+                        if (m >= nlongs)
                         {
-                            g = nlongs - 1;
+                            m = nlongs - 1;
                         }
-                        if (g >= 0)
+                        if (m >= 0)
                         {
                             if (!_glyphWidths.Contains(p))
                             {
-                                _glyphWidths.Add(p, ValueToPoints(_tableHMtx.Metrics[g].AdvanceWidth, false));
+                                _glyphWidths.Add(p, ValueToPoints(_tableHMtx.Metrics[m].AdvanceWidth, false));
                             }
                             if (!_glyphIds.Contains(p))
                             {
