@@ -298,6 +298,7 @@ namespace Obmevel.Utils
 		{
 			// Whole values print with no decimal point; otherwise the value is scaled by
 			// 10^precision and truncated, so 3.14159 with precision 2 becomes 314.
+			if ( value >= int.MaxValue || value <= int.MinValue ) return value.ToString("0", _nfi);
 			if ( (int)value == value ) 
 			{
 				precision = 0;
@@ -306,6 +307,7 @@ namespace Obmevel.Utils
 			{
 				for (int  i = 0; i < precision; i++) 
 				{
+					if ( Math.Abs(value * 10) >= int.MaxValue ) { precision = i; break; }
 					value *= 10;
 				}
 			}
