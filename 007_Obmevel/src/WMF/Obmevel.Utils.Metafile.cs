@@ -583,9 +583,9 @@ namespace Obmevel.WMF {
 				}
 				return new HatchBrush(_hatch,_color,backColor);
 			}
-			// A DIB pattern brush also loads a bitmap but falls to the final return, so only
-			// Pattern gives a TextureBrush.
-			if(_style ==Defs.BrushStyle.Pattern) {
+			// A DIB pattern brush also loads a bitmap, so both Pattern and DIBPattern give a
+			// TextureBrush.
+			if(_style ==Defs.BrushStyle.Pattern || _style ==Defs.BrushStyle.DIBPattern) {
 				if(_bitmap ==null) {
 					return null;
 				}
