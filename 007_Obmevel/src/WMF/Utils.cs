@@ -16,7 +16,7 @@ namespace Obmevel.WMF
 
 			if (x==0f && y<0f)
 			{
-				return -90f;
+				return 270f;
 			}
 
 			// Result is in degrees, 0 to 360 counterclockwise from +x: (1,-1) gives 315. Vertical
