@@ -187,6 +187,7 @@ public class PdfTests
         var first = doc.Pages.AddPage();
         var second = doc.Pages.AddPage();
         doc.Outlines.Content.Add(new Outline("Totals", new Obmevel.PDF.Atoms.Destination(second, 0, 700), true));
+        doc.Outlines.Content[0].Content.Add(new Outline("Net", null, false));
         var g = first.Graphics;
         g.StartHyperlink(1, 0, 0);
         g.HyperlinkArea(40, 40, 100, 20);
@@ -203,6 +204,8 @@ public class PdfTests
         int action = pdf.Ref(link, "A");
         Assert.Matches(@"/S /GoTo\n/D \[ ?" + secondId + @" 0 R /XYZ 0 792", pdf.Dicts[action]);
         Assert.Contains("/Annots [ " + link + " 0 R ]", pdf.Dicts[pdf.Find("/Type /Page\n")]);
+        // The open "Totals" and its child "Net" are both visible.
+        Assert.Contains("/Count 2", pdf.Dicts[root]);
     }
 
     [Fact]
