@@ -188,6 +188,7 @@ public class PdfTests
         var second = doc.Pages.AddPage();
         doc.Outlines.Content.Add(new Outline("Totals", new Obmevel.PDF.Atoms.Destination(second, 0, 700), true));
         doc.Outlines.Content[0].Content.Add(new Outline("Net", null, false));
+        doc.Pages.Content.Add(new[] { new Page() });
         var g = first.Graphics;
         g.StartHyperlink(1, 0, 0);
         g.HyperlinkArea(40, 40, 100, 20);
@@ -206,6 +207,9 @@ public class PdfTests
         Assert.Contains("/Annots [ " + link + " 0 R ]", pdf.Dicts[pdf.Find("/Type /Page\n")]);
         // The open "Totals" and its child "Net" are both visible.
         Assert.Contains("/Count 2", pdf.Dicts[root]);
+        // A page added as an array is written in the page tree.
+        int tree = pdf.Ref(pdf.Find("/Type /Catalog"), "Pages");
+        Assert.Equal(3, Regex.Matches(pdf.Text, @"/Type /Page\n/Parent " + tree + " 0 R").Count);
     }
 
     [Fact]
