@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using System.Drawing.Drawing2D;
+using System.Globalization;
 using System.IO;
 using System.Text.RegularExpressions;
 using Obmevel.Drawing;
@@ -71,6 +72,27 @@ public class PdfTests
         byte[] subset = pdf.Stream(fontFile);
         Assert.True(subset.Length < new FileInfo(FontFile).Length / 4, "only the used glyphs are kept");
         Assert.Equal(new byte[] { 0, 1, 0, 0 }, new[] { subset[0], subset[1], subset[2], subset[3] });
+
+        // Simulated bold italic (stretch 1.15, shear 0.35): the second line starts back at x 40, so
+        // its Td takes back the shear of the line drop before the stretch. A text whose font is not
+        // registered, drawn first, draws nothing.
+        doc = NewDocument();
+        doc.RegisterFont(FontFile, "DejaVu Sans", FontStyle.Bold | FontStyle.Italic);
+        var g = doc.Pages.AddPage().Graphics;
+        foreach (string name in new[] { "Missing Sans", "DejaVu Sans" })
+        {
+            var text = new Text();
+            text.Style = NewStyle(12);
+            text.Style.LocalFont = new LocalFont(name, 12, FontStyle.Bold | FontStyle.Italic);
+            text.AddContent("a\rb");
+            text.Left = 40; text.Top = 40; text.Width = 500;
+            text.Measure(g);
+            text.Draw(g);
+        }
+        pdf = Generate(doc);
+        Match td = Regex.Match(pdf.PageContent(pdf.Find("/Type /Page\n")), @"1.15 0 0.35 1 40 [\d.]+ Tm /F1 12 Tf \(A\) Tj ([\d.]+) (-[\d.]+) Td \(B\) Tj");
+        Assert.True(td.Success);
+        Assert.Equal(-0.35 * double.Parse(td.Groups[2].Value, CultureInfo.InvariantCulture) / 1.15, double.Parse(td.Groups[1].Value, CultureInfo.InvariantCulture), 2);
     }
 
     [Fact]
@@ -144,6 +166,16 @@ public class PdfTests
         Assert.Equal(0xD8FF, BitConverter.ToUInt16(jpeg, 0));
         Assert.Equal(0xD9FF, BitConverter.ToUInt16(jpeg, jpeg.Length - 2));
         Assert.Equal(3, Regex.Matches(pdf.PageContent(pdf.Find("/Type /Page\n")), @"/I\d+ Do").Count);
+
+        // The plain and the inverted black-and-white converter give two images of opposite bits,
+        // and a white colour key is the 1-bit sample white takes in each.
+        doc = NewDocument();
+        g = doc.Pages.AddPage().Graphics;
+        g.DrawImage(bitmap, new BWConverter(120, false), new FlateCompressor(), 10, 10, 30, 20, Color.White);
+        g.DrawImage(bitmap, new BWConverter(120, true), new FlateCompressor(), 50, 10, 30, 20, Color.White);
+        pdf = Generate(doc);
+        Assert.Equal(new byte[] { 0x0F, 0x0F }, pdf.Stream(pdf.Find(@"/Mask \[ ?1 1 ?\]")));
+        Assert.Equal(new byte[] { 0xEF, 0xEF }, pdf.Stream(pdf.Find(@"/Mask \[ ?0 0 ?\]")));
     }
 
     [Fact]
