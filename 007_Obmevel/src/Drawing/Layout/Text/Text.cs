@@ -300,6 +300,7 @@ namespace Obmevel.Drawing.Layout.Text
 			Block.DrawBorders(graphics, bLeft, bTop, _width, _height, _borders);
 			
 			graphics.RestoreClip();
+			graphics.State		= state;
 		}
 		
 		public override void Measure(IGraphics graphics)
