@@ -24,18 +24,18 @@ public class PdfTests
         return doc;
     }
 
-    static Style NewStyle(float size)
+    static Style NewStyle(float size, string font = "DejaVu Sans")
     {
         var style = new Style();
-        style.LocalFont = new LocalFont("DejaVu Sans", size, FontStyle.Regular);
+        style.LocalFont = new LocalFont(font, size, FontStyle.Regular);
         style.Brush = Brushes.Black;
         return style;
     }
 
-    static Text AddText(IGraphics g, string content, float left, float top, float width)
+    static Text AddText(IGraphics g, string content, float left, float top, float width, string font = "DejaVu Sans")
     {
         var text = new Text();
-        text.Style = NewStyle(12);
+        text.Style = NewStyle(12, font);
         text.AddContent(content);
         text.Left = left; text.Top = top; text.Width = width;
         text.Measure(g);
@@ -93,6 +93,14 @@ public class PdfTests
         Match td = Regex.Match(pdf.PageContent(pdf.Find("/Type /Page\n")), @"1.15 0 0.35 1 40 [\d.]+ Tm /F1 12 Tf \(A\) Tj ([\d.]+) (-[\d.]+) Td \(B\) Tj");
         Assert.True(td.Success);
         Assert.Equal(-0.35 * double.Parse(td.Groups[2].Value, CultureInfo.InvariantCulture) / 1.15, double.Parse(td.Groups[1].Value, CultureInfo.InvariantCulture), 2);
+
+        // A monospaced font lists few metrics; the glyphs past them take the last advance width,
+        // so "Total " moves the text 6 * 0.602 * 12.
+        var mono = new Document();
+        mono.RegisterFont("/usr/share/fonts/truetype/dejavu/DejaVuSansMono.ttf", "DejaVu Sans Mono", FontStyle.Regular);
+        AddText(mono.Pages.AddPage().Graphics, "Total 10", 40, 40, 500, "DejaVu Sans Mono");
+        var monoPdf = Generate(mono);
+        Assert.Matches(@"/F1 12 Tf \(ABCDE\) Tj 43\.34\d* 0 Td", monoPdf.PageContent(monoPdf.Find("/Type /Page\n")));
     }
 
     [Fact]
@@ -142,6 +150,15 @@ public class PdfTests
         Assert.Contains("2 w", content);
         Assert.Contains("1 w", content);
         Assert.Equal(12, Regex.Matches(content, @" l S").Count);
+    }
+
+    [Fact]
+    public void RichContentSkipsAFontSizeItCannotRead()
+    {
+        // The unreadable size keeps the current one, and the rest of the content is still read.
+        var text = new Text();
+        text.AddRichContent("Total <font size=\"12pt\">due</font>");
+        Assert.Equal(9, text.Atoms.Size);
     }
 
     [Fact]
