@@ -153,6 +153,32 @@ public class PdfTests
     }
 
     [Fact]
+    public void GridCellSpanningTwoRowsEndsWithTheSecondRow()
+    {
+        var g = NewDocument().Pages.AddPage().Graphics;
+        var grid = new Obmevel.Drawing.Layout.Grid.Grid();
+        grid.Width = 400;
+        grid.CellSpacings = new Spacings { Top = 4, Bottom = 4 };
+        grid.AddColumn();
+        grid.AddColumn();
+        var first = grid.AddRow();
+        var second = grid.AddRow();
+        var span = first.AddCell();
+        span.RowSpan = 2;
+        var text = span.AddText();
+        text.Style = NewStyle(10);
+        text.AddContent("a\rb\rc\rd");
+        first.AddCell();
+        var below = second.AddCell();
+        grid.Measure(g);
+
+        // The spanning cell's text and spacings alone set the height; both cells end at the
+        // second row's bottom.
+        Assert.Equal(4 + text.Height + 4, grid.Height, 3);
+        Assert.Equal(below.Top + below.Height, span.Top + span.Height, 3);
+    }
+
+    [Fact]
     public void RichContentSkipsAFontSizeItCannotRead()
     {
         // The unreadable size keeps the current one, and the rest of the content is still read.
