@@ -52,7 +52,7 @@ namespace Obmevel.PDF
       // A GrowCapacity of 0 doubles the capacity. Otherwise the capacity grows by that fixed step.
       if (_growCapacity == 0)
       {
-        _capacity *= 2;
+        _capacity = _capacity > 0 ? _capacity * 2 : 1;
       }
       else
       {

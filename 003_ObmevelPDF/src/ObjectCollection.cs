@@ -65,7 +65,7 @@ namespace Obmevel.PDF
 			if(_growCapacity == 0)
 			{
 				// Doubling, for example 10 to 20 to 40.
-				_capacity += _capacity;
+				_capacity += (_capacity > 0) ? _capacity : 1;
 			}
 			else
 			{

@@ -34,8 +34,7 @@ namespace Obmevel.PDF
         public PageCollection(int capacity)
         {
             _owner = null;
-            // A capacity of zero would keep Grow at zero when doubling, and the first Add would
-            // then fail.
+            // A capacity of zero is allowed; Grow starts from one when doubling a zero capacity.
             _capacity = capacity;
             _growCapacity = 0;
             _buffer = new Page[_capacity];
@@ -128,7 +127,7 @@ namespace Obmevel.PDF
             if (_growCapacity == 0)
             {
                 // A zero GrowCapacity doubles the buffer, so 10 becomes 20.
-                _capacity += _capacity;
+                _capacity += _capacity > 0 ? _capacity : 1;
             }
             else
             {

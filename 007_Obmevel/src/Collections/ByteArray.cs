@@ -19,8 +19,7 @@ namespace Obmevel.Collections
 
         public ByteArray(int capacity)
         {
-            // A capacity of zero never grows when GrowCapacity is also zero, because doubling zero
-            // stays zero, so the first Add then fails.
+            // A capacity of zero grows to one on the first doubling when GrowCapacity is also zero.
             this._capacity = capacity;
             this._growCapacity = 0;
             this._buffer = new byte[capacity];
@@ -67,8 +66,8 @@ namespace Obmevel.Collections
         {
             if (this._growCapacity == 0) {
                 // With GrowCapacity left at 0 the capacity doubles, e.g. 10 becomes 20; otherwise
-                // it grows by the fixed step.
-                this._capacity += this._capacity;
+                // it grows by the fixed step. A capacity of 0 becomes 1.
+                this._capacity += (this._capacity > 0) ? this._capacity : 1;
             } else {
                 this._capacity += this._growCapacity;
             }

@@ -66,9 +66,8 @@ namespace Obmevel.Collections
         private void Grow()
         {
             if (this._growCapacity == 0) {
-                // With GrowCapacity 0 the capacity doubles, e.g. 10 to 20; a starting capacity of
-                // 0 never grows this way.
-                this._capacity += this._capacity;
+                // With GrowCapacity 0 the capacity doubles, e.g. 10 to 20, and 0 becomes 1.
+                this._capacity += (this._capacity > 0) ? this._capacity : 1;
             } else {
                 this._capacity += this._growCapacity;
             }

@@ -170,7 +170,7 @@ namespace Obmevel.Collections
             private void Grow()
             {
                 if (this._growCapacity == 0) {
-                    this._capacity += this._capacity;
+                    this._capacity += (this._capacity > 0) ? this._capacity : 1;
                 } else {
                     this._capacity += this._growCapacity;
                 }

@@ -72,7 +72,7 @@ namespace Obmevel.HTML
 		{
 			if (this._growCapacity == 0)
 			{
-				this._capacity += this._capacity;
+				this._capacity += (this._capacity > 0) ? this._capacity : 1;
 			}
 			else
 			{

@@ -137,7 +137,7 @@ namespace Obmevel.TTF
         {
             if (_growCapacity == 0)
             {
-                _capacity += _capacity;
+                _capacity += _capacity > 0 ? _capacity : 1;
             }
             else
             {

@@ -17,8 +17,7 @@ namespace Obmevel.Drawing.Layout.Table
 		
 		public CellCollection(int capacity)
 		{
-			// The capacity doubles on growth unless GrowCapacity is set, so it should be above
-			// zero.
+			// The capacity doubles on growth unless GrowCapacity is set.
 			_capacity = capacity;
 			_growCapacity = 0;
 			_buffer = new Cell[capacity];
@@ -90,7 +89,7 @@ namespace Obmevel.Drawing.Layout.Table
 			{
 				// With GrowCapacity 0 the capacity doubles, for example 10 to 20; otherwise it
 				// adds the step, for example 10 with a step of 5 becomes 15.
-				_capacity += _capacity;
+				_capacity += _capacity > 0 ? _capacity : 1;
 			}
 			else
 			{

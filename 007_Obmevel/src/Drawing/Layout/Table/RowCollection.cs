@@ -88,7 +88,7 @@ namespace Obmevel.Drawing.Layout.Table
 			{
 				// With GrowCapacity 0 the capacity doubles, for example 10 to 20; otherwise it
 				// adds the step.
-				_capacity += _capacity;
+				_capacity += _capacity > 0 ? _capacity : 1;
 			}
 			else
 			{

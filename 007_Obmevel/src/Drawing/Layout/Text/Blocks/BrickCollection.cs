@@ -87,7 +87,7 @@ namespace Obmevel.Drawing.Layout.Text.Blocks
 			if (_growCapacity == 0)
 			{
 				// With GrowCapacity 0 the capacity doubles, for example 10 to 20.
-				_capacity += _capacity;
+				_capacity += _capacity > 0 ? _capacity : 1;
 			}
 			else
 			{

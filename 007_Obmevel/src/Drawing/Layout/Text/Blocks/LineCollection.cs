@@ -22,8 +22,6 @@ namespace Obmevel.Drawing.Layout.Text.Blocks
 
         public LineCollection(int capacity)
         {
-            // Capacity zero makes the doubling in Grow stay at zero, so Add would loop or fail;
-            // pass a positive value.
             _capacity = capacity;
             _growCapacity = 0;
             _buffer = new Line[capacity];
@@ -59,7 +57,7 @@ namespace Obmevel.Drawing.Layout.Text.Blocks
         {
             // GrowCapacity of zero means double; otherwise grow by that fixed step, e.g. 5 becomes
             // 10, then 15 with step 5.
-            if (_growCapacity == 0) _capacity += _capacity;
+            if (_growCapacity == 0) _capacity += _capacity > 0 ? _capacity : 1;
             else _capacity += _growCapacity;
             var buffer = new Line[_capacity];
             for (int i = 0; i < _size; i++) buffer[i] = _buffer[i];

@@ -22,7 +22,6 @@ namespace Obmevel.Drawing.Layout.Text.Blocks
 
         public UnitCollection(int capacity)
         {
-            // Capacity zero would keep doubling at zero; pass a positive value.
             _capacity = capacity;
             _growCapacity = 0;
             _buffer = new Unit[capacity];
@@ -56,7 +55,7 @@ namespace Obmevel.Drawing.Layout.Text.Blocks
         private void Grow()
         {
             // Zero GrowCapacity doubles; otherwise adds the fixed step.
-            if (_growCapacity == 0) _capacity += _capacity;
+            if (_growCapacity == 0) _capacity += _capacity > 0 ? _capacity : 1;
             else _capacity += _growCapacity;
             var buffer = new Unit[_capacity];
             for (int i = 0; i < _size; i++) buffer[i] = _buffer[i];
