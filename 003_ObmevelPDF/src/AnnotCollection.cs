@@ -140,8 +140,8 @@ namespace Obmevel.PDF
         }
 
         /// <summary>
-        /// A size that runs past the end of the buffer is clamped to buffer.Length. Unlike
-        /// Add(Annot), this never registers the annotations with the document.
+        /// A size that runs past the end of the buffer is clamped to buffer.Length. Like
+        /// Add(Annot), this registers the annotations with the owner's document.
         /// </summary>
         public void Add(Annot[] buffer, int offset, int size)
         {
@@ -153,6 +153,7 @@ namespace Obmevel.PDF
 
             while (min < max)
             {
+                if (_owner != null) _owner.Document.Add(buffer[min]);
                 _buffer[_size] = buffer[min];
                 _size++;
                 min++;
@@ -208,6 +209,7 @@ namespace Obmevel.PDF
 
                 while (min < max)
                 {
+                    if (_owner != null) _owner.Document.Add(buffer[min]);
                     _buffer[index] = buffer[min];
                     index++;
                     min++;

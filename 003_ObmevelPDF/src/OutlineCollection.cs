@@ -240,10 +240,15 @@ namespace Obmevel.PDF
                 m = offset + size;
             }
             while (_size + m - n > _capacity) Grow();
-            // This range Add, unlike single Add, neither sets Parent nor registers the elements
-            // with the document.
+            // Like single Add, this range Add sets Parent and registers the elements with the
+            // document.
             while (n < m)
             {
+                if (_owner != null)
+                {
+                    buffer[n].Parent = _owner;
+                    _owner.Document.Add(buffer[n]);
+                }
                 _buffer[_size] = buffer[n];
                 _size++;
                 n++;
@@ -309,10 +314,14 @@ namespace Obmevel.PDF
             }
             while (_size + m - n > _capacity) Grow();
             ShiftRight(index, m - n);
-            // As with the range Add, the inserted elements get no Parent or document registration
-            // here.
+            // As with the range Add, the inserted elements get Parent and document registration.
             while (n < m)
             {
+                if (_owner != null)
+                {
+                    buffer[n].Parent = _owner;
+                    _owner.Document.Add(buffer[n]);
+                }
                 _buffer[index] = buffer[n];
                 index++;
                 n++;
