@@ -17,5 +17,5 @@ End Enum
 ''' (sl_acc).
 ''' </summary>
 Public Enum enum_cust_accs As Integer
-    Purchases = 3
+    SalesLedger = 3
 End Enum

@@ -1205,7 +1205,7 @@ Public Class oeDB
     End Function
 
     Shared Function updateAckChgAccount(ByVal WorkOrderID As Integer, ByVal AccountID As Integer, ByVal UserID As Integer, ByVal userS As String) As Integer
-        Dim conversionRate As Decimal = curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.Purchases)
+        Dim conversionRate As Decimal = curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.SalesLedger)
 
         Dim affectedRowsCount As Integer = 99
         ' The new account's rate replaces the line's ConversionRate while the stored UnitPrice is
@@ -1681,7 +1681,7 @@ Public Class oeDB
     ''' </summary>
     Shared Function IssueUnreservedStock(ByVal dt As DataTable, ByVal SalesOrder As String, ByVal CustomerRef As String, ByVal AccountID As Integer, ByVal tranTypeID As Integer, ByVal OrderTypeID As Integer, ByVal AddressID As Integer, ByVal WarehouseID As Integer, ByVal UserID As Integer, ByVal userS As String) As Integer
         Dim res As Integer = 99
-        Dim ConversionRate As Decimal = curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.Purchases)
+        Dim ConversionRate As Decimal = curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.SalesLedger)
         Dim strSqlInsert As String = ""
 
         ' The batch divides @UnitPrice by @ConversionRate to match the stored order prices. It
