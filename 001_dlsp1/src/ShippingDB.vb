@@ -135,7 +135,7 @@ Public Class ShippingDB
         dtLines.AcceptChanges()
 
         ' The rate is read before the connection opens, so it is outside the shipment transaction.
-        ConversionRate = curDB.getAccountCurrencyConversionRate(AccountID, 3)
+        ConversionRate = curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.SalesLedger)
         conn = New SqlConnection(My.Settings.connectionString)
         conn.Open()
         trans = conn.BeginTransaction

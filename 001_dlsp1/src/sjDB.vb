@@ -453,9 +453,9 @@ Public Class sjDB
     '-----------------------6.1----------
     Public Shared Function changeAccountBeforeInvoicing(dt As DataTable, IssueID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer
         Dim myConversionRate As Decimal = 1.0
-        ' The 3 selects the sales ledger, matching ledgerID 3 in getBalanceOnly. The rate is read
+        ' SalesLedger (3) selects the sales ledger, matching ledgerID 3 in getBalanceOnly. The rate is read
         ' before the transaction opens, so every row updated here gets the same rate.
-        myConversionRate = dl_sp1.curDB.getAccountCurrencyConversionRate(AccountID, 3)
+        myConversionRate = dl_sp1.curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.SalesLedger)
         '-------------
         Dim SQL As String = "Declare @statusIDInv tinyint=21  " _
             & " update ar_oe_lns set AccountID=@AccountID, ConversionRate=@ConversionRate,AddressID=0 where TransactionID=@TransactionID and StatusID <>@statusIDInv" 'addressID 0 account primary to have the >  as default
