@@ -360,7 +360,7 @@ Public Class cuAdminDB
                     OpeningBal.Parameters.Add("@AmountB", SqlDbType.Decimal, 50).Value = CDec(dt.Rows(x)("OpeningBal")) / convRate
                     OpeningBal.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Debit"
                     OpeningBal.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno
-                    OpeningBal.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                    OpeningBal.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                     OpeningBal.Parameters.Add("@rValue", SqlDbType.Decimal, 50).Value = 0
                     OpeningBal.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = convRate
                     OpeningBal.CommandType = CommandType.StoredProcedure
@@ -389,7 +389,7 @@ Public Class cuAdminDB
                 ControlAccountPost.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPost.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ControlAccountID
                 ControlAccountPost.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPost.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPost.ExecuteNonQuery()
@@ -406,7 +406,7 @@ Public Class cuAdminDB
                 ControlAccountPostEquity.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPostEquity.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ControlAccountID
                 ControlAccountPostEquity.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPostEquity.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPostEquity.ExecuteNonQuery()
@@ -477,7 +477,7 @@ Public Class cuAdminDB
                 acctran.Parameters.Add("@AmountB", SqlDbType.Decimal, 50).Value = OpeningBalance / convRate
                 acctran.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Debit"
                 acctran.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno
-                acctran.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                acctran.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 acctran.Parameters.Add("@rValue", SqlDbType.Decimal, 50).Value = 0
                 acctran.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = convRate
                 acctran.CommandType = CommandType.StoredProcedure
@@ -497,7 +497,7 @@ Public Class cuAdminDB
                 ControlAccountPost.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPost.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = insertedID
                 ControlAccountPost.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPost.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPost.ExecuteNonQuery()
@@ -514,7 +514,7 @@ Public Class cuAdminDB
                 ControlAccountPostEquity.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPostEquity.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = insertedID
                 ControlAccountPostEquity.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPostEquity.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPostEquity.ExecuteNonQuery()

@@ -388,7 +388,7 @@ Public Class suAdminDB
 
                     command1.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Credit"
                     command1.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno 'New Number 
-                    command1.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                    command1.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                     command1.Parameters.Add("@rValue", SqlDbType.Decimal, 50).Value = 0
                     command1.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = currencyConversionRate
 
@@ -426,7 +426,7 @@ Public Class suAdminDB
                 command2.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 2
                 command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = LedgerAccID
                 command2.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
 
                 command2.CommandType = CommandType.StoredProcedure
                 command2.ExecuteNonQuery()
@@ -441,7 +441,7 @@ Public Class suAdminDB
                 command2.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 2
                 command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = LedgerAccID
                 command2.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
 
                 command2.CommandType = CommandType.StoredProcedure
                 command2.ExecuteNonQuery()
@@ -522,7 +522,7 @@ Public Class suAdminDB
                 command1.Parameters.Add("@AmountB", SqlDbType.Decimal, 50).Value = OpeningBalance / currencyConversionRate
                 command1.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Credit"
                 command1.Parameters.Add("@JournalNo", SqlDbType.BigInt, 50).Value = journalno 'New Number 
-                command1.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                command1.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 command1.Parameters.Add("@rValue", SqlDbType.Decimal, 50).Value = 0
                 command1.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = currencyConversionRate
                 command1.CommandType = CommandType.StoredProcedure
@@ -541,7 +541,7 @@ Public Class suAdminDB
                 command2.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 2
                 command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ability
                 command2.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
 
                 command2.CommandType = CommandType.StoredProcedure
                 command2.ExecuteNonQuery()
@@ -558,7 +558,7 @@ Public Class suAdminDB
                 command2.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 2
                 command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ability
                 command2.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
 
                 command2.CommandType = CommandType.StoredProcedure
                 command2.ExecuteNonQuery()
