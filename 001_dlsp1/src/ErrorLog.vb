@@ -91,7 +91,7 @@ Public Class ErrorLog
 
         Dim nme As String = My.Application.Info.ProductName
         Try
-            Dim x As String = My.Settings.errorLogPath
+            Dim logFolder As String = My.Settings.errorLogPath
             Dim wMsg As String = ""
             Dim wInner As String = ""
 
@@ -104,7 +104,7 @@ Public Class ErrorLog
             ' The month name comes from the current culture and spaces are stripped, so day 7
             ' gives "ErrorLog_7" followed by the month name and year. Every entry on the same day
             ' goes to the same file in the errorLogPath folder.
-            Dim path As String = x & "\" & "ErrorLog_" & strippedWhiteSpace(Now.ToString("d MMMM yyyy")) & ".txt"
+            Dim path As String = logFolder & "\" & "ErrorLog_" & strippedWhiteSpace(Now.ToString("d MMMM yyyy")) & ".txt"
             ' AppendText creates the file if it does not exist and appends to it otherwise.
             Using writer As StreamWriter = File.AppendText(path)
                 writer.WriteLine(vbCrLf & "Log Entry : ")

@@ -40,13 +40,13 @@ Public Class cpDB
         ' Opened before the Try, so a failure to connect reaches the caller as an exception
         ' instead of -1.
         connection.Open()
-        Dim command As SqlTransaction = connection.BeginTransaction
+        Dim transaction As SqlTransaction = connection.BeginTransaction
         Try
             Dim cmpCommand As SqlClient.SqlCommand
             Dim curCommand As SqlClient.SqlCommand
             ' The currency is inserted first because the company row stores its ID. It is flagged
             ' as the base currency with a conversion rate of 1.
-            curCommand = New SqlCommand("cur_insert", connection, command)
+            curCommand = New SqlCommand("cur_insert", connection, transaction)
             curCommand.Parameters.Add("@RegionName", SqlDbType.NVarChar, 50).Value = RegionName
             curCommand.Parameters.Add("@Currency", SqlDbType.NVarChar, 50).Value = curName
             curCommand.Parameters.Add("@CurrencySymbol", SqlDbType.NVarChar, 50).Value = curSymb
@@ -54,7 +54,7 @@ Public Class cpDB
             curCommand.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = 1
             curCommand.CommandType = CommandType.StoredProcedure
             curID = Convert.ToInt32(curCommand.ExecuteScalar)
-            cmpCommand = New SqlCommand("cmp_insert", connection, command)
+            cmpCommand = New SqlCommand("cmp_insert", connection, transaction)
             cmpCommand.Parameters.Add("@AccountName", SqlDbType.NVarChar, 125).Value = AccountName
             cmpCommand.Parameters.Add("@MassUnit", SqlDbType.NVarChar, 50).Value = massUnit
             cmpCommand.Parameters.Add("@DimUnit", SqlDbType.NVarChar, 50).Value = dimUnit
@@ -67,9 +67,9 @@ Public Class cpDB
             cmpCommand.Parameters.Add("@FiscalYear", SqlDbType.DateTime2, 50).Value = New DateTime(Now.Year, Now.Month, Now.Day, 0, 0, 0)
             cmpCommand.CommandType = CommandType.StoredProcedure
             cmpID = cmpCommand.ExecuteScalar
-            command.Commit()
+            transaction.Commit()
         Catch ex As Exception
-            command.Rollback()
+            transaction.Rollback()
             Dim msg As String = "cpDB , Error 2"
             ErrorLog.WriteMsg(msg, ex, False)
             cmpID = -1
@@ -1335,7 +1335,7 @@ Public Class cpDB
         Dim flag As Integer = 99
         Dim conn As New SqlConnection(My.Settings.connectionString)
         conn.Open()
-        Dim command As SqlTransaction = conn.BeginTransaction()
+        Dim transaction As SqlTransaction = conn.BeginTransaction()
         ' AcceptChanges sets every row to Unchanged and drops rows marked Deleted. The loop below
         ' can then mark each remaining row Modified, and adapter.Update sends every row through
         ' UpdateCommand exactly once.
@@ -1355,7 +1355,7 @@ Public Class cpDB
                     " Reference,Ledger) " & _
                     " Values(@TransactionID,@AccountID,@Value,@Reference,'GL')"
                 Dim adapter As New SqlDataAdapter
-                Dim comm As New SqlCommand(comm_txt, conn, command)
+                Dim comm As New SqlCommand(comm_txt, conn, transaction)
                 comm.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = TransactionID
                 comm.Parameters.Add("@AccountID", SqlDbType.Int, 50, "AccountNo")
                 comm.Parameters.Add("@Value", SqlDbType.Decimal, 50, "Value")
@@ -1371,7 +1371,7 @@ Public Class cpDB
                     " Reference,Ledger)  " & _
                 " Values(@TransactionID,@AccountID,@Value,@Reference,@Ledger)"
                 Dim adapter As New SqlDataAdapter
-                Dim comm As New SqlCommand(comm_txt, conn, command)
+                Dim comm As New SqlCommand(comm_txt, conn, transaction)
                 comm.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = TransactionID
                 comm.Parameters.Add("@AccountID", SqlDbType.Int, 50, "AccountNo")
                 comm.Parameters.Add("@Reference", SqlDbType.NVarChar, 75, "Description")
@@ -1386,7 +1386,7 @@ Public Class cpDB
                 comm_txt = "insert po_template(TemplateID, ItemNumber, Quantity) " & _
                 " Values(@TransactionID,@ItemNumber,@Quantity)"
                 Dim adapter As New SqlDataAdapter
-                Dim comm As New SqlCommand(comm_txt, conn, command)
+                Dim comm As New SqlCommand(comm_txt, conn, transaction)
                 comm.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = TransactionID
                 comm.Parameters.Add("@ItemNumber", SqlDbType.VarChar, 50, "ItemNumber")
                 comm.Parameters.Add("@Quantity", SqlDbType.Int, 50, "Quantity")
@@ -1397,15 +1397,15 @@ Public Class cpDB
             End If
             ' The name is written in the same transaction as the lines. If any line insert fails,
             ' the header keeps its old name and gets no new lines.
-            Dim comm2 As New SqlCommand("Update cmp_template set TemplateName=@TempName where RecordID=@TransactionID", conn, command)
+            Dim comm2 As New SqlCommand("Update cmp_template set TemplateName=@TempName where RecordID=@TransactionID", conn, transaction)
             comm2.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = TransactionID
             comm2.Parameters.Add("@TempName", SqlDbType.NVarChar, 150).Value = tempName
             comm2.CommandType = CommandType.Text
             comm2.ExecuteNonQuery()
-            command.Commit()
+            transaction.Commit()
         Catch ex As Exception
             flag = 0
-            command.Rollback()
+            transaction.Rollback()
             Dim msg As String = "cpDB, Error 31"
             ErrorLog.WriteMsg(msg, ex, False)
 

@@ -261,7 +261,7 @@ Public Class cuAdminDB
         Dim cmd As SqlCommand
         Dim stmt As String
         Dim custID As Integer
-        Dim addresstells As SqlCommand
+        Dim addressaccounts As SqlCommand
         Dim addressshipto As SqlCommand
         Dim OpeningBal As SqlCommand
         Dim counter As Integer
@@ -293,28 +293,28 @@ Public Class cuAdminDB
                 custID = cmd.ExecuteScalar()
 
                 If dt.Rows(x)("AdrTypeID") > 0 Then
-                    ' addresstells
+                    ' addressaccounts
                     stmt = "add_insert"
-                    addresstells = New SqlCommand(stmt, db, trans)
+                    addressaccounts = New SqlCommand(stmt, db, trans)
 
-                    addresstells.Parameters.Add("@SourceID", SqlDbType.Int, 10).Value = 3
-                    addresstells.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = custID
-                    addresstells.Parameters.Add("@AddLine1", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Street")
-                    addresstells.Parameters.Add("@AddLine2", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Town")
-                    addresstells.Parameters.Add("@AddLine3", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("State")
-                    addresstells.Parameters.Add("@AddPostCode", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Zip")
-                    addresstells.Parameters.Add("@AddLine4", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Country")
-                    addresstells.Parameters.Add("@TelNo", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Tel")
-                    addresstells.Parameters.Add("@eMail", SqlDbType.NVarChar, 100).Value = dt.Rows(x)("Email")
+                    addressaccounts.Parameters.Add("@SourceID", SqlDbType.Int, 10).Value = 3
+                    addressaccounts.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = custID
+                    addressaccounts.Parameters.Add("@AddLine1", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Street")
+                    addressaccounts.Parameters.Add("@AddLine2", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Town")
+                    addressaccounts.Parameters.Add("@AddLine3", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("State")
+                    addressaccounts.Parameters.Add("@AddPostCode", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Zip")
+                    addressaccounts.Parameters.Add("@AddLine4", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Country")
+                    addressaccounts.Parameters.Add("@TelNo", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Tel")
+                    addressaccounts.Parameters.Add("@eMail", SqlDbType.NVarChar, 100).Value = dt.Rows(x)("Email")
                     'no fax
-                    addresstells.Parameters.Add("@FaxNo", SqlDbType.NVarChar, 50).Value = ""
-                    addresstells.Parameters.Add("@Contact", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Contact")
-                    addresstells.Parameters.Add("@IsDefault", SqlDbType.Bit, 50).Value = True
-                    addresstells.Parameters.Add("@TypeName", SqlDbType.NVarChar, 50).Value = addressnameaccounts
-                    addresstells.Parameters.Add("@TypeID", SqlDbType.Int, 50).Value = dt.Rows(x)("AdrTypeID")
-                    addresstells.Parameters.Add("@CopyAll", SqlDbType.Bit, 50).Value = False
-                    addresstells.CommandType = CommandType.StoredProcedure
-                    addresstells.ExecuteNonQuery()
+                    addressaccounts.Parameters.Add("@FaxNo", SqlDbType.NVarChar, 50).Value = ""
+                    addressaccounts.Parameters.Add("@Contact", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Contact")
+                    addressaccounts.Parameters.Add("@IsDefault", SqlDbType.Bit, 50).Value = True
+                    addressaccounts.Parameters.Add("@TypeName", SqlDbType.NVarChar, 50).Value = addressnameaccounts
+                    addressaccounts.Parameters.Add("@TypeID", SqlDbType.Int, 50).Value = dt.Rows(x)("AdrTypeID")
+                    addressaccounts.Parameters.Add("@CopyAll", SqlDbType.Bit, 50).Value = False
+                    addressaccounts.CommandType = CommandType.StoredProcedure
+                    addressaccounts.ExecuteNonQuery()
                 End If
 
                 If dt.Rows(x)("AdrShipTypeID") > 0 Then

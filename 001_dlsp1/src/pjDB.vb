@@ -324,7 +324,7 @@ Public Class pjDB
         ' Lines with StatusID 21 are left untouched without raising an error, so a 99 result does
         ' not prove every row moved. Moved lines also lose their AddressID (set to 0) and
         ' PContractNo (set to empty).
-        Dim CrNoteTransUpdate As String = "Declare @statusIDInv tinyint=21 " &
+        Dim lineAccountUpdate As String = "Declare @statusIDInv tinyint=21 " &
            "  update ar_lns set SupplierID=@AccountID, ConversionRate=@ConversionRate,AddressID=0,PContractNo='' where TransactionID=@TransactionID and StatusID <>@statusIDInv"
 
 
@@ -339,7 +339,7 @@ Public Class pjDB
             For i = 0 To dt.Rows.Count - 1
                 ' A SqlCommand on a connection with a pending transaction must carry that
                 ' transaction, or ExecuteNonQuery throws.
-                dbq = New SqlCommand(CrNoteTransUpdate, dbConnection, dbTrans)
+                dbq = New SqlCommand(lineAccountUpdate, dbConnection, dbTrans)
                 dbq.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(i).Item("TransactionID")
                 dbq.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
                 dbq.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = newConversionRate

@@ -469,14 +469,14 @@ Public Class sjDB
             ' Every row of dt must carry a TransactionID column. An empty dt updates no lines but
             ' still commits.
             For i As Integer = 0 To 0 + (dt.Rows.Count - 1)
-                Dim myData As New SqlCommand(SQL, myConnection, tmpTransaction)
-                myData.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(i).Item("TransactionID")
-                myData.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
-                myData.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
-                myData.CommandType = CommandType.Text
+                Dim lineCommand As New SqlCommand(SQL, myConnection, tmpTransaction)
+                lineCommand.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(i).Item("TransactionID")
+                lineCommand.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
+                lineCommand.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
+                lineCommand.CommandType = CommandType.Text
 
 
-                myData.ExecuteNonQuery()
+                lineCommand.ExecuteNonQuery()
 
             Next
             ' The shipment header is moved only for a positive IssueID, under the same status 21
@@ -484,13 +484,13 @@ Public Class sjDB
             If IssueID > 0 Then
                 Dim SQL2 As String = "Declare @statusIDInv tinyint=21  " _
                & " update ar_oe_sh set AccountID=@AccountID, ConversionRate=@ConversionRate,AddressID=0 where RecordID=@IssueID and StatusID <>@statusIDInv" 'addressID 0 account primary to have the > as default
-                Dim myData2 As New SqlCommand(SQL2, myConnection, tmpTransaction)
-                myData2.Parameters.Add("@IssueID", SqlDbType.Int, 50).Value = IssueID
-                myData2.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
-                myData2.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
-                myData2.CommandType = CommandType.Text
+                Dim shipmentCommand As New SqlCommand(SQL2, myConnection, tmpTransaction)
+                shipmentCommand.Parameters.Add("@IssueID", SqlDbType.Int, 50).Value = IssueID
+                shipmentCommand.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
+                shipmentCommand.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
+                shipmentCommand.CommandType = CommandType.Text
 
-                myData2.ExecuteNonQuery()
+                shipmentCommand.ExecuteNonQuery()
             End If
 
             tmpTransaction.Commit()

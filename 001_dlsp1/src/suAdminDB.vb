@@ -473,7 +473,7 @@ Public Class suAdminDB
                                             ByVal ShipMethodID As Integer, ByVal TaxCodeID As Integer, ByVal creditlimit As Decimal, _
                                             ByVal taxno As String, ByVal journalno As Long, ByVal CreditorsID As Integer, ByVal EquityAccountID As Integer, ByVal OpeningBalance As Decimal, ByVal website As String, _
                                             ByVal UserName As String, ByVal PassWord As String, ByVal UserID As Integer, ByVal userS As String) As Integer
-        Dim ability As Integer
+        Dim insertedID As Integer
 
         Dim conn As New SqlConnection(My.Settings.ConnectionString)
         Dim command0, command1, command2 As SqlCommand
@@ -503,11 +503,11 @@ Public Class suAdminDB
             command0.Parameters.Add("@Password", SqlDbType.NVarChar, 50).Value = PassWord
 
             command0.CommandType = CommandType.StoredProcedure
-            ability = Convert.ToInt32(command0.ExecuteScalar())
+            insertedID = Convert.ToInt32(command0.ExecuteScalar())
 
             'Main bit follows..
 
-            If OpeningBalance > 0 And ability > 0 Then
+            If OpeningBalance > 0 And insertedID > 0 Then
                 '
                 'Get currency conversion factor
                 '
@@ -516,7 +516,7 @@ Public Class suAdminDB
 
                 command1 = New SqlCommand("pl_ledgerPost", conn, trans)
                 command1.Parameters.Add("@DateRaised", SqlDbType.DateTime2, 50).Value = Now
-                command1.Parameters.Add("@AccountID", SqlDbType.Int).Value = ability
+                command1.Parameters.Add("@AccountID", SqlDbType.Int).Value = insertedID
                 command1.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = "Opening Balance"
                 command1.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance
                 command1.Parameters.Add("@AmountB", SqlDbType.Decimal, 50).Value = OpeningBalance / currencyConversionRate
@@ -539,7 +539,7 @@ Public Class suAdminDB
                 command2.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = reportingEntity
                 command2.Parameters.Add("@DatePosted", SqlDbType.DateTime2, 50).Value = Now
                 command2.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 2
-                command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ability
+                command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = insertedID
                 command2.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
                 command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
 
@@ -556,7 +556,7 @@ Public Class suAdminDB
                 command2.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = reportingEntity
                 command2.Parameters.Add("@DatePosted", SqlDbType.DateTime2, 50).Value = Now
                 command2.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 2
-                command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ability
+                command2.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = insertedID
                 command2.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
                 command2.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
 
@@ -579,7 +579,7 @@ Public Class suAdminDB
 
         End Try
 
-        RecordInsert = ability
+        RecordInsert = insertedID
     End Function
 
 End Class
