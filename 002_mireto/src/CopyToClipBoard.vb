@@ -70,7 +70,7 @@ Imports System.Text
             RowValue = ""
             For Column = 0 To it.Count - 1
                 ' The separator is empty before the first item and ", " before each later one.
-                clipboardData.Append(RowValue & CStr(it(Column).ToString))
+                clipboardData.Append(RowValue & it(Column).ToString)
                 RowValue = ", "
             Next Column
             clipboardData.Append(ControlChars.CrLf)

@@ -33,7 +33,7 @@ Public Class isWholeNumber
     ''' </summary>
     Public Shared Shadows Function TryParse(ByVal source As String, ByRef result As Integer) As Boolean
 
-        TryParse = Integer.TryParse(Convert.ToString(source), System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, result)
+        TryParse = Integer.TryParse(source, System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, result)
 
         If TryParse = False Then Return False 'not a number
         If result < 1 Then Return False 'non positive number
@@ -45,7 +45,7 @@ Public Class isWholeNumber
     ''' </summary>
     Public Shared Shadows Function TryParsePlusZero(ByVal source As String, ByRef result As Integer) As Boolean
 
-        TryParsePlusZero = Integer.TryParse(Convert.ToString(source), System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, result)
+        TryParsePlusZero = Integer.TryParse(source, System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, result)
 
         If TryParsePlusZero = False Then Return False 'not a number
         If result < 0 Then Return False 'negative number

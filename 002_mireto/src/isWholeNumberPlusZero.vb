@@ -28,7 +28,7 @@ Public Class isWholeNumberPlusZero
     ''' </summary>
     Public Shared Shadows Function TryParse(ByVal source As String, ByRef result As Integer) As Boolean
 
-        TryParse = Integer.TryParse(Convert.ToString(source), System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, result)
+        TryParse = Integer.TryParse(source, System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, result)
 
         If TryParse = False Then Return False 'not a number
         If result < 0 Then Return False 'negative number

@@ -10,7 +10,7 @@ Public Class verifyDecimalPercentage
     Public Shared Function valid(ByVal source As String) As Boolean
 
         Dim decimalTotal As Double
-        valid = Double.TryParse(Convert.ToString(source), System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, decimalTotal)
+        valid = Double.TryParse(source, System.Globalization.NumberStyles.Any, NumberFormatInfo.InvariantInfo, decimalTotal)
 
         If valid = False Then Return False 'not a number
         If valid = True AndAlso (decimalTotal < 0 Or decimalTotal > 100) Then Return False 'outside 0 to 100
