@@ -9,15 +9,10 @@ Public Class verifyDecimal
     ''' False, but result still holds the parsed value.
     ''' </summary>
     Public Shared Function valid(ByVal source As String, ByRef result As Decimal) As Boolean
-        Dim tryParse_return As Boolean
-        Dim tryParse_str As String = System.Convert.ToString([source])
-        Dim tryParse_styles As Int32 = NumberStyles.Any
-        Dim tryParse_provider As IFormatProvider = System.Globalization.NumberFormatInfo.InvariantInfo
-        Dim tryParse_result As Double = System.Convert.ToDouble(result)
+        Dim parsed As Double
         ' When parsing fails, TryParse sets its out value to 0, so result becomes 0.
-        tryParse_return = Double.TryParse(tryParse_str, tryParse_styles, tryParse_provider, tryParse_result)
-        result = tryParse_result
-        valid = tryParse_return
+        valid = Double.TryParse(source, NumberStyles.Any, NumberFormatInfo.InvariantInfo, parsed)
+        result = parsed
 
         If valid = False Then Return False 'not a number
         If result < 0 Then Return False 'negative number
@@ -45,14 +40,9 @@ Public Class verifyDecimal
     ''' Uses the same parse as valid, but negative values pass.
     ''' </summary>
     Public Shared Function validNegative(ByVal source As String, ByRef result As Decimal) As Boolean
-        Dim tryParse_return As Boolean
-        Dim tryParse_str As String = System.Convert.ToString([source])
-        Dim tryParse_styles As Int32 = NumberStyles.Any
-        Dim tryParse_provider As IFormatProvider = System.Globalization.NumberFormatInfo.InvariantInfo
-        Dim tryParse_result As Double = System.Convert.ToDouble(result)
-        tryParse_return = Double.TryParse(tryParse_str, tryParse_styles, tryParse_provider, tryParse_result)
-        result = tryParse_result
-        validNegative = tryParse_return
+        Dim parsed As Double
+        validNegative = Double.TryParse(source, NumberStyles.Any, NumberFormatInfo.InvariantInfo, parsed)
+        result = parsed
     End Function
 
 
