@@ -132,16 +132,16 @@ Public Class AdminDB
     Public Shared Function uomUpdate(ByVal uomID As Integer, ByVal uomDescription As String, ByVal multiple As Decimal, ByVal ParentID As Integer, ByVal ua As Enum2.UpdateAction, ByVal TypeID As Enum2.UOMType, ByVal UserID As Integer, ByVal userS As String) As Integer
         Dim typeIdn As Integer = TypeID
         Dim SQL As String = ""
-        If ua = 2 Then 'update
+        If ua = Enum2.UpdateAction.Update Then
             ' If any inv_in row uses this unit, the multiple is forced to 1 and the unit becomes
             ' its own parent. The description and TypeID are still updated.
             SQL = "declare @invCount int set @invCount=isnull((Select count(ItemNumber) from inv_in where uomID=@uomID),0) "
             SQL &= " If (@invCount>0) Begin set @multiple=1 set @parentID=@uomID end "
             SQL &= " update inv_uom set uomMultiple=@multiple,parentID=@ParentID,uomDescription= @uomDescription,LastUpdated=getdate(),TypeID=@TypeID where uomID=@uomID "
             SQL &= " update inv_uom set uomMultiple=1,LastUpdated=getdate() where ParentID=uomID "
-        ElseIf ua = 3 Then 'delete
+        ElseIf ua = Enum2.UpdateAction.Delete Then
             SQL = "Delete  inv_uom where uomID=@uomID "
-        ElseIf ua = 1 Then 'insert
+        ElseIf ua = Enum2.UpdateAction.Insert Then
             ' A new unit always starts with a multiple of 1, whatever value is passed.
             SQL = "INSERT inv_uom(uomDescription,uomMultiple,LastUpdated,TypeID,ParentID)VALUES (@uomDescription, 1,getdate(),@TypeID,@ParentID) "
             SQL &= " declare @uomIDNew int= SCOPE_IDENTITY() "
@@ -166,7 +166,7 @@ Public Class AdminDB
         Try
             cn.Open()
             ' Only the insert batch ends in a Select, so only it is read with ExecuteScalar.
-            If ua = 1 Then
+            If ua = Enum2.UpdateAction.Insert Then
                 result = Convert.ToInt32(cmd.ExecuteScalar)
             Else
                 cmd.ExecuteNonQuery()
