@@ -360,9 +360,9 @@ Public Class whUpdatesDB
         Dim cmdText As String = ""
         If rpt = Enum1.StockReport.ItemNo Then
             cmdText = getItemStockLocationsSQL(stockedLocationsOnly)
-        ElseIf rpt = 199 Then
+        ElseIf rpt = Enum1.StockReport.ItemSearch Then
             cmdText = getLocationsSearchByFilterSQL(stockedLocationsOnly, rpt)
-        ElseIf rpt = 19909 Then
+        ElseIf rpt = Enum1.StockReport.LocationSearch Then
             cmdText = getLocationsSearchByFilterSQL(stockedLocationsOnly, rpt)
         ElseIf rpt = Enum1.StockReport.ItemNo_Detailed_OnPick Then
             cmdText = getItemStockLocationsPlusPickListSQL()
@@ -566,29 +566,29 @@ Public Class whUpdatesDB
         End If
 
         Dim condStr As String = ""
-        If rpt = 5 And FilterID > 0 Then
+        If rpt = Enum1.StockReport.Wh_Stock And FilterID > 0 Then
             condStr = " where s.WarehouseID=@FilterID"
-        ElseIf rpt = 6 Then
+        ElseIf rpt = Enum1.StockReport.Wh_AllWarehouses Then
             FilterID = 0
             condStr = ""
             If hasStock Then
-                ' Report 6 has no WHERE clause of its own, so the stock condition must start with
-                ' WHERE instead of AND.
+                ' Wh_AllWarehouses has no WHERE clause of its own, so the stock condition must start
+                ' with WHERE instead of AND.
                 condition = " where (s.LocStock+s.RStock)>0"
             End If
-        ElseIf rpt = 7 Then
+        ElseIf rpt = Enum1.StockReport.Wh_ExtWarehouse Then
             condStr = " where s.WarehouseID=@FilterID"
-        ElseIf rpt = 8 Then
+        ElseIf rpt = Enum1.StockReport.CategoryID Then
             condStr = " where inv.CategoryID=@FilterID"
-        ElseIf rpt = 9 Then
+        ElseIf rpt = Enum1.StockReport.BoMID Then
             condStr = " where inv.LevelsID=@FilterID"
-        ElseIf rpt = 10 Then
+        ElseIf rpt = Enum1.StockReport.BrandID Then
             condStr = " where inv.brdID=@FilterID"
-        ElseIf rpt = 11 Then
+        ElseIf rpt = Enum1.StockReport.SizeID Then
             condStr = " where inv.sizeID=@FilterID"
-        ElseIf rpt = 12 Then
+        ElseIf rpt = Enum1.StockReport.ColourID Then
             condStr = " where inv.clrID=@FilterID"
-        ElseIf rpt = 13 Then
+        ElseIf rpt = Enum1.StockReport.MaterialID Then
             condStr = " where inv.MaterialID=@FilterID"
         End If
 
@@ -626,12 +626,12 @@ Public Class whUpdatesDB
         End If
 
         Dim whereStr As String = ""
-        If rpt = 199 Then
+        If rpt = Enum1.StockReport.ItemSearch Then
             ' The text is a LIKE prefix, so an empty value matches every row. Any % or _ in the
             ' input acts as a wildcard.
             whereStr = "  where  s.ItemNumber  Like  @ItemNumber +'%'"
-        ElseIf rpt = 19909 Then
-            ' For 19909, @ItemNumber carries a location prefix, not an item number.
+        ElseIf rpt = Enum1.StockReport.LocationSearch Then
+            ' For LocationSearch, @ItemNumber carries a location prefix, not an item number.
             whereStr = "  where  s.Location  Like  @ItemNumber +'%'"
         End If
 
