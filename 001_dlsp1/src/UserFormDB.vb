@@ -252,7 +252,7 @@ Public Class UserFormDB
             dr("dbName") = My.Settings.dbName
             ' This is the DNS host name of the machine running the code, upper-cased, not the
             ' database server's name.
-            dr("ServerName") = System.Net.Dns.GetHostName.ToString.ToUpper
+            dr("ServerName") = System.Net.Dns.GetHostName.ToUpper
 
             dt.Rows.Add(dr)
             ' Marks the row Unchanged so an adapter would not treat it as a pending insert.

@@ -26,7 +26,7 @@ Public Class settingsDL
     End Function
     Public Shared Function CurrentDB() As String
         ' Upper-cased on read. The stored value keeps the case given to writeCurrentDB.
-        Return My.Settings.dbName.ToString.ToUpper
+        Return My.Settings.dbName.ToUpper
     End Function
     Public Shared Function showErrorMsgBox() As Boolean
         Return My.Settings.ShowErrorMsgBox
