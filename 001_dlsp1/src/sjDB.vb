@@ -468,7 +468,7 @@ Public Class sjDB
         Try
             ' Every row of dt must carry a TransactionID column. An empty dt updates no lines but
             ' still commits.
-            For i As Integer = 0 To 0 + (dt.Rows.Count - 1)
+            For i As Integer = 0 To dt.Rows.Count - 1
                 Dim lineCommand As New SqlCommand(SQL, myConnection, tmpTransaction)
                 lineCommand.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(i).Item("TransactionID")
                 lineCommand.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
