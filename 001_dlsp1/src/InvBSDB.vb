@@ -2147,7 +2147,7 @@ Public Class InvBsDB
                                         , ByVal ItemNoFilter As String, ByVal UserID As Integer, ByVal userS As String) As DataTable
         Dim sql As String = ""
         Dim joinItem As String = "ser.ItemNumber,isnull(inv.ItemDesc,dbo.str_label_gen('NF'))as [Description],"
-        Dim joinote As String = " left join inv_in inv on ser.ItemNumber=inv.ItemNumber "
+        Dim joinInv As String = " left join inv_in inv on ser.ItemNumber=inv.ItemNumber "
         Dim filterString As String = ""
 
         ' With an item filter, the item number and description columns are dropped along with the
@@ -2155,7 +2155,7 @@ Public Class InvBsDB
         ' ItemNoFilter must not be Nothing, because .Length is read before the Try.
         If ItemNoFilter.Length > 0 Then
             filterString = " and ser.ItemNumber=@ItemNumber "
-            joinote = ""
+            joinInv = ""
             joinItem = ""
 
         End If
@@ -2166,7 +2166,7 @@ Public Class InvBsDB
             & joinItem _
             & "isnull(ps.StatusName,dbo.str_label_gen('NF')) as [Status], ser.RecordID as SerialID " _
              & " from inv_ser ser " _
-             & joinote _
+             & joinInv _
              & " left join pro_st ps  on ser.StatusID = ps.StatusID " _
              & " where ser.DateRaised between @fromDate and @tillDate " & filterString _
              & " order by ser.DateRaised "
