@@ -261,7 +261,7 @@ Public Class cuAdminDB
         Dim cmd As SqlCommand
         Dim stmt As String
         Dim custID As Integer
-        Dim addresstells As SqlCommand
+        Dim addressaccounts As SqlCommand
         Dim addressshipto As SqlCommand
         Dim OpeningBal As SqlCommand
         Dim counter As Integer
@@ -293,28 +293,28 @@ Public Class cuAdminDB
                 custID = cmd.ExecuteScalar()
 
                 If dt.Rows(x)("AdrTypeID") > 0 Then
-                    ' addresstells
+                    ' addressaccounts
                     stmt = "add_insert"
-                    addresstells = New SqlCommand(stmt, db, trans)
+                    addressaccounts = New SqlCommand(stmt, db, trans)
 
-                    addresstells.Parameters.Add("@SourceID", SqlDbType.Int, 10).Value = 3
-                    addresstells.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = custID
-                    addresstells.Parameters.Add("@AddLine1", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Street")
-                    addresstells.Parameters.Add("@AddLine2", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Town")
-                    addresstells.Parameters.Add("@AddLine3", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("State")
-                    addresstells.Parameters.Add("@AddPostCode", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Zip")
-                    addresstells.Parameters.Add("@AddLine4", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Country")
-                    addresstells.Parameters.Add("@TelNo", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Tel")
-                    addresstells.Parameters.Add("@eMail", SqlDbType.NVarChar, 100).Value = dt.Rows(x)("Email")
+                    addressaccounts.Parameters.Add("@SourceID", SqlDbType.Int, 10).Value = 3
+                    addressaccounts.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = custID
+                    addressaccounts.Parameters.Add("@AddLine1", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Street")
+                    addressaccounts.Parameters.Add("@AddLine2", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Town")
+                    addressaccounts.Parameters.Add("@AddLine3", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("State")
+                    addressaccounts.Parameters.Add("@AddPostCode", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Zip")
+                    addressaccounts.Parameters.Add("@AddLine4", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Country")
+                    addressaccounts.Parameters.Add("@TelNo", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Tel")
+                    addressaccounts.Parameters.Add("@eMail", SqlDbType.NVarChar, 100).Value = dt.Rows(x)("Email")
                     'no fax
-                    addresstells.Parameters.Add("@FaxNo", SqlDbType.NVarChar, 50).Value = ""
-                    addresstells.Parameters.Add("@Contact", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Contact")
-                    addresstells.Parameters.Add("@IsDefault", SqlDbType.Bit, 50).Value = True
-                    addresstells.Parameters.Add("@TypeName", SqlDbType.NVarChar, 50).Value = addressnameaccounts
-                    addresstells.Parameters.Add("@TypeID", SqlDbType.Int, 50).Value = dt.Rows(x)("AdrTypeID")
-                    addresstells.Parameters.Add("@CopyAll", SqlDbType.Bit, 50).Value = False
-                    addresstells.CommandType = CommandType.StoredProcedure
-                    addresstells.ExecuteNonQuery()
+                    addressaccounts.Parameters.Add("@FaxNo", SqlDbType.NVarChar, 50).Value = ""
+                    addressaccounts.Parameters.Add("@Contact", SqlDbType.NVarChar, 50).Value = dt.Rows(x)("Contact")
+                    addressaccounts.Parameters.Add("@IsDefault", SqlDbType.Bit, 50).Value = True
+                    addressaccounts.Parameters.Add("@TypeName", SqlDbType.NVarChar, 50).Value = addressnameaccounts
+                    addressaccounts.Parameters.Add("@TypeID", SqlDbType.Int, 50).Value = dt.Rows(x)("AdrTypeID")
+                    addressaccounts.Parameters.Add("@CopyAll", SqlDbType.Bit, 50).Value = False
+                    addressaccounts.CommandType = CommandType.StoredProcedure
+                    addressaccounts.ExecuteNonQuery()
                 End If
 
                 If dt.Rows(x)("AdrShipTypeID") > 0 Then
@@ -360,7 +360,7 @@ Public Class cuAdminDB
                     OpeningBal.Parameters.Add("@AmountB", SqlDbType.Decimal, 50).Value = CDec(dt.Rows(x)("OpeningBal")) / convRate
                     OpeningBal.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Debit"
                     OpeningBal.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno
-                    OpeningBal.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                    OpeningBal.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                     OpeningBal.Parameters.Add("@rValue", SqlDbType.Decimal, 50).Value = 0
                     OpeningBal.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = convRate
                     OpeningBal.CommandType = CommandType.StoredProcedure
@@ -389,7 +389,7 @@ Public Class cuAdminDB
                 ControlAccountPost.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPost.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ControlAccountID
                 ControlAccountPost.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPost.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPost.ExecuteNonQuery()
@@ -406,7 +406,7 @@ Public Class cuAdminDB
                 ControlAccountPostEquity.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPostEquity.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = ControlAccountID
                 ControlAccountPostEquity.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPostEquity.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPostEquity.ExecuteNonQuery()
@@ -477,7 +477,7 @@ Public Class cuAdminDB
                 acctran.Parameters.Add("@AmountB", SqlDbType.Decimal, 50).Value = OpeningBalance / convRate
                 acctran.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Debit"
                 acctran.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno
-                acctran.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                acctran.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 acctran.Parameters.Add("@rValue", SqlDbType.Decimal, 50).Value = 0
                 acctran.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = convRate
                 acctran.CommandType = CommandType.StoredProcedure
@@ -497,7 +497,7 @@ Public Class cuAdminDB
                 ControlAccountPost.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPost.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = insertedID
                 ControlAccountPost.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPost.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPost.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPost.ExecuteNonQuery()
@@ -514,7 +514,7 @@ Public Class cuAdminDB
                 ControlAccountPostEquity.Parameters.Add("@Ledger", SqlDbType.Int, 50).Value = 3
                 ControlAccountPostEquity.Parameters.Add("@LedgerAccID", SqlDbType.Int, 50).Value = insertedID
                 ControlAccountPostEquity.Parameters.Add("@Posted", SqlDbType.Bit, 50).Value = True
-                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = 5
+                ControlAccountPostEquity.Parameters.Add("@TrnTypeID", SqlDbType.Int, 50).Value = Enum2.glTrnTypes.OpeningBal
                 ControlAccountPostEquity.CommandType = CommandType.StoredProcedure
 
                 ControlAccountPostEquity.ExecuteNonQuery()

@@ -453,9 +453,9 @@ Public Class sjDB
     '-----------------------6.1----------
     Public Shared Function changeAccountBeforeInvoicing(dt As DataTable, IssueID As Integer, AccountID As Integer, UserID As Integer, userS As String) As Integer
         Dim myConversionRate As Decimal = 1.0
-        ' The 3 selects the sales ledger, matching ledgerID 3 in getBalanceOnly. The rate is read
+        ' SalesLedger (3) selects the sales ledger, matching ledgerID 3 in getBalanceOnly. The rate is read
         ' before the transaction opens, so every row updated here gets the same rate.
-        myConversionRate = dl_sp1.curDB.getAccountCurrencyConversionRate(AccountID, 3)
+        myConversionRate = dl_sp1.curDB.getAccountCurrencyConversionRate(AccountID, enum_cust_accs.SalesLedger)
         '-------------
         Dim SQL As String = "Declare @statusIDInv tinyint=21  " _
             & " update ar_oe_lns set AccountID=@AccountID, ConversionRate=@ConversionRate,AddressID=0 where TransactionID=@TransactionID and StatusID <>@statusIDInv" 'addressID 0 account primary to have the >  as default
@@ -468,15 +468,15 @@ Public Class sjDB
         Try
             ' Every row of dt must carry a TransactionID column. An empty dt updates no lines but
             ' still commits.
-            For i As Integer = 0 To 0 + (dt.Rows.Count - 1)
-                Dim myData As New SqlCommand(SQL, myConnection, tmpTransaction)
-                myData.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(i).Item("TransactionID")
-                myData.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
-                myData.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
-                myData.CommandType = CommandType.Text
+            For i As Integer = 0 To dt.Rows.Count - 1
+                Dim lineCommand As New SqlCommand(SQL, myConnection, tmpTransaction)
+                lineCommand.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(i).Item("TransactionID")
+                lineCommand.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
+                lineCommand.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
+                lineCommand.CommandType = CommandType.Text
 
 
-                myData.ExecuteNonQuery()
+                lineCommand.ExecuteNonQuery()
 
             Next
             ' The shipment header is moved only for a positive IssueID, under the same status 21
@@ -484,13 +484,13 @@ Public Class sjDB
             If IssueID > 0 Then
                 Dim SQL2 As String = "Declare @statusIDInv tinyint=21  " _
                & " update ar_oe_sh set AccountID=@AccountID, ConversionRate=@ConversionRate,AddressID=0 where RecordID=@IssueID and StatusID <>@statusIDInv" 'addressID 0 account primary to have the > as default
-                Dim myData2 As New SqlCommand(SQL2, myConnection, tmpTransaction)
-                myData2.Parameters.Add("@IssueID", SqlDbType.Int, 50).Value = IssueID
-                myData2.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
-                myData2.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
-                myData2.CommandType = CommandType.Text
+                Dim shipmentCommand As New SqlCommand(SQL2, myConnection, tmpTransaction)
+                shipmentCommand.Parameters.Add("@IssueID", SqlDbType.Int, 50).Value = IssueID
+                shipmentCommand.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = AccountID
+                shipmentCommand.Parameters.Add("@ConversionRate", SqlDbType.Decimal, 50).Value = myConversionRate
+                shipmentCommand.CommandType = CommandType.Text
 
-                myData2.ExecuteNonQuery()
+                shipmentCommand.ExecuteNonQuery()
             End If
 
             tmpTransaction.Commit()
