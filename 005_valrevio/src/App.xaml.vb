@@ -171,7 +171,7 @@ Class Application
     End Sub
     Private Sub run_netshforHTTPconfigureDelete()
         Try
-            Dim st As String = "http delete urlacl url=http://+:" + My.Settings.Port.ToString.ToString + "/"
+            Dim st As String = "http delete urlacl url=http://+:" + My.Settings.Port.ToString + "/"
             Dim procStartInfo = New ProcessStartInfo("netsh", st)
             procStartInfo.Verb = "runas"
             ' Do you want to show a console window?

@@ -92,7 +92,7 @@ Partial Public Class acc_catalog_import_select
             Dim key As Microsoft.Win32.RegistryKey
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
             If Not key Is Nothing Then
-                key.SetValue("worksheet", CStr(txtWorkSheetName.Text))
+                key.SetValue("worksheet", txtWorkSheetName.Text)
                 key.Close()
             Else
                 Dim Key1 As Microsoft.Win32.RegistryKey
@@ -102,7 +102,7 @@ Partial Public Class acc_catalog_import_select
                 Key2 = Key3.CreateSubKey("Beltevex")
                 Key1 = Key2.CreateSubKey(Me.Name)
 
-                Key1.SetValue("worksheet", CStr(txtWorkSheetName.Text))
+                Key1.SetValue("worksheet", txtWorkSheetName.Text)
                 Key1.Close()
             End If
         Catch ex As Exception

@@ -273,8 +273,8 @@ Partial Public Class ReconciliationReportPage
                 e.HasMorePages = False
             End If
 
-            Dim pt3 As New System.Drawing.Point(e.MarginBounds.Left, e.MarginBounds.Bottom - CInt(15))
-            Dim pt4 As New System.Drawing.Point(e.MarginBounds.Right, e.MarginBounds.Bottom - CInt(15))
+            Dim pt3 As New System.Drawing.Point(e.MarginBounds.Left, e.MarginBounds.Bottom - 15)
+            Dim pt4 As New System.Drawing.Point(e.MarginBounds.Right, e.MarginBounds.Bottom - 15)
             e.Graphics.DrawLine(System.Drawing.Pens.Black, pt3, pt4)
             pc += 1
             e.Graphics.DrawString(pc.ToString & " of " & totalPages.ToString, fontPrint2, System.Drawing.Brushes.Black, e.MarginBounds.Right - 50, e.MarginBounds.Bottom)

@@ -626,7 +626,7 @@ Partial Public Class CompanySettingsPage
                     My.Settings.Website = txtWebsite.Text
                     My.Settings.MassUnit = txtWeight.Text
                     My.Settings.InvoiceShip = CBool(chkInvoiceShip.IsChecked)
-                    My.Settings.BalBrackets = CInt(cmbBalance.SelectedIndex)
+                    My.Settings.BalBrackets = cmbBalance.SelectedIndex
                     My.Settings.DimensionUnit = txtDimensionUnit.Text
                     My.Settings.OrderPolicy = cmbOrderPolicy.SelectedIndex
                     My.Settings.RecordZeroTax = CBool(chkZeroTaxable.IsChecked)

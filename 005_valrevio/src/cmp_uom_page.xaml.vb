@@ -249,13 +249,13 @@ Public Class UnitOfMeasurePage
     Private Sub setTextPositionsPreview()
         Dim tb As TabItem = CType(TabControl1.SelectedItem, TabItem)
         If tb.Name.ToString = "TabPageSKU" Then
-            Dim preview_row As Integer = CType(dgSKU1.SelectedIndex, Integer)
+            Dim preview_row As Integer = dgSKU1.SelectedIndex
             ' SelectedIndex is -1 with no selection, which shows "Row 0 of N".
-            lblPreviewRow.Text = "Row " + (preview_row + 1).ToString + " of " + (CInt(dgSKU1.Items.Count)).ToString
+            lblPreviewRow.Text = "Row " + (preview_row + 1).ToString + " of " + dgSKU1.Items.Count.ToString
             txtBalance.Text = Strings1.RecordsFound(dgSKU1.Items.Count)
         ElseIf tb.Name.ToString = "TabPagePC" Then
-            Dim preview_row As Integer = CType(dgPCU1.SelectedIndex, Integer)
-            lblPreviewRow.Text = "Row " + (preview_row + 1).ToString + " of " + (CInt(dgPCU1.Items.Count)).ToString
+            Dim preview_row As Integer = dgPCU1.SelectedIndex
+            lblPreviewRow.Text = "Row " + (preview_row + 1).ToString + " of " + dgPCU1.Items.Count.ToString
             txtBalance.Text = Strings1.RecordsFound(dgPCU1.Items.Count)
 
         End If

@@ -174,7 +174,7 @@ Public Class VoucherTypePage
     ''' selected it reads "Row 3 of 10".
     ''' </summary>
     Private Sub setTextPositionsPreview()
-        Dim i As Int32 = CInt(dg1.SelectedIndex)
+        Dim i As Int32 = dg1.SelectedIndex
         lblPreviewRow.Text = "Row " & (i + 1).ToString & " of " & m_dtRecords.Rows.Count.ToString
         txtBalance.Text = Strings1.RecordsFound(m_dtRecords.Rows.Count)
         lblCaptionText.Text = txtBalance.Text

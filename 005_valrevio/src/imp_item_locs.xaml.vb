@@ -1119,8 +1119,8 @@ Public Class ImportItemLocationsPage
             If Not IsNothing(regKey) Then
                 ' The index is stored as text and is -1 if no warehouse is selected. Page_Loaded
                 ' converts it back.
-                regKey.SetValue("warehouse", CStr(cmbWarehouses.SelectedIndex.ToString))
-                regKey.SetValue("defaultloc", CStr(txtDefaultLocation.Text))
+                regKey.SetValue("warehouse", cmbWarehouses.SelectedIndex.ToString)
+                regKey.SetValue("defaultloc", txtDefaultLocation.Text)
                 regKey.SetValue("reference", txtStockTakeName.Text)
                 regKey.Close()
             Else
@@ -1129,8 +1129,8 @@ Public Class ImportItemLocationsPage
                 mySubKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 myNewKey = mySubKey.CreateSubKey("Beltevex")
                 regKey = myNewKey.CreateSubKey(Me.Name & m_typeID.ToString)
-                regKey.SetValue("warehouse", CStr(cmbWarehouses.SelectedIndex.ToString))
-                regKey.SetValue("defaultloc", CStr(txtDefaultLocation.Text))
+                regKey.SetValue("warehouse", cmbWarehouses.SelectedIndex.ToString)
+                regKey.SetValue("defaultloc", txtDefaultLocation.Text)
                 regKey.SetValue("reference", txtStockTakeName.Text)
                 regKey.Close()
             End If

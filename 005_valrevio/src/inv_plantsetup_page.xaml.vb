@@ -285,7 +285,7 @@ Public Class PlantSetupPage
 
         ' The counter shows 500 minus the current length, for example "Characters Remaining 20" at
         ' 480 characters.
-        lblAdditionalDescription.Text = "Notes (Characters Remaining " & (500 - (CInt(txtAdditionalDetails.Text.Length)).ToString) & ")"
+        lblAdditionalDescription.Text = "Notes (Characters Remaining " & (500 - txtAdditionalDetails.Text.Length.ToString) & ")"
         If txtAdditionalDetails.Text.Length.ToString > 500 Then
             txtAdditionalDetails.ToolTip = "Too many characters"
             txtAdditionalDetails.Background = Brushes.Yellow

@@ -68,7 +68,7 @@ Public Class PurchaseOrderConfirmDialog
                 ' The values are saved as strings such as "True" or "2", which Convert reads back.
                 ' With no saved value, e-mail is off, line numbers are on and barcodes are off.
                 chkAlwaysEmail.IsChecked = Convert.ToBoolean(regTest.GetValue("email", 0))
-                filepath = regTest.GetValue("filepath", "").ToString.ToString
+                filepath = regTest.GetValue("filepath", "").ToString
                 ' A saved delivery time overrides the "1000" default set above.
                 txtDeliveryTime.Text = regTest.GetValue("DeliveryTime", "1000").ToString
                 cmbPrintAcrobat.SelectedIndex = Convert.ToInt32((regTest.GetValue("position", 0)))

@@ -498,7 +498,7 @@ Public Class OrderLinesReportPage
                 ' Page numbers past the end are clamped to the last page, so page n starts at row
                 ' rowspan x (n - 1).
                 If maxpagecount > CInt(Math.Ceiling(dtRecords.Rows.Count / rowspan)) Then
-                    maxpagecount = CInt(CInt(Math.Ceiling(dtRecords.Rows.Count / rowspan)))
+                    maxpagecount = CInt(Math.Ceiling(dtRecords.Rows.Count / rowspan))
                 End If
                 'calculate start row by maxpagecount
                 maxpagecount = maxpagecount - 1
