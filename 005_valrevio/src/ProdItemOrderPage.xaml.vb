@@ -120,7 +120,7 @@ Partial Public Class ProdItemOrderPage
 
             Dim parentSource As String = txtOrderSource.Text
             ' Only source ID 200 appends the parent line number.
-            If _dataSet.Tables(0).Rows(0)("OrderSourceID") = 200 Then
+            If _dataSet.Tables(0).Rows(0)("OrderSourceID") = OrderSource.StockIssue Then
                 parentSource = parentSource + ";   Line No: " + txtParentJobNo.Text
             End If
             e.Graphics.DrawString(parentSource, headingFont, Brushes.Black, ml1, topMargin)

@@ -1074,7 +1074,7 @@ Partial Public Class SalesOrderLinePage
                 ' A current line with status 35 disables the bottom toolbar (Delete, Update,
                 ' Change Customer) and offers only removal from the pick list. Only the next
                 ' getHeader call lifts this, since it re-enables the toolbar at its start.
-                If ds.Tables(0).Rows(0).Item("StatusID") = 35 And m_isCurrent Then
+                If ds.Tables(0).Rows(0).Item("StatusID") = Status.Picked And m_isCurrent Then
                     chkDePick.Visibility = Visibility.Visible
                     toolbar1.IsEnabled = False
                     txtCaptionText.Text = Strings1.PickLineLock
