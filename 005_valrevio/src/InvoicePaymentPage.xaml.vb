@@ -1417,30 +1417,30 @@ Partial Public Class InvoicePaymentPage
     Private Sub MouseUp_NavAccount(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
 
         Me.KeepAlive = True
-        Dim literaTB As TextBlock = e.Source
-        Dim nextPg As New AccountPage(m_Ledger, Convert.ToInt32(literaTB.Tag))
-        literaTB.Foreground = Brushes.DarkRed
+        Dim linkTextBlock As TextBlock = e.Source
+        Dim nextPg As New AccountPage(m_Ledger, Convert.ToInt32(linkTextBlock.Tag))
+        linkTextBlock.Foreground = Brushes.DarkRed
 
         NavigationService.Navigate(nextPg)
     End Sub
     Private Sub MouseEnter_HyperLinkUnderline(sender As Object, e As System.Windows.Input.MouseEventArgs)
 
-        Dim literaTB As TextBlock = e.Source
-        literaTB.TextDecorations = TextDecorations.Underline
+        Dim linkTextBlock As TextBlock = e.Source
+        linkTextBlock.TextDecorations = TextDecorations.Underline
 
     End Sub
 
     Private Sub MouseLeave_HyperLinkUnderline(sender As Object, e As System.Windows.Input.MouseEventArgs)
 
-        Dim literaTB As TextBlock = e.Source
-        literaTB.TextDecorations = Nothing
+        Dim linkTextBlock As TextBlock = e.Source
+        linkTextBlock.TextDecorations = Nothing
 
     End Sub
 
     Private Sub Nav_InvoiceNo(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
 
-        Dim literaTB As TextBlock = e.Source
-        literaTB.Foreground = Brushes.DarkRed
+        Dim linkTextBlock As TextBlock = e.Source
+        linkTextBlock.Foreground = Brushes.DarkRed
         loadInvoiceDetails(Convert.ToInt32(Me.dg1.SelectedValue), m_Ledger)
 
     End Sub
@@ -1675,12 +1675,12 @@ Partial Public Class InvoicePaymentPage
 
     Private Sub MouseUp_NavJournalNo(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
         Me.KeepAlive = True
-        Dim literaTB As TextBlock = e.Source
+        Dim linkTextBlock As TextBlock = e.Source
         Dim nextPg As New JournalEntryPage(m_TransactionNo)
         Me.KeepAlive = True
         Dim nav As System.Windows.Navigation.NavigationService = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
         nav.Navigate(nextPg)
-        literaTB.Foreground = Brushes.DarkRed
+        linkTextBlock.Foreground = Brushes.DarkRed
     End Sub
 
     Private Function validateChecksOnPost() As Boolean

@@ -323,11 +323,11 @@ Partial Public Class ItemSalePricesPage
             NavigationService.GoBack()
         Else
             Dim cpNav As System.Windows.Navigation.NavigationService
-            Dim cccc As DashboardPage
+            Dim targetPage As DashboardPage
 
             cpNav = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
-            cccc = New DashboardPage
-            cpNav.Navigate(cccc)
+            targetPage = New DashboardPage
+            cpNav.Navigate(targetPage)
         End If
 
     End Sub
@@ -342,15 +342,15 @@ Partial Public Class ItemSalePricesPage
 
         Dim t1 As TextBox
         Dim cpNav As System.Windows.Navigation.NavigationService
-        Dim cccc As ItemDetailsPage
+        Dim targetPage As ItemDetailsPage
         t1 = e.Source
 
         ' Keeps this page so that coming back skips the reload in Page_Loaded.
         Me.KeepAlive = True
 
         cpNav = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
-        cccc = New ItemDetailsPage(txtSelectedItem.Text)
-        cpNav.Navigate(cccc)
+        targetPage = New ItemDetailsPage(txtSelectedItem.Text)
+        cpNav.Navigate(targetPage)
         ' Recolours the item number to show it has been followed.
         t1.Foreground = Brushes.DarkRed
     End Sub

@@ -62,11 +62,11 @@ Partial Public Class AccountBalancePage
 
             Me.Cursor = Cursors.Wait
             Dim dsData As DataSet
-            Dim foo As gartara.ISales = globals3.ChannelFactoryS.CreateChannel()
-            dsData = foo.QuotationAddToDoc(m_dtData, cdis, My.Settings.UserID, m_UserS).Copy
+            Dim salesChannel As gartara.ISales = globals3.ChannelFactoryS.CreateChannel()
+            dsData = salesChannel.QuotationAddToDoc(m_dtData, cdis, My.Settings.UserID, m_UserS).Copy
             ' The channel is closed right after the single call; a new one is created on each
             ' fetch.
-            CType(foo, System.ServiceModel.Channels.IChannel).Close()
+            CType(salesChannel, System.ServiceModel.Channels.IChannel).Close()
             ' The returned first table replaces the page data, so later PDF and e-mail steps use
             ' the service's version.
             m_dtData = dsData.Tables(0).Copy

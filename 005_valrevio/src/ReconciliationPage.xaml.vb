@@ -520,15 +520,15 @@ Public Class ReconciliationPage
         ' Page_Loaded and keeps the current rows.
         KeepAlive = True
         Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim maratham As New BankOtherTransactionPage("DEP")
-        nextpage.Navigate(maratham)
+        Dim targetPage As New BankOtherTransactionPage("DEP")
+        nextpage.Navigate(targetPage)
     End Sub
 
     Private Sub Click_expensesnav_page(ByVal sender As Object, e As RoutedEventArgs)
         KeepAlive = True
         Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim maratham As New BankOtherTransactionPage("EXP")
-        nextpage.Navigate(maratham)
+        Dim targetPage As New BankOtherTransactionPage("EXP")
+        nextpage.Navigate(targetPage)
     End Sub
 
 
@@ -1432,10 +1432,10 @@ Public Class ReconciliationPage
         KeepAlive = True
         Dim tb As TextBlock = CType(e.Source, TextBlock)
         Dim tag As Integer = CInt(tb.Tag)
-        Dim maratham As New JournalEntryPage(tag)
+        Dim targetPage As New JournalEntryPage(tag)
         KeepAlive = True
         Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-        nextpage.Navigate(maratham)
+        nextpage.Navigate(targetPage)
         tb.Foreground = Brushes.DarkRed
     End Sub
 

@@ -337,13 +337,13 @@ Partial Public Class TrialBalancePage
             If logo IsNot Nothing Then
                 Dim strmLogo = New System.IO.MemoryStream(logo)
                 strmLogo.Position = 0
-                Dim imgRegniFile = System.Drawing.Image.FromStream(strmLogo)
-                Dim imgRegnix As Single = curPos - imgRegniFile.Width / 2
+                Dim logoImage = System.Drawing.Image.FromStream(strmLogo)
+                Dim logoX As Single = curPos - logoImage.Width / 2
                 ' width holds the logo's height and stays 0 when there is no logo, so the title
                 ' then starts two lines below the top margin.
-                width = imgRegniFile.Height
+                width = logoImage.Height
 
-                e.Graphics.DrawImage(imgRegniFile, imgRegnix, yPos, imgRegniFile.Width, imgRegniFile.Height)
+                e.Graphics.DrawImage(logoImage, logoX, yPos, logoImage.Width, logoImage.Height)
             End If
             yPos += width + (height * 2.0F)
 

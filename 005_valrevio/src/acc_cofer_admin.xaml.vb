@@ -124,11 +124,11 @@ Partial Public Class PaymentAdminPage
 
         ' get private settings
         Try
-            Dim paramokey3 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\BCJ", True)
+            Dim settingsKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\BCJ", True)
             ' check if parko registry key exists
-            If Not paramokey3 Is Nothing Then
-                m_bankAccountID = CType(paramokey3.GetValue("bankaccountID", "0"), Integer)
-                paramokey3.Close()
+            If Not settingsKey Is Nothing Then
+                m_bankAccountID = CType(settingsKey.GetValue("bankaccountID", "0"), Integer)
+                settingsKey.Close()
             End If
             ' ledgerBal returns False only when its lookup throws. An unknown bank account
             ' still lets the load continue, with m_bankAccountID cleared to 0.
@@ -2126,15 +2126,15 @@ Partial Public Class PaymentAdminPage
 
         Try
             '   save private string to registry
-            Dim paramokey3 As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_Ledger, True)
+            Dim settingsKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_Ledger, True)
             ' check if parko registry key exists
-            If Not paramokey3 Is Nothing Then
-                paramokey3.SetValue("print", chkPrint.IsChecked.ToString)
-                paramokey3.SetValue("tabindex", TabControl1.SelectedIndex.ToString)
-                paramokey3.SetValue("decimals", chkDecimals.IsChecked.ToString)
-                paramokey3.SetValue("month", chkMonthInterval.IsChecked.ToString)
-                paramokey3.SetValue("refundAccountID", m_refundAccountID)
-                paramokey3.Close()
+            If Not settingsKey Is Nothing Then
+                settingsKey.SetValue("print", chkPrint.IsChecked.ToString)
+                settingsKey.SetValue("tabindex", TabControl1.SelectedIndex.ToString)
+                settingsKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
+                settingsKey.SetValue("month", chkMonthInterval.IsChecked.ToString)
+                settingsKey.SetValue("refundAccountID", m_refundAccountID)
+                settingsKey.Close()
             Else
                 ' When the key is missing, this creates Software\Beltevex\<page name><ledger>.
                 ' The bankaccountID read on load lives under another key, which this method

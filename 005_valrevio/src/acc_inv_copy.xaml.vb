@@ -619,20 +619,20 @@ Public Class InvoiceCopyPage
             Dim c As Layout.Table.Cell = Nothing
             Dim text As Layout.Text.Text = Nothing
 
-            Dim arena As Obmevel.PDF.Page = doc.Pages.AddPage()
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
-            arena.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
+            Dim pdfPage As Obmevel.PDF.Page = doc.Pages.AddPage()
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
+            pdfPage.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 14.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
-            arena.Graphics.DrawString(30, 40, Title)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 14.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.DrawString(30, 40, Title)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 10.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.DrawString(30, 95, My.Settings.AccountName)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 10.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.DrawString(30, 95, My.Settings.AccountName)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
-            arena.Graphics.DrawString(30, 120, "Invoice No: " + Me.m_InvoiceNo + "    Date: " + InvoiceDate.ToString(getDisplayDateformat) + "   Days: " + m_InvoiceDays.ToString)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.DrawString(30, 120, "Invoice No: " + Me.m_InvoiceNo + "    Date: " + InvoiceDate.ToString(getDisplayDateformat) + "   Days: " + m_InvoiceDays.ToString)
 
             Dim byt As Byte()
 
@@ -641,14 +641,14 @@ Public Class InvoiceCopyPage
                 Dim ms As New IO.MemoryStream(byt)
                 ms.Position = 0
                 Dim returnImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                arena.Graphics.DrawImage(returnImage, 100, 400, 20, returnImage.Width, returnImage.Height)
+                pdfPage.Graphics.DrawImage(returnImage, 100, 400, 20, returnImage.Width, returnImage.Height)
             End If
 
 
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
-            arena.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
+            pdfPage.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
 
-            arena.Graphics.DrawRoundRect(20, 135, 285, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            pdfPage.Graphics.DrawRoundRect(20, 135, 285, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             text = New Layout.Text.Text
             text.Interval = 2
@@ -662,13 +662,13 @@ Public Class InvoiceCopyPage
 
             text.Width = 570
             text.Spacings.Bottom = 10
-            text.Measure(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
             text.Left = 30
             text.Top = 145
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
 
-            arena.Graphics.DrawRoundRect(305, 135, 285, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            pdfPage.Graphics.DrawRoundRect(305, 135, 285, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             text = New Layout.Text.Text
             text.Interval = 2
@@ -681,12 +681,12 @@ Public Class InvoiceCopyPage
             text.Spacings.Bottom = 10
             text.Alignment = Layout.TextAlignment.Left
             text.Width = 260
-            text.Measure(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
             text.Left = 312.5
             text.Top = 145
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
-            arena.Graphics.DrawRoundRect(20, 250, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            pdfPage.Graphics.DrawRoundRect(20, 250, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
 
             'Create new PDF.Text.
@@ -707,12 +707,12 @@ Public Class InvoiceCopyPage
             text.Width = 570
             text.Left = 30
             text.Top = 260
-            text.Measure(arena.Graphics)
-            text.Draw(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
+            text.Draw(pdfPage.Graphics)
 
 
             Dim firstRow As Boolean = True
-            Dim arenaY As Single = arena.Height
+            Dim pageHeight As Single = pdfPage.Height
 
             Dim isContractNo As Boolean = False
             Dim i As Integer
@@ -892,39 +892,39 @@ Public Class InvoiceCopyPage
                 ' added.
                 t.DropLayout()
                 t.Width = 570
-                t.Measure(arena.Graphics)
+                t.Measure(pdfPage.Graphics)
 
                 ' Rows are added one at a time and the whole table is measured again. If its
                 ' bottom would come within 50 points of the page end, the last row is removed, the
                 ' table is drawn, and j steps back so the For loop adds that row again as the
                 ' first line of a new table, with its own header, on a new page. A row that cannot
                 ' fit under a fresh header on an empty page would repeat this without end.
-                If t.Top + t.Height + 50 > arenaY Then
+                If t.Top + t.Height + 50 > pageHeight Then
                     j = j - 1
                     t.Rows.Remove(t.Rows.Size - 1)
                     t.DropLayout()
                     t.Width = 570
-                    t.Measure(arena.Graphics)
-                    t.Draw(arena.Graphics)
-                    arena = doc.Pages.AddPage()
+                    t.Measure(pdfPage.Graphics)
+                    t.Draw(pdfPage.Graphics)
+                    pdfPage = doc.Pages.AddPage()
                     tableNew = True
-                    pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, arena)
+                    pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, pdfPage)
                 End If
             Next j
 
             ' This draws the last, partly filled table. With no invoice lines t is still Nothing,
             ' so this call throws and the Catch logs it and returns False.
-            t.Draw(arena.Graphics)
+            t.Draw(pdfPage.Graphics)
 
 
             Dim nextY As Integer = t.Top + t.Height + 5
 
             ' The totals block needs about 110 points below the table. Without that room it moves
             ' to a new page at Top 50.
-            If nextY + 110 > arenaY Then
-                arena = doc.Pages.AddPage()
+            If nextY + 110 > pageHeight Then
+                pdfPage = doc.Pages.AddPage()
                 nextY = 50
-                pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, arena)
+                pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, pdfPage)
             End If
 
 
@@ -950,10 +950,10 @@ Public Class InvoiceCopyPage
             text.Alignment = Layout.TextAlignment.Left
 
             text.Width = 80
-            text.Measure(arena.Graphics)
-            text.Left = arena.Width - 160
+            text.Measure(pdfPage.Graphics)
+            text.Left = pdfPage.Width - 160
             text.Top = nextY
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
 
             text = New Layout.Text.Text
@@ -975,36 +975,36 @@ Public Class InvoiceCopyPage
             text.AddContent(Constants.vbCr)
             text.AddContent(m_CurrencySymbol + Convert.ToDecimal(m_Remaining).ToString(strRoundDec), s1)
 
-            ' The right alignment and the Left of arena.Width − 90 keep the values flush against
-            ' the labels drawn at arena.Width − 160.
+            ' The right alignment and the Left of pdfPage.Width − 90 keep the values flush against
+            ' the labels drawn at pdfPage.Width − 160.
             text.Spacings.Bottom = 10
             text.Alignment = Layout.TextAlignment.Right
             'Calculate required space for this layout
             text.Width = 60
-            text.Measure(arena.Graphics)
-            text.Left = arena.Width - 90
+            text.Measure(pdfPage.Graphics)
+            text.Left = pdfPage.Width - 90
             text.Top = nextY
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
-            arena.Graphics.DrawString(25, nextY, "Date Copy Printed: " + Now.ToString)
-            arena.Graphics.DrawString(25, nextY + 10, lblTaxCodesStr.Text + "  " + txtTaxCodesStr.Text)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.DrawString(25, nextY, "Date Copy Printed: " + Now.ToString)
+            pdfPage.Graphics.DrawString(25, nextY + 10, lblTaxCodesStr.Text + "  " + txtTaxCodesStr.Text)
 
             Dim newY As Integer
 
             newY = nextY + 10
 
             newY = newY + 10
-            arena.Graphics.DrawString(25, newY, lblShipMethod.Text + "  " + txtShipMethod.Text)
+            pdfPage.Graphics.DrawString(25, newY, lblShipMethod.Text + "  " + txtShipMethod.Text)
             If lblCurrency.IsVisible = True Then
                 newY = newY + 10
-                arena.Graphics.DrawString(25, newY, lblCurrency.Text + "  " + txtCurrency.Text.ToString)
+                pdfPage.Graphics.DrawString(25, newY, lblCurrency.Text + "  " + txtCurrency.Text.ToString)
             End If
 
             If ds.Tables(1).Rows(0).Item("Discount") > 0 Then
                 newY = newY + 10
-                arena.Graphics.DrawString(25, newY, lblDiscount.Text + "  " + txtDiscount.Text)
+                pdfPage.Graphics.DrawString(25, newY, lblDiscount.Text + "  " + txtDiscount.Text)
             End If
 
             'TERMS AND CONDITIONS
@@ -1013,8 +1013,8 @@ Public Class InvoiceCopyPage
             text.Left = 25
             text.Top = nextY + 70
             text.Width = 570
-            text.Measure(arena.Graphics)
-            text.Draw(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
+            text.Draw(pdfPage.Graphics)
 
 
             'Print Page Numbers
@@ -1024,10 +1024,10 @@ Public Class InvoiceCopyPage
             ' pageCount.
             Dim pageCount As Integer = doc.Pages.Content.Size
             While (j < pageCount)
-                arena = doc.Pages.Content(j)
+                pdfPage = doc.Pages.Content(j)
                 j += 1
-                pdfFunctions.StandFooter(text, j, pageCount, arena, ds.Tables(0).Rows.Count)
-                arena.Graphics.Flush()
+                pdfFunctions.StandFooter(text, j, pageCount, pdfPage, ds.Tables(0).Rows.Count)
+                pdfPage.Graphics.Flush()
             End While
             lblPDFfilename.Text = invNoStr + ".pdf"
 
@@ -1170,10 +1170,10 @@ Public Class InvoiceCopyPage
             Dim c As Layout.Table.Cell = Nothing
             Dim text As Layout.Text.Text = Nothing
 
-            Dim arena As Obmevel.PDF.Page = doc.Pages.AddPage()
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
-            arena.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
-            arena.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            Dim pdfPage As Obmevel.PDF.Page = doc.Pages.AddPage()
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
+            pdfPage.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
+            pdfPage.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             text = New Layout.Text.Text
             text.Interval = 2
@@ -1187,7 +1187,7 @@ Public Class InvoiceCopyPage
                 Dim ms As New IO.MemoryStream(byt)
                 ms.Position = 0
                 Dim returnImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                arena.Graphics.DrawImage(returnImage, 100, 385, 50, returnImage.Width, returnImage.Height)
+                pdfPage.Graphics.DrawImage(returnImage, 100, 385, 50, returnImage.Width, returnImage.Height)
             End If
 
             text.AddContent(Constants.vbCr, s41)
@@ -1196,26 +1196,26 @@ Public Class InvoiceCopyPage
             text.Style = s1
             text.AddContent(Addresses.AddressString(dtcmpAdr, "", adrCMPInv, False))
             text.Width = 570
-            text.Measure(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
             text.Spacings.Bottom = 10
             text.Left = 30
             text.Top = 50
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F)
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F)
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Bold)
-            arena.Graphics.DrawString(30, 180, "Date: ")
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.DrawString(60, 180, Now.ToString(getDisplayDateformat) + "          Days: " + m_InvoiceDays.ToString)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Bold)
+            pdfPage.Graphics.DrawString(30, 180, "Date: ")
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.DrawString(60, 180, Now.ToString(getDisplayDateformat) + "          Days: " + m_InvoiceDays.ToString)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Bold)
-            arena.Graphics.DrawString(312, 180, "Invoice No: ")
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.DrawString(360, 180, m_InvoiceNo)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Bold)
+            pdfPage.Graphics.DrawString(312, 180, "Invoice No: ")
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.DrawString(360, 180, m_InvoiceNo)
 
-            arena.Graphics.DrawRoundRect(20, 195, 282.5, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            pdfPage.Graphics.DrawRoundRect(20, 195, 282.5, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             text = New Layout.Text.Text
             text.Interval = 2
@@ -1227,12 +1227,12 @@ Public Class InvoiceCopyPage
             text.Spacings.Bottom = 10
             text.Alignment = Layout.TextAlignment.Left
             text.Width = 280
-            text.Measure(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
             text.Left = 30
             text.Top = 205
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
-            arena.Graphics.DrawRoundRect(302.5, 195, 287.5, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            pdfPage.Graphics.DrawRoundRect(302.5, 195, 287.5, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             text = New Layout.Text.Text
             text.Interval = 2
@@ -1244,13 +1244,13 @@ Public Class InvoiceCopyPage
             text.Spacings.Bottom = 10
             text.Alignment = Layout.TextAlignment.Left
             text.Width = 280
-            text.Measure(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
             text.Left = 312.5
             text.Top = 205
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
             Dim firstRow As Boolean = True
-            Dim arenaY As Single = arena.Height
+            Dim pageHeight As Single = pdfPage.Height
 
             Dim ContractNo As Boolean = False
             Dim Discount As Boolean = False
@@ -1470,36 +1470,36 @@ Public Class InvoiceCopyPage
                 ' added.
                 t.DropLayout()
                 t.Width = 570
-                t.Measure(arena.Graphics)
+                t.Measure(pdfPage.Graphics)
 
                 ' This is the same page-break rule as SupplierPDF. The last row is removed, the
                 ' table drawn, and j stepped back so that row opens the table on the next page.
-                If t.Top + t.Height + 50 > arenaY Then
+                If t.Top + t.Height + 50 > pageHeight Then
                     j = j - 1
                     t.Rows.Remove(t.Rows.Size - 1)
                     t.DropLayout()
                     t.Width = 570
-                    t.Measure(arena.Graphics)
-                    t.Draw(arena.Graphics)
-                    arena = doc.Pages.AddPage()
+                    t.Measure(pdfPage.Graphics)
+                    t.Draw(pdfPage.Graphics)
+                    pdfPage = doc.Pages.AddPage()
                     tableNew = True
-                    pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, arena)
+                    pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, pdfPage)
 
                 End If
             Next j
 
             ' This draws the last, partly filled table. With no invoice lines t is still Nothing
             ' and the Catch logs the failure and returns False.
-            t.Draw(arena.Graphics)
+            t.Draw(pdfPage.Graphics)
 
             Dim nextY As Integer = t.Top + t.Height + 5
 
             ' The customer totals, reference lines and terms need about 160 points. Without that
             ' room they move to a new page at Top 50.
-            If nextY + 160 > arenaY Then
-                arena = doc.Pages.AddPage()
+            If nextY + 160 > pageHeight Then
+                pdfPage = doc.Pages.AddPage()
                 nextY = 50
-                pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, arena)
+                pdfFunctions.StandardHeaderContinuation(text, Title, m_InvoiceNo, pdfPage)
 
             End If
 
@@ -1528,10 +1528,10 @@ Public Class InvoiceCopyPage
             text.Alignment = Layout.TextAlignment.Left
             'Calculate required space for this layout
             text.Width = 70
-            text.Measure(arena.Graphics)
-            text.Left = arena.Width - 170
+            text.Measure(pdfPage.Graphics)
+            text.Left = pdfPage.Width - 170
             text.Top = nextY
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
             text = New Layout.Text.Text
             text.Interval = 2
@@ -1559,36 +1559,36 @@ Public Class InvoiceCopyPage
             text.Alignment = Layout.TextAlignment.Right
             'Calculate required space for this layout
             text.Width = 70
-            text.Measure(arena.Graphics)
-            text.Left = arena.Width - 100
+            text.Measure(pdfPage.Graphics)
+            text.Left = pdfPage.Width - 100
             text.Top = nextY
-            text.Draw(arena.Graphics)
+            text.Draw(pdfPage.Graphics)
 
-            arena.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
-            arena.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
-            arena.Graphics.DrawString(25, nextY, "Date Copy Printed: " + Now.ToString)
+            pdfPage.Graphics.Font = New System.Drawing.Font("Arial", 7.0F, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.DrawString(25, nextY, "Date Copy Printed: " + Now.ToString)
             ' shipNoCumulativeStr is built in loadOrderLines from the distinct IssueNo runs.
-            arena.Graphics.DrawString(25, nextY + 10, "Shipments: " + shipNoCumulativeStr)
-            arena.Graphics.DrawString(25, nextY + 20, "Your Order No: " + strYourOrder)
-            arena.Graphics.DrawString(25, nextY + 30, lblTaxCodesStr.Text + "  " + txtTaxCodesStr.Text)
+            pdfPage.Graphics.DrawString(25, nextY + 10, "Shipments: " + shipNoCumulativeStr)
+            pdfPage.Graphics.DrawString(25, nextY + 20, "Your Order No: " + strYourOrder)
+            pdfPage.Graphics.DrawString(25, nextY + 30, lblTaxCodesStr.Text + "  " + txtTaxCodesStr.Text)
 
             Dim newY As Integer = nextY + 30
 
             ' txtBadDebt is visible only for sales invoices whose BadDebt is above zero.
             If txtBadDebt.IsVisible = True Then
                 newY = newY + 10
-                arena.Graphics.DrawString(25, newY, lblBadDebt.Text + "  " + txtBadDebt.Text)
+                pdfPage.Graphics.DrawString(25, newY, lblBadDebt.Text + "  " + txtBadDebt.Text)
             End If
 
             newY = newY + 10
-            arena.Graphics.DrawString(25, newY, lblShipMethod.Text + "  " + txtShipMethod.Text)
+            pdfPage.Graphics.DrawString(25, newY, lblShipMethod.Text + "  " + txtShipMethod.Text)
             If lblCurrency.IsVisible = True Then
                 newY = newY + 10
-                arena.Graphics.DrawString(25, newY, lblCurrency.Text + "  " + txtCurrency.Text)
+                pdfPage.Graphics.DrawString(25, newY, lblCurrency.Text + "  " + txtCurrency.Text)
             End If
             If ds.Tables(1).Rows(0).Item("Discount") > 0 Then
                 newY = newY + 10
-                arena.Graphics.DrawString(25, newY, lblDiscount.Text + "  " + txtDiscount.Text)
+                pdfPage.Graphics.DrawString(25, newY, lblDiscount.Text + "  " + txtDiscount.Text)
             End If
 
             'TERMS AND CONDITIONS
@@ -1601,8 +1601,8 @@ Public Class InvoiceCopyPage
             text.AddContent(Constants.vbCr)
             text.AddContent(My.Settings.SalesInvoiceText2)
             text.Width = 570
-            text.Measure(arena.Graphics)
-            text.Draw(arena.Graphics)
+            text.Measure(pdfPage.Graphics)
+            text.Draw(pdfPage.Graphics)
 
 
             'Print Page Numbers
@@ -1611,10 +1611,10 @@ Public Class InvoiceCopyPage
             ' every page exists. Pages are numbered 1 to pageCount.
             Dim pageCount As Integer = doc.Pages.Content.Size
             While (j < pageCount)
-                arena = doc.Pages.Content(j)
+                pdfPage = doc.Pages.Content(j)
                 j += 1
-                pdfFunctions.StandFooter(text, j, pageCount, arena, ds.Tables(0).Rows.Count)
-                arena.Graphics.Flush()
+                pdfFunctions.StandFooter(text, j, pageCount, pdfPage, ds.Tables(0).Rows.Count)
+                pdfPage.Graphics.Flush()
             End While
             lblPDFfilename.Text = invNoStr + ".pdf"
 

@@ -400,11 +400,11 @@ Public Class ReturnNoteConfirmDialog
 
             'Part 1 - Logo and  Heading,  numbers 
 
-            ' create a arena, defining a page
-            Dim arena As Obmevel.PDF.Page = pdf.Pages.AddPage()
-            arena.Graphics.Brush = New SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
-            arena.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
-            arena.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            ' create a page
+            Dim pdfPage As Obmevel.PDF.Page = pdf.Pages.AddPage()
+            pdfPage.Graphics.Brush = New SolidBrush(System.Drawing.Color.FromArgb(250, 250, 250))
+            pdfPage.Graphics.Pen = New System.Drawing.Pen(System.Drawing.Color.Gray)
+            pdfPage.Graphics.DrawRoundRect(20, 25, 570, 170, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -418,7 +418,7 @@ Public Class ReturnNoteConfirmDialog
                 Dim ms = New MemoryStream(bytes)
                 ms.Position = 0
                 Dim img = Image.FromStream(ms)
-                arena.Graphics.DrawImage(img, 100, 385, 50, img.Width, img.Height, System.Drawing.Color.White)
+                pdfPage.Graphics.DrawImage(img, 100, 385, 50, img.Width, img.Height, System.Drawing.Color.White)
                 logoWidth = img.Width
             End If
 
@@ -428,16 +428,16 @@ Public Class ReturnNoteConfirmDialog
             ' adrFr must already be set by printLoadData, so SaveAsPDF only follows preSaveChecks.
             txt.AddContent(Addresses.AddressString(dtCmpAdr, "", adrFr, False))
             txt.Width = 570
-            txt.Measure(arena.Graphics)
+            txt.Measure(pdfPage.Graphics)
             txt.Left = 30
             txt.Top = 50
-            txt.Draw(arena.Graphics)
+            txt.Draw(pdfPage.Graphics)
 
-            arena.Graphics.Font = New Font("Arial", 7)
-            arena.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
-            arena.Graphics.DrawString(30, 180, "Date:  " & Now.ToString(settings.getDisplayDateformat) & "         No: " & m_NoteNo)
+            pdfPage.Graphics.Font = New Font("Arial", 7)
+            pdfPage.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.DrawString(30, 180, "Date:  " & Now.ToString(settings.getDisplayDateformat) & "         No: " & m_NoteNo)
 
-            arena.Graphics.DrawRoundRect(20, 195, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
+            pdfPage.Graphics.DrawRoundRect(20, 195, 570, 115, 5, 5, Obmevel.Drawing.PaintMode.Stroke)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -450,10 +450,10 @@ Public Class ReturnNoteConfirmDialog
             txt.Spacings.Bottom = 10
             txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
             txt.Width = 280
-            txt.Measure(arena.Graphics)
+            txt.Measure(pdfPage.Graphics)
             txt.Left = 30
             txt.Top = 205
-            txt.Draw(arena.Graphics)
+            txt.Draw(pdfPage.Graphics)
 
             'Part 2 lines table
             Dim bFirstPage As Boolean = True
@@ -595,7 +595,7 @@ Public Class ReturnNoteConfirmDialog
                     ' just added.
                     linesTbl.DropLayout()
                     linesTbl.Width = 570
-                    linesTbl.Measure(arena.Graphics)
+                    linesTbl.Measure(pdfPage.Graphics)
 
                     ' Each row is added and the table is re-measured. If its bottom plus 50 passes
                     ' PageLowerLimit, the row is removed, the table is drawn and a new page is
@@ -607,16 +607,16 @@ Public Class ReturnNoteConfirmDialog
                         linesTbl.Rows.Remove(linesTbl.Rows.Size - 1)
                         linesTbl.DropLayout()
                         linesTbl.Width = 570
-                        linesTbl.Measure(arena.Graphics)
-                        linesTbl.Draw(arena.Graphics)
+                        linesTbl.Measure(pdfPage.Graphics)
+                        linesTbl.Draw(pdfPage.Graphics)
 
                         ' Create a new page
-                        arena = pdf.Pages.AddPage()
+                        pdfPage = pdf.Pages.AddPage()
                         bNew = True
                     End If
                 Next
 
-                linesTbl.Draw(arena.Graphics)
+                linesTbl.Draw(pdfPage.Graphics)
                 ' The totals block starts 5 below the table plus 5 more. With no lines it starts
                 ' at 320, just under the address box that ends at 310.
                 sCumulativePos = CInt(linesTbl.Top + linesTbl.Height + 5) '  set top of table
@@ -631,21 +631,21 @@ Public Class ReturnNoteConfirmDialog
             ' The description, rule and totals need about 110 below this point. Otherwise they
             ' move to a new page at 50.
             If sCumulativePos + 110 > PageLowerLimit Then ' convert to distance below bottom margin push down to next page
-                arena = pdf.Pages.AddPage()
+                pdfPage = pdf.Pages.AddPage()
                 sCumulativePos = 50
             End If
 
-            arena.Graphics.Font = New Font("Arial", 8, System.Drawing.FontStyle.Bold)
-            arena.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
-            arena.Graphics.DrawString(25, sCumulativePos, "Description:")
+            pdfPage.Graphics.Font = New Font("Arial", 8, System.Drawing.FontStyle.Bold)
+            pdfPage.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.DrawString(25, sCumulativePos, "Description:")
 
-            arena.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Regular)
-            arena.Graphics.DrawString(25, sCumulativePos + 12, txtNotes.Text)
+            pdfPage.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.DrawString(25, sCumulativePos + 12, txtNotes.Text)
 
             'mark the lines
-            arena.Graphics.Brush = System.Drawing.Brushes.LightGray
+            pdfPage.Graphics.Brush = System.Drawing.Brushes.LightGray
 
-            arena.Graphics.DrawLine(25, sCumulativePos + 35, arena.Width - 25, sCumulativePos + 35)
+            pdfPage.Graphics.DrawLine(25, sCumulativePos + 35, pdfPage.Width - 25, sCumulativePos + 35)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
 
@@ -659,10 +659,10 @@ Public Class ReturnNoteConfirmDialog
             txt.Spacings.Bottom = 10
             txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Left
             txt.Width = 70
-            txt.Measure(arena.Graphics)
-            txt.Left = arena.Width - 170
+            txt.Measure(pdfPage.Graphics)
+            txt.Left = pdfPage.Width - 170
             txt.Top = sCumulativePos + 40
-            txt.Draw(arena.Graphics)
+            txt.Draw(pdfPage.Graphics)
 
             txt = New Obmevel.Drawing.Layout.Text.Text
             txt.Interval = 2
@@ -678,30 +678,30 @@ Public Class ReturnNoteConfirmDialog
             txt.Spacings.Bottom = 10
             txt.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
             txt.Width = 70
-            txt.Measure(arena.Graphics)
-            txt.Left = arena.Width - 100
+            txt.Measure(pdfPage.Graphics)
+            txt.Left = pdfPage.Width - 100
             txt.Top = sCumulativePos + 40
-            txt.Draw(arena.Graphics)
+            txt.Draw(pdfPage.Graphics)
 
-            arena.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Regular)
-            arena.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
+            pdfPage.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.Brush = New SolidBrush(System.Drawing.Color.Black)
 
-            arena.Graphics.DrawString(25, sCumulativePos + 40, tfi.taxableCodesAsString)
+            pdfPage.Graphics.DrawString(25, sCumulativePos + 40, tfi.taxableCodesAsString)
 
-            arena.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Italic)
+            pdfPage.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Italic)
 
 
-            arena.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Regular)
+            pdfPage.Graphics.Font = New Font("Arial", 7, System.Drawing.FontStyle.Regular)
 
 
             ' Footers are added after every page exists so the page count is final. lNum is passed
             ' 1-based.
             Dim lNum As Integer = 0
             While lNum < pdf.Pages.Content.Size
-                arena = pdf.Pages.Content(lNum)
+                pdfPage = pdf.Pages.Content(lNum)
                 lNum += 1
-                pdfFunctions.StandFooter(txt, lNum, pdf.Pages.Content.Size, arena, -1)
-                arena.Graphics.Flush()
+                pdfFunctions.StandFooter(txt, lNum, pdf.Pages.Content.Size, pdfPage, -1)
+                pdfPage.Graphics.Flush()
             End While
 
             ' A missing chosen folder falls back to the ledger default. The replaced filepath is

@@ -326,9 +326,9 @@ Partial Public Class SalesInvoicePage
     ''' </summary>
     Private Sub loadIndex()
         Try
-            Dim studioSvc As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
-            dtIndex = studioSvc.sjloadShippingRefs(m_ShipID, My.Settings.UserID, globals1.m_UserS)
-            CType(studioSvc, System.ServiceModel.Channels.IChannel).Close()
+            Dim serviceChannel As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            dtIndex = serviceChannel.sjloadShippingRefs(m_ShipID, My.Settings.UserID, globals1.m_UserS)
+            CType(serviceChannel, System.ServiceModel.Channels.IChannel).Close()
             lf = 0
             cmbAccountIDs.ItemsSource = dtIndex.DefaultView
             cmbAccountIDs.ToolTip = Strings1.RecordsFound(cmbAccountIDs.Items.Count)
@@ -409,9 +409,9 @@ Partial Public Class SalesInvoicePage
             If nForm.retnAccountID <= 0 Then Exit Sub
             Dim idSL = cmbAccountIDs.SelectedIndex
             Dim refID = Convert.ToInt32(dtIndex.Rows(idSL).Item("RefID"))
-            Dim studioSvc As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
-            Dim i = studioSvc.sjChangeAccountBeforeInvoicing(getUpdateCustomerTable, refID, nForm.retnAccountID, My.Settings.UserID, globals1.m_UserS)
-            CType(studioSvc, System.ServiceModel.Channels.IChannel).Close()
+            Dim serviceChannel As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            Dim i = serviceChannel.sjChangeAccountBeforeInvoicing(getUpdateCustomerTable, refID, nForm.retnAccountID, My.Settings.UserID, globals1.m_UserS)
+            CType(serviceChannel, System.ServiceModel.Channels.IChannel).Close()
             ' The service reports success with 99. The index row is updated in place with lf at 0,
             ' so no reload fires mid-update. The new account's tax location replaces the old one
             ' when its balance row is found.
@@ -512,9 +512,9 @@ Partial Public Class SalesInvoicePage
                 dtPayment.Clear()
 
                 Dim dt As New DataTable
-                Dim studioSvc As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
-                dt = studioSvc.rjLoadAvailableReturnsForInvoicePayment(acctyID, 3, My.Settings.UserID, globals1.m_UserS).Copy
-                CType(studioSvc, System.ServiceModel.Channels.IChannel).Close()
+                Dim serviceChannel As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+                dt = serviceChannel.rjLoadAvailableReturnsForInvoicePayment(acctyID, 3, My.Settings.UserID, globals1.m_UserS).Copy
+                CType(serviceChannel, System.ServiceModel.Channels.IChannel).Close()
 
                 ' idx is reused as the loop variable here; the selected index is not needed after
                 ' AccountID is read.
@@ -746,16 +746,16 @@ Partial Public Class SalesInvoicePage
 
                 dtPreview.Clear()
                 Cursor = Cursors.Wait
-                Dim studioSvc As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+                Dim serviceChannel As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
                 ' StatusID 5 fetches lines by shipment RefID. StatusID 34 fetches by account,
                 ' status, ship method and address together. Any other status fetches nothing,
                 ' leaving dtPreview cleared.
                 If Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")) = 5 Then
-                    dtPreview = studioSvc.sjloadShippingRefDetails(Convert.ToInt32(dtIndex.Rows(idx).Item("RefID")), 0, 0, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0)
+                    dtPreview = serviceChannel.sjloadShippingRefDetails(Convert.ToInt32(dtIndex.Rows(idx).Item("RefID")), 0, 0, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0)
                 ElseIf Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")) = 34 Then
-                    dtPreview = studioSvc.sjloadShippingRefDetails(0, Convert.ToInt32(dtIndex.Rows(idx).Item("AccountID")), Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")), Convert.ToInt32(dtIndex.Rows(idx).Item("ShipMethodID")), Convert.ToInt32(dtIndex.Rows(idx).Item("AddressID")), My.Settings.UserID, globals1.m_UserS).Tables(0)
+                    dtPreview = serviceChannel.sjloadShippingRefDetails(0, Convert.ToInt32(dtIndex.Rows(idx).Item("AccountID")), Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")), Convert.ToInt32(dtIndex.Rows(idx).Item("ShipMethodID")), Convert.ToInt32(dtIndex.Rows(idx).Item("AddressID")), My.Settings.UserID, globals1.m_UserS).Tables(0)
                 End If
-                CType(studioSvc, System.ServiceModel.Channels.IChannel).Close()
+                CType(serviceChannel, System.ServiceModel.Channels.IChannel).Close()
                 Cursor = Cursors.Arrow
 
                 If Convert.ToInt32(dtIndex.Rows(idx).Item("Loaded")) = 0 Then
@@ -781,13 +781,13 @@ Partial Public Class SalesInvoicePage
                 If Convert.ToInt32(dtIndex.Rows(idx).Item("Loaded")) = 0 Then
                     Dim dt As New DataTable
                     Cursor = Cursors.Wait
-                    Dim studioSvc As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+                    Dim serviceChannel As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
                     If Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")) = 5 Then
-                        dt = studioSvc.sjloadShippingRefDetails(Convert.ToInt32(dtIndex.Rows(idx).Item("RefID")), 0, 0, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0)
+                        dt = serviceChannel.sjloadShippingRefDetails(Convert.ToInt32(dtIndex.Rows(idx).Item("RefID")), 0, 0, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0)
                     ElseIf Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")) = 34 Then
-                        dt = studioSvc.sjloadShippingRefDetails(0, Convert.ToInt32(dtIndex.Rows(idx).Item("AccountID")), Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")), Convert.ToInt32(dtIndex.Rows(idx).Item("ShipMethodID")), Convert.ToInt32(dtIndex.Rows(idx).Item("AddressID")), My.Settings.UserID, globals1.m_UserS).Tables(0)
+                        dt = serviceChannel.sjloadShippingRefDetails(0, Convert.ToInt32(dtIndex.Rows(idx).Item("AccountID")), Convert.ToInt32(dtIndex.Rows(idx).Item("StatusID")), Convert.ToInt32(dtIndex.Rows(idx).Item("ShipMethodID")), Convert.ToInt32(dtIndex.Rows(idx).Item("AddressID")), My.Settings.UserID, globals1.m_UserS).Tables(0)
                     End If
-                    CType(studioSvc, System.ServiceModel.Channels.IChannel).Close()
+                    CType(serviceChannel, System.ServiceModel.Channels.IChannel).Close()
                     Cursor = Cursors.Arrow
                     For Each drr As DataRow In dt.Rows
                         dtPreview.ImportRow(drr)
@@ -1328,9 +1328,9 @@ Partial Public Class SalesInvoicePage
 
         Dim invID As String = ""
         Try
-            Dim studioSvc As ICompany = globals1.ChannelFactoryC.CreateChannel
-            invID = studioSvc.sjGetInvID(My.Settings.AccountID, My.Settings.UserID, globals1.m_UserS)
-            CType(studioSvc, System.ServiceModel.Channels.IChannel).Close()
+            Dim serviceChannel As ICompany = globals1.ChannelFactoryC.CreateChannel
+            invID = serviceChannel.sjGetInvID(My.Settings.AccountID, My.Settings.UserID, globals1.m_UserS)
+            CType(serviceChannel, System.ServiceModel.Channels.IChannel).Close()
         Catch ex As Exception
             Dim s = Title + " , Error  - unable to get Invoice No "
             ErrorLog.WriteMsg(s, ex, False)

@@ -325,10 +325,10 @@ Public Class TaxLocationPage2
         '-----------------------------------------------
         Try
 
-            Dim LocFacade As ICompany
-            LocFacade = ChannelFactoryC.CreateChannel
-            dsIndex = LocFacade.loadTaxLocationsCodes("loc_admin", m_LocationID, My.Settings.UserID, m_UserS)
-            CType(LocFacade, ICommunicationObject).Close()
+            Dim companyChannel As ICompany
+            companyChannel = ChannelFactoryC.CreateChannel
+            dsIndex = companyChannel.loadTaxLocationsCodes("loc_admin", m_LocationID, My.Settings.UserID, m_UserS)
+            CType(companyChannel, ICommunicationObject).Close()
 
             ' TaxCodeID is the SelectedValuePath, so btnDeleteDefaultTaxCode_Click reads the
             ' selected row's ID through SelectedValue.
@@ -633,10 +633,10 @@ Public Class TaxLocationPage2
 
             Try
 
-                Dim LocFacade As ICompany
-                LocFacade = ChannelFactoryC.CreateChannel
-                Dim result As Integer = LocFacade.TaxLocationUpdate(m_LocationID, "", "", "delete", My.Settings.UserID, m_UserS)
-                CType(LocFacade, ICommunicationObject).Close()
+                Dim companyChannel As ICompany
+                companyChannel = ChannelFactoryC.CreateChannel
+                Dim result As Integer = companyChannel.TaxLocationUpdate(m_LocationID, "", "", "delete", My.Settings.UserID, m_UserS)
+                CType(companyChannel, ICommunicationObject).Close()
                 ' A result of 0 means the service rejected the change. The cursor is then left as
                 ' set, and nothing local changes.
                 If result = 0 Then
@@ -698,10 +698,10 @@ Public Class TaxLocationPage2
         Try
 
             Me.Cursor = Cursors.Wait
-            Dim LocFacade As ICompany
-            LocFacade = ChannelFactoryC.CreateChannel
-            Dim result As Integer = LocFacade.TaxLocationUpdate(m_LocationID, txtTagNo.Text, txtTagName.Text, "update", My.Settings.UserID, m_UserS)
-            CType(LocFacade, ICommunicationObject).Close()
+            Dim companyChannel As ICompany
+            companyChannel = ChannelFactoryC.CreateChannel
+            Dim result As Integer = companyChannel.TaxLocationUpdate(m_LocationID, txtTagNo.Text, txtTagName.Text, "update", My.Settings.UserID, m_UserS)
+            CType(companyChannel, ICommunicationObject).Close()
             If result = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
                 Exit Sub
@@ -750,12 +750,12 @@ Public Class TaxLocationPage2
 
         Try
             Me.Cursor = Cursors.Wait
-            Dim LocFacade As ICompany
-            LocFacade = ChannelFactoryC.CreateChannel
+            Dim companyChannel As ICompany
+            companyChannel = ChannelFactoryC.CreateChannel
             ' For an insert, the service returns the new location ID, and 0 means it failed. On
             ' success the ID becomes the current location and getHeader reloads the page for it.
-            m_LocationID = LocFacade.TaxLocationUpdate(0, txtTagNo.Text, txtTagName.Text, "insert", My.Settings.UserID, m_UserS)
-            CType(LocFacade, ICommunicationObject).Close()
+            m_LocationID = companyChannel.TaxLocationUpdate(0, txtTagNo.Text, txtTagName.Text, "insert", My.Settings.UserID, m_UserS)
+            CType(companyChannel, ICommunicationObject).Close()
             If m_LocationID = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
                 Exit Sub
@@ -814,11 +814,11 @@ Public Class TaxLocationPage2
             Next
 
 
-            Dim LocFacade As ICompany
-            LocFacade = ChannelFactoryC.CreateChannel
-            Dim result As Integer = LocFacade.TaxLocationsTaxCodesUpdate(m_LocationID, CType(dtTaxCodes.Rows(cmbCodes.SelectedIndex).Item("TaxCodeID"), Int32), _
+            Dim companyChannel As ICompany
+            companyChannel = ChannelFactoryC.CreateChannel
+            Dim result As Integer = companyChannel.TaxLocationsTaxCodesUpdate(m_LocationID, CType(dtTaxCodes.Rows(cmbCodes.SelectedIndex).Item("TaxCodeID"), Int32), _
                     "insert", My.Settings.UserID, m_UserS)
-            CType(LocFacade, ICommunicationObject).Close()
+            CType(companyChannel, ICommunicationObject).Close()
 
             If result = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
@@ -870,11 +870,11 @@ Public Class TaxLocationPage2
 
                 Dim taxCodeDelete As DataRowView = CType(dgTaxCodes1.SelectedItem, DataRowView)
 
-                Dim LocFacade As ICompany
-                LocFacade = ChannelFactoryC.CreateChannel
-                Dim result As Integer = LocFacade.TaxLocationsTaxCodesUpdate(m_LocationID, taxCodeRecordID, _
+                Dim companyChannel As ICompany
+                companyChannel = ChannelFactoryC.CreateChannel
+                Dim result As Integer = companyChannel.TaxLocationsTaxCodesUpdate(m_LocationID, taxCodeRecordID, _
                     "delete", My.Settings.UserID, m_UserS)
-                CType(LocFacade, ICommunicationObject).Close()
+                CType(companyChannel, ICommunicationObject).Close()
 
                 If result = 0 Then
                     txtCaptionText.Text = StringsE.TrnFailedAtServer
@@ -1001,13 +1001,13 @@ Public Class TaxLocationPage2
             Me.Cursor = Cursors.Wait
 
 
-            Dim LocFacade As ICompany
-            LocFacade = ChannelFactoryC.CreateChannel
+            Dim companyChannel As ICompany
+            companyChannel = ChannelFactoryC.CreateChannel
             ' The selected index of cmbItemCodes is used to pick a row of dtTaxCodes. This relies
             ' on dtTaxCodes being a copy of the same cached table that cmbItemCodes lists, in the
             ' same row order.
-            Dim result As Integer = LocFacade.ItemTaxCodesUpdate(itemno, m_LocationID, CType(dtTaxCodes.Rows(cmbItemCodes.SelectedIndex).Item("TaxCodeID"), Int32), "insert", My.Settings.UserID, m_UserS)
-            CType(LocFacade, ICommunicationObject).Close()
+            Dim result As Integer = companyChannel.ItemTaxCodesUpdate(itemno, m_LocationID, CType(dtTaxCodes.Rows(cmbItemCodes.SelectedIndex).Item("TaxCodeID"), Int32), "insert", My.Settings.UserID, m_UserS)
+            CType(companyChannel, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
 
             If result = 0 Then
@@ -1062,11 +1062,11 @@ Public Class TaxLocationPage2
                 Dim itemnumber As String = itemDelete.Item("ItemNumber")
                 Dim taxcode As String = itemDelete.Item("TaxCode")
 
-                Dim LocFacade As ICompany
-                LocFacade = ChannelFactoryC.CreateChannel
-                Dim result As Integer = LocFacade.ItemTaxCodesUpdate(itemnumber, m_LocationID, CType(taxCodeRecordID, Int32), _
+                Dim companyChannel As ICompany
+                companyChannel = ChannelFactoryC.CreateChannel
+                Dim result As Integer = companyChannel.ItemTaxCodesUpdate(itemnumber, m_LocationID, CType(taxCodeRecordID, Int32), _
                     "delete", My.Settings.UserID, m_UserS)
-                CType(LocFacade, ICommunicationObject).Close()
+                CType(companyChannel, ICommunicationObject).Close()
 
                 If result = 0 Then
                     txtCaptionText.Text = StringsE.TrnFailedAtServer

@@ -449,18 +449,18 @@ Partial Public Class DatabaseBackupWindow
         End If
         Try
             Dim databaseFile As New RelocateFile
-            Dim digrafmaFile As New RelocateFile
+            Dim logFile As New RelocateFile
             ' These logical names must exist in the backup set being restored, or the server
             ' rejects the move.
             databaseFile.LogicalFileName = settingsDL.CurrentDB
-            digrafmaFile.LogicalFileName = settingsDL.CurrentDB & "_Log"
+            logFile.LogicalFileName = settingsDL.CurrentDB & "_Log"
 
             databaseFile.PhysicalFileName = currentDatabaseFilePath
 
             ' The log file goes in the data file's folder, so "C:\Data\Sales.mdf" gives
             ' "C:\Data\Sales_log.ldf". If loadDBIndex never found the current database this path
             ' is empty, LastIndexOfAny returns -1, Substring throws and the failure is logged.
-            digrafmaFile.PhysicalFileName = currentDatabaseFilePath.Substring(0, currentDatabaseFilePath.LastIndexOfAny("\")) & "\" & settingsDL.CurrentDB & "_log.ldf"
+            logFile.PhysicalFileName = currentDatabaseFilePath.Substring(0, currentDatabaseFilePath.LastIndexOfAny("\")) & "\" & settingsDL.CurrentDB & "_log.ldf"
 
 
             'Restore the database
@@ -482,7 +482,7 @@ Partial Public Class DatabaseBackupWindow
             Next db
 
             sqlRs.RelocateFiles.Add(databaseFile)
-            sqlRs.RelocateFiles.Add(digrafmaFile)
+            sqlRs.RelocateFiles.Add(logFile)
             sqlRs.NoRecovery = False
 
             sqlRs.Action = RestoreActionType.Database

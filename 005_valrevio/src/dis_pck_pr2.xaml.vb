@@ -1188,11 +1188,11 @@ Partial Public Class PickListPage
         Dim qty As Integer = drv("Pick")
         Try
             If qty > 1 Then
-                Dim llapResult As Integer
+                Dim serviceResult As Integer
                 Dim mychannel As gartara.IOperations = ChannelFactoryOp.CreateChannel()
-                llapResult = mychannel.PickSerialiseLine(CInt(drv("PickID")), My.Settings.UserID, m_UserS)
+                serviceResult = mychannel.PickSerialiseLine(CInt(drv("PickID")), My.Settings.UserID, m_UserS)
                 CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
-                If llapResult < 99 Then
+                If serviceResult < 99 Then
                     txtCaptionText.Text = StringsE.TrnFailedAtServer
                     Exit Sub
                 End If
@@ -1440,11 +1440,11 @@ Partial Public Class PickListPage
     ''' </summary>
     Private Sub UpdateSerialPickStatus(isPicked As Boolean, SerialID As Integer, rowID As Integer)
         Try
-            Dim llapResult As Integer
+            Dim serviceResult As Integer
             Dim updateType As Integer = 0
             If isPicked Then updateType = 1
             Dim mychannel As gartara.IOperations = ChannelFactoryOp.CreateChannel()
-            llapResult = mychannel.SerialHeaderUpdate(SerialID, rowID, "", "", updateType, "update_pickstatus", My.Settings.UserID, m_UserS)
+            serviceResult = mychannel.SerialHeaderUpdate(SerialID, rowID, "", "", updateType, "update_pickstatus", My.Settings.UserID, m_UserS)
             CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
         Catch ex As Exception
             Dim str As String

@@ -83,9 +83,9 @@ Public Class ImportItemLocationsPage
 
     Private Sub getHelpFile()
 
-        Dim fenster As New ManualWindow(UserManual.NewRecordsIndex, Me.WindowTitle)
-        fenster.WindowStartupLocation = WindowStartupLocation.CenterScreen
-        fenster.Show()
+        Dim helpWindow As New ManualWindow(UserManual.NewRecordsIndex, Me.WindowTitle)
+        helpWindow.WindowStartupLocation = WindowStartupLocation.CenterScreen
+        helpWindow.Show()
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)

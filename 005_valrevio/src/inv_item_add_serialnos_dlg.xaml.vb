@@ -27,10 +27,10 @@ Partial Public Class AddSerialNosDialog
     End Sub
     Private Sub btngetSystemSerialNo_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
         Try
-            Dim aertyt As Button = e.Source
+            Dim clickedButton As Button = e.Source
             ' Clicking a button inside a row does not select that row. Selecting its container
             ' first makes SelectedItem the row whose button was clicked.
-            Dim lvi As ListViewItem = (TryCast(ItemsControl.ContainerFromElement(Me.lv1, aertyt), ListViewItem))
+            Dim lvi As ListViewItem = (TryCast(ItemsControl.ContainerFromElement(Me.lv1, clickedButton), ListViewItem))
             If lvi IsNot Nothing Then lvi.IsSelected = True
             ' If no container is found, SelectedItem may be an earlier row or Nothing. With
             ' Nothing, the next assignment throws and the error is logged.

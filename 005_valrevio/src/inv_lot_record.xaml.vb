@@ -830,9 +830,9 @@ Partial Public Class LotRecordPage
         ' The service is asked by ID whenever one is known; the number is sent only for a typed
         ' search.
         If m_RecordID > 0 Then m_recordNo = ""
-        Dim Render1 As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
-        ds = Render1.LotRecord(m_RecordID, m_recordNo, "header_locations_activity", My.Settings.UserID, m_UserS)
-        CType(Render1, ICommunicationObject).Close()
+        Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
+        ds = lotChannel.LotRecord(m_RecordID, m_recordNo, "header_locations_activity", My.Settings.UserID, m_UserS)
+        CType(lotChannel, ICommunicationObject).Close()
 
         ' More than one header row means the typed number matched several lots. The chosen KeyID
         ' then drives a second call, and that call clears m_recordNo through the check above.
@@ -946,9 +946,9 @@ Partial Public Class LotRecordPage
             Try
                 Me.Cursor = Cursors.Wait
                 Dim recs As Integer
-                Dim Render1 As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
-                recs = Render1.LotHeaderUpdate(m_RecordID, 0, "", "", "delete_record_all", My.Settings.UserID, m_UserS)
-                CType(Render1, ICommunicationObject).Close()
+                Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
+                recs = lotChannel.LotHeaderUpdate(m_RecordID, 0, "", "", "delete_record_all", My.Settings.UserID, m_UserS)
+                CType(lotChannel, ICommunicationObject).Close()
                 Me.Cursor = Cursors.Arrow
                 ' Zero rows changed means the server did not act; the page keeps its state so the
                 ' user can try again.
@@ -971,9 +971,9 @@ Partial Public Class LotRecordPage
         Try
             Me.Cursor = Cursors.Wait
             Dim recs As Integer
-            Dim Render1 As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
-            recs = Render1.LotHeaderUpdate(m_RecordID, 0, "", m_recordNo, "update", My.Settings.UserID, m_UserS)
-            CType(Render1, ICommunicationObject).Close()
+            Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
+            recs = lotChannel.LotHeaderUpdate(m_RecordID, 0, "", m_recordNo, "update", My.Settings.UserID, m_UserS)
+            CType(lotChannel, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
             If recs = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
@@ -996,9 +996,9 @@ Partial Public Class LotRecordPage
             Try
                 Me.Cursor = Cursors.Wait
                 Dim recs As Integer
-                Dim Render1 As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
-                recs = Render1.LotHeaderUpdate(m_RecordID, 0, "", "", "update_completed", My.Settings.UserID, m_UserS)
-                CType(Render1, ICommunicationObject).Close()
+                Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
+                recs = lotChannel.LotHeaderUpdate(m_RecordID, 0, "", "", "update_completed", My.Settings.UserID, m_UserS)
+                CType(lotChannel, ICommunicationObject).Close()
                 Me.Cursor = Cursors.Arrow
                 ' Zero rows changed means the server did not complete the lot.
                 If recs = 0 Then
@@ -1110,11 +1110,11 @@ Partial Public Class LotRecordPage
     End Sub
     Private Sub loadCustomerActivity()
         Try
-            Dim Render1 As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
+            Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
             ' Replaces dtAccountRecords, which copy, Excel and print use for every tab except
             ' Details.
-            dtAccountRecords = Render1.LotRecord(m_RecordID, "", "customer_shipments", My.Settings.UserID, m_UserS).Tables(0)
-            CType(Render1, ICommunicationObject).Close()
+            dtAccountRecords = lotChannel.LotRecord(m_RecordID, "", "customer_shipments", My.Settings.UserID, m_UserS).Tables(0)
+            CType(lotChannel, ICommunicationObject).Close()
             ' Hidden so the print loop skips the IDs. The Work Order and Issue No cells still read
             ' them through Tag.
             dtAccountRecords.Columns("WorkOrderID").ColumnMapping = MappingType.Hidden
@@ -1150,9 +1150,9 @@ Partial Public Class LotRecordPage
     End Sub
     Private Sub loadSupplierActivity()
         Try
-            Dim Render1 As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
-            dtAccountRecords = Render1.LotRecord(m_RecordID, "", "supplier_deliveries", My.Settings.UserID, m_UserS).Tables(0)
-            CType(Render1, ICommunicationObject).Close()
+            Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
+            dtAccountRecords = lotChannel.LotRecord(m_RecordID, "", "supplier_deliveries", My.Settings.UserID, m_UserS).Tables(0)
+            CType(lotChannel, ICommunicationObject).Close()
             ' Hidden so the print loop skips it; the Job No cell still reads it through Tag.
             dtAccountRecords.Columns("JobNoID").ColumnMapping = MappingType.Hidden
 

@@ -56,9 +56,9 @@ Partial Public Class InventoryIndexPage
 
     Private Sub btnOK_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim dstn As New InventoryMainPage
-        leNv.Navigate(dstn)
+        navService.Navigate(dstn)
 
     End Sub
 
@@ -144,13 +144,13 @@ Partial Public Class InventoryIndexPage
         ' skips the reload.
         KeepAlive = True
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
         ' Marks the ID as visited; the colour lasts only because KeepAlive holds this instance.
         tb.Foreground = Brushes.DarkRed
 
         ' CInt throws on an empty or non-numeric Tag, and this handler has no Catch.
         Dim dstn As New PlantSetupPage(CInt(IDlv), 1)
-        leNv.Navigate(dstn)
+        navService.Navigate(dstn)
         e.Handled = True
     End Sub
 
@@ -166,20 +166,20 @@ Partial Public Class InventoryIndexPage
 
     Private Sub btnNewRecord_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
 
         ' An ID of 0 opens a blank setup page for a new warehouse. KeepAlive is not set here, so
         ' Back may rebuild this page.
         Dim mmbr As New PlantSetupPage(0, 1)
-        leNv.Navigate(mmbr)
+        navService.Navigate(mmbr)
         e.Handled = True
     End Sub
 
     Private Sub hyperLinkInventoryItemTransactions_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim dstn As New ReportComboPage(ReportEnums.RptCombo3.InventoryItemTransactions, 0)
-        leNv.Navigate(dstn)
+        navService.Navigate(dstn)
         e.Handled = True
 
     End Sub
@@ -198,9 +198,9 @@ Partial Public Class InventoryIndexPage
     End Sub
     Private Sub Click_Nav_ImportLocations(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim prln As New ImportItemLocationsPage(1)
-        leNv.Navigate(prln)
+        navService.Navigate(prln)
         e.Handled = True
     End Sub
 
@@ -213,17 +213,17 @@ Partial Public Class InventoryIndexPage
 
     Private Sub hyperLotNos_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim dstn As New ReportPage(gartara.ReportEnums.ReportKind.LotNumbers, 0, "")
-        leNv.Navigate(dstn)
+        navService.Navigate(dstn)
 
     End Sub
 
     Private Sub hyperSerialNos_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim leNv As NavigationService = NavigationService.GetNavigationService(Me)
+        Dim navService As NavigationService = NavigationService.GetNavigationService(Me)
         Dim dstn As New ReportPage(gartara.ReportEnums.ReportKind.SerialNumbers, 0, "")
-        leNv.Navigate(dstn)
+        navService.Navigate(dstn)
 
     End Sub
 

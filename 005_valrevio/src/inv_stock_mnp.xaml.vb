@@ -267,8 +267,8 @@ Partial Public Class StockTakePage2
         Dim l = DirectCast(lv1.SelectedItem, System.Data.DataRowView)
 
         Dim n As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim myboject As New ItemLocationsPage("", CInt(lv1.SelectedValue), l.Item("StockTake"))
-        n.Navigate(myboject)
+        Dim targetPage As New ItemLocationsPage("", CInt(lv1.SelectedValue), l.Item("StockTake"))
+        n.Navigate(targetPage)
     End Sub
 
     Private Sub hyperLineStockTakeVariances_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -280,8 +280,8 @@ Partial Public Class StockTakePage2
         End If
         'open frame
         Dim n As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim myboject As New StockTakeReportPage(CInt(lv1.SelectedValue))
-        n.Navigate(myboject)
+        Dim targetPage As New StockTakeReportPage(CInt(lv1.SelectedValue))
+        n.Navigate(targetPage)
     End Sub
     Private Sub MouseUp_HyperLinkStockTake(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs)
         'open item Summary

@@ -686,7 +686,7 @@ Public Class PurchaseOrderConfirmDialog
             Next
             Dim first As Boolean = True
             ' The page height is the lower limit for the table and the summary.
-            Dim b2waProposal As Single = p2.Height
+            Dim pageHeight As Single = p2.Height
             Dim Newpage As Boolean = True
             Dim l As Integer = 0
             Dim pagetot As Integer = doc.Pages.Content.Size
@@ -901,7 +901,7 @@ Public Class PurchaseOrderConfirmDialog
                 eT.Measure(p2.Graphics)
                 ' If enough space OK to continue, BUT not enough space, then 
                 ' move back a page
-                If eT.Top + eT.Height + 50 > b2waProposal Then
+                If eT.Top + eT.Height + 50 > pageHeight Then
                     ' Stepping l back makes the For loop run this same line again as the first
                     ' data row of the new page.
                     l -= 1
@@ -930,7 +930,7 @@ Public Class PurchaseOrderConfirmDialog
             Dim spaceleft As Integer = eT.Top + eT.Height + 5
             ' The summary and notes need about 120 units. When they do not fit under the table,
             ' they go on a new page at 50.
-            If spaceleft + 120 > b2waProposal Then
+            If spaceleft + 120 > pageHeight Then
                 p2 = doc.Pages.AddPage
                 spaceleft = 50
                 StandardHeaderContinuation(eP, CLabels.PurchaseOrder, PurchaseReference, p2)

@@ -314,10 +314,10 @@ Partial Public Class PurchaseLinesPage
             Me.Cursor = Cursors.Wait
             ' update shipMethod
             Dim rows As Integer
-            Dim chnF_sd As gartara.IOperations
-            chnF_sd = globals2.ChannelFactoryOp.CreateChannel()
-            rows = chnF_sd.poLinesUpdateShipMethodID(dtJobNos, CInt(cmbShipMethod.SelectedValue), My.Settings.UserID, globals1.m_UserS)
-            CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+            Dim opChannel As gartara.IOperations
+            opChannel = globals2.ChannelFactoryOp.CreateChannel()
+            rows = opChannel.poLinesUpdateShipMethodID(dtJobNos, CInt(cmbShipMethod.SelectedValue), My.Settings.UserID, globals1.m_UserS)
+            CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
 
             If rows = 0 Then
                 txtCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -493,10 +493,10 @@ Partial Public Class PurchaseLinesPage
 
         Try
             Dim ds As New DataSet
-            Dim chnF_sd As gartara.IOperations
-            chnF_sd = globals2.ChannelFactoryOp.CreateChannel()
-            ds = chnF_sd.poLinesLoad(m_accountID, m_isPrintMode, m_OptionalAddressIDFilter, m_OptionalShipMethodIDFilter, m_OptionalDSLine, My.Settings.UserID, globals1.m_UserS)
-            CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+            Dim opChannel As gartara.IOperations
+            opChannel = globals2.ChannelFactoryOp.CreateChannel()
+            ds = opChannel.poLinesLoad(m_accountID, m_isPrintMode, m_OptionalAddressIDFilter, m_OptionalShipMethodIDFilter, m_OptionalDSLine, My.Settings.UserID, globals1.m_UserS)
+            CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
             ' A second table, when present, holds the ship-to address shown in the header.
             If ds.Tables.Count = 2 Then
                 readAdrDetails(ds.Tables(1), m_OptionalDSLine)
@@ -668,10 +668,10 @@ Partial Public Class PurchaseLinesPage
                 Me.Cursor = Cursors.Wait
                 Dim rowTrans As DataRowView = dg1.SelectedItem
                 Dim lineNo As String = rowTrans("LineNo")
-                Dim chnF_sd As gartara.IOperations
-                chnF_sd = globals2.ChannelFactoryOp.CreateChannel()
-                Dim rows As Integer = chnF_sd.deleteJobNo(rowTrans("JobNoID"), My.Settings.UserID, globals1.m_UserS)
-                CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+                Dim opChannel As gartara.IOperations
+                opChannel = globals2.ChannelFactoryOp.CreateChannel()
+                Dim rows As Integer = opChannel.deleteJobNo(rowTrans("JobNoID"), My.Settings.UserID, globals1.m_UserS)
+                CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
                 Me.Cursor = Cursors.Arrow
                 If rows = 0 Then
                     txtCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -723,12 +723,12 @@ Partial Public Class PurchaseLinesPage
                 strDateTime = dr("Acknowledged")
             End Try
             dr("Acknowledged") = strDateTime
-            Dim chnF_sd As gartara.IOperations
-            chnF_sd = globals2.ChannelFactoryOp.CreateChannel()
-            Dim bln As Boolean = chnF_sd.poLineUpdate(dr("JobNoID"), dr("Quantity"), dr("StatusID"), dr("Required"), _
+            Dim opChannel As gartara.IOperations
+            opChannel = globals2.ChannelFactoryOp.CreateChannel()
+            Dim bln As Boolean = opChannel.poLineUpdate(dr("JobNoID"), dr("Quantity"), dr("StatusID"), dr("Required"), _
                                                       strDateTime, dr("ContractNo"), dr("POUnitPrice"), dr("AccountNo"), _
                                                       m_isPrintMode, dr("uomID"), My.Settings.UserID, globals1.m_UserS)
-            CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+            CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
             If bln Then
                 setCaptionText()
                 txtCaptionText.Text = dr("LineNo") + " " + pelrirex.Strings1.RecordUpdated()
@@ -761,12 +761,12 @@ Partial Public Class PurchaseLinesPage
             ' or no supplier updates the line in place.
             If m_accountID <> dlg.AccountID AndAlso dlg.AccountID > 0 Then
                 Try
-                    Dim chnF_sd As gartara.IOperations
-                    chnF_sd = globals2.ChannelFactoryOp.CreateChannel()
-                    Dim bln As Boolean = chnF_sd.poLineUpdate(rowTrans("JobNoID"), rowTrans("Quantity"), 1, rowTrans("Required"), _
+                    Dim opChannel As gartara.IOperations
+                    opChannel = globals2.ChannelFactoryOp.CreateChannel()
+                    Dim bln As Boolean = opChannel.poLineUpdate(rowTrans("JobNoID"), rowTrans("Quantity"), 1, rowTrans("Required"), _
                                                               rowTrans("Acknowledged"), dlg.ContractNo, dlg.UnitPrice, _
                                                               dlg.AccountID, False, dlg.uomID, My.Settings.UserID, globals1.m_UserS)
-                    CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+                    CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
                     If bln Then
                         setCaptionText()
                         txtCaptionText.Text = rowTrans("LineNo") + " " + pelrirex.Strings1.RecordUpdated()
@@ -945,8 +945,8 @@ Partial Public Class PurchaseLinesPage
     Private Function validate() As Boolean
         Try
             Dim errCount As Integer = 0
-            Dim chnF_sd As gartara.IOperations
-            chnF_sd = globals2.ChannelFactoryOp.CreateChannel()
+            Dim opChannel As gartara.IOperations
+            opChannel = globals2.ChannelFactoryOp.CreateChannel()
             For Each dr As DataRow In m_dtRecords.Rows
                 ' Errors from an earlier run are cleared first, so a row that has since been
                 ' corrected no longer blocks the save.
@@ -960,12 +960,12 @@ Partial Public Class PurchaseLinesPage
 
                 ' One channel serves every lookup in the loop and is closed after it. A line with
                 ' no server record is counted as invalid.
-                If chnF_sd.loadJobNoDetails(dr("JobNoID"), "", True, My.Settings.UserID, globals1.m_UserS).Tables(0).Rows.Count = 0 Then
+                If opChannel.loadJobNoDetails(dr("JobNoID"), "", True, My.Settings.UserID, globals1.m_UserS).Tables(0).Rows.Count = 0 Then
                     dr.SetColumnError("LineNo", "invalid line number")
                     errCount += 1
                 End If
             Next
-            CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+            CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
             If errCount > 0 Then
                 txtCaptionText.Text = "Records Validated: " + m_dtRecords.Rows.Count.ToString + "  Invalid Lines" + errCount.ToString
                 Return False
@@ -1114,10 +1114,10 @@ Partial Public Class PurchaseLinesPage
             End If
             Me.Cursor = Cursors.Wait
             Dim ds As New DataSet
-            Dim chnF_sd As gartara.ISales
-            chnF_sd = globals3.ChannelFactoryS.CreateChannel()
-            ds = chnF_sd.QuotationAddToDoc(m_dtRecords, displayAs, My.Settings.UserID, globals1.m_UserS).Copy
-            CType(chnF_sd, System.ServiceModel.Channels.IChannel).Close()
+            Dim opChannel As gartara.ISales
+            opChannel = globals3.ChannelFactoryS.CreateChannel()
+            ds = opChannel.QuotationAddToDoc(m_dtRecords, displayAs, My.Settings.UserID, globals1.m_UserS).Copy
+            CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
             ' For detail levels 1 and 2, m_dtRecords is replaced by the table the server returns,
             ' which has the Catalog column read when the PDF is drawn. Level 0 returns before
             ' this, so no Catalog column is needed.

@@ -694,12 +694,12 @@ Partial Public Class SalesReportPage
 
                 If Tot = True Then
 
-                    Dim vvv As DataRow = tmpTable.NewRow
-                    vvv("strAttribute") = dtTypeTotals.Rows(j)("ShipMethod")
+                    Dim totalsRow As DataRow = tmpTable.NewRow
+                    totalsRow("strAttribute") = dtTypeTotals.Rows(j)("ShipMethod")
                     ' A new account's currency symbol from the account dialog applies to these
                     ' totals.
-                    vvv("strAttributeValue") = currSymbol & TotValue.ToString("N2") & " (" & iTot.ToString("N0") & ")"
-                    tmpTable.Rows.Add(vvv)
+                    totalsRow("strAttributeValue") = currSymbol & TotValue.ToString("N2") & " (" & iTot.ToString("N0") & ")"
+                    tmpTable.Rows.Add(totalsRow)
 
                 End If
 
@@ -834,10 +834,10 @@ Partial Public Class SalesReportPage
 
                 If Tot = True Then
 
-                    Dim vvv As DataRow = tmpTable.NewRow
-                    vvv("strAttribute") = dtTypeTotals.Rows(j)("OrderType")
-                    vvv("strAttributeValue") = currSymbol & TotValue.ToString("N2") & " (" & iTot.ToString("N0") & ")"
-                    tmpTable.Rows.Add(vvv)
+                    Dim totalsRow As DataRow = tmpTable.NewRow
+                    totalsRow("strAttribute") = dtTypeTotals.Rows(j)("OrderType")
+                    totalsRow("strAttributeValue") = currSymbol & TotValue.ToString("N2") & " (" & iTot.ToString("N0") & ")"
+                    tmpTable.Rows.Add(totalsRow)
 
                 End If
 

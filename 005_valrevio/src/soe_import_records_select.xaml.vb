@@ -7,10 +7,10 @@ Public Class soe_import_records_select
     Private Sub Page_Loaded(sender As Object, e As System.Windows.RoutedEventArgs)
         ' When the key does not exist yet, OpenSubKey returns Nothing and the box keeps its empty
         ' text; a missing value reads back as "".
-        Dim akiraRegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
-        If Not akiraRegKey Is Nothing Then
-            txtWorkSheetName.Text = akiraRegKey.GetValue("worksheet", "")
-            akiraRegKey.Close()
+        Dim settingsKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
+        If Not settingsKey Is Nothing Then
+            txtWorkSheetName.Text = settingsKey.GetValue("worksheet", "")
+            settingsKey.Close()
         End If
     End Sub
     Private Function validateWorkSheetName() As Boolean
@@ -69,10 +69,10 @@ Public Class soe_import_records_select
     End Sub
     Private Sub saveKeys()
         Try
-            Dim akiraRegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
-            If Not akiraRegKey Is Nothing Then
-                akiraRegKey.SetValue("worksheet", txtWorkSheetName.Text)
-                akiraRegKey.Close()
+            Dim settingsKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
+            If Not settingsKey Is Nothing Then
+                settingsKey.SetValue("worksheet", txtWorkSheetName.Text)
+                settingsKey.Close()
             Else
                 Dim subKey As Microsoft.Win32.RegistryKey
                 ' CreateSubKey also opens an existing key, so only missing levels are created.

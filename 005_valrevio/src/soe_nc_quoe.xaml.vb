@@ -587,8 +587,8 @@ Partial Public Class QuotePage  'create new quotation
     Private Sub btnTemplateIndex_Click(sender As Object, e As RoutedEventArgs)
         KeepAlive = True
         Dim ns As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim e8a As New TemplateIndexPage(ReportEnums.Quotations.Templates)
-        ns.Navigate(e8a)
+        Dim templatesPage As New TemplateIndexPage(ReportEnums.Quotations.Templates)
+        ns.Navigate(templatesPage)
     End Sub
 
     Private Sub btnGo_Click(sender As Object, e As RoutedEventArgs)
