@@ -455,7 +455,7 @@ Public Class AccountListPage
         ' An empty range means there are no rows on this page. The loop below treats
         ' pagerowendcount as exclusive.
         If pagerowstartcount = pagerowendcount Then Exit Sub
-        Dim currentrow, currentcolumn As Int32
+        Dim currentrow As Int32
         currentrow = 2
         Dim toolTipDebtor As String = ""
         Dim toolTipCreditor As String = ""

@@ -226,7 +226,6 @@ Public Class ReconciliationPage
             Dim heightsmall As Single = smallfont.GetHeight(e.Graphics)
             Dim heightTitle As Single = newfont.GetHeight(e.Graphics)
             Dim bottomMargin As Single = 35, colWidth As Integer
-            Dim pagecount As Integer
 
             ' Six equal shares of the printable width. The adjustments -35, -50 and +85 cancel
             ' out, so the six columns fill the width exactly. At 600 units the widths are 65, 50,

@@ -1147,7 +1147,6 @@ Partial Public Class PaymentAdminPage
 
     Private Sub setBody(ByVal columnoffset As Integer, ByVal colspan As Integer)
         ''' set up Rows
-        Dim column As Integer
         Dim actualTableRow As Integer
         ' Row 0 holds the headers and row 1 the separator line, so data starts at row 2.
         Dim currentrow As Integer = 2 ' temp_rows row start

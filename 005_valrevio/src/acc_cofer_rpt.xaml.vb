@@ -186,7 +186,7 @@ Public Class BankTransactionPage
                                                 txtRowCount, lblCurrentPage, lblPageCount,
                                                 hypNext, hypPrevious)
 
-        Dim colspan, counter, columnoffset As Integer
+        Dim counter, columnoffset As Integer
         ' The table's last column is never drawn. PaidIn and PaidOut are inserted in front of it,
         ' so it stays last. The loop index is both the table column and the grid column.
         columnoffset = 2

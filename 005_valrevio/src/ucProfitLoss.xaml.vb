@@ -29,7 +29,6 @@ Partial Public Class TrialBalancePage
         ' accounts posted, counted as two ledger rows per account.
         Try
             Dim strTrnDescription As String = "Balance Transfer"
-            Dim watchdog As Integer = 0
             Dim gp As New glTransactions
 
 
@@ -115,7 +114,6 @@ Partial Public Class TrialBalancePage
         Try
 
             Dim strTrnDescription As String = StringsA.BalanceTransfer
-            Dim watchdog As Integer = 0
             Dim np As New glTransactions
 
             'LOOP THROUGH PREVIEW DATATABLE, CYCLING THROUGH EACH REMAINING PL ACCOUNT AND POST IT TO THE NP ACCOUNT ON THE P&L
