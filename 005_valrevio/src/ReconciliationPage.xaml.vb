@@ -226,7 +226,6 @@ Public Class ReconciliationPage
             Dim heightsmall As Single = smallfont.GetHeight(e.Graphics)
             Dim heightTitle As Single = newfont.GetHeight(e.Graphics)
             Dim bottomMargin As Single = 35, colWidth As Integer
-            Dim pagecount As Integer
 
             ' Six equal shares of the printable width. The adjustments -35, -50 and +85 cancel
             ' out, so the six columns fill the width exactly. At 600 units the widths are 65, 50,
@@ -520,15 +519,15 @@ Public Class ReconciliationPage
         ' Page_Loaded and keeps the current rows.
         KeepAlive = True
         Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim maratham As New BankOtherTransactionPage("DEP")
-        nextpage.Navigate(maratham)
+        Dim targetPage As New BankOtherTransactionPage("DEP")
+        nextpage.Navigate(targetPage)
     End Sub
 
     Private Sub Click_expensesnav_page(ByVal sender As Object, e As RoutedEventArgs)
         KeepAlive = True
         Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-        Dim maratham As New BankOtherTransactionPage("EXP")
-        nextpage.Navigate(maratham)
+        Dim targetPage As New BankOtherTransactionPage("EXP")
+        nextpage.Navigate(targetPage)
     End Sub
 
 
@@ -1432,10 +1431,10 @@ Public Class ReconciliationPage
         KeepAlive = True
         Dim tb As TextBlock = CType(e.Source, TextBlock)
         Dim tag As Integer = CInt(tb.Tag)
-        Dim maratham As New JournalEntryPage(tag)
+        Dim targetPage As New JournalEntryPage(tag)
         KeepAlive = True
         Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-        nextpage.Navigate(maratham)
+        nextpage.Navigate(targetPage)
         tb.Foreground = Brushes.DarkRed
     End Sub
 
