@@ -49,7 +49,7 @@ namespace Obmevel.WMF
             uint header = reader.ReadUInt();
             // Only a file that opens with the placeable-metafile key has the bounds and
             // units-per-inch fields read below; any other input gives a size of 0 by 0.
-            if (header == 0x9AC6CDD7)
+            if (header == Defs.PlaceableKey)
             {
                 // Skips the two bytes between the key and the bounding box.
                 reader.Stream.Position += 2;
@@ -81,7 +81,7 @@ namespace Obmevel.WMF
             Reader reader = new Reader(_stream);
             uint header = reader.ReadUInt();
             //判断元文件头
-            if (header != 0x9AC6CDD7)
+            if (header != Defs.PlaceableKey)
             {
                 return;
             }
@@ -149,25 +149,25 @@ namespace Obmevel.WMF
                 {
                     // The graphics state and the metafile state are saved together, so RestoreDC
                     // can pop both in step.
-                    case 0x001E:                              //SaveDC()
+                    case Defs.Functions.SaveDC:
                         graphics.SaveState();
                         State state = new State();
                         state.Assign(_state);
                         _states.Push(state);
                         break;
-                    case 0x00F7:                              //CreatePalette()
+                    case Defs.Functions.CreatePalette:
                         // Objects that are never drawn still take a slot, so that later
                         // SelectObject and DeleteObject indices line up with the order objects
                         // were created.
                         Add(new MetaObject());
                         break;
-                    case 0x0102:                              //SetBkMode()
+                    case Defs.Functions.SetBkMode:
                         _state.BackMode = reader.ReadShort();
                         break;
-                    case 0x0106:                              //SetPolyFillMode()
+                    case Defs.Functions.SetPolyFillMode:
                         int mode = reader.ReadShort();
                         // Mode 1 selects alternate filling. Every other value selects winding.
-                        if (mode == 1)
+                        if (mode == Defs.FillMode.Alternate)
                         {
                             graphics.AlternateFill = true;
                         }
@@ -178,10 +178,10 @@ namespace Obmevel.WMF
                         break;
                     case 0x0107:                              //SetStretchBltMode()
                         break;
-                    case 0x0108:                              //SetTextCharExtra()
+                    case Defs.Functions.SetTextCharExtra:
                         _state.CharacterExtra = reader.ReadShort();
                         break;
-                    case 0x0127:                              //RestoreDC()
+                    case Defs.Functions.RestoreDC:
                         int save = reader.ReadShort();
                         int ms = 0;
                         // A negative value means "go back this many saves", capped at the stack
@@ -209,37 +209,37 @@ namespace Obmevel.WMF
                             _state = (State)_states.Pop();
                         }
                         break;
-                    case 0x012D:                              //SelectObject()
+                    case Defs.Functions.SelectObject:
                         Select(reader.ReadShort());
                         break;
-                    case 0x012E:                              //SetTextAlign()
+                    case Defs.Functions.SetTextAlign:
                         _state.TextAlignment = reader.ReadShort();
                         break;
-                    case 0x0142:                              //DIBCreatePatternBrush()
+                    case Defs.Functions.CreateDIBPatternBrush: //DIBCreatePatternBrush()
                         MetaBrush patternBrush = new MetaBrush();
                         patternBrush.Load(reader);
                         Add(patternBrush);
                         break;
-                    case 0x01F0:                              //DeleteObject()
+                    case Defs.Functions.DeleteObject:
                         Remove(reader.ReadShort());
                         break;
-                    case 0x01F9:                              //CreatePatternBrush()
+                    case Defs.Functions.CreatePatternBrush:
                         Add(new MetaObject());
                         break;
-                    case 0x0201:                              //SetBkColor()
+                    case Defs.Functions.SetBkColor:
                         _state.BackColor = reader.ReadColor();
                         break;
-                    case 0x0209:                              //SetTextColor()
+                    case Defs.Functions.SetTextColor:
                         _state.TextColor = reader.ReadColor();
                         break;
                     case 0x020A:                              //SetTextJustification()
                         break;
-                    case 0x020B:                              //SetWindowOrg()
+                    case Defs.Functions.SetWindowOrg:
                         // These records store y before x, so the reads follow that order.
                         _state.OffsetY = reader.ReadShort();
                         _state.OffsetX = reader.ReadShort();
                         break;
-                    case 0x020C:                              //SetWindowExt()
+                    case Defs.Functions.SetWindowExt:
                         // ExtentX and ExtentY become divisors in every later translation.
                         _state.ExtentY = reader.ReadShort();
                         _state.ExtentX = reader.ReadShort();
@@ -248,11 +248,11 @@ namespace Obmevel.WMF
                         break;
                     case 0x020E:                              //SetViewportExt()
                         break;
-                    case 0x020F:                              //OffsetWindowOrg()
+                    case Defs.Functions.OffsetWindowOrg:
                         _state.OffsetY += reader.ReadShort();
                         _state.OffsetX += reader.ReadShort();
                         break;
-                    case 0x0213:                              //LineTo()
+                    case Defs.Functions.LineTo:
                         // LineTo draws from the stored position in logical units. The new position
                         // is kept untranslated so that later translations use the current mapping.
                         y = reader.ReadShort();
@@ -266,30 +266,30 @@ namespace Obmevel.WMF
                         graphics.DrawLine(fromX, fromY, toX, toY);
                         _state.Position = new PointF(x, y);
                         break;
-                    case 0x0214:                              //MoveTo()
+                    case Defs.Functions.MoveTo:
                         y = reader.ReadShort();
                         x = reader.ReadShort();
                         _state.Position = new PointF(x, y);
                         break;
-                    case 0x02FA:                              //CreatePenIndirect()
+                    case Defs.Functions.CreatePenIndirect:
                         MetaPen pen = new MetaPen();
                         pen.Load(reader);
                         Add(pen);
                         break;
-                    case 0x02FB:                              //CreateFontIndirect()
+                    case Defs.Functions.CreateFontIndirect:
                         MetaFont font = new MetaFont();
                         font.Load(reader);
                         Add(font);
                         break;
-                    case 0x02FC:                              //CreateBrushIndirect()
+                    case Defs.Functions.CreateBrushIndirect:
                         MetaBrush brush = new MetaBrush();
                         brush.Load(reader);
                         Add(brush);
                         break;
-                    case 0x02FD:                              //CreateBitmapIndirect()
+                    case Defs.Functions.CreateBitmapIndirect:
                         Add(new MetaObject());
                         break;
-                    case 0x0324:                              //Polygon()
+                    case Defs.Functions.Polygon:
                         int pcount2 = reader.ReadShort();
                         // A negative count ends the record without drawing. The reader then seeks
                         // to the next record.
@@ -317,7 +317,7 @@ namespace Obmevel.WMF
                         // the outline.
                         graphics.FillPolygon(pts2);
                         break;
-                    case 0x0325:                              //Polyline()
+                    case Defs.Functions.Polyline:
                         int pcount3 = reader.ReadShort();
                         if (pcount3 < 0)
                         {
@@ -338,7 +338,7 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.DrawLines(pts3);
                         break;
-                    case 0x0418:                              //Ellipse()
+                    case Defs.Functions.Ellipse:
                         bottom = _state.TranslateY(reader.ReadShort());
                         right = _state.TranslateX(reader.ReadShort());
                         top = _state.TranslateY(reader.ReadShort());
@@ -353,7 +353,7 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.FillEllipse(x, y, testW, testH);
                         break;
-                    case 0x041B:                              //Rectangle()
+                    case Defs.Functions.Rectangle:
                         bottom = _state.TranslateY(reader.ReadShort());
                         right = _state.TranslateX(reader.ReadShort());
                         top = _state.TranslateY(reader.ReadShort());
@@ -366,7 +366,7 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.FillRectangle(x, y, testW, testH);
                         break;
-                    case 0x041F:                              //SetPixel()
+                    case Defs.Functions.SetPixel:
                         Color pixelColor = reader.ReadColor();
                         y = reader.ReadShort();
                         x = reader.ReadShort();
@@ -378,7 +378,7 @@ namespace Obmevel.WMF
                         // A pixel is drawn as a half-unit square in the pixel's colour.
                         graphics.FillRectangle(x, y, 0.5f, 0.5f);
                         break;
-                    case 0x0521:                              //TextOut()
+                    case Defs.Functions.TextOut:
                         //读取字符串
                         int slen = reader.ReadShort();
                         if (slen < 0)
@@ -406,7 +406,7 @@ namespace Obmevel.WMF
                         y = reader.ReadShort();
                         x = reader.ReadShort();
                         //如果文本当前位置标志，则设置新坐标
-                        if ((_state.TextAlignment & 1) == 1)
+                        if ((_state.TextAlignment & Defs.TextAlignment.Position) == Defs.TextAlignment.Position)
                         {
                             y = _state.Position.Y;
                             x = _state.Position.X;
@@ -417,7 +417,7 @@ namespace Obmevel.WMF
                         //绘制文本
                         DrawText(graphics, x, y, buf2, slen);
                         break;
-                    case 0x0538:                              //PolyPolygon()
+                    case Defs.Functions.PolyPolygon:
                         int pcount1 = reader.ReadShort();
                         if (pcount1 < 0)
                         {
@@ -465,7 +465,7 @@ namespace Obmevel.WMF
                         }
                         graphics.EndShape();
                         break;
-                    case 0x061C:                              //RoundRect()
+                    case Defs.Functions.RoundRect:
                         //读取圆角尺寸
                         float cornerH = reader.ReadShort() * _state.ScaleY / _state.ExtentY;
                         float cornerW = reader.ReadShort() * _state.ScaleX / _state.ExtentX;
@@ -481,13 +481,13 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.FillRoundRect(x, y, testW, testH, cornerW, cornerH);
                         break;
-                    case 0x06FE:                              //CreateBitmap()
+                    case Defs.Functions.CreateBitmap:
                         Add(new MetaObject());
                         break;
-                    case 0x06FF:                              //CreateRegion()
+                    case Defs.Functions.CreateRegion:
                         Add(new MetaObject());
                         break;
-                    case 0x0817:                              //Arc()
+                    case Defs.Functions.Arc:
                         //读取结束点及起始点
                         float arcEndY = _state.TranslateY(reader.ReadShort());
                         float arcEndX = _state.TranslateX(reader.ReadShort());
@@ -511,7 +511,7 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.DrawArc(x, y, testW, testH, arcStartAngle, arcEndAngle);
                         break;
-                    case 0x081A:                              //Pie()
+                    case Defs.Functions.Pie:
                         //读取结束点及起始点
                         float pieEndY = _state.TranslateY(reader.ReadShort());
                         float pieEndX = _state.TranslateX(reader.ReadShort());
@@ -534,7 +534,7 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.FillArc(x, y, testW, testH, pieStartAngle, pieEndAngle);
                         break;
-                    case 0x0830:                              //Chord()
+                    case Defs.Functions.Chord:
                         //读取结束点及起始点
                         float chordEndY = _state.TranslateY(reader.ReadShort());
                         float chordEndX = _state.TranslateX(reader.ReadShort());
@@ -557,12 +557,12 @@ namespace Obmevel.WMF
                         graphics.Pen = _state.Pen.GetPen(_state);
                         graphics.FillChord(x, y, testW, testH, chordStartAngle, chordEndAngle);
                         break;
-                    case 0x0A32:                              //ExtTextOut()
+                    case Defs.Functions.ExtTextOut:
                         //读取左上角位置
                         y = reader.ReadShort();
                         x = reader.ReadShort();
                         //如果文本当前位置标志，则设置新坐标
-                        if ((_state.TextAlignment & 1) == 1)
+                        if ((_state.TextAlignment & Defs.TextAlignment.Position) == Defs.TextAlignment.Position)
                         {
                             y = _state.Position.Y;
                             x = _state.Position.X;
@@ -596,12 +596,12 @@ namespace Obmevel.WMF
                         //绘制文本
                         DrawText(graphics, x, y, buf3, qlen1);
                         break;
-                    case 0x0B41:                              //DIBStretchBlt()
-                    case 0x0F43:                              //StretchDIB()
+                    case Defs.Functions.DibStretchBlt: //DIBStretchBlt()
+                    case Defs.Functions.StretchDIBits: //StretchDIB()
                         // StretchDIB has two more bytes of leading fields than DIBStretchBlt
                         // before the destination size.
                         int targSkip = 12;
-                        if (func == 0x0F43)
+                        if (func == Defs.Functions.StretchDIBits)
                         {
                             targSkip = 14;
                         }
@@ -703,28 +703,28 @@ namespace Obmevel.WMF
             int cp = 0;
             switch (_state.Font.Charset)
             {
-                case 0xA2:
+                case Defs.FontCharset.Greek:
                     cp = 1253;
                     break;
-                case 0xA3:
+                case Defs.FontCharset.Turkish:
                     cp = 1254;
                     break;
-                case 0xB2:
+                case Defs.FontCharset.Hebrew:
                     cp = 862;
                     break;
-                case 0xB3:
+                case Defs.FontCharset.Arabic:
                     cp = 710;
                     break;
-                case 0xBA:
+                case Defs.FontCharset.Baltic:
                     cp = 1257;
                     break;
-                case 0xCC:
+                case Defs.FontCharset.Russian:
                     cp = 1251;
                     break;
-                case 0xEE:
+                case Defs.FontCharset.EasternEuropean:
                     cp = 1252;
                     break;
-                case 0xFE:
+                case Defs.FontCharset.EasternPC437:
                     cp = 437;
                     break;
             }
@@ -761,22 +761,22 @@ namespace Obmevel.WMF
             float asc = fm.Ascent;
             float sx = 0, sy = 0;
             // Flags 6 together centre the text on x. Flag 2 alone makes x the right edge.
-            if ((talign & 6) == 6)
+            if ((talign & Defs.TextAlignment.Center) == Defs.TextAlignment.Center)
             {
                 sx = testW / 2;
             }
-            else if ((talign & 2) == 2)
+            else if ((talign & Defs.TextAlignment.Right) == Defs.TextAlignment.Right)
             {
                 sx = testW;
             }
             x = x - sx;
             // Flags 24 together shift the text up by the full line height. Flag 8 alone shifts it
             // up by the ascent only.
-            if ((talign & 24) == 24)
+            if ((talign & Defs.TextAlignment.BaseLine) == Defs.TextAlignment.BaseLine)
             {
                 sy = testH;
             }
-            else if ((talign & 8) == 8)
+            else if ((talign & Defs.TextAlignment.Bottom) == Defs.TextAlignment.Bottom)
             {
                 sy = asc;
             }
@@ -794,7 +794,7 @@ namespace Obmevel.WMF
             }
             // Mode 2 paints an opaque box behind the text in the background colour. The State
             // default is 2.
-            if (_state.BackMode == 2)
+            if (_state.BackMode == Defs.BackMode.Opaque)
             {
                 graphics.Brush = new SolidBrush(_state.BackColor);
                 graphics.Pen = new Pen(Color.Transparent);
@@ -870,7 +870,7 @@ namespace Obmevel.WMF
             reader.Stream.Position += 2;
             _style = FontStyle.Regular;
             // A weight of 600 or above counts as bold.
-            if (reader.ReadShort() >= 600)
+            if (reader.ReadShort() >= Defs.BoldThreshold)
             {
                 _style |= FontStyle.Bold;
             }
@@ -965,7 +965,7 @@ namespace Obmevel.WMF
         public Pen GetPen(State state)
         {
             // Style 5 yields no pen, and the caller assigns that null to graphics.Pen.
-            if (_style == 5) //Null
+            if (_style == Defs.PenStyle.Null)
             {
                 return null;
             }
@@ -980,19 +980,19 @@ namespace Obmevel.WMF
             // Styles not listed keep the default dash style of the new Pen.
             switch (_style)
             {
-                case 0: //Solid
+                case Defs.PenStyle.Solid:
                     pen.DashStyle = System.Drawing.Drawing2D.DashStyle.Solid;
                     break;
-                case 2: //Dot
+                case Defs.PenStyle.Dot:
                     pen.DashStyle = System.Drawing.Drawing2D.DashStyle.Dot;
                     break;
-                case 1: //Dash
+                case Defs.PenStyle.Dash:
                     pen.DashStyle = System.Drawing.Drawing2D.DashStyle.Dash;
                     break;
-                case 3: //DashDot
+                case Defs.PenStyle.DashDot:
                     pen.DashStyle = System.Drawing.Drawing2D.DashStyle.DashDot;
                     break;
-                case 4: //DashDotDot
+                case Defs.PenStyle.DashDotDot:
                     pen.DashStyle = System.Drawing.Drawing2D.DashStyle.DashDotDot;
                     break;
             }
@@ -1144,7 +1144,7 @@ namespace Obmevel.WMF
             _backColor = Color.White;
             // The default background mode is 2, so text gets an opaque background until SetBkMode
             // changes it.
-            _backMode = 2;
+            _backMode = Defs.BackMode.Opaque;
             _textAlignment = 0;
             _characterExtra = 0;
             _x = 0.0f;
