@@ -110,7 +110,7 @@ namespace Obmevel.PDF.Operators
                 {
                     if (_matrix.M11 == (Single)1.0)
                     {
-                        _matrix.M11 = (Single)1.15;
+                        _matrix.M11 = Defs.BoldFactor;
                         _applyMatrix = true;
                     }
                 }
@@ -144,7 +144,7 @@ namespace Obmevel.PDF.Operators
                 {
                     if (_matrix.M21 == (Single)0.0)
                     {
-                        _matrix.M21 = (Single)0.35;
+                        _matrix.M21 = Defs.ItalicFactor;
                         _applyMatrix = true;
                     }
                 }
