@@ -684,7 +684,7 @@ namespace Obmevel.PDF
             ObjectArray list = new ObjectArray();
 
             writer.Write("%PDF-1.4");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write("%");
             // A comment of four bytes above 127 right after the header marks the file as binary.
@@ -692,11 +692,11 @@ namespace Obmevel.PDF
             writer.Write((byte)227);
             writer.Write((byte)207);
             writer.Write((byte)211);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             System.Version version=System.Reflection.Assembly.GetExecutingAssembly().GetName().Version;
             writer.Write("%--------------------------------------------");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             writer.Write("%");
             writer.Write(" Created with Obmevel PDF Library v.");
             writer.Write(version.Major);
@@ -704,9 +704,9 @@ namespace Obmevel.PDF
             writer.Write(version.Minor);
             writer.Write(".");
             writer.Write(version.Build);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             writer.Write("%--------------------------------------------");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             // Offset of the first object; each cross-reference entry records where its object
             // begins.
@@ -748,60 +748,60 @@ namespace Obmevel.PDF
             count = list.Size;
 
             writer.Write("xref");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write("0 ");
             // Objects are numbered from 0 without gaps, so one subsection covers the table; count
             // is objects plus the free entry.
             writer.Write(count);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             i = 0;
             for (; i < count; i++)
             {
                 xr = (XRef)list[i];
                 writer.Write(xr.ResourceName());
-                writer.Write((byte)10);
+                writer.Write(Obmevel.Utils.Constants.NewLineByte);
             }
 
             writer.Write("trailer");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write("<<");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write("/Size ");
             writer.Write(count);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             Obmevel.PDF.Atoms.Reference reference = null;
 
             writer.Write("/Root ");
             reference = new Obmevel.PDF.Atoms.Reference(_catalog);
             reference.Write(writer);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             
             writer.Write("/Info ");
             reference = new Obmevel.PDF.Atoms.Reference(_info);
             reference.Write(writer);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             
             if (_options.Encrypt)
             {
                 writer.Write("/Encrypt ");
                 reference = new Obmevel.PDF.Atoms.Reference(_encrypt);
                 reference.Write(writer);
-                writer.Write((byte)10);
+                writer.Write(Obmevel.Utils.Constants.NewLineByte);
             }
             
             writer.Write(">>");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write("startxref");
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write(offset);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
             writer.Write("%%EOF");
             

@@ -362,11 +362,11 @@ namespace Obmevel.PDF
 			dictionary.Write(writer);
 
 			// Writing the document stream
-			writer.Write((byte) 10);
+			writer.Write(Obmevel.Utils.Constants.NewLineByte);
 			// The stream keyword is followed by CR LF before the data.
 			writer.Write("stream");
 			writer.Write((byte) 13);
-			writer.Write((byte) 10);
+			writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
 			// Writing stream contents
 			Encryptor encryptor = writer.Encryptor;

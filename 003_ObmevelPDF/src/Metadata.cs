@@ -50,10 +50,10 @@ namespace Obmevel.PDF
 			dictionary.Write(writer);
 
 			// Writing the document stream
-			writer.Write((byte) 10);
+			writer.Write(Obmevel.Utils.Constants.NewLineByte);
 			writer.Write("stream");
 			writer.Write((byte) 13);
-			writer.Write((byte) 10);
+			writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
 			// Writing stream contents
 			writer.WriteUnchecked(_content.ToArray());

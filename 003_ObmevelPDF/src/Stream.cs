@@ -77,10 +77,10 @@ namespace Obmevel.PDF
                 entryCollection.Add(new Obmevel.PDF.Atoms.Name("Filter"), filterArray);
             }
             dictionary.Write(writer);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             writer.Write("stream");
             writer.Write((byte)0x0D);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             Encryptor encryptor = writer.Encryptor;
             if (encryptor != null)
             {

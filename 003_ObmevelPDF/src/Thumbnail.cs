@@ -120,10 +120,10 @@ namespace Obmevel.PDF
                     break;
             }
             dictionary.Write(writer);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             writer.Write("stream");
             writer.Write((byte)0x0D);
-            writer.Write((byte)10);
+            writer.Write(Obmevel.Utils.Constants.NewLineByte);
             Encryptor encryptor = writer.Encryptor;
             if (encryptor != null)
             {

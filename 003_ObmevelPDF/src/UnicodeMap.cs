@@ -94,23 +94,23 @@ namespace Obmevel.PDF
 			MemoryStream stream = new MemoryStream();
 			Writer w = new Writer(stream);
 
-			w.Write("/CIDInit /ProcSet findresource begin");               w.Write((byte)10);
-			w.Write("12 dict begin");                                      w.Write((byte)10);
-			w.Write("begincmap");                                          w.Write((byte)10);
+			w.Write("/CIDInit /ProcSet findresource begin");               w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("12 dict begin");                                      w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("begincmap");                                          w.Write(Obmevel.Utils.Constants.NewLineByte);
 			// Registry and CMapName both use the font's resource name with a "+0" suffix, so both
 			// lines must change together.
-			w.Write("/CIDSystemInfo <</Registry ("+_fontReference.Font.ResourceName()+"+0) /Supplement 0 >> def"); w.Write((byte)10);
-			w.Write("/CMapName /"+_fontReference.Font.ResourceName()+"+0 def"); w.Write((byte)10);
-			w.Write("/CMapType 2 def");                                    w.Write((byte)10);
+			w.Write("/CIDSystemInfo <</Registry ("+_fontReference.Font.ResourceName()+"+0) /Supplement 0 >> def"); w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("/CMapName /"+_fontReference.Font.ResourceName()+"+0 def"); w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("/CMapType 2 def");                                    w.Write(Obmevel.Utils.Constants.NewLineByte);
 
 			Writer s = w;
 			// Only the low byte of FirstIndex and LastIndex is written, so the code space is
 			// always one byte wide; 0x20..0xFF gives "<20><FF>".
-			s.Write("1 begincodespacerange <"+Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.FirstIndex) + "><" + Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.LastIndex) + "> endcodespacerange"); w.Write((byte)10);
+			s.Write("1 begincodespacerange <"+Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.FirstIndex) + "><" + Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.LastIndex) + "> endcodespacerange"); w.Write(Obmevel.Utils.Constants.NewLineByte);
 			
 			// The count must equal the number of bfchar lines that follow, and that number is
 			// _size.
-			w.Write(_size+" beginbfchar");                                 w.Write((byte)10);
+			w.Write(_size+" beginbfchar");                                 w.Write(Obmevel.Utils.Constants.NewLineByte);
 			
 			for (int i=0; i<_size; i++)
 			{
@@ -120,13 +120,13 @@ namespace Obmevel.PDF
 				byte hi  = (byte)(item.Char/256);
 				byte low = (byte)(item.Char);
 				Writer t = w;
-				t.Write("<"+Obmevel.Utils.Converter.ToHex((byte)item.Code) + "><" + Obmevel.Utils.Converter.ToHex(hi) + Obmevel.Utils.Converter.ToHex(low) + ">"); w.Write((byte)10);
+				t.Write("<"+Obmevel.Utils.Converter.ToHex((byte)item.Code) + "><" + Obmevel.Utils.Converter.ToHex(hi) + Obmevel.Utils.Converter.ToHex(low) + ">"); w.Write(Obmevel.Utils.Constants.NewLineByte);
 			}
 
-			w.Write("endbfchar");                                           w.Write((byte)10);
-			w.Write("endcmap");                                            w.Write((byte)10);
-			w.Write("CMapName currentdict /CMap defineresource pop");      w.Write((byte)10);
-			w.Write("end");                                                w.Write((byte)10);
+			w.Write("endbfchar");                                           w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("endcmap");                                            w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("CMapName currentdict /CMap defineresource pop");      w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("end");                                                w.Write(Obmevel.Utils.Constants.NewLineByte);
 			w.Write("end");
 			
 			Dictionary dic = new Dictionary();
@@ -170,9 +170,9 @@ namespace Obmevel.PDF
 			}
 			dic.Write(writer);
 			
-			writer.Write((byte)10);
+			writer.Write(Obmevel.Utils.Constants.NewLineByte);
 			writer.Write("stream");
-			writer.Write((byte)13); writer.Write((byte)10);
+			writer.Write((byte)13); writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
 			// Encrypt
 			Encryptor enc = writer.Encryptor;

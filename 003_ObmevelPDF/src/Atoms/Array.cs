@@ -65,7 +65,7 @@ namespace Obmevel.PDF.Atoms
 			if(_wrapBound == 1)
 			{
 				writer.Write("[");
-				writer.Write((byte)10);
+				writer.Write(Obmevel.Utils.Constants.NewLineByte);
 			}
 			else
 			{
@@ -85,7 +85,7 @@ namespace Obmevel.PDF.Atoms
 						// items, newlines follow items 3 and 6.
 						if((i+1)%_wrapBound == 0)
 						{
-							writer.Write((byte)10);
+							writer.Write(Obmevel.Utils.Constants.NewLineByte);
 						}
 						else
 						{

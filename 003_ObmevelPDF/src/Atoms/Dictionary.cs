@@ -465,7 +465,7 @@ namespace Obmevel.PDF.Atoms
 			if(_wrapBound == 1)
 			{
 				writer.Write("<<");
-				writer.Write((byte)10);
+				writer.Write(Obmevel.Utils.Constants.NewLineByte);
 			}
 			else
 			{
@@ -483,7 +483,7 @@ namespace Obmevel.PDF.Atoms
 					// is a multiple of the bound.
 					if((i+1)%_wrapBound == 0)
 					{
-						writer.Write((byte)10);
+						writer.Write(Obmevel.Utils.Constants.NewLineByte);
 					}
 					else if(i < l-1)
 					{

@@ -66,7 +66,7 @@ namespace Obmevel.PDF.Operators
 				// find the image.
 				_writer.Write(image.ResourceName());
 				_writer.Write(" Do");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
 				_empty = false;
 			}

@@ -77,7 +77,7 @@ namespace Obmevel.PDF.Operators
 				_writer.Write("/");
 				_writer.Write(pattern.ResourceName());
 				_writer.Write(" scn ");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 				_empty = false;
 			}
 		}
@@ -379,7 +379,7 @@ namespace Obmevel.PDF.Operators
 					}
 				}
 
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 				// All paint flags are reset, so each path must set them again before its OutPath.
 				_fill      = false;
 				_stroke    = false;

@@ -22,7 +22,7 @@ namespace Obmevel.PDF.Operators
 			{
 				// Every q must be matched by a later Q in the same content stream.
 				_writer.Write("q ");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 				_empty = false;
 			}
 		}
@@ -36,7 +36,7 @@ namespace Obmevel.PDF.Operators
 			if(_active)
 			{
 				_writer.Write("Q ");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 				_empty = false;
 			}
 		}
@@ -60,7 +60,7 @@ namespace Obmevel.PDF.Operators
 				// The resource name must be registered in the page ExtGState resources.
 				_writer.Write(state.ResourceName());
 				_writer.Write(" gs ");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 				_empty = false;
 			}
 		}
@@ -93,7 +93,7 @@ namespace Obmevel.PDF.Operators
 				_writer.Write(" ");
 				_writer.Write(matrix.Dy);
 				_writer.Write(" cm ");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 				_empty = false;
 			}
 		}

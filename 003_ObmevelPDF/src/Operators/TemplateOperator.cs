@@ -47,7 +47,7 @@ namespace Obmevel.PDF.Operators
 				// The name must match the template registered in the page XObject resources.
 				_writer.Write(template.ResourceName());
 				_writer.Write(" Do");
-				_writer.Write((byte)10);
+				_writer.Write(Obmevel.Utils.Constants.NewLineByte);
 
 				_empty = false;
 			}
