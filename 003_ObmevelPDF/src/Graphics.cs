@@ -487,9 +487,9 @@ namespace Obmevel.PDF {
             // Metrics are scaled from font design units to points. For example, size 12 with cell
             // ascent 1854, cell descent 434 and em height 2048 gives ascent ≈10.86, descent ≈2.54
             // and height ≈13.41.
-            _fontAscent=(float)_fontSize*cellAscent/emSize;
-            _fontDescent=(float)_fontSize*cellDescent/emSize;
-            _fontHeight=(float)_fontSize*cellSize/emSize;
+            _fontAscent=_fontSize*cellAscent/emSize;
+            _fontDescent=_fontSize*cellDescent/emSize;
+            _fontHeight=_fontSize*cellSize/emSize;
             _font.Name=_internalFont.Name;
             _font.Size=_fontSize;
             _font.Style=_internalFont.Style;
@@ -539,8 +539,8 @@ namespace Obmevel.PDF {
             _fontSize=_localFont.Size;
             // LocalFont metrics are per unit of size. For example, Size 10 and Ascent 0.8 give
             // _fontAscent 8.
-            _fontAscent=(float)_fontSize*_font.Ascent;
-            _fontDescent=(float)_fontSize*_font.Descent;
+            _fontAscent=_fontSize*_font.Ascent;
+            _fontDescent=_fontSize*_font.Descent;
             _fontHeight=_fontSize*_font.Height;
             _font.Name=_localFont.Name;
             _font.Size=_fontSize;
@@ -761,7 +761,7 @@ namespace Obmevel.PDF {
         state.FillOpacity=_fillOpacity;
         state.StrokeOpacity=_strokeOpacity;
         state.AlternateFill=_alternateFill;
-        state.Matrix=(Matrix)_matrix.Clone();
+        state.Matrix=_matrix.Clone();
         return state;
       }
       set {
@@ -947,7 +947,7 @@ namespace Obmevel.PDF {
       if(pageNo>=0&&pageNo<pageCount) {
         x=TranslateX(x);
         y=TranslateY(y);
-        Page targetPage=(Page)_arena.Document.Pages.Content[pageNo];
+        Page targetPage=_arena.Document.Pages.Content[pageNo];
         _hyperlinkStarted=true;
         _action=new GotoAction(new Destination(targetPage,x,y));
         // The goto action is added to the document here. A URI action is obtained from GetURI

@@ -98,9 +98,9 @@ namespace Obmevel.PDF
 				Atoms.Array c = new Atoms.Array();
 				// The C entry takes components from 0 to 1. For example, a component of 128 gives
 				// about 0.502.
-				float r = ((float) _color.R) / 255f;
-				float g = ((float) _color.G) / 255f;
-				float b = ((float) _color.B) / 255f;
+				float r = _color.R / 255f;
+				float g = _color.G / 255f;
+				float b = _color.B / 255f;
 				c.Content.Add(new Real(r));
 				c.Content.Add(new Real(g));
 				c.Content.Add(new Real(b));

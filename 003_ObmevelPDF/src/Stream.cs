@@ -59,7 +59,7 @@ namespace Obmevel.PDF
             }
             // Length is the buffer length plus one, counting the 0x0D written after the data in
             // the branches below.
-            entryCollection.Add(new Obmevel.PDF.Atoms.Name("Length"), new Obmevel.PDF.Atoms.Long((long)_content.Length + 1));
+            entryCollection.Add(new Obmevel.PDF.Atoms.Name("Length"), new Obmevel.PDF.Atoms.Long(_content.Length + 1));
             if (compress || encode)
             {
                 Obmevel.PDF.Atoms.Array filterArray = new PDF.Atoms.Array();

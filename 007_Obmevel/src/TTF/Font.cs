@@ -232,7 +232,7 @@ namespace Obmevel.TTF
                 _descriptor.FontItalicAngle = (float)_tablePost.ItalicAngle / 65536;
 
                 bool fixedPitch = (_tablePost.IsFixedPitch != 0);
-                uint flags = (uint)0x20;
+                uint flags = 0x20;
                 if (_tableCMap.Win != null && _tableCMap.Win.EncodingId == 0)
                 {
                     flags |= 0x4;
@@ -611,7 +611,7 @@ namespace Obmevel.TTF
             {
                 return;
             }
-            long glyfAvailable = Math.Min((long)FindDirectory(Defs.TagGlyf).Length, _stream.Length - glyfOffset);
+            long glyfAvailable = Math.Min(FindDirectory(Defs.TagGlyf).Length, _stream.Length - glyfOffset);
             IntArray glyphs = _activeGlyphs.Keys();
             i = 0;
             if (!_activeGlyphs.Contains(i))
@@ -792,12 +792,12 @@ namespace Obmevel.TTF
                     writer.WriteBlock(tag);
                     if (Utils.Equals(tag, Defs.TagGlyf))
                     {
-                        writer.WriteUInt((uint)Utils.Checksum(glyfBuffer));
+                        writer.WriteUInt(Utils.Checksum(glyfBuffer));
                         k = glyfLength;
                     }
                     else if (Utils.Equals(tag, Defs.TagLoca))
                     {
-                        writer.WriteUInt((uint)Utils.Checksum(locaBuffer));
+                        writer.WriteUInt(Utils.Checksum(locaBuffer));
                         k = locaLength;
                     }
                     else
@@ -872,7 +872,7 @@ namespace Obmevel.TTF
         /// <returns>Glyph name</returns>
         public string AGLName(char ch)
         {
-            int code = (int)ch;
+            int code = ch;
             string name = Defs.AGLNames.Value(code);
             if (name != null)
             {

@@ -198,7 +198,7 @@ namespace Obmevel.Utils
 			char[] res = new char[2];
 
 			res[0] = Defs.HexDigits[b >> 4];
-			res[1] = Defs.HexDigits[b & (int)0xF];
+			res[1] = Defs.HexDigits[b & 0xF];
 
 			return new string(res, 0, 2);
 		}

@@ -100,15 +100,15 @@ namespace Obmevel.WMF
             _content = new ObjectArray(50);
             reader.Stream.Position += 2;
             //获取图元边框
-            float left = (float)reader.ReadShort();
-            float top = (float)reader.ReadShort();
-            float right = (float)reader.ReadShort();
-            float bottom = (float)reader.ReadShort();
+            float left = reader.ReadShort();
+            float top = reader.ReadShort();
+            float right = reader.ReadShort();
+            float bottom = reader.ReadShort();
             //计算容器边宽及高
             float testW = right - left;
             float testH = bottom - top;
             //获取每英寸单位数
-            float inch = (float)reader.ReadShort();
+            float inch = reader.ReadShort();
             // A zero-width or zero-height box, or zero units per inch, would make every later
             // scale divide by zero, so nothing is drawn.
             if (testW == 0 || testH == 0 || inch == 0)
@@ -969,7 +969,7 @@ namespace Obmevel.WMF
             {
                 return null;
             }
-            float width = Math.Abs((float)_width * state.ScaleX / state.ExtentX);
+            float width = Math.Abs(_width * state.ScaleX / state.ExtentX);
             // Widths below 0.01, including zero, are raised to 0.01 so there is always a drawable
             // pen.
             if (width < 0.01)

@@ -247,15 +247,15 @@ namespace Obmevel.Drawing.Imaging.Converters
 
                     int v = (r * 3 + g * 6 + b) / 10;
 
-                    byte newValue = (byte)(0);
+                    byte newValue = 0;
 
                     if (invert)
                     {
-                        if (v <= level) newValue = (byte)(255); // full white
+                        if (v <= level) newValue = 255; // full white
                     }
                     else
                     {
-                        if (v > level) newValue = (byte)(255); // full white
+                        if (v > level) newValue = 255; // full white
                     }
 
                     // Step back to the first byte of the same pixel so that all three channels are
