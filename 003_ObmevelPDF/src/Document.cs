@@ -554,7 +554,7 @@ namespace Obmevel.PDF
                 byte rBytes = (byte)((background.R + foreground.R) / 2);
                 byte gBytes = (byte)((background.G + foreground.G) / 2);
                 byte bBytes = (byte)((background.B + foreground.B) / 2);
-                Color uncertainty = Color.FromArgb(rBytes, gBytes, bBytes);
+                Color midColor = Color.FromArgb(rBytes, gBytes, bBytes);
 
                 int counter = 0;
                 for (int k = 0; k < height; k++)
@@ -574,7 +574,7 @@ namespace Obmevel.PDF
                         }
                         if (value == 2)
                         {
-                            img.SetPixel(j, k, uncertainty);
+                            img.SetPixel(j, k, midColor);
                         }
                         counter++;
                     }

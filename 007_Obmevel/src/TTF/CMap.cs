@@ -51,7 +51,7 @@ namespace Obmevel.TTF
 		{
 			// Subtable offsets are relative to the start of the cmap table, so that position is
 			// kept.
-			int cmapPonit						= (int)reader.Stream.Position;
+			int cmapStart						= (int)reader.Stream.Position;
 			_version							= reader.ReadUShort();
 			_numEncTabs							= reader.ReadUShort();
 			for(int i=0;i<_numEncTabs;i++)
@@ -63,7 +63,7 @@ namespace Obmevel.TTF
 				// Remembers where the next encoding record begins, because loading a subtable
 				// moves the stream.
 				int cpos = (int)reader.Stream.Position;
-				reader.Stream.Position			= cmapPonit + (int)offset;
+				reader.Stream.Position			= cmapStart + (int)offset;
 
 				switch((int)platformId)
 				{

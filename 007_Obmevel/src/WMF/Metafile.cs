@@ -105,26 +105,26 @@ namespace Obmevel.WMF
             float right = reader.ReadShort();
             float bottom = reader.ReadShort();
             //计算容器边宽及高
-            float testW = right - left;
-            float testH = bottom - top;
+            float width = right - left;
+            float height = bottom - top;
             //获取每英寸单位数
             float inch = reader.ReadShort();
             // A zero-width or zero-height box, or zero units per inch, would make every later
             // scale divide by zero, so nothing is drawn.
-            if (testW == 0 || testH == 0 || inch == 0)
+            if (width == 0 || height == 0 || inch == 0)
             {
                 return;
             }
             //设置映射因子
             _state.OffsetX = left;
             _state.OffsetY = top;
-            _state.ExtentX = testW;
-            _state.ExtentY = testH;
+            _state.ExtentX = width;
+            _state.ExtentY = height;
             // The scale is the output size of the whole window. TranslateX multiplies by ScaleX
             // and divides by ExtentX, so a point one full window-width from the origin lands
             // ScaleX away. For example, 1440 units at 1440 per inch with scale 1 gives 0.72.
-            _state.ScaleX = (testW / inch) * 72.0f / 100.0f * scale;
-            _state.ScaleY = (testH / inch) * 72.0f / 100.0f * scale;
+            _state.ScaleX = (width / inch) * 72.0f / 100.0f * scale;
+            _state.ScaleY = (height / inch) * 72.0f / 100.0f * scale;
             //从头部记录开始位置读取
             reader.Stream.Position += 24;
             //读取循环
@@ -347,11 +347,11 @@ namespace Obmevel.WMF
                         left = _state.TranslateX(reader.ReadShort());
                         x = left;
                         y = top;
-                        testW = right - left;
-                        testH = bottom - top;
+                        width = right - left;
+                        height = bottom - top;
                         graphics.Brush = _state.Brush.GetBrush(_state);
                         graphics.Pen = _state.Pen.GetPen(_state);
-                        graphics.FillEllipse(x, y, testW, testH);
+                        graphics.FillEllipse(x, y, width, height);
                         break;
                     case Defs.Functions.Rectangle:
                         bottom = _state.TranslateY(reader.ReadShort());
@@ -360,11 +360,11 @@ namespace Obmevel.WMF
                         left = _state.TranslateX(reader.ReadShort());
                         x = left;
                         y = top;
-                        testW = right - left;
-                        testH = bottom - top;
+                        width = right - left;
+                        height = bottom - top;
                         graphics.Brush = _state.Brush.GetBrush(_state);
                         graphics.Pen = _state.Pen.GetPen(_state);
-                        graphics.FillRectangle(x, y, testW, testH);
+                        graphics.FillRectangle(x, y, width, height);
                         break;
                     case Defs.Functions.SetPixel:
                         Color pixelColor = reader.ReadColor();
@@ -475,11 +475,11 @@ namespace Obmevel.WMF
                         left = _state.TranslateX(reader.ReadShort());
                         x = left;
                         y = top;
-                        testW = right - left;
-                        testH = bottom - top;
+                        width = right - left;
+                        height = bottom - top;
                         graphics.Brush = _state.Brush.GetBrush(_state);
                         graphics.Pen = _state.Pen.GetPen(_state);
-                        graphics.FillRoundRect(x, y, testW, testH, cornerW, cornerH);
+                        graphics.FillRoundRect(x, y, width, height, cornerW, cornerH);
                         break;
                     case Defs.Functions.CreateBitmap:
                         Add(new MetaObject());
@@ -506,10 +506,10 @@ namespace Obmevel.WMF
                         float arcEndAngle = Utils.Angle(0f, 0f, arcEndX - arcCenterX, arcCenterY - arcEndY);
                         x = left;
                         y = top;
-                        testW = right - left;
-                        testH = bottom - top;
+                        width = right - left;
+                        height = bottom - top;
                         graphics.Pen = _state.Pen.GetPen(_state);
-                        graphics.DrawArc(x, y, testW, testH, arcStartAngle, arcEndAngle);
+                        graphics.DrawArc(x, y, width, height, arcStartAngle, arcEndAngle);
                         break;
                     case Defs.Functions.Pie:
                         //读取结束点及起始点
@@ -528,11 +528,11 @@ namespace Obmevel.WMF
                         float pieEndAngle = Utils.Angle(0f, 0f, pieEndX - pieCenterX, pieCenterY - pieEndY);
                         x = left;
                         y = top;
-                        testW = right - left;
-                        testH = bottom - top;
+                        width = right - left;
+                        height = bottom - top;
                         graphics.Brush = _state.Brush.GetBrush(_state);
                         graphics.Pen = _state.Pen.GetPen(_state);
-                        graphics.FillArc(x, y, testW, testH, pieStartAngle, pieEndAngle);
+                        graphics.FillArc(x, y, width, height, pieStartAngle, pieEndAngle);
                         break;
                     case Defs.Functions.Chord:
                         //读取结束点及起始点
@@ -551,11 +551,11 @@ namespace Obmevel.WMF
                         float chordEndAngle = Utils.Angle(0f, 0f, chordEndX - chordCenterX, chordCenterY - chordEndY);
                         x = left;
                         y = top;
-                        testW = right - left;
-                        testH = bottom - top;
+                        width = right - left;
+                        height = bottom - top;
                         graphics.Brush = _state.Brush.GetBrush(_state);
                         graphics.Pen = _state.Pen.GetPen(_state);
-                        graphics.FillChord(x, y, testW, testH, chordStartAngle, chordEndAngle);
+                        graphics.FillChord(x, y, width, height, chordStartAngle, chordEndAngle);
                         break;
                     case Defs.Functions.ExtTextOut:
                         //读取左上角位置
@@ -755,26 +755,26 @@ namespace Obmevel.WMF
             // Extra character spacing is scaled like a width.
             graphics.CharSpacing = _state.CharacterExtra * _state.ScaleX / _state.ExtentX;
             int talign = _state.TextAlignment;
-            float testW = graphics.StringWidth(chs, count);
+            float width = graphics.StringWidth(chs, count);
             FontMetrics fm = graphics.FontMetrics;
-            float testH = fm.Height;
+            float height = fm.Height;
             float asc = fm.Ascent;
             float sx = 0, sy = 0;
             // Flags 6 together centre the text on x. Flag 2 alone makes x the right edge.
             if ((talign & Defs.TextAlignment.Center) == Defs.TextAlignment.Center)
             {
-                sx = testW / 2;
+                sx = width / 2;
             }
             else if ((talign & Defs.TextAlignment.Right) == Defs.TextAlignment.Right)
             {
-                sx = testW;
+                sx = width;
             }
             x = x - sx;
             // Flags 24 together shift the text up by the full line height. Flag 8 alone shifts it
             // up by the ascent only.
             if ((talign & Defs.TextAlignment.BaseLine) == Defs.TextAlignment.BaseLine)
             {
-                sy = testH;
+                sy = height;
             }
             else if ((talign & Defs.TextAlignment.Bottom) == Defs.TextAlignment.Bottom)
             {
@@ -800,7 +800,7 @@ namespace Obmevel.WMF
                 graphics.Pen = new Pen(Color.Transparent);
                 if (angle == 0)
                 {
-                    graphics.FillRectangle(x, y, testW, testH);
+                    graphics.FillRectangle(x, y, width, height);
                 }
                 else
                 {
@@ -808,7 +808,7 @@ namespace Obmevel.WMF
                     // Rotation turns around the unshifted anchor, meaning the point the record
                     // gave, not the shifted corner.
                     graphics.RotateAxes(x + sx, y + sy, angle);
-                    graphics.FillRectangle(x, y, testW, testH);
+                    graphics.FillRectangle(x, y, width, height);
                     graphics.RestoreState();
                 }
             }
