@@ -142,7 +142,7 @@ namespace Obmevel.PDF {
       // relying on defaults.
       _textOperator.ForceApplyFont();
       _textOperator.Matrix.Reset();
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
       // The stream is attached only after the forced flags are set, so all later output goes to
       // the arena's stream.
       _semaphore.Stream=_arena.Stream;
@@ -295,7 +295,7 @@ namespace Obmevel.PDF {
       _applyStrokeJoin=true;
       _applyStrokePattern=true;
       _textOperator.ForceApplyFont();
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -332,7 +332,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(null);
       //Force apply visual state
       _textOperator.ForceApplyFont();
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -789,7 +789,7 @@ namespace Obmevel.PDF {
           _applyStrokeJoin=true;
           _applyStrokePattern=true;
           _textOperator.ForceApplyFont();
-          _textOperator.ForseApplyMatrix();
+          _textOperator.ForceApplyMatrix();
         }
       }
     }
@@ -1504,7 +1504,7 @@ namespace Obmevel.PDF {
           // Applying the state object can disturb the font and text matrix, so both are forced to
           // be written again with the next text.
           _textOperator.ForceApplyFont();
-          _textOperator.ForseApplyMatrix();
+          _textOperator.ForceApplyMatrix();
         }
       }
     }
@@ -1626,7 +1626,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -1838,7 +1838,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -1873,7 +1873,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -1908,7 +1908,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2010,7 +2010,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2159,7 +2159,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2331,7 +2331,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2492,7 +2492,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2652,7 +2652,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2724,7 +2724,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2852,7 +2852,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2892,7 +2892,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -3001,7 +3001,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -3134,7 +3134,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
         // The flag is cleared last, so shape drawing calls made from here on paint on their own
         // again.
         _shapeStarted=false;
@@ -3319,7 +3319,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(_stateOperator);
       _stateOperator.Restore();
       _semaphore.Select(null);
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -3401,7 +3401,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(_stateOperator);
       _stateOperator.Restore();
       _semaphore.Select(null);
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -3430,7 +3430,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(_stateOperator);
       _stateOperator.Restore();
       _semaphore.Select(null);
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     #endregion

@@ -416,7 +416,7 @@ namespace Obmevel.PDF.Operators
             _applyFont = true;
         }
 
-        public void ForseApplyMatrix()
+        public void ForceApplyMatrix()
         {
             _applyMatrix = true;
         }

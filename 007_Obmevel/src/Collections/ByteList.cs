@@ -341,7 +341,7 @@ namespace Obmevel.Collections
         /// <summary>
         /// Removes the head; does nothing on an empty list.
         /// </summary>
-        public void RemoveFist()
+        public void RemoveFirst()
         {
             this.Remove(0);
         }
