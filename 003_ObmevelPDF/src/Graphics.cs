@@ -142,7 +142,7 @@ namespace Obmevel.PDF {
       // relying on defaults.
       _textOperator.ForceApplyFont();
       _textOperator.Matrix.Reset();
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
       // The stream is attached only after the forced flags are set, so all later output goes to
       // the arena's stream.
       _semaphore.Stream=_arena.Stream;
@@ -295,7 +295,7 @@ namespace Obmevel.PDF {
       _applyStrokeJoin=true;
       _applyStrokePattern=true;
       _textOperator.ForceApplyFont();
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -332,7 +332,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(null);
       //Force apply visual state
       _textOperator.ForceApplyFont();
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -487,9 +487,9 @@ namespace Obmevel.PDF {
             // Metrics are scaled from font design units to points. For example, size 12 with cell
             // ascent 1854, cell descent 434 and em height 2048 gives ascent ≈10.86, descent ≈2.54
             // and height ≈13.41.
-            _fontAscent=(float)_fontSize*cellAscent/emSize;
-            _fontDescent=(float)_fontSize*cellDescent/emSize;
-            _fontHeight=(float)_fontSize*cellSize/emSize;
+            _fontAscent=_fontSize*cellAscent/emSize;
+            _fontDescent=_fontSize*cellDescent/emSize;
+            _fontHeight=_fontSize*cellSize/emSize;
             _font.Name=_internalFont.Name;
             _font.Size=_fontSize;
             _font.Style=_internalFont.Style;
@@ -539,8 +539,8 @@ namespace Obmevel.PDF {
             _fontSize=_localFont.Size;
             // LocalFont metrics are per unit of size. For example, Size 10 and Ascent 0.8 give
             // _fontAscent 8.
-            _fontAscent=(float)_fontSize*_font.Ascent;
-            _fontDescent=(float)_fontSize*_font.Descent;
+            _fontAscent=_fontSize*_font.Ascent;
+            _fontDescent=_fontSize*_font.Descent;
             _fontHeight=_fontSize*_font.Height;
             _font.Name=_localFont.Name;
             _font.Size=_fontSize;
@@ -761,7 +761,7 @@ namespace Obmevel.PDF {
         state.FillOpacity=_fillOpacity;
         state.StrokeOpacity=_strokeOpacity;
         state.AlternateFill=_alternateFill;
-        state.Matrix=(Matrix)_matrix.Clone();
+        state.Matrix=_matrix.Clone();
         return state;
       }
       set {
@@ -789,7 +789,7 @@ namespace Obmevel.PDF {
           _applyStrokeJoin=true;
           _applyStrokePattern=true;
           _textOperator.ForceApplyFont();
-          _textOperator.ForseApplyMatrix();
+          _textOperator.ForceApplyMatrix();
         }
       }
     }
@@ -947,7 +947,7 @@ namespace Obmevel.PDF {
       if(pageNo>=0&&pageNo<pageCount) {
         x=TranslateX(x);
         y=TranslateY(y);
-        Page targetPage=(Page)_arena.Document.Pages.Content[pageNo];
+        Page targetPage=_arena.Document.Pages.Content[pageNo];
         _hyperlinkStarted=true;
         _action=new GotoAction(new Destination(targetPage,x,y));
         // The goto action is added to the document here. A URI action is obtained from GetURI
@@ -1504,7 +1504,7 @@ namespace Obmevel.PDF {
           // Applying the state object can disturb the font and text matrix, so both are forced to
           // be written again with the next text.
           _textOperator.ForceApplyFont();
-          _textOperator.ForseApplyMatrix();
+          _textOperator.ForceApplyMatrix();
         }
       }
     }
@@ -1626,7 +1626,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -1838,7 +1838,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -1873,7 +1873,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -1908,7 +1908,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2010,7 +2010,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2159,7 +2159,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2331,7 +2331,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2492,7 +2492,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2652,7 +2652,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2724,7 +2724,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2852,7 +2852,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -2892,7 +2892,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -3001,7 +3001,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
       }
     }
 
@@ -3134,7 +3134,7 @@ namespace Obmevel.PDF {
         _pathOperator.OutPath();
         _semaphore.Select(null);
         /*Not sure if this is the best way of fixing the border problem*/
-        _textOperator.ForseApplyMatrix();
+        _textOperator.ForceApplyMatrix();
         // The flag is cleared last, so shape drawing calls made from here on paint on their own
         // again.
         _shapeStarted=false;
@@ -3319,7 +3319,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(_stateOperator);
       _stateOperator.Restore();
       _semaphore.Select(null);
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -3401,7 +3401,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(_stateOperator);
       _stateOperator.Restore();
       _semaphore.Select(null);
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     /// <summary>
@@ -3430,7 +3430,7 @@ namespace Obmevel.PDF {
       _semaphore.Select(_stateOperator);
       _stateOperator.Restore();
       _semaphore.Select(null);
-      _textOperator.ForseApplyMatrix();
+      _textOperator.ForceApplyMatrix();
     }
 
     #endregion
