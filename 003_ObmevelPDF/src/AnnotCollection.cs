@@ -153,8 +153,7 @@ namespace Obmevel.PDF
 
             while (min < max)
             {
-                if (_owner != null) _owner.Document.Add(buffer[min]);
-                _buffer[_size] = buffer[min];
+                this[_size] = buffer[min];
                 _size++;
                 min++;
             }
@@ -209,8 +208,7 @@ namespace Obmevel.PDF
 
                 while (min < max)
                 {
-                    if (_owner != null) _owner.Document.Add(buffer[min]);
-                    _buffer[index] = buffer[min];
+                    this[index] = buffer[min];
                     index++;
                     min++;
                 }

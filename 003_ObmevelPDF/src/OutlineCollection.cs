@@ -240,16 +240,10 @@ namespace Obmevel.PDF
                 m = offset + size;
             }
             while (_size + m - n > _capacity) Grow();
-            // Like single Add, this range Add sets Parent and registers the elements with the
-            // document.
+            // Like single Add, the indexer sets Parent and registers each element.
             while (n < m)
             {
-                if (_owner != null)
-                {
-                    buffer[n].Parent = _owner;
-                    _owner.Document.Add(buffer[n]);
-                }
-                _buffer[_size] = buffer[n];
+                this[_size] = buffer[n];
                 _size++;
                 n++;
             }
@@ -314,15 +308,10 @@ namespace Obmevel.PDF
             }
             while (_size + m - n > _capacity) Grow();
             ShiftRight(index, m - n);
-            // As with the range Add, the inserted elements get Parent and document registration.
+            // As with the range Add, the indexer gives the inserted elements Parent and registration.
             while (n < m)
             {
-                if (_owner != null)
-                {
-                    buffer[n].Parent = _owner;
-                    _owner.Document.Add(buffer[n]);
-                }
-                _buffer[index] = buffer[n];
+                this[index] = buffer[n];
                 index++;
                 n++;
             }

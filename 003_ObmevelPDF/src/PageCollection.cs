@@ -235,15 +235,10 @@ namespace Obmevel.PDF
                 m = offset + size;
             }
             while (_size + m - n > _capacity) Grow();
-            // Pages added as a range are given a Parent and registered with the document.
+            // Pages added as a range go through the indexer, which sets Parent and registers them.
             while (n < m)
             {
-                if (_owner != null)
-                {
-                    buffer[n].Parent = _owner;
-                    _owner.Document.Add(buffer[n]);
-                }
-                _buffer[_size] = buffer[n];
+                this[_size] = buffer[n];
                 _size++;
                 n++;
             }
@@ -307,15 +302,10 @@ namespace Obmevel.PDF
             }
             while (_size + m - n > _capacity) Grow();
             ShiftRight(index, m - n);
-            // Pages inserted as a range get a Parent and document registration.
+            // Pages inserted as a range go through the indexer too.
             while (n < m)
             {
-                if (_owner != null)
-                {
-                    buffer[n].Parent = _owner;
-                    _owner.Document.Add(buffer[n]);
-                }
-                _buffer[index] = buffer[n];
+                this[index] = buffer[n];
                 index++;
                 n++;
             }
