@@ -305,6 +305,8 @@ namespace Obmevel.PDF
 				r = _transparentColor.R;
 				g = _transparentColor.G;
 				b = _transparentColor.B;
+				// Gray and 1-bit images key on the colour's luma, with 0.3/0.6/0.1 weights.
+				int luma = ((r * 3) + (g * 6) + b) / 10;
 				
 				Atoms.Array range = new Atoms.Array();
 				if(_compressor.Type == CompressorType.Dct)
@@ -318,7 +320,7 @@ namespace Obmevel.PDF
 				}
 				else if(_compressor.Type == CompressorType.Ccitt)
 				{
-					s = (((r * 3) + (g * 6) + b) / 10) >= 128 ? 1 : 0;
+					s = luma >= 128 ? 1 : 0;
 					range.Content.Add(new Atoms.Integer(s));
 					range.Content.Add(new Atoms.Integer(s));
 				}
@@ -336,9 +338,9 @@ namespace Obmevel.PDF
 						break;
 	
 						case ConverterType.GrayScale:
-							// Gray images need one pair, so the key colour is reduced with
-							// 0.3/0.6/0.1 weights. For example, (255,0,0) gives 765/10 = 76.
-							s = ((r * 3) + (g * 6) + b) / 10;
+							// Gray images need one pair, the luma. For example, (255,0,0) gives
+							// 765/10 = 76.
+							s = luma;
 							range.Content.Add(new Atoms.Integer(s));
 							range.Content.Add(new Atoms.Integer(s));
 						break;
@@ -347,8 +349,7 @@ namespace Obmevel.PDF
 							// A 1-bit sample is 1 (white) where the converter's luma is above its
 							// level, or at or below it when the converter inverts.
 							BWConverter bw = _converter as BWConverter;
-							s = ((r * 3) + (g * 6) + b) / 10;
-							s = (bw != null ? (s > bw.Level) != bw.Invert : s >= 128) ? 1 : 0;
+							s = (bw != null ? (luma > bw.Level) != bw.Invert : luma >= 128) ? 1 : 0;
 							range.Content.Add(new Atoms.Integer(s));
 							range.Content.Add(new Atoms.Integer(s));
 						break;
