@@ -96,7 +96,7 @@ public class PdfTests
 
         // A monospaced font lists few metrics; the glyphs past them take the last advance width,
         // so "Total " moves the text 6 * 0.602 * 12.
-        var mono = new Document();
+        var mono = NewDocument();
         mono.RegisterFont("/usr/share/fonts/truetype/dejavu/DejaVuSansMono.ttf", "DejaVu Sans Mono", FontStyle.Regular);
         AddText(mono.Pages.AddPage().Graphics, "Total 10", 40, 40, 500, "DejaVu Sans Mono");
         var monoPdf = Generate(mono);
