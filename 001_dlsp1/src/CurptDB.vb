@@ -33,7 +33,7 @@ Public Class curptDB
         Dim cmd As New SqlClient.SqlCommand(SQL, conn)
         ' TinyInt limits StatusID to 0–255. A larger value fails when the command runs, and the
         ' error is logged, not thrown. Size has no effect on fixed-length types.
-        cmd.Parameters.Add("@StatusID", SqlDbType.TinyInt, 50).Value = StatusID
+        cmd.Parameters.Add("@StatusID", SqlDbType.TinyInt, 50).Value = If(StatusID > 0, StatusID, 0)
         cmd.Parameters.Add("@IsActive", SqlDbType.Bit, 50).Value = ListActiveAccounts
         cmd.CommandType = CommandType.Text
         da.SelectCommand = cmd
