@@ -10,6 +10,7 @@ Partial Public Class DB
 
         ' Returns True only when a connection opens and a trivial query runs. Failures are
         ' reported through ErrorApp and never thrown to the caller.
+        Dim strConn As New OleDb.OleDbConnection
         Try
             Dim result As Boolean = False
 
@@ -24,7 +25,6 @@ Partial Public Class DB
             End If
 
             Dim cmd As Data.OleDb.OleDbCommand
-            Dim strConn As New OleDb.OleDbConnection
             Dim strSQL As String = ""
 
             strConn.ConnectionString = MyDB.connectionString
@@ -50,6 +50,7 @@ Partial Public Class DB
             Common.paramo_errors.ErrorApp(Common.codigo.ERR_CONNECTION_DB, _
                                        Common.paramo_errors.getMessage(Common.codigo.ERR_CONNECTION_DB), _
                                        ex)
+            strConn.Dispose()
             ' In a Boolean function Nothing converts to False, so callers see False on any
             ' failure.
             Return Nothing
@@ -122,6 +123,9 @@ Partial Public Class DB
             Common.paramo_errors.ErrorApp(Common.codigo.SQL_RESULT, _
                                        Common.paramo_errors.getMessage(Common.codigo.SQL_RESULT) & vbNewLine & err_msg, ex)
             Return Nothing
+        Finally
+            If rdr IsNot Nothing Then rdr.Close()
+            strConn.Dispose()
         End Try
 
     End Function
@@ -216,6 +220,9 @@ Partial Public Class DB
                                    _indexFile, _
                                    _indexDoc)
             Return Nothing
+        Finally
+            If rdr IsNot Nothing Then rdr.Close()
+            strConn.Dispose()
         End Try
 
     End Function
