@@ -26,7 +26,7 @@ Public Class ErrorLog
             If Not ex Is Nothing Then
                 wMsg = ex.Message
             End If
-            If Not ex.InnerException Is Nothing Then
+            If Not ex Is Nothing AndAlso Not ex.InnerException Is Nothing Then
                 wInner = ex.InnerException.ToString
             End If
             ' Joins the caller's text, the exception message and the full inner exception text
@@ -67,7 +67,7 @@ Public Class ErrorLog
             If Not ex Is Nothing Then
                 wMsg = ex.Message
             End If
-            If Not ex.InnerException Is Nothing Then
+            If Not ex Is Nothing AndAlso Not ex.InnerException Is Nothing Then
                 wInner = ex.InnerException.ToString
             End If
             Dim Entry As String() = {Msg, "  Line No: ", wLineNo, ", ", wMsg, ", ", wInner}
