@@ -139,7 +139,7 @@ Public Class GLAccDB
             ' Returns 1 without deleting anything while the stored balance is not 0. For an
             ' AccountID that does not exist, @balance is NULL, the test is not true, and 99 is
             ' returned.
-            Str = "Declare @balance decimal(19,0)=(Select Balance from gl_acc where AccountID=@AccountID) " _
+            Str = "Declare @balance decimal(19,5)=(Select Balance from gl_acc where AccountID=@AccountID) " _
              & " if (@balance <>0 ) Begin Select 1 " _
              & " Return End " _
              & " Delete gl_acc_trn where AccountID=@AccountID" _
