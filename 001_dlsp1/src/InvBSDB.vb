@@ -1353,7 +1353,7 @@ Public Class InvBsDB
 
         Dim Con As SqlConnection = New SqlConnection(My.Settings.connectionString)
         ' Open, BeginTransaction and the delete all run before the Try, so their failures reach
-        ' the caller as exceptions.
+        ' the caller as exceptions; a failed delete first rolls back and closes the connection.
         Con.Open()
         Dim tran As SqlTransaction
         tran = Con.BeginTransaction
@@ -1363,7 +1363,13 @@ Public Class InvBsDB
         com = New SqlCommand("Delete inv_image where ItemNumber=@ItemNumber ", Con, tran)
         com.Parameters.Add("@ItemNumber", SqlDbType.VarChar, 50).Value = ItemNo
         com.CommandType = CommandType.Text
-        com.ExecuteNonQuery()
+        Try
+            com.ExecuteNonQuery()
+        Catch
+            tran.Rollback()
+            Con.Close()
+            Throw
+        End Try
 
         Dim sa As New SqlDataAdapter()
 
