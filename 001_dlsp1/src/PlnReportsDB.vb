@@ -401,8 +401,9 @@ Partial Public Class PlnReportsDB
                 sqlConversionRate = "c.ConversionRate* "
                 sqlAccountID = " and c.SupplierID=@AccountID "
                 sqlBB = " and c.BuildBuy=1 "
+            Else
+                sqlBB = " and c.BuildBuy<2 "
             End If
-            sqlBB = " and c.BuildBuy<2 "
             sql = sqlGraphProductionandPurchasing(sqlNo, sqlAccountID, sqlConversionRate, sqlBB)
         ElseIf rptType = "shippedlines_grossprofit" Then
             If OptionalAccountID > 0 Then
@@ -669,7 +670,7 @@ Partial Public Class PlnReportsDB
                 & "     Insert @temp(yr,Mth,MthDay,Stock,StockValue) " _
                 & "     Select yr,Mth,MthDay ,c.Stock,c.StockValue " _
                 & "     from @tempValues c " _
-                & "     where yr=datepart(yy,@fromDate) and Mth=datepart(m,@fromDate) and MthDay=datepart(d,@fromDate) order by c.DateRaised asc " & AddEndLoopDates _
+                & "     where yr=datepart(yy,@fromDate) and Mth=datepart(m,@fromDate) and MthDay=case when @isWeek=1 then datepart(d,@fromDate) else 1 end order by c.DateRaised asc " & AddEndLoopDates _
                 & " set @Ctr=@Ctr+1 " _
                 & " End " _
                 & sqlSoCheckInterval _
@@ -728,7 +729,7 @@ Partial Public Class PlnReportsDB
             & "     Insert @temp(yr,Mth,MthDay,Stock,StockValue) " _
             & "     Select yr,Mth,MthDay ,c.Stock,c.StockValue " _
             & "     from @tempValues c " _
-            & "     where yr=datepart(yy,@fromDate) and Mth=datepart(m,@fromDate) and MthDay=datepart(d,@fromDate) order by c.DateRaised asc " _
+            & "     where yr=datepart(yy,@fromDate) and Mth=datepart(m,@fromDate) and MthDay=case when @isWeek=1 then datepart(d,@fromDate) else 1 end order by c.DateRaised asc " _
             & AddEndLoopDates _
             & " set @Ctr=@Ctr+1 " _
             & " End " _
