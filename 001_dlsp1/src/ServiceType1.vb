@@ -831,7 +831,7 @@ Public Class ServiceType1
             If My.Settings.dbType = "SQLEXPRESS" Then
                 'SQLEXPRESS Instance
                 'Connection used if installed without specifying a SQL Server instance
-                serverString = "Data Source=.\SQLEXPRESS;AttachDbFilename=" + filepath + "\" + DBname() + ".mdf" +
+                serverString = "Data Source=.\SQLEXPRESS;" + AttachDbFileEntry(filepath + "\" + DBname() + ".mdf") +
                     ";Integrated Security=True; User Instance= false ;Database=" + DBname()
 
 
@@ -841,7 +841,7 @@ Public Class ServiceType1
             ElseIf My.Settings.dbType = "localDB" Then
                 'localDB Instance
                 '(localdb)\v11.0
-                serverstring = "Data Source=(localdb)\v11.0;Integrated Security=true;AttachDbFilename=" + filepath + "\" + DBname() + ".mdf"
+                serverstring = "Data Source=(localdb)\v11.0;Integrated Security=true;" + AttachDbFileEntry(filepath + "\" + DBname() + ".mdf")
             End If
 
 
@@ -853,6 +853,12 @@ Public Class ServiceType1
             Return My.Settings.connectionString
 
         End If
+    End Function
+
+    Private Function AttachDbFileEntry(fileName As String) As String
+        Dim csb As New SqlConnectionStringBuilder()
+        csb.AttachDBFilename = fileName
+        Return csb.ConnectionString
     End Function
 
     Public Function DBInstance() As String Implements ICompany.DBInstance
