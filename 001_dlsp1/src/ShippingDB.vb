@@ -82,9 +82,11 @@ Public Class ShippingDB
         ' Takes the counter from the cmp_dt row with the highest AccountID, adds one, stores it
         ' back on that row, then returns the parts.
         q1 = "Declare @ID int,@Prefix nvarchar(50),@Suffix nvarchar(50),@AccountID int,@size int " &
-             " Select Top 1 @ID=shCount,@Prefix=shPrefix,@Suffix=shSuffix,@AccountID=AccountID,@size=invSize from cmp_dt Order by AccountID Desc " &
+             " Set XACT_ABORT ON Begin Tran " &
+             " Select Top 1 @ID=shCount,@Prefix=shPrefix,@Suffix=shSuffix,@AccountID=AccountID,@size=invSize from cmp_dt with (UPDLOCK, HOLDLOCK) Order by AccountID Desc " &
              " set @ID=@ID+1 " &
              " Update cmp_dt set shCount =@ID where AccountID=@AccountID " &
+             " Commit Tran " &
              " Select @Prefix as Prefix,@ID as ID, @Suffix as Suffix, @size as Size"
 
         Dim cmd As SqlCommand
@@ -334,10 +336,10 @@ Public Class ShippingDB
 
         Dim sCondition As String = ""
 
-        ' The same ID is matched against WorkOrderID, JobNoID and LineID. The line goes back to
-        ' status 3 and all of its pick rows are deleted.
+        ' The same ID is matched against WorkOrderID and LineID, and the line's own job is found
+        ' through it. The line goes back to status 3 and all of its pick rows are deleted.
         sCondition = "update oe_lns set StatusID=3,AckDate=dbo.str_change_log('PICKREMOVE') where WorkOrderID=@WorkOrderID " &
-         "Update pro_cur  set StatusID=3,AckDate=dbo.str_change_log('PICKREMOVE')  where JobNoID=@WorkOrderID" &
+         "Update pro_cur  set StatusID=3,AckDate=dbo.str_change_log('PICKREMOVE')  where JobNoID in (select JobNoID from oe_lns where WorkOrderID=@WorkOrderID and JobNoID>0)" &
          " delete sh_pk where LineID=@WorkOrderID "
 
         Dim iRet As Integer = 99
