@@ -24,6 +24,7 @@ Public Class TransactionsDB
             Return True
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error on Commit"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -48,6 +49,7 @@ Public Class TransactionsDB
             JournalID = Convert.ToInt32(com.ExecuteScalar)
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             JournalID = 0
             Dim msg As String = "TransactionsDB , Error 1a"
             ErrorLog.WriteMsg(msg, ex, False)
@@ -81,6 +83,7 @@ Public Class TransactionsDB
                     com.ExecuteNonQuery()
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     ErrorLog.WriteMsg("TransactionsDB , Error 1", ex, False)
                     Return 0
                 End Try
@@ -110,6 +113,7 @@ Public Class TransactionsDB
                     com.ExecuteNonQuery()
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     ErrorLog.WriteMsg("TransactionsDB , Error 5", ex, False)
                     Return 0
                 End Try
@@ -153,6 +157,7 @@ Public Class TransactionsDB
                     LedgerRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     ErrorLog.WriteMsg("TransactionsDB , Error 4", ex, False)
                     Return 0
                 End Try
@@ -188,6 +193,7 @@ Public Class TransactionsDB
                     JournalRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     ErrorLog.WriteMsg("TransactionsDB , Error 1", ex, False)
                     Return 0
                 End Try
@@ -212,6 +218,7 @@ Public Class TransactionsDB
                     JournalRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     ErrorLog.WriteMsg("TransactionsDB , Error 2", ex, False)
                     Return 0
                 End Try
@@ -238,6 +245,7 @@ Public Class TransactionsDB
                     JournalRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     ErrorLog.WriteMsg("TransactionsDB , Error 3", ex, False)
                     Return 0
                 End Try
@@ -266,13 +274,21 @@ Public Class TransactionsDB
             Dim com As New SqlCommand("SELECT Posted from " & journalTableSelect(JournalName) & " where TransactionID=@TransactionID", pmsConn, tr)
             com.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = dt.Rows(I)("TransactionID")
             com.CommandType = CommandType.Text
-            Alert = Convert.ToBoolean(com.ExecuteScalar)
+            Try
+                Alert = Convert.ToBoolean(com.ExecuteScalar)
+            Catch ex As Exception
+                tr.Rollback()
+                pmsConn.Close()
+                ErrorLog.WriteMsg("TransactionsDB , Error 12", ex, False)
+                Return False
+            End Try
             If Alert = True Then
                 'Somebody has already open and Post from the database , so admin stuff 
                 'The client should have prevent this , a transaction already is posted BUT the client has this transaction on screen
 
                 'ABORT . 
                 tr.Rollback()
+                pmsConn.Close()
                 Return False
 
             End If
@@ -293,6 +309,7 @@ Public Class TransactionsDB
             da.Update(dt)
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 12"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -327,6 +344,7 @@ Public Class TransactionsDB
 
                     'ABORT . 
                     tr.Rollback()
+                    pmsConn.Close()
                     Return LedgerRecordID
 
                 End If
@@ -415,12 +433,14 @@ Public Class TransactionsDB
         Catch ex As SqlClient.SqlException
             LedgerRecordID = ex.Number
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
         Catch ex As Exception
             LedgerRecordID = 0
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
-            Return JournalNo
+            Return LedgerRecordID
         End Try
 
         Return LedgerRecordID
@@ -462,6 +482,7 @@ Public Class TransactionsDB
 
                     'ABORT . 
                     tr.Rollback()
+                    pmsConn.Close()
                     Return LedgerRecordID
 
                 End If
@@ -532,12 +553,14 @@ Public Class TransactionsDB
         Catch ex As SqlClient.SqlException
             LedgerRecordID = ex.Number
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
         Catch ex As Exception
             LedgerRecordID = 0
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
-            Return JournalNo
+            Return LedgerRecordID
         End Try
 
         Return LedgerRecordID
@@ -565,6 +588,7 @@ Public Class TransactionsDB
                     LedgerRecordID = 0
                     ' ABORT . 
                     tr.Rollback()
+                    pmsConn.Close()
                     Return LedgerRecordID
                 End If
             Next
@@ -583,6 +607,7 @@ Public Class TransactionsDB
         Catch ex As Exception
             LedgerRecordID = 0
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 19", ex, False)
             Return LedgerRecordID
         End Try
@@ -611,6 +636,7 @@ Public Class TransactionsDB
                     LedgerRecordID = 0
                     ' ABORT . 
                     tr.Rollback()
+                    pmsConn.Close()
                     Return LedgerRecordID
                 End If
             Next
@@ -629,6 +655,7 @@ Public Class TransactionsDB
         Catch ex As Exception
             LedgerRecordID = 0
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 19B", ex, False)
             Return LedgerRecordID
         End Try
@@ -663,6 +690,7 @@ Public Class TransactionsDB
             Next
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 21-A"
             ErrorLog.WriteMsg(msg, ex, False)
             Return 11
@@ -716,6 +744,7 @@ Public Class TransactionsDB
 
             Catch ex As Exception
                 tr.Rollback()
+                pmsConn.Close()
                 Dim msg As String = "TransactionsDB , Error 13a"
                 ErrorLog.WriteMsg(msg, ex, False)
                 Return False
@@ -737,6 +766,7 @@ Public Class TransactionsDB
                     com.ExecuteNonQuery()
                 Catch ex As Exception
                     tr.Rollback()
+                    pmsConn.Close()
                     Dim msg As String = "TransactionsDB , Error 13"
                     ErrorLog.WriteMsg(msg, ex, False)
                     Return False
@@ -835,6 +865,7 @@ Public Class TransactionsDB
             da.Update(dt)
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 20"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -875,6 +906,7 @@ Public Class TransactionsDB
 
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 20a"
             ErrorLog.WriteMsg(msg, ex, False)
             Return -1
@@ -904,6 +936,7 @@ Public Class TransactionsDB
 
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 21"
             ErrorLog.WriteMsg(msg, ex, False)
             Return 0
@@ -962,6 +995,7 @@ Public Class TransactionsDB
 
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 14"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -999,6 +1033,7 @@ Public Class TransactionsDB
             da.Update(dt)
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             Dim msg As String = "TransactionsDB , Error 15"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -1062,6 +1097,7 @@ Public Class TransactionsDB
             da.Update(dt)
         Catch ex As Exception
             tr.Rollback()
+            pmsConn.Close()
             ErrorLog.WriteMsg("TransactionsDB , Error 16", ex, False)
             Return False
         End Try
