@@ -305,7 +305,7 @@ Public Class accRptDB
         & " insert @temp(Yr,Mth,MthDay,NetValue,Shipping,Tax) " _
         & " Select datepart(yy,c.DateRaised),datepart(m,c.DateRaised)," _
         & "case when @isWeek=1 then  datepart(d,c.DateRaised) else 1 end ," _
-         & "Sum(" & sqlConversionRate & "c.Net),sum(c.Shipping), sum(" & sqlConversionRate & "c.Tax) " _
+         & "Sum(" & sqlConversionRate & "c.Net),sum(" & sqlConversionRate & "c.Shipping), sum(" & sqlConversionRate & "c.Tax) " _
          & " from " & sqlJournalTable & " c " _
          & " where c.DateRaised  between @fromDate and @tillDate " _
          & sqlAccountID _
