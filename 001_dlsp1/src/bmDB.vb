@@ -121,7 +121,7 @@ Public Class bmDB
             ' removed.
             sql = "Declare @oldQty int =(Select Qty from bm_prs where ItemNumber=@ItemNumber and ChildItem=@ChildItem) " _
             & " Delete bm_prs where ItemNumber = @ItemNumber and ChildItem = @ChildItem " _
-            & " INSERT ar_bm_rev(ItemNumber,ItemNumber2, RevNote, DateRaised,TypeID) VALUES (@ItemNumber,@ChildItem,dbo.str_change_log('BOMITEMREMOVE')+' '+convert(nvarchar(50),@oldQty),getdate(),2) " _
+            & " if (@@ROWCOUNT>0) INSERT ar_bm_rev(ItemNumber,ItemNumber2, RevNote, DateRaised,TypeID) VALUES (@ItemNumber,@ChildItem,dbo.str_change_log('BOMITEMREMOVE')+' '+convert(nvarchar(50),@oldQty),getdate(),2) " _
             & " Select 99"
         ElseIf updateAction = "insert" Then
             ' Only a direct two-item loop is refused. A longer cycle through other items is not
