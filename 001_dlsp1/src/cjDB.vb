@@ -298,7 +298,7 @@ Public Class cjDB
 
         Dim cg_conn As New Data.SqlClient.SqlConnection(My.Settings.connectionString)
         Dim cmd As New SqlCommand("Update gl_acc_trn set Rec=@Matched where TransactionID=@TransactionID", cg_conn)
-        cmd.Parameters.Add("@TransactionID", SqlDbType.Int, 50).Value = TransactionID
+        cmd.Parameters.Add("@TransactionID", SqlDbType.BigInt, 50).Value = TransactionID
         cmd.Parameters.Add("@Matched", SqlDbType.Bit, 50).Value = Matched
         cmd.CommandType = CommandType.Text
 
