@@ -865,12 +865,10 @@ Public Class cpDB
         Dim ID As String
         ID = ""
         Dim cmdt As String
-        ' The Declare, the Select into variables and the Update produce no result set, so the
+        ' The Declare and the Update into variables produce no result set, so the
         ' final Select is the only one the reader sees.
         cmdt = "Declare @ID int,@prefix nvarchar(50),@suffix nvarchar(50),@size int " & _
-        " Select @ID=soCount,@prefix=soPrefix,@suffix=soSuffix,@size=soSize from cmp_dt where AccountID=@AccountID " & _
-        " Set @ID=@ID+1 " & _
-        " Update cmp_dt set soCount =@ID where AccountID=@AccountID " & _
+        " Update cmp_dt set @ID=soCount=soCount+1,@prefix=soPrefix,@suffix=soSuffix,@size=soSize where AccountID=@AccountID " & _
         " Select @Prefix as Prefix,@ID as ID, @Suffix as Suffix, @size as Size"
         Try
             Using conn As New SqlConnection(My.Settings.connectionString)
@@ -944,9 +942,7 @@ Public Class cpDB
         ID = ""
         Dim cmdt As String
         cmdt = "Declare @ID int,@prefix nvarchar(50),@suffix nvarchar(50),@size int " & _
-        " Select @ID=invCount,@prefix=invPrefix,@suffix=invSuffix,@size=invSize from cmp_dt where AccountID=@AccountID " & _
-        " Set @ID=@ID+1 " & _
-        " Update cmp_dt set invCount =@ID where AccountID=@AccountID " & _
+        " Update cmp_dt set @ID=invCount=invCount+1,@prefix=invPrefix,@suffix=invSuffix,@size=invSize where AccountID=@AccountID " & _
         " Select @Prefix as Prefix,@ID as ID, @Suffix as Suffix, @size as Size"
         Try
             Using conn As New SqlConnection(My.Settings.connectionString)
