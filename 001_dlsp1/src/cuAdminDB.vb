@@ -267,6 +267,7 @@ Public Class cuAdminDB
         Dim counter As Integer
         Dim totalAccDebits As Decimal
         Dim ControlAccountID As Integer
+        Dim BalanceAccountID As Integer
         Dim ControlAccountPost As SqlCommand
         Dim ControlAccountPostEquity As SqlCommand
         Dim LedgerReference As String
@@ -343,6 +344,7 @@ Public Class cuAdminDB
 
                 If dt.Rows(x)("OpeningBal") > 0 Then
                     counter = counter + 1
+                    BalanceAccountID = custID
                     ' set opening balance if any
                     If dt.Rows(x)("CurrencyID") <> basecurID Then
                         convRate = curDB.getCurrencyConversionRate(dt.Rows(x)("CurrencyID"))
@@ -374,7 +376,7 @@ Public Class cuAdminDB
             LedgerReference = "Opening balances (" & counter.ToString & ")"
             ControlAccountID = 0 'this is a record ID for the opening balance where posting to balance acc if only one opening BAL
             If counter = 1 Then
-                ControlAccountID = custID
+                ControlAccountID = BalanceAccountID
                 LedgerReference = "Opening balance"
             End If
             If totalAccDebits > 0 Then
@@ -489,7 +491,7 @@ Public Class cuAdminDB
                 ControlAccountPost = New SqlCommand("gl_post_insert", db, trans)
 
                 ControlAccountPost.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = debitorsID
-                ControlAccountPost.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance
+                ControlAccountPost.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance / convRate
                 ControlAccountPost.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Debit"
                 ControlAccountPost.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno
                 ControlAccountPost.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = LedgerReference
@@ -506,7 +508,7 @@ Public Class cuAdminDB
                 ControlAccountPostEquity = New SqlCommand("gl_post_insert", db, trans)
 
                 ControlAccountPostEquity.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = EquityAccountID
-                ControlAccountPostEquity.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance
+                ControlAccountPostEquity.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance / convRate
                 ControlAccountPostEquity.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Credit"
                 ControlAccountPostEquity.Parameters.Add("@JournalNo", SqlDbType.Int, 50).Value = journalno
                 ControlAccountPostEquity.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = LedgerReference
@@ -524,6 +526,7 @@ Public Class cuAdminDB
             trans.Commit()
         Catch ex As Exception
             trans.Rollback()
+            insertedID = 0
             Dim msg As String = "cuAdminDB- Error 8"
             ErrorLog.WriteMsg(msg, ex, False)
         Finally
