@@ -70,6 +70,8 @@ Public Class database_utility
         Catch ex As Exception
             ErrorLog.WriteMsgInstall("Database  " & ScriptName, ex)
             Return False
+        Finally
+            conn.Dispose()
         End Try
         Return True
     End Function
@@ -107,6 +109,8 @@ Public Class database_utility
         Catch ex As Exception
             ErrorLog.WriteMsgInstall("Database Index Rebuild ", ex)
             Return 0
+        Finally
+            conn.Dispose()
         End Try
         Return 99
 
