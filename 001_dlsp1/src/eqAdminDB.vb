@@ -238,7 +238,7 @@ Public Class eqAdminDB
                 cmd.Parameters.Add("@Manufacturer", SqlDbType.NVarChar, 100).Value = dt.Rows(i).Item("Manufacturer")
                 cmd.Parameters.Add("@Supplier", SqlDbType.NVarChar, 100).Value = dt.Rows(i).Item("Supplier")
                 cmd.Parameters.Add("@DateInstalled", SqlDbType.DateTime2, 50).Value = dt.Rows(i).Item("DateInstalled")
-                cmd.Parameters.Add("@ElapsedHours", SqlDbType.Int, 50).Value = dt.Rows(i).Item("ElapsedHours")
+                cmd.Parameters.Add("@ElapsedHours", SqlDbType.Decimal, 50).Value = dt.Rows(i).Item("ElapsedHours")
                 cmd.Parameters.Add("@NetCost", SqlDbType.Decimal, 50).Value = dt.Rows(i).Item("NetCost")
                 cmd.CommandType = CommandType.StoredProcedure
                 ' The procedure's first returned value is taken as the new ID. No result set gives
