@@ -85,7 +85,7 @@ Public Class oeDB
         ' Left joins keep payments whose account or payment type no longer exists, and the names
         ' fall back to dbo.str_label_gen('NF'). Customer reads as the account name followed by the
         ' ID in brackets, for example "(1042)".
-        strSQLString = " Select p.DateRaised as [Date],p.JournalNo as Jr,p.SalesRef as [SalesRef],isnull(sl.AccountName,dbo.str_label_gen('NF'))+' ('+convert(nvarchar(50),sl.AccountID)+')' as Customer,isnull(tr.Code,dbo.str_label_gen('NF')) as PayMethod,p.Paid as Paid,p.Posted,p.ConversionRate,p.AccountID as AccountNo,p.TransactionID,p.TrnTypeID  from oe_pos_trn p  left join sl_acc sl on p.AccountID=sl.AccountID  left join gl_trn_types tr on p.TrnTypeID=tr.CodeID " + filterstr + " order by p.DateRaised"
+        strSQLString = " Select p.DateRaised as [Date],p.JournalNo as Jr,p.SalesRef as [SalesRef],isnull(sl.AccountName,dbo.str_label_gen('NF'))+' ('+convert(nvarchar(50),p.AccountID)+')' as Customer,isnull(tr.Code,dbo.str_label_gen('NF')) as PayMethod,p.Paid as Paid,p.Posted,p.ConversionRate,p.AccountID as AccountNo,p.TransactionID,p.TrnTypeID  from oe_pos_trn p  left join sl_acc sl on p.AccountID=sl.AccountID  left join gl_trn_types tr on p.TrnTypeID=tr.CodeID " + filterstr + " order by p.DateRaised"
 
         Return strSQLString
     End Function
@@ -1327,6 +1327,7 @@ Public Class oeDB
                 tran.Rollback()
                 Dim strMessage As String = "oeDB , Error 18A "
                 ErrorLog.WriteMsg(strMessage, ex, False)
+                conn.Close()
                 Return intJobNo
             End Try
 
@@ -1349,6 +1350,7 @@ Public Class oeDB
                 tran.Rollback()
                 Dim strMessage As String = "oeDB , Error 18B "
                 ErrorLog.WriteMsg(strMessage, ex, False)
+                conn.Close()
                 Return intJobNo
             End Try
         End If
@@ -1367,9 +1369,11 @@ Public Class oeDB
                 tran.Rollback()
                 Dim strMessage As String = "oeDB , Error 18B "
                 ErrorLog.WriteMsg(strMessage, ex, False)
+                conn.Close()
                 Return intJobNo
             End Try
         End If
+        conn.Close()
         Return intJobNo
     End Function
 
@@ -1425,6 +1429,7 @@ Public Class oeDB
             tran.Rollback()
             Dim strMessage As String = "oeDB , Error 19a "
             ErrorLog.WriteMsg(strMessage, ex, False)
+            conn.Close()
             Return False
         End Try
 
@@ -1443,6 +1448,7 @@ Public Class oeDB
             tran.Rollback()
             Dim strMessage As String = "oeDB , Error 19B "
             ErrorLog.WriteMsg(strMessage, ex, False)
+            conn.Close()
             Return False
         End Try
 
@@ -1468,9 +1474,11 @@ Public Class oeDB
         Catch ex As Exception
             tran.Rollback()
             ErrorLog.WriteMsg("oeDB , Error 19 ", ex, False)
+            conn.Close()
             Return False
         End Try
 
+        conn.Close()
         Return True
     End Function
 
