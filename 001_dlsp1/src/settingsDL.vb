@@ -2,7 +2,7 @@ Namespace Global.DataLayerStore
 Public Class settingsDL
     Public Shared Function DBInstance() As String
         If My.Settings.dbType = "SQLEXPRESS" Then Return ".\SQLEXPRESS"
-        If My.Settings.dbType = "SQLSERVER" Then Return "MSSQL$SQLEXPRESS"
+        If My.Settings.dbType = "SQLSERVER" Then Return My.Settings.serviceName
         If My.Settings.dbType = "localDB" Then Return "(localdb)\v11.0"
 
         ' Any other dbType, including an unset one, falls back to localhost.
