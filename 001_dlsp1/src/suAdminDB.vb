@@ -105,7 +105,7 @@ Public Class suAdminDB
 
             '1 : Account has a balance so cannot be deleted
             '2 : Account has loaded orders so cannot be deleted
-            sSQL = " Declare @balance decimal(19,0)=(Select Balance from pl_acc where AccountID=@AccountID) " & _
+            sSQL = " Declare @balance decimal(19,5)=(Select Balance from pl_acc where AccountID=@AccountID) " & _
                " if (@balance <>0 )" & _
                " Begin" & _
                " Select 1 " & _
@@ -496,7 +496,7 @@ Public Class suAdminDB
             command0.Parameters.Add("@StatusID", SqlDbType.Int, 50).Value = StatusID
             command0.Parameters.Add("@LocCodeID", SqlDbType.Decimal, 50).Value = TaxCodeID
             command0.Parameters.Add("@RegionID", SqlDbType.Decimal, 50).Value = RegionID
-            command0.Parameters.Add("@CreditLimit", SqlDbType.Decimal, 50).Value = 0
+            command0.Parameters.Add("@CreditLimit", SqlDbType.Decimal, 50).Value = creditlimit
             command0.Parameters.Add("@TaxNo", SqlDbType.NVarChar, 125).Value = taxno
             command0.Parameters.Add("@Website", SqlDbType.NVarChar, 125).Value = website
             command0.Parameters.Add("@UserName", SqlDbType.NVarChar, 50).Value = UserName
@@ -533,7 +533,7 @@ Public Class suAdminDB
                 'Post to the creditors acc.
                 command2 = New SqlCommand("gl_post_insert", conn, trans)
                 command2.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = CreditorsID
-                command2.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance
+                command2.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance / currencyConversionRate
                 command2.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Credit"
                 command2.Parameters.Add("@JournalNo", SqlDbType.BigInt, 50).Value = journalno 'New Number 
                 command2.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = reportingEntity
@@ -550,7 +550,7 @@ Public Class suAdminDB
 
                 command2 = New SqlCommand("gl_post_insert", conn, trans)
                 command2.Parameters.Add("@AccountID", SqlDbType.Int, 50).Value = EquityAccountID
-                command2.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance
+                command2.Parameters.Add("@Amount", SqlDbType.Decimal, 50).Value = OpeningBalance / currencyConversionRate
                 command2.Parameters.Add("@DebitCredit", SqlDbType.VarChar, 50).Value = "Debit"
                 command2.Parameters.Add("@JournalNo", SqlDbType.BigInt, 50).Value = journalno 'New Number 
                 command2.Parameters.Add("@Reference", SqlDbType.NVarChar, 100).Value = reportingEntity
@@ -570,6 +570,7 @@ Public Class suAdminDB
 
         Catch ex As Exception
 
+            insertedID = 0
             trans.Rollback()
             Dim strerr As String = "suAdminDB , Error 9 "
             ErrorLog.WriteMsg(strerr, ex, False)
