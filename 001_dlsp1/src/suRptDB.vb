@@ -280,7 +280,7 @@ Public Class suRptDB
             "  if (@rptType='su_receiving') " &
             "Begin" &
             "   insert @temp(Yr,Mth,MthDay,netvalueOld)  " &
-            " Select datepart(yy,a.DateCompleted),datepart(m,a.DateCompleted),datepart(d,a.DateCompleted) ,sum(OrderQty*UnitPrice)      " &
+            " Select datepart(yy,a.DateCompleted),datepart(m,a.DateCompleted),datepart(d,a.DateCompleted) ,sum(a.Rec*a.UnitPrice)      " &
             "from ar_lns a" &
             "      where a.DateCompleted Between @fromDate and @tillDate and a.BuildBuy=@BuildBuy      " &
             "Group by datepart(yy,DateCompleted),datepart(m,DateCompleted),datepart(d,DateCompleted)   " &
