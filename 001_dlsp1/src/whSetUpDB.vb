@@ -168,6 +168,7 @@ Public Class whSetUpDB
             conn.Open()
             cmd.ExecuteNonQuery()
         Catch ex As Exception
+            newID = 0
             Dim msg = "PlantSetUpDB , DB Error 5 "
             Call ErrorLog.WriteMsg(msg, ex, False)
         Finally
