@@ -343,7 +343,11 @@ Public Class whUpdatesDB
 
         Try
             cn.Open()
-            cmd.ExecuteNonQuery()
+            If updateType = Enum2.UpdateAction.Delete Then
+                res = Convert.ToInt32(cmd.ExecuteScalar)
+            Else
+                cmd.ExecuteNonQuery()
+            End If
 
         Catch ex As Exception
             res = 0
