@@ -35,6 +35,10 @@ Imports System.Text
                         If RowValue = "" Then
                             RowValue = "-"
                         End If
+                        ' A value holding a comma is quoted, with inner quotes doubled, so it stays one field.
+                        If RowValue.Contains(",") Then
+                            RowValue = """" & RowValue.Replace("""", """""") & """"
+                        End If
                         clipboardData.Append(Separator & RowValue)
                         Separator = ", "
                     End If
