@@ -3,6 +3,7 @@ Public Class cmbDate
 
         If hhmm = "" Then
             MsgBox("Error - time must be specified.", MsgBoxStyle.Critical)
+            Throw New ArgumentException("Error - time must be specified.", NameOf(hhmm))
         End If
         Dim hh, mm As Integer
         ' Four characters split as hh and mm, three as h and mm, so "930" gives 9:30.
@@ -13,7 +14,9 @@ Public Class cmbDate
             Case 3
                 hh = Convert.ToInt32(hhmm.Substring(0, 1))
                 mm = Convert.ToInt32(hhmm.Substring(1, 2))
-
+            Case Else
+                MsgBox("Error - time must have three or four digits.", MsgBoxStyle.Critical)
+                Throw New ArgumentException("Error - time must have three or four digits.", NameOf(hhmm))
         End Select
 
         Dim yy, mo, dd As Integer
