@@ -4,7 +4,7 @@ Public Class glPeriods
     ''' week, month, quarter and year.
     ''' </summary>
     Public Function getGLPeriods(glDate As Date) As DataTable
-        Dim dtTime As Date = New Date(Now.Year, glDate.Month, glDate.Day)
+        Dim dtTime As Date = glDate.Date.AddYears(Now.Year - glDate.Year)
         If dtTime > Now Then
             dtTime = dtTime.AddYears(-1)
         End If
@@ -192,7 +192,7 @@ Public Class glPeriods
     ''' </summary>
     ''' <returns>datatable</returns>
     Public Shared Function getGLMonths() As DataTable
-        Dim dtStartDate As Date = New Date(Now.Year, Now.Month, Now.Day)
+        Dim dtStartDate As Date = New Date(Now.Year, 1, 1)
         If dtStartDate > Now Then
             dtStartDate = dtStartDate.AddYears(-1)
         End If
@@ -208,8 +208,8 @@ Public Class glPeriods
             dt.Columns.Add("PeriodEnd", GetType(Date))
             Dim dtTime As Date = Now
 
-            ' The loop starts at the current moment. One month back is already earlier than
-            ' today's midnight, so this loop adds the current month's row.
+            ' The loop starts at the current moment and steps back through the months of the
+            ' current year, down to January.
             While dtTime >= dtStartDate
                 dr = dt.NewRow
                 'check the month of dtTime
@@ -223,9 +223,8 @@ Public Class glPeriods
                     dr("DisplayCol3") = "current yr"
                 End If
                 dr("PeriodStart") = New Date(dtTime.Year, dtTime.Month, 1)
-                ' PeriodEnd is midnight at the start of the month's last day, with no 23:59:59
-                ' time part.
-                dr("PeriodEnd") = New Date(dtTime.Year, dtTime.Month, Date.DaysInMonth(dtTime.Year, dtTime.Month))
+                ' PeriodEnd is the last millisecond of the month's last day.
+                dr("PeriodEnd") = New Date(dtTime.Year, dtTime.Month, Date.DaysInMonth(dtTime.Year, dtTime.Month), 23, 59, 59, 999)
                 dt.Rows.Add(dr)
                 dtTime = dtTime.AddMonths(-1)
             End While
@@ -238,7 +237,7 @@ Public Class glPeriods
                 dr1("DisplayCol2") = dtTime.ToString("yyyy")
                 dr1("DisplayCol3") = "previous yr"
                 dr1("PeriodStart") = New Date(dtTime.Year, dtTime.Month, 1)
-                dr1("PeriodEnd") = New Date(dtTime.Year, dtTime.Month, Date.DaysInMonth(dtTime.Year, dtTime.Month))
+                dr1("PeriodEnd") = New Date(dtTime.Year, dtTime.Month, Date.DaysInMonth(dtTime.Year, dtTime.Month), 23, 59, 59, 999)
                 dt.Rows.Add(dr1)
                 dtTime = dtTime.AddMonths(-1)
             End While
