@@ -166,10 +166,11 @@ Partial Public Class AccountBalancePage
     End Sub
 
     Private Sub updateDefaultAddress()
+        Dim client As ICompany = Nothing
         Try
             Me.Cursor = Input.Cursors.Wait
 
-            Dim client As ICompany = ChannelFactoryC.CreateChannel()
+            client = ChannelFactoryC.CreateChannel()
             Dim retn As Boolean
 
             ' CInt(Nothing) is 0, so with no ship-to selected the server is sent address 0.
@@ -187,6 +188,8 @@ Partial Public Class AccountBalancePage
 
 
         Catch ex As Exception
+            Me.Cursor = Input.Cursors.Arrow
+            If client IsNot Nothing Then CType(client, ICommunicationObject).Abort()
             Dim strMsgNew As String
             strMsgNew = Title + ",  Error - unable to update"
             ErrorLog.WriteMsg(strMsgNew, ex, False)
@@ -433,15 +436,18 @@ Partial Public Class AccountBalancePage
             Dim dtr As DataRow
             Dim ra1 As Object()
             dtLines.BeginLoadData()
-            For Each dtr In dt.Rows
-                ' The first four pasted columns go by position into the first four columns of
-                ' dtLines. A paste with fewer columns throws and is logged. If dtLines has a
-                ' primary key, a row with a matching key updates that row instead of adding a new
-                ' one.
-                ra1 = {dtr(0), dtr(1), dtr(2), dtr(3)}
-                dtLines.LoadDataRow(ra1, False)
-            Next
-            dtLines.EndLoadData()
+            Try
+                For Each dtr In dt.Rows
+                    ' The first four pasted columns go by position into the first four columns of
+                    ' dtLines. A paste with fewer columns throws and is logged. If dtLines has a
+                    ' primary key, a row with a matching key updates that row instead of adding a new
+                    ' one.
+                    ra1 = {dtr(0), dtr(1), dtr(2), dtr(3)}
+                    dtLines.LoadDataRow(ra1, False)
+                Next
+            Finally
+                dtLines.EndLoadData()
+            End Try
 
             importValidateRecords()
         Catch ex As Exception
@@ -521,14 +527,15 @@ Partial Public Class AccountBalancePage
                 If openFileDialog1.FileName.EndsWith(".xls") Then
                     conStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & openFileDialog1.FileName & ";Extended Properties=""Excel 8.0;HDR=YES;MAXSCANROWS=16;"";"
                 End If
-                Dim xconn As New OleDbConnection(conStr)
+                Using xconn As New OleDbConnection(conStr)
                 ' "]" is stripped so the name cannot close the bracket. For example, "Orders"
                 ' gives "Select * from [Orders$]". With HDR=YES, Fill maps columns by the header
                 ' text, so sheet headers must match dtLines column names.
-                Dim xcmd As New OleDbDataAdapter("Select * from [" & If(worksheetname, "").Replace("]", "") & "$]", conStr)
+                Dim xcmd As New OleDbDataAdapter("Select * from [" & If(worksheetname, "").Replace("]", "") & "$]", xconn)
                 xconn.Open()
                 xcmd.Fill(dtLines)
                 xconn.Close()
+                End Using
             End If
             ' This runs even when no file was chosen, and then re-checks whatever lines are
             ' already present. On an exception the method exits before setLineEditTextPositions.
@@ -555,6 +562,7 @@ Partial Public Class AccountBalancePage
 
         dtItem = New DataTable
 
+        Try
         For Each dtr As DataRow In dtLines.Rows
             intCount += 1
             dtr("PriceType") = "Import"
@@ -638,6 +646,10 @@ Partial Public Class AccountBalancePage
                 dtr.SetColumnError("UnitPrice", "Unit Price must be specified")
             End If
         Next
+        Catch
+            CType(client, ICommunicationObject).Abort()
+            Throw
+        End Try
 
         CType(client, ICommunicationObject).Close()
 
