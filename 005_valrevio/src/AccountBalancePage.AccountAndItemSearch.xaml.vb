@@ -364,17 +364,20 @@ Partial Public Class AccountBalancePage
 
 #Region "lines"
     Private Sub loadTemplateIndex()
+        Dim proxy As ISales = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim l_sg As serviceDataContracts.glData
             l_sg = New serviceDataContracts.glData
             l_sg.fromDate = Now
             l_sg.tillDate = Now
-            Dim proxy As ISales = ChannelFactoryS.CreateChannel
+            proxy = ChannelFactoryS.CreateChannel
             cmbTemplate.SelectedValuePath = "QuotationID"
             cmbTemplate.ItemsSource = proxy.QuotationHdrs(l_sg, ReportEnums.Quotations.Templates, -99, 0, My.Settings.UserID, m_UserS).DefaultView
+            CType(proxy, IClientChannel).Close()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If proxy IsNot Nothing Then CType(proxy, IClientChannel).Abort()
             ErrorLog.WriteMsg(UnableToLoad(Title, "Templates"), ex, False)
         End Try
 
@@ -414,7 +417,8 @@ Partial Public Class AccountBalancePage
             For l_ind = 0 To dt.Rows.Count - 1
                 ' Values are written to row 0, so this relies on the line just loaded being at the
                 ' top of dtLines.
-                If verifyandLoad(dt.Rows(l_ind).Item("ItemNumber").ToString, True) = True Then
+                Dim l_count As Integer = dtLines.Rows.Count
+                If verifyandLoad(dt.Rows(l_ind).Item("ItemNumber").ToString, True) = True AndAlso dtLines.Rows.Count > l_count Then
                     dtLines.Rows(0).Item("Quantity") = dt.Rows(l_ind).Item("Quantity")
                     ' Template prices are converted to the account currency; for example, 10.00 at
                     ' a rate of 1.25 becomes 12.50. This needs a found account in _headerTable.
@@ -431,6 +435,7 @@ Partial Public Class AccountBalancePage
             findTotalValue()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToLoad(Title, "Template Items"), ex, False)
         End Try
 
@@ -495,7 +500,7 @@ Partial Public Class AccountBalancePage
             ' Single adds raise the quantity of an existing line by 1 instead of adding a second
             ' line. Template loads skip this step, so a repeated item in a template becomes
             ' separate lines.
-            If isQuotation = False And PreviewAddtoPreviousItem(ItemNo) = True Then Return True
+            If isQuotation = False AndAlso PreviewAddtoPreviousItem(ItemNo) = True Then Return True
             ' Several search matches load no line, but the first match still moves to the top of
             ' the recent item list.
             If dt.Rows.Count = 1 Then
