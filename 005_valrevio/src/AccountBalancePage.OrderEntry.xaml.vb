@@ -155,7 +155,9 @@ Partial Public Class AccountBalancePage
             drv("ContractNo") = ""
             SPFound = getPriceIndex(dtSalePrices, CInt(_headerTable.Rows(0).Item("TypeID")), CInt(drv("Quantity")))
             If SPFound >= 0 Then 'use the Customer Type Default price
-                unitConversion(drv, dtSalePrices.Rows(SPFound)("uomID"), dtSalePrices.Rows(SPFound)("uomMultiple"), CStr(dtSalePrices.Rows(SPFound)("Unit")))
+                If Not unitConversion(drv, dtSalePrices.Rows(SPFound)("uomID"), dtSalePrices.Rows(SPFound)("uomMultiple"), CStr(dtSalePrices.Rows(SPFound)("Unit"))) Then
+                    Exit Sub
+                End If
                 If onLoad Then
                     drv("Quantity") = dtSalePrices.Rows(SPFound)("MinQuantity")
                 End If
@@ -198,9 +200,10 @@ Partial Public Class AccountBalancePage
     ''' </summary>
     Private Function getstock(ByVal itemno As String) As Integer
         Dim freeStock As Integer
+        Dim channel1 As IOperations = Nothing
         Try
             Dim reservedStock As Integer
-            Dim channel1 As IOperations = ChannelFactoryOp.CreateChannel()
+            channel1 = ChannelFactoryOp.CreateChannel()
             Dim ds1 As DataSet = channel1.ItemStockLoad(itemno, 1, My.Settings.UserID, m_UserS)
             ' The channel is closed before the result is read; the DataSet is already on the
             ' client.
@@ -211,6 +214,9 @@ Partial Public Class AccountBalancePage
             freeStock = ds1.Tables(0).Rows(0)("FreeStock")
             reservedStock = ds1.Tables(0).Rows(0)("ReservedStock")
         Catch ex As Exception
+            If channel1 IsNot Nothing Then
+                DirectCast(channel1, ICommunicationObject).Abort()
+            End If
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Item Stock"), ex, False)
         End Try
         Return freeStock
