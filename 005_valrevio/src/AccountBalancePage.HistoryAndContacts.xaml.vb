@@ -74,7 +74,7 @@ Partial Public Class AccountBalancePage
             Cursor = Cursors.Wait
             Dim proxy As ISales = ChannelFactoryS.CreateChannel
             ' m_dtData is shared: this call and loadMonthlyContact each replace it, so the contact
-            ' handlers work on whichever table was loaded last.
+            ' handlers work on the table bound to dgContact.
             m_dtData = proxy.rptSalesShipmentsPeriod(glv, 0, m_accountiD, "", 0, My.Settings.UserID, m_UserS).Tables(0)
             DirectCast(proxy, IClientChannel).Close()
 
@@ -112,6 +112,7 @@ Partial Public Class AccountBalancePage
             If dgHistory.Items.Count > 0 Then dgHistory.SelectedIndex = 0
             lblStatus.Text = RecordsFound(m_dtData.Rows.Count)
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title, "Order History"), ex, False)
         End Try
     End Sub
@@ -121,8 +122,8 @@ Partial Public Class AccountBalancePage
         Try
             Cursor = Cursors.Wait
             Dim proxy As ISales = ChannelFactoryS.CreateChannel
-            ' The contact insert, delete and accept calls below work on m_dtData, so they expect
-            ' this table to be the one currently loaded.
+            ' The contact insert, delete and accept calls below work on the table bound to
+            ' dgContact, which is the one loaded here.
             m_dtData = proxy.loadContactLog(m_accountiD, My.Settings.UserID, m_UserS)
             DirectCast(proxy, IClientChannel).Close()
             m_dtData.Columns("RecordID").ColumnMapping = MappingType.Hidden
@@ -141,13 +142,19 @@ Partial Public Class AccountBalancePage
 
 
     Private Sub btnContactRecordDelete_Click(sender As Object, e As RoutedEventArgs)
-        Dim r As DataRowView = CType(dgContact.SelectedItem, DataRowView)
-        ' The server deletes first; the row leaves the grid only when that succeeds.
-        If Not UpdateContactLog(CInt(r.Item("RecordID")), 0, "", "", "delete") Then Exit Sub
-        r.Delete()
-        ' AcceptChanges removes the deleted row from the table for good.
-        m_dtData.AcceptChanges()
-        lblStatus.Text = RecordDeleted()
+        Try
+            Dim r As DataRowView = CType(dgContact.SelectedItem, DataRowView)
+            ' The server deletes first; the row leaves the grid only when that succeeds.
+            If Not UpdateContactLog(CInt(r.Item("RecordID")), 0, "", "", "delete") Then Exit Sub
+            Dim dtContact As DataTable = r.Row.Table
+            r.Delete()
+            ' AcceptChanges removes the deleted row from the table for good.
+            dtContact.AcceptChanges()
+            lblStatus.Text = RecordDeleted()
+        Catch ex As Exception
+            Cursor = Cursors.Arrow
+            WriteMsg(UnableToUpdateRecord(Title, "Contact"), ex, False)
+        End Try
     End Sub
 
     Private Sub ContactUpdate_update()
@@ -162,8 +169,15 @@ Partial Public Class AccountBalancePage
     Private Function UpdateContactLog(TransactionID As Integer, AccountID As Integer, Description As String, Contact As String, UpdateAction As String) As Boolean
         Cursor = Cursors.Wait
         Dim proxy As ISales = ChannelFactoryS.CreateChannel
-        Dim lngReturn As Long = proxy.ContactLogUpdate(TransactionID, AccountID, Description, Contact, UpdateAction, My.Settings.UserID, m_UserS)
-        DirectCast(proxy, IClientChannel).Close()
+        Dim lngReturn As Long
+        Try
+            lngReturn = proxy.ContactLogUpdate(TransactionID, AccountID, Description, Contact, UpdateAction, My.Settings.UserID, m_UserS)
+            DirectCast(proxy, IClientChannel).Close()
+        Catch
+            DirectCast(proxy, IClientChannel).Abort()
+            Cursor = Cursors.Arrow
+            Throw
+        End Try
         Cursor = Cursors.Arrow
         If lngReturn = 0 Then
             lblStatus.Text = TrnFailedAtServer()
@@ -179,19 +193,26 @@ Partial Public Class AccountBalancePage
     Private Sub UpdateContactNote_KeyDown(sender As Object, e As Input.KeyEventArgs)
         If e.Key = Input.Key.Enter Then
             Dim lngReturn As Long
-            Dim r As DataRowView = CType(dgContact.SelectedItem, DataRowView)
-            Cursor = Cursors.Wait
-            Dim proxy As ISales = ChannelFactoryS.CreateChannel
-            ' Only a positive server result counts as success here, and the account id is sent
-            ' with the update.
-            lngReturn = proxy.ContactLogUpdate(CInt(r.Item("RecordID")), m_accountiD, r.Item("Description").ToString, r.Item("Contact").ToString, "update", My.Settings.UserID, m_UserS)
-            DirectCast(proxy, IClientChannel).Close()
-            Cursor = Cursors.Arrow
-            If lngReturn > 0 Then
-                lblStatus.Text = RecordUpdated()
-            Else
-                lblStatus.Text = TrnFailedAtServer()
-            End If
+            Dim proxy As ISales = Nothing
+            Try
+                Dim r As DataRowView = CType(dgContact.SelectedItem, DataRowView)
+                Cursor = Cursors.Wait
+                proxy = ChannelFactoryS.CreateChannel
+                ' Only a positive server result counts as success here, and the account id is sent
+                ' with the update.
+                lngReturn = proxy.ContactLogUpdate(CInt(r.Item("RecordID")), m_accountiD, r.Item("Description").ToString, r.Item("Contact").ToString, "update", My.Settings.UserID, m_UserS)
+                DirectCast(proxy, IClientChannel).Close()
+                Cursor = Cursors.Arrow
+                If lngReturn > 0 Then
+                    lblStatus.Text = RecordUpdated()
+                Else
+                    lblStatus.Text = TrnFailedAtServer()
+                End If
+            Catch ex As Exception
+                If proxy IsNot Nothing Then DirectCast(proxy, IClientChannel).Abort()
+                Cursor = Cursors.Arrow
+                WriteMsg(UnableToUpdateRecord(Title, "Contact"), ex, False)
+            End Try
         End If
     End Sub
 
@@ -209,14 +230,15 @@ Partial Public Class AccountBalancePage
             DirectCast(proxy, IClientChannel).Close()
             Cursor = Cursors.Arrow
             If L > 0 Then
-                Dim row As DataRow = m_dtData.NewRow
+                Dim dtContact As DataTable = CType(dgContact.ItemsSource, DataView).Table
+                Dim row As DataRow = dtContact.NewRow
                 row("Contact") = txtCrmContact.Text
                 row("Description") = txtCrmNote.Text
                 row("Date") = Now
                 row("RecordID") = L
                 ' The new row goes first, so selecting index 0 selects it.
-                m_dtData.Rows.InsertAt(row, 0)
-                m_dtData.AcceptChanges()
+                dtContact.Rows.InsertAt(row, 0)
+                dtContact.AcceptChanges()
                 lblStatus.Text = RecordSaved()
                 dgContact.SelectedIndex = 0
             Else
@@ -288,10 +310,10 @@ Partial Public Class AccountBalancePage
                 k.SetValue("catalog", cmbOrderStatusSelect.SelectedIndex.ToString)
                 k.Close()
             Else
-                Dim k1 As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
+                Using k1 As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
                 ' CreateSubKey opens the key if it already exists.
-                Dim k2 As RegistryKey = k1.CreateSubKey("Beltevex")
-                Dim k3 As RegistryKey = k2.CreateSubKey(Name)
+                Using k2 As RegistryKey = k1.CreateSubKey("Beltevex")
+                Using k3 As RegistryKey = k2.CreateSubKey(Name)
                 k3.SetValue("accountID", m_accountiD.ToString)
                 k3.SetValue("filepath", filePath)
                 k3.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
@@ -301,6 +323,9 @@ Partial Public Class AccountBalancePage
                 k3.SetValue("importaddress", chkLoadAddress.IsChecked.ToString)
                 k3.SetValue("catalog", cmbOrderStatusSelect.SelectedIndex.ToString)
                 k3.Close()
+                End Using
+                End Using
+                End Using
             End If
         Catch flaw As Exception
         End Try
