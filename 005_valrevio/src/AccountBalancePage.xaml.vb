@@ -291,6 +291,7 @@ Partial Public Class AccountBalancePage
     End Function
 
     Private Sub TabControl1_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
+        If e.OriginalSource IsNot TabControl1 Then Exit Sub
         If _dateLoadEnabled = 0 Then Exit Sub
         TabControl1.Focus()
         Dim selectedItem As TabItem
