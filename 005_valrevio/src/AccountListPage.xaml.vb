@@ -249,6 +249,7 @@ Public Class AccountListPage
 
             ' The source is cleared before the paths change, so the old items are never shown with
             ' the new paths.
+            cmbSelector2.IsEditable = False
             cmbSelector2.ItemsSource = Nothing
             cmbSelector2.DisplayMemberPath = "Status"
             cmbSelector2.SelectedValuePath = "StatusID"
@@ -265,6 +266,7 @@ Public Class AccountListPage
     End Function
     Private Function getAddressFilter() As Boolean
         Try
+            cmbSelector2.IsEditable = False
             cmbSelector2.ItemsSource = Nothing
             cmbSelector2.DisplayMemberPath = "Label"
             cmbSelector2.SelectedValuePath = "CodeID"
@@ -598,7 +600,7 @@ Public Class AccountListPage
         TextBlock1.ToolTip = "View order lines"
         TextBlock1.Tag = linkrow
         TextBlock1.Foreground = Brushes.Blue
-        AddHandler TextBlock1.MouseUp, AddressOf Me.HyperLinkforOrderLines_MouseUp
+        AddHandler TextBlock1.MouseLeftButtonUp, AddressOf Me.HyperLinkforOrderLines_MouseUp
         AddHandler TextBlock1.MouseEnter, AddressOf Me.TextBlockforHyperLink_MouseEnter
         AddHandler TextBlock1.MouseLeave, AddressOf Me.TextBlockforHyperLink_MouseLeave
         TextBlock1.Text = Text
@@ -656,6 +658,7 @@ Public Class AccountListPage
     End Sub
     Private Sub loadFullList()
         If lf = 0 Then Exit Sub
+        Dim channel As ICommunicationObject = Nothing
         Try
 
             Me.Cursor = System.Windows.Input.Cursors.Wait
@@ -670,6 +673,7 @@ Public Class AccountListPage
             End If
             If m_Ledger = "SL" Then
                 Dim proxy As ISales = globals3.ChannelFactoryS.CreateChannel
+                channel = CType(proxy, ICommunicationObject)
                 dtRecords = proxy.CustomerListLoad(s,
                 Convert.ToInt32(Me.cmbSelector2.SelectedValue),
                 Convert.ToBoolean(Me.chkActiveAccountsFilter.IsChecked),
@@ -677,6 +681,7 @@ Public Class AccountListPage
                 CType(proxy, ICommunicationObject).Close()
             ElseIf m_Ledger = "PL" Then
                 Dim proxy As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+                channel = CType(proxy, ICommunicationObject)
                 dtRecords = proxy.SupplierListLoad(s,
                 Convert.ToInt32(Me.cmbSelector2.SelectedValue),
                 Convert.ToBoolean(Me.chkActiveAccountsFilter.IsChecked),
@@ -709,6 +714,7 @@ Public Class AccountListPage
             dtRecords.AcceptChanges()
 
         Catch ex As Exception
+            If channel IsNot Nothing Then channel.Abort()
             ErrorLog.WriteMsg(UnableToLoad(Me.Title), ex, False)
             Exit Sub
         End Try
@@ -804,6 +810,7 @@ Public Class AccountListPage
     End Sub
     Private Sub loadAdrList()
         If lf = 0 Then Exit Sub
+        Dim channel As ICommunicationObject = Nothing
 
         Try
             Dim AddressTypeID As gartara.ReportEnums.AddressTypes
@@ -822,11 +829,13 @@ Public Class AccountListPage
                 AddressTypeID = gartara.ReportEnums.AddressTypes.Swift
             End If
             Dim proxy As gartara.ICompany = globals1.ChannelFactoryC.CreateChannel
+            channel = CType(proxy, ICommunicationObject)
             dtRecords = proxy.address_list(getSourceID(), AddressTypeID, 0, Convert.ToBoolean(Me.chkActiveAccountsFilter.IsChecked), My.Settings.UserID, globals1.m_UserS)
             CType(proxy, ICommunicationObject).Close()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
 
         Catch ex As Exception
+            If channel IsNot Nothing Then channel.Abort()
             ErrorLog.WriteMsg(UnableToLoad(Me.Title), ex, False)
             Exit Sub
         End Try
@@ -856,6 +865,8 @@ Public Class AccountListPage
                 rCompany.SetValue("address", Me.AddressIndex.ToString)
                 rCompany.SetValue("main", Me.cmbMainFilter.SelectedIndex.ToString)
                 rCompany.Close()
+                rstartup.Close()
+                rConnection.Close()
             End If
         Catch ex As Exception
 
