@@ -79,6 +79,7 @@ Partial Public Class AccountPage
                 Dim pt2 As New System.Drawing.Point(e.MarginBounds.Right, topMargin)
                 Dim pn As New System.Drawing.Pen(System.Drawing.Color.DarkGray, 3)
                 e.Graphics.DrawLine(pn, pt1, pt2)
+                pn.Dispose()
                 topMargin = topMargin + lineHeight12
                 topMargin = topMargin + lineHeight12
             End If
@@ -152,6 +153,12 @@ Partial Public Class AccountPage
         Catch ex As Exception
             ' Print errors are logged and not rethrown.
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Title), ex, False)
+        Finally
+            If fontHeading IsNot Nothing Then fontHeading.Dispose()
+            If fontAccount IsNot Nothing Then fontAccount.Dispose()
+            If font9 IsNot Nothing Then font9.Dispose()
+            If font9i IsNot Nothing Then font9i.Dispose()
+            If font9b IsNot Nothing Then font9b.Dispose()
         End Try
     End Sub
 
@@ -276,11 +283,16 @@ Partial Public Class AccountPage
         Dim newID As Integer
         If m_Ledger = "PL" Then
             Dim chann As IOperations = globals2.ChannelFactoryOp.CreateChannel
-            newID = chann.SupplierInsert(txtAccountName.Text, cmbType.SelectedValue,
+            Try
+                newID = chann.SupplierInsert(txtAccountName.Text, cmbType.SelectedValue,
                                                            My.Settings.CurrencyID, cmbStatus.SelectedValue, cmbRegion.SelectedValue, cmbDefaultShipMethod.SelectedValue, cmbTaxLocation.SelectedValue, CDec(txtCreditLimit.Text),
                                                            txtTaxNo.Text, CreditorsID, EquityAccountID, OpeningBal, txtWebsite.Text,
                                                            txtUserName.Text, txtPassword.Text, My.Settings.UserID, globals1.m_UserS)
-            CType(chann, IChannel).Close()
+                CType(chann, IChannel).Close()
+            Catch
+                CType(chann, IChannel).Abort()
+                Throw
+            End Try
         End If
         ' The channel is closed only after the service call returns.
         Return newID
@@ -543,6 +555,8 @@ Partial Public Class AccountPage
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
+        Finally
+            Cursor = Cursors.Arrow
         End Try
     End Sub
 
