@@ -66,21 +66,25 @@ Partial Public Class AccountPage
     End Sub
     Private Sub updateDefaultAddress()
         'update all  back to the server default address    change the isdefault
+        Dim cl As ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim bUpdate As Boolean
             Dim CF As ChannelFactory(Of ICompany) = ChannelFactoryC
-            Dim cl As ICompany = CF.CreateChannel  'open the client connection
+            cl = CF.CreateChannel  'open the client connection
             ' CInt throws when no ship address is selected. The Catch below then logs the error
             ' and nothing is sent.
             bUpdate = cl.address_updateDefault(getSourceID(), m_accountID, CInt(cmbAddressIndexShip.SelectedValue), My.Settings.UserID, m_UserS)
             CType(cl, IChannel).Close()
             Me.Cursor = Cursors.Arrow
-            ' Both statements after Then run only on success. The reload reuses the rows already
-            ' in dtAddress, because the table is not cleared here.
-            If bUpdate Then txtRowCount.Text = Strings1.RecordUpdated() : loadAddress() Else txtRowCount.Text = StringsE.TrnFailedAtServer()
+            ' The statements after Then run only on success. Clearing the table makes the reload
+            ' fetch the addresses from the server again.
+            If bUpdate Then txtRowCount.Text = Strings1.RecordUpdated() : dtAddress.Clear() : loadAddress() Else txtRowCount.Text = StringsE.TrnFailedAtServer()
         Catch ex As Exception
+            If cl IsNot Nothing Then CType(cl, IChannel).Abort()
             ErrorLog.WriteMsg(Title & ",  Error - unable to update", ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
     End Sub
     Private Sub btnModifyInvoice_MouseUp(sender As Object, e As MouseButtonEventArgs)
