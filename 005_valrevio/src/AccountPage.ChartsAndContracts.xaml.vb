@@ -106,7 +106,12 @@ Partial Public Class AccountPage
             Dim opfClient As gartara.IAccounts = ChannelFactoryA.CreateChannel
             ' The flag is the inverse of chk6Months. The series bind to "Month" when it is checked
             ' and to "Day" otherwise, so the returned table must carry the matching column.
-            dtChart = opfClient.jrTrendsload(oGLData, Journal, m_accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Try
+                dtChart = opfClient.jrTrendsload(oGLData, Journal, m_accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Catch
+                CType(opfClient, ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             ' A new channel is created and closed for each call. Nothing is held open between
             ' loads.
             CType(opfClient, ServiceModel.IClientChannel).Close()
@@ -114,6 +119,7 @@ Partial Public Class AccountPage
             Me.Cursor = Cursors.Arrow
             Return True
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Chart Data"), ex, False)
             Return False
         End Try
@@ -387,6 +393,7 @@ Partial Public Class AccountPage
                 For i = 0 To R.ItemArray.Count - 1
                     R(i) = nRow(i)
                 Next i
+                R.SetColumnError("ContractNo", nRow.GetColumnError("ContractNo"))
 
                 ' Inserting at position 0 shows the new contract at the top.
                 dtContracts.Rows.InsertAt(R, 0)
