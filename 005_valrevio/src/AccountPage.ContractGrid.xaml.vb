@@ -335,6 +335,7 @@ Partial Public Class AccountPage
         Next
         ' This must come after the loop, because the loop also clears the clicked row.
         dtContracts.Rows(row)("DefaultContract") = True
+        cb.IsChecked = True
 
         'recreate the page if there is more than 1 item
         If default_count > 1 Then setCatalogContent(False, False)
