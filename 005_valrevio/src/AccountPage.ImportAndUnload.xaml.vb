@@ -24,8 +24,9 @@ Partial Public Class AccountPage
     ''' item record. Each row costs one remote ItemHeader call.
     ''' </summary>
     Private Function validateImports(importRecords As Boolean) As Boolean
+        Dim x As IOperations = Nothing
         Try
-            Dim x As IOperations = ChannelFactoryOp.CreateChannel
+            x = ChannelFactoryOp.CreateChannel
             Dim dt As New DataTable
             For Each datarow As DataRow In dtContracts.Rows
                 datarow.ClearErrors()
@@ -96,7 +97,7 @@ Partial Public Class AccountPage
                         If dt.Rows.Count = 0 Then
                             Dim contractNo As String = datarow.Item("ContractNo")
                             Dim lcCont = From getContract In dtContracts
-                                         Where getContract.Item("ContractNo") = contractNo
+                                         Where getContract.Item("ContractNo").ToString = contractNo
                                          Select New With {.ContractNo = CStr(getContract.Item("ContractNo"))}
 
                             ' The row being checked matches itself, so a count above one means a
@@ -119,6 +120,7 @@ Partial Public Class AccountPage
             setErrorStatus()
             Return True
         Catch ex As Exception
+            If x IsNot Nothing Then CType(x, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToValidate(Title), ex, False)
             Return False
         End Try
@@ -139,6 +141,7 @@ Partial Public Class AccountPage
         End If
 
         'save all imported records
+        Dim x As ISales = Nothing
         Try
             ' Validation runs again here, so edits made since the last check are covered. Passing
             ' False keeps each row's own unit and description instead of copying them from the
@@ -153,7 +156,7 @@ Partial Public Class AccountPage
             End If
             Cursor = Cursors.Wait
             Dim trnID As Integer
-            Dim x As ISales = ChannelFactoryS.CreateChannel
+            x = ChannelFactoryS.CreateChannel
             trnID = x.ContractsInsert(dtContracts, m_Ledger, m_accountID, My.Settings.UserID, m_UserS)
             CType(x, IChannel).Close()
             Cursor = Cursors.Arrow
@@ -165,6 +168,8 @@ Partial Public Class AccountPage
                 txtRowCount.Text = StringsE.TrnFailedAtServer
             End If
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If x IsNot Nothing Then CType(x, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Title), ex, False)
 
         End Try
@@ -238,6 +243,8 @@ Partial Public Class AccountPage
                 newKeyChild.SetValue("ship", cmbDefaultShipMethod.SelectedIndex.ToString)
                 newKeyChild.SetValue("month", chk6Months.IsChecked.ToString)
                 newKeyChild.Close()
+                newKeyFolder.Close()
+                objParent.Close()
             End If
 
         Catch ex As Exception
