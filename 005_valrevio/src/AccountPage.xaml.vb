@@ -28,7 +28,7 @@ Partial Public Class AccountPage
         Try
             ' The key is per page and per ledger, so customer and supplier screens keep separate
             ' filter choices. A missing key leaves the combos as they are.
-            Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_Ledger, True)
+            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_Ledger, True)
             If key IsNot Nothing Then
                 cmbType.SelectedIndex = Convert.ToInt32(key.GetValue("type", 0))
                 cmbStatus.SelectedIndex = Convert.ToInt32(key.GetValue("status", 0))
@@ -39,6 +39,7 @@ Partial Public Class AccountPage
                 chk6Months.IsChecked = Convert.ToBoolean((key.GetValue("month", 0)))
                 key.Close()
             End If
+            End Using
 
             ' These defaults are applied whether or not the key exists. Any exception skips the
             ' remaining lines without a message.
@@ -135,6 +136,7 @@ Partial Public Class AccountPage
         End If
         Dim intIndex As Integer
         intIndex = cmbSearchIndex.SelectedIndex
+        If intIndex < 0 Then Exit Sub
         ' Only a pick from the open drop-down loads an account. Text set in code is ignored. The
         ' selected position is used as a row index into dtSearchHistory, so the combo items must
         ' keep the table's row order.
@@ -247,6 +249,7 @@ Partial Public Class AccountPage
                 txtRowCount.Text = "Last Updated: " + _headerTable.Rows(0).Item("LastUpdated")
                 lblCreditLimit.Text = "Credit Limit " + _headerTable.Rows(0).Item("CurrencySymbol")
             Else
+                DataContext = Nothing
                 txtAccountID.Text = "-"
                 txtAccountName.Text = ""
                 m_CurrencySymbol = My.Settings.CurrencySymbol
