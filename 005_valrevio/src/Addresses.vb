@@ -147,13 +147,23 @@ Public Class Addresses
     End Function
     Public Shared Function loadAddressNoCacheDB(AddressID As Integer) As DataTable
         Dim _service1 As ICompany = ChannelFactoryC.CreateChannel
-        loadAddressNoCacheDB = _service1.address_adrID(AddressID, My.Settings.UserID, m_UserS)
-        CType(_service1, IChannel).Close()
+        Try
+            loadAddressNoCacheDB = _service1.address_adrID(AddressID, My.Settings.UserID, m_UserS)
+            CType(_service1, IChannel).Close()
+        Catch
+            CType(_service1, IChannel).Abort()
+            Throw
+        End Try
     End Function
     Public Shared Function loadAddressNoCacheDB(sourceID As Integer, AccountID As Integer) As DataTable
         Dim _service1 As ICompany = ChannelFactoryC.CreateChannel
-        loadAddressNoCacheDB = _service1.address_load(sourceID, AccountID, My.Settings.UserID, m_UserS)
-        CType(_service1, IChannel).Close()
+        Try
+            loadAddressNoCacheDB = _service1.address_load(sourceID, AccountID, My.Settings.UserID, m_UserS)
+            CType(_service1, IChannel).Close()
+        Catch
+            CType(_service1, IChannel).Abort()
+            Throw
+        End Try
     End Function
     Public Shared Sub readContact(ByRef txtEmail As TextBox, ByRef txtTelNo As TextBox, ByRef txtContact As TextBox, ByRef dt As DataTable, i As Integer)
         If i >= 0 Then
