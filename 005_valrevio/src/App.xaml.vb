@@ -47,7 +47,9 @@ Class Application
     End Sub
     Friend Shared Sub StopService()
         ' Close the ServiceHostBase to shutdown the service.
-        If host.State <> CommunicationState.Closed Then
+        If host.State = CommunicationState.Faulted Then
+            host.Abort()
+        ElseIf host.State <> CommunicationState.Closed Then
             host.Close()
         End If
     End Sub
