@@ -443,9 +443,10 @@ Public Class AttributeCache
             Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel()
             ' CopyToDataTable throws InvalidOperationException when no row has CanDelete=1. In
             ' that case nothing is cached, and the next call asks the service again.
-            BankTransactionTypes = ws.AdminAttributesLoad(My.Settings.UserID, m_UserS).Tables(1).Select("CanDelete=1").CopyToDataTable
-            cacheManager.Add("dtBankTransactionTypes", BankTransactionTypes)
+            Dim dtAllTypes As DataTable = ws.AdminAttributesLoad(My.Settings.UserID, m_UserS).Tables(1)
             CType(ws, IChannel).Close()
+            BankTransactionTypes = dtAllTypes.Select("CanDelete=1").CopyToDataTable
+            cacheManager.Add("dtBankTransactionTypes", BankTransactionTypes)
         End If
         Exit Function
 
@@ -467,10 +468,10 @@ Public Class AttributeCache
         Dim ws As gartara.ICompany = ChannelFactoryC.CreateChannel()
         getItemAttributesEditableDB = ws.loadInventoryAttributesEditable(CountAssociations)
         ' WriteSchema stores the column types alongside the data, so the file can be read back
-        ' into a typed DataSet. The file is written before Close, so if the write fails, Close is
-        ' not reached.
-        getItemAttributesEditableDB.WriteXml(filepaths.LocalUserProgramData & "\inv_attributes_editable" & suffix & ".xml", XmlWriteMode.WriteSchema)
+        ' into a typed DataSet. The channel is closed before the file is written, so a failed
+        ' write does not leave it open.
         CType(ws, IChannel).Close()
+        getItemAttributesEditableDB.WriteXml(filepaths.LocalUserProgramData & "\inv_attributes_editable" & suffix & ".xml", XmlWriteMode.WriteSchema)
         Exit Function
 
     End Function
