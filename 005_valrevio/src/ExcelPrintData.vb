@@ -11,8 +11,8 @@ Public Class ExcelPrintData
             workSheet.Columns.HorizontalAlignment = Excel.XlHAlign.xlHAlignLeft
             workSheet.Cells.ColumnWidth = 17
             workSheet.Cells(2, 1) = Title
-            Dim r As Excel.Range = DirectCast(workSheet, Excel._Worksheet)("A1", "A1")
-            ' make the A1 font smaller, just to fit more text  
+            Dim r As Excel.Range = DirectCast(workSheet, Excel._Worksheet)("A2", "A2")
+            ' make the A2 font smaller, just to fit more text  
             r.Font.Size = 8
             r.Font.Name = "Arial"
             r.Font.Bold = True
