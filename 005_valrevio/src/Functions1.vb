@@ -8,10 +8,11 @@ Imports System.Data.SqlClient
 Public Class Functions1
 
   Public Shared Function TemplateNo(TypeID As Integer) As Integer
+    Dim sh As gartara.ICompany = Nothing
     Try
       Dim no As Integer
 
-      Dim sh As gartara.ICompany = ChannelFactoryC.CreateChannel
+      sh = ChannelFactoryC.CreateChannel
       no = sh.TransactionsTemplateID(TypeID, My.Settings.UserID, m_UserS)
 
       DirectCast(sh, System.ServiceModel.ICommunicationObject).Close()
@@ -20,14 +21,20 @@ Public Class Functions1
       ' Any failure is logged and the function returns 0.
       Dim msg As String = " Unable to get template no"
       ErrorLog.WriteMsg(msg, ex, False)
+      If sh IsNot Nothing Then DirectCast(sh, System.ServiceModel.ICommunicationObject).Abort()
     End Try
     Return 0
   End Function
 
   Public Shared Function PreviousBalance(ByVal ledger As String, ByVal fromDate As Date, ByVal AccountID As Integer) As Decimal
     Dim sh As gartara.IAccounts = ChannelFactoryA.CreateChannel
-    PreviousBalance = sh.loadPreviousBalance(ledger, fromDate, AccountID, My.Settings.UserID, m_UserS)
-    DirectCast(sh, System.ServiceModel.ICommunicationObject).Close()
+    Try
+      PreviousBalance = sh.loadPreviousBalance(ledger, fromDate, AccountID, My.Settings.UserID, m_UserS)
+      DirectCast(sh, System.ServiceModel.ICommunicationObject).Close()
+    Catch
+      DirectCast(sh, System.ServiceModel.ICommunicationObject).Abort()
+      Throw
+    End Try
   End Function
   Public Shared Function AccountBalance(ByVal ledger As Integer, indexKey As String, Optional ByVal AlternateUserName As String = "") As DataTable
     Dim sh As gartara.ICompany = ChannelFactoryC.CreateChannel
@@ -93,7 +100,7 @@ Public Class Functions1
 
   Public Shared Function LotNoVerify(ByVal LotNo As String, ByVal AlternateLotID As Integer) As DataTable
     Dim sh As gartara.IOperations = ChannelFactoryOp.CreateChannel
-    LotNoVerify = sh.LotRecord(0, LotNo, "header_validate", My.Settings.UserID, m_UserS).Tables(0)
+    LotNoVerify = sh.LotRecord(AlternateLotID, LotNo, "header_validate", My.Settings.UserID, m_UserS).Tables(0)
     DirectCast(sh, System.ServiceModel.ICommunicationObject).Close()
   End Function
 
