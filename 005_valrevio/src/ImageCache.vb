@@ -50,9 +50,10 @@ Public Class ImageCache
         ' server.
         Dim imageFilePath As String = Path.Combine(m_AppCacheDirectory, Path.GetFileName(url))
         If Not File.Exists(imageFilePath) Then
-            Dim imageClient As New WebClient()
-            ' Download errors propagate to the caller, and no path is returned.
-            imageClient.DownloadFile(url, imageFilePath)
+            Using imageClient As New WebClient()
+                ' Download errors propagate to the caller, and no path is returned.
+                imageClient.DownloadFile(url, imageFilePath)
+            End Using
         End If
 
         Return imageFilePath
