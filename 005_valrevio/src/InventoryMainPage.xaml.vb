@@ -30,6 +30,7 @@ Public Class InventoryMainPage
                 Exit Sub
             End If
             lf = 0
+            loadTrnTypes()
             Dim key As Microsoft.Win32.RegistryKey
             ' OpenSubKey returns Nothing when the key has not been saved yet; the controls then
             ' keep their defaults (day mode, first filter entry).
@@ -45,7 +46,6 @@ Public Class InventoryMainPage
             statBarSettings()
             DatePickerTransaction.SelectedDate = Now
             txtActivitySummary.Text = "Warehouse Activity "
-            loadTrnTypes()
             ' Loading is enabled only now, so the single loadPage below runs once with every
             ' control already set.
             lf = 1
@@ -174,6 +174,7 @@ Public Class InventoryMainPage
         cmbMainFilter.ItemsSource = dt.DefaultView
     End Sub
     Private Sub loadPage()
+        Dim iOP As IOperations = Nothing
         Try
             Dim dt As New serviceDataContracts.glData
             ' When no interval can be formed, the current list stays and no service call is made.
@@ -181,7 +182,7 @@ Public Class InventoryMainPage
                 Exit Sub
             End If
             Cursor = Cursors.Wait
-            Dim iOP As IOperations = ChannelFactoryOp.CreateChannel
+            iOP = ChannelFactoryOp.CreateChannel
             dtRecords = iOP.rptInvDebitCreditSummary(dt, False, cmbMainFilter.SelectedValue, My.Settings.UserID, m_UserS)
             CType(iOP, Channels.IChannel).Close()
             ' KeyID and TypeID stay in the table: the Reference link reads KeyID through its Tag,
@@ -194,6 +195,11 @@ Public Class InventoryMainPage
             txtInterval.Text = Strings2.DateCaption(dt.fromDate, dt.tillDate)
         Catch ex As System.Exception
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
+        Finally
+            Cursor = Cursors.Arrow
+            If iOP IsNot Nothing AndAlso CType(iOP, Channels.IChannel).State <> CommunicationState.Closed Then
+                CType(iOP, Channels.IChannel).Abort()
+            End If
         End Try
     End Sub
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs)
@@ -203,6 +209,9 @@ Public Class InventoryMainPage
         loadPage()
     End Sub
     Private Sub btnPreviousDay_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        If Not DatePickerTransaction.SelectedDate.HasValue Then
+            Exit Sub
+        End If
         If chkMonthInterval.IsChecked = False Then
             DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(-1)
         Else
@@ -212,6 +221,9 @@ Public Class InventoryMainPage
         End If
     End Sub
     Private Sub btnNextDay_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        If Not DatePickerTransaction.SelectedDate.HasValue Then
+            Exit Sub
+        End If
         If chkMonthInterval.IsChecked = False Then
             DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(1)
         Else
@@ -382,6 +394,8 @@ Public Class InventoryMainPage
                 keyApp.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 keyApp.SetValue("index", cmbMainFilter.SelectedIndex.ToString)
                 keyApp.Close()
+                keyCompany.Close()
+                OpenFile.Close()
             End If
         Catch ex As Exception
 
