@@ -296,7 +296,7 @@ Partial Public Class InvoicePaymentPage
 
             Dim ppvDlg As New VR.PrintPreview.EnhancedPrintPreviewDialog()
             ppvDlg.Width = Convert.ToInt32(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
-            ppvDlg.Height = Convert.ToInt32(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
+            ppvDlg.Height = Convert.ToInt32(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65)
             ppvDlg.PrintPreviewControl.Zoom = 1    'set preview window to 100 % zoom
 
             pd.DocumentName = Me.Title
@@ -395,6 +395,8 @@ Partial Public Class InvoicePaymentPage
                 im = System.Drawing.Image.FromStream(ms)
                 ' The logo is drawn at its own pixel size, one text line above the top margin.
                 e.Graphics.DrawImage(im, nF, tm - txtH, im.Width, im.Height)
+                im.Dispose()
+                ms.Dispose()
             End If
 
 
@@ -422,6 +424,7 @@ Partial Public Class InvoicePaymentPage
             pRight = New System.Drawing.Point(e.MarginBounds.Right, tm)
             standardBorder = New System.Drawing.Pen(System.Drawing.Brushes.Black, 1)
             e.Graphics.DrawLine(standardBorder, pleft, pRight)
+            standardBorder.Dispose()
             tm += nfH
             e.Graphics.DrawString(getEntityType() & " (" & m_AccountID.ToString & ")", aFont, System.Drawing.Brushes.Black, lm, tm)
             tm += txtH
@@ -622,6 +625,12 @@ Partial Public Class InvoicePaymentPage
             'print footer
             pc += 1
             PrintFunctions.printStandardFooter(pc, pt, e)
+            pFont.Dispose()
+            txtFont.Dispose()
+            strFont.Dispose()
+            nFont.Dispose()
+            aFont.Dispose()
+            bFont.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
@@ -1141,6 +1150,7 @@ Partial Public Class InvoicePaymentPage
 
         End If
         'return false to stop loops for cleanup
+        Dim j As IAccountsJ = Nothing
         Try
             'clear settings
             clearPayments()
@@ -1153,7 +1163,7 @@ Partial Public Class InvoicePaymentPage
             Me.Cursor = Cursors.Wait
 
             Dim return_id As Integer = 0
-            Dim j As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            j = globals5.ChannelFactoryAJ.CreateChannel
             If m_Ledger = "PL" Then
                 m_dtRecords = j.pjloadOsInvoices(m_AccountID, return_id, My.Settings.UserID, globals1.m_UserS).Tables(0)
             ElseIf m_Ledger = "SL" Then
@@ -1180,6 +1190,10 @@ Partial Public Class InvoicePaymentPage
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
+            If j IsNot Nothing Then
+                DirectCast(j, ICommunicationObject).Abort()
+            End If
+            Me.Cursor = Cursors.Arrow
 
             Return False
         End Try
@@ -1395,8 +1409,10 @@ Partial Public Class InvoicePaymentPage
         ' The cut is written into the row even when the caller passes a literal for recalc, as
         ' getInvoicePaymentTable does. In that case only the flag is lost.
         If FXPaid > FXBalance Then
-            m_dtRecords.Rows(t)("Applied") = FXBalance / m_ConversionRate
-            recalc = True
+            If CType(m_dtRecords.Rows(t)("Applied"), Decimal) <> FXBalance / m_ConversionRate Then
+                m_dtRecords.Rows(t)("Applied") = FXBalance / m_ConversionRate
+                recalc = True
+            End If
         End If
 
         ' The divisor is always the smaller of the two rates. Equal rates leave GainLoss at 0.
@@ -1668,7 +1684,9 @@ Partial Public Class InvoicePaymentPage
         Else
             txt.Background = Brushes.White
             txt.ToolTip = ""
-            txt.Text = Convert.ToDecimal(txt.Text).ToString("N2")
+            If Not txt.IsKeyboardFocusWithin Then
+                txt.Text = Convert.ToDecimal(txt.Text).ToString("N2")
+            End If
         End If
 
     End Sub
@@ -2197,7 +2215,9 @@ Partial Public Class InvoicePaymentPage
                 'so invoices with multiple tax rates are processed individually
 
                 'reverse complex input taxes for single invoice processing
-                setComplexDiscountTaxReversal(Convert.ToInt32(m_dtRecords.Rows(0)("TransactionID")), Convert.ToDecimal(m_dtRecords.Rows(0)("Discount")), GL, payRef, debitcredit, debitcredit2, DiscountAccountID, dtTaxJournal, Convert.ToDecimal(m_dtRecords.Rows(0)("ConversionRate")), Convert.ToDecimal(m_dtRecords.Rows(0)("OriginalAmount")))
+                If setComplexDiscountTaxReversal(Convert.ToInt32(m_dtRecords.Rows(0)("TransactionID")), Convert.ToDecimal(m_dtRecords.Rows(0)("Discount")), GL, payRef, debitcredit, debitcredit2, DiscountAccountID, dtTaxJournal, Convert.ToDecimal(m_dtRecords.Rows(0)("ConversionRate")), Convert.ToDecimal(m_dtRecords.Rows(0)("OriginalAmount"))) = False Then
+                    Return False
+                End If
 
 
             End If
@@ -2453,6 +2473,8 @@ Partial Public Class InvoicePaymentPage
                 Dim regKey1 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim regKey2 As Microsoft.Win32.RegistryKey = regKey1.CreateSubKey("Beltevex")
                 regKey = regKey2.CreateSubKey(Me.Name & m_Ledger)
+                regKey2.Close()
+                regKey1.Close()
                 regKey.SetValue("print", chkPrint.IsChecked.ToString)
                 regKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
                 regKey.SetValue("standardpercentage", txtPercentageStandardTerms.Text.ToString)
