@@ -70,9 +70,16 @@ Partial Public Class ItemDetailsPage
         Me.Cursor = Cursors.Wait
         Dim objOps As IOperations
         objOps = ChannelFactoryOp.CreateChannel
-        IsUpdateOK = objOps.ItemsInsert(dtNewRecord, My.Settings.UserID, m_UserS)
-        ' Each service call opens its own channel and closes it once the call returns.
-        CType(objOps, System.ServiceModel.Channels.IChannel).Close()
+        Try
+            IsUpdateOK = objOps.ItemsInsert(dtNewRecord, My.Settings.UserID, m_UserS)
+            ' Each service call opens its own channel and closes it once the call returns.
+            CType(objOps, System.ServiceModel.Channels.IChannel).Close()
+        Catch ex As Exception
+            CType(objOps, System.ServiceModel.Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
+            ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Me.Title), ex, False)
+            Exit Sub
+        End Try
         Me.Cursor = Cursors.Arrow
         If IsUpdateOK = True Then
             ' Switch the page to the new item before reloading, so image and location actions use
@@ -245,9 +252,11 @@ Partial Public Class ItemDetailsPage
         ' controls: default image switch
         '--------------------------------------------------------------------------------------------------
         Dim img As Image = DirectCast(e.Source, Image)
-        ' Only replaces the picture when no source is left. e.Handled stops the failure from
-        ' routing further.
-        If img.Source Is Nothing Then
+        ' Replaces the picture unless it already shows the download-failed image. e.Handled stops
+        ' the failure from routing further.
+        Dim failedUri As New Uri(IO.Path.Combine(My.Application.Info.DirectoryPath, "images", "image_download_failed_large.png"))
+        Dim current As BitmapImage = TryCast(img.Source, BitmapImage)
+        If current Is Nothing OrElse current.UriSource Is Nothing OrElse Not failedUri.Equals(current.UriSource) Then
             img.Source = New BitmapImage(New Uri(IO.Path.Combine(My.Application.Info.DirectoryPath, "images", "image_download_failed_large.png")))
             ' Guarantees text for the prefix on the next line.
             If img.ToolTip Is Nothing Then img.ToolTip = ""
@@ -332,8 +341,13 @@ Partial Public Class ItemDetailsPage
         objOps = ChannelFactoryOp.CreateChannel
         ' Record ID 0 with action "insert" creates a new image row. The server returns the new
         ' record ID.
-        imageInsertDB = objOps.CatImgUpdate(0, ItemNo, file, "", ViewID, "insert", My.Settings.UserID, m_UserS)
-        CType(objOps, System.ServiceModel.Channels.IChannel).Close()
+        Try
+            imageInsertDB = objOps.CatImgUpdate(0, ItemNo, file, "", ViewID, "insert", My.Settings.UserID, m_UserS)
+            CType(objOps, System.ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(objOps, System.ServiceModel.Channels.IChannel).Abort()
+            Throw
+        End Try
     End Function
     Private Sub btnDeleteImage_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         '--------------------------------------------------------------------------------------------------
@@ -608,8 +622,13 @@ Partial Public Class ItemDetailsPage
             i = Me.lvLocations.SelectedIndex
             Dim objDataC As ICompany
             objDataC = ChannelFactoryC.CreateChannel
-            intReturnvalue = objDataC.ItemLocationDefaultUpdate(Me.txtSelectedItem.Text, dtSilo.Rows(i)("LocationID"), True, My.Settings.UserID, m_UserS)
-            CType(objDataC, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                intReturnvalue = objDataC.ItemLocationDefaultUpdate(Me.txtSelectedItem.Text, dtSilo.Rows(i)("LocationID"), True, My.Settings.UserID, m_UserS)
+                CType(objDataC, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(objDataC, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             ' A return value of 0 means the server did not update the default.
             If intReturnvalue = 0 Then
@@ -619,6 +638,7 @@ Partial Public Class ItemDetailsPage
                 txtCaptionText.Text = Strings1.RecordUpdated()
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim strCaption As String = Title + " , Error  - unable to update location  "
             ErrorLog.WriteMsg(strCaption, ex, False)
         End Try
