@@ -94,6 +94,7 @@ Partial Public Class ItemDetailsPage
          'writes back data to dttable
          If results = 0 Then
             txtCaptionText.Text = StringsE.TrnFailedAtServer
+            Me.Cursor = Cursors.Arrow
             Exit Sub
          End If
          ' Edits are marked as saved only after the server returns a nonzero result.
@@ -130,6 +131,7 @@ Partial Public Class ItemDetailsPage
             'writes back data to dttable
             If results = 0 Then
                txtCaptionText.Text = StringsE.TrnFailedAtServer
+               Me.Cursor = Cursors.Arrow
                Exit Sub
             End If
             ' The local row is removed only after the server succeeds. Delete then AcceptChanges
