@@ -98,10 +98,15 @@ Partial Public Class ItemDetailsPage
 
             ' False selects production orders here; loadOrders_sales passes True for sales orders
             ' with the same call.
-            dsRecords = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, False, My.Settings.UserID, m_UserS)
+            Try
+                dsRecords = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, False, My.Settings.UserID, m_UserS)
 
 
-            CType(portC, IChannel).Close()
+                CType(portC, IChannel).Close()
+            Catch
+                CType(portC, IChannel).Abort()
+                Throw
+            End Try
 
 
             lvCurrentOrders.ItemsSource = dsRecords.Tables(0).DefaultView
@@ -141,6 +146,7 @@ Partial Public Class ItemDetailsPage
 
         Catch ex As Exception
 
+            Me.Cursor = Cursors.Arrow
             ' Failures are logged, not shown to the user.
             Dim s As String = Title & " , Error  - unable to view orders "
             ErrorLog.WriteMsg(s, ex)
@@ -431,9 +437,14 @@ Partial Public Class ItemDetailsPage
 
             Dim portC As IOperations = ChannelFactoryOp.CreateChannel
 
-            dsRecords = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, True, My.Settings.UserID, m_UserS)
+            Try
+                dsRecords = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, True, My.Settings.UserID, m_UserS)
 
-            CType(portC, IChannel).Close()
+                CType(portC, IChannel).Close()
+            Catch
+                CType(portC, IChannel).Abort()
+                Throw
+            End Try
 
             lvCurrentOrdersSales.ItemsSource = dsRecords.Tables(0).DefaultView
 
@@ -466,6 +477,7 @@ Partial Public Class ItemDetailsPage
 
         Catch ex As Exception
 
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Title & " , Error  - unable to view sales "
             ErrorLog.WriteMsg(s, ex)
 
@@ -587,6 +599,11 @@ Partial Public Class ItemDetailsPage
 
                 keyX.SetValue("buy", chkBuildBuy.IsChecked.ToString)
 
+                If cmbWarehouseIndex.SelectedIndex >= 0 Then
+                    keyX.SetValue("warehouse", cmbWarehouseIndex.SelectedIndex.ToString)
+
+                End If
+
                 keyX.Close()
 
             Else
@@ -616,6 +633,8 @@ Partial Public Class ItemDetailsPage
                 End If
 
                 keyxx.Close()
+                k2.Close()
+                key1.Close()
 
             End If
 
