@@ -102,8 +102,14 @@ Partial Public Class ItemDetailsPage
         ' Option Compare Text makes this marker test, and the tab name tests, case-insensitive.
         If itemno <> "newrecordmode" Then
             Dim vm As IOperations = ChannelFactoryOp.CreateChannel
-            dsIndex = vm.ItemHeaderPlus(itemno, My.Settings.UserID, m_UserS)
-            CType(vm, System.ServiceModel.ICommunicationObject).Close()
+            Try
+                dsIndex = vm.ItemHeaderPlus(itemno, My.Settings.UserID, m_UserS)
+                CType(vm, System.ServiceModel.ICommunicationObject).Close()
+            Catch ex As Exception
+                CType(vm, System.ServiceModel.ICommunicationObject).Abort()
+                ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Me.Title), ex, False)
+                Exit Sub
+            End Try
         Else
             ' In new-record mode there is no service call. The old record is emptied, so the
             ' not-found path below runs.
@@ -596,6 +602,8 @@ Partial Public Class ItemDetailsPage
             _pageCount = 0
             pdoc.Print()
         End If
+        printPreviewDialog.Dispose()
+        pdoc.Dispose()
 
     End Sub
 
