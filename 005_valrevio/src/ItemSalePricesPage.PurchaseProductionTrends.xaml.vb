@@ -33,12 +33,18 @@ Partial Public Class ItemSalePricesPage
             ' This passes True whenever the six-month box is not checked. The series below bind to
             ' Month only when it is checked and to Day otherwise, so both tests must change
             ' together.
-            m_dtRecords = client.rptProductionTrends(txtSelectedItem.Text, gl, "production_lines",
+            Try
+                m_dtRecords = client.rptProductionTrends(txtSelectedItem.Text, gl, "production_lines",
                                                             accountID, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
-
-            ' The channel is closed as soon as the table returns; everything after works on the
-            ' local m_dtRecords.
-            CType(client, IChannel).Close()
+            Finally
+                ' The channel is closed, or aborted if faulted, as soon as the call returns; everything after works on the
+                ' local m_dtRecords.
+                If CType(client, IChannel).State = System.ServiceModel.CommunicationState.Faulted Then
+                    CType(client, IChannel).Abort()
+                Else
+                    CType(client, IChannel).Close()
+                End If
+            End Try
 
             If cmbItemUsageChart.SelectedIndex = 0 Then
 
@@ -189,10 +195,16 @@ Partial Public Class ItemSalePricesPage
         Dim client As IOperations = ChannelFactoryOp.CreateChannel
 
         ' The selected reject code goes in the slot where the purchasing chart passes accountID.
-        m_dtRecords = client.rptProductionTrends(txtSelectedItem.Text, gl, "production_rejects_by_rejectcode",
+        Try
+            m_dtRecords = client.rptProductionTrends(txtSelectedItem.Text, gl, "production_rejects_by_rejectcode",
                                             cmbItemUsageChart.SelectedValue, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
-
-        CType(client, IChannel).Close()
+        Finally
+            If CType(client, IChannel).State = System.ServiceModel.CommunicationState.Faulted Then
+                CType(client, IChannel).Abort()
+            Else
+                CType(client, IChannel).Close()
+            End If
+        End Try
 
         ' Only when SelectedValue is -1 is the Total Completed line added. It comes before the
         ' reject series, so it is listed first in the legend.
