@@ -73,8 +73,13 @@ Partial Public Class ItemSalePricesPage
             Dim serviceOperations As IOperations = ChannelFactoryOp.CreateChannel
             ' The flag passed is true when the 6-months box is unchecked. The x axis binds to
             ' "Day" in that case and to "Month" when it is checked.
-            m_dtRecords = serviceOperations.rptProductionTrends(txtSelectedItem.Text, gl, "stockorders_turnaround", accountID, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
-            CType(serviceOperations, ICommunicationObject).Close()
+            Try
+                m_dtRecords = serviceOperations.rptProductionTrends(txtSelectedItem.Text, gl, "stockorders_turnaround", accountID, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
+                CType(serviceOperations, ICommunicationObject).Close()
+            Catch
+                CType(serviceOperations, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             series1Min = New ColumnSeries()
             series1Min.Title = "Min (Days)"
@@ -138,8 +143,13 @@ Partial Public Class ItemSalePricesPage
             m_SelectCustomer = False
 
             Dim serviceOperations As IOperations = ChannelFactoryOp.CreateChannel
-            m_dtRecords = serviceOperations.rptProductionTrends(txtSelectedItem.Text, gl, "stockorders_stocklevels", 0, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
-            CType(serviceOperations, ICommunicationObject).Close()
+            Try
+                m_dtRecords = serviceOperations.rptProductionTrends(txtSelectedItem.Text, gl, "stockorders_stocklevels", 0, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
+                CType(serviceOperations, ICommunicationObject).Close()
+            Catch
+                CType(serviceOperations, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             srs = New ColumnSeries()
             srs.Title = "Quantity"
