@@ -107,8 +107,9 @@ Public Class JournalTrs
         ' Both ends of the range are the current time when the load is called.
         glDT.fromDate = Now()
         glDT.tillDate = Now()
+        Dim a1 As IAccountsJ = Nothing
         Try
-            Dim a1 As IAccountsJ = ChannelFactoryAJ.CreateChannel()
+            a1 = ChannelFactoryAJ.CreateChannel()
             If m_jr = journalName.Sales Then
                 dtTransactions = a1.sjJournalLoad(glDT, 2, "", My.MySettings.Default.UserID, m_UserS)
             ElseIf m_jr = journalName.Purchasing Then
@@ -122,6 +123,7 @@ Public Class JournalTrs
 
             a1.Close()
         Catch ex As Exception
+            If a1 IsNot Nothing Then CType(a1, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(getjournalName), ex, False)
             Return False
         End Try
@@ -131,11 +133,13 @@ Public Class JournalTrs
         Dim glDT As New glData
         glDT.fromDate = Now()
         glDT.tillDate = Now()
+        Dim a1 As ISales = Nothing
         Try
-            Dim a1 As ISales = ChannelFactoryS.CreateChannel()
+            a1 = ChannelFactoryS.CreateChannel()
             dtTransactions = a1.VoucherJournalLoad(glDT, 0, 4, My.MySettings.Default.UserID, m_UserS)
             a1.Close()
         Catch ex As Exception
+            If a1 IsNot Nothing Then CType(a1, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(getjournalName), ex, False)
             Return False
         End Try
@@ -145,11 +149,13 @@ Public Class JournalTrs
         Dim glDT As New glData
         glDT.fromDate = Now()
         glDT.tillDate = Now()
+        Dim a1 As ISales = Nothing
         Try
-            Dim a1 As ISales = ChannelFactoryS.CreateChannel()
+            a1 = ChannelFactoryS.CreateChannel()
             dtTransactions = a1.DiscountIndex(glDT, 3, My.MySettings.Default.UserID, m_UserS)
             a1.Close()
         Catch ex As Exception
+            If a1 IsNot Nothing Then CType(a1, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(getjournalName), ex, False)
             Return False
         End Try
@@ -329,10 +335,15 @@ Public Class JournalTrs
 
         Dim refno As Integer
         Dim a1 As IAccountsJ = ChannelFactoryAJ.CreateChannel()
-        ' Prepayments post straight from dtTransactions through the service; the dtAccount lines
-        ' built by ledgerBal are only for display.
-        refno = a1.postCashJournalEntry(dtTransactions, BankAccountID, gls.AccountID, TrnTypeID, LogBankDetail, getjournalName, My.MySettings.Default.UserID, m_UserS) ' DataTable, BankAccountID, DebtorsAccountID
-        a1.Close()
+        Try
+            ' Prepayments post straight from dtTransactions through the service; the dtAccount lines
+            ' built by ledgerBal are only for display.
+            refno = a1.postCashJournalEntry(dtTransactions, BankAccountID, gls.AccountID, TrnTypeID, LogBankDetail, getjournalName, My.MySettings.Default.UserID, m_UserS) ' DataTable, BankAccountID, DebtorsAccountID
+            a1.Close()
+        Catch
+            CType(a1, ICommunicationObject).Abort()
+            Throw
+        End Try
 
         If refno = 1 Then
             Return False
@@ -352,11 +363,10 @@ Public Class JournalTrs
                 journalHas = True
             End If
         Next
-        ' This is read before journalHas is tested, so a1.dtTransactions must hold at least one
-        ' row here.
-        Dim Revenue = a1.dtTransactions.Rows(0)("AccountID")
-
         If journalHas Then
+            ' This is read only once journalHas is set, so a1.dtTransactions holds at least one
+            ' row here.
+            Dim Revenue = a1.dtTransactions.Rows(0)("AccountID")
             Dim refno As Integer = a1.postSalesVouchersJournal(dtTransactions, Revenue, getjournalName)
             If refno = 1 Then
                 Return False
@@ -377,11 +387,10 @@ Public Class JournalTrs
                 journalHas = True
             End If
         Next
-        ' This is read before journalHas is tested, so a1.dtTransactions must hold at least one
-        ' row here.
-        Dim Revenue = a1.dtTransactions.Rows(0)("AccountID")
-
         If journalHas Then
+            ' This is read only once journalHas is set, so a1.dtTransactions holds at least one
+            ' row here.
+            Dim Revenue = a1.dtTransactions.Rows(0)("AccountID")
             Dim refno As Integer = a1.postSalesDiscountsJournal(dtTransactions, Revenue, getjournalName)
             If refno = 1 Then
                 Return False
