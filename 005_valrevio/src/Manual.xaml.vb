@@ -98,10 +98,12 @@ Partial Public Class ManualWindow
             lf = 0
 
             If String.IsNullOrEmpty(strURI) Then
+                lf = 1
                 Exit Sub
             End If
 
             If strURI.Equals(("about:") + ("blank")) Then
+                lf = 1
                 Exit Sub
             End If
 
@@ -133,7 +135,7 @@ Partial Public Class ManualWindow
             Else
                 ' Online, every non-http address is treated as relative to the configured site
                 ' root.
-                If Not strURI.StartsWith(("http:") + ("//")) Then
+                If Not strURI.StartsWith(("http:") + ("//")) AndAlso Not strURI.StartsWith(("https:") + ("//")) Then
                     strURI = My.Settings.homeURL + strURI
                 End If
             End If
@@ -263,6 +265,8 @@ Partial Public Class ManualWindow
         If chkGoOnline.IsChecked = True Then
             ' Checking the box points Home at the online copy.
             homeURI = My.Settings.homeURL + "/manuals/paramo_pro" + "/Manual.htm"
+        Else
+            homeURI = "/manuals/paramo_pro/Manual.htm"
         End If
 
         browserNavigate(homeURI)
