@@ -115,6 +115,8 @@ Public Class PrintGrids
         If result = DialogResult.OK Then
             myPrintDocument.Print()
         End If
+        oPrintPreview.Dispose()
+        myPrintDocument.Dispose()
     End Sub
 
     ''' <summary>
@@ -124,6 +126,7 @@ Public Class PrintGrids
     Private Sub BeginPrint(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintEventArgs)
         lp = 0      'Reset Current Datatable Line
         pc = 0      'Reset Page Count
+        pt = 0      'Reset Total Pages
     End Sub
 
     Private Sub LinesToPrint_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
@@ -171,6 +174,7 @@ Public Class PrintGrids
                 Dim rightAlign As Single = (e.MarginBounds.Right - e.MarginBounds.Left) / 2
                 rightAlign += (e.MarginBounds.Left)
                 Dim rightAlignTitle As Single = rightAlign + 110
+                Dim blnIncludeDate As Boolean = m_IncludeDate
                 Dim logo() As Byte = AttributeCache.CompanyLogo ' returns byte array or nothing
                 If logo IsNot Nothing Then
                     ' Image.FromStream needs the stream to stay open for as long as the image is
@@ -179,6 +183,8 @@ Public Class PrintGrids
                     mstream.Position = 0
                     Dim img As Image = Image.FromStream(mstream)
                     e.Graphics.DrawImage(img, rightAlignTitle, topMargin - FontHtCd2, img.Width, img.Height)
+                    img.Dispose()
+                    mstream.Dispose()
                 End If
                 topMargin += fontHeightTitle
                 e.Graphics.DrawString(m_Title, fontTitle, Brushes.Black, leftMargin, topMargin)
@@ -235,6 +241,7 @@ Public Class PrintGrids
                     topMargin += FontHtCd2
                     topMargin += FontHtCd2
                 End If
+                m_IncludeDate = blnIncludeDate
 
 
                 'Print Dividing Line
@@ -256,6 +263,7 @@ Public Class PrintGrids
                 Dim point2 As New Point(e.MarginBounds.Right, CInt(topMargin))
                 Dim p As New Pen(System.Drawing.Color.DarkGray, 3)
                 e.Graphics.DrawLine(p, point1, point2)
+                p.Dispose()
                 topMargin += fontHeightTitle
                 topMargin += fontHeightTitle
             End If
@@ -283,7 +291,7 @@ Public Class PrintGrids
                         cd2MarginBounds.X = leftMargin
                         e.Graphics.DrawString(Strings2.setMiddleSpace(SourceTable.Columns(i).ColumnName), printFontbold, Brushes.Black, cd2MarginBounds, singleFmtFarRight)
                         leftMargin += cd2MarginBounds.Width
-                    ElseIf bln = SourceTable.Columns.Count - 1 - m_RightAlignEndColumnsIntHrds And m_RightAlignEndColumnsIntHrds > 0 Then
+                    ElseIf bln = intColCount - m_RightAlignEndColumnsIntHrds And m_RightAlignEndColumnsIntHrds > 0 Then
                         'rightAlign next to last column (and last)
                         cd2MarginBounds.Width = intcellWidth
                         If SourceTable.Columns(i).DataType.ToString = "System.Decimal" OrElse SourceTable.Columns(i).DataType.ToString = "System.Int32" Then 'decimal amount
@@ -351,8 +359,8 @@ Public Class PrintGrids
             Dim lc As Integer = 0
             Dim cd2Rectf As New RectangleF(leftMargin, topMargin, intcellWidth, FontHtCd2)
 
-            ' The page total is worked out once, on the first page drawn, from the first-page
-            ' header height. BeginPrint does not reset it.
+            ' The page total is worked out once per run, on the first page drawn, from the first-page
+            ' header height. BeginPrint resets it.
             If pt = 0 Then
                 pt = PrintFunctions.getPagePTCountWithDifferentLengths(SourceTable.Rows.Count, _
                                               topMarginCd2, _
@@ -397,9 +405,9 @@ Public Class PrintGrids
                                 e.Graphics.DrawString(Convert.ToDecimal(SourceTable.Rows(lp)(i)).ToString("N0"), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
                             Else
                                 cd2Rectf.Width = intcellWidth
-                                e.Graphics.DrawString(CType(SourceTable.Rows(lp)(i), String), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
+                                e.Graphics.DrawString(If(IsDBNull(SourceTable.Rows(lp)(i)), "", CType(SourceTable.Rows(lp)(i), String)), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
                             End If
-                        ElseIf bln = SourceTable.Columns.Count - 1 - m_RightAlignEndColumnsInt And m_RightAlignEndColumnsInt > 0 Then
+                        ElseIf bln = intColCount - m_RightAlignEndColumnsInt And m_RightAlignEndColumnsInt > 0 Then
                             If SourceTable.Rows(lp)(i).GetType.ToString = "System.Decimal" Then
                                 cd2Rectf.Width = m_intCellWidth
                                 e.Graphics.DrawString(Convert.ToDecimal(SourceTable.Rows(lp)(i)).ToString("N2"), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
@@ -408,7 +416,7 @@ Public Class PrintGrids
                                 e.Graphics.DrawString(Convert.ToDecimal(SourceTable.Rows(lp)(i)).ToString("N0"), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
                             Else
                                 cd2Rectf.Width = intcellWidth
-                                e.Graphics.DrawString(CType(SourceTable.Rows(lp)(i), String), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
+                                e.Graphics.DrawString(If(IsDBNull(SourceTable.Rows(lp)(i)), "", CType(SourceTable.Rows(lp)(i), String)), printFont, Brushes.Black, cd2Rectf, singleFmtFarRight)
                             End If
                             If m_RightAlignEndColumnsInt > 0 Then
                                 m_RightAlignEndColumnsInt -= 1
@@ -465,6 +473,14 @@ Public Class PrintGrids
 
             pc += 1
             PrintFunctions.printStandardFooter(pc, pt, e)
+            printFont.Dispose()
+            printFontbold.Dispose()
+            fontContinuation.Dispose()
+            fontTitle.Dispose()
+            printFontHead.Dispose()
+            singleFmt.Dispose()
+            singleFmtFarRight.Dispose()
+            singleFmtCntr.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToPrint(m_Title), ex, False)
