@@ -107,6 +107,8 @@ Partial Public Class ProdItemOrderPage
 
                 im = Image.FromStream(msr)
                 e.Graphics.DrawImage(im, Midx1, (ry1 - nHeight), im.Width, im.Height)
+                im.Dispose()
+                msr.Dispose()
             End If
             ' Four 12pt lines leave room under the title for the logo.
             ry1 = ry1 + nHeight
@@ -274,7 +276,7 @@ Partial Public Class ProdItemOrderPage
             'calculate table 
             nBoxLimit = Fix((e.MarginBounds.Bottom - ry1 - lColWdt) / nHLineHeight)
             drow = 0
-            If _pageNumber > 0 Then
+            If _pageNumber > 0 AndAlso _rowCursor < dt.Rows.Count() Then
                 ' Only W and C data rows get a "(Continued)" heading. A page that starts on an
                 ' H, W1, C1 or C2 row prints none. This heading line is not deducted from
                 ' nBoxLimit.
@@ -390,6 +392,14 @@ CloseUp:
             ' Failures are logged and not rethrown. The current page ends wherever drawing
             ' stopped.
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+        Finally
+            If fntEmphasis IsNot Nothing Then fntEmphasis.Dispose()
+            If fntCustom1 IsNot Nothing Then fntCustom1.Dispose()
+            If fntTitle IsNot Nothing Then fntTitle.Dispose()
+            If fnt IsNot Nothing Then fnt.Dispose()
+            If fntSubtitle IsNot Nothing Then fntSubtitle.Dispose()
+            If fntFooter IsNot Nothing Then fntFooter.Dispose()
+            If fnt4 IsNot Nothing Then fnt4.Dispose()
         End Try
     End Sub
 
@@ -439,7 +449,7 @@ CloseUp:
 
         Dim ppvw As New VR.PrintPreview.EnhancedPrintPreviewDialog
         ppvw.Width = CInt(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
-        ppvw.Height = CInt(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
+        ppvw.Height = CInt(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65)
         ppvw.PrintPreviewControl.Zoom = 1
         ppvw.Document = pd
         ' The document is printed only when the preview dialog returns OK. Cancelling discards
@@ -447,6 +457,7 @@ CloseUp:
         If CType(ppvw, Form).ShowDialog() = DialogResult.OK Then
             pd.Print()
         End If
+        ppvw.Dispose()
     End Sub
 
     '===============================================================================
@@ -540,6 +551,8 @@ CloseUp:
 
                 Dim img As Image = Image.FromStream(msr)
                 e.Graphics.DrawImage(img, MidX1, (y1 - nHeight), img.Width, img.Height)
+                img.Dispose()
+                msr.Dispose()
             End If
             y1 = y1 + nHeight
             y1 = y1 + nHeight
@@ -680,8 +693,7 @@ CloseUp:
                                 strFmt.Trimming = StringTrimming.None ' Do not trim last column
                             End If
                             ' The type is taken from the runtime value. DBNull falls to the
-                            ' CStr branch, which throws, and the Catch below logs it and ends
-                            ' the page.
+                            ' string branch and prints as empty text.
                             If dtPrintDetail.Rows(_rowCursor)(nCols).GetType().ToString = "System.DateTime" Then
                                 ' Printed as a short date in the current culture.
                                 e.Graphics.DrawString(Date.Parse(dtPrintDetail.Rows(_rowCursor)(nCols)).ToShortDateString, fntSubtitle, Brushes.Black, rint, strFmt)
@@ -691,7 +703,7 @@ CloseUp:
                                 ' en-US.
                                 e.Graphics.DrawString(Convert.ToDecimal(dtPrintDetail.Rows(_rowCursor)(nCols)).ToString("N4"), fntSubtitle, Brushes.Black, rint, strFmt)
                             Else
-                                e.Graphics.DrawString(CStr(dtPrintDetail.Rows(_rowCursor)(nCols)), fntSubtitle, Brushes.Black, rint, strFmt)
+                                e.Graphics.DrawString(Convert.ToString(dtPrintDetail.Rows(_rowCursor)(nCols)), fntSubtitle, Brushes.Black, rint, strFmt)
                             End If
                             x1 = x1 + nColWdt
                         End If
