@@ -288,6 +288,7 @@ Partial Public Class ProdItemOrderPage
             loadPage(ti.Name, ti.Header)
 
         Catch ex As System.Exception
+            _bomLoadState = 1 ' Turn events back on
             Dim msg As String = Title + " , Error - Unable to load index  "
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
