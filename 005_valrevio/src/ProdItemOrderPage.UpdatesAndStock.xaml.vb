@@ -118,6 +118,7 @@ Partial Public Class ProdItemOrderPage
 
         ' Hidden mapping keeps these columns out of the DataSet's XML output. Each one is set only
         ' if the server returned it.
+        If _dataSet.Tables.Count > 1 Then
         If _dataSet.Tables(1).Columns.Contains("BatchID") Then
             _dataSet.Tables(1).Columns("BatchID").ColumnMapping = System.Data.MappingType.Hidden
         End If
@@ -136,6 +137,7 @@ Partial Public Class ProdItemOrderPage
 
         If _dataSet.Tables(1).Columns.Contains("Batch") Then
             _dataSet.Tables(1).Columns("Batch").ColumnMapping = System.Data.MappingType.Hidden
+        End If
         End If
 
         ' A usable result has exactly three tables. Any other count marks the record as not found.
@@ -253,11 +255,12 @@ Partial Public Class ProdItemOrderPage
         If m_recordFound = False Then Exit Sub
 
         Dim iResult As Integer
+        Dim op As IOperations = Nothing
 
         Try
 
             Cursor = Cursors.Wait
-            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            op = ChannelFactoryOp.CreateChannel
             ' CDate throws on an unparseable required date, and the exception ends up in the catch
             ' below.
             iResult = op.updateJobNo(m_RecordID, txtDateAck.Text, cmbStatus.SelectedValue, chkBuildBuy.IsChecked,
@@ -275,6 +278,8 @@ Partial Public Class ProdItemOrderPage
             End If
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If op IsNot Nothing Then CType(op, System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Me.Title), ex, False)
         End Try
     End Sub
@@ -330,6 +335,7 @@ Partial Public Class ProdItemOrderPage
 
     Private Sub PopUpAckDate_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
         Dim currentMinutes, currentHours As Integer
+        If Not DateTimeAck.SelectedDate.HasValue Then Exit Sub
         PopupAckDate.IsOpen = False
         ' SelectedDate must hold a value, or .Value throws.
         If Not m_popupDateRequired Then
@@ -338,8 +344,10 @@ Partial Public Class ProdItemOrderPage
 
             ' The required date keeps its existing hour and minute and gets zero seconds. With
             ' 14:30 stored, picking the 5th gives the 5th at 14:30:00.
+            If IsDate(txtDateRequired.Text) Then
             currentHours = DateTime.Parse(txtDateRequired.Text).Hour
             currentMinutes = DateTime.Parse(txtDateRequired.Text).Minute
+            End If
             txtDateRequired.Text = New DateTime(DateTimeAck.SelectedDate.Value.Year,
                                 DateTimeAck.SelectedDate.Value.Month, DateTimeAck.SelectedDate.Value.Day,
                                                 currentHours, currentMinutes, 0)
@@ -352,13 +360,16 @@ Partial Public Class ProdItemOrderPage
     Private Sub btnPopUpOK_Click(sender As Object, e As RoutedEventArgs)
         Dim currentMinutes, currentHours As Integer
 
+        If Not DateTimeAck.SelectedDate.HasValue Then Exit Sub
         PopupAckDate.IsOpen = False
         If Not m_popupDateRequired Then
             txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat).ToString
         Else
 
+            If IsDate(txtDateRequired.Text) Then
             currentHours = DateTime.Parse(txtDateRequired.Text).Hour
             currentMinutes = DateTime.Parse(txtDateRequired.Text).Minute
+            End If
             txtDateRequired.Text = New DateTime(DateTimeAck.SelectedDate.Value.Year,
                                 DateTimeAck.SelectedDate.Value.Month, DateTimeAck.SelectedDate.Value.Day,
                                                 currentHours, currentMinutes, 0)
@@ -418,6 +429,7 @@ Partial Public Class ProdItemOrderPage
                     txtCaptionText.Text = "Reservation Cancelled"
                 End If
             Catch ex As Exception
+                Cursor = Cursors.Arrow
                 Dim sMsg = Me.Title + "  Error - unable to removed reserved stock "
                 ErrorLog.WriteMsg(sMsg, ex, False)
             End Try
@@ -470,6 +482,7 @@ Partial Public Class ProdItemOrderPage
         dlg.m_OrderSourceID = _dataSet.Tables(0).Rows(0).Item("OrderSourceID")
 
         If dlg.ShowDialog = True Then
+            Try
             ' Asks for the full order quantity, capped at what the chosen location holds. With 50
             ' ordered and 30 available, 30 is issued.
             iUseQty = Convert.ToInt32(txtOrderQty1.Text)
@@ -511,6 +524,10 @@ Partial Public Class ProdItemOrderPage
             toolbarIssue.IsEnabled = False
 
             txtCaptionText.Text = pelrirex.Strings.RecordUpdated
+            Catch ex As Exception
+                Dim sMsg = Me.Title + "  Error - unable to issue stock "
+                ErrorLog.WriteMsg(sMsg, ex, False)
+            End Try
         End If
     End Sub
 
