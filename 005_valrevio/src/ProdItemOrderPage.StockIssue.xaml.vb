@@ -360,10 +360,11 @@ Partial Public Class ProdItemOrderPage
 #Region " Issue Stock "
     Private Sub saveStockIssueRecords(ByVal dt As DataTable)
 
+        Dim svc As IOperations = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim iRows As Int32
-            Dim svc As IOperations = ChannelFactoryOp.CreateChannel
+            svc = ChannelFactoryOp.CreateChannel
 
             iRows = svc.StockProductionIssue(m_WorkOrderID, dt, DocumentEnums.InventoryTrnTypes.StockIssue, DocumentEnums.NonStockLocations.ProductionPickItems, My.Settings.UserID, m_UserS)
 
@@ -425,6 +426,8 @@ Partial Public Class ProdItemOrderPage
             End Select
 
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , " & "Error  " & " - " & "unable to issue "
             WriteMsg(msg, ex, False)
         End Try
@@ -489,6 +492,7 @@ Partial Public Class ProdItemOrderPage
                 If CBool(m_dtRecords1.Rows(rowCount).Item("LotReq")) = True Then
                     If frm.returnLotNo = "" Then
                         System.Windows.MessageBox.Show("Lot No required", "Line Update", MessageBoxButton.OK, MessageBoxImage.Information)
+                        Exit Sub
                     End If
                 End If
                 If m_dtRecords1.Rows(rowCount).Item("JobNoID") > 0 And m_dtRecords1.Rows(rowCount).Item("isReserved") Then
@@ -515,13 +519,13 @@ Partial Public Class ProdItemOrderPage
                     iRows = svcI.jobnoUseStock(m_dtRecords1.Rows(rowCount).Item("JobNoID"), frm.returnStockLocationID, m_dtRecords1.Rows(rowCount).Item("Pick"), 0, My.Settings.UserID, m_UserS)
                     CType(svcI, ICommunicationObject).Close()
 
-                    m_dtRecords1.Rows(rowCount).Item("isReserved") = 1
-                    txtCaptionText.Text = Strings1.RecordUpdated
                     Me.Cursor = Cursors.Arrow
                     If iRows = 0 Then  'fail
                         txtCaptionText.Text = StringsE.TrnFailedAtServer
                         Exit Sub
                     End If
+                    m_dtRecords1.Rows(rowCount).Item("isReserved") = 1
+                    txtCaptionText.Text = Strings1.RecordUpdated
                 End If
 
             End If
