@@ -103,7 +103,7 @@ Partial Public Class ProdItemOrderPage
         ' A double click only counts as OK when the time since gMouseClickTimerProd is within the
         ' system double-click time. The popup then commits and saves the date exactly as the OK
         ' button does.
-        If (DateTime.Now - gMouseClickTimerProd).Milliseconds <= System.Windows.Forms.SystemInformation.DoubleClickTime Then
+        If (DateTime.Now - gMouseClickTimerProd).TotalMilliseconds <= System.Windows.Forms.SystemInformation.DoubleClickTime Then
             btnPopUpOK_Click(sender, e)
         End If
     End Sub
@@ -111,7 +111,7 @@ Partial Public Class ProdItemOrderPage
     Private Sub DateTimeAck_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs) Handles DateTimeAck.SelectedDatesChanged
         ' A cleared calendar selection leaves the text box as it was.
         If DateTimeAck.SelectedDate IsNot Nothing Then
-            If DateTimeAck.SelectedDate.ToString = "#1/1/2001#" Then
+            If DateTimeAck.SelectedDate.Value = #1/1/2001# Then
                 txtDateAck.Text = ""
             Else
                 ' The date is shown as a two-digit day, an abbreviated month name and a four-digit
@@ -135,7 +135,7 @@ Partial Public Class ProdItemOrderPage
                 ' The question about the lines is only asked when BOM details exist and carry a
                 ' SalesBOMItemOrderID.
                 If gProductionBOMDetails.SalesBOMItemOrderID Is Nothing = False Then
-                    If DateTimeAck.SelectedDate.ToString = "#1/1/2001#" Then
+                    If DateTimeAck.SelectedDate Is Nothing OrElse DateTimeAck.SelectedDate.Value = #1/1/2001# Then
                         TextBlocklblAcknowledge.Text = "Acknowledge Date: Select Date"
                         ' The popup must be closed before returning, because the close at the end
                         ' of the method is skipped on this path. Nothing is saved here.
@@ -159,7 +159,7 @@ Partial Public Class ProdItemOrderPage
 
             ' This check repeats the one above for orders without BOM details. Such orders reach
             ' this point without a prompt.
-            If DateTimeAck.SelectedDate.ToString = "#1/1/2001#" Then
+            If DateTimeAck.SelectedDate Is Nothing OrElse DateTimeAck.SelectedDate.Value = #1/1/2001# Then
                 TextBlocklblAcknowledge.Text = "Acknowledge Date: Select Date"
                 PopupAckDate.IsOpen = False
                 Return
