@@ -80,6 +80,7 @@ Partial Public Class ProdItemOrderPage
                 ' Drawn at the image's own size, starting one title line above the top margin, so
                 ' a large logo can overrun the right margin.
                 e.Graphics.DrawImage(img, leftMargin2, topMargin - dataFont.GetHeight(e.Graphics), img.Width, img.Height)
+                img.Dispose() : ms.Dispose()
             End If
 
             ' Four title-font lines down, to clear the title and the logo before the fields start.
@@ -291,6 +292,8 @@ Partial Public Class ProdItemOrderPage
             ' the shared footer.
             _pageNumber = _pageNumber + 1
             PrintFunctions.printStandardFooter(_pageNumber, _totalPages, e)
+            dataFont.Dispose() : itemFont.Dispose() : headingFont.Dispose()
+            headingFontBold.Dispose() : footerFont.Dispose() : footerFontItalic.Dispose()
 
         Catch ex As Exception
             ' Any error ends this page after logging. Printing stops unless HasMorePages was
@@ -321,6 +324,7 @@ Partial Public Class ProdItemOrderPage
             _rowCursor = 0 : _pageNumber = 0
             doc.Print()
         End If
+        ppvw.Dispose() : doc.Dispose()
 
     End Sub
 #End Region
