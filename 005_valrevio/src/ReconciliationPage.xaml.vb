@@ -112,7 +112,7 @@ Public Class ReconciliationPage
     End Sub
 
     Private Sub statBarSettings()
-        If m_reconcile = True Then
+        If m_reconcile = True AndAlso Not (Title & "").EndsWith(" (Reconciliation)") Then
             Title = Title & " (Reconciliation)"
             WindowTitle = WindowTitle & " (Reconciliation)"
         End If
@@ -196,7 +196,7 @@ Public Class ReconciliationPage
             Dim PrintPreview As New EnhancedPrintPreviewDialog()
             With PrintPreview
                 .Width = (System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
-                .Height = (System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
+                .Height = (System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65)
                 .PrintPreviewControl.Zoom = 1
             End With
 
@@ -262,6 +262,8 @@ Public Class ReconciliationPage
                 ms.Position = 0
                 Dim logoImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
                 e.Graphics.DrawImage(logoImage, logoXPos, yPos - heightTitle, logoImage.Width, logoImage.Height)
+                logoImage.Dispose()
+                ms.Dispose()
             End If
 
             yPos += heightTitle
@@ -272,7 +274,7 @@ Public Class ReconciliationPage
             yPos += heightTitle
             yPos += height
 
-            e.Graphics.DrawString(txtBalance.ToolTip.ToString & ":   " & txtBalance.Text, fontText, System.Drawing.Brushes.Black, xPos, yPos)
+            e.Graphics.DrawString(If(txtBalance.ToolTip, "").ToString & ":   " & txtBalance.Text, fontText, System.Drawing.Brushes.Black, xPos, yPos)
             yPos += height
             yPos += height
 
@@ -410,6 +412,10 @@ Public Class ReconciliationPage
 
             pc += 1
             PrintFunctions.printStandardFooter(pc, pt, e)
+            newfont.Dispose()
+            productFont.Dispose()
+            fontText.Dispose()
+            smallfont.Dispose()
 
         Catch ex As Exception
 
@@ -604,6 +610,7 @@ Public Class ReconciliationPage
         Dim trnID As Integer = CInt(ckbx.Tag)
         Dim matchval As Boolean = CBool(ckbx.IsChecked)
         If UpdateAsMatched(trnID, matchval) = False Then
+            ckbx.IsChecked = Not matchval
             Return
         End If
 
@@ -631,16 +638,24 @@ Public Class ReconciliationPage
             Cursor = Cursors.Wait
 
             Dim channel As gartara.IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel()
-            Dim tot As Integer = channel.MarkAsReconciled(TransactionID, match, My.Settings.UserID, globals1.m_UserS)
-            CType(channel, System.ServiceModel.ICommunicationObject).Close()
+            Dim tot As Integer
+            Try
+                tot = channel.MarkAsReconciled(TransactionID, match, My.Settings.UserID, globals1.m_UserS)
+                CType(channel, System.ServiceModel.ICommunicationObject).Close()
+            Catch
+                CType(channel, System.ServiceModel.ICommunicationObject).Abort()
+                Throw
+            End Try
             ' Zero means the server updated no row, and that counts as a failed save.
             If tot = 0 Then
                 txtRowCount.Text = pelrirex.StringsE.TrnFailedAtServer()
+                Cursor = Cursors.Arrow
                 Return False
             End If
             dtRecords.AcceptChanges()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             Dim msg As String = Title & " Unable to save matches"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -918,8 +933,9 @@ Public Class ReconciliationPage
         If Not settings.DateInterval(DatePickerTransaction, period_GL, CBool(chkMonthInterval.IsChecked), fromDate, tillDate, False) Then Return
 
         Cursor = Cursors.Wait
+        Dim channel As gartara.IAccountsJ = Nothing
         Try
-            Dim channel As gartara.IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel()
+            channel = globals5.ChannelFactoryAJ.CreateChannel()
             dtRecords = channel.cjTrnsLoad(bankAccountID, period_GL, My.Settings.UserID, globals1.m_UserS)
             ' Hidden mapping only changes how a column is written as XML. The grid, print and
             ' column loops in this page still see these columns. Reconcile mode keeps Matched and
@@ -937,6 +953,7 @@ Public Class ReconciliationPage
             populateGrid()
 
         Catch ex As Exception
+            If channel IsNot Nothing Then CType(channel, System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title), ex, False)
         End Try
         Cursor = Cursors.Arrow
@@ -1035,7 +1052,7 @@ Public Class ReconciliationPage
         row("Jr") = ""
         row("Matched") = 0
         row("Value") = 0
-        row("TransactionID") = 1
+        row("TransactionID") = -1
         ' After a load the brought-forward row sits at index 0. The matching, summary and grid
         ' loops skip that index, and its Value of 0 leaves getTotal unchanged.
         dtRecords.Rows.InsertAt(row, 0)
@@ -1322,7 +1339,7 @@ Public Class ReconciliationPage
                 ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Jr" Then
 
                     dg1.Children.Add(getTextblockJournalHyperLink(i, col, dtRecords.Rows(row)("Jr").ToString()))
-                ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Matched" And row > 0 Then
+                ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Matched" AndAlso CInt(dtRecords.Rows(row)("TransactionID")) <> -1 Then
                     dg1.Children.Add(getContentCheckBox(i, col, CBool(dtRecords.Rows(row)(col)), CInt(dtRecords.Rows(row)("TransactionID"))))
 
                 ElseIf dtRecords.Columns(col).ColumnName.ToString() = "PaidIn" OrElse dtRecords.Columns(col).ColumnName.ToString() = "PaidOut" Then
