@@ -61,15 +61,18 @@ Public Class SoePlMnpPage
     End Sub
 
     Private Sub btnCopyToClipBoard_Click(sender As Object, e As RoutedEventArgs)
+        If ds.Tables.Count = 0 Then Exit Sub
         Clipboard.SetDataObject(TableToString(ds.Tables(0), True), True)
     End Sub
 
     Private Sub btnExcelDatatable_Click(sender As Object, e As RoutedEventArgs)
+        If ds.Tables.Count = 0 Then Exit Sub
         Dim lExcelPrintData As New ExcelPrintData
         lExcelPrintData.CopyToExcel(ds.Tables(0), "")
     End Sub
 
     Private Sub btnPrintDatatable_Click(sender As Object, e As RoutedEventArgs)
+        If ds.Tables.Count = 0 Then Exit Sub
         Dim p As New PrintGrids
         ' Printing works on a copy, so the print component never holds the table that ds keeps.
         p.SourceTable = ds.Tables(0).Copy
@@ -192,6 +195,7 @@ Public Class SoePlMnpPage
 
 
     Private Function loadActivitySummary() As Boolean
+        Dim wcfClient As ISales = Nothing
         Try
             Dim dt = New glData()
             ' When DateInterval returns False, nothing is reset or fetched, and the rows from the
@@ -202,7 +206,7 @@ Public Class SoePlMnpPage
             resetLocalDisplayedTotals()
             Cursor = Cursors.Wait
 
-            Dim wcfClient As ISales = ChannelFactoryS.CreateChannel()
+            wcfClient = ChannelFactoryS.CreateChannel()
 
             ' ds is replaced as a whole. Copy, Print and Excel always use Tables(0) of the most
             ' recent successful load.
@@ -283,6 +287,8 @@ Public Class SoePlMnpPage
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If wcfClient IsNot Nothing Then CType(wcfClient, IChannel).Abort()
             Dim errorMsg = Title + "  Error - unable to load summary  "
             WriteMsg(errorMsg, ex, False)
             Return False
@@ -468,6 +474,8 @@ Public Class SoePlMnpPage
                 Dim rkAppName As RegistryKey = newKey.CreateSubKey(Name)
                 rkAppName.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 rkAppName.Close()
+                newKey.Close()
+                regKey.Close()
             End If
         Catch ex As System.Exception
         End Try
