@@ -6,11 +6,13 @@ Imports gartara
 Public Class Saleprices
     Public Shared Function LoadSaleAndContractPrices(AccountID As Integer, ItemNo As String) As DataTable
         Dim dt As New DataTable()
+        Dim ser As ISales = Nothing
         Try
-            Dim ser As ISales = globals3.ChannelFactoryS.CreateChannel
+            ser = globals3.ChannelFactoryS.CreateChannel
             dt = ser.oeGetPrices(AccountID, ItemNo, My.Settings.UserID, globals1.m_UserS)
             CType(ser, Channels.IChannel).Close()
         Catch ex As Exception
+            If ser IsNot Nothing Then CType(ser, Channels.IChannel).Abort()
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad("Sale Prices"), ex, False)
         End Try
         Return dt
