@@ -104,6 +104,8 @@ Public Class settings
                 key = In1hk1.CreateSubKey("settings")
                 key.SetValue("bcolour", color)
                 key.Close()
+                In1hk1.Close()
+                In1HK.Close()
             End If
         Catch ex As Exception
         End Try
@@ -170,6 +172,8 @@ Public Class settings
             ' The schema is written so the column types are restored when the file is read back.
             dt.WriteXml(filepath, XmlWriteMode.WriteSchema)
         Catch ex As Exception
+            Dim message As String = filepath & " , Error  - " & "Unable to save search values "
+            ErrorLog.WriteMsg(message, ex, False)
         End Try
     End Sub
     ''' <summary>
