@@ -74,6 +74,8 @@ Partial Public Class TrialBalancePage
                 Dim x_lgo As Single = pPrintCenter - (lgo.Width / 2)
                 companyLogoHt = lgo.Height
                 e.Graphics.DrawImage(lgo, x_lgo, y, lgo.Width, lgo.Height)
+                lgo.Dispose()
+                ms.Dispose()
             End If
             ' With no stored logo, the titles start two blank lines below the top margin.
             y = y + companyLogoHt + (ft9h * 2)
@@ -112,6 +114,7 @@ Partial Public Class TrialBalancePage
             ' assumes every page carries the same logo and title block.
             _pageTotal = getPagePTCount(dtPreview.Rows.Count, rowht, headerht, bf, y + (ft10h * 2), e.MarginBounds.Bottom)
 
+            Dim firstRow As Integer = _currentRow
             ' When this is false, the page gets only the heading block and the footer.
             If _currentRow < dtPreview.Rows.Count Then
                 rectHname.Y = y
@@ -208,11 +211,11 @@ Partial Public Class TrialBalancePage
                 Next
             End If
 
-            ' Even after the last row, another page is requested if less than bf+headerht remains
-            ' below y.
-            If _currentRow < dtPreview.Rows.Count Then
+            ' After the last row, a page that printed rows requests one more if less than
+            ' bf+headerht remains below y.
+            If _currentRow < dtPreview.Rows.Count AndAlso _currentRow > firstRow Then
                 e.HasMorePages = True
-            ElseIf (e.MarginBounds.Bottom - y) < (bf + headerht) Then
+            ElseIf _currentRow > firstRow AndAlso (e.MarginBounds.Bottom - y) < (bf + headerht) Then
                 e.HasMorePages = True
             Else
                 e.HasMorePages = False
@@ -220,6 +223,9 @@ Partial Public Class TrialBalancePage
             ' The count is incremented after drawing, so the first page's footer shows 1.
             _pageCount = _pageCount + 1
             PrintFunctions.printStandardFooter(_pageCount, _pageTotal, e)
+            fntLargeTitle.Dispose() : fntTitle.Dispose() : fntFooter.Dispose() : fnt9.Dispose()
+            fnt9i.Dispose() : fnt9b.Dispose() : fnt10.Dispose() : pen.Dispose()
+            formatCenter.Dispose() : formatHCenter.Dispose() : formatRight.Dispose()
 
 
         Catch ex As Exception
@@ -278,6 +284,8 @@ Partial Public Class TrialBalancePage
                 Dim x_lgo As Single = pPrintCenter - (lgo.Width / 2)
                 companyLogoHt = lgo.Height
                 e.Graphics.DrawImage(lgo, x_lgo, y, lgo.Width, lgo.Height)
+                lgo.Dispose()
+                ms.Dispose()
             End If
             y = y + companyLogoHt + (ft9h * 2)
 
@@ -313,6 +321,7 @@ Partial Public Class TrialBalancePage
             ' As in the profit and loss page, the total is recomputed on every page from this
             ' page's heading height.
             _pageTotal = getPagePTCount(dtPreview.Rows.Count, rowht, headerht, bf, y + (ft10h * 2), e.MarginBounds.Bottom)
+            Dim firstRow As Integer = _currentRow
 
             If _currentRow < dtPreview.Rows.Count Then
                 rectHname.Y = y
@@ -396,17 +405,20 @@ Partial Public Class TrialBalancePage
                 Next
             End If
 
-            ' Even after the last row, another page is requested if less than bf+headerht remains
-            ' below y.
-            If _currentRow < dtPreview.Rows.Count Then
+            ' After the last row, a page that printed rows requests one more if less than
+            ' bf+headerht remains below y.
+            If _currentRow < dtPreview.Rows.Count AndAlso _currentRow > firstRow Then
                 e.HasMorePages = True
-            ElseIf (e.MarginBounds.Bottom - y) < (bf + headerht) Then
+            ElseIf _currentRow > firstRow AndAlso (e.MarginBounds.Bottom - y) < (bf + headerht) Then
                 e.HasMorePages = True
             Else
                 e.HasMorePages = False
             End If
             _pageCount = _pageCount + 1
             PrintFunctions.printStandardFooter(_pageCount, _pageTotal, e)
+            fntLargeTitle.Dispose() : fntTitle.Dispose() : fntFooter.Dispose() : fnt9.Dispose()
+            fnt9i.Dispose() : fnt9b.Dispose() : fnt10.Dispose() : pen.Dispose()
+            formatCenter.Dispose() : formatHCenter.Dispose() : formatRight.Dispose()
 
 
         Catch ex As Exception
