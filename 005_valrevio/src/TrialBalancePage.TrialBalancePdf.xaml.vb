@@ -299,12 +299,12 @@ Partial Class TrialBalancePage
             ' same date overwrites the earlier file.
             fullpath = filepath & "\" & pdfFilename & ".pdf"
 
-            Dim file As New FileStream(fullpath, FileMode.Create, FileAccess.Write)
+            Using file As New FileStream(fullpath, FileMode.Create, FileAccess.Write)
 
-            ' generate pdf
-            document.Generate(file)
+                ' generate pdf
+                document.Generate(file)
 
-            file.Close()
+            End Using
 
             'update UI
             lblPDFfilename.Text = "file: " & StripWhiteSpace(pdfFilename) & ".pdf"
