@@ -72,12 +72,14 @@ Partial Public Class TrialBalancePage
             hPlace = page.Width / 2
             Dim startPosY As Single = 30
             Dim someData() As Byte
+            Dim ms As IO.MemoryStream = Nothing
+            Dim img As System.Drawing.Image = Nothing
             someData = AttributeCache.CompanyLogo()
             If someData IsNot Nothing Then
 
-                Dim ms As New IO.MemoryStream(someData)
+                ms = New IO.MemoryStream(someData)
                 ms.Position = 0
-                Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+                img = System.Drawing.Image.FromStream(ms)
                 ' Centres the logo: with a page width of 600 and an image width of 200, hPlace
                 ' becomes 300 - 100 = 200.
                 hPlace = hPlace - img.Width / 2
@@ -114,6 +116,7 @@ Partial Public Class TrialBalancePage
             Dim i As Integer = 0
             Dim aIGC As String = ""
             Dim cIGC As String = ""
+            Dim pageStart As Integer = 0
             For i = 0 To dtPreview.Rows.Count - 1
                 If first_heading Then
                     MyTable = New Obmevel.Drawing.Layout.Table.Table()
@@ -166,6 +169,7 @@ Partial Public Class TrialBalancePage
                     myCell.VerticalAlignment = Obmevel.Drawing.Layout.VerticalAlignment.Middle
                     MyText.Alignment = Obmevel.Drawing.Layout.TextAlignment.Right
                     first_heading = False
+                    pageStart = i
                 End If
 
 
@@ -231,8 +235,10 @@ Partial Public Class TrialBalancePage
                     ' Walk back from the current row, removing rows from the table until an H1 or
                     ' NP heading is reached. That heading is removed too, so a section never
                     ' starts at the bottom of one page and continues on the next. The walk stops
-                    ' at row 1.
-                    For ix As Integer = i To 1 Step -1
+                    ' after the first row on the page; with no heading there, only the row that
+                    ' overflowed moves to the next page.
+                    Dim brk As Integer = PageBreakRow(i, pageStart)
+                    For ix As Integer = i To brk Step -1
                         If dtPreview.Rows(ix)("Tag") = "H1" Then
                             ' Setting i to ix - 1 makes Next i resume at ix, so the heading is the
                             ' first row redrawn on the new page.
@@ -247,6 +253,7 @@ Partial Public Class TrialBalancePage
                             MyTable.Rows.Remove(MyTable.Rows.Size - 1)
                         End If
                     Next
+                    i = brk - 1
                     MyTable.DropLayout()
                     MyTable.Width = 540
                     MyTable.Measure(page.Graphics)
@@ -277,6 +284,8 @@ Partial Public Class TrialBalancePage
             Dim stream As New IO.FileStream(fullpath, IO.FileMode.Create, IO.FileAccess.Write)
             pdf.Generate(stream)
             stream.Close()
+            If img IsNot Nothing Then img.Dispose()
+            If ms IsNot Nothing Then ms.Dispose()
             lblPDFfilename.Text = "file: " & Strings2.StripWhiteSpace(strFilename) & ".pdf"
 
         Catch ex As Exception
@@ -286,6 +295,16 @@ Partial Public Class TrialBalancePage
 
         End Try
         Return True
+    End Function
+
+    ' Returns the latest H1 or NP heading after the first row on the page; otherwise the row
+    ' that overflowed, or lastRow + 1 when that row is the only one on the page.
+    Private Function PageBreakRow(ByVal lastRow As Integer, ByVal firstRow As Integer) As Integer
+        If lastRow <= firstRow Then Return lastRow + 1
+        For ix As Integer = lastRow To firstRow + 1 Step -1
+            If dtPreview.Rows(ix)("Tag") = "H1" OrElse dtPreview.Rows(ix)("Tag") = "NP" Then Return ix
+        Next
+        Return lastRow
     End Function
 
 End Class
