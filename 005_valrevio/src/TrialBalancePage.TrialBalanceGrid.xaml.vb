@@ -64,7 +64,7 @@ Partial Public Class TrialBalancePage
                     dtPreview.Rows(counter)("Credit") = dtPreview.Rows(counter)("BalanceValue")
                 End If
 
-                If dtPreview.Rows(counter)("BalanceValue") = 0 Then flagZeroExist = True
+                If dtPreview.Rows(counter)("Tag").ToString() = "TOTALS" Then flagZeroExist = True
 
             Next
 
