@@ -340,7 +340,7 @@ Partial Public Class TrialBalancePage
                 txtCaptionText.Text = StringsE.UnableToSaveTransaction("") + " - Net Profit Transfer"
                 Exit Sub
             End If
-        ElseIf lngRecordCount - 2 <> 0 Then
+        ElseIf lngRecordCount = -2 Then
             txtCaptionText.Text = StringsE.UnableToSaveTransaction("") + " - Gross Profit Transfer"
             Exit Sub
         End If
