@@ -41,7 +41,7 @@ Partial Public Class TrialBalancePage
             ' When the page is kept alive, Loaded fires again each time it is navigated back to.
             ' Returning here keeps the previous date, folder and preview instead of reloading
             ' them.
-            If KeepAlive Then Return
+            If KeepAlive AndAlso _isLoaded = 1 Then Return
             _isLoaded = 0
             statBarSettings()
             DatePickerTransaction.SelectedDate = Now
@@ -153,7 +153,7 @@ Partial Public Class TrialBalancePage
             Dim ns As NavigationService = NavigationService.GetNavigationService(Me)
             ns.Navigate(pcTrans)
         Catch ex As Exception
-
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
         End Try
     End Sub
 
@@ -229,18 +229,19 @@ Partial Public Class TrialBalancePage
         Try
             pR.Start()
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Information)
         End Try
     End Sub
 
     Private Function LoadSheetDB(rptType As String) As Boolean
+        Dim cf As gartara.IAccounts = Nothing
         Try
             Dim dte As gartara.serviceDataContracts.glData = Nothing
             ' DateInterval must succeed before the wait cursor is set, so an invalid date returns
             ' without changing the cursor.
             If settings.DateInterval(DatePickerTransaction, dte, False, fromDate, tillDate, False) = False Then Return False
             Me.Cursor = Cursors.Wait
-            Dim cf As gartara.IAccounts = globals4.ChannelFactoryA.CreateChannel()
+            cf = globals4.ChannelFactoryA.CreateChannel()
             ' The first table replaces dtPreview. The print routine expects the columns Category,
             ' AccountID, Account, Debit, Credit and Tag.
             dtPreview = cf.glEOYSheet(rptType, dte, My.Settings.UserID, globals1.m_UserS).Tables(0)
@@ -248,6 +249,8 @@ Partial Public Class TrialBalancePage
             Me.Cursor = Cursors.Arrow
             Return True
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If cf IsNot Nothing Then CType(cf, System.ServiceModel.Channels.IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             Return False
         End Try
