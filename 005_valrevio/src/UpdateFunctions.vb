@@ -7,8 +7,13 @@ Public class UpdateFunctions
     ''' </summary>
     Public Shared Sub UpdateDocumentsLog(ByVal docName As String, ByVal filepath As String, ByVal sourceID As Integer, ByVal Ledger As Integer, ByVal AccountID As Integer)
         Dim cust As ICompany = ChannelFactoryC.CreateChannel
-        cust.documentSave(docName, filepath, sourceID, My.Computer.Name, Ledger, AccountID, My.Settings.UserID, m_UserS)
-        cust.Close()
+        Try
+            cust.documentSave(docName, filepath, sourceID, My.Computer.Name, Ledger, AccountID, My.Settings.UserID, m_UserS)
+            cust.Close()
+        Catch
+            CType(cust, System.ServiceModel.ICommunicationObject).Abort()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
@@ -19,8 +24,13 @@ Public class UpdateFunctions
     ByVal OpeningBal As Decimal, ByVal webSite As String, ByVal UserName As String, ByVal PassWord As String) As Integer
         Dim m_RecordSelected As Integer
         Dim cust As gartara.ISales = globals3.ChannelFactoryS.CreateChannel
-        m_RecordSelected = cust.CustomerInsert(AccountName, PriceTypeID, CurrencyID, StatusID, RegionID, ShipMethodID, TaxLocationID, CreditLimit, TaxNo, DebitorsID, OtherSalesID, OpeningBal, webSite, UserName, PassWord, My.Settings.UserID, m_UserS)
-        cust.Close()
+        Try
+            m_RecordSelected = cust.CustomerInsert(AccountName, PriceTypeID, CurrencyID, StatusID, RegionID, ShipMethodID, TaxLocationID, CreditLimit, TaxNo, DebitorsID, OtherSalesID, OpeningBal, webSite, UserName, PassWord, My.Settings.UserID, m_UserS)
+            cust.Close()
+        Catch
+            CType(cust, System.ServiceModel.ICommunicationObject).Abort()
+            Throw
+        End Try
         Return m_RecordSelected
     End Function
 
@@ -54,8 +64,13 @@ Public class UpdateFunctions
         m_dtValues.AcceptChanges()
         Dim m_RecordInsert As Boolean
         Dim cust As ICompany = ChannelFactoryC.CreateChannel
-        m_RecordInsert = cust.ItemLocationsInsert(m_dtValues, "", My.Settings.UserID, m_UserS)
-        cust.Close()
+        Try
+            m_RecordInsert = cust.ItemLocationsInsert(m_dtValues, "", My.Settings.UserID, m_UserS)
+            cust.Close()
+        Catch
+            CType(cust, System.ServiceModel.ICommunicationObject).Abort()
+            Throw
+        End Try
         Return m_RecordInsert
     End Function
 End Class
