@@ -40,7 +40,7 @@ Public Class UserRolesCache
             Return 2
         End If
 
-        Return 2
+        Throw New ArgumentOutOfRangeException("comboIndex")
 
     End Function
 
