@@ -95,6 +95,7 @@ Public Class AccountAttributesPage
 
         Select Case tabName
             Case "TabPageAccountTypes"
+                loadAccountTypes()
 
             Case "TabPagePaymentTypes"
                 getPaymentTypes()
@@ -234,6 +235,7 @@ Public Class AccountAttributesPage
     Private Sub getTransactionTypes()
         loadTrnTypesDB()
         ListBox1.ItemTemplate = Nothing
+        ListBox1.DisplayMemberPath = Nothing
         ' Without the container style no row ever switches to the editable template, so
         ' transaction types stay read-only.
         ListBox1.ItemContainerStyle = Nothing
@@ -386,7 +388,10 @@ Public Class AccountAttributesPage
             ' from the box.
             txtLBCodeNameExp.UpdateSource()
             ' SelectedValue is the row's CodeID, because SelectedValuePath is "CodeID".
-            If Not adminGLAttributeUpdate(ListBox1.SelectedValue, "gl_trn_types", txtCodeName.Text, 0, 0, txtCode.Text) Then Exit Sub
+            If Not adminGLAttributeUpdate(ListBox1.SelectedValue, "gl_trn_types", txtCodeName.Text, 0, 0, txtCode.Text) Then
+                Me.Cursor = Cursors.Arrow
+                Exit Sub
+            End If
             txtCaptionText.Text = RecordUpdated(txtCode.Text)
 
         End If
@@ -414,7 +419,10 @@ Public Class AccountAttributesPage
                 ' view stays unsorted and unfiltered.
                 tmpName = dtTrnTypes.Rows(nSelectedItem)("CodeName")
                 Dim attrID As Integer = ListBox1.SelectedValue
-                If Not adminGLAttributeDelete(attrID, "gl_trn_types") Then Exit Sub
+                If Not adminGLAttributeDelete(attrID, "gl_trn_types") Then
+                    Me.Cursor = Cursors.Arrow
+                    Exit Sub
+                End If
                 ' The table is reloaded from the service so the list matches the server after the
                 ' delete.
                 dtTrnTypes.Clear()
@@ -470,6 +478,8 @@ Public Class AccountAttributesPage
             End If
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToSaveRecord(Title), ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
