@@ -93,6 +93,7 @@ Partial Public Class acc_bank_paymode_dlg
 			txtForeignReceipt1.Visibility = Windows.Visibility.Visible
 			lblForeign.Visibility = Windows.Visibility.Visible
 			lblForeign.Text = "Foreign " & m_CurrencySymbol2
+			If m_ConversionRate = 0 Then m_ConversionRate = 1
 			lblValue.Text = "Amount in " & My.Settings.CurrencySymbol & " @" & (1 / m_ConversionRate).ToString(strRoundDec)
 
 			' In multi-currency mode the amount can only come from the foreign entry and rate.
@@ -139,9 +140,9 @@ Partial Public Class acc_bank_paymode_dlg
 	''''''''''''''''''''''''''
 
 	Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs)
-		' Converts the current foreign text first, so a value typed without Enter or leaving
+		' Converts the current entry text first, so a value typed without Enter or leaving
 		' the box still counts.
-		If m_multiCurrency Then ForeignReciptUpdate()
+		If m_multiCurrency Then ForeignReciptUpdate() Else receiptUpdate()
 		validateAndClose(True)
 	End Sub
 
@@ -268,6 +269,8 @@ Partial Public Class acc_bank_paymode_dlg
 				sKey = SchKey.CreateSubKey(Me.Name & "_" & m_ledger)
 				sKey.SetValue("method", cmbPayType.SelectedIndex.ToString)
 				sKey.Close()
+				SchKey.Close()
+				rKey.Close()
 			End If
 		Catch ex As Exception
 
