@@ -153,6 +153,7 @@ Public Class AccountTransferDialog
 
         Catch ex As Exception
 
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
 
         End Try
@@ -285,6 +286,8 @@ Public Class AccountTransferDialog
             If DRslt = Windows.Forms.DialogResult.OK Then 'Print
                 docToPrint.Print()
             End If
+            previewDlg.Dispose()
+            docToPrint.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
@@ -341,6 +344,8 @@ Public Class AccountTransferDialog
                 mstream.Position = 0
                 Dim sysImage = System.Drawing.Image.FromStream(mstream)
                 e.Graphics.DrawImage(sysImage, m, (yCardTop - cHft), sysImage.Width, sysImage.Height)
+                sysImage.Dispose()
+                mstream.Dispose()
             End If
 
             ' print heading
@@ -366,6 +371,7 @@ Public Class AccountTransferDialog
             Dim lrp As System.Drawing.Point = New System.Drawing.Point(e.MarginBounds.Right, CInt(yCardTop))
             Dim wp As System.Drawing.Pen = New System.Drawing.Pen(System.Drawing.Brushes.Black, 1)
             e.Graphics.DrawLine(wp, ulp, lrp)
+            wp.Dispose()
 
             yCardTop += blank
 
@@ -402,6 +408,14 @@ Public Class AccountTransferDialog
             pc += 1
             ' HasMorePages is never set, so the slip is always a single page 1 of 1.
             PrintFunctions.printStandardFooter(1, 1, e)
+
+            ft.Dispose()
+            fp.Dispose()
+            fh.Dispose()
+            f5.Dispose()
+            fi.Dispose()
+            fb.Dispose()
+            f6.Dispose()
 
         Catch ex As Exception
 
@@ -537,6 +551,8 @@ Public Class AccountTransferDialog
                 CreatePath = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 CreatePathApp = CreatePath.CreateSubKey("Beltevex")
                 registryKey = CreatePathApp.CreateSubKey(Me.Name)
+                CreatePathApp.Close()
+                CreatePath.Close()
                 registryKey.SetValue("ref", txtReference.Text)
 
                 registryKey.Close()
