@@ -67,8 +67,13 @@ Partial Public Class AccountPage
             Dim ChannelFactory = ChannelFactoryS.CreateChannel()
             ' The service returns 99 for success. Any other value is treated as a failure, and the
             ' row keeps its modified state.
-            UpdateContract = ChannelFactory.ContractUpdate(TransactionID, 0, ContractNo, MinQuantity, UnitPrice, LeadTime, DefaultContract, m_Ledger, uomID, "update", My.Settings.UserID, m_UserS)
-            CType(ChannelFactory, ICommunicationObject).Close()
+            Try
+                UpdateContract = ChannelFactory.ContractUpdate(TransactionID, 0, ContractNo, MinQuantity, UnitPrice, LeadTime, DefaultContract, m_Ledger, uomID, "update", My.Settings.UserID, m_UserS)
+                CType(ChannelFactory, ICommunicationObject).Close()
+            Catch
+                CType(ChannelFactory, ICommunicationObject).Abort()
+                Throw
+            End Try
             Me.Cursor = System.Windows.Input.Cursors.Arrow
             If UpdateContract = 99 Then
                 myRow("LastUpdated") = Now()
@@ -84,6 +89,7 @@ Partial Public Class AccountPage
             txtRowCount.Text = Strings1.RecordUpdated(CStr(myRow("ItemNumber")))
 
         Catch ex As Exception
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Me.Title), ex, False)
         End Try
     End Function
@@ -259,8 +265,9 @@ Partial Public Class AccountPage
         ' Delete followed by AcceptChanges removes the row from Rows at once, so every later row
         ' moves up one index. The Tag indices held by the other grid controls go stale, which is
         ' why the grid is rebuilt straight after.
-        dtContracts.Rows(linkRow).Delete()
-        dtContracts.Rows(linkRow).AcceptChanges()
+        Dim delRow As DataRow = dtContracts.Rows(linkRow)
+        delRow.Delete()
+        If delRow.RowState <> DataRowState.Detached Then delRow.AcceptChanges()
         setCatalogContent(False, NewRecord)
         txtRowCount.Text = Strings1.RecordsFound(dtContracts.Rows.Count)
     End Sub
@@ -273,8 +280,14 @@ Partial Public Class AccountPage
             If TransactionID <= 0 Then Return True
 
             Dim ChannelFactory = ChannelFactoryS.CreateChannel()
-            Dim intResult = ChannelFactory.ContractUpdate(TransactionID, 0, "", 0, 0, 0, False, m_Ledger, 0, "delete", My.Settings.UserID, m_UserS)
-            CType(ChannelFactory, ICommunicationObject).Close()
+            Dim intResult As Integer
+            Try
+                intResult = ChannelFactory.ContractUpdate(TransactionID, 0, "", 0, 0, 0, False, m_Ledger, 0, "delete", My.Settings.UserID, m_UserS)
+                CType(ChannelFactory, ICommunicationObject).Close()
+            Catch
+                CType(ChannelFactory, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' A result of 0 means the server refused the delete. Any other value counts as success
             ' here, unlike the update path, which needs 99.
             If intResult = 0 Then
@@ -396,7 +409,7 @@ Partial Public Class AccountPage
                 ' Only lines with exactly three comma-separated fields match. Quoted fields
                 ' holding commas are not supported, and lines with any other field count are
                 ' skipped without notice.
-                Dim csvValidChars = "^([^,]*),([^,]*),([^,]*)$"
+                Dim csvValidChars = "^([^,\r\n]*),([^,\r\n]*),([^,\r\n]*)\r?$"
 
 
                 If System.Text.RegularExpressions.Regex.Matches(Content, csvValidChars, Text.RegularExpressions.RegexOptions.Multiline).Count = 0 Then
@@ -407,6 +420,7 @@ Partial Public Class AccountPage
                 ' Notifications, index upkeep and constraints are suspended until EndLoadData. A
                 ' constraint violation then surfaces there and is caught and logged below.
                 dtContracts.BeginLoadData()
+                Try
 
                 For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Content, csvValidChars, Text.RegularExpressions.RegexOptions.Multiline)
                     ' Skips a header line whose first field is ItemNumber, compared without regard
@@ -428,7 +442,9 @@ Partial Public Class AccountPage
                     End If
                 Next
 
-                dtContracts.EndLoadData()
+                Finally
+                    dtContracts.EndLoadData()
+                End Try
 
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Me.Title), ex, False)
@@ -469,6 +485,7 @@ Partial Public Class AccountPage
                 End If
 
                 dtContracts.BeginLoadData()
+                Try
 
                 For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Content, csvValidChars, Text.RegularExpressions.RegexOptions.Multiline)
                     If match.Groups(1).Value <> "ItemNumber" Then
@@ -482,7 +499,9 @@ Partial Public Class AccountPage
                     End If
                 Next
 
-                dtContracts.EndLoadData()
+                Finally
+                    dtContracts.EndLoadData()
+                End Try
 
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Me.Title), ex, False)
@@ -503,12 +522,12 @@ Partial Public Class AccountPage
             If openDlg.ShowDialog = True Then
                 Dim connstring As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & openDlg.FileName & ";Persist Security Info=False;Extended Properties=""Excel 12.0 Xml;HDR=YES"";"
                 ' .xls files need the older Jet provider, and everything else goes to ACE.
-                ' EndsWith is case-sensitive, so ".XLS" takes the ACE path.
-                If openDlg.FileName.EndsWith(".xls") Then
+                ' The extension is compared without regard to case.
+                If openDlg.FileName.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
                     connstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & openDlg.FileName & ";Extended Properties=""Excel 8.0;HDR=YES;MAXSCANROWS=16;"";"
                 End If
 
-                Dim conn As New OleDb.OleDbConnection(connstring)
+                Using conn As New OleDb.OleDbConnection(connstring)
                 ' Closing brackets are doubled so the sheet name stays inside the bracketed
                 ' identifier, and "$" selects the whole worksheet.
                 Dim adp As New OleDb.OleDbDataAdapter("Select * from [" & Replace(worksheetname, "]", "]]") & "$]", connstring)
@@ -517,6 +536,7 @@ Partial Public Class AccountPage
                 ' dtContracts columns by name and adds any columns it lacks.
                 adp.Fill(dtContracts)
                 conn.Close()
+                End Using
             End If
 
         Catch Ex As Exception
