@@ -104,6 +104,8 @@ Partial Public Class acc_catalog_import_select
 
                 Key1.SetValue("worksheet", txtWorkSheetName.Text)
                 Key1.Close()
+                Key2.Close()
+                Key3.Close()
             End If
         Catch ex As Exception
 
