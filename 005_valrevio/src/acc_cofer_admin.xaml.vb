@@ -256,7 +256,7 @@ Partial Public Class PaymentAdminPage
         AddHandler doc.BeginPrint, AddressOf BeginPrint
         Dim dialog = New EnhancedPrintPreviewDialog
         dialog.Width = Convert.ToInt32(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
-        dialog.Height = Convert.ToInt32(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
+        dialog.Height = Convert.ToInt32(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65)
         dialog.PrintPreviewControl.Zoom = 1.0
         doc.DocumentName = Me.Title
         doc.DefaultPageSettings.Landscape = False
@@ -310,6 +310,8 @@ Partial Public Class PaymentAdminPage
                 Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
 
                 e.Graphics.DrawImage(img, pictureboxleft, iTopMargin, img.Width, img.Height)
+                img.Dispose()
+                ms.Dispose()
             End If
             ' dw
             iTopMargin = iTopMargin + lineHeigh12
@@ -398,6 +400,13 @@ Partial Public Class PaymentAdminPage
 
             e.Graphics.DrawString("Transaction No: " & txtJournalNo.Text, font11r, System.Drawing.Brushes.Black, iLeftMargin, iTopMargin)
 
+            font16bu.Dispose()
+            font12r.Dispose()
+            font10r.Dispose()
+            font10ri.Dispose()
+            font10rb.Dispose()
+            font11r.Dispose()
+            myPen.Dispose()
             pc = pc + 1
             ' Single page: HasMorePages is never set, so printing stops after this page.
             PrintFunctions.printStandardFooter(1, 1, e)
@@ -432,7 +441,7 @@ Partial Public Class PaymentAdminPage
         AddHandler doc.BeginPrint, AddressOf BeginPrint
         Dim dialog = New EnhancedPrintPreviewDialog
         dialog.Width = CType(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65, Int32)
-        dialog.Height = CType(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65, Int32)
+        dialog.Height = CType(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65, Int32)
         dialog.PrintPreviewControl.Zoom = 1.0
         doc.DocumentName = Me.Title
         doc.DefaultPageSettings.Landscape = False
@@ -483,6 +492,8 @@ Partial Public Class PaymentAdminPage
                 Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
 
                 e.Graphics.DrawImage(img, pictureboxleft, iTopMargin, img.Width, img.Height)
+                img.Dispose()
+                ms.Dispose()
             End If
             ' dw
             iTopMargin = iTopMargin + lineHeigh12
@@ -583,6 +594,13 @@ Partial Public Class PaymentAdminPage
 
             e.Graphics.DrawString("Transaction No: " & txtJournalNo.Text, font11r, System.Drawing.Brushes.Black, iLeftMargin, iTopMargin)
 
+            font16bu.Dispose()
+            font12r.Dispose()
+            font10r.Dispose()
+            font10ri.Dispose()
+            font10rb.Dispose()
+            font11r.Dispose()
+            myPen.Dispose()
             pc = pc + 1
             PrintFunctions.printStandardFooter(1, 1, e)
 
@@ -769,12 +787,14 @@ Partial Public Class PaymentAdminPage
         lblPageCount.Visibility = System.Windows.Visibility.Hidden
 
         If tabname = "TabPageReverseInvoice" Then
-            chkMonthInterval.Visibility = System.Windows.Visibility.Visible
-            DatePickerTransaction.Visibility = System.Windows.Visibility.Visible
-            btnPreviousDay.Visibility = System.Windows.Visibility.Visible
-            btnNextDay.Visibility = System.Windows.Visibility.Visible
-            sep1.Visibility = System.Windows.Visibility.Visible
-            btnSelectNewDate.Visibility = System.Windows.Visibility.Visible
+            If m_InvoiceIDFilter <= 0 Then
+                chkMonthInterval.Visibility = System.Windows.Visibility.Visible
+                DatePickerTransaction.Visibility = System.Windows.Visibility.Visible
+                btnPreviousDay.Visibility = System.Windows.Visibility.Visible
+                btnNextDay.Visibility = System.Windows.Visibility.Visible
+                sep1.Visibility = System.Windows.Visibility.Visible
+                btnSelectNewDate.Visibility = System.Windows.Visibility.Visible
+            End If
 
             txtPrevious.Visibility = System.Windows.Visibility.Visible 'show nav links
             txtNext.Visibility = System.Windows.Visibility.Visible
@@ -1032,7 +1052,7 @@ Partial Public Class PaymentAdminPage
             fromDate = window.DateFrom.SelectedDate
             tillDate = window.DateTo.SelectedDate
             Dim tab2 As TabItem = CType(TabControl1.SelectedItem, TabItem)
-            loadPage(tab2.Name.ToString, True)
+            loadPage(tab2.Name.ToString, False)
         End If
     End Sub
 
@@ -1455,12 +1475,13 @@ Partial Public Class PaymentAdminPage
 
     Private Function getInvoicePaymentsDB(ByVal InvoiceID As Integer) As Decimal
         Dim dsitm As New DataSet
+        Dim AJ As IAccountsJ = Nothing
         Try
             Dim dataField As New glData
             dataField.fromDate = Now
             dataField.tillDate = Now
 
-            Dim AJ As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            AJ = globals5.ChannelFactoryAJ.CreateChannel
             dsitm = AJ.sjloadInvoicesPayments(0, InvoiceID, dataField, m_Ledger, My.Settings.UserID, globals1.m_UserS)
             CType(AJ, ICommunicationObject).Close()
 
@@ -1473,6 +1494,7 @@ Partial Public Class PaymentAdminPage
             Next
             Return value
         Catch ex As Exception
+            If AJ IsNot Nothing Then CType(AJ, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             ' 0 on failure makes btnUpdate_Click refuse any positive reversal.
             Return 0
@@ -1514,7 +1536,7 @@ Partial Public Class PaymentAdminPage
         ' TextBlock.
         Dim tb As TextBox = CType(dg1.Children(dg1.Children.IndexOf(textblock) - 1), TextBox) ' get connected text box
 
-        If verifyDecimal.valid(tb.Text, paymentValue) = False Then
+        If verifyDecimal.valid(tb.Text, paymentValue) = False OrElse paymentValue <= 0 Then
             e.Handled = True
             Exit Sub
         End If
@@ -1601,13 +1623,14 @@ Partial Public Class PaymentAdminPage
 
     ' get invoice list
     Private Sub getInvoiceListDB(fromDate As DateTime, tillDate As DateTime)
+        Dim AJ As IAccountsJ = Nothing
         Try
             Dim dataField As New glData
             dataField.fromDate = fromDate
             dataField.tillDate = tillDate
 
             Me.Cursor = Cursors.Wait
-            Dim AJ As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            AJ = globals5.ChannelFactoryAJ.CreateChannel
             ' The list is filtered by the current bank account with invoice ID 0.
             ' getInvoicePaymentsDB calls the same service with bank 0 and a specific invoice
             ' ID.
@@ -1621,6 +1644,7 @@ Partial Public Class PaymentAdminPage
 
         Catch ex As Exception
             ' On failure setContent is skipped, so the grid is not redrawn.
+            If AJ IsNot Nothing Then CType(AJ, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Invoice List"), ex, False)
             Exit Sub
         End Try
@@ -2021,13 +2045,13 @@ Partial Public Class PaymentAdminPage
         Me.Cursor = Cursors.Wait
         Dim gl As New glTransactions
         ' a debit/credit for refund of overpayment
-        If gl.addLedgerPostGL(glAccountID, refundValue / m_ConversionRate, debitcredit, payRef, getSourceID(), m_refundAccountID, True, DocumentEnums.glTrnTypes.ReversePayment()) = False Then Return False
+        If gl.addLedgerPostGL(glAccountID, refundValue / m_ConversionRate, debitcredit, payRef, getSourceID(), m_refundAccountID, True, DocumentEnums.glTrnTypes.ReversePayment()) = False Then Me.Cursor = Cursors.Arrow : Return False
 
         ' debit/credit refund account
-        If gl.addLedgerPostExt(m_refundAccountID, refundValue, refundValue / m_ConversionRate, payRef, debitcredit2, DocumentEnums.glTrnTypes.Refund(), getSourceID(), 0, m_ConversionRate) = False Then Return False
+        If gl.addLedgerPostExt(m_refundAccountID, refundValue, refundValue / m_ConversionRate, payRef, debitcredit2, DocumentEnums.glTrnTypes.Refund(), getSourceID(), 0, m_ConversionRate) = False Then Me.Cursor = Cursors.Arrow : Return False
 
         'Summary account
-        If gl.addLedgerPostGL(SummaryAccountID, refundValue / m_ConversionRate, debitcredit2, payRef, getSourceID(), m_refundAccountID, True, DocumentEnums.glTrnTypes.ReversePayment()) = False Then Return False
+        If gl.addLedgerPostGL(SummaryAccountID, refundValue / m_ConversionRate, debitcredit2, payRef, getSourceID(), m_refundAccountID, True, DocumentEnums.glTrnTypes.ReversePayment()) = False Then Me.Cursor = Cursors.Arrow : Return False
 
         ' m_refundPaymentID ties this posting to the returns payment picked in
         ' btnBalancePayment_Click. It must still be set when this runs; btnPostRefund_Click
