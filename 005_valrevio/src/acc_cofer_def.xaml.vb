@@ -99,9 +99,14 @@ Partial Public Class AccountCoferDefaultsPage
         Try
             Dim dt As New DataTable
             Dim aCCOUNTS_lib As IAccounts = ChannelFactoryA.CreateChannel()
-            dt = aCCOUNTS_lib.AdminAttributesLoad(My.Settings.UserID, m_UserS).Tables(1).Copy
-            ' Each call opens its own channel and closes it right after.
-            CType(aCCOUNTS_lib, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dt = aCCOUNTS_lib.AdminAttributesLoad(My.Settings.UserID, m_UserS).Tables(1).Copy
+                ' Each call opens its own channel and closes it right after.
+                CType(aCCOUNTS_lib, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aCCOUNTS_lib, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             'hide the codeID column in the grid 
             dt.Columns("CodeID").ColumnMapping = MappingType.Hidden
             dt.Columns("CanDelete").ColumnMapping = MappingType.Hidden
@@ -141,7 +146,7 @@ Partial Public Class AccountCoferDefaultsPage
     End Sub
     Private Sub btnDelete_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Dim rv As DataRowView = TryCast(RecordsGrid.SelectedItem, DataRowView)
-        adminGLAttributeUpdate("gl_trn_types_defaults", "update")
+        adminGLAttributeUpdate("gl_trn_types_defaults", "delete")
         loadPaymentMethods()
     End Sub
     ''' <summary>
@@ -158,13 +163,22 @@ Partial Public Class AccountCoferDefaultsPage
             Dim oRow As DataRowView = RecordsGrid.SelectedItem
             Dim accno As Integer = 1
             accno = oRow.Item("AccountNo")
-            ' A delete is sent as account number 0.
-            If updateAction = "delete" Then accno = 0
+            ' A delete is sent as an update to account number 0; the service deletes only from
+            ' gl_trn_types, never from gl_trn_types_defaults.
+            If updateAction = "delete" Then
+                accno = 0
+                updateAction = "update"
+            End If
             Dim retVal As Integer
 
             Dim aCCOUNTS_lib As IAccounts = ChannelFactoryA.CreateChannel()
-            retVal = aCCOUNTS_lib.AdminAttributesUpdate(RecordsGrid.SelectedValue, tablename, "", accno, 0, "", updateAction, My.Settings.UserID, m_UserS)
-            CType(aCCOUNTS_lib, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                retVal = aCCOUNTS_lib.AdminAttributesUpdate(RecordsGrid.SelectedValue, tablename, "", accno, 0, "", updateAction, My.Settings.UserID, m_UserS)
+                CType(aCCOUNTS_lib, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aCCOUNTS_lib, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             Me.Cursor = Cursors.Arrow
             If retVal = 0 Then
@@ -174,6 +188,7 @@ Partial Public Class AccountCoferDefaultsPage
             ' Marks that at least one save succeeded, so the cache is flushed when the page
             ' unloads.
             update = True
+            oRow.Row.AcceptChanges()
             lblCaptionText.Text = Strings1.RecordUpdated
             Return True
         Catch ex As Exception
