@@ -318,6 +318,30 @@ Public Class SqlScriptTests
     End Sub
 
     <Fact>
+    Public Sub EveryVariableTheInlineSqlReadsAColumnIntoKeepsItsScale()
+        ' A balance of 0.4 read into a decimal(19,0) variable is 0, so a "<>0" guard lets the
+        ' account's delete through (GLAccDB.AccountUpdate).
+        Dim scales As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        For Each t In Statements("database_scripts", "tables").OfType(Of CreateTableStatement)
+            For Each c In t.Definition.ColumnDefinitions.Where(Function(x) TypeOf x.DataType Is SqlDataTypeReference AndAlso {SqlDataTypeOption.Decimal, SqlDataTypeOption.Numeric}.Contains(DirectCast(x.DataType, SqlDataTypeReference).SqlDataTypeOption))
+                scales(t.SchemaObjectName.BaseIdentifier.Value & "." & c.ColumnIdentifier.Value) = CInt(If(DirectCast(c.DataType, SqlDataTypeReference).Parameters.ElementAtOrDefault(1)?.Value, "0"))
+            Next
+        Next
+        Dim declares = New Regex("\bdeclare\s+(@\w+)\s+(?:(?:decimal|numeric)\s*\(\s*\d+\s*(?:,\s*(\d+)\s*)?\)|(?:big|small|tiny)?int\b)\s*=\s*\(\s*select\s+(\w+)\s+from\s+(?:dbo\.)?(\w+)", RegexOptions.IgnoreCase)
+        Dim faults As New List(Of String)
+        For Each file In DataLayerFiles()
+            For Each run In LiteralRuns(file)
+                For Each m As Match In declares.Matches(run)
+                    Dim column = m.Groups(4).Value & "." & m.Groups(3).Value
+                    Dim scale = If(m.Groups(2).Success, CInt(m.Groups(2).Value), 0)
+                    If scales.ContainsKey(column) AndAlso scales(column) > scale Then faults.Add(Path.GetFileName(file) & ": " & m.Groups(1).Value & " rounds " & column)
+                Next
+            Next
+        Next
+        Assert.Empty(faults)
+    End Sub
+
+    <Fact>
     Public Sub EveryCodeTheProgramFixesHasItsSeedRow()
         ' The values gartara's code classes and the client's role list send, each against the seed
         ' row that names it in a new database: the row stands under that value and reads as the member.
