@@ -107,11 +107,38 @@ Public Class MiretoTests
     End Sub
 
     <Fact>
+    Public Sub GlPeriodsTakesLeapDayYearEnd()
+        Assert.Equal(9, New glPeriods().getGLPeriods(New Date(2024, 2, 29)).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub GlMonthsListsThisYearThenPreviousYear()
+        Dim dt As DataTable = glPeriods.getGLMonths()
+        Assert.Equal(Now.Month + 12, dt.Rows.Count)
+        Assert.Equal("to date", dt.Rows(0)("DisplayCol3"))
+        For i As Integer = 1 To Now.Month - 1
+            Assert.Equal("current yr", dt.Rows(i)("DisplayCol3"))
+        Next
+        Dim january As DataRow = dt.Rows(dt.Rows.Count - 1)
+        Assert.Equal("previous yr", january("DisplayCol3"))
+        Assert.Equal(New Date(Now.Year - 1, 1, 1), january("PeriodStart"))
+        Assert.Equal(New Date(Now.Year - 1, 1, 31, 23, 59, 59, 999), january("PeriodEnd"))
+    End Sub
+
+    <Fact>
     Public Sub CopyToClipBoardSkipsHiddenColumnsAndMarksEmpty()
         Dim text As String = New CopyToClipBoard().Copy(Table())
         Dim lines As String() = text.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal("Code, Name", lines(0))
         Assert.Equal("A10, -", lines(2))
+    End Sub
+
+    <Fact>
+    Public Sub CopyToClipBoardKeepsValueWithCommaInOneField()
+        Dim dt As DataTable = Table()
+        dt.Rows.Add(4, "D40", "Nut, ""M6""")
+        Dim lines As String() = New CopyToClipBoard().Copy(dt).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal("D40, ""Nut, """"M6""""""", lines(4))
     End Sub
 
     <Fact>
