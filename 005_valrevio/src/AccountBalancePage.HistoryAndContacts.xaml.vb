@@ -136,6 +136,7 @@ Partial Public Class AccountBalancePage
             lblStatus.Text = RecordsFound(dgContact.Items.Count)
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title, "Contact Log"), ex, False)
         End Try
     End Sub
@@ -245,6 +246,7 @@ Partial Public Class AccountBalancePage
                 lblStatus.Text = TrnFailedAtServer()
             End If
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToUpdateRecord(Title, "Contact"), ex, False)
         End Try
     End Sub
