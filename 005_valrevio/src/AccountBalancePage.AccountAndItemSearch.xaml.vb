@@ -378,6 +378,7 @@ Partial Public Class AccountBalancePage
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
             If proxy IsNot Nothing Then CType(proxy, IClientChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToLoad(Title, "Templates"), ex, False)
         End Try
 
