@@ -482,8 +482,8 @@ Public Class AttributeCache
     Public Shared Function getItemAttributesNonEditableDB() As DataSet
         Dim ws As gartara.ICompany = ChannelFactoryC.CreateChannel()
         getItemAttributesNonEditableDB = ws.loadInventoryAttributesNonEditable.Copy
-        getItemAttributesNonEditableDB.WriteXml(filepaths.LocalUserProgramData & "\inv_attributes_noneditable.xml", XmlWriteMode.WriteSchema)
         CType(ws, IChannel).Close()
+        getItemAttributesNonEditableDB.WriteXml(filepaths.LocalUserProgramData & "\inv_attributes_noneditable.xml", XmlWriteMode.WriteSchema)
         Exit Function
 
     End Function
@@ -496,8 +496,8 @@ Public Class AttributeCache
         getAppLabelsDB = New DataSet
         Dim ws As gartara.ICompany = ChannelFactoryC.CreateChannel()
         getAppLabelsDB = ws.AppLabelsLoad(My.Settings.UserID, m_UserS)
-        getAppLabelsDB.WriteXml(filepaths.LocalUserProgramData & "\app_labels.xml", XmlWriteMode.WriteSchema)
         CType(ws, IChannel).Close()
+        getAppLabelsDB.WriteXml(filepaths.LocalUserProgramData & "\app_labels.xml", XmlWriteMode.WriteSchema)
     End Function
 
     ''' <summary>
