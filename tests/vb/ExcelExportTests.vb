@@ -22,6 +22,10 @@ Public Class ExcelExportTests
             Using book As New XLWorkbook(written)
                 Dim sheet As IXLWorksheet = book.Worksheet(1)
                 Assert.Equal("Stock list", sheet.Cell(2, 1).GetString())
+                ' The title cell itself carries the small bold Arial font.
+                Assert.True(sheet.Cell(2, 1).Style.Font.Bold)
+                Assert.Equal(8, sheet.Cell(2, 1).Style.Font.FontSize)
+                Assert.Equal("Arial", sheet.Cell(2, 1).Style.Font.FontName)
                 Assert.Equal("ItemNumber", sheet.Cell(6, 1).GetString())
                 Assert.Equal("Stock", sheet.Cell(6, 2).GetString())
                 Assert.Equal("B200", sheet.Cell(8, 1).GetString())
