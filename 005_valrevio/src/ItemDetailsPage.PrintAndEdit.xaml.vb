@@ -229,6 +229,8 @@ Partial Public Class ItemDetailsPage
             _loadingPhase = 0 : _pageCount = 0
             pd.Print()
         End If
+        printPreviewDialog1.Dispose()
+        pd.Dispose()
 
     End Sub
 
