@@ -476,7 +476,7 @@ Partial Public Class AccountPage
 
                 ' Same as the three-column import, but the third field supplies the contract
                 ' number.
-                Dim csvValidChars = "^([^,]*),([^,]*),([^,]*),([^,]*)$"
+                Dim csvValidChars = "^([^,\r\n]*),([^,\r\n]*),([^,\r\n]*),([^,\r\n]*)\r?$"
 
 
                 If System.Text.RegularExpressions.Regex.Matches(Content, csvValidChars, Text.RegularExpressions.RegexOptions.Multiline).Count = 0 Then
