@@ -739,6 +739,13 @@ CloseUp:
             PrintFunctions.printStandardFooter(_pageNumber, _totalPages, e)
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+        Finally
+            If fnt IsNot Nothing Then fnt.Dispose()
+            If fnt4 IsNot Nothing Then fnt4.Dispose()
+            If fntTitle IsNot Nothing Then fntTitle.Dispose()
+            If fntSubtitle IsNot Nothing Then fntSubtitle.Dispose()
+            If fntFooter IsNot Nothing Then fntFooter.Dispose()
+            If fntDetail IsNot Nothing Then fntDetail.Dispose()
         End Try
     End Sub
 End Class
