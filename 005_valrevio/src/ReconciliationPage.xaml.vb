@@ -787,7 +787,7 @@ Public Class ReconciliationPage
     Private Function matchDatatable(DateColumn As DateTime, matchValue As Decimal) As Integer
         Dim tot As Integer
         For i = 0 To dtRecords.Rows.Count - 1
-            If i > 0 Then
+            If CInt(dtRecords.Rows(i)("TransactionID")) <> -1 Then
                 Dim Scolumn As String = CDate(dtRecords.Rows(i)("Date")).ToShortDateString
                 Dim sStrTran As String = DateColumn.ToShortDateString
                 If String.Compare(Scolumn, sStrTran) = 0 Then
@@ -1054,7 +1054,7 @@ Public Class ReconciliationPage
         row("Value") = 0
         row("TransactionID") = -1
         ' After a load the brought-forward row sits at index 0. The matching, summary and grid
-        ' loops skip that index, and its Value of 0 leaves getTotal unchanged.
+        ' loops skip it by this TransactionID, and its Value of 0 leaves getTotal unchanged.
         dtRecords.Rows.InsertAt(row, 0)
 
         ' Row 0 already has its Balance text, so only the transaction rows are formatted here.
@@ -1126,7 +1126,7 @@ Public Class ReconciliationPage
     ''' <summary>
     ''' Rows are split by Matched and by sign. "Paid In" shows negative Values and "Paid Out" shows
     ''' zero or positive ones, each as the matched total followed by the unmatched total after " -
-    ''' ". Row 0 is left out of the counts.
+    ''' ". The brought-forward row is left out of the counts.
     ''' </summary>
     Private Sub setSummaryLinesRecociliation()
 
@@ -1136,7 +1136,7 @@ Public Class ReconciliationPage
         Dim totNotMatchedCredit As Decimal, totNotMatchedIn As Decimal
 
         For i = 0 To dtRecords.Rows.Count - 1
-            If i > 0 Then
+            If CInt(dtRecords.Rows(i)("TransactionID")) <> -1 Then
                 If CBool(dtRecords.Rows(i)("Matched")) = True Then
                     totMatchedNo += 1
                 Else
