@@ -19,6 +19,14 @@ Public Class ImportsOutputTests
         Assert.Equal({190D, 0D, 190D, 50D, 140D, 950D, 250D, 0D, 0D}, boxes)
     End Sub
 
+    ' A journal whose total is zero builds no posting lines, so posting it sends nothing and
+    ' returns False.
+    <Fact>
+    Public Sub VoucherAndDiscountJournalsWithNothingToPostReturnFalse()
+        Assert.False(New valrevio.JournalTrs(False, gartara.ReportEnums.journalName.SalesVouchers).btnMakePayment_Click())
+        Assert.False(New valrevio.JournalTrs(False, gartara.ReportEnums.journalName.SalesDiscounts).btnMakePayment_Click())
+    End Sub
+
     ' Rows as rpTaxLocationsSummary with source 999 returns them: Taxable and Tax as text.
     Private Shared Function TaxSummary(ParamArray rows As Object()()) As Data.DataTable
         Dim dt As New Data.DataTable
