@@ -576,10 +576,10 @@ Partial Public Class acc_ledger_trs_dlg
         Dim AccountID
 
 
-        ' This is read before the LedgerPosted check, so it runs even when no line was queued.
-        AccountID = glTrn.dtTransactions.Rows(0)("AccountID")
-
         If LedgerPosted Then
+
+            ' Read only once a line was queued, so the table holds a row.
+            AccountID = glTrn.dtTransactions.Rows(0)("AccountID")
 
             Dim iResults As Integer
 
@@ -628,9 +628,9 @@ Partial Public Class acc_ledger_trs_dlg
         Dim AccountID
 
 
-        AccountID = glTrn.dtTransactions.Rows(0)("AccountID")
-
         If LedgerPosted Then
+
+            AccountID = glTrn.dtTransactions.Rows(0)("AccountID")
 
             Dim iResults As Integer
 
