@@ -123,8 +123,8 @@ Public Class VatReturnPage
             fromDate = Date.Parse(CStr(dtAccountPeriods.Rows(cmbSelectedPeriod.SelectedIndex).Item("PeriodStart")))
             tillDate = Date.Parse(CStr(dtAccountPeriods.Rows(cmbSelectedPeriod.SelectedIndex).Item("PeriodEnd")))
         End If
-        ' The boxes from the period's sales and purchase tax totals; PeriodEnd is the last day at
-        ' midnight, so the interval runs to its end.
+        ' The boxes from the period's sales and purchase tax totals; the interval runs to the end
+        ' of the period's last day.
         glLedgerHeader = New gartara.serviceDataContracts.glData With {.fromDate = fromDate.Date, .tillDate = tillDate.Date.AddDays(1).AddMilliseconds(-1)}
         Try
             Dim ws As IAccounts = ChannelFactoryA.CreateChannel
