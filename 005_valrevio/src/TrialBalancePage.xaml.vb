@@ -347,6 +347,8 @@ Partial Public Class TrialBalancePage
                 width = logoImage.Height
 
                 e.Graphics.DrawImage(logoImage, logoX, yPos, logoImage.Width, logoImage.Height)
+                logoImage.Dispose()
+                strmLogo.Dispose()
             End If
             yPos += width + (height * 2.0F)
 
@@ -372,6 +374,7 @@ Partial Public Class TrialBalancePage
             ' The page total is recomputed on every page from the full row count. Each call passes
             ' where rows start on this page, plus two address lines.
             _pageTotal = PrintFunctions.getPagePTCount(dtPreview.Rows.Count, gHeight, slth, footerHeight, yPos + savheightAddy * 2, e.MarginBounds.Bottom)
+            Dim firstRow As Integer = _currentRow
 
             If _currentRow < dtPreview.Rows.Count Then
                 tbCell.Y = yPos
@@ -477,14 +480,14 @@ Partial Public Class TrialBalancePage
 
             End If
 
-            ' After the last row, the code asks for one more page if the space left is less than
-            ' footerHeight plus slth. That next call skips the row block, because _currentRow
-            ' equals the row count, and prints only the heading and footer.
-            If _currentRow < dtPreview.Rows.Count Then
+            ' After the last row, a page that printed rows asks for one more page if the space left
+            ' is less than footerHeight plus slth. That next call skips the row block, because
+            ' _currentRow equals the row count, and prints only the heading and footer.
+            If _currentRow < dtPreview.Rows.Count AndAlso _currentRow > firstRow Then
                 e.HasMorePages = True
             Else
 
-                If e.MarginBounds.Bottom - yPos < footerHeight + slth Then
+                If _currentRow > firstRow AndAlso e.MarginBounds.Bottom - yPos < footerHeight + slth Then
                     e.HasMorePages = True
                 Else
                     e.HasMorePages = False
@@ -496,6 +499,9 @@ Partial Public Class TrialBalancePage
             ' on the first page.
             _pageCount = _pageCount + 1
             PrintFunctions.printStandardFooter(_pageCount, _pageTotal, e)
+            fontVrt.Dispose() : fontAddy.Dispose() : fontFtr.Dispose() : fontDtl.Dispose()
+            fontDtlIt.Dispose() : fontDtlB.Dispose() : fontVrtC.Dispose() : pp.Dispose()
+            strFormat.Dispose() : strFormatCentre.Dispose() : strFormatRight.Dispose()
             Return
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
