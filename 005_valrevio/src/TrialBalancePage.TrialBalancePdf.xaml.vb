@@ -59,10 +59,12 @@ Partial Class TrialBalancePage
 
             'insert company logo logo
             Dim logoarray As Byte() = AttributeCache.CompanyLogo()
+            Dim logostream As MemoryStream = Nothing
+            Dim pdflogo As System.Drawing.Image = Nothing
             If (logoarray IsNot Nothing) Then
-                Dim logostream As New MemoryStream(logoarray)
+                logostream = New MemoryStream(logoarray)
                 logostream.Position = 0
-                Dim pdflogo As System.Drawing.Image = System.Drawing.Image.FromStream(logostream)
+                pdflogo = System.Drawing.Image.FromStream(logostream)
                 ' Centres the logo. For example, X = 306 and a 200-wide logo give X = 206.
                 X -= pdflogo.Width / 2
                 page.Graphics.DrawImage(pdflogo, 100, X, Y, pdflogo.Width, pdflogo.Height)
@@ -305,6 +307,8 @@ Partial Class TrialBalancePage
                 document.Generate(file)
 
             End Using
+            If pdflogo IsNot Nothing Then pdflogo.Dispose()
+            If logostream IsNot Nothing Then logostream.Dispose()
 
             'update UI
             lblPDFfilename.Text = "file: " & StripWhiteSpace(pdfFilename) & ".pdf"
