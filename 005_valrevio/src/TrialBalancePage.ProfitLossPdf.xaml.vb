@@ -237,7 +237,7 @@ Partial Public Class TrialBalancePage
                     ' starts at the bottom of one page and continues on the next. The walk stops
                     ' after the first row on the page; with no heading there, only the row that
                     ' overflowed moves to the next page.
-                    Dim brk As Integer = PageBreakRow(i, pageStart)
+                    Dim brk As Integer = PageBreakRow(i, pageStart, "H1", "NP")
                     For ix As Integer = i To brk Step -1
                         If dtPreview.Rows(ix)("Tag") = "H1" Then
                             ' Setting i to ix - 1 makes Next i resume at ix, so the heading is the
@@ -281,9 +281,9 @@ Partial Public Class TrialBalancePage
             fullpath = filepath & "\" & strFilename & ".pdf"
 
             ' FileMode.Create overwrites an existing report with the same name.
-            Dim stream As New IO.FileStream(fullpath, IO.FileMode.Create, IO.FileAccess.Write)
-            pdf.Generate(stream)
-            stream.Close()
+            Using stream As New IO.FileStream(fullpath, IO.FileMode.Create, IO.FileAccess.Write)
+                pdf.Generate(stream)
+            End Using
             If img IsNot Nothing Then img.Dispose()
             If ms IsNot Nothing Then ms.Dispose()
             lblPDFfilename.Text = "file: " & Strings2.StripWhiteSpace(strFilename) & ".pdf"
@@ -297,12 +297,14 @@ Partial Public Class TrialBalancePage
         Return True
     End Function
 
-    ' Returns the latest H1 or NP heading after the first row on the page; otherwise the row
-    ' that overflowed, or lastRow + 1 when that row is the only one on the page.
-    Private Function PageBreakRow(ByVal lastRow As Integer, ByVal firstRow As Integer) As Integer
+    ' Returns the latest row tagged as one of the headings after the first row on the page;
+    ' otherwise the row that overflowed, or lastRow + 1 when that row is the only one on the page.
+    Private Function PageBreakRow(ByVal lastRow As Integer, ByVal firstRow As Integer, ByVal ParamArray headings() As String) As Integer
         If lastRow <= firstRow Then Return lastRow + 1
         For ix As Integer = lastRow To firstRow + 1 Step -1
-            If dtPreview.Rows(ix)("Tag") = "H1" OrElse dtPreview.Rows(ix)("Tag") = "NP" Then Return ix
+            For Each heading As String In headings
+                If dtPreview.Rows(ix)("Tag") = heading Then Return ix
+            Next
         Next
         Return lastRow
     End Function
