@@ -61,10 +61,12 @@ Partial Public Class TrialBalancePage
 
             'If logo is present - draw logo
             Dim blnCoImage() As Byte = AttributeCache.CompanyLogo()
+            Dim ms As MemoryStream = Nothing
+            Dim myImage As System.Drawing.Image = Nothing
             If Not blnCoImage Is Nothing Then
-                Dim ms As New MemoryStream(blnCoImage)
+                ms = New MemoryStream(blnCoImage)
                 ms.Position = 0
-                Dim myImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+                myImage = System.Drawing.Image.FromStream(ms)
 
                 ' Shifts the left edge so the logo is centred. For example, a page 600 wide and a
                 ' logo 200 wide gives 300 - 100 = 200.
@@ -107,6 +109,7 @@ Partial Public Class TrialBalancePage
             Dim x As Integer = 0
             Dim prevrno As String = ""
             Dim row_category As String = ""
+            Dim pageStart As Integer = 0
             For x = 0 To dtPreview.Rows.Count - 1
                 ' A new table with a currency-symbol row is started for the first page and after
                 ' every page break.
@@ -164,6 +167,7 @@ Partial Public Class TrialBalancePage
                     txt.Alignment = TextAlignment.Right
 
                     foc = False
+                    pageStart = x
                 End If
 
                 r = t.AddRow
@@ -224,8 +228,10 @@ Partial Public Class TrialBalancePage
                     ' Walks back to the nearest H1, NETASSETS or WORKINGCAPITAL row and removes
                     ' each removed row from this table. Setting x to p - 1 makes the For loop
                     ' resume at that heading, so the heading starts the next page together with
-                    ' its rows.
-                    For p = x To 1 Step -1
+                    ' its rows. The walk stops after the first row on the page; with no heading
+                    ' there, only the row that overflowed moves to the next page.
+                    Dim brk As Integer = PageBreakRow(x, pageStart, "H1", "NETASSETS", "WORKINGCAPITAL")
+                    For p = x To brk Step -1
                         If dtPreview.Rows(p)("Tag") = "H1" Then
                             x = p - 1
                             t.Rows.Remove(t.Rows.Size - 1)
@@ -242,6 +248,7 @@ Partial Public Class TrialBalancePage
                             t.Rows.Remove(t.Rows.Size - 1)
                         End If
                     Next
+                    x = brk - 1
 
                     t.DropLayout()
                     t.Width = 540
@@ -277,9 +284,11 @@ Partial Public Class TrialBalancePage
             fullpath = filepath & "\" & basefile & ".pdf"
 
             ' FileMode.Create overwrites an earlier file with the same name.
-            Dim fs As New FileStream(fullpath, FileMode.Create, FileAccess.Write)
-            doc.Generate(fs)
-            fs.Close()
+            Using fs As New FileStream(fullpath, FileMode.Create, FileAccess.Write)
+                doc.Generate(fs)
+            End Using
+            If myImage IsNot Nothing Then myImage.Dispose()
+            If ms IsNot Nothing Then ms.Dispose()
             lblPDFfilename.Text = "file: " & StripWhiteSpace(basefile) & ".pdf"
 
         Catch ex As Exception
