@@ -975,8 +975,8 @@ BEGIN
   SET NOCOUNT ON
   -- Trial balance at @tillDate, one row per account with a balance, in the layout the trial
   -- balance screen fills: the screen puts each BalanceValue (debits stored negative) into Debit or
-  -- Credit and adds its own TOTALS row only when no row has a zero BalanceValue, so AccountID,
-  -- Debit and Credit are text and accounts whose balance is zero are left out.
+  -- Credit and adds its own TOTALS row when none is there yet, so AccountID, Debit and Credit are
+  -- text. Accounts whose balance is zero are left out.
   SELECT isnull(ty.TypeDesc, '') AS Category, convert(nvarchar(20), g.AccountID) AS AccountID, g.AccountName AS Account,
     convert(nvarchar(50), '') AS Debit, convert(nvarchar(50), '') AS Credit, isnull(sum(t.Value), 0) AS BalanceValue,
     isnull(sum(t.Value), 0) AS ClosingBalance, g.AccountTypeID, convert(nvarchar(20), '') AS Tag
