@@ -83,6 +83,12 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub RoleComboWithNoChoiceGivesNoRole()
+        ' The role combo with nothing chosen (-1) must not stand for the Administrator role.
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() UserRolesCache.RoleID(-1))
+    End Sub
+
+    <Fact>
     Public Sub CaptionIsTheCompanysLabelElseTheDefault()
         ' The Custom Labels tab's rows as CustomLabelsLoad returns them, once loaded.
         Dim labels As New DataTable
