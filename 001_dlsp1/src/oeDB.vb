@@ -95,7 +95,7 @@ Public Class oeDB
         If Not NotPosted Then filterstr = " where p.Posted=@Posted  and p.TrnTypeID=@TrnTypeID "
         ' Returns the same rows as getSQLPrePaidAll, narrowed to one TrnTypeID. There is no
         ' gl_trn_types join, so this result has no PayMethod column.
-        strSQLString = "  Select p.DateRaised as [Date],p.JournalNo as Jr,p.SalesRef as [SalesRef],isnull(sl.AccountName,dbo.str_label_gen('NF')) +' ('+convert(nvarchar(50),sl.AccountID)+')' as Customer,p.Paid as Paid,p.Posted,p.ConversionRate,p.AccountID as AccountNo,p.TransactionID,p.TrnTypeID  from oe_pos_trn p  left join sl_acc sl on p.AccountID=sl.AccountID " + filterstr + " order by p.DateRaised"
+        strSQLString = "  Select p.DateRaised as [Date],p.JournalNo as Jr,p.SalesRef as [SalesRef],isnull(sl.AccountName,dbo.str_label_gen('NF')) +' ('+convert(nvarchar(50),p.AccountID)+')' as Customer,p.Paid as Paid,p.Posted,p.ConversionRate,p.AccountID as AccountNo,p.TransactionID,p.TrnTypeID  from oe_pos_trn p  left join sl_acc sl on p.AccountID=sl.AccountID " + filterstr + " order by p.DateRaised"
         Return strSQLString
     End Function
 
