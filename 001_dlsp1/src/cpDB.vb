@@ -908,9 +908,7 @@ Public Class cpDB
         ID = ""
         Dim cmdt As String
         cmdt = "Declare @ID int,@prefix nvarchar(50),@suffix nvarchar(50),@size int " & _
-        " Select @ID=oeCount,@Prefix=oePrefix,@Suffix=oeSuffix,@size=oeSize from cmp_dt where AccountID=@AccountID " & _
-        " Set @ID=@ID+1 " & _
-        " Update cmp_dt set oeCount =@ID where AccountID=@AccountID " & _
+        " Update cmp_dt set @ID=oeCount=oeCount+1,@Prefix=oePrefix,@Suffix=oeSuffix,@size=oeSize where AccountID=@AccountID " & _
         " Select @Prefix as Prefix,@ID as ID, @Suffix as Suffix, @size as Size"
         Try
             Using conn As New SqlConnection(My.Settings.connectionString)
