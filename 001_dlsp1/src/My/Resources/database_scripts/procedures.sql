@@ -559,7 +559,7 @@ CREATE PROCEDURE dbo.eq_ref_insert
   @Manufacturer nvarchar(255),
   @Supplier nvarchar(255),
   @DateInstalled datetime2(2),
-  @ElapsedHours int,
+  @ElapsedHours decimal(19,5),
   @NetCost decimal(19,5)
 AS
 BEGIN
