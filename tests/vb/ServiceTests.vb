@@ -62,6 +62,7 @@ Public Class ServiceTests
             Assert.Equal(0, Channel(Of IAccounts)(binding, address).glDefaultsLoad(1, "user").Tables.Count)
             Assert.Equal(0, Channel(Of IAccountsJ)(binding, address).sjloadOSAccounts(0, 1, "user").Rows.Count)
             Assert.Equal(0, Channel(Of ICompany)(binding, address).getCurrencies(1, "user").Tables.Count)
+            Assert.Equal(0, CInt(Channel(Of ICompany)(binding, address).PlantDelete(7, 1, "user")))
             Dim sales As ISales = Channel(Of ISales)(binding, address)
             Assert.Equal(0, sales.CustomerDelete(7, 1, "user"))
             Assert.Equal(0, sales.AutoPayUnpostedPrePayments("Prepayments", 1, "user"))
@@ -73,7 +74,7 @@ Public Class ServiceTests
         End Try
 
         Dim log As String = LogText()
-        For Each entry In {"GlAccDB , Error  6", "SJ , Error 8", "curDB , Error 1", "cuAdminDB - Error 3", "oeDB , Error 2-1", "PlnReportsDB , Error 10"}
+        For Each entry In {"GlAccDB , Error  6", "SJ , Error 8", "curDB , Error 1", "PlantSetUpDB , DB Error 5", "cuAdminDB - Error 3", "oeDB , Error 2-1", "PlnReportsDB , Error 10"}
             Assert.Contains(entry, log)
         Next
     End Sub

@@ -301,6 +301,21 @@ Public Class SqlScriptTests
     End Sub
 
     <Fact>
+    Public Sub SalesOrderAndInvoiceNumbersAreTakenInTheUpdateThatRaisesTheirCounter()
+        ' soGetOrderID, oeGetOrderID and sjGetInvID: a counter read into a variable and written
+        ' back by a later UPDATE hands two users asking at the same moment the same number.
+        Dim faults As New List(Of String)
+        Dim counters = {"soCount", "oeCount", "invCount"}
+        Dim runs = LiteralRuns(Path.Combine(SourceFolder(), "cpDB.vb")).Where(Function(r) Regex.IsMatch(r, "\bas\s+ID\b", RegexOptions.IgnoreCase) AndAlso counters.Any(Function(c) Regex.IsMatch(r, "\b" & c & "\b", RegexOptions.IgnoreCase))).ToList()
+        Assert.Equal(counters.Length, runs.Count)
+        For Each c In counters
+            Dim run = runs.Single(Function(r) Regex.IsMatch(r, "\b" & c & "\b", RegexOptions.IgnoreCase))
+            If Not Regex.IsMatch(run, "\bupdate\s+cmp_dt\s+set\s+(@\w+)\s*=\s*" & c & "\s*=\s*" & c & "\s*\+\s*1\b[^;]*?\bselect\b[^;]*\1\s+as\s+ID\b", RegexOptions.IgnoreCase) Then faults.Add(c)
+        Next
+        Assert.True(faults.Count = 0, String.Join(", ", faults))
+    End Sub
+
+    <Fact>
     Public Sub EveryProcedureTheDataLayerFillsFromReturnsRows()
         ' A procedure that a data adapter fills from without a result set hands the screens an
         ' empty DataSet, whose Tables(n) they then index.
