@@ -31,7 +31,7 @@ Public Class suRptDB
         Dim da As New SqlDataAdapter
         Dim cmd As New SqlCommand(sql, cn)
         ' Both parameters are bound for every type, whether or not the text uses them.
-        cmd.Parameters.Add("@StatusID", SqlDbType.TinyInt, 50).Value = StatusID
+        cmd.Parameters.Add("@StatusID", SqlDbType.TinyInt, 50).Value = If(StatusID > 0, StatusID, 0)
         cmd.Parameters.Add("@IsActive", SqlDbType.Bit, 50).Value = ListActiveAccounts
         cmd.CommandType = CommandType.Text
         da.SelectCommand = cmd
