@@ -31,7 +31,7 @@ Public Class suRptDB
         Dim da As New SqlDataAdapter
         Dim cmd As New SqlCommand(sql, cn)
         ' Both parameters are bound for every type, whether or not the text uses them.
-        cmd.Parameters.Add("@StatusID", SqlDbType.TinyInt, 50).Value = StatusID
+        cmd.Parameters.Add("@StatusID", SqlDbType.TinyInt, 50).Value = If(StatusID > 0, StatusID, 0)
         cmd.Parameters.Add("@IsActive", SqlDbType.Bit, 50).Value = ListActiveAccounts
         cmd.CommandType = CommandType.Text
         da.SelectCommand = cmd
@@ -280,7 +280,7 @@ Public Class suRptDB
             "  if (@rptType='su_receiving') " &
             "Begin" &
             "   insert @temp(Yr,Mth,MthDay,netvalueOld)  " &
-            " Select datepart(yy,a.DateCompleted),datepart(m,a.DateCompleted),datepart(d,a.DateCompleted) ,sum(OrderQty*UnitPrice)      " &
+            " Select datepart(yy,a.DateCompleted),datepart(m,a.DateCompleted),datepart(d,a.DateCompleted) ,sum(a.Rec*a.UnitPrice)      " &
             "from ar_lns a" &
             "      where a.DateCompleted Between @fromDate and @tillDate and a.BuildBuy=@BuildBuy      " &
             "Group by datepart(yy,DateCompleted),datepart(m,DateCompleted),datepart(d,DateCompleted)   " &

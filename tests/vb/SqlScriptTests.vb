@@ -301,6 +301,21 @@ Public Class SqlScriptTests
     End Sub
 
     <Fact>
+    Public Sub SalesOrderAndInvoiceNumbersAreTakenInTheUpdateThatRaisesTheirCounter()
+        ' soGetOrderID, oeGetOrderID and sjGetInvID: a counter read into a variable and written
+        ' back by a later UPDATE hands two users asking at the same moment the same number.
+        Dim faults As New List(Of String)
+        Dim counters = {"soCount", "oeCount", "invCount"}
+        Dim runs = LiteralRuns(Path.Combine(SourceFolder(), "cpDB.vb")).Where(Function(r) Regex.IsMatch(r, "\bas\s+ID\b", RegexOptions.IgnoreCase) AndAlso counters.Any(Function(c) Regex.IsMatch(r, "\b" & c & "\b", RegexOptions.IgnoreCase))).ToList()
+        Assert.Equal(counters.Length, runs.Count)
+        For Each c In counters
+            Dim run = runs.Single(Function(r) Regex.IsMatch(r, "\b" & c & "\b", RegexOptions.IgnoreCase))
+            If Not Regex.IsMatch(run, "\bupdate\s+cmp_dt\s+set\s+(@\w+)\s*=\s*" & c & "\s*=\s*" & c & "\s*\+\s*1\b[^;]*?\bselect\b[^;]*\1\s+as\s+ID\b", RegexOptions.IgnoreCase) Then faults.Add(c)
+        Next
+        Assert.True(faults.Count = 0, String.Join(", ", faults))
+    End Sub
+
+    <Fact>
     Public Sub EveryProcedureTheDataLayerFillsFromReturnsRows()
         ' A procedure that a data adapter fills from without a result set hands the screens an
         ' empty DataSet, whose Tables(n) they then index.
@@ -314,6 +329,30 @@ Public Class SqlScriptTests
         Dim fills = DataLayerCalls().Where(Function(s) s.Fills).ToList()
         Assert.True(fills.Count > 80)
         Dim faults = fills.SelectMany(Function(s) s.Names.Where(Function(n) results.ContainsKey(n) AndAlso results(n) = 0).Select(Function(n) s.Where & ": " & n))
+        Assert.Empty(faults)
+    End Sub
+
+    <Fact>
+    Public Sub EveryVariableTheInlineSqlReadsAColumnIntoKeepsItsScale()
+        ' A balance of 0.4 read into a decimal(19,0) variable is 0, so a "<>0" guard lets the
+        ' account's delete through (GLAccDB.AccountUpdate).
+        Dim scales As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        For Each t In Statements("database_scripts", "tables").OfType(Of CreateTableStatement)
+            For Each c In t.Definition.ColumnDefinitions.Where(Function(x) TypeOf x.DataType Is SqlDataTypeReference AndAlso {SqlDataTypeOption.Decimal, SqlDataTypeOption.Numeric}.Contains(DirectCast(x.DataType, SqlDataTypeReference).SqlDataTypeOption))
+                scales(t.SchemaObjectName.BaseIdentifier.Value & "." & c.ColumnIdentifier.Value) = CInt(If(DirectCast(c.DataType, SqlDataTypeReference).Parameters.ElementAtOrDefault(1)?.Value, "0"))
+            Next
+        Next
+        Dim declares = New Regex("\bdeclare\s+(@\w+)\s+(?:(?:decimal|numeric)\s*\(\s*\d+\s*(?:,\s*(\d+)\s*)?\)|(?:big|small|tiny)?int\b)\s*=\s*\(\s*select\s+(\w+)\s+from\s+(?:dbo\.)?(\w+)", RegexOptions.IgnoreCase)
+        Dim faults As New List(Of String)
+        For Each file In DataLayerFiles()
+            For Each run In LiteralRuns(file)
+                For Each m As Match In declares.Matches(run)
+                    Dim column = m.Groups(4).Value & "." & m.Groups(3).Value
+                    Dim scale = If(m.Groups(2).Success, CInt(m.Groups(2).Value), 0)
+                    If scales.ContainsKey(column) AndAlso scales(column) > scale Then faults.Add(Path.GetFileName(file) & ": " & m.Groups(1).Value & " rounds " & column)
+                Next
+            Next
+        Next
         Assert.Empty(faults)
     End Sub
 
