@@ -23,13 +23,17 @@ Public Class TransactionsDB
             If Not pmsConn Is Nothing Then pmsConn.Close()
             Return True
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error on Commit"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
         End Try
     End Function
+    ' Rolls back and closes the connection setTransaction opened.
+    Sub rollbackTransaction()
+        tr.Rollback()
+        pmsConn.Close()
+    End Sub
 
 #End Region
 
@@ -48,8 +52,7 @@ Public Class TransactionsDB
         Try
             JournalID = Convert.ToInt32(com.ExecuteScalar)
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             JournalID = 0
             Dim msg As String = "TransactionsDB , Error 1a"
             ErrorLog.WriteMsg(msg, ex, False)
@@ -82,8 +85,7 @@ Public Class TransactionsDB
                 Try
                     com.ExecuteNonQuery()
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     ErrorLog.WriteMsg("TransactionsDB , Error 1", ex, False)
                     Return 0
                 End Try
@@ -112,8 +114,7 @@ Public Class TransactionsDB
                 Try
                     com.ExecuteNonQuery()
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     ErrorLog.WriteMsg("TransactionsDB , Error 5", ex, False)
                     Return 0
                 End Try
@@ -156,8 +157,7 @@ Public Class TransactionsDB
                 Try
                     LedgerRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     ErrorLog.WriteMsg("TransactionsDB , Error 4", ex, False)
                     Return 0
                 End Try
@@ -192,8 +192,7 @@ Public Class TransactionsDB
                 Try
                     JournalRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     ErrorLog.WriteMsg("TransactionsDB , Error 1", ex, False)
                     Return 0
                 End Try
@@ -217,8 +216,7 @@ Public Class TransactionsDB
                 Try
                     JournalRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     ErrorLog.WriteMsg("TransactionsDB , Error 2", ex, False)
                     Return 0
                 End Try
@@ -244,8 +242,7 @@ Public Class TransactionsDB
                 Try
                     JournalRecordID = Convert.ToInt32(com.ExecuteScalar)
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     ErrorLog.WriteMsg("TransactionsDB , Error 3", ex, False)
                     Return 0
                 End Try
@@ -277,8 +274,7 @@ Public Class TransactionsDB
             Try
                 Alert = Convert.ToBoolean(com.ExecuteScalar)
             Catch ex As Exception
-                tr.Rollback()
-                pmsConn.Close()
+                rollbackTransaction()
                 ErrorLog.WriteMsg("TransactionsDB , Error 12", ex, False)
                 Return False
             End Try
@@ -287,8 +283,7 @@ Public Class TransactionsDB
                 'The client should have prevent this , a transaction already is posted BUT the client has this transaction on screen
 
                 'ABORT . 
-                tr.Rollback()
-                pmsConn.Close()
+                rollbackTransaction()
                 Return False
 
             End If
@@ -308,8 +303,7 @@ Public Class TransactionsDB
 
             da.Update(dt)
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 12"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -343,8 +337,7 @@ Public Class TransactionsDB
                     'The client should have prevent this , a transaction already is posted BUT the client has this transaction on screen
 
                     'ABORT . 
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     Return LedgerRecordID
 
                 End If
@@ -432,13 +425,11 @@ Public Class TransactionsDB
 
         Catch ex As SqlClient.SqlException
             LedgerRecordID = ex.Number
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
         Catch ex As Exception
             LedgerRecordID = 0
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
             Return LedgerRecordID
         End Try
@@ -481,8 +472,7 @@ Public Class TransactionsDB
                     'The client should have prevent this , a transaction already is posted BUT the client has this transaction on screen
 
                     'ABORT . 
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     Return LedgerRecordID
 
                 End If
@@ -552,13 +542,11 @@ Public Class TransactionsDB
 
         Catch ex As SqlClient.SqlException
             LedgerRecordID = ex.Number
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
         Catch ex As Exception
             LedgerRecordID = 0
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 18", ex, False)
             Return LedgerRecordID
         End Try
@@ -587,8 +575,7 @@ Public Class TransactionsDB
                 If alert = True Then
                     LedgerRecordID = 0
                     ' ABORT . 
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     Return LedgerRecordID
                 End If
             Next
@@ -606,8 +593,7 @@ Public Class TransactionsDB
 
         Catch ex As Exception
             LedgerRecordID = 0
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 19", ex, False)
             Return LedgerRecordID
         End Try
@@ -635,8 +621,7 @@ Public Class TransactionsDB
                 If alert = True Then
                     LedgerRecordID = 0
                     ' ABORT . 
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     Return LedgerRecordID
                 End If
             Next
@@ -654,8 +639,7 @@ Public Class TransactionsDB
 
         Catch ex As Exception
             LedgerRecordID = 0
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 19B", ex, False)
             Return LedgerRecordID
         End Try
@@ -689,8 +673,7 @@ Public Class TransactionsDB
                 End If
             Next
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 21-A"
             ErrorLog.WriteMsg(msg, ex, False)
             Return 11
@@ -743,8 +726,7 @@ Public Class TransactionsDB
                 End If
 
             Catch ex As Exception
-                tr.Rollback()
-                pmsConn.Close()
+                rollbackTransaction()
                 Dim msg As String = "TransactionsDB , Error 13a"
                 ErrorLog.WriteMsg(msg, ex, False)
                 Return False
@@ -765,8 +747,7 @@ Public Class TransactionsDB
                     com.CommandType = CommandType.Text
                     com.ExecuteNonQuery()
                 Catch ex As Exception
-                    tr.Rollback()
-                    pmsConn.Close()
+                    rollbackTransaction()
                     Dim msg As String = "TransactionsDB , Error 13"
                     ErrorLog.WriteMsg(msg, ex, False)
                     Return False
@@ -864,8 +845,7 @@ Public Class TransactionsDB
 
             da.Update(dt)
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 20"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -905,8 +885,7 @@ Public Class TransactionsDB
 
 
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 20a"
             ErrorLog.WriteMsg(msg, ex, False)
             Return -1
@@ -935,8 +914,7 @@ Public Class TransactionsDB
             ReturnCode = Convert.ToInt32(com.ExecuteScalar)
 
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 21"
             ErrorLog.WriteMsg(msg, ex, False)
             Return 0
@@ -994,8 +972,7 @@ Public Class TransactionsDB
             Next
 
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 14"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -1032,8 +1009,7 @@ Public Class TransactionsDB
 
             da.Update(dt)
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             Dim msg As String = "TransactionsDB , Error 15"
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -1096,8 +1072,7 @@ Public Class TransactionsDB
             da.UpdateCommand = com
             da.Update(dt)
         Catch ex As Exception
-            tr.Rollback()
-            pmsConn.Close()
+            rollbackTransaction()
             ErrorLog.WriteMsg("TransactionsDB , Error 16", ex, False)
             Return False
         End Try
