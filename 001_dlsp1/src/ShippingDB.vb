@@ -79,14 +79,10 @@ Public Class ShippingDB
     Public Shared Function getShippingRef(ByVal CompanyID As Integer, ByVal UserID As Integer, ByVal userS As String) As String
         Dim sdetails As String = ""
         Dim q1 As String
-        ' Takes the counter from the cmp_dt row with the highest AccountID, adds one, stores it
-        ' back on that row, then returns the parts.
-        q1 = "Declare @ID int,@Prefix nvarchar(50),@Suffix nvarchar(50),@AccountID int,@size int " &
-             " Set XACT_ABORT ON Begin Tran " &
-             " Select Top 1 @ID=shCount,@Prefix=shPrefix,@Suffix=shSuffix,@AccountID=AccountID,@size=invSize from cmp_dt with (UPDLOCK, HOLDLOCK) Order by AccountID Desc " &
-             " set @ID=@ID+1 " &
-             " Update cmp_dt set shCount =@ID where AccountID=@AccountID " &
-             " Commit Tran " &
+        ' Raises the counter of the cmp_dt row with the highest AccountID and reads it in the
+        ' same UPDATE, then returns the parts.
+        q1 = "Declare @ID int,@Prefix nvarchar(50),@Suffix nvarchar(50),@size int " &
+             " Update cmp_dt set @ID=shCount=shCount+1,@Prefix=shPrefix,@Suffix=shSuffix,@size=invSize where AccountID=(Select max(AccountID) from cmp_dt) " &
              " Select @Prefix as Prefix,@ID as ID, @Suffix as Suffix, @size as Size"
 
         Dim cmd As SqlCommand
