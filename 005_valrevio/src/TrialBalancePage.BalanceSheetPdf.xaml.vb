@@ -225,28 +225,14 @@ Partial Public Class TrialBalancePage
                 If t.Top + t.Height + 60 > pageheight Then
 
                     Dim p As Integer
-                    ' Walks back to the nearest H1, NETASSETS or WORKINGCAPITAL row and removes
-                    ' each removed row from this table. Setting x to p - 1 makes the For loop
-                    ' resume at that heading, so the heading starts the next page together with
-                    ' its rows. The walk stops after the first row on the page; with no heading
-                    ' there, only the row that overflowed moves to the next page.
+                    ' Removes from this table the rows from the nearest H1, NETASSETS or
+                    ' WORKINGCAPITAL row on. Setting x to brk - 1 makes the For loop resume at
+                    ' that heading, so the heading starts the next page together with its rows.
+                    ' The walk stops after the first row on the page; with no heading there, only
+                    ' the row that overflowed moves to the next page.
                     Dim brk As Integer = PageBreakRow(x, pageStart, "H1", "NETASSETS", "WORKINGCAPITAL")
                     For p = x To brk Step -1
-                        If dtPreview.Rows(p)("Tag") = "H1" Then
-                            x = p - 1
-                            t.Rows.Remove(t.Rows.Size - 1)
-                            Exit For
-                        ElseIf dtPreview.Rows(p)("Tag") = "NETASSETS" Then
-                            x = p - 1
-                            t.Rows.Remove(t.Rows.Size - 1)
-                            Exit For
-                        ElseIf dtPreview.Rows(p)("Tag") = "WORKINGCAPITAL" Then
-                            x = p - 1
-                            t.Rows.Remove(t.Rows.Size - 1)
-                            Exit For
-                        Else
-                            t.Rows.Remove(t.Rows.Size - 1)
-                        End If
+                        t.Rows.Remove(t.Rows.Size - 1)
                     Next
                     x = brk - 1
 

@@ -232,27 +232,16 @@ Partial Public Class TrialBalancePage
                 ' Because the table is re-measured after every row, the row just added is the one
                 ' that overflowed.
                 If MyTable.Top + MyTable.Height + 60 > max_page_height Then
-                    ' Walk back from the current row, removing rows from the table until an H1 or
-                    ' NP heading is reached. That heading is removed too, so a section never
-                    ' starts at the bottom of one page and continues on the next. The walk stops
-                    ' after the first row on the page; with no heading there, only the row that
-                    ' overflowed moves to the next page.
+                    ' Remove the rows from the last H1 or NP heading on, that heading too, so a
+                    ' section never starts at the bottom of one page and continues on the next.
+                    ' The walk stops after the first row on the page; with no heading there, only
+                    ' the row that overflowed moves to the next page.
                     Dim brk As Integer = PageBreakRow(i, pageStart, "H1", "NP")
                     For ix As Integer = i To brk Step -1
-                        If dtPreview.Rows(ix)("Tag") = "H1" Then
-                            ' Setting i to ix - 1 makes Next i resume at ix, so the heading is the
-                            ' first row redrawn on the new page.
-                            i = ix - 1
-                            MyTable.Rows.Remove(MyTable.Rows.Size - 1)
-                            Exit For
-                        ElseIf dtPreview.Rows(ix)("Tag") = "NP" Then
-                            i = ix - 1
-                            MyTable.Rows.Remove(MyTable.Rows.Size - 1)
-                            Exit For
-                        Else
-                            MyTable.Rows.Remove(MyTable.Rows.Size - 1)
-                        End If
+                        MyTable.Rows.Remove(MyTable.Rows.Size - 1)
                     Next
+                    ' Setting i to brk - 1 makes Next i resume at brk, so the heading is the first
+                    ' row redrawn on the new page.
                     i = brk - 1
                     MyTable.DropLayout()
                     MyTable.Width = 540
