@@ -36,14 +36,13 @@ Partial Public Class ItemSalePricesPage
             Try
                 m_dtRecords = client.rptProductionTrends(txtSelectedItem.Text, gl, "production_lines",
                                                             accountID, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
-            Finally
-                ' The channel is closed, or aborted if faulted, as soon as the call returns; everything after works on the
-                ' local m_dtRecords.
-                If CType(client, IChannel).State = System.ServiceModel.CommunicationState.Faulted Then
-                    CType(client, IChannel).Abort()
-                Else
-                    CType(client, IChannel).Close()
-                End If
+
+                ' The channel is closed as soon as the table returns, or aborted when the call
+                ' fails; everything after works on the local m_dtRecords.
+                CType(client, IChannel).Close()
+            Catch
+                CType(client, IChannel).Abort()
+                Throw
             End Try
 
             If cmbItemUsageChart.SelectedIndex = 0 Then
@@ -198,12 +197,11 @@ Partial Public Class ItemSalePricesPage
         Try
             m_dtRecords = client.rptProductionTrends(txtSelectedItem.Text, gl, "production_rejects_by_rejectcode",
                                             cmbItemUsageChart.SelectedValue, chk6Months.IsChecked = False, My.Settings.UserID, m_UserS)
-        Finally
-            If CType(client, IChannel).State = System.ServiceModel.CommunicationState.Faulted Then
-                CType(client, IChannel).Abort()
-            Else
-                CType(client, IChannel).Close()
-            End If
+
+            CType(client, IChannel).Close()
+        Catch
+            CType(client, IChannel).Abort()
+            Throw
         End Try
 
         ' Only when SelectedValue is -1 is the Total Completed line added. It comes before the
