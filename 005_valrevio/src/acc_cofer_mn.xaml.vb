@@ -121,7 +121,7 @@ Public Class AccountActivityPage
         printreport.SourceTable.Columns("Debits").ColumnName = "Paid In"
         printreport.SourceTable.Columns("Credits").ColumnName = "Paid Out"
 
-        printreport.PrintDatatable(Title, "", "Transaction Interval: " & DatePickerTransaction.SelectedDate.Value.ToString(getDisplayDateformat), "", False, False, 3)
+        printreport.PrintDatatable(Title, "", "Transaction Interval: " & If(DatePickerTransaction.SelectedDate.HasValue, DatePickerTransaction.SelectedDate.Value.ToString(getDisplayDateformat), ""), "", False, False, 3)
     End Sub
     Private Sub btnExcelDatatable_Click(sender As Object, e As RoutedEventArgs)
         stdexcel()
@@ -163,9 +163,14 @@ Public Class AccountActivityPage
 
             ' The date interval is filled into obj by settings.DateInterval; if that returns
             ' False, nothing is loaded.
-            dtRecords = svc.glStatus(My.Settings.AccountID, 910, obj, My.Settings.UserID, m_UserS).Tables(0)
+            Try
+                dtRecords = svc.glStatus(My.Settings.AccountID, 910, obj, My.Settings.UserID, m_UserS).Tables(0)
 
-            CType(svc, IChannel).Close()
+                CType(svc, IChannel).Close()
+            Catch
+                CType(svc, IChannel).Abort()
+                Throw
+            End Try
 
             ' Every BalanceValue is negated before display: -250 becomes 250 and 400 becomes -400.
             ' Balance is then formatted from the negated value.
@@ -198,6 +203,7 @@ Public Class AccountActivityPage
             txtCaptionText.Text = Strings1.RecordsFound(dtRecords.Rows.Count) & "   Interval: " & DateCaption(obj.fromDate, obj.tillDate)
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
         End Try
     End Sub
@@ -429,10 +435,13 @@ Public Class AccountActivityPage
 
                 ' The key is opened writable; if it does not exist, the Software\Beltevex\BCJ
                 ' chain is created below.
-                regTree.SetValue("bankaccountID", lv1.SelectedValue)
-                ' The index is stored as a string and read back with CInt in loadKeys.
-                regTree.SetValue("index", lv1.SelectedIndex.ToString)
-                regTree.Close()
+                Try
+                    regTree.SetValue("bankaccountID", lv1.SelectedValue)
+                    ' The index is stored as a string and read back with CInt in loadKeys.
+                    regTree.SetValue("index", lv1.SelectedIndex.ToString)
+                Finally
+                    regTree.Close()
+                End Try
 
             Else
                 Dim regKey As RegistryKey
@@ -440,12 +449,23 @@ Public Class AccountActivityPage
                 Dim regsubkey2 As RegistryKey
 
                 regsubkey = My.Computer.Registry.CurrentUser.OpenSubKey("Software", True)
-                regsubkey2 = regsubkey.CreateSubKey("Beltevex")
-                regKey = regsubkey2.CreateSubKey("BCJ")
+                Try
+                    regsubkey2 = regsubkey.CreateSubKey("Beltevex")
+                Finally
+                    regsubkey.Close()
+                End Try
+                Try
+                    regKey = regsubkey2.CreateSubKey("BCJ")
+                Finally
+                    regsubkey2.Close()
+                End Try
 
-                regKey.SetValue("bankaccountID", lv1.SelectedValue)
-                regKey.SetValue("index", lv1.SelectedIndex.ToString)
-                regKey.Close()
+                Try
+                    regKey.SetValue("bankaccountID", lv1.SelectedValue)
+                    regKey.SetValue("index", lv1.SelectedIndex.ToString)
+                Finally
+                    regKey.Close()
+                End Try
             End If
         Catch ex As Exception
 
