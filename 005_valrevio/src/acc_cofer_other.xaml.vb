@@ -193,7 +193,7 @@ Partial Public Class BankOtherTransactionPage
         previewDlg.Document = wDoc '-- assign the print document to the print preview dialog
         previewDlg.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
         ' The dialog is sized from the primary screen.
-        previewDlg.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+        previewDlg.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
         previewDlg.PrintPreviewControl.Zoom = 1.0
         Dim result As System.Windows.Forms.DialogResult = previewDlg.ShowDialog()
         '--
@@ -220,13 +220,12 @@ Partial Public Class BankOtherTransactionPage
     ''' pages, and the header block is drawn again on every page.
     ''' </summary>
     Private Sub assySa_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+        Dim tFont As New System.Drawing.Font("Arial", 14, System.Drawing.FontStyle.Regular)
+        Dim hFont As New System.Drawing.Font("Arial", 10)
+        Dim bFont As New System.Drawing.Font("Arial", 8)
+        Dim IFont As New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Italic)
+        Dim bbFont As New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Bold)
         Try
-
-            Dim tFont As New System.Drawing.Font("Arial", 14, System.Drawing.FontStyle.Regular)
-            Dim hFont As New System.Drawing.Font("Arial", 10)
-            Dim bFont As New System.Drawing.Font("Arial", 8)
-            Dim IFont As New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Italic)
-            Dim bbFont As New System.Drawing.Font("Arial", 8, System.Drawing.FontStyle.Bold)
 
             Dim lMargin As Single = e.MarginBounds.Left
             Dim yPos As Single = e.MarginBounds.Top
@@ -254,12 +253,14 @@ Partial Public Class BankOtherTransactionPage
             '-- Print address section
             Dim bLogo() As Byte = AttributeCache.CompanyLogo
             If Not bLogo Is Nothing Then
-                Dim stream As New IO.MemoryStream(bLogo)
-                stream.Position = 0
-                Dim newImage As System.Drawing.Image = System.Drawing.Image.FromStream(stream)
-                ' The logo is drawn at its natural size, 110 to the right of the centre and one
-                ' heading line above the top margin.
-                e.Graphics.DrawImage(newImage, xLogo, yPos - hHeight, newImage.Width, newImage.Height)
+                Using stream As New IO.MemoryStream(bLogo)
+                    stream.Position = 0
+                    Using newImage As System.Drawing.Image = System.Drawing.Image.FromStream(stream)
+                        ' The logo is drawn at its natural size, 110 to the right of the centre and one
+                        ' heading line above the top margin.
+                        e.Graphics.DrawImage(newImage, xLogo, yPos - hHeight, newImage.Width, newImage.Height)
+                    End Using
+                End Using
             End If
 
             yPos += hHeight
@@ -423,6 +424,12 @@ Partial Public Class BankOtherTransactionPage
             printStandardFooter(pc, pt, e)
         Catch ex As Exception
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToPrint(Title), ex, False)
+        Finally
+            tFont.Dispose()
+            hFont.Dispose()
+            bFont.Dispose()
+            IFont.Dispose()
+            bbFont.Dispose()
         End Try
     End Sub
 
@@ -658,13 +665,14 @@ Partial Public Class BankOtherTransactionPage
         If lf = 0 Then Exit Sub
 
         Dim dtFind As New gartara.serviceDataContracts.glData
+        Dim au As gartara.IAccountsJ = Nothing
         Try
             ' Table 0 holds the journal lines. Row 0 of table 1 supplies the type and date for the
             ' caption.
             Dim ds As New DataSet                                   '-- Holds 2 datatables - first one transactions, second one get the remarks/reference of the first transaction
             dtFind.fromDate = Now
             dtFind.tillDate = Now
-            Dim au As gartara.IAccountsJ = ChannelFactoryAJ.CreateChannel
+            au = ChannelFactoryAJ.CreateChannel
             ds = au.gjTrnsLoad(False, False, JournalNo, dtFind, My.Settings.UserID, m_UserS)                                                 '-- Get data from data service
             CType(au, Channels.IChannel).Close()
 
@@ -688,6 +696,8 @@ Partial Public Class BankOtherTransactionPage
             End If
         Catch ex As Exception
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title, "Historical Transaction"), ex, False)
+        Finally
+            If au IsNot Nothing AndAlso CType(au, Channels.IChannel).State <> CommunicationState.Closed Then CType(au, Channels.IChannel).Abort()
         End Try
     End Sub
 
@@ -1154,7 +1164,7 @@ Partial Public Class BankOtherTransactionPage
         txtCaptionText.Text = pelrirex.Strings1.TransactionSaved     '-- Show header details
         ' Printing here comes after the journal number and status are set, so the printout carries
         ' them.
-        If chkPrint.IsChecked = True Then stdprint()
+        If chkPrint.IsChecked = True AndAlso printGetData() Then stdprint()
     End Sub
 
     ''' <summary>
@@ -1385,6 +1395,8 @@ Partial Public Class BankOtherTransactionPage
                 rg3.SetValue("method", cmbTrnType.SelectedIndex.ToString)
                 rg3.SetValue("taxlocationcode", cmbTaxLocations.SelectedIndex.ToString)
                 rg3.Close()
+                rg2.Close()
+                rg1.Close()
             End If
         Catch ex As Exception
         End Try
