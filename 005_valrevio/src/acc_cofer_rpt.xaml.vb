@@ -576,6 +576,10 @@ Public Class BankTransactionPage
             dtRecords.AcceptChanges()
 
         Catch ex As Exception
+            If bk IsNot Nothing Then CType(bk, Channels.IChannel).Abort()
+            dtRecords = New DataTable
+            dtRecords.Columns.Add("PaidIn", GetType(System.String))
+            dtRecords.Columns.Add("PaidOut", GetType(System.String))
             ErrorLog.WriteMsg(UnableToLoad(Title), ex, False)
         End Try
     End Sub
@@ -675,6 +679,8 @@ Public Class BankTransactionPage
                 newKey.SetValue("month", chkMonthInterval.IsChecked.ToString())
                 newKey.SetValue("filter", cmbMainFilter.SelectedIndex.ToString())
                 newKey.Close()
+                UseLabKey.Close()
+                softwareKey.Close()
             End If
         Catch ex As Exception
 
