@@ -164,7 +164,7 @@ Public Class GeneralJournalPage
             AddHandler prnd.BeginPrint, AddressOf BeginPrint
             Dim dlgprn As New EnhancedPrintPreviewDialog()
             dlgprn.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-            dlgprn.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+            dlgprn.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
             dlgprn.PrintPreviewControl.Zoom = 1 'dont set zoom setting for different printer screens
             prnd.DocumentName = Title
             ' Landscape gives the eight columns room.
@@ -239,6 +239,8 @@ Public Class GeneralJournalPage
                 ms.Position = 0
                 Dim bmpt As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
                 e.Graphics.DrawImage(bmpt, drawright, lnOffsetBody - linemidheight, bmpt.Width, bmpt.Height)
+                bmpt.Dispose()
+                ms.Dispose()
             End If
 
 
@@ -397,6 +399,11 @@ Public Class GeneralJournalPage
 
             pc = pc + 1
             PrintFunctions.printStandardFooter(pc, pt, e)
+            prnfntHead.Dispose()
+            prnfntBody.Dispose()
+            prnfnt.Dispose()
+            prnfntTotal.Dispose()
+            prnFontSmall.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Title), ex, False)
@@ -529,8 +536,13 @@ Public Class GeneralJournalPage
             Dim records As New DataTable
             Dim accTS As gartara.IAccountsJ = ChannelFactoryAJ.CreateChannel
 
-            records = accTS.gjTrnsLoad(False, False, 0, pload, My.Settings.UserID, m_UserS).Tables(0)
-            CType(accTS, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                records = accTS.gjTrnsLoad(False, False, 0, pload, My.Settings.UserID, m_UserS).Tables(0)
+                CType(accTS, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(accTS, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             Dim prevDesc As String = ""
             Dim prevJr As Integer = 0
@@ -648,10 +660,10 @@ Public Class GeneralJournalPage
                 row.Item("Type") = ""
                 row.Item("Name") = ""
 
-                ' The closing totals row is stored already formatted with strRoundDec. The grid
+                ' The closing totals row is stored unrounded like the other totals rows. The grid
                 ' and print both parse it back with CDec.
-                row.Item("Credit") = CrSum.ToString(strRoundDec)
-                row.Item("Debit") = DrSum.ToString(strRoundDec)
+                row.Item("Credit") = CrSum
+                row.Item("Debit") = DrSum
 
                 dtRecords.Rows.Add(row)
                 totalSumDr = totalSumDr + DrSum
@@ -666,6 +678,7 @@ Public Class GeneralJournalPage
             txtInterval.Text = DateCaption(fromDate, tillDate)
             Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
         End Try
 
@@ -1127,6 +1140,8 @@ Public Class GeneralJournalPage
                 regKey.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 regKey.SetValue("allperiods", chkViewAllPeriods.IsChecked.ToString)
                 regKey.Close()
+                subKey.Close()
+                objMyKey.Close()
             End If
 
         Catch ex As Exception
