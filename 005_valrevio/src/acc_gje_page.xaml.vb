@@ -185,8 +185,13 @@ Partial Public Class JournalEntryPage
             gl.fromDate = Now()
             gl.tillDate = Now()
             Dim factory = globals5.ChannelFactoryAJ.CreateChannel
-            ds = factory.gjTrnsLoad(m_includePL, m_includeSL, JournalNo, gl, My.Settings.UserID, globals1.m_UserS)
-            CType(factory, ICommunicationObject).Close()
+            Try
+                ds = factory.gjTrnsLoad(m_includePL, m_includeSL, JournalNo, gl, My.Settings.UserID, globals1.m_UserS)
+                CType(factory, ICommunicationObject).Close()
+            Catch
+                CType(factory, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' The server table replaces dtPreview, so its columns come from the server rather than
             ' from tableSchema.
             dtPreview = ds.Tables(0)
@@ -920,8 +925,13 @@ Partial Public Class JournalEntryPage
             data2.dt = dtCopy.Copy
             data2.dt.TableName = "nodata"
             Dim result As Integer, factory = globals1.ChannelFactoryC.CreateChannel
-            result = factory.TransactionsTemplateInsert(1, data2, templatename, templateID, My.Settings.UserID, globals1.m_UserS)
-            CType(factory, ICommunicationObject).Close()
+            Try
+                result = factory.TransactionsTemplateInsert(1, data2, templatename, templateID, My.Settings.UserID, globals1.m_UserS)
+                CType(factory, ICommunicationObject).Close()
+            Catch
+                CType(factory, ICommunicationObject).Abort()
+                Throw
+            End Try
             If result = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
             Else
@@ -947,9 +957,14 @@ Partial Public Class JournalEntryPage
             ' full setup again.
             KeepAlive = False
             Dim factory = globals1.ChannelFactoryC.CreateChannel()
-            dtPreview = factory.TransactionsTemplateLoad(1, templateID, My.Settings.UserID, globals1.m_UserS)
-            dtPreview.TableName = "records"
-            CType(factory, ICommunicationObject).Close()
+            Try
+                dtPreview = factory.TransactionsTemplateLoad(1, templateID, My.Settings.UserID, globals1.m_UserS)
+                dtPreview.TableName = "records"
+                CType(factory, ICommunicationObject).Close()
+            Catch
+                CType(factory, ICommunicationObject).Abort()
+                Throw
+            End Try
             dtPreview.AcceptChanges()
             lv1.ItemsSource = dtPreview.DefaultView
             setTextPositionsPreview()
@@ -981,6 +996,8 @@ Partial Public Class JournalEntryPage
                 Dim md = sreg.CreateSubKey(Me.Name)
                 md.SetValue("decimals", chkDecimals.IsChecked.ToString)
                 md.Close()
+                sreg.Close()
+                creg.Close()
             End If
         Catch ex As Exception
 
