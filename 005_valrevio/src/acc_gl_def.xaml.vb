@@ -107,11 +107,12 @@ Class AccountDefaultsPage
   End Sub
 
   Private Sub loadDefaults()
+    Dim client As gartara.IAccounts = Nothing
     Try
-      Dim client As gartara.IAccounts = ChannelFactoryA.CreateChannel
+      client = ChannelFactoryA.CreateChannel
       m_dtRecords = client.glDefaultsLoad(My.Settings.UserID, m_UserS).Tables(0)
       CType(client, ICommunicationObject).Close()
-      ' Row_Changed relies on SelectedValue being the task name.
+      ' SelectedValue returns the task name.
       dg1.SelectedValuePath = "TaskName"
       m_dtRecords.Columns("TaskName").ColumnMapping = MappingType.Hidden
       dg1.ItemsSource = m_dtRecords.DefaultView
@@ -119,12 +120,14 @@ Class AccountDefaultsPage
       AddHandler m_dtRecords.RowChanged, AddressOf Row_Changed
       setTextPositionsPreview()
     Catch ex As Exception
+      If client IsNot Nothing Then CType(client, ICommunicationObject).Abort()
       WriteMsg(StringsE.UnableToLoad(Title), ex, False)
     End Try
   End Sub
   Private Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
     Dim row As DataRowView
     row = TryCast(dg1.SelectedItem, DataRowView)
+    If row Is Nothing Then Exit Sub
     Dim taskName As String = CStr(row.Row.Item("TaskName"))
     ' Sends account 0 for the task, then reloads so the grid shows the server's rows.
     UpdateDefault(taskName, 0)
@@ -139,10 +142,11 @@ Class AccountDefaultsPage
     If (e.Action = DataRowAction.Change) And (e.Action <> DataRowAction.Delete) Then
       Dim x As Integer
       Dim flg As Boolean = False
+      Dim saved As Boolean = True
       For x = 0 To e.Row.ItemArray.Count - 1
         If Not IsDBNull(e.Row.Item(x)) Then
           ' Only columns whose current value is not DBNull are compared.
-          If e.Row.Item(x, DataRowVersion.Original) <> e.Row.Item(x, DataRowVersion.Current) Then
+          If IsDBNull(e.Row.Item(x, DataRowVersion.Original)) OrElse e.Row.Item(x, DataRowVersion.Original) <> e.Row.Item(x, DataRowVersion.Current) Then
             flg = True
           End If
         End If
@@ -150,9 +154,9 @@ Class AccountDefaultsPage
       Next
       If flg = True Then
         Dim row As DataRow = e.Row
-        ' The task name comes from the grid selection, which returns TaskName through the
-        ' SelectedValuePath set in loadDefaults.
-        Dim result As Boolean = UpdateDefault(CStr(dg1.SelectedValue), CInt(row.Item("AccountNo")))
+        ' The task name comes from the changed row itself.
+        Dim result As Boolean = UpdateDefault(CStr(row.Item("TaskName")), CInt(row.Item("AccountNo")))
+        saved = result
 
         If result Then
           ' The flag must be set before LastUpdated is written and cleared after, or the handler
@@ -162,15 +166,15 @@ Class AccountDefaultsPage
           m_dtRecords.ExtendedProperties("BlockEvents") = False
         End If
       End If
-      ' This runs whether or not the save succeeded. It makes the Original values equal the
+      ' This runs unless the save failed. It makes the Original values equal the
       ' Current ones, so the next edit compares against this value and HasUpdatedRow no longer
       ' counts the row as modified.
-      e.Row.AcceptChanges()
+      If saved Then e.Row.AcceptChanges()
 
     End If
   End Sub
   Private Function UpdateDefault(ByVal TaskName As String, ByVal AccountID As Integer) As Boolean
-    Dim server As gartara.IAccounts
+    Dim server As gartara.IAccounts = Nothing
     Try
       ' Without the permission the method returns False and sets no status text.
       If UserPermissions.BankAndGLUpdates() = False Then Return False
@@ -187,6 +191,7 @@ Class AccountDefaultsPage
       update = True
       Return True
     Catch ex As Exception
+      If server IsNot Nothing Then CType(server, ICommunicationObject).Abort()
       Dim ErrorMsg As String = Me.Title & ",  Error - unable to update details.  "
       WriteMsg(ErrorMsg, ex, False)
       Return False
