@@ -46,7 +46,11 @@ Public Class AccountSelectDialog
                 key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Title, True)
                 If Not key Is Nothing Then
                     ' Page_UnLoaded stores the index as a string. An absent value gives 0.
-                    cmbType.SelectedIndex = Convert.ToInt32(key.GetValue("Position", 0))
+                    Try
+                        cmbType.SelectedIndex = Convert.ToInt32(key.GetValue("Position", 0))
+                    Finally
+                        key.Close()
+                    End Try
                 End If
             Catch ex As Exception
             End Try
