@@ -37,8 +37,8 @@ Public Class GlAccountActivityPage
                 loadTypeandCurrency()
                 DatePickerTransaction.SelectedDate = Now
                 ' The last type and row index are saved per page under
-                ' HKCU\SOFTWARE\Beltevex\<page Name>; the type index defaults to 0 when no key
-                ' exists.
+                ' HKCU\SOFTWARE\Beltevex\<page Name>. With no key no type is selected, so the
+                ' summary loads with type 0, all accounts.
                 Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Name, True)
                 If key IsNot Nothing Then
                     cmbAccountType.SelectedIndex = Convert.ToInt32(key.GetValue("type", "0"))
@@ -124,7 +124,7 @@ Public Class GlAccountActivityPage
         ' Only the formatted Balance is printed; the numeric copy is hidden on a copy, so the
         ' shown table keeps it.
         p.SourceTable.Columns("BalanceValue").ColumnMapping = MappingType.Hidden
-        p.PrintDatatable(Title, cmbAccountType.Text, "Transaction Interval: " & DatePickerTransaction.SelectedDate.Value.ToString(getDisplayDateformat), "", False, False, 3)
+        p.PrintDatatable(Title, cmbAccountType.Text, "Transaction Interval: " & If(DatePickerTransaction.SelectedDate.HasValue, DatePickerTransaction.SelectedDate.Value.ToString(getDisplayDateformat), ""), "", False, False, 3)
     End Sub
     Private Sub btnExcelDatatable_Click(sender As Object, e As RoutedEventArgs)
         stdexcel()
@@ -165,8 +165,13 @@ Public Class GlAccountActivityPage
             Me.Cursor = Input.Cursors.Wait
             Dim npCli = ChannelFactoryA.CreateChannel
 
-            dtRecords = npCli.glStatus(My.Settings.AccountID, CInt(cmbAccountType.SelectedValue), dtSelection, My.Settings.UserID, m_UserS).Tables(0)
-            DirectCast(npCli, IClientChannel).Close()
+            Try
+                dtRecords = npCli.glStatus(My.Settings.AccountID, CInt(cmbAccountType.SelectedValue), dtSelection, My.Settings.UserID, m_UserS).Tables(0)
+                DirectCast(npCli, IClientChannel).Close()
+            Catch
+                DirectCast(npCli, IClientChannel).Abort()
+                Throw
+            End Try
             '2/21/2013 add currency suffix
             For i = 0 To dtRecords.Rows.Count - 1
                 ' Balance carries display text with the currency symbol; the numeric BalanceValue
@@ -347,6 +352,8 @@ TryCast(ItemsControl.ContainerFromElement(lv1, tb1), ListViewItem)
                 Dim s As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim s1 = s.CreateSubKey("Beltevex")
                 newKey = s1.CreateSubKey(Name)
+                s1.Close()
+                s.Close()
                 newKey.SetValue("type", cmbAccountType.SelectedIndex.ToString)
                 newKey.SetValue("index", lv1.SelectedIndex.ToString)
                 newKey.Close()
