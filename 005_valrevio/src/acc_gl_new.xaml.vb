@@ -343,6 +343,7 @@ Public Class AccountGlPage
     '  validate
     '============================================================================================================================
     Private Sub cmbCategory_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
+        e.Handled = True
         If lf = 0 Then Return
         cmbCategorySelectionChanged()
     End Sub
@@ -463,7 +464,7 @@ Public Class AccountGlPage
             txtCaptionText.Text = "New Record"
 
             '--- account type
-            cmbCategory.SelectedValue = m_CategoryID
+            If m_CategoryID > 0 Then cmbCategory.SelectedValue = m_CategoryID
 
         End If
 
@@ -679,6 +680,7 @@ Public Class AccountGlPage
         If editError < 0 Then Return
 
         '--- balance must be zero
+        If m_dtHdr.Rows.Count = 0 Then Return
         If m_dtHdr.Rows(0).Item("BalanceValue") <> 0 Then
             MessageBox.Show("Balance must be zero before the account can be deleted. ", Me.Title, MessageBoxButton.OKCancel, MessageBoxImage.Question)
             Return
@@ -697,6 +699,7 @@ Public Class AccountGlPage
         Else
             txtCaptionText.Text = Strings1.RecordDeleted
             txtAccountName.Text = txtAccountName.Text & "*"
+            m_dtHdr.AcceptChanges()
             ' Setting 0 makes later Update and Delete clicks return at once. The "*" appended to
             ' the name marks the account as deleted on screen.
             m_AccountID = 0
@@ -759,6 +762,8 @@ Public Class AccountGlPage
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
             Return False
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
         Return True
@@ -896,6 +901,8 @@ Public Class AccountGlPage
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
                 Return
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
 
         End If
@@ -1140,13 +1147,13 @@ Public Class AccountGlPage
     Private Function loadChartDataDB(gl As glData, Journal As String) As Boolean
         '-------------retrieve data from DB
 
+        Dim cF As gartara.IAccounts = Nothing
         Try
             If lf = 0 Then Return False
 
             Me.Cursor = Cursors.Wait
             Me.chart1.Series.Clear()
 
-            Dim cF As gartara.IAccounts
             cF = ChannelFactoryA.CreateChannel
             ' The daily flag sent to the server is the inverse of the 6-months check box.
             dtChart = cF.jrTrendsload(gl, Journal, m_AccountID, Not Me.chk6Months.IsChecked, My.Settings.UserID, m_UserS)
@@ -1157,6 +1164,8 @@ Public Class AccountGlPage
             Return True
 
         Catch ex As Exception
+            If cF IsNot Nothing Then CType(cF, Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Chart Data"), ex, False)
             Return False
         End Try
@@ -1220,6 +1229,8 @@ Public Class AccountGlPage
                 crKey = crKey2.CreateSubKey(Me.Name)
                 crKey.SetValue("month", chk6Months.IsChecked.ToString)
                 crKey.Close()
+                crKey2.Close()
+                crKey1.Close()
             End If
         Catch ex As Exception
 
