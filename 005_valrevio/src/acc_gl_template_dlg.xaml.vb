@@ -59,8 +59,9 @@ Public Class GlTemplateDialog
         If intReturn <> 1 Then
             Exit Sub
         End If
+        Dim scSQL As ICompany = Nothing
         Try
-            Dim scSQL As ICompany = ChannelFactoryC.CreateChannel
+            scSQL = ChannelFactoryC.CreateChannel
             Dim rowNo As Integer = ListBox1.SelectedIndex
             ' The name is read before the row is removed so the caption can still show it.
             Dim deletedTemplateName As String = dtTempIndex.Rows(rowNo).Item("Template")
@@ -78,6 +79,7 @@ Public Class GlTemplateDialog
             dtTempIndex.AcceptChanges()
             txtCaptionText.Text = "Template " & deletedTemplateName & " Deleted"
         Catch ex As Exception
+            If scSQL IsNot Nothing Then CType(scSQL, Channels.IChannel).Abort()
             Dim strm As String = Me.Title & " Unable to delete template."
             ErrorLog.WriteMsg(strm, ex, False)
         End Try
@@ -88,6 +90,7 @@ Public Class GlTemplateDialog
     ''' </summary>
     Private Sub btnUpdateListBox1_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
+        Dim scSQL As ICompany = Nothing
         Try
             Dim bindingExpr As System.Windows.Data.BindingExpression
             Dim item As System.Data.DataRowView = CType(ListBox1.Items.CurrentItem, System.Data.DataRowView)
@@ -101,16 +104,18 @@ Public Class GlTemplateDialog
             ' The binding uses UpdateSourceTrigger=Explicit, so edited text reaches the DataRow
             ' only at this call.
             bindingExpr.UpdateSource()
-            Dim scSQL As ICompany = ChannelFactoryC.CreateChannel
+            scSQL = ChannelFactoryC.CreateChannel
             Dim rowNo As Integer = ListBox1.SelectedIndex
             Dim intSuccess As Integer = scSQL.TemplateUpdate(dtTempIndex.Rows(rowNo).Item("TransactionNo"), myTextBox.Text, My.Settings.UserID, m_UserS)
             CType(scSQL, Channels.IChannel).Close()
             If intSuccess = 0 Then
+                dtTempIndex.Rows(rowNo).RejectChanges()
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
                 Exit Sub
             End If
             dtTempIndex.AcceptChanges()
         Catch ex As Exception
+            If scSQL IsNot Nothing Then CType(scSQL, Channels.IChannel).Abort()
             Dim strm As String = Me.Title & " Unable to update template."
             ErrorLog.WriteMsg(strm, ex, False)
         End Try
