@@ -338,9 +338,12 @@ Partial Class TrialBalancePage
 
             Dim regkey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & m_rptType, True)
             If Not regkey Is Nothing Then
-                regkey.SetValue("filepath", filepath)
-                regkey.SetValue("decimals", chkDecimals.IsChecked.ToString)
-                regkey.Close()
+                Try
+                    regkey.SetValue("filepath", filepath)
+                    regkey.SetValue("decimals", chkDecimals.IsChecked.ToString)
+                Finally
+                    regkey.Close()
+                End Try
             Else
                 Dim MainSubKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim MySubKey As RegistryKey = MainSubKey.CreateSubKey("Beltevex")
@@ -348,6 +351,8 @@ Partial Class TrialBalancePage
                 ReadSubKey.SetValue("filepath", filepath)
                 ReadSubKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
                 ReadSubKey.Close()
+                MySubKey.Close()
+                MainSubKey.Close()
             End If
         Catch ex As Exception
 
