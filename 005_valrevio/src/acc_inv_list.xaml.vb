@@ -148,11 +148,12 @@ Public Class AgeingInvoicesPage
     dt = AttributeCache.InvoiceAgeingDays().Copy
     CurrentDay = 30
     Dim Interval As Integer = 4
-    ' The step between entries is taken here, before any override of CurrentDay.
+    ' The step between entries follows CurrentDay, including any override below.
     Dim cellDay As Integer = CurrentDay
 
     If dt.Rows.Count > 0 Then
       CurrentDay = dt.Rows(0).Item("Days")
+      cellDay = CurrentDay
       Interval = dt.Rows(0).Item("Interval")
     End If
 
@@ -217,13 +218,16 @@ Public Class AgeingInvoicesPage
   ''' </summary>
   Private Function getOsInvoices(days As Integer) As Boolean
     If lf = 0 Then Exit Function
+    Dim channel As ICommunicationObject = Nothing
     Try
       If m_Ledger = "SL" Then
         Dim client = globals5.ChannelFactoryAJ.CreateChannel()
+        channel = CType(client, ICommunicationObject)
         dsInvoices = client.sjloadOsInvoices(0, days, My.Settings.UserID, globals1.m_UserS)
         CType(client, ICommunicationObject).Close()
       ElseIf m_Ledger = "PL" Then
         Dim client = globals5.ChannelFactoryAJ.CreateChannel()
+        channel = CType(client, ICommunicationObject)
         dsInvoices = client.pjloadOsInvoices(0, days, My.Settings.UserID, globals1.m_UserS)
         CType(client, ICommunicationObject).Close()
       End If
@@ -235,6 +239,7 @@ Public Class AgeingInvoicesPage
       dgv1.DataSource = dsInvoices.Tables(0)
       dsInvoices.Tables(0).Columns("TransactionID").ColumnMapping = MappingType.Hidden
     Catch ex As Exception
+      If channel IsNot Nothing Then channel.Abort()
       ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
       Return False
     End Try
