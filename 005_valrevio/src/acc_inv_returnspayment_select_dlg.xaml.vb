@@ -45,8 +45,9 @@ Public Class acc_inv_returnspayment_select_dlg
     End Sub
 
     Private Sub loadLocs()
+        Dim scSQLA As IAccountsJ = Nothing
         Try
-            Dim scSQLA As IAccountsJ = ChannelFactoryAJ.CreateChannel
+            scSQLA = ChannelFactoryAJ.CreateChannel
             ' Copy gives the dialog its own table, so columns can be added and remapped locally.
             dt = scSQLA.rjLoadAvailableReturnsForInvoicePayment(m_AccountID, m_Ledger, My.Settings.UserID, m_UserS).Copy
             CType(scSQLA, Channels.IChannel).Close()
@@ -68,6 +69,7 @@ Public Class acc_inv_returnspayment_select_dlg
             lblCaptionText.Text = Strings1.RecordsFound(lv1.Items.Count)
             Title = "Available Payments"
         Catch ex As Exception
+            If scSQLA IsNot Nothing Then CType(scSQLA, Channels.IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
         End Try
 
@@ -103,8 +105,16 @@ Public Class acc_inv_returnspayment_select_dlg
         Dim rowNo As Integer = lv1.SelectedIndex
         If rowNo < 0 Then Exit Sub
         Dim scSQLA As IAccountsJ = ChannelFactoryAJ.CreateChannel
-        Dim success As Integer = scSQLA.rjLoadAvailableReturnsRecordUpdate(dt.Rows(lv1.SelectedIndex).Item("TransactionID"), m_Ledger, "delete", My.Settings.UserID, m_UserS)
-        CType(scSQLA, Channels.IChannel).Close()
+        Dim success As Integer
+        Try
+            success = scSQLA.rjLoadAvailableReturnsRecordUpdate(dt.Rows(lv1.SelectedIndex).Item("TransactionID"), m_Ledger, "delete", My.Settings.UserID, m_UserS)
+            CType(scSQLA, Channels.IChannel).Close()
+        Catch ex As Exception
+            CType(scSQLA, Channels.IChannel).Abort()
+            lblCaptionText.Text = StringsE.TrnFailedAtServer
+            ErrorLog.WriteMsg(StringsE.UnableToDelete(Title), ex, False)
+            Exit Sub
+        End Try
         ' Only 99 counts as success. Any other value leaves the row in place.
         If success = 99 Then
             dt.Rows(rowNo).Delete()
