@@ -462,22 +462,27 @@ Partial Public Class JournalTransactionPage
             Cursor = Cursors.Wait
             ' A new channel is opened for each load and closed once the table has arrived.
             Dim ac = globals5.ChannelFactoryAJ.CreateChannel
-            ' If m_Ledger is neither "SL" nor "PL", dtRecords keeps the previous result.
-            If m_Ledger = "SL" Then
-                dtRecords = ac.sjJournalLoad(dtrange _
-                                                , posted _
-                                                , AlternateInvoiceNo _
-                                                , My.Settings.UserID _
-                                                , m_UserS)
-            ElseIf m_Ledger = "PL" Then
-                dtRecords = ac.pjJournalLoad(dtrange _
-                                                , posted _
-                                                , AlternateInvoiceNo _
-                                                , My.Settings.UserID _
-                                                , m_UserS)
-            End If
+            Try
+                ' If m_Ledger is neither "SL" nor "PL", dtRecords keeps the previous result.
+                If m_Ledger = "SL" Then
+                    dtRecords = ac.sjJournalLoad(dtrange _
+                                                    , posted _
+                                                    , AlternateInvoiceNo _
+                                                    , My.Settings.UserID _
+                                                    , m_UserS)
+                ElseIf m_Ledger = "PL" Then
+                    dtRecords = ac.pjJournalLoad(dtrange _
+                                                    , posted _
+                                                    , AlternateInvoiceNo _
+                                                    , My.Settings.UserID _
+                                                    , m_UserS)
+                End If
 
-            CType(ac, ICommunicationObject).Close()
+                CType(ac, ICommunicationObject).Close()
+            Catch
+                CType(ac, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' The ID columns stay in the table because the invoice link and the transfer read
             ' them; they are only marked hidden.
             dtRecords.Columns("LedgerRecordID").ColumnMapping = MappingType.Hidden
@@ -498,6 +503,7 @@ Partial Public Class JournalTransactionPage
             End If
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "List"), ex, False)
         End Try
 
