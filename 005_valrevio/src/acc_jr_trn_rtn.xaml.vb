@@ -480,9 +480,14 @@ Public Class JournalRecordsPage
       If cmbMainFilter.SelectedIndex = 2 Then intID = 1
 
       Dim proxy = ChannelFactoryAJ.CreateChannel
-      dtRecords = proxy.rjJournalLoad(Interval, intID, AlternateInvoiceNo, getSourceID, My.Settings.UserID, m_UserS)
+      Try
+        dtRecords = proxy.rjJournalLoad(Interval, intID, AlternateInvoiceNo, getSourceID, My.Settings.UserID, m_UserS)
 
-      CType(proxy, System.ServiceModel.Channels.IChannel).Close()
+        CType(proxy, System.ServiceModel.Channels.IChannel).Close()
+      Catch
+        CType(proxy, System.ServiceModel.Channels.IChannel).Abort()
+        Throw
+      End Try
       ' These two columns stay in the table because the note link and getFilteredDatatable read
       ' them.
       dtRecords.Columns("LedgerRecordID").ColumnMapping = MappingType.Hidden
@@ -500,6 +505,7 @@ Public Class JournalRecordsPage
         DatePickerTransaction.Focus()
       End If
     Catch ex As Exception
+      Me.Cursor = Cursors.Arrow
       ErrorLog.WriteMsg(UnableToLoad(Title, "List"), ex, False)
     End Try
   End Sub
@@ -1036,6 +1042,8 @@ Public Class JournalRecordsPage
         k.SetValue("decimals", chkDecimals.IsChecked.ToString)
         k.SetValue("month", chkMonthInterval.IsChecked.ToString)
         k.Close()
+        rsk.Close()
+        rk.Close()
 
       End If
 
