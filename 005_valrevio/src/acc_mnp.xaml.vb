@@ -93,19 +93,21 @@ Public Class ActivitySummaryPage
             Try
                 'build page
                 pdf.PrintVisual(PrintWPFFunctions.getPrintGridVisual(Me.Title, mainGrid, grid1, pageMargin, pageSize), Me.Title)
-
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                Return
+            Finally
                 'remove print controls, add normal controls 
                 viewBox = grid1.Parent
-                viewBox.Children.Clear()
-                viewBox.ColumnDefinitions.Clear()
-                viewBox.RowDefinitions.Clear()
-                Grid.SetRow(grid1, 2)
-                Grid.SetColumn(grid1, 1)
-                Grid.SetColumnSpan(grid1, 2)
-                mainGrid.Children.Add(grid1)
-            Catch ex As Exception
-                'do nothing - return to form
-                Return
+                If viewBox IsNot Nothing AndAlso viewBox IsNot mainGrid Then
+                    viewBox.Children.Clear()
+                    viewBox.ColumnDefinitions.Clear()
+                    viewBox.RowDefinitions.Clear()
+                    Grid.SetRow(grid1, 2)
+                    Grid.SetColumn(grid1, 1)
+                    Grid.SetColumnSpan(grid1, 2)
+                    mainGrid.Children.Add(grid1)
+                End If
             End Try
         End If
 
@@ -164,8 +166,13 @@ Public Class ActivitySummaryPage
             trnCount = 0
             Dim dt As New DataSet
             Dim prcit = globals4.ChannelFactoryA.CreateChannel()
-            dt = prcit.activitySummary3(My.Settings.AccountID, My.Settings.UserID, valrevio.globals1.m_UserS)
-            CType(prcit, IChannel).Close()
+            Try
+                dt = prcit.activitySummary3(My.Settings.AccountID, My.Settings.UserID, valrevio.globals1.m_UserS)
+                CType(prcit, IChannel).Close()
+            Catch
+                CType(prcit, IChannel).Abort()
+                Throw
+            End Try
             If dt.Tables.Count > 0 Then
                 txtSIJtoday.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dt.Tables(0).Rows(0)("SIJTodayVal")).ToString("N2") & "  (" & dt.Tables(0).Rows(0)("SIJTodayCount").ToString & ")"
                 txtSIJYesterday.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(dt.Tables(0).Rows(0)("SIJYesterdayVal")).ToString("N2") & "  (" & dt.Tables(0).Rows(0)("SIJYesterdayCount").ToString & ")"
@@ -245,6 +252,9 @@ Public Class ActivitySummaryPage
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
         End Try
     End Sub
+    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+    End Function
     Private Sub loadLogo()
         Try 'company logo
             Dim logoImage As Byte() = AttributeCache.CompanyLogo
@@ -253,9 +263,15 @@ Public Class ActivitySummaryPage
                 Dim ms = New MemoryStream
                 ms.Write(logoImage, 0, logoImage.Length)
                 bmTmp = New System.Drawing.Bitmap(ms)
-                ms.Close()
-                imgDefImage.Stretch = Media.Stretch.None
-                imgDefImage.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap(bmTmp.GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                Dim hBmp As IntPtr = bmTmp.GetHbitmap()
+                Try
+                    imgDefImage.Stretch = Media.Stretch.None
+                    imgDefImage.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap(hBmp, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                Finally
+                    DeleteObject(hBmp)
+                    bmTmp.Dispose()
+                    ms.Close()
+                End Try
             Else
                 ' Create source from URI.
                 Dim bi As New BitmapImage
@@ -447,8 +463,13 @@ Public Class ActivitySummaryPage
                 Me.Cursor = Cursors.Wait
                 Dim result As Integer
                 Dim prcIT = globals3.ChannelFactoryS.CreateChannel()
-                result = prcIT.AutoPayUnpostedPrePayments(StringsA.JRNNamePrePayments, My.Settings.UserID, valrevio.globals1.m_UserS)
-                CType(prcIT, IChannel).Close()
+                Try
+                    result = prcIT.AutoPayUnpostedPrePayments(StringsA.JRNNamePrePayments, My.Settings.UserID, valrevio.globals1.m_UserS)
+                    CType(prcIT, IChannel).Close()
+                Catch
+                    CType(prcIT, IChannel).Abort()
+                    Throw
+                End Try
                 Me.Cursor = Cursors.Arrow
 
                 If result = 4 Then
@@ -464,6 +485,7 @@ Public Class ActivitySummaryPage
                 End If
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Me.Title), ex, False)
             Return False
         End Try
