@@ -108,7 +108,16 @@ Partial Public Class PurchaseLedgerSummaryPage
                 Grid.SetColumn(grid1, 1)
                 Grid.SetColumnSpan(grid1, 2)
                 mainGrid.Children.Add(grid1)
-            Catch
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                Dim parentPanel As Panel = TryCast(grid1.Parent, Panel)
+                If parentPanel IsNot mainGrid Then
+                    If parentPanel IsNot Nothing Then parentPanel.Children.Remove(grid1)
+                    Grid.SetRow(grid1, 2)
+                    Grid.SetColumn(grid1, 1)
+                    Grid.SetColumnSpan(grid1, 2)
+                    mainGrid.Children.Add(grid1)
+                End If
             End Try
         End If
     End Sub
@@ -119,8 +128,13 @@ Partial Public Class PurchaseLedgerSummaryPage
             Dim acc = myChannelFactory.CreateChannel()
             ' The channel is used for this single call and closed straight after. The page keeps
             ' only the returned DataSet.
-            dsRecords = acc.activitySummaryPL(My.Settings.AccountID, My.Settings.UserID, m_UserS)
-            CType(acc, ICommunicationObject).Close()
+            Try
+                dsRecords = acc.activitySummaryPL(My.Settings.AccountID, My.Settings.UserID, m_UserS)
+                CType(acc, ICommunicationObject).Close()
+            Catch
+                CType(acc, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' Only the table count is checked here. The fields below read row 0 of tables 1 and 2.
             ' If either is absent, the exception goes to the catch below, and any fields not yet
             ' filled stay blank.
