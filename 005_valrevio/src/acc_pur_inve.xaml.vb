@@ -267,8 +267,13 @@ Public Partial Class PurchaseInvoicePage
         cmbAccountIDs.SelectedValuePath = "AccountNo"
 
         Dim obj As IAccountsJ = ChannelFactoryAJ.CreateChannel()
-        cmbAccountIDs.ItemsSource = obj.pjAccountsNotInvoiced(m_directAccountID, My.Settings.UserID, m_UserS).DefaultView
-        CType(obj, IChannel).Close()
+        Try
+            cmbAccountIDs.ItemsSource = obj.pjAccountsNotInvoiced(m_directAccountID, My.Settings.UserID, m_UserS).DefaultView
+            CType(obj, IChannel).Close()
+        Catch
+            CType(obj, IChannel).Abort()
+            Throw
+        End Try
 
         If cmbAccountIDs.Items.Count > 0 Then
             cmbAccountIDs.SelectedIndex = 0
@@ -828,6 +833,8 @@ Public Partial Class PurchaseInvoicePage
             setLineEditTextPositions()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Records"), ex, False)
 
         End Try
@@ -990,9 +997,16 @@ Public Partial Class PurchaseInvoicePage
         Me.Cursor = Cursors.Wait
 
         obj = ChannelFactoryAJ.CreateChannel()
-        dt = New DataTable
-        dt = obj.pjVerifyInvoiceUnique(InvoiceNo, My.Settings.UserID, m_UserS).Copy
-        CType(obj, IChannel).Close()
+        Try
+            dt = New DataTable
+            dt = obj.pjVerifyInvoiceUnique(InvoiceNo, My.Settings.UserID, m_UserS).Copy
+            CType(obj, IChannel).Close()
+        Catch ex As Exception
+            CType(obj, IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Invoice No"), ex, False)
+            Return False
+        End Try
 
         Me.Cursor = Cursors.Arrow
 
@@ -1242,6 +1256,8 @@ Public Partial Class PurchaseInvoicePage
             Dim nd As RegistryKey = newkey.CreateSubKey(Name)
             nd.SetValue("print", chkPrint.IsChecked.ToString)
             nd.Close()
+            newkey.Close()
+            adminKey.Close()
 
         Catch ex As Exception
 
