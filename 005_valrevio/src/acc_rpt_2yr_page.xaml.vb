@@ -21,6 +21,7 @@ Partial Public Class AccountComparisonPage
     Dim dtAccountType As New DataTable
 
     Private Sub Page_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        lf = 0
         statBarSettings()
         loadTypeandCurrency()
         gridStyle()
@@ -89,6 +90,7 @@ Partial Public Class AccountComparisonPage
             dtAccountType = AttributeCache.GLAccountTypes
 
             ' load the combo box with the category names
+            cmbFilter.Items.Clear()
             For i = 0 To dtAccountType.Rows.Count - 1
                 ' Items are added in table row order, so combo index i matches row i of
                 ' dtAccountType.
@@ -241,12 +243,16 @@ Partial Public Class AccountComparisonPage
             Dim sp As New AccountGlJournalPage(dgv1.SelectedRows(0).Cells("AccountID").Value)
             Dim nav As NavigationService = NavigationService.GetNavigationService(Me)
             nav.Navigate(sp)
-        Catch
+        Catch ex As Exception
+            ErrorLog.WriteMsg(Me.Title & " , Error - Unable to open account transactions", ex, False)
+        Finally
+            Cursor = Nothing
         End Try
     End Sub
     Private Sub Page_UnLoaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
     End Sub
     Private Sub dgv_CellContentClick(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
+        If e.RowIndex < 0 Then Exit Sub
         If dgv1.Columns(e.ColumnIndex).Name = "AccountNo" Then
             KeepAlive = True ' otherwise gl object is unloaded
 
