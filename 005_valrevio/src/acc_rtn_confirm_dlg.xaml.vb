@@ -716,9 +716,9 @@ Public Class ReturnNoteConfirmDialog
 
             fullPath = filepath & "\" & paramTitle & ".pdf"
             lblPDFfilename.Text = paramTitle & ".pdf"
-            Dim stream As New FileStream(fullPath, FileMode.Create, FileAccess.Write)
-            pdf.Generate(stream)
-            stream.Close()
+            Using stream As New FileStream(fullPath, FileMode.Create, FileAccess.Write)
+                pdf.Generate(stream)
+            End Using
 
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToGenerateDocument(Me.Title), ex, False)
@@ -760,6 +760,7 @@ Public Class ReturnNoteConfirmDialog
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 4
+        ProgressBar1.Value = 0
 
         For i As Integer = 0 To 2
             IncrementProgressBar()
@@ -1139,6 +1140,8 @@ Public Class ReturnNoteConfirmDialog
 
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToSaveTransaction(Title), ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
     End Sub
 
@@ -1170,8 +1173,13 @@ Public Class ReturnNoteConfirmDialog
     Private Function getNoteID() As String
         Dim noteNo As String
         Dim proxy As IAccountsJ = ChannelFactoryAJ.CreateChannel()
-        noteNo = proxy.rjgetreturnID(m_Ledger, My.Settings.AccountID, My.Settings.UserID, m_UserS)
-        CType(proxy, System.ServiceModel.Channels.IChannel).Close()
+        Try
+            noteNo = proxy.rjgetreturnID(m_Ledger, My.Settings.AccountID, My.Settings.UserID, m_UserS)
+            CType(proxy, System.ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(proxy, System.ServiceModel.Channels.IChannel).Abort()
+            Throw
+        End Try
         Return noteNo
     End Function
 
@@ -1221,6 +1229,8 @@ Public Class ReturnNoteConfirmDialog
                 sk2.SetValue("filepath", filepath)
                 sk2.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
                 sk2.Close()
+                sk1.Close()
+                sk.Close()
             End If
         Catch ex As Exception
         End Try
