@@ -185,9 +185,11 @@ Partial Public Class NoteJournalCopyPage
 #End Region
 #Region "pdf excel clipboard"
     Private Sub btnCopyToClipBoard_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If ds.Tables.Count = 0 Then Exit Sub
         Clipboard.SetDataObject(Strings2.TableToString(ds.Tables(0), True), True)
     End Sub
     Private Sub btnExcelDatatable_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If ds.Tables.Count = 0 Then Exit Sub
         Dim excel As New ExcelPrintData
         excel.CopyToExcel(ds.Tables(0), "")
     End Sub
@@ -623,8 +625,11 @@ Partial Public Class NoteJournalCopyPage
             ' fullPath is kept after writing so the file name link can open the file later.
             fullPath = filePath & "\" & filename & ".pdf"
             stream = New System.IO.FileStream(fullPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            pdfd.Generate(stream)
-            stream.Close()
+            Try
+                pdfd.Generate(stream)
+            Finally
+                stream.Close()
+            End Try
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToGenerateDocument(Title), ex, False)
@@ -645,7 +650,8 @@ ext:
             Dim ProcStartInfo As New ProcessStartInfo(fullPath)
             Proc.StartInfo = ProcStartInfo
             Proc.Start()
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Information)
         End Try
     End Sub
 #End Region
@@ -686,8 +692,13 @@ ext:
             Dim chn1 As IAccountsJ = ChannelFactoryAJ.CreateChannel
             ' Table 0 holds the line items, table 1 the single header row and table 2 the tax code
             ' totals.
-            ds = chn1.rjNoteJrCopyLoad(m_RecordID, getSourceID, My.Settings.UserID, m_UserS)
-            CType(chn1, ICommunicationObject).Close()
+            Try
+                ds = chn1.rjNoteJrCopyLoad(m_RecordID, getSourceID, My.Settings.UserID, m_UserS)
+                CType(chn1, ICommunicationObject).Close()
+            Catch
+                CType(chn1, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' InvoiceID stays in the table for the invoice links but is marked Hidden, so no
             ' column header is made for it.
             ds.Tables(0).Columns("InvoiceID").ColumnMapping = MappingType.Hidden
@@ -965,6 +976,8 @@ ext:
             skey3.SetValue("decimals", chkDecimals.IsChecked.ToString)
             skey3.SetValue("filepath", filePath)
             skey3.Close()
+            skey2.Close()
+            skey.Close()
 
         Catch
         End Try
