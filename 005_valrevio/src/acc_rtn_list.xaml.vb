@@ -334,7 +334,7 @@ Partial Public Class AccountReturnPage
             getHdrPlus(CInt(dtSearchHistory.Rows(0).Item("AccountNo")), "", 0)
         ElseIf m_AccountID > 0 Then
             getHdrPlus(m_AccountID, "", 0)
-        ElseIf m_AccountID > 0 Then
+        Else
             getHdrPlus(0, 0, 0)
         End If
     End Sub
@@ -381,6 +381,7 @@ Partial Public Class AccountReturnPage
             'just clears it setting to null when form loaded 20090519
         End If
         Dim i As Integer = cmbSearchIndex.SelectedIndex
+        If i < 0 Then Exit Sub
         ' The combo shows dtSearchHistory.DefaultView unsorted, so the combo index is also the row
         ' index in the table.
         getHdrPlus(CInt(dtSearchHistory.Rows(i).Item("AccountNo")), "", 0)
@@ -692,12 +693,13 @@ Partial Public Class AccountReturnPage
     End Sub
 
     Private Function loadMonthlySales(ByVal gl As gartara.serviceDataContracts.glData) As Boolean
+        Dim dbsales As gartara.ISales = Nothing
         Try
             ' Without an account no service call is made and the lines grid keeps its previous
             ' contents.
             If m_AccountID = 0 Then Return False
             Me.Cursor = Cursors.Wait
-            Dim dbsales As gartara.ISales = globals3.ChannelFactoryS.CreateChannel
+            dbsales = globals3.ChannelFactoryS.CreateChannel
             m_dtLines = dbsales.rptSalesShipmentsPeriod(gl, 21, m_AccountID, "", 0, My.Settings.UserID, m_UserS).Tables(0)
             CType(dbsales, Channels.IChannel).Close()
             m_dtLines.Columns("WorkOrderID").ColumnMapping = MappingType.Hidden
@@ -711,6 +713,8 @@ Partial Public Class AccountReturnPage
             Next
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If dbsales IsNot Nothing Then CType(dbsales, Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , Error - Unable to read order history "
             WriteMsg(msg, ex, False)
             Return False
@@ -719,16 +723,19 @@ Partial Public Class AccountReturnPage
     End Function
 
     Private Function loadMonthlyReceiving(ByVal gl As gartara.serviceDataContracts.glData) As Boolean
+        Dim dbdbr As gartara.IOperations = Nothing
         Try
             If m_AccountID = 0 Then Return False
             Me.Cursor = Cursors.Wait
-            Dim dbdbr As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+            dbdbr = globals2.ChannelFactoryOp.CreateChannel
             m_dtLines = dbdbr.rptPurchasingPeriod(gl, 21, "", m_AccountID, "all", My.Settings.UserID, m_UserS)
             CType(dbdbr, Channels.IChannel).Close()
             m_dtLines.Columns("JobNoID").ColumnMapping = MappingType.Hidden
 
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If dbdbr IsNot Nothing Then CType(dbdbr, Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , Error - Unable to read order history "
             WriteMsg(msg, ex, False)
             Return False
@@ -891,9 +898,10 @@ Partial Public Class AccountReturnPage
     Private Function validateDefaultReceiving(ByVal defaultPlantID As Integer, ByVal defaultLocation As String, _
                                               ByVal LocTypeID As Integer) As Boolean
         Dim dt As DataTable = New DataTable
+        Dim dbStockC As gartara.ICompany = Nothing
         Try
             Dim rowPreview As DataRow
-            Dim dbStockC As gartara.ICompany = ChannelFactoryC.CreateChannel
+            dbStockC = ChannelFactoryC.CreateChannel
             For Each rowPreview In dtPreview.Rows
                 rowPreview.ClearErrors()
                 dt = dbStockC.ItemLocationVerify(rowPreview.Item("ItemNumber"), defaultLocation,
@@ -906,6 +914,7 @@ Partial Public Class AccountReturnPage
                         MessageBox.Show("Unable to add new location record for: " + rowPreview.Item("ItemNumber").ToString, Me.Title, MessageBoxButton.OK)
                         ' A failed insert stops here. Rows handled earlier keep the location they
                         ' were given.
+                        CType(dbStockC, Channels.IChannel).Close()
                         Return False
                     End If
                     dt = dbStockC.ItemLocationVerify(rowPreview.Item("ItemNumber"), defaultLocation,
@@ -926,6 +935,7 @@ Partial Public Class AccountReturnPage
 
             CType(dbStockC, Channels.IChannel).Close()
         Catch ex As Exception
+            If dbStockC IsNot Nothing Then CType(dbStockC, Channels.IChannel).Abort()
             Dim msg As String = Me.Title & " , Error  - unable to fill default locations "
             WriteMsg(msg, ex, False)
             Return False
@@ -946,6 +956,7 @@ Partial Public Class AccountReturnPage
 
     Private Function validatePreview() As Boolean
 
+        Dim dbStockC As gartara.ICompany = Nothing
         Try
             If dtPreview.Rows.Count = 0 Then Return False
             Me.Cursor = Cursors.Wait
@@ -959,7 +970,8 @@ Partial Public Class AccountReturnPage
             Dim invalidItems As Integer
             Dim invalidLocations As Integer
             Dim invalidDbr As Integer
-            Dim dbStockC As gartara.ICompany = ChannelFactoryC.CreateChannel
+            Dim invalidQty As Integer
+            dbStockC = ChannelFactoryC.CreateChannel
             For Each rowPreview In dtPreview.Rows
                 ' Errors are cleared first so that each run reports only the current problems.
                 ' Nulls are normalized so the string and number checks below do not fail on
@@ -983,6 +995,7 @@ Partial Public Class AccountReturnPage
 
                 If isWholeNumberPlusZero.valid(CStr(rowPreview.Item("Quantity"))) = False Then
                     rowPreview.SetColumnError("Quantity", "Stock Quantity must be a number ")
+                    invalidQty += 1
                 End If
 
                 If IsDBNull(rowPreview.Item("Warehouse")) Then rowPreview.Item("Warehouse") = ""
@@ -992,7 +1005,7 @@ Partial Public Class AccountReturnPage
                     rowPreview.SetColumnError("Warehouse", "Invalid Warehouse ")
                 Else
                     dt = dbStockC.ItemLocationVerify(rowPreview.Item("ItemNumber"), rowPreview.Item("Location"),
-                                                     dtWareHouse.Rows(index).Item("PlantID"), 0,
+                                                     dtv2(index).Item("PlantID"), 0,
                                                      My.Settings.UserID, m_UserS)
                     If dt.Rows.Count = 0 Then
                         invalidLocations = invalidLocations + 1
@@ -1041,12 +1054,15 @@ Partial Public Class AccountReturnPage
             End If
 
             dtPreview.AcceptChanges()
-            ' Any invalid item, location or debit quantity makes the method return False, which
-            ' stops a save.
+            ' Any invalid item, quantity, location or debit quantity makes the method return
+            ' False, which stops a save.
             If invalidItems > 0 Then Return False
             If invalidLocations > 0 Then Return False
             If invalidDbr > 0 Then Return False
+            If invalidQty > 0 Then Return False
         Catch ex As Exception
+            If dbStockC IsNot Nothing Then CType(dbStockC, Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             WriteMsg(UnableToValidate(Me.Title), ex, False)
             Return False
         End Try
