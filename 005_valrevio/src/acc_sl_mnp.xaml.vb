@@ -137,7 +137,17 @@ Partial Public Class ActivitySummaryPage2
                 Grid.SetColumnSpan(grid1, 2)
                 mainGrid.Children.Add(grid1)
 
-            Catch : End Try
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                Dim parentPanel As Panel = TryCast(grid1.Parent, Panel)
+                If parentPanel IsNot mainGrid Then
+                    If parentPanel IsNot Nothing Then parentPanel.Children.Remove(grid1)
+                    Grid.SetRow(grid1, 2)
+                    Grid.SetColumn(grid1, 1)
+                    Grid.SetColumnSpan(grid1, 2)
+                    mainGrid.Children.Add(grid1)
+                End If
+            End Try
 
         End If
     End Sub
@@ -154,9 +164,14 @@ Partial Public Class ActivitySummaryPage2
             Dim serviceX As gartara.IAccounts
             serviceX = globals4.ChannelFactoryA.CreateChannel
 
-            dsRecords = serviceX.activitySummarySL(My.Settings.AccountID, My.Settings.UserID, globals1.m_UserS)
+            Try
+                dsRecords = serviceX.activitySummarySL(My.Settings.AccountID, My.Settings.UserID, globals1.m_UserS)
 
-            CType(serviceX, System.ServiceModel.Channels.IChannel).Close()
+                CType(serviceX, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(serviceX, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             If dsRecords.Tables.Count > 0 Then
 
