@@ -14,6 +14,7 @@ Partial Public Class AccountIndexDialog
     Public isCustomer As Boolean = True
     Public retnAccountID As Integer
     Dim m_inputSearchStr As String = ""
+    Dim m_searchByUserName As Integer = -1
     Public retnAccountName As String
     Public retnCurrencySymbol As String
     Public retnCurrencyID As Integer
@@ -25,14 +26,7 @@ Partial Public Class AccountIndexDialog
     Public Sub New(ByVal AccountSearch As String, Optional ByVal searchByUserName As Integer = -1)
 
         InitializeComponent()
-        ' The key name includes isCustomer, so customer and supplier dialogs keep separate
-        ' settings. The stored string "True" or "False" converts back with Convert.ToBoolean; if
-        ' the value is missing, the default 0 gives False.
-        Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & "_" & isCustomer.ToString(), True)
-        If key IsNot Nothing Then
-            chkUserName.IsChecked = Convert.ToBoolean(key.GetValue("username", 0))
-            key.Close()
-        End If
+        m_searchByUserName = searchByUserName
 
         ' -1 keeps the stored setting, 0 forces a name or number search and 1 forces a user-name
         ' search.
@@ -52,6 +46,17 @@ Partial Public Class AccountIndexDialog
             ' findIndex finishes and sets lf to 1.
             lf = 0
             loadOEStat99()
+
+            ' The key name includes isCustomer, so customer and supplier dialogs keep separate
+            ' settings. The stored string "True" or "False" converts back with Convert.ToBoolean; if
+            ' the value is missing, the default 0 gives False.
+            If m_searchByUserName = -1 Then
+                Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & "_" & isCustomer.ToString(), True)
+                If key IsNot Nothing Then
+                    chkUserName.IsChecked = Convert.ToBoolean(key.GetValue("username", 0))
+                    key.Close()
+                End If
+            End If
 
             ' With no history the search falls back to "0"; otherwise it reruns the most recent
             ' entry, which storeSearchValue keeps at index 0.
@@ -188,7 +193,10 @@ Partial Public Class AccountIndexDialog
         If lf = 0 Then Exit Sub
 
 
+        Dim byUserName = chkUserName.IsChecked
+        chkUserName.IsChecked = False
         findIndex(cmbSearchIndex.SelectedValue)
+        chkUserName.IsChecked = byUserName
 
         e.Handled = True
     End Sub
@@ -275,6 +283,8 @@ Partial Public Class AccountIndexDialog
         Catch ex As Exception
             Dim failString As String = Me.Title & " , Error  - unable to find value "
             ErrorLog.WriteMsg(failString, ex, False)
+            Me.Cursor = Cursors.Arrow
+            lf = 1
         End Try
 
 
@@ -346,6 +356,8 @@ Partial Public Class AccountIndexDialog
                 Dim key3 As RegistryKey = key2.CreateSubKey(Me.Name & "_" & isCustomer.ToString())
                 key3.SetValue("username", chkUserName.IsChecked.ToString)
                 key3.Close()
+                key2.Close()
+                key1.Close()
             End If
         Catch ex As Exception
 
