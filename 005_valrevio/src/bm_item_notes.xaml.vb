@@ -239,6 +239,7 @@ Partial Public Class ItemNotesPage
 
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToLoad(Me.Title, "List"), ex, False)
         End Try
     End Sub
@@ -292,13 +293,14 @@ Partial Public Class ItemNotesPage
         e.Handled = True
     End Sub
     Private Sub loadRecords()
+        Dim ws As IOperations = Nothing
         Try
             Dim dat As New serviceDataContracts.glData
             ' When settings.DateInterval returns False, nothing is loaded and the list keeps its
             ' previous rows.
             If settings.DateInterval(DatePickerTransaction, dat, Convert.ToBoolean(chkMonthInterval.IsChecked), fromDate, tillDate, False) = False Then Exit Sub
 
-            Dim ws As IOperations = globals2.ChannelFactoryOp.CreateChannel
+            ws = globals2.ChannelFactoryOp.CreateChannel
             ' The filter index is passed as is, so the combo's item order must match what
             ' bmRevisionsLoad expects.
             dtrecords = ws.bmRevisionsLoad(txtSelectedItem.Text, cmbFilter.SelectedIndex, chkShowAll.IsChecked, dat, My.Settings.UserID, m_UserS)
@@ -315,6 +317,7 @@ Partial Public Class ItemNotesPage
             txtInterval.Text = pelrirex.Strings1.DateInterval(DateCaption(fromDate, tillDate))
             DatePickerTransaction.Focus()
         Catch ex As Exception
+            If ws IsNot Nothing Then CType(ws, System.ServiceModel.Channels.IChannel).Abort()
             ErrorLog.WriteMsg(UnableToLoad(Title), ex, False)
         End Try
     End Sub
@@ -347,6 +350,8 @@ Partial Public Class ItemNotesPage
             rk = rkApp.CreateSubKey(Name)
             rk.SetValue("month", chkMonthInterval.IsChecked.ToString)
             rk.Close()
+            rkApp.Close()
+            rkSoftware.Close()
 
         Catch ex As Exception
         End Try
