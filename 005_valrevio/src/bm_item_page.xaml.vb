@@ -319,6 +319,7 @@ Partial Public Class BomItemPage
 
     Private Sub getchildItems()
         Dim I As Integer
+        Dim ops As IOperations = Nothing
         Try
             If lf = 0 Then Exit Sub
             pagerowstartcount = 0
@@ -327,7 +328,7 @@ Partial Public Class BomItemPage
             ' page.
             Dim iSortOrder As String = "no"
             Cursor = Cursors.Wait
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             dtRecords = ops.bmLoad(txtSelectedItem.Text, iSortOrder, My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
             For I = 0 To dtRecords.Rows.Count - 1
@@ -341,6 +342,8 @@ Partial Public Class BomItemPage
             AssyValue1()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title, "List"), ex, False)
         End Try
     End Sub
