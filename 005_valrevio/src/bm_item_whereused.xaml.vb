@@ -160,6 +160,7 @@ Public Class WhereUsedPage
             loadRecords()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Title, "List"), ex, False)
         End Try
     End Sub
@@ -233,9 +234,10 @@ Public Class WhereUsedPage
         MyTextBlock.TextDecorations = Nothing
     End Sub
     Private Sub loadRecords()
+        Dim ocontract As IOperations = Nothing
         Try
             ' A fresh channel is opened for each call and closed once the table arrives.
-            Dim ocontract As IOperations = ChannelFactoryOp.CreateChannel()
+            ocontract = ChannelFactoryOp.CreateChannel()
             dtrecords = ocontract.bmWhereUsed(txtSelectedItem.Text, My.Settings.UserID, m_UserS)
             CType(ocontract, ICommunicationObject).Close()
             lv1.ItemsSource = dtrecords.DefaultView
@@ -243,6 +245,7 @@ Public Class WhereUsedPage
             lblCaptionText.Text = Strings1.RecordsFound(lv1.Items.Count)
             txtStock.Text = ""
         Catch ex As Exception
+            If ocontract IsNot Nothing Then CType(ocontract, ICommunicationObject).Abort()
             WriteMsg(StringsE.UnableToLoad(Title), ex, False)
         End Try
     End Sub
@@ -262,10 +265,11 @@ Public Class WhereUsedPage
         ' MessageBoxResult.OK has the value 1, so only OK goes on; Cancel or closing the box
         ' leaves the record alone.
         If x = 1 Then
+            Dim ocontract As IOperations = Nothing
             Try
                 Dim y As Integer
                 Me.Cursor = Cursors.Wait
-                Dim ocontract As IOperations = ChannelFactoryOp.CreateChannel()
+                ocontract = ChannelFactoryOp.CreateChannel()
                 y = ocontract.bmRecordUpdate(_reference, txtSelectedItem.Text, 0, "delete", My.Settings.UserID, m_UserS)
                 CType(ocontract, ICommunicationObject).Close()
                 Me.Cursor = Cursors.Arrow
@@ -281,6 +285,8 @@ Public Class WhereUsedPage
                     lblCaptionText.Text = _reference + " - " + txtSelectedItem.Text + "  " + Strings1.RecordDeleted
                 End If
             Catch ex As Exception
+                If ocontract IsNot Nothing Then CType(ocontract, ICommunicationObject).Abort()
+                Me.Cursor = Cursors.Arrow
                 WriteMsg(StringsE.UnableToDelete(Title), ex, False)
             End Try
         End If
