@@ -16,7 +16,12 @@ Partial Public Class ItemSalePricesPage
             Dim Sales = ChannelFactoryS.CreateChannel
             ' The period flag is the inverse of the six-month box, so unticking it asks for daily
             ' rows. The series below must then bind to Day rather than Month.
-            m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "order_entry", My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "order_entry", My.Settings.UserID, m_UserS)
+            Catch
+                CType(Sales, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             ' The channel is closed right after the call. The series bind only to the returned
             ' table, not to the channel.
             CType(Sales, System.ServiceModel.IClientChannel).Close()
@@ -81,7 +86,12 @@ Partial Public Class ItemSalePricesPage
             Dim Sales = ChannelFactoryS.CreateChannel
             ' Index 2 draws Min and Max as lines and Average as columns, all from the
             ' "sale_prices" data.
-            m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "sale_prices", My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "sale_prices", My.Settings.UserID, m_UserS)
+            Catch
+                CType(Sales, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Sales, System.ServiceModel.IClientChannel).Close()
 
             ' MinPrice, AvgPrice and MaxPrice must match the columns returned for "sale_prices".
@@ -135,7 +145,12 @@ Partial Public Class ItemSalePricesPage
             ' Indexes 3 and 4 both request "shipping_value": 3 charts Total against Invoiced and 4
             ' charts Quantity against Lines. Neither sets m_SelectCustomer, so it keeps whatever
             ' value the previous chart left.
-            m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "shipping_value", My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "shipping_value", My.Settings.UserID, m_UserS)
+            Catch
+                CType(Sales, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Sales, System.ServiceModel.IClientChannel).Close()
 
             Dim columnSeriesProduction1 As New ColumnSeries() With {.Title = "Value (" & currencySymbol & ")", .DependentValueBinding = New System.Windows.Data.Binding("Total"), .DataPointStyle = CType(Me.Resources("DataPointColumnBlueTotal"), Style)}
@@ -161,7 +176,12 @@ Partial Public Class ItemSalePricesPage
 
         ElseIf cmbItemUsageChart.SelectedIndex = 4 Then
             Dim Sales = ChannelFactoryS.CreateChannel
-            m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "shipping_value", My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "shipping_value", My.Settings.UserID, m_UserS)
+            Catch
+                CType(Sales, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Sales, System.ServiceModel.IClientChannel).Close()
 
             ' Binds to Quantity, whereas index 1 binds to TotalQuantity. Each name must match the
@@ -192,7 +212,12 @@ Partial Public Class ItemSalePricesPage
             Dim Operations = ChannelFactoryOp.CreateChannel
             ' The operations call takes the report name before the account, which is the reverse
             ' of loadSalesTrends, so keep the argument order when editing.
-            m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "sales_turnaround", accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "sales_turnaround", accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Catch
+                CType(Operations, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Operations, System.ServiceModel.IClientChannel).Close()
 
             Dim columnSeriesProduction12 As New ColumnSeries()
@@ -253,7 +278,12 @@ Partial Public Class ItemSalePricesPage
             Dim Operations = ChannelFactoryOp.CreateChannel
             ' The report key "skx" is sent exactly as written and must match what the service
             ' expects.
-            m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "skx", accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "skx", accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Catch
+                CType(Operations, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Operations, System.ServiceModel.IClientChannel).Close()
 
             'create each series, setting style and independent and dependent values
@@ -291,7 +321,12 @@ Partial Public Class ItemSalePricesPage
             m_SelectCustomer = True
             Dim Operations = ChannelFactoryOp.CreateChannel
             ' Passes 0 where other charts pass accountID.
-            m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "shippedlines_grossprofit", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "shippedlines_grossprofit", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Catch
+                CType(Operations, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Operations, System.ServiceModel.IClientChannel).Close()
 
             ' The column is added only when the returned table lacks it, because adding a column
@@ -363,7 +398,12 @@ Partial Public Class ItemSalePricesPage
             Dim Operations = ChannelFactoryOp.CreateChannel
             ' Indexes 8 and 9 fetch the same "item_stock_value" data: 8 charts StockValue and 9
             ' charts Stock.
-            m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "item_stock_value", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "item_stock_value", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Catch
+                CType(Operations, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Operations, System.ServiceModel.IClientChannel).Close()
 
             Dim columnSeriesRMVAL As New ColumnSeries() With
@@ -384,7 +424,12 @@ Partial Public Class ItemSalePricesPage
         ElseIf cmbItemUsageChart.SelectedIndex = 9 Then
             m_SelectCustomer = False
             Dim Operations = ChannelFactoryOp.CreateChannel
-            m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "item_stock_value", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Try
+                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "item_stock_value", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+            Catch
+                CType(Operations, System.ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
             CType(Operations, System.ServiceModel.IClientChannel).Close()
 
             Dim columnSeriesRMQty As New ColumnSeries() With
