@@ -242,6 +242,7 @@ Partial Public Class AddressEditWindow
 
 
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        Dim wsCompany As gartara.ICompany = Nothing
         Try
             ' Zero means no stored address is loaded, so there is nothing to update.
             If m_AddressID <> 0 Then
@@ -249,7 +250,6 @@ Partial Public Class AddressEditWindow
                     dtAddresses.AcceptChanges()
                     Me.Cursor = Cursors.Wait
                     Dim ret As Boolean
-                    Dim wsCompany As gartara.ICompany
                     wsCompany = ChannelFactoryC.CreateChannel
                     ' Sends the text box values; dtAddresses is not changed by an update.
                     ret = wsCompany.address_update(m_AddressID, txtAddLine1.Text, txtAddLine2.Text, txtAddLine3.Text, _
@@ -283,11 +283,14 @@ Partial Public Class AddressEditWindow
                 End If
             End If
         Catch ex As Exception
+            If wsCompany IsNot Nothing Then CType(wsCompany, System.ServiceModel.Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToUpdateRecord(Me.Title), ex, False)
         End Try
     End Sub
 
     Private Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        Dim wsCompany As gartara.ICompany = Nothing
         Try
             Dim ret As String
             ret = MessageBox.Show("Delete address?", "Addresses Update", MessageBoxButton.OKCancel, MessageBoxImage.Question)
@@ -295,7 +298,6 @@ Partial Public Class AddressEditWindow
             If ret = 1 Then
                 Me.Cursor = Cursors.Wait
                 Dim success As Boolean
-                Dim wsCompany As gartara.ICompany
                 wsCompany = ChannelFactoryC.CreateChannel
                 success = wsCompany.address_delete(m_AddressID, My.Settings.UserID, m_UserS)
                 CType(wsCompany, System.ServiceModel.Channels.IChannel).Close()
@@ -309,12 +311,17 @@ Partial Public Class AddressEditWindow
                     isUpdated = True
                     clearCache()
                     m_AddressID = -1
+                    btnUpdate.Visibility = Windows.Visibility.Collapsed
+                    sep2.Visibility = Windows.Visibility.Collapsed
+                    btnDelete.Visibility = Windows.Visibility.Collapsed
                 Else
                     txtCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer
                 End If
                 Me.Cursor = Cursors.Arrow
             End If
         Catch ex As Exception
+            If wsCompany IsNot Nothing Then CType(wsCompany, System.ServiceModel.Channels.IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToDelete(Me.Title), ex, False)
         End Try
 
@@ -324,11 +331,11 @@ Partial Public Class AddressEditWindow
     Private Sub btnSaveNew_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         If verifyData(True) = True Then
             Me.Cursor = Cursors.Wait
+            Dim Address As gartara.ICompany = Nothing
             Try
                 ' The first address saved for a type is made the default; an existing tick is
                 ' never cleared here.
                 setDefaultShipAddress(TypeID)
-                Dim Address As gartara.ICompany
                 Address = ChannelFactoryC.CreateChannel
 
                 m_AddressID = Address.address_insert(EntityType, m_AccountID, txtAddLine1.Text, txtAddLine2.Text, txtAddLine3.Text, _
@@ -342,10 +349,14 @@ Partial Public Class AddressEditWindow
                     clearCache()
                 Else
                     txtCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer
+                    Me.Cursor = Cursors.Arrow
                     Exit Sub
                 End If
             Catch ex As Exception
+                If Address IsNot Nothing Then CType(Address, System.ServiceModel.Channels.IChannel).Abort()
+                Me.Cursor = Cursors.Arrow
                 ErrorLog.WriteMsg(pelrirex.StringsE.UnableToSaveRecord(Me.Title), ex, False)
+                Exit Sub
             End Try
             Me.Cursor = Cursors.Arrow
 
@@ -375,6 +386,7 @@ Partial Public Class AddressEditWindow
             dSelectedRowSource = dtAddresses.Rows(i)
             dSelectedRow.ImportRow(dSelectedRowSource)
             Me.DataContext = dSelectedRow
+            AdrIndex = i
             updateModeSetup(i)
             e.Handled = True
 
