@@ -106,28 +106,32 @@ Partial Public Class AttributeSettingsPage
     End Function
     '   called on-demand
     Private Sub loadAttributesCacheOE()
+        Dim o As ICompany = Nothing
         Try
             ' An empty Tables collection means the set was never loaded or was cleared after an
             ' insert. Otherwise the page keeps what it has and makes no call. btnRefresh flushes
             ' AttributeCache only, so it does not empty this set.
             If dsOeCache.Tables.Count = 0 Then
-                Dim o As ICompany = ChannelFactoryC.CreateChannel
+                o = ChannelFactoryC.CreateChannel
                 dsOeCache = o.oeAttributesload(True).Copy
                 CType(o, Global.System.ServiceModel.ICommunicationObject).Close()
             End If
         Catch ex As Exception
+            If o IsNot Nothing Then CType(o, Global.System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Sales Attributes"), ex, False)
         End Try
     End Sub
     '   called on-demand
     Private Sub loadCustomerTypesStatusRegion()
+        Dim o As ICompany = Nothing
         Try
             If dsCustTypeStatus.Tables.Count = 0 Then
-                Dim o As ICompany = ChannelFactoryC.CreateChannel
+                o = ChannelFactoryC.CreateChannel
                 dsCustTypeStatus = o.getAttributesCU(True).Copy
                 CType(o, Global.System.ServiceModel.ICommunicationObject).Close()
             End If
         Catch ex As Exception
+            If o IsNot Nothing Then CType(o, Global.System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Customer Attributes"), ex, False)
         End Try
     End Sub
@@ -343,12 +347,13 @@ Partial Public Class AttributeSettingsPage
 #Region "Admin Attribute Table Maintenance"
     '   this routine removes the admin attribute key from the listbox when 1) ADMIN user use is stopped
     Private Function adminAttributeRemove(SelectedValue As Integer, type As String) As Boolean
+        Dim o As ICompany = Nothing
         Try
             ' Without the permission this returns False and shows no message, and the caller
             ' simply stops.
             If Not UserPermissions.CompanySettingsUpdate Then Return False
             Dim intRet As Integer
-            Dim o As ICompany = ChannelFactoryC.CreateChannel
+            o = ChannelFactoryC.CreateChannel
             intRet = o.removeTypeAttribute(SelectedValue, type, My.Settings.UserID, m_UserS)  '   removes rejects and hides dependant material sizing
             CType(o, Global.System.ServiceModel.ICommunicationObject).Close()
             ' A server result of 0 means the change was not applied.
@@ -357,6 +362,7 @@ Partial Public Class AttributeSettingsPage
                 Return False
             End If
         Catch ex As Exception
+            If o IsNot Nothing Then CType(o, Global.System.ServiceModel.ICommunicationObject).Abort()
             Dim strMsg As String = Me.Title & " , Error - unable to remove " & type
             ErrorLog.WriteMsg(strMsg, ex, False)
             Return False
@@ -366,10 +372,11 @@ Partial Public Class AttributeSettingsPage
     '   UPDATE: all current records with same or different code name (only)
     '   used by product update button and product delete button
     Private Function adminAttributeUpdate(SelectedValue As Integer, type As String, Description As String, Value As Decimal, Code As String) As Boolean
+        Dim o As ICompany = Nothing
         Try
             If Not UserPermissions.CompanySettingsUpdate Then Return False
             Dim intRet As Integer
-            Dim o As ICompany = ChannelFactoryC.CreateChannel
+            o = ChannelFactoryC.CreateChannel
             ' CStr formats with the current culture. 12.5 is sent as "12.5", or as "12,5" where
             ' the comma is the decimal separator. Tabs without a cost send 0, which becomes "0".
             intRet = o.updateTypeAttribute(SelectedValue, type, Description, CStr(Value), Code, My.Settings.UserID, m_UserS)  '   replaces prior recordset with new 'GENERIC' ID, name and code
@@ -379,6 +386,7 @@ Partial Public Class AttributeSettingsPage
                 Return False
             End If
         Catch ex As Exception
+            If o IsNot Nothing Then CType(o, Global.System.ServiceModel.ICommunicationObject).Abort()
             Dim strMsg As String = Me.Title & " , Error - unable to update " & type
             ErrorLog.WriteMsg(strMsg, ex, False)
             Return False
@@ -388,10 +396,11 @@ Partial Public Class AttributeSettingsPage
     '   called by Button_NewClick routine
     Private Function adminAttributeInsert(SelectedValue As String, tableName As String, value As Decimal, Code As String) As Boolean
 
+        Dim o As ICompany = Nothing
         Try
             If Not UserPermissions.CompanySettingsUpdate Then Return False
             Dim intRet As Integer
-            Dim o As ICompany = ChannelFactoryC.CreateChannel
+            o = ChannelFactoryC.CreateChannel
             '   assume empty code to  be set by above routine
             intRet = o.attribInsert(My.Settings.UserID, m_UserS, SelectedValue, tableName, value, Code)
             CType(o, Global.System.ServiceModel.ICommunicationObject).Close()
@@ -400,6 +409,7 @@ Partial Public Class AttributeSettingsPage
                 Return False
             End If
         Catch ex As Exception
+            If o IsNot Nothing Then CType(o, Global.System.ServiceModel.ICommunicationObject).Abort()
             Dim strMsg As String = Me.Title & " , Error - unable to insert new " & SelectedValue
             ErrorLog.WriteMsg(strMsg, ex, False)
             Return False
@@ -536,8 +546,8 @@ Partial Public Class AttributeSettingsPage
                     End If
                     ' Emptying Tables is what makes loadAttributesCacheOE fetch again in the
                     ' loadPage call below, so the new method shows with its server ID.
-                    dsOeCache.Tables.Clear()
                     If Not adminAttributeInsert(txtCodeName.Text, "disp_methods", CDec(txtCode.Text), txtCode2.Text) Then Exit Sub
+                    dsOeCache.Tables.Clear()
                     '   verify if code name exists already
                 Case Is = "TabPageMaterial"
                     Dim strCodeName As String
@@ -549,10 +559,10 @@ Partial Public Class AttributeSettingsPage
                             Exit Sub
                         End If
                     Next
-                    ' Emptying the set before the insert means the loadPage below binds to a fresh
+                    ' Emptying the set after the insert means the loadPage below binds to a fresh
                     ' server copy that includes the new row.
-                    dsAttributesCache.Tables.Clear()
                     If Not adminAttributeInsert(txtCodeName.Text, "inv_mat", 0, "") Then Exit Sub
+                    dsAttributesCache.Tables.Clear()
                 Case Is = "TabPageInventory2"
                     Dim strCodeName As String
                     For n As Int32 = 0 To dsAttributesCache.Tables(6).Rows.Count - 1       'test for name duplicates
@@ -563,8 +573,8 @@ Partial Public Class AttributeSettingsPage
                             Exit Sub
                         End If
                     Next
-                    dsAttributesCache.Tables.Clear()
                     If Not adminAttributeInsert(txtCodeName.Text, "inv_brd", 0, "") Then Exit Sub
+                    dsAttributesCache.Tables.Clear()
                 Case Is = "TabPageCustomerRegion"
                     If txtCodeName.Text = "" Then Exit Sub
                     For n As Int32 = 0 To dsCustTypeStatus.Tables(2).Rows.Count - 1       'test for name duplicates
@@ -576,8 +586,8 @@ Partial Public Class AttributeSettingsPage
                     Next
                     ' Emptying Tables is what makes loadCustomerTypesStatusRegion fetch again in
                     ' loadPage, so the new region appears.
-                    dsCustTypeStatus.Tables.Clear()
                     If Not adminAttributeInsert(txtCodeName.Text, "cu_rg", 0, "") Then Exit Sub
+                    dsCustTypeStatus.Tables.Clear()
                 Case Is = "TabPageProduction"
                     If txtCode.Text = "" Then
                         MsgBox("Enter code", MsgBoxStyle.OkOnly, Me.Title)
@@ -594,8 +604,8 @@ Partial Public Class AttributeSettingsPage
                             Exit Sub
                         End If
                     Next
-                    dsAttributesCache.Tables.Clear()
                     If Not adminAttributeInsert(txtCodeName.Text, "inv_dc_ty", 0, txtCode.Text) Then Exit Sub
+                    dsAttributesCache.Tables.Clear()
             End Select
             ' The reload brings the new entry back with its server-assigned ID, which update and
             ' delete need.
