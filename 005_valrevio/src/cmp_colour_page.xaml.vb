@@ -145,10 +145,15 @@ Partial Public Class ColourCodePage
             Dim cso As ICompany = ChannelFactoryC.CreateChannel
             Dim iuop As Integer
 
-            iuop = cso.clrUpdate(CodesGrid.SelectedValue, drv("Code"), drv("CodeName"),
-                               updateAction,
-                               My.Settings.UserID, m_UserS)
-            CType(cso, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                iuop = cso.clrUpdate(CodesGrid.SelectedValue, drv("Code"), drv("CodeName"),
+                                   updateAction,
+                                   My.Settings.UserID, m_UserS)
+                CType(cso, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(cso, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             ' A result of 0 means the server did not apply the change. The row stays Modified, so
             ' the unsaved-changes prompt still appears on navigation.
@@ -315,11 +320,16 @@ Partial Public Class ColourCodePage
 
             ' CodeID 0 with "insert" asks the server for a new code. A positive result is the new
             ' CodeID.
-            iuop = cso.clrUpdate(0,
-                                 txtNewUom.Text, "", "insert",
-                                 My.Settings.UserID, m_UserS)
+            Try
+                iuop = cso.clrUpdate(0,
+                                     txtNewUom.Text, "", "insert",
+                                     My.Settings.UserID, m_UserS)
 
-            CType(cso, System.ServiceModel.Channels.IChannel).Close()
+                CType(cso, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(cso, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             Dim dr As DataRow
 
             If iuop > 0 Then
