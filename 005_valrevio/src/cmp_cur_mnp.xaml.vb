@@ -110,12 +110,18 @@ Partial Public Class ForeignAgeingLossGainPage
 #Region "FORM FUNCTIONS"
     Private Sub loadpage()
         Dim i As ICompany = ChannelFactoryC.CreateChannel()
-        ' Only the first table of the returned data set is kept; copy, print and Excel all read
-        ' m_dtRecords, so they show whatever this call last returned.
-        m_dtRecords = i.CurrencyForeignAgeingInvoicesGainLoss(My.Settings.UserID, Globals1.m_UserS).Tables(0)
-        ' The service channel is closed through IChannel once the data set has been read.
         Dim proxy As IChannel = CType(i, IChannel)
-        proxy.Close()
+        Try
+            ' Only the first table of the returned data set is kept; copy, print and Excel all read
+            ' m_dtRecords, so they show whatever this call last returned.
+            m_dtRecords = i.CurrencyForeignAgeingInvoicesGainLoss(My.Settings.UserID, Globals1.m_UserS).Tables(0)
+            ' The service channel is closed through IChannel once the data set has been read.
+            proxy.Close()
+        Catch ex As Exception
+            proxy.Abort()
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
+            Exit Sub
+        End Try
         lv1.DataContext = m_dtRecords
         ' Replaces the user text that statBarSettings set, because loadpage runs after it in
         ' Page_Loaded.
