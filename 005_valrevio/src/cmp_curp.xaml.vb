@@ -175,8 +175,13 @@ Public Class CurrencyPage
 
             Dim ds As New DataSet
             Dim currencyClient As gartara.ICompany = ChannelFactoryC.CreateChannel()
-            ds = currencyClient.getCurrencies(My.Settings.UserID, m_UserS)
-            CType(currencyClient, ICommunicationObject).Close()
+            Try
+                ds = currencyClient.getCurrencies(My.Settings.UserID, m_UserS)
+                CType(currencyClient, ICommunicationObject).Close()
+            Catch
+                CType(currencyClient, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             ' Clone copies only the schema. Base currency rows are left out of the grid and shown
             ' in the header instead.
@@ -228,8 +233,13 @@ Public Class CurrencyPage
 
             Dim id As Integer
             Dim currencyClient As gartara.ICompany = ChannelFactoryC.CreateChannel()
-            id = currencyClient.CurrencyUpdate(dg1.SelectedValue, drw("CurrencySymbol"), drw("ConversionRate"), "update", My.Settings.UserID, m_UserS)
-            CType(currencyClient, ICommunicationObject).Close()
+            Try
+                id = currencyClient.CurrencyUpdate(dg1.SelectedValue, drw("CurrencySymbol"), drw("ConversionRate"), "update", My.Settings.UserID, m_UserS)
+                CType(currencyClient, ICommunicationObject).Close()
+            Catch
+                CType(currencyClient, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             ' The server returns 0 when the update fails.
             If id = 0 Then
@@ -299,9 +309,9 @@ Public Class CurrencyPage
         Dim CurrencyID As Integer = dg1.SelectedValue
         If Not deleteRecord(CurrencyID) Then Exit Sub
 
+        drw.Row.Delete()
         drw.Row.AcceptChanges()
         m_update = True
-        m_dtCurrency.AcceptChanges()
         lblCaptionText.Text = Strings1.RecordDeleted(q)
     End Sub
 
@@ -311,10 +321,16 @@ Public Class CurrencyPage
             Dim currencyClient As gartara.ICompany = ChannelFactoryC.CreateChannel()
             ' Delete goes through CurrencyUpdate with the "delete" action. The symbol and rate
             ' passed with it are placeholders.
-            id = currencyClient.CurrencyUpdate(CurrencyID, "", 0, "delete", My.Settings.UserID, m_UserS)
-            CType(currencyClient, ICommunicationObject).Close()
+            Try
+                id = currencyClient.CurrencyUpdate(CurrencyID, "", 0, "delete", My.Settings.UserID, m_UserS)
+                CType(currencyClient, ICommunicationObject).Close()
+            Catch
+                CType(currencyClient, ICommunicationObject).Abort()
+                Throw
+            End Try
 
-            If id = 0 Then
+            ' 99 means deleted; 0 is an error and 49 a refusal for a currency still in use.
+            If id <> 99 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer
                 Return False
             End If
@@ -406,8 +422,13 @@ Public Class CurrencyPage
             Dim id As Integer
             Dim currencyClient As gartara.ICompany = ChannelFactoryC.CreateChannel()
             ' A new currency is stored as non-base with a conversion rate of 1.
-            id = currencyClient.insertCurrency(rname, dtRegion.Rows(idxRow).Item("Currency"), dtRegion.Rows(idxRow).Item("CurrencySymbol"), False, 1, My.Settings.UserID, m_UserS)
-            CType(currencyClient, ICommunicationObject).Close()
+            Try
+                id = currencyClient.insertCurrency(rname, dtRegion.Rows(idxRow).Item("Currency"), dtRegion.Rows(idxRow).Item("CurrencySymbol"), False, 1, My.Settings.UserID, m_UserS)
+                CType(currencyClient, ICommunicationObject).Close()
+            Catch
+                CType(currencyClient, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             If id > 0 Then
                 Dim dr As DataRow = m_dtCurrency.NewRow
@@ -423,7 +444,7 @@ Public Class CurrencyPage
                 ' Row 0 puts the new currency at the top of the grid. AcceptChanges leaves it
                 ' Unchanged, so it is not treated as pending.
                 m_dtCurrency.Rows.InsertAt(dr, 0)
-                m_dtCurrency.AcceptChanges()
+                dr.AcceptChanges()
 
                 lblCaptionText.Text = Strings1.RecordSaved(dtRegion.Rows(idxRow).Item("Currency"))
                 m_update = True
@@ -433,6 +454,7 @@ Public Class CurrencyPage
 
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Me.Title), ex, False)
         End Try
     End Sub
