@@ -140,8 +140,13 @@ Partial Public Class DiscountPage
             con.tillDate = Now
             Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
             ' Replaces the bound table, so edits not yet saved are discarded without a prompt.
-            m_dtRecords = cf.DiscountIndex(con, 1, My.Settings.UserID, valrevio.globals1.m_UserS)
-            CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                m_dtRecords = cf.DiscountIndex(con, 1, My.Settings.UserID, valrevio.globals1.m_UserS)
+                CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             ' RecordID and StatusID stay in the table because the grid selects by RecordID and
             ' updates send StatusID.
@@ -185,8 +190,13 @@ Partial Public Class DiscountPage
         Try
             Dim status As Integer
             Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
-            status = cf.DiscountUpdate(RecordID, drv("Code"), drv("Description"), drv("StatusID"), drv("Percentage"), "update", My.Settings.UserID, valrevio.globals1.m_UserS)
-            CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                status = cf.DiscountUpdate(RecordID, drv("Code"), drv("Description"), drv("StatusID"), drv("Percentage"), "update", My.Settings.UserID, valrevio.globals1.m_UserS)
+                CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             ' A status of 0 means the server rejected the change; the row stays Modified, so the
             ' leave prompt still appears.
             If status = 0 Then
@@ -241,6 +251,7 @@ Partial Public Class DiscountPage
         If Not UserPermissions.CurrencySettingsUpdate Then Exit Sub
 
         Dim row As DataRowView = dg1.SelectedItem
+        If row Is Nothing Then Exit Sub
         Dim msg As String = row.Item("Code")
         Dim rv As String = MessageBox.Show("Delete this record? " & msg, "Delete Record", MessageBoxButton.OKCancel, MessageBoxImage.Question)
         ' Closing the dialog also returns Cancel.
@@ -318,8 +329,14 @@ Partial Public Class DiscountPage
         Try
             Me.Cursor = Cursors.Wait
             Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
-            Dim status As Integer = cf.DiscountUpdate(0, txtNewCode.Text, "", 0, 0, "insert", My.Settings.UserID, valrevio.globals1.m_UserS)
-            CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Dim status As Integer
+            Try
+                status = cf.DiscountUpdate(0, txtNewCode.Text, "", 0, 0, "insert", My.Settings.UserID, valrevio.globals1.m_UserS)
+                CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             If status = 0 Then                                        ' error
                 lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer
@@ -331,6 +348,7 @@ Partial Public Class DiscountPage
             End If
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Call ErrorLog.WriteMsg(pelrirex.StringsE.UnableToAddRecord(Me.Title), ex, False)
         End Try
 
