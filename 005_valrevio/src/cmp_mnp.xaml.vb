@@ -49,6 +49,15 @@ Partial Public Class CompanySettingsPage
     ''' Page_Loaded, so selection events raised while the page is built are ignored.
     ''' </summary>
     Private lf As Integer
+    ''' <summary>
+    ''' False while the last loadBse call failed. An empty dtBse then does not mean that no company
+    ''' exists.
+    ''' </summary>
+    Private bseLoaded As Boolean
+
+    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+    End Function
 
     Sub New()
         KeepAlive = False      ' required to prevent communications error during site config update from the page end
@@ -66,7 +75,7 @@ Partial Public Class CompanySettingsPage
         'load base record -contains vat methods and str based id's for other linked tables
         loadBse()
         'bind the company settings 
-        detailsBindings(dtBse)
+        If bseLoaded Then detailsBindings(dtBse)
         ' Resets row state after binding, so HasUpdatedRow sees only edits the user makes from
         ' here on.
         dtBse.AcceptChanges()
@@ -77,7 +86,7 @@ Partial Public Class CompanySettingsPage
             btnCompanyInsert.IsEnabled = False
             txtEntityName.IsReadOnly = True
         Else
-            btnCompanyInsert.IsEnabled = True
+            btnCompanyInsert.IsEnabled = bseLoaded
         End If
 
         ' Tab and shipping-combo selection handling starts only from this point.
@@ -214,8 +223,7 @@ Partial Public Class CompanySettingsPage
         AttributeCache.flushAllCaches()
         AttributeCache.flushAppLabels()
         AttributeCache.flushItemImages()
-        loadBse()
-        detailsBindings(dtBse)
+        If loadBse() Then detailsBindings(dtBse)
         Dim oItem As System.Windows.Controls.TabItem = CType(TabControlCompany.SelectedItem, System.Windows.Controls.TabItem)
         ' Reloads whichever tab is showing, so its status text and address or logo data match the
         ' fresh record.
@@ -236,9 +244,11 @@ Partial Public Class CompanySettingsPage
             ' view's current row.
             DataContext = dtBse.DefaultView
             CType(oCompanyChannel, ICommunicationObject).Close()
+            bseLoaded = True
             Return True
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Company Details"), ex, False)
+            bseLoaded = False
             Return False
         End Try
     End Function
@@ -317,7 +327,7 @@ Partial Public Class CompanySettingsPage
             If dtBse.Rows.Count > 0 Then
                 lblStatus.Text = "Save Company Disabled"
             Else
-                btnCompanyInsert.IsEnabled = True
+                btnCompanyInsert.IsEnabled = bseLoaded
                 lblStatus.Text = "New Company Create"
             End If
 
@@ -588,6 +598,7 @@ Partial Public Class CompanySettingsPage
         ' Both checks run before this test, so a single attempt highlights every failing field in
         ' yellow.
         If ok Then
+            Dim oCompanyChannel As ICompany = Nothing
             Try
                 Cursor = Cursors.Wait
                 Dim fydate As New DateTime
@@ -599,7 +610,7 @@ Partial Public Class CompanySettingsPage
                 ' With no date picked, SelectedDate.Value throws and the Catch below logs it.
                 DatePickerFiscalYear.SelectedDate = fydate
                 dt.fromDate = fydate
-                Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+                oCompanyChannel = ChannelFactoryC.CreateChannel()
                 Dim i As Integer = oCompanyChannel.cmpUpdate(My.Settings.AccountID,
                                        txtEntityNameUpdate.Text, txtRegistrationNo.Text, txtVatNo.Text,
                                            dt, CInt(cmbStockValMethod.SelectedValue),
@@ -614,6 +625,7 @@ Partial Public Class CompanySettingsPage
                 ' are then left unchanged.
                 If i = 0 Then
                     lblStatus.Text = StringsE.TrnFailedAtServer()
+                    Cursor = Cursors.Arrow
                     Exit Sub
                 Else
                     ' These settings copies keep other pages in step with the server without a
@@ -644,6 +656,8 @@ Partial Public Class CompanySettingsPage
                     Cursor = Cursors.Arrow
                 End If
             Catch ex As Exception
+                If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
+                Cursor = Cursors.Arrow
                 ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
             End Try
         End If
@@ -986,6 +1000,7 @@ Partial Public Class CompanySettingsPage
 
             If bReturn = True Then
                 AttributeCache.clearCompanyAddressCache()
+                dtAddress.Clear()
                 loadAddress()
                 ' The handler is suppressed while the selection is restored, so txtShipAddress is
                 ' not re-read here.
@@ -1235,7 +1250,10 @@ Partial Public Class CompanySettingsPage
                 imgDefImage.Stretch = Media.Stretch.None
                 ' This tooltip becomes the suggested file name in btnSaveAsFile_Click.
                 imgDefImage.ToolTip = My.Settings.AccountName
-                imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(img.GetHbitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
+                Dim hBitmap As IntPtr = img.GetHbitmap
+                imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
+                DeleteObject(hBitmap)
+                img.Dispose()
 
                 Dim cache As CacheManager = CacheFactory.GetCacheManager("Attributes")
                 ' Remove before Add, so the cached copy is replaced with the bytes just loaded.
@@ -1303,9 +1321,10 @@ Partial Public Class CompanySettingsPage
         End With
 
         If dlg.ShowDialog() = True Then
+            Dim Fs As FileStream = Nothing
             Try
                 Dim file As String = dlg.FileName
-                Dim Fs As FileStream = New FileStream(file, FileMode.Open, FileAccess.Read)
+                Fs = New FileStream(file, FileMode.Open, FileAccess.Read)
                 ' The array is sized to the whole file, so the whole file is read in one call.
                 Dim ImageByte(CInt(Fs.Length - 1)) As Byte
                 Fs.Read(ImageByte, 0, Fs.Length)
@@ -1330,7 +1349,10 @@ Partial Public Class CompanySettingsPage
                 img = New System.Drawing.Bitmap(ImaStream)
                 ImaStream.Close()
                 imgDefImage.Stretch = System.Windows.Media.Stretch.None
-                imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(img.GetHbitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
+                Dim hBitmap As IntPtr = img.GetHbitmap
+                imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
+                DeleteObject(hBitmap)
+                img.Dispose()
 
                 'setup the data object
                 Dim ImgData As New imageData
@@ -1353,6 +1375,8 @@ Partial Public Class CompanySettingsPage
                 Dim msg As String = Me.Title + " , Error  - unable to insert insert logo "
                 ErrorLog.WriteMsg(msg, ex, False)
                 Exit Sub
+            Finally
+                If Fs IsNot Nothing Then Fs.Close()
             End Try
         End If
 
@@ -1425,6 +1449,7 @@ Partial Public Class CompanySettingsPage
             Dim sCurrency As String = System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol.ToString
             Dim scurrName As String = System.Globalization.RegionInfo.CurrentRegion.CurrencyEnglishName
             Dim sCountryName As String = System.Globalization.RegionInfo.CurrentRegion.DisplayName
+            Dim prevAccountID As Integer = My.Settings.AccountID
 
             Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
             ' The returned ID becomes the account ID that every later call on this page uses. -1
@@ -1432,7 +1457,10 @@ Partial Public Class CompanySettingsPage
             My.Settings.AccountID = oCompanyChannel.NewCompanyInsert(txtEntityName.Text, sCountryName, sCurrency, scurrName, My.Settings.MassUnit, My.Settings.PurchaseOrderText, My.Settings.PurchaseOrderText2, My.Settings.SalesInvoiceText, My.Settings.SalesInvoiceText2, My.Settings.DimensionUnit, My.Settings.UserID, m_UserS)
 
             If My.Settings.AccountID = -1 Then
+                CType(oCompanyChannel, ICommunicationObject).Close()
+                My.Settings.AccountID = prevAccountID
                 lblStatus.Text = StringsE.TrnFailedAtServer()
+                Cursor = Cursors.Arrow
                 Exit Sub
             End If
 
@@ -1445,6 +1473,10 @@ Partial Public Class CompanySettingsPage
             My.Settings.AccountName = txtEntityName.Text
 
             My.Settings.Save()
+            If loadBse() Then
+                detailsBindings(dtBse)
+                dtBse.AcceptChanges()
+            End If
             lblStatus.Text = Strings1.TransactionSaved()
             Cursor = Cursors.Arrow
         Catch ex As Exception
