@@ -468,7 +468,10 @@ Partial Public Class SettingsPage
     ''' </summary>
     Private Sub writeNavSoundKeyOff()
         Dim hw As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("AppEvents\Schemes\Apps\Explorer\Navigating\.Current", True)
-        hw.SetValue(Nothing, "", Microsoft.Win32.RegistryValueKind.ExpandString)
+        If Not hw Is Nothing Then
+            hw.SetValue(Nothing, "", Microsoft.Win32.RegistryValueKind.ExpandString)
+            hw.Close()
+        End If
         txtCaptionText.Text = "Navigation Sound Off"
     End Sub
 
@@ -488,6 +491,7 @@ Partial Public Class SettingsPage
         End If
         Dim hw As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("AppEvents\Schemes\Apps\Explorer\Navigating\.Current", True)
         hw.SetValue(Nothing, strEXE, Microsoft.Win32.RegistryValueKind.ExpandString)
+        hw.Close()
         txtCaptionText.Text = "Navigation Sound On"
     End Sub
 
@@ -961,10 +965,10 @@ Partial Public Class SettingsPage
     ''' Shared by every numbers Update button. The category code is passed to the service unchanged;
     ''' the codes in use are oe, so, quo, quoP, inv, cr, dr, sh, lt and ser. Returns the service
     ''' result: 0 means the server refused or the call failed, and callers report success only above
-    ''' 0. Start and size arrive as box text and are converted at the call, so text that is not a
-    ''' number throws in the caller, outside this Try.
+    ''' 0. Start and size arrive as box text and are converted in the service call, so text that
+    ''' is not a number lands in this Catch.
     ''' </summary>
-    Private Function UpdateCountSettings(prefix As String, NumberStart As Long, suffix As String, Size As Integer, category As String) As Integer
+    Private Function UpdateCountSettings(prefix As String, NumberStart As String, suffix As String, Size As String, category As String) As Integer
         If Not UserPermissions.CompanySettingsUpdate() Then Return 0
         ' 99 is only a starting value; every path that reaches the return overwrites it with the
         ' service result or with 0.
@@ -1239,8 +1243,14 @@ Partial Public Class SettingsPage
         Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
         ' Tag holds the row's RecordID from the XAML binding. The label text comes from the row,
         ' which the cell TextBox updates on every keystroke.
-        returnVal = svc.CustomLabelsLoadUpdate(rTemplateBtn.Tag, dr("CustomLabel"), "update", My.Settings.UserID, m_UserS)
-        CType(svc, IChannel).Close()
+        Try
+            returnVal = svc.CustomLabelsLoadUpdate(rTemplateBtn.Tag, dr("CustomLabel"), "update", My.Settings.UserID, m_UserS)
+            CType(svc, IChannel).Close()
+        Catch ex As Exception
+            CType(svc, IChannel).Abort()
+            ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
+            Exit Sub
+        End Try
         If returnVal = 0 Then
             txtCaptionText.Text = StringsE.TrnFailedAtServer
         Else
@@ -1321,7 +1331,6 @@ Partial Public Class SettingsPage
             Dim svc As gartara.IAccounts = ChannelFactoryA.CreateChannel
             _stat = svc.AdminAdditionalSettingsUpdate(updateClass, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
-            My.Settings.SMTPAlways = chkSMTPAlways.IsChecked
             Me.Cursor = Cursors.Arrow
             If _stat = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
@@ -1388,18 +1397,23 @@ Partial Public Class SettingsPage
     ''' </summary>
     Private Sub updateDefaultBarCode()
         Me.Cursor = Cursors.Wait
-        Dim _stat As Integer
-        Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
-        _stat = svc.BarcodeDefaultUpdate(My.Settings.AccountID, Me.cmbPickNoteBarCode.Text, txtPickNoteBarCodeBarWidth.Text, My.Settings.UserID, m_UserS)
-        CType(svc, IChannel).Close()
-        Me.Cursor = Cursors.Arrow
-        If _stat = 0 Then
-            txtCaptionText.Text = StringsE.TrnFailedAtServer
-        Else
-            txtCaptionText.Text = Strings1.RecordUpdated
-            My.Settings.defBarcode = cmbPickNoteBarCode.Text
-            My.Settings.defBarWidth = CDec(txtPickNoteBarCodeBarWidth.Text)
-        End If
+        Try
+            Dim _stat As Integer
+            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            _stat = svc.BarcodeDefaultUpdate(My.Settings.AccountID, Me.cmbPickNoteBarCode.Text, txtPickNoteBarCodeBarWidth.Text, My.Settings.UserID, m_UserS)
+            CType(svc, IChannel).Close()
+            Me.Cursor = Cursors.Arrow
+            If _stat = 0 Then
+                txtCaptionText.Text = StringsE.TrnFailedAtServer
+            Else
+                txtCaptionText.Text = Strings1.RecordUpdated
+                My.Settings.defBarcode = cmbPickNoteBarCode.Text
+                My.Settings.defBarWidth = CDec(txtPickNoteBarCodeBarWidth.Text)
+            End If
+        Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
+        End Try
     End Sub
 
 
@@ -1437,6 +1451,8 @@ Partial Public Class SettingsPage
                 reg123.SetValue("Attachment", txtAttachmentFilePath.Text)
                 reg123.SetValue("navsound", chkNavSound.IsChecked.ToString)
                 reg123.Close()
+                reg12.Close()
+                reg1.Close()
             End If
         Catch ex As Exception
 
