@@ -168,6 +168,7 @@ Public Class TaxCodePage
                 e.Handled = True
                 Return
             End If
+            Dim wcf As gartara.ICompany = Nothing
             Try
                 ' Check for usage
                 If dr("Usage") > 0 Then
@@ -177,7 +178,6 @@ Public Class TaxCodePage
                 Me.Cursor = Cursors.Wait
                 Dim Relationships As Integer
                 Dim ChannelFactoryC As DuplexChannelFactory(Of gartara.ICompany) = globals1.ChannelFactoryC
-                Dim wcf As gartara.ICompany
                 wcf = ChannelFactoryC.CreateChannel()
                 ' Only the ID is needed for a delete. A return of 0 means the server did not
                 ' delete the code.
@@ -195,6 +195,8 @@ Public Class TaxCodePage
                 txtCaptionText.Text = RecordDeleted(name)
                 isUpdated = True
             Catch ex As Exception
+                Me.Cursor = Cursors.Arrow
+                If wcf IsNot Nothing Then CType(wcf, ICommunicationObject).Abort()
                 ErrorLog.WriteMsg(UnableToDelete(Me.Title), ex, False)
             End Try
         End If
@@ -229,11 +231,11 @@ Public Class TaxCodePage
             Exit Sub
         End If
         Dim newIDnumber As Integer
+        Dim wcf As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim ChannelFactoryC As DuplexChannelFactory(Of gartara.ICompany) = globals1.ChannelFactoryC
 
-            Dim wcf As gartara.ICompany
             wcf = ChannelFactoryC.CreateChannel()
             ' The service returns the new TaxCodeID. A return of 0 means the insert failed at the
             ' server.
@@ -258,12 +260,14 @@ Public Class TaxCodePage
             ' Row 0 puts the new code at the top of the list. The values set here match the
             ' defaults sent to the service on insert: rate 0, TaxShipping True, Accum False.
             dtTaxcode.Rows.InsertAt(NewRow, 0)
-            ' AcceptChanges on the whole table also sets every other pending edit to Unchanged, so
-            ' those edits no longer trigger the unsaved-changes prompt.
-            dtTaxcode.AcceptChanges()
+            ' AcceptChanges on the new row only, so other pending edits still trigger the
+            ' unsaved-changes prompt.
+            NewRow.AcceptChanges()
             isUpdated = True
             txtCaptionText.Text = RecordSaved(txtNewCode.Text)
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If wcf IsNot Nothing Then CType(wcf, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(UnableToAddRecord(Me.Title), ex, False)
 
         End Try
@@ -300,6 +304,7 @@ Public Class TaxCodePage
         UpdateTaxCode()
     End Sub
     Private Sub UpdateTaxCode()
+        Dim wcf As gartara.ICompany = Nothing
         Try
             If UserPermissions.TaxSettingsUpdate = False Then
                 Return
@@ -307,7 +312,6 @@ Public Class TaxCodePage
             Dim dr As DataRowView = TaxCodeGrid.SelectedItem
             Dim retVal As Integer
             Dim ChannelFactoryC As DuplexChannelFactory(Of gartara.ICompany) = globals1.ChannelFactoryC
-            Dim wcf As gartara.ICompany
             wcf = ChannelFactoryC.CreateChannel()
             ' SelectedValue is the TaxCodeID, through SelectedValuePath. The current cell values
             ' of the selected row are sent, including edits not yet saved.
@@ -324,6 +328,7 @@ Public Class TaxCodePage
             isUpdated = True
             txtCaptionText.Text = RecordUpdated(dr("TaxCode"))
         Catch ex As Exception
+            If wcf IsNot Nothing Then CType(wcf, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(UnableToUpdateRecord(Me.Title), ex, False)
         End Try
     End Sub
