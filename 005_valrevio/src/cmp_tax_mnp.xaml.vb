@@ -116,7 +116,19 @@ Partial Public Class TaxLocationPage
                 ' This restores the width captured before printing.
                 grid1.Width = Convert.ToDouble(mWidth)
                 grid1.HorizontalAlignment = Windows.HorizontalAlignment.Left
-            Catch
+            Catch ex As Exception
+                If grid1.Parent IsNot mainGrid Then
+                    Dim pg As Grid = TryCast(grid1.Parent, Grid)
+                    If pg IsNot Nothing Then pg.Children.Remove(grid1)
+                    If grid1.Parent Is Nothing Then
+                        Grid.SetRow(grid1, 2)
+                        Grid.SetColumn(grid1, 1)
+                        Grid.SetColumnSpan(grid1, 2)
+                        mainGrid.Children.Add(grid1)
+                        grid1.Width = Convert.ToDouble(mWidth)
+                    End If
+                End If
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
                 Exit Sub
             End Try
         End If
@@ -128,9 +140,10 @@ Partial Public Class TaxLocationPage
     End Sub
 
     Private Sub loadTaxLocation()
+        Dim client As ICompany = Nothing
         Try
 
-            Dim client As ICompany = ChannelFactoryC.CreateChannel
+            client = ChannelFactoryC.CreateChannel
 
             dsTreeView = client.loadTaxLocationsCodes("loc_treeview", 0, My.Settings.UserID, m_UserS)
 
@@ -153,6 +166,7 @@ Partial Public Class TaxLocationPage
 
             tvTax.ItemsSource = dsTreeView.Tables("Locations").DefaultView
         Catch ex As Exception
+            If client IsNot Nothing Then CType(client, System.ServiceModel.IClientChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Tax Tree"), ex, False)
             Exit Sub
         End Try
