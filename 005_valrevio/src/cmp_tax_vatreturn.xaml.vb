@@ -32,7 +32,7 @@ Public Class VatReturnPage
         Try
             ' A kept-alive page fires Loaded again when navigated back to, so the earlier
             ' selection and figures are kept instead of reloaded.
-            If KeepAlive = True Then
+            If KeepAlive = True AndAlso cmbSelectedPeriod.ItemsSource IsNot Nothing Then
                 Exit Sub
             End If
             ' Keeps the SelectionChanged raised by selecting the first period from reloading
