@@ -416,6 +416,7 @@ Public Class TaxLocationPage2
                 ' index, not an ID, so it points at the same code only while the cached tax code
                 ' list keeps its order. With no saved value the first code is chosen.
                 cmbItemCodes.SelectedIndex = Convert.ToInt32(keyCombo.GetValue("itemcode", 0))
+                keyCombo.Close()
             End If
 
         Catch ex As Exception
@@ -720,6 +721,8 @@ Public Class TaxLocationPage2
         Catch ex As Exception
             Dim ErrDesc As String = Me.Title + " , Error  - unable to update tax location "
             ErrorLog.WriteMsg(ErrDesc, ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -1134,6 +1137,8 @@ Public Class TaxLocationPage2
                 keya = masterkey.CreateSubKey(Me.Name)
                 keya.SetValue("itemcode", cmbItemCodes.SelectedIndex.ToString)
                 keya.Close()
+                masterkey.Close()
+                l.Close()
             End If
         Catch ex As Exception
         End Try
