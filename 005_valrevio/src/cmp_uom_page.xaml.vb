@@ -32,9 +32,9 @@ Public Class UnitOfMeasurePage
 
     Private Sub Page_Loaded(sender As Object, e As RoutedEventArgs)
         Try
-            statBarSettings()
-
             loadAttributesuoM()
+
+            statBarSettings()
             lf = 1
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
@@ -220,9 +220,14 @@ Public Class UnitOfMeasurePage
 
             ' Sends the row's current Unit, Multiple and ParentID. A DBNull in any of these makes
             ' the conversion throw, and that is logged below.
-            rtn = channel.uomUpdate(uomID, CStr(drv("Unit")), CDec(drv("Multiple")), CInt(drv("ParentID")), DocumentEnums.UpdateAction.edit, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
+            Try
+                rtn = channel.uomUpdate(uomID, CStr(drv("Unit")), CDec(drv("Multiple")), CInt(drv("ParentID")), DocumentEnums.UpdateAction.edit, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
 
-            CType(channel, IChannel).Close()
+                CType(channel, IChannel).Close()
+            Catch
+                CType(channel, IChannel).Abort()
+                Throw
+            End Try
 
             ' Any non-zero result is treated as success.
             If rtn = 0 Then
@@ -314,6 +319,7 @@ Public Class UnitOfMeasurePage
         Dim tb As TabItem = CType(TabControl1.SelectedItem, TabItem)
         If tb.Name.ToString = "TabPageSKU" Then
             Dim drv As DataRowView = CType(dgSKU1.SelectedItem, DataRowView)
+            If drv Is Nothing Then Exit Sub
             Dim ID As Integer
 
             Dim unit As String = CStr(drv("Unit"))
@@ -350,6 +356,7 @@ Public Class UnitOfMeasurePage
             update = True
         ElseIf tb.Name.ToString = "TabPagePC" Then
             Dim drv As DataRowView = CType(dgPCU1.SelectedItem, DataRowView)
+            If drv Is Nothing Then Exit Sub
             Dim ID As Integer
 
             Dim unit As String = CStr(drv("Unit"))
@@ -392,9 +399,14 @@ Public Class UnitOfMeasurePage
 
             ' The same fixed unit, multiple, parent and SKU type are sent whichever tab the row
             ' came from.
-            rtn = channel.uomUpdate(uomID, "", 1, 1, DocumentEnums.UpdateAction.delete, DocumentEnums.UOMType.SKU, My.MySettings.Default.UserID, globals1.m_UserS)
+            Try
+                rtn = channel.uomUpdate(uomID, "", 1, 1, DocumentEnums.UpdateAction.delete, DocumentEnums.UOMType.SKU, My.MySettings.Default.UserID, globals1.m_UserS)
 
-            CType(channel, IChannel).Close()
+                CType(channel, IChannel).Close()
+            Catch
+                CType(channel, IChannel).Abort()
+                Throw
+            End Try
             If rtn = 0 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer() 'Server says no
                 Return False
@@ -495,9 +507,14 @@ Public Class UnitOfMeasurePage
             End If
 
             Dim channel = globals1.ChannelFactoryC.CreateChannel()  ' Create the channel and call
-            rtn = channel.uomUpdate(0, txtNewUom.Text, 1, ID, DocumentEnums.UpdateAction.insert, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
+            Try
+                rtn = channel.uomUpdate(0, txtNewUom.Text, 1, ID, DocumentEnums.UpdateAction.insert, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
 
-            CType(channel, IChannel).Close()
+                CType(channel, IChannel).Close()
+            Catch
+                CType(channel, IChannel).Abort()
+                Throw
+            End Try
 
             ' Zero or a negative value means the server rejected the insert.
             If rtn > 0 Then           'rtn value is ID of inserted record
@@ -520,9 +537,9 @@ Public Class UnitOfMeasurePage
                 newrow("TypeID") = Convert.ToInt32(typeID)
 
                 m_dtRecords.Rows.InsertAt(newrow, 0)
-                ' This accepts every pending change in the table. Edits not yet saved in other
-                ' rows stop triggering the prompt on leaving the page.
-                m_dtRecords.AcceptChanges()
+                ' This accepts only the new row. Edits not yet saved in other rows still
+                ' trigger the prompt on leaving the page.
+                newrow.AcceptChanges()
                 'bind to itemsource dataview and SET selected row
 
                 If tb.Name.ToString = "TabPageSKU" Then
@@ -559,6 +576,8 @@ Public Class UnitOfMeasurePage
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Title), ex, False)
+        Finally
+            Me.Cursor = Input.Cursors.Arrow
         End Try
 
     End Sub
