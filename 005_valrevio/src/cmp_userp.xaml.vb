@@ -157,23 +157,29 @@ Public Class UserSetupPage
     Private Sub btnPrintDatatable_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim pd As New PrintDialog
         If pd.ShowDialog = True Then
-            Dim pagemargin As Integer = Convert.ToInt32(txtPageMargin.Text)
+            Dim pagemargin As Integer
+            If Integer.TryParse(txtPageMargin.Text, pagemargin) = False Then Exit Sub
             Dim pagesize As Size
             If chkUsePrintableArea.IsChecked Then
                 pagesize = New System.Windows.Size(pd.PrintableAreaWidth - (pagemargin * 2), pd.PrintableAreaHeight - (pagemargin * 2))
             Else
-                pagesize = New System.Windows.Size(Convert.ToInt32(txtWidth.Text) - (pagemargin * 2), Convert.ToInt32(txtHeight.Text) - (pagemargin * 2))
+                Dim pagewidth As Integer
+                Dim pageheight As Integer
+                If Integer.TryParse(txtWidth.Text, pagewidth) = False OrElse Integer.TryParse(txtHeight.Text, pageheight) = False Then Exit Sub
+                pagesize = New System.Windows.Size(pagewidth - (pagemargin * 2), pageheight - (pagemargin * 2))
             End If
 
             Try
                 pd.PrintVisual(getPrintVisual(pagemargin, pagesize), Title)
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Title), ex, False)
+            Finally
                 Dim dgParent As Grid
                 dgParent = CType(dg1.Parent, Grid)
                 dgParent.Children.Remove(dg1)
                 Grid.SetRow(dg1, 4)
                 Grid.SetColumn(dg1, 2)
                 gridMainPage.Children.Add(dg1)
-            Catch
             End Try
         End If
     End Sub
@@ -221,15 +227,24 @@ Public Class UserSetupPage
 
         If success = True Then
             Dim xpsFileName As String = sfd.FileName
-            Dim pagemargin As Integer = Convert.ToInt32(txtPageMargin.Text)
-            Dim pagesize As New System.Windows.Size(Convert.ToInt32(txtWidth.Text) - (pagemargin * 2), Convert.ToInt32(txtHeight.Text) - (pagemargin * 2))
+            Dim pagemargin As Integer
+            Dim pagewidth As Integer
+            Dim pageheight As Integer
+            If Integer.TryParse(txtPageMargin.Text, pagemargin) = False OrElse Integer.TryParse(txtWidth.Text, pagewidth) = False OrElse Integer.TryParse(txtHeight.Text, pageheight) = False Then Exit Sub
+            Dim pagesize As New System.Windows.Size(pagewidth - (pagemargin * 2), pageheight - (pagemargin * 2))
             Dim ff As FixedDocument = ReturnFixedDoc(pagemargin, pagesize)
 
-            Dim fixedDoc As New System.Windows.Xps.Packaging.XpsDocument(xpsFileName, FileAccess.Write)
-            Dim writer As System.Windows.Xps.XpsDocumentWriter = System.Windows.Xps.Packaging.XpsDocument.CreateXpsDocumentWriter(fixedDoc)
+            Dim fixedDoc As System.Windows.Xps.Packaging.XpsDocument = Nothing
+            Try
+                fixedDoc = New System.Windows.Xps.Packaging.XpsDocument(xpsFileName, FileAccess.Write)
+                Dim writer As System.Windows.Xps.XpsDocumentWriter = System.Windows.Xps.Packaging.XpsDocument.CreateXpsDocumentWriter(fixedDoc)
 
-            writer.Write(ff)
-            fixedDoc.Close()
+                writer.Write(ff)
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToGenerateDocument(Title), ex, False)
+            Finally
+                If fixedDoc IsNot Nothing Then fixedDoc.Close()
+            End Try
             Dim dgParent As Grid
             dgParent = CType(dg1.Parent, Grid)
             dgParent.Children.Remove(dg1)
@@ -459,7 +474,11 @@ Public Class UserSetupPage
     End Sub
 
     Private Sub DatePickerStarted_SelectedDateChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
-        lblDateStarted.Text = DatePickerStarted.SelectedDate.Value.ToString(getDisplayDateformat)
+        If DatePickerStarted.SelectedDate.HasValue Then
+            lblDateStarted.Text = DatePickerStarted.SelectedDate.Value.ToString(getDisplayDateformat)
+        Else
+            lblDateStarted.Text = ""
+        End If
         e.Handled = True
     End Sub
 
@@ -516,6 +535,8 @@ Public Class UserSetupPage
         Catch ex As Exception
             Dim msg As String = StringsE.UnableToUpdateRecord(Title)
             ErrorLog.WriteMsg(msg, ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
     End Sub
 
@@ -546,6 +567,8 @@ Public Class UserSetupPage
                 Dim msg As String = Title & " ,  Error - unable to remove user."
                 ErrorLog.WriteMsg(msg, ex, False)
                 Exit Sub
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
             m_dtIndex.AcceptChanges()
             txtCaptionText.Text = RecordDeleted()
@@ -696,11 +719,16 @@ Public Class UserSetupPage
                 Dim msg As String = Title & " ,  Error - unable to remove user."
                 ErrorLog.WriteMsg(msg, ex, False)
                 Exit Sub
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
             m_dtIndex.AcceptChanges()
             txtCaptionText.Text = RecordDeleted("Image")
         End If
     End Sub
+
+    <System.Runtime.InteropServices.DllImport("gdi32.dll")> Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+    End Function
 
     Private Sub loadImage()
         Try
@@ -715,15 +743,21 @@ Public Class UserSetupPage
                 imgDefImageUser.ToolTip = m_dtIndex.Rows(0)("ImageID")
                 Using ms As New MemoryStream()
                     ms.Write(binImage, 0, binImage.Length)
-                    Dim _bmp As New System.Drawing.Bitmap(ms)
-                    ms.Close()
+                    Using _bmp As New System.Drawing.Bitmap(ms)
+                        ms.Close()
 
-                    imgDefImageUser.Stretch = Windows.Media.Stretch.None
-                    imgDefImageUser.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap( _
-                                _bmp.GetHbitmap, _
-                                Nothing, _
-                                Int32Rect.Empty, _
-                                Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+                        imgDefImageUser.Stretch = Windows.Media.Stretch.None
+                        Dim _hBmp As IntPtr = _bmp.GetHbitmap
+                        Try
+                            imgDefImageUser.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap( _
+                                        _hBmp, _
+                                        Nothing, _
+                                        Int32Rect.Empty, _
+                                        Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+                        Finally
+                            DeleteObject(_hBmp)
+                        End Try
+                    End Using
 
                 End Using
             Else
@@ -762,9 +796,10 @@ Public Class UserSetupPage
             .FilterIndex = 2
             If .ShowDialog() = True Then
                 Dim _FileName As String
+                Dim _fs As FileStream = Nothing
                 Try
                     _FileName = .FileName
-                    Dim _fs As New FileStream(_FileName, FileMode.Open, FileAccess.Read)
+                    _fs = New FileStream(_FileName, FileMode.Open, FileAccess.Read)
                     Dim _bin(_fs.Length - 1) As Byte
                     _fs.Read(_bin, 0, _fs.Length)
                     If _fs.Length > 50000 Then
@@ -776,15 +811,21 @@ Public Class UserSetupPage
                     'Display image in runtime
                     Using ms As New MemoryStream()
                         ms.Write(bin, 0, bin.Length)
-                        Dim _bmp As New System.Drawing.Bitmap(ms)
-                        ms.Close()
+                        Using _bmp As New System.Drawing.Bitmap(ms)
+                            ms.Close()
 
-                        imgDefImageUser.Stretch = Windows.Media.Stretch.None
-                        imgDefImageUser.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap( _
-                                    _bmp.GetHbitmap, _
-                                    Nothing, _
-                                    Int32Rect.Empty, _
-                                    Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+                            imgDefImageUser.Stretch = Windows.Media.Stretch.None
+                            Dim _hBmp As IntPtr = _bmp.GetHbitmap
+                            Try
+                                imgDefImageUser.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap( _
+                                            _hBmp, _
+                                            Nothing, _
+                                            Int32Rect.Empty, _
+                                            Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+                            Finally
+                                DeleteObject(_hBmp)
+                            End Try
+                        End Using
                     End Using
                     'Insert into Database
 
@@ -805,6 +846,9 @@ Public Class UserSetupPage
                 Catch ex As Exception
                     Dim msg As String = Title & " , Error - unable to load new  image "
                     ErrorLog.WriteMsg(msg, ex, False)
+                Finally
+                    Me.Cursor = Cursors.Arrow
+                    If _fs IsNot Nothing Then _fs.Close()
                 End Try
             End If
         End With
@@ -846,6 +890,8 @@ Public Class UserSetupPage
                 newkey.SetValue("margin", txtPageMargin.text)
                 newkey.SetValue("printable", chkUsePrintableArea.ischecked.ToString)
                 newkey.Close()
+                subkey.Close()
+                key.Close()
             End If
         Catch
 
