@@ -102,8 +102,16 @@ Partial Public Class RolePermissionsPage
 
                 grid1.Width = Convert.ToDouble(dW)
                 grid1.HorizontalAlignment = HorizontalAlignment.Left
-            Catch
-
+            Catch ex As Exception
+                ' Puts grid1 back in mainGrid if printing failed while it sat in the print host.
+                If grid1.Parent IsNot mainGrid Then
+                    Dim hostparent As Panel = TryCast(grid1.Parent, Panel)
+                    If hostparent IsNot Nothing Then hostparent.Children.Remove(grid1)
+                    Grid.SetRow(grid1, 2) : Grid.SetColumn(grid1, 1) : Grid.SetColumnSpan(grid1, 2)
+                    mainGrid.Children.Add(grid1)
+                    grid1.Width = Convert.ToDouble(dW)
+                End If
+                ErrorLog.WriteMsg(pelrirex.StringsE.UnableToPrint(Me.Title), ex, False)
             End Try
 
         End If
@@ -125,8 +133,13 @@ Partial Public Class RolePermissionsPage
         Try
             Dim ch As ChannelFactory(Of gartara.ICompany) = globals1.ChannelFactoryC
             Dim RF As gartara.ICompany = ch.CreateChannel()
-            dsTreeView = RF.loadRolesPermissions("role_treeview", 0, My.Settings.UserID, globals1.m_UserS)
-            CType(RF, ICommunicationObject).Close()
+            Try
+                dsTreeView = RF.loadRolesPermissions("role_treeview", 0, My.Settings.UserID, globals1.m_UserS)
+                CType(RF, ICommunicationObject).Close()
+            Catch
+                CType(RF, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' Tables are named by position: the first result is taken as roles and the second as
             ' permissions.
             dsTreeView.Tables(0).TableName = "RoleName"
