@@ -123,8 +123,13 @@ Public Class VoucherTypePage
             m_CSL.tillDate = Now()
 
             Dim ucs As gartara.ISales = ChannelFactoryS.CreateChannel
-            m_dtRecords = ucs.VoucherJournalLoad(m_CSL, 0, 5, My.Settings.UserID, m_UserS)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                m_dtRecords = ucs.VoucherJournalLoad(m_CSL, 0, 5, My.Settings.UserID, m_UserS)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             m_dtRecords.Columns("CodeID").ColumnMapping = MappingType.Hidden
             m_dtRecords.Columns("Archived").ColumnMapping = MappingType.Hidden
             m_dtRecords.Columns("LastUpdated").ColumnMapping = MappingType.Hidden
@@ -198,6 +203,7 @@ Public Class VoucherTypePage
         ' checks.
         If Not UserPermissions.CurrencySettingsUpdate() Then Exit Sub
         Dim drv As DataRowView = CType(dg1.SelectedItem, DataRowView)
+        If drv Is Nothing Then Exit Sub
         Dim nameID As String = drv.Item("Code")
         Dim Answer As String
         Answer = MessageBox.Show("Delete this record? " & nameID, "Delete Record", MessageBoxButton.OKCancel, MessageBoxImage.Question)
@@ -286,6 +292,7 @@ Public Class VoucherTypePage
             ' update and delete need.
             loadRecords()
         Catch Exc As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Me.Title), Exc, False)
         End Try
     End Sub
