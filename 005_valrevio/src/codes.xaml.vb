@@ -132,8 +132,13 @@ Partial Public Class ItemSalePricesPage
         Try
             Dim retcode As Integer
             Dim client = globals2.ChannelFactoryOp.CreateChannel
-            retcode = client.SalePriceUpdate(PriceBreakID, "", 0, 0, 0D, 0, 0, UpdateAction.Delete, My.Settings.UserID, m_UserS)
-            CType(client, ICommunicationObject).Close()
+            Try
+                retcode = client.SalePriceUpdate(PriceBreakID, "", 0, 0, 0D, 0, 0, UpdateAction.Delete, My.Settings.UserID, m_UserS)
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' A return above zero counts as success. Zero or below is reported as a server
             ' failure.
             If retcode > 0 Then
@@ -177,8 +182,13 @@ Partial Public Class ItemSalePricesPage
             Dim client = globals2.ChannelFactoryOp.CreateChannel
             ' A RecordID of 0 with Add creates the record. A positive return value is stored below
             ' as the new row's RecordID.
-            retcode = client.SalePriceUpdate(0, txtSelectedItem.Text, CInt(cmbCodes.SelectedValue), uomID, 0D, leadtime, 1, UpdateAction.Add, My.Settings.UserID, m_UserS)
-            CType(client, ICommunicationObject).Close()
+            Try
+                retcode = client.SalePriceUpdate(0, txtSelectedItem.Text, CInt(cmbCodes.SelectedValue), uomID, 0D, leadtime, 1, UpdateAction.Add, My.Settings.UserID, m_UserS)
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             If retcode > 0 Then
                 ' add a row to the datagrid
@@ -206,6 +216,7 @@ Partial Public Class ItemSalePricesPage
             End If
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Title), ex, False)
         End Try
     End Sub
@@ -329,6 +340,7 @@ Partial Public Class ItemSalePricesPage
             txtChartSubTitle.Text &= "     Printed: " & Now.ToString(getDisplayDateformat) & "   " & My.Settings.AccountName '10052010
             m_dtRecords.AcceptChanges()  'reset flag that is set when points are clicked
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Chart Data"), ex, False)
         End Try
     End Sub
