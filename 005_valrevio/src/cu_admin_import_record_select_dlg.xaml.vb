@@ -90,6 +90,8 @@ Public Class cu_admin_import_record_select_dlg
                 Dim PgRoot As RegistryKey = SchRoot.CreateSubKey(Me.Name)
                 PgRoot.SetValue("worksheet", txtWorkSheetName.Text)
                 PgRoot.Close()
+                SchRoot.Close()
+                regRoot.Close()
             End If
         Catch ex As Exception
 
