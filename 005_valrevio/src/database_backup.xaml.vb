@@ -266,11 +266,11 @@ Partial Public Class DatabaseBackupWindow
             'Define a Backup Device. Note that backup can be taken on multiple media
             Dim fullBkFile As String = filepathbk & "\" & settingsDL.CurrentDB _
            & "_" & Strings2.StripWhiteSpace(Now.ToString(settings.getDisplayDateformat)) _
-           & "_" & Now.Hour.ToString & Now.Minute.ToString & ".Bak"
+           & "_" & Now.Hour.ToString("00") & Now.Minute.ToString("00") & ".Bak"
 
 
-            ' The file name is folder\CurrentDB_date_HourMinute.Bak, with hour and minute not
-            ' zero-padded, so 9:05 gives "95".
+            ' The file name is folder\CurrentDB_date_HourMinute.Bak, with hour and minute
+            ' zero-padded to two digits, so 9:05 gives "0905".
             Dim bdi As New BackupDeviceItem(fullBkFile, DeviceType.File)
 
 
@@ -515,7 +515,10 @@ Partial Public Class DatabaseBackupWindow
     ''' The schedule is saved only here, when the window unloads.
     ''' </summary>
     Private Sub Page_UnLoaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        settingsDB2.SaveBackupSchedule(filepathbk, CBool(chkUseAutoBK.IsChecked), CInt(txtAutoBackupDays.Text), CInt(txtTimeRequired.Text), CInt(txtKeepOldFiles.Text))
+        Dim bkDays, bkTime, bkOldFiles As Integer
+        If filepathbk <> "" AndAlso Integer.TryParse(txtAutoBackupDays.Text, bkDays) AndAlso Integer.TryParse(txtTimeRequired.Text, bkTime) AndAlso Integer.TryParse(txtKeepOldFiles.Text, bkOldFiles) Then
+            settingsDB2.SaveBackupSchedule(filepathbk, CBool(chkUseAutoBK.IsChecked), bkDays, bkTime, bkOldFiles)
+        End If
 
     End Sub
 
