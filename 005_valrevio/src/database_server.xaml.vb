@@ -40,8 +40,8 @@ Partial Public Class database_server
         e.Handled = True
     End Sub
     Private Sub Page_UnLoaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        ' Runs on every close, Cancel included, so edits are stored either way.
-        saveIndexes()
+        ' Runs on every close; edits are stored unless Cancel was pressed.
+        If Not Cancel Then saveIndexes()
     End Sub
 
 
