@@ -130,7 +130,7 @@ Public Class DatabaseUpdateWindow
                 ' The connection string has to point at the found database before
                 ' getdataBaseVersion runs, because that method opens
                 ' settingsDL.dbConnectionString.
-                settingsDL.writeConnectionString(srv.Databases(count).PrimaryFilePath, settingsDL.CurrentDB)
+                If fileFound Then settingsDL.writeConnectionString(srv.Databases(count).PrimaryFilePath, settingsDL.CurrentDB)
                 txtCaptionText.Text = "Database Connected at " + txtFileLoc.Text
             Catch ex As Exception
                 lf = 1
@@ -257,6 +257,7 @@ Public Class DatabaseUpdateWindow
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim strError As String = Me.Title + " ,  Error - unable to detach database"
             Call ErrorLog.WriteMsg(strError, ex, True)
         End Try
@@ -265,6 +266,7 @@ Public Class DatabaseUpdateWindow
     End Sub
 
     Private Sub cmdCheckDatabaseTables_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        Dim db As Database = Nothing
         Try
             Dim msg As String = MessageBox.Show("Run Check Tables function?", Me.Title, MessageBoxButton.OKCancel, MessageBoxImage.Question)
             If msg = MessageBoxResult.Cancel Then
@@ -274,7 +276,7 @@ Public Class DatabaseUpdateWindow
             txtOutput.Text = "Check Tables function started..."
 
             Dim srv As New Server(settingsDL.DBInstance)
-            Dim db As New Database()
+            db = New Database()
             Dim databaseFileName As String = settingsDB1.DBFileName(settingsDL.CurrentDB)
             db = srv.Databases(databaseFileName)
             srv.KillAllProcesses(db.Name) 'kill any processes running 
@@ -310,6 +312,13 @@ Public Class DatabaseUpdateWindow
 
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If db IsNot Nothing Then
+                Try
+                    db.DatabaseOptions.UserAccess = DatabaseUserAccess.Multiple
+                    db.Alter(TerminationClause.RollbackTransactionsImmediately)
+                Catch
+                End Try
+            End If
             Dim strError As String = Me.Title + " ,  Error - unable to repair database"
             Call ErrorLog.WriteMsg(strError, ex, True)
         End Try
@@ -379,9 +388,9 @@ Public Class DatabaseUpdateWindow
 
             ' Option Compare Text makes this comparison case-insensitive.
             If settingsDB1.DBFileName(db.Name.ToString) = settingsDL.CurrentDB.ToUpper Then 'not case sensitive 
-                ' NoTruncate moves data pages toward the front of the file, aiming at 20 percent
-                ' free space. The freed space is not released from the file.
-                db.Shrink(20, ShrinkMethod.NoTruncate)
+                ' The default method moves data pages toward the front of the file, aiming at 20
+                ' percent free space, and releases the freed space from the file.
+                db.Shrink(20, ShrinkMethod.Default)
             End If
             Me.Cursor = Cursors.Arrow
             txtOutput.Text = "Database shrink compeleted"
@@ -534,12 +543,13 @@ Public Class DatabaseUpdateWindow
 
         ' Now execute each command in sequence
         Dim cn As New SqlClient.SqlConnection(settingsDL.dbConnectionString)
-        cn.Open()
+        Dim trans As SqlClient.SqlTransaction = Nothing
 
         ' All commands share one transaction, so a SqlException in any batch rolls back every
         ' batch already run from this script.
-        Dim trans As SqlClient.SqlTransaction = cn.BeginTransaction
         Try
+            cn.Open()
+            trans = cn.BeginTransaction
             Dim cmd As New SqlClient.SqlCommand
             cmd.Connection = cn
             cmd.Transaction = trans
@@ -554,21 +564,27 @@ Public Class DatabaseUpdateWindow
             Next
             trans.Commit() ' commit transaction
         Catch ex As SqlClient.SqlException
-            ' Only SqlException is caught here; the caller shows "Database  Failed" when False is
-            ' returned.
-            trans.Rollback() ' roll back if fails
+            ' SqlException is reported with its number; the caller shows "Database  Failed" when
+            ' False is returned. An error that ends the batch can also end the transaction at the
+            ' server, and Connection is then Nothing: Rollback would throw out of this Catch.
+            If trans IsNot Nothing AndAlso trans.Connection IsNot Nothing Then trans.Rollback() ' roll back if fails
             MessageBox.Show(ex.Number.ToString + " " + ex.Message.ToString, "Update Script")
             Return False
+        Catch ex As Exception
+            MessageBox.Show(ex.Message.ToString, "Update Script")
+            Return False
+        Finally
+            cn.Dispose()
         End Try
         Return True
     End Function
 
     Private Function ParseScriptToCommands(ByVal strScript As String) As String()
         Dim arrCommands() As String
-        ' The split point is GO, in any case, followed directly by CR LF. For example "A" CR LF
-        ' "GO" CR LF "B" CR LF "GO" CR LF yields "A" CR LF, then "B" CR LF, then an empty last
-        ' piece. RunScript skips that empty piece.
-        arrCommands = System.Text.RegularExpressions.Regex.Split(strScript, "GO" & vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        ' The split point is GO, in any case, alone on its line after any spaces or tabs and
+        ' followed directly by CR LF. For example "A" CR LF "GO" CR LF "B" CR LF "GO" CR LF yields
+        ' "A" CR LF, then "B" CR LF, then an empty last piece. RunScript skips that empty piece.
+        arrCommands = System.Text.RegularExpressions.Regex.Split(strScript, "^[ \t]*GO" & vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline)
         Return arrCommands
     End Function
 
