@@ -415,12 +415,14 @@ Partial Public Class PickListPage
                 xPosOffset = xPosOffset + e.MarginBounds.Left
                 Dim byt() As Byte = AttributeCache.CompanyLogo()
                 If byt IsNot Nothing Then
-                    Dim str2 As New MemoryStream(byt)
-                    str2.Position = 0
-                    Dim logoImage1 As System.Drawing.Image = System.Drawing.Image.FromStream(str2)
-                    ' The logo is placed 100 to the right of the horizontal middle of the margin
-                    ' area.
-                    e.Graphics.DrawImage(logoImage1, (xPosOffset + 100), Ypos, logoImage1.Width, logoImage1.Height)
+                    Using str2 As New MemoryStream(byt)
+                        str2.Position = 0
+                        Using logoImage1 As System.Drawing.Image = System.Drawing.Image.FromStream(str2)
+                            ' The logo is placed 100 to the right of the horizontal middle of
+                            ' the margin area.
+                            e.Graphics.DrawImage(logoImage1, (xPosOffset + 100), Ypos, logoImage1.Width, logoImage1.Height)
+                        End Using
+                    End Using
                 End If
 
                 e.Graphics.DrawString("Shipping Pick List", font_Courier, System.Drawing.Brushes.Black, Xpos, Ypos)
@@ -451,8 +453,9 @@ Partial Public Class PickListPage
                 Dim p1 As New System.Drawing.Point(e.MarginBounds.Left, Ypos)
                 Dim p2 As New System.Drawing.Point(e.MarginBounds.Right, Ypos)
 
-                Dim myPPen As New System.Drawing.Pen(System.Drawing.Color.DarkGray, 3)
-                e.Graphics.DrawLine(myPPen, p1, p2)
+                Using myPPen As New System.Drawing.Pen(System.Drawing.Color.DarkGray, 3)
+                    e.Graphics.DrawLine(myPPen, p1, p2)
+                End Using
                 Ypos = Ypos + HHeight_Arial
                 Ypos = Ypos + HHeight_Arial
             End If
@@ -589,6 +592,8 @@ Partial Public Class PickListPage
 
             pc = pc + 1
             printStandardFooter(pc, pt, e)
+            font_Courier.Dispose() : font_Arial.Dispose() : font_Date.Dispose() : font_item.Dispose()
+            font_item_italic.Dispose() : font_lotnum.Dispose() : font_CAPTION.Dispose() : font_Table.Dispose()
 
         Catch ex As Exception
             WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
@@ -626,9 +631,6 @@ Partial Public Class PickListPage
                     dt.Rows.Add(dsRecords.Tables(0).Rows(count)("WorkOrderID") _
                                  , dsRecords.Tables(0).Rows(count)("JobNoID") _
                                  , dsRecords.Tables(0).Rows(count)("PickID"))
-
-                    dsRecords.Tables(0).Rows(count)("Status") = "On-Pick"
-                    dsRecords.Tables(0).Rows(count)("StatusID") = 35
                 End If
             Next
             dt.AcceptChanges()
@@ -641,6 +643,12 @@ Partial Public Class PickListPage
                 txtCaptionText.Text = StringsE.TrnFailedAtServer()
                 Exit Sub
             End If
+            For count As Integer = 0 To dsRecords.Tables(0).Rows.Count - 1
+                If Convert.ToInt32(dsRecords.Tables(0).Rows(count)("Pick")) > 0 Then
+                    dsRecords.Tables(0).Rows(count)("Status") = "On-Pick"
+                    dsRecords.Tables(0).Rows(count)("StatusID") = 35
+                End If
+            Next
             pickListCaptionText()
         Catch ex As Exception
             Dim str As String
@@ -739,6 +747,11 @@ Partial Public Class PickListPage
             Dim mychannel As gartara.IOperations = ChannelFactoryOp.CreateChannel()
             Dim result As Integer = mychannel.updateShipMethodID(dt, CType(cmbShipMethod.SelectedValue, Integer), My.Settings.UserID, m_UserS)
             CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
+            If result = 0 Then
+                Me.Cursor = Cursors.Arrow
+                txtCaptionText.Text = StringsE.TrnFailedAtServer()
+                Exit Sub
+            End If
             Me.Cursor = Cursors.Wait
             txtCaptionText.Text = Strings1.RecordUpdated
             Me.Cursor = Cursors.Arrow
@@ -775,17 +788,22 @@ Partial Public Class PickListPage
 
             ' Tables used on this page: 0 holds the pick lines, 1 the sales orders for the filter
             ' list, 2 the ship-to address and 3 the account, whose first row must exist.
-            dsRecords = mychannel.getPickListDetail(m_AccountID _
-                                                    , m_ShipMethodID _
-                                                    , m_AddressID _
-                                                    , m_ForwardWindow _
-                                                    , cmbLinesFilter.SelectedIndex _
-                                                    , m_refresh _
-                                                    , glCreateDateFilter _
-                                                    , My.Settings.UserID _
-                                                    , m_UserS).Copy()
+            Try
+                dsRecords = mychannel.getPickListDetail(m_AccountID _
+                                                        , m_ShipMethodID _
+                                                        , m_AddressID _
+                                                        , m_ForwardWindow _
+                                                        , cmbLinesFilter.SelectedIndex _
+                                                        , m_refresh _
+                                                        , glCreateDateFilter _
+                                                        , My.Settings.UserID _
+                                                        , m_UserS).Copy()
 
-            CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
+                CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(mychannel, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             'set Listview properties
             lv1.SelectedValuePath = "ItemNumber"
@@ -875,6 +893,7 @@ Partial Public Class PickListPage
             addSerialNoColumns(hasSerialNumbers)
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "Pick Lines"), ex, False)
         End Try
 
@@ -959,6 +978,7 @@ Partial Public Class PickListPage
 
             If Convert.ToBoolean(dsRecords.Tables(0).Rows(idx)("LotReq")) AndAlso winLocSearch.returnLotNo = "" Then
                 MessageBox.Show("Lot No required", "Line Update", MessageBoxButton.OK, MessageBoxImage.Information)
+                Exit Sub
             End If
 
 
@@ -1573,6 +1593,8 @@ Partial Public Class PickListPage
                 sKey = regkey2.CreateSubKey(Me.Name)
                 sKey.SetValue("barcodes", chkPrintBarcodes.IsChecked.ToString)
                 sKey.Close()
+                regkey2.Close()
+                regkey1.Close()
             End If
         Catch
 
