@@ -398,18 +398,19 @@ Partial Public Class ShipmentConfirmDialog
             Exit Sub
         End If
         m_dtStockLines.AcceptChanges()
+        Dim proxy As gartara.IOperations = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim retCode As Integer
             Dim ShipAccept As Boolean
-            Dim proxy As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+            proxy = globals2.ChannelFactoryOp.CreateChannel
             m_dtStockLines.TableName = "stocklines"
             m_dtStockLines.AcceptChanges()
             ' adrShipTo is not −1 here, because validateAddresses has just rejected that case.
             ShipAccept = dtToAdr.Rows(adrShipTo).Item("UseName")
             Dim m_dataSet As New DataSet
             m_dataSet.Tables.Clear()
-            m_dataSet.Tables.Add(m_dtStockLines)
+            m_dataSet.Tables.Add(m_dtStockLines.Copy)
             ' The CInt and CDec conversions take text fields that preSaveChecks has validated. The
             ' line count sent is the number of rows in m_dtStockLines.
             retCode = proxy.updateShipping(m_dataSet, 6, m_dtStockLines.Rows.Count, m_Shipping, ShippingRefNo, m_AccountID, cmbShipMethod.SelectedValue, cmbAddressIndexShip.SelectedValue, txtTrackNo.Text, CInt(txtPacks.Text), CDec(txtNetWeight.Text), CDec(txtGrossWeight.Text), txtGoodsType.Text, CDec(txtPallets.Text), CDec(txtTotalVolume.Text), ShipAccept, My.Settings.UserID, globals1.m_UserS)
@@ -468,6 +469,7 @@ Partial Public Class ShipmentConfirmDialog
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            If proxy IsNot Nothing Then DirectCast(proxy, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToSaveTransaction(Me.Title), ex, False)
             Exit Sub
         Finally
@@ -545,10 +547,14 @@ Partial Public Class ShipmentConfirmDialog
     ''' Returns "" on any failure. btnPrintAll_Click treats an empty reference as a reason to stop.
     ''' </summary>
     Private Function pickNoteRef() As String
+        Dim proxy As gartara.IOperations = Nothing
         Try
-            Dim proxy As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
-            Return proxy.getShippingRef(My.Settings.AccountID, My.Settings.UserID, globals1.m_UserS).ToString
+            proxy = globals2.ChannelFactoryOp.CreateChannel
+            Dim shipRef As String = proxy.getShippingRef(My.Settings.AccountID, My.Settings.UserID, globals1.m_UserS).ToString
+            DirectCast(proxy, ICommunicationObject).Close()
+            Return shipRef
         Catch ex As Exception
+            If proxy IsNot Nothing Then DirectCast(proxy, ICommunicationObject).Abort()
             Dim str2Log As String = Me.Title & " , Error  - unable to get ship reference "
             ErrorLog.WriteMsg(str2Log, ex, False)
             Return ""
@@ -964,6 +970,7 @@ Partial Public Class ShipmentConfirmDialog
 
                 End If
 
+                Dim lineFirstRow As Integer = table.Rows.Size
                 row = table.AddRow
 
                 If chkDisplayLineNos.IsChecked = True Then
@@ -1080,7 +1087,7 @@ Partial Public Class ShipmentConfirmDialog
 
                 'end: test for new additional rows
                 Dim lotWrittenToSmallRow As Boolean = False
-                If m_LotNo And m_dtStockLines.Rows(i).Item("LotNo") <> "" Then
+                If m_LotNo AndAlso m_dtStockLines.Rows(i).Item("LotNo").ToString <> "" Then
 
                     row = table.AddRow
                     cell = row.AddCell
@@ -1139,12 +1146,14 @@ Partial Public Class ShipmentConfirmDialog
                 table.Measure(page.Graphics)
 
                 ' When the table plus a 50-point bottom margin would run past the page height, the
-                ' last row is removed and i is stepped back. The loop's Next then lays that same
-                ' line out again on a fresh page. For example, a first-page table starting at
-                ' 322.5 may grow to page.Height − 372.5 before it breaks.
+                ' rows of the last line are removed and i is stepped back. The loop's Next then
+                ' lays that same line out again on a fresh page. For example, a first-page table
+                ' starting at 322.5 may grow to page.Height − 372.5 before it breaks.
                 If table.Top + table.Height + 50 > MaxLimtPgShtHt Then
                     i = i - 1    'backtrack one- highest value at the moment
-                    table.Rows.Remove(table.Rows.Size - 1)  'remove the latest added incomplete row
+                    While table.Rows.Size > lineFirstRow
+                        table.Rows.Remove(table.Rows.Size - 1)  'remove the latest added incomplete row
+                    End While
                     table.DropLayout()
 
                     table.Width = 570
@@ -1265,7 +1274,7 @@ Partial Public Class ShipmentConfirmDialog
 
             Dim vrPrintPreview As New VR.PrintPreview.EnhancedPrintPreviewDialog
             vrPrintPreview.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-            vrPrintPreview.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+            vrPrintPreview.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
             vrPrintPreview.PrintPreviewControl.Zoom = 1
 
             PrintDocument1.DocumentName = Me.Title
@@ -1806,6 +1815,8 @@ Partial Public Class ShipmentConfirmDialog
                 RegistryKey3.SetValue("goodstype", txtGoodsType.Text)
                 RegistryKey3.SetValue("cmbBarCodeColumn", cmbBarCodeColumn.SelectedIndex.ToString)
                 RegistryKey3.Close()
+                RegistryKey2.Close()
+                RegistryKey1.Close()
             End If
         Catch ex As Exception
 
