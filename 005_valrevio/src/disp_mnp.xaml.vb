@@ -135,10 +135,15 @@ Public Class DispMnpPage
             ' screen.
             If Not settings.DateInterval(DatePickerTransaction, data, , fromDate, tillDate) Then Exit Sub
             Dim m_EmpAccess As IOperations = ChannelFactoryOp.CreateChannel
-            dtRecords = _
-             m_EmpAccess.activitySummaryShipping( _
-             My.Settings.AccountID, data, My.Settings.UserID, m_UserS).Tables(0)
-            CType(m_EmpAccess, ICommunicationObject).Close()
+            Try
+                dtRecords = _
+                 m_EmpAccess.activitySummaryShipping( _
+                 My.Settings.AccountID, data, My.Settings.UserID, m_UserS).Tables(0)
+                CType(m_EmpAccess, ICommunicationObject).Close()
+            Catch
+                CType(m_EmpAccess, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             Me.Cursor = Input.Cursors.Arrow
             ' These columns are kept in the table because LabelPrint reads AddressID and
@@ -168,6 +173,7 @@ Public Class DispMnpPage
         Next
         If I = dtCmpAdr.Rows.Count Then
             MessageBox.Show("Company sales address not found.", Title, MessageBoxButton.OK, MessageBoxImage.Asterisk)
+            Exit Sub
 
         End If
         Dim frm As New frmShippingPrintDLG
