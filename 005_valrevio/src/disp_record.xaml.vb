@@ -130,7 +130,7 @@ Public Class ShipmentRecordPage
         AddHandler p.BeginPrint, AddressOf BeginPrint
         Dim PreviewDialog As New VR.PrintPreview.EnhancedPrintPreviewDialog
         PreviewDialog.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-        PreviewDialog.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+        PreviewDialog.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
         PreviewDialog.PrintPreviewControl.Zoom = 1
         PreviewDialog.Document = p
 
@@ -183,12 +183,14 @@ Public Class ShipmentRecordPage
             bytes = AttributeCache.CompanyLogo
 
             If Not bytes Is Nothing Then
-                Dim ms As New MemoryStream(bytes)
-                ms.Position = 0
-                Dim newImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                ' The logo is drawn right of the page centre at its own pixel size, one heading
-                ' line above the title.
-                e.Graphics.DrawImage(newImage, logoX, posY - pLineHeightHeading, newImage.Width, newImage.Height)
+                Using ms As New MemoryStream(bytes)
+                    ms.Position = 0
+                    Using newImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+                        ' The logo is drawn right of the page centre at its own pixel size, one
+                        ' heading line above the title.
+                        e.Graphics.DrawImage(newImage, logoX, posY - pLineHeightHeading, newImage.Width, newImage.Height)
+                    End Using
+                End Using
             End If
             posY = posY + pLineHeightHeading
             posY = posY + pLineHeightHeading
@@ -405,6 +407,10 @@ Public Class ShipmentRecordPage
             pc = pc + 1
 
             PrintFunctions.printStandardFooter(pc, pt, e)
+            pFontHeading.Dispose()
+            pFont.Dispose()
+            pFontItalic.Dispose()
+            pFontBold.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Title), ex, False)
@@ -654,8 +660,13 @@ Public Class ShipmentRecordPage
         ' key path sets the ID to 0 so the typed number is used.
         If m_RecordID > 0 Then m_RecordNo = ""
         Dim ws As IOperations = globals2.ChannelFactoryOp.CreateChannel()
-        m_dtHdr = ws.ShippingHeader(m_RecordID, m_RecordNo, My.Settings.UserID, globals1.m_UserS)
-        CType(ws, System.ServiceModel.Channels.IChannel).Close()
+        Try
+            m_dtHdr = ws.ShippingHeader(m_RecordID, m_RecordNo, My.Settings.UserID, globals1.m_UserS)
+            CType(ws, System.ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(ws, System.ServiceModel.Channels.IChannel).Abort()
+            Throw
+        End Try
         ' Several matches for one number go to a chooser. The chosen ID is fetched again by
         ' recursion. If the chooser is cancelled, m_dtHdr keeps several rows and getHeader shows
         ' not found.
@@ -708,8 +719,13 @@ Public Class ShipmentRecordPage
             ' Text that is not a valid decimal stops the update before any server call.
             If Not verifyDecimal.valid(txtShippingCharge.Text, sc) Then Exit Sub
             Dim ws As IOperations = globals2.ChannelFactoryOp.CreateChannel()
-            i = ws.updateShipTrackNo(m_RecordID, m_RecordNo, txtTrackingNo.Text, txtCarrierRef.Text, sc, My.Settings.UserID, globals1.m_UserS)
-            CType(ws, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                i = ws.updateShipTrackNo(m_RecordID, m_RecordNo, txtTrackingNo.Text, txtCarrierRef.Text, sc, My.Settings.UserID, globals1.m_UserS)
+                CType(ws, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ws, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             ' A zero result means the server did not apply the update.
             If i = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
