@@ -258,6 +258,7 @@ Partial Public Class ProdItemOrderPage
         ElseIf ti.Name = "TabPageDetails" Then
             ' The Details tab copies the second table of the header set, and Purchase Details
             ' copies the second table of the purchasing set.
+            If _dataSet.Tables.Count < 2 Then Exit Sub
             Clipboard.SetDataObject(Strings2.TableToString(_dataSet.Tables(1), True), True)
         ElseIf ti.Name = "TabPagePurchaseDetails" Then
             Clipboard.SetDataObject(Strings2.TableToString(dsPurchasing.Tables(1), True), True)
@@ -394,6 +395,8 @@ Partial Public Class ProdItemOrderPage
             _pageNumber = 0
             pd.Print()
         End If
+        pre.Dispose()
+        pd.Dispose()
 
     End Sub
 End Class
