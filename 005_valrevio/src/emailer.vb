@@ -25,8 +25,13 @@ Public Class emailer
                 dt = cacheMgr.GetData("dtMailServerSettings")
             Else
                 Dim ch As ICompany = ChannelFactoryC.CreateChannel
-                dt = ch.loadMailServerDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS)
-                CType(ch, System.ServiceModel.ICommunicationObject).Close()
+                Try
+                    dt = ch.loadMailServerDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS)
+                    CType(ch, System.ServiceModel.ICommunicationObject).Close()
+                Catch
+                    CType(ch, System.ServiceModel.ICommunicationObject).Abort()
+                    Throw
+                End Try
                 Call cacheMgr.Add("dtMailServerSettings", dt)
             End If
             If dt.Rows.Count > 0 Then
@@ -36,6 +41,8 @@ Public Class emailer
                 m_enableSSL = dt.Rows(0).Item("enableSSL")
                 m_markBodyHTML = dt.Rows(0).Item("bodyHTML")
                 m_PortNo = dt.Rows(0)("PortNo")
+            Else
+                Return False
             End If
         Catch ex As Exception
             Call ErrorLog.WriteMsg("Error - unable load mail settings", ex, False)
