@@ -38,6 +38,8 @@ Public Class filepaths
             Dim pkey2 As Microsoft.Win32.RegistryKey = keykey.CreateSubKey("Statements_" & Ledger)
             pkey2.SetValue("filepath", filepath)
             pkey2.Close()
+            keykey.Close()
+            pregkey.Close()
         Catch ex As Exception
 
         End Try
