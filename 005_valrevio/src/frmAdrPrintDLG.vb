@@ -49,6 +49,7 @@ Public Class frmAdrPrintDLG
         LoadPrinters()
         LoadPaperSizes()
 
+        Dim Key As RegistryKey = Nothing
         Try
             ' Defaults are set first so they stand when no saved key exists. Margins are in
             ' hundredths of an inch, so 25 is a quarter inch.
@@ -57,7 +58,7 @@ Public Class frmAdrPrintDLG
             txtTop.Text = "25"
             txtBottom.Text = "10"
 
-            Dim Key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\AddPrint", True)
+            Key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\AddPrint", True)
             If Key IsNot Nothing Then
                 cmbPrinters.SelectedItem = Key.GetValue("Printer", 0)
                 ' The paper size is stored as an index into the list built from the default
@@ -72,11 +73,12 @@ Public Class frmAdrPrintDLG
                 txtBottom.Text = CStr(Key.GetValue("bottom", 10))
                 ' Must fall within the control's 7 to 48 range or the assignment throws.
                 NumericUpDown1.Value = Convert.ToInt32(Key.GetValue("font", 10))
+                Key.Close()
             End If
-            Key.Close()
 
 
         Catch ex As Exception
+            If Key IsNot Nothing Then Key.Close()
             ' Any failure above leaves the values already restored but resets the margins to their
             ' defaults.
             txtLeft.Text = "25"
@@ -142,6 +144,7 @@ Public Class frmAdrPrintDLG
                 Return False
             End If
 
+            RemoveHandler lbl.PrintPage, AddressOf LBL_PrintPage
             AddHandler lbl.PrintPage, AddressOf LBL_PrintPage
             Dim prdialog As New PrintDialog
 
@@ -164,6 +167,7 @@ Public Class frmAdrPrintDLG
                 Printername = lbl.PrinterSettings.PrinterName
                 lbl.Print()
             End If
+            prdialog.Dispose()
 
             Return True
 
@@ -220,6 +224,8 @@ Public Class frmAdrPrintDLG
 
         e.Graphics.DrawString(Country, Shfont, Brushes.Black, left, top)
         top = CType(e.MarginBounds.Bottom, Single)
+        Shfont.Dispose()
+        Shfont1.Dispose()
 
     End Sub
 
@@ -290,7 +296,7 @@ Public Class frmAdrPrintDLG
 
             Dim Key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\AddPrint", True)
             If Key IsNot Nothing Then
-                Key.SetValue("Printer", cmbPrinters.SelectedItem)
+                If cmbPrinters.SelectedItem IsNot Nothing Then Key.SetValue("Printer", cmbPrinters.SelectedItem)
                 Key.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
                 Key.SetValue("landscape", RadioLandscape.Checked.ToString)
                 Key.SetValue("left", txtLeft.Text)
@@ -304,7 +310,7 @@ Public Class frmAdrPrintDLG
                 Dim localRegistry As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim softwareKey As RegistryKey = localRegistry.CreateSubKey("Beltevex")
                 Dim yourSubKey As RegistryKey = softwareKey.CreateSubKey("AddPrint")
-                yourSubKey.SetValue("Printer", cmbPrinters.SelectedItem)
+                If cmbPrinters.SelectedItem IsNot Nothing Then yourSubKey.SetValue("Printer", cmbPrinters.SelectedItem)
                 yourSubKey.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
                 yourSubKey.SetValue("landscape", RadioLandscape.Checked.ToString)
                 yourSubKey.SetValue("left", txtLeft.Text)
@@ -313,6 +319,8 @@ Public Class frmAdrPrintDLG
                 yourSubKey.SetValue("bottom", txtBottom.Text)
                 yourSubKey.SetValue("font", NumericUpDown1.Value.ToString)
                 yourSubKey.Close()
+                softwareKey.Close()
+                localRegistry.Close()
             End If
         Catch ex As Exception
         End Try
@@ -334,6 +342,7 @@ Public Class frmAdrPrintDLG
             If ErrorProvider1.GetError(txtRight) <> "" Then Exit Sub
             If ErrorProvider1.GetError(txtBottom) <> "" Then Exit Sub
 
+            RemoveHandler lbl.PrintPage, AddressOf LBL_PrintPage
             AddHandler lbl.PrintPage, AddressOf LBL_PrintPage
             Dim prdialog As New PrintPreviewDialog
 
@@ -358,6 +367,7 @@ Public Class frmAdrPrintDLG
             If DialogResult = DialogResult.OK Then
 
             End If
+            prdialog.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Text), ex, False)
