@@ -42,7 +42,7 @@ Public Class frmBarCodeLabels
         ' Going from -1 to 0 raises SelectedIndexChanged, which applies Code 128 and the char set
         ' currently shown.
         cmbBarcodeType.SelectedIndex = 0
-        cmbCharSetCode128.SelectedIndex = 1
+        If cmbCharSetCode128.SelectedIndex < 0 Then cmbCharSetCode128.SelectedIndex = 1
         cmbBarCodeRatio.SelectedIndex = 1
         ' The index is already 0, so this assignment raises no event.
         cmbBarcodeType.SelectedIndex = 0
@@ -72,7 +72,7 @@ Public Class frmBarCodeLabels
     Private Sub btnGetItemNo_Click(sender As System.Object, e As System.EventArgs) Handles btnGetItemNo.Click
 
         Dim itm As New frmInvSearch1
-        If itm.ShowDialog() Then
+        If itm.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             Me.txtFindItem.Text = itm.findItem
             loadBarCodeTextBox()
         End If
@@ -180,10 +180,9 @@ Public Class frmBarCodeLabels
             MessageBox.Show("No installed printers found", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
         Try
-            ' With no installed printers the list is empty and this throws. The empty catch then
-            ' skips both the registry restore and the first-run defaults, leaving the bar and
-            ' margin boxes blank.
-            cmbPrinters.SelectedIndex = 0
+            ' With no installed printers the list is empty and no printer is selected. The
+            ' registry restore and the first-run defaults still run.
+            If cmbPrinters.Items.Count > 0 Then cmbPrinters.SelectedIndex = 0
             Dim regKey As Microsoft.Win32.RegistryKey
             ' Settings live per user under a subkey named after Me.Name. Renaming the form starts
             ' over with defaults and leaves the old values behind.
@@ -195,7 +194,8 @@ Public Class frmBarCodeLabels
                 cmbPrinters.SelectedItem = regKey.GetValue("Printer", 0)
                 '----------------------------------------------------------
                 ' Paper Size
-                cmbPaperSize.SelectedIndex = Convert.ToInt32(regKey.GetValue("PaperSize", 0))
+                Dim paperIndex As Integer = Convert.ToInt32(regKey.GetValue("PaperSize", 0))
+                If paperIndex >= -1 AndAlso paperIndex < cmbPaperSize.Items.Count Then cmbPaperSize.SelectedIndex = paperIndex
                 ' Landscape
                 RadioLandscape.Checked = Convert.ToBoolean(regKey.GetValue("landscape", 0))
                 ' Left Margin
@@ -352,6 +352,8 @@ Public Class frmBarCodeLabels
         ' Zoom 1.0 shows the page at full size in a window that fills the screen.
         printPreview.PrintPreviewControl.Zoom = 1.0
         printPreview.ShowDialog()
+        printPreview.Dispose()
+        customPrintDoc.Dispose()
 
     End Sub
     Private Sub pd_PrintPage(ByVal sender As Object, _
@@ -559,6 +561,8 @@ Public Class frmBarCodeLabels
 
         PF = New PointF(leftMargin, yPos)
         BarcodeProfessional1.DrawOnCanvas(e.Graphics, PF)
+        PP.Dispose()
+        printFont1.Dispose()
 
     End Sub
 
@@ -568,14 +572,15 @@ Public Class frmBarCodeLabels
     ''' </summary>
     Private Sub frmBarCodeLabels_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
 
+        Dim regKey As Microsoft.Win32.RegistryKey = Nothing
+        Dim Myfile As Microsoft.Win32.RegistryKey = Nothing
         Try
 
-            Dim regKey As Microsoft.Win32.RegistryKey
             regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" + Me.Name, True)
             If Not regKey Is Nothing Then
                 '
                 ' Printer
-                regKey.SetValue("Printer", cmbPrinters.SelectedItem)
+                If cmbPrinters.SelectedItem IsNot Nothing Then regKey.SetValue("Printer", cmbPrinters.SelectedItem)
                 '----------------------------------------------------------
                 ' Paper Size
                 regKey.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
@@ -602,15 +607,16 @@ Public Class frmBarCodeLabels
             Else
                 Dim UserKey As Microsoft.Win32.RegistryKey
                 Dim MySoftwareKey As Microsoft.Win32.RegistryKey
-                Dim Myfile As Microsoft.Win32.RegistryKey
 
                 ' The key did not exist, so the chain is created here and filled with the same
                 ' values as above.
                 UserKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 MySoftwareKey = UserKey.CreateSubKey("Beltevex")
                 Myfile = MySoftwareKey.CreateSubKey(Me.Name)
+                MySoftwareKey.Close()
+                UserKey.Close()
 
-                Myfile.SetValue("Printer", cmbPrinters.SelectedItem)
+                If cmbPrinters.SelectedItem IsNot Nothing Then Myfile.SetValue("Printer", cmbPrinters.SelectedItem)
                 '----------------------------------------------------------
                 ' Paper Size
                 Myfile.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
@@ -636,6 +642,9 @@ Public Class frmBarCodeLabels
             End If
 
         Catch ex As Exception
+        Finally
+            If regKey IsNot Nothing Then regKey.Close()
+            If Myfile IsNot Nothing Then Myfile.Close()
         End Try
     End Sub
 
