@@ -63,7 +63,7 @@ Public Class frmInvSearch1
             If cmbSecondary.Items.Count >= 0 And attribute < 0 Then cmbSecondary.SelectedIndex = 0
             captionText()
             readSavedData()
-            If dgv1.Rows.Count > 0 Then
+            If dgv1.Rows.Count > 0 And index >= 0 Then
                ' The saved index is the row selected at close, counted in the same row order as
                ' the XML written at close.
                dgv1.CurrentCell = dgv1.Rows(index).Cells(0)
@@ -206,6 +206,7 @@ Public Class frmInvSearch1
             captionText()
             Cursor.Current = Cursors.Arrow
         Catch ex As Exception
+            If Op IsNot Nothing Then CType(Op, System.ServiceModel.Channels.IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Text, "List"), ex, False)
         End Try
     End Sub
@@ -314,8 +315,9 @@ Public Class frmInvSearch1
         Me.DialogResult = Windows.Forms.DialogResult.Abort
     End Sub
     ''' <summary>
-    ''' find is set before the cell values are read. A cell that cannot convert, such as an empty
-    ''' one, leaves find True, keeps the earlier fields, and logs the error.
+    ''' find is set before the cell values are read. An empty Description or Unit cell gives an
+    ''' empty string; a cell that cannot convert leaves find True, keeps the earlier fields, and
+    ''' logs the error.
     ''' </summary>
     Private Sub setValues()
         Try
@@ -325,8 +327,8 @@ Public Class frmInvSearch1
             If index < 0 Then Exit Sub   'error check
             find = True
             findItem = dgv1.SelectedRows(0).Cells("ItemNumber").Value
-            ItemDesc = dgv1.SelectedRows(0).Cells("Description").Value
-            itemUnit = dgv1.SelectedRows(0).Cells("Unit").Value
+            ItemDesc = Convert.ToString(dgv1.SelectedRows(0).Cells("Description").Value)
+            itemUnit = Convert.ToString(dgv1.SelectedRows(0).Cells("Unit").Value)
             discontinued = dgv1.SelectedRows(0).Cells("Discontinued").Value
         Catch ex1 As Exception
             Dim msg1 As String
@@ -370,7 +372,7 @@ Public Class frmInvSearch1
         Try
             index = -1            'selected row
             If dgv1.SelectedRows.Count > 0 Then
-                index = dgv1.SelectedRows(0).Index.ToString   'convert.tostring
+                index = m_dtRecords.Rows.IndexOf(CType(dgv1.SelectedRows(0).DataBoundItem, DataRowView).Row)
             End If
             regHKCU = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\SRCSave1", True) ' for writing
 
