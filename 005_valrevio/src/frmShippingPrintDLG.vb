@@ -47,6 +47,7 @@ Public Class frmShippingPrintDLG
         ' This replaces the initial TracNoLabel text with the label from CLabels.
         TracNoLabel = CLabels.ShipTrackNo
         LoadPaperSizes()
+        Dim prnInfo As RegistryKey = Nothing
         Try
             ' These defaults are set before the registry read, so they apply when the key is
             ' missing.
@@ -55,7 +56,7 @@ Public Class frmShippingPrintDLG
             txtTop.Text = "25"
             txtBottom.Text = "10"
 
-            Dim prnInfo As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\ShipPrint1", True)
+            prnInfo = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\ShipPrint1", True)
             If Not prnInfo Is Nothing Then
 
                 cmbPrinters.SelectedItem = prnInfo.GetValue("Printer", 0)
@@ -76,6 +77,7 @@ Public Class frmShippingPrintDLG
                 prnInfo.Close()
             End If
         Catch ex As Exception
+            If prnInfo IsNot Nothing Then prnInfo.Close()
             txtLeft.Text = "25"
             txtRight.Text = "10"
             txtTop.Text = "25"
@@ -280,6 +282,11 @@ Public Class frmShippingPrintDLG
         e.Graphics.DrawString(Addresses.AddressString(dtBadr, My.Settings.AccountName, fromIndex, True), oFont, Brushes.Black, HeaderLeftCentered, yPos)
 
         yPos += LBToHeight
+        oFontTo.Dispose()
+        oFont.Dispose()
+        ItalicsFont.Dispose()
+        myPen.Dispose()
+        myPen2.Dispose()
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
@@ -319,9 +326,9 @@ Public Class frmShippingPrintDLG
             Dim baseRegKey As RegistryKey
             Dim prnInfo As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\ShipPrint1", True)
             If Not prnInfo Is Nothing Then
-                ' If no printer is selected, SelectedItem is Nothing and SetValue throws. The
-                ' empty Catch then skips saving every value.
-                prnInfo.SetValue("Printer", cmbPrinters.SelectedItem)
+                ' If no printer is selected, SelectedItem is Nothing and the stored printer is
+                ' left as it is.
+                If cmbPrinters.SelectedItem IsNot Nothing Then prnInfo.SetValue("Printer", cmbPrinters.SelectedItem)
                 prnInfo.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
                 prnInfo.SetValue("landscape", RadioLandscape.Checked.ToString)
                 prnInfo.SetValue("left", txtLeft.Text)
@@ -336,17 +343,22 @@ Public Class frmShippingPrintDLG
                 ' partly created path.
                 baseRegKey = Registry.CurrentUser.OpenSubKey("Software", True) ' writable key
                 keyP = baseRegKey.CreateSubKey("Beltevex")
+                baseRegKey.Close()
                 newkey = keyP.CreateSubKey("ShipPrint1")
-                newkey.SetValue("Printer", cmbPrinters.SelectedItem)
-                newkey.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
-                newkey.SetValue("landscape", RadioLandscape.Checked.ToString)
-                newkey.SetValue("left", txtLeft.Text)
-                newkey.SetValue("right", txtRight.Text)
-                newkey.SetValue("top", txtTop.Text)
-                newkey.SetValue("bottom", txtBottom.Text)
-                newkey.SetValue("font", NumericUpDown1.Value.ToString)
-                newkey.SetValue("font_to", NumericUpDownFontSizeTo.Value.ToString)
-                newkey.Close()
+                keyP.Close()
+                Try
+                    If cmbPrinters.SelectedItem IsNot Nothing Then newkey.SetValue("Printer", cmbPrinters.SelectedItem)
+                    newkey.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
+                    newkey.SetValue("landscape", RadioLandscape.Checked.ToString)
+                    newkey.SetValue("left", txtLeft.Text)
+                    newkey.SetValue("right", txtRight.Text)
+                    newkey.SetValue("top", txtTop.Text)
+                    newkey.SetValue("bottom", txtBottom.Text)
+                    newkey.SetValue("font", NumericUpDown1.Value.ToString)
+                    newkey.SetValue("font_to", NumericUpDownFontSizeTo.Value.ToString)
+                Finally
+                    newkey.Close()
+                End Try
             End If
         Catch ex As Exception
 
@@ -392,6 +404,7 @@ Public Class frmShippingPrintDLG
             dtr = DlgPreview.ShowDialog()
             If dtr = Windows.Forms.DialogResult.OK Then
             End If
+            DlgPreview.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Text), ex, False)
