@@ -112,8 +112,9 @@ Public Class glDefault
     AccountID = 0
     AccountName = ""
     Dim dt As New DataTable
+    Dim sh As gartara.IAccounts = Nothing
     Try
-      Dim sh As gartara.IAccounts = ChannelFactoryA.CreateChannel
+      sh = ChannelFactoryA.CreateChannel
       dt = sh.glDefaultVerify(glDefault, My.Settings.UserID, m_UserS)
       DirectCast(sh, System.ServiceModel.ICommunicationObject).Close()
       ' No rows means the named default is unknown to the server; the user is told, and nothing is
@@ -136,6 +137,7 @@ Public Class glDefault
         End If
       End If
     Catch ex As Exception
+      If sh IsNot Nothing Then DirectCast(sh, System.ServiceModel.ICommunicationObject).Abort()
       ' Service or conversion errors are logged without a message box and reported as not
       ' verified.
       Dim msg As String = "Ledger Functions - Unable to verify GL " & glDefault & " default."
