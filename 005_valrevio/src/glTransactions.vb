@@ -121,9 +121,14 @@ Public Class glTransactions
             dsGL.Tables.Add(tmpinvoicePayments)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            ' The chosen posting day is kept, but the time of day is the moment of sending.
-            isPosted = CInt(aj.postRJJournal(dsGL, getAdjustedDate(DatePosted), Ledger, AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                ' The chosen posting day is kept, but the time of day is the moment of sending.
+                isPosted = CInt(aj.postRJJournal(dsGL, getAdjustedDate(DatePosted), Ledger, AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             ' Any failure, including building the DataSet, opening the channel or converting the
@@ -152,8 +157,13 @@ Public Class glTransactions
             dtLedger = dtTransactions.Copy()
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postLedgerRecords(dtLedger, JrnlCategoryID, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postLedgerRecords(dtLedger, JrnlCategoryID, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -193,9 +203,14 @@ Public Class glTransactions
             dsRecords.Tables.Add(dtTaxClone)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postLedgerRecordsPlusTaxJournal(dsRecords, JrnlCategoryID, getAdjustedDate(DatePosted), AccountID, CurrencyID, _
-                                                                   My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postLedgerRecordsPlusTaxJournal(dsRecords, JrnlCategoryID, getAdjustedDate(DatePosted), AccountID, CurrencyID, _
+                                                                       My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
