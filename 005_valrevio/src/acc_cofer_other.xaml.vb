@@ -1322,8 +1322,13 @@ Partial Public Class BankOtherTransactionPage
             oCdt.dt.TableName = "nodata"
             Dim p As gartara.ICompany = ChannelFactoryC.CreateChannel
             Dim resultID As Integer
-            resultID = p.TransactionsTemplateInsert(getJournalCategory, oCdt, templatename, nextTemplateNo, My.Settings.UserID, m_UserS)
-            CType(p, Channels.IChannel).Close()
+            Try
+                resultID = p.TransactionsTemplateInsert(getJournalCategory, oCdt, templatename, nextTemplateNo, My.Settings.UserID, m_UserS)
+                CType(p, Channels.IChannel).Close()
+            Catch
+                CType(p, Channels.IChannel).Abort()
+                Throw
+            End Try
             ' A result of 0 means the server did not store the template.
             If resultID = 0 Then '-- serious error return to default
                 txtCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
@@ -1350,9 +1355,14 @@ Partial Public Class BankOtherTransactionPage
         Try
             Dim p As gartara.ICompany = ChannelFactoryC.CreateChannel
             Dim dt As New DataTable
-            dt = p.TransactionsTemplateLoad(getJournalCategory, templateID, My.Settings.UserID, m_UserS)
-            dt.TableName = "records"
-            CType(p, Channels.IChannel).Close()
+            Try
+                dt = p.TransactionsTemplateLoad(getJournalCategory, templateID, My.Settings.UserID, m_UserS)
+                dt.TableName = "records"
+                CType(p, Channels.IChannel).Close()
+            Catch
+                CType(p, Channels.IChannel).Abort()
+                Throw
+            End Try
             ' The returned table is passed through convertHistoricalData, which reads its Debit
             ' and Credit columns and also resets the bank account.
             convertHistoricalData(dt)
