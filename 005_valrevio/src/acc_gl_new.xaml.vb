@@ -750,8 +750,13 @@ Public Class AccountGlPage
             Me.Cursor = Cursors.Wait
             Dim cF As gartara.IAccounts
             cF = ChannelFactoryA.CreateChannel
-            rowsAffected = cF.glAccountUpdate(AccountID, AccountName, AccountTypeID, txtNotes.Text, "update", chkIsActive.IsChecked, My.Settings.UserID, m_UserS)
-            CType(cF, Channels.IChannel).Close()
+            Try
+                rowsAffected = cF.glAccountUpdate(AccountID, AccountName, AccountTypeID, txtNotes.Text, "update", chkIsActive.IsChecked, My.Settings.UserID, m_UserS)
+                CType(cF, Channels.IChannel).Close()
+            Catch
+                CType(cF, Channels.IChannel).Abort()
+                Throw
+            End Try
             If rowsAffected = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
                 Return False
@@ -866,8 +871,13 @@ Public Class AccountGlPage
                 Dim cF As gartara.IAccounts
                 cF = ChannelFactoryA.CreateChannel
 
-                rowsAffected = cF.glAccountUpdate(Convert.ToInt32(txtAccountID.Text), txtAccountName.Text, CType(cmbCategory.SelectedValue, Integer), "", "insert", True, My.Settings.UserID, m_UserS)
-                CType(cF, Channels.IChannel).Close()
+                Try
+                    rowsAffected = cF.glAccountUpdate(Convert.ToInt32(txtAccountID.Text), txtAccountName.Text, CType(cmbCategory.SelectedValue, Integer), "", "insert", True, My.Settings.UserID, m_UserS)
+                    CType(cF, Channels.IChannel).Close()
+                Catch
+                    CType(cF, Channels.IChannel).Abort()
+                    Throw
+                End Try
                 If rowsAffected = 0 Then
                     txtCaptionText.Text = StringsE.TrnFailedAtServer
                     Return
