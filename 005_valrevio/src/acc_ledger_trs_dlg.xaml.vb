@@ -134,9 +134,10 @@ Partial Public Class acc_ledger_trs_dlg
         pRule.fromDate = Now
         pRule.tillDate = Now
 
+        Dim listdataClient As gartara.IAccountsJ = Nothing
         Try
 
-            Dim listdataClient As gartara.IAccountsJ = ChannelFactoryAJ.CreateChannel
+            listdataClient = ChannelFactoryAJ.CreateChannel
 
             If m_jr = gartara.ReportEnums.journalName.Sales Then
                 dtTransactions = listdataClient.sjJournalLoad(pRule, 2, "", My.Settings.UserID, m_UserS)
@@ -153,6 +154,7 @@ Partial Public Class acc_ledger_trs_dlg
             CType(listdataClient, ICommunicationObject).Close()
 
         Catch ex As Exception
+            If listdataClient IsNot Nothing Then CType(listdataClient, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
             Return Nothing
 
@@ -169,14 +171,16 @@ Partial Public Class acc_ledger_trs_dlg
         pRule.fromDate = Now
         pRule.tillDate = Now
 
+        Dim listdataClient As gartara.ISales = Nothing
         Try
-            Dim listdataClient As gartara.ISales = ChannelFactoryS.CreateChannel
+            listdataClient = ChannelFactoryS.CreateChannel
             dtTransactions = listdataClient.VoucherJournalLoad(pRule, 0, 4, My.Settings.UserID, m_UserS)
 
 
             CType(listdataClient, ICommunicationObject).Close()
 
         Catch ex As Exception
+            If listdataClient IsNot Nothing Then CType(listdataClient, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
             Return Nothing
 
@@ -193,13 +197,15 @@ Partial Public Class acc_ledger_trs_dlg
         pRule.fromDate = Now
         pRule.tillDate = Now
 
+        Dim listdataClient As gartara.ISales = Nothing
         Try
-            Dim listdataClient As gartara.ISales = ChannelFactoryS.CreateChannel
+            listdataClient = ChannelFactoryS.CreateChannel
             dtTransactions = listdataClient.DiscountIndex(pRule, 3, My.Settings.UserID, m_UserS)
 
             CType(listdataClient, ICommunicationObject).Close()
 
         Catch ex As Exception
+            If listdataClient IsNot Nothing Then CType(listdataClient, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
             Return Nothing
 
@@ -531,9 +537,16 @@ Partial Public Class acc_ledger_trs_dlg
 
         Dim iResults As Integer
 
-        Dim listdataClient As gartara.IAccountsJ = ChannelFactoryAJ.CreateChannel
-        iResults = listdataClient.postCashJournalEntry(dtTransactions, BankAccountID, iDefault.AccountID, TrnTypeID, LogBankDetail, Title, My.Settings.UserID, m_UserS)
-        CType(listdataClient, ICommunicationObject).Close()
+        Dim listdataClient As gartara.IAccountsJ = Nothing
+        Try
+            listdataClient = ChannelFactoryAJ.CreateChannel
+            iResults = listdataClient.postCashJournalEntry(dtTransactions, BankAccountID, iDefault.AccountID, TrnTypeID, LogBankDetail, Title, My.Settings.UserID, m_UserS)
+            CType(listdataClient, ICommunicationObject).Close()
+        Catch ex As Exception
+            If listdataClient IsNot Nothing Then CType(listdataClient, ICommunicationObject).Abort()
+            ErrorLog.WriteMsg(StringsE.UnableToSaveTransaction(Title), ex, False)
+            Return False
+        End Try
 
         If iResults = 1 Then
 
