@@ -34,8 +34,9 @@ Public Class GlTemplateDialog
     ''' index by delete, save and OK. Errors are logged, not rethrown.
     ''' </summary>
     Private Sub loadTemplateIndex()
+        Dim scSQL As ICompany = Nothing
         Try
-            Dim scSQL As ICompany = ChannelFactoryC.CreateChannel
+            scSQL = ChannelFactoryC.CreateChannel
             dtTempIndex = scSQL.TransactionsTemplateIndex(m_trnType, My.Settings.UserID, m_UserS)
             CType(scSQL, Channels.IChannel).Close()
 
@@ -47,6 +48,7 @@ Public Class GlTemplateDialog
             ListBox1.SelectedIndex = -1
             txtCaptionText.Text = Strings1.RecordsFound(ListBox1.Items.Count)
         Catch ex As Exception
+            If scSQL IsNot Nothing Then CType(scSQL, Channels.IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
 
         End Try
