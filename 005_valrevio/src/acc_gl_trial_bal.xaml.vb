@@ -348,11 +348,14 @@ Partial Class TrialBalancePage
                 Dim MainSubKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim MySubKey As RegistryKey = MainSubKey.CreateSubKey("Beltevex")
                 Dim ReadSubKey As RegistryKey = MySubKey.CreateSubKey(m_rptType)
-                ReadSubKey.SetValue("filepath", filepath)
-                ReadSubKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
-                ReadSubKey.Close()
-                MySubKey.Close()
-                MainSubKey.Close()
+                Try
+                    ReadSubKey.SetValue("filepath", filepath)
+                    ReadSubKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
+                Finally
+                    ReadSubKey.Close()
+                    MySubKey.Close()
+                    MainSubKey.Close()
+                End Try
             End If
         Catch ex As Exception
 
