@@ -1085,6 +1085,8 @@ Partial Public Class JournalTransactionPage
                 regKeySales.SetValue("decimals", chkDecimals.IsChecked.ToString())
                 regKeySales.SetValue("month", chkMonthInterval.IsChecked.ToString())
                 regKeySales.Close()
+                regKeyData.Close()
+                regKeyPolcies.Close()
             End If
         Catch
 
