@@ -431,9 +431,10 @@ Partial Public Class BomItemPage
         If verifyBillOfMaterialRecord(ParentItem, ItemNo) = False Then
             Exit Sub
         End If
+        Dim ops As IOperations = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             rc = ops.bmRecordUpdate(ParentItem, ItemNo, 1, "insert", My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
 
@@ -475,6 +476,8 @@ Partial Public Class BomItemPage
             pagerowendcount = 0
             setContent()
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToAddRecord(Title), ex, False)
         End Try
     End Sub
@@ -538,10 +541,11 @@ Partial Public Class BomItemPage
         Dim rc As Integer
         Dim ParentItem As String
         Dim ChildItem As String
+        Dim ops As IOperations = Nothing
         Try
             ParentItem = dtRecords.Rows(row)("ParentItem")
             ChildItem = dtRecords.Rows(row)("ItemNumber")
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             rc = ops.bmRecordUpdate(ParentItem, ChildItem, 0, "delete", My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
             ' Only a positive result counts as a successful delete.
@@ -551,6 +555,7 @@ Partial Public Class BomItemPage
                 Return False
             End If
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
             WriteMsg(UnableToDelete(Title), ex, False)
             Return False
         End Try
@@ -642,9 +647,10 @@ Partial Public Class BomItemPage
 
     Private Function ChildQtyChange(ByVal ParentItem As String, ByVal ChildItem As String, ByVal Qty As Integer) As Boolean
         Dim rc As Integer
+        Dim ops As IOperations = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             rc = ops.bmRecordUpdate(ParentItem, ChildItem, Qty, "update", My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
             Cursor = Cursors.Arrow
@@ -658,6 +664,8 @@ Partial Public Class BomItemPage
             AssyValue1()
             Return True
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToUpdateRecord(Title), ex, False)
             Return False
         End Try
