@@ -232,6 +232,7 @@ Partial Public Class BomItemPage
 
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title, "List"), ex, False)
         End Try
     End Sub
