@@ -317,8 +317,13 @@ Public Partial Class PurchaseInvoicePage
         If p.ShowDialog = True Then
 
             obj = ChannelFactoryAJ.CreateChannel()
-            y = obj.pjChangeAccountBeforeInvoicing(getUpdateSupplierTable, p.retnAccountID, My.Settings.UserID, m_UserS)
-            CType(obj, IChannel).Close()
+            Try
+                y = obj.pjChangeAccountBeforeInvoicing(getUpdateSupplierTable, p.retnAccountID, My.Settings.UserID, m_UserS)
+                CType(obj, IChannel).Close()
+            Catch
+                CType(obj, IChannel).Abort()
+                Throw
+            End Try
 
             If y = 99 Then
 
