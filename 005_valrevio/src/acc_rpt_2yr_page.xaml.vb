@@ -222,12 +222,14 @@ Partial Public Class AccountComparisonPage
         If lf = 0 OrElse cmbFilter.SelectedIndex < 0 Then Exit Sub
         settings.DateInterval(wfdateTimePicker, True, fromDate, tillDate)
         Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate, .tillDate = tillDate}
+        Dim ws As gartara.IAccounts = Nothing
         Try
-            Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
+            ws = ChannelFactoryA.CreateChannel
             dgv1.DataSource = ws.loadglRpt2Yr(gl, dtAccountType.Rows(cmbFilter.SelectedIndex)("TypeID"), My.Settings.UserID, m_UserS).Tables(0)
             CType(ws, System.ServiceModel.Channels.IChannel).Close()
             readDataset()
         Catch ex As Exception
+            If ws IsNot Nothing Then CType(ws, System.ServiceModel.Channels.IChannel).Abort()
             ErrorLog.WriteMsg(Me.Title & " , Error - Unable to read transactions", ex, False)
         End Try
     End Sub
