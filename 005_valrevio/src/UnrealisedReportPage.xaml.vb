@@ -22,13 +22,15 @@ Partial Public Class UnrealisedReportPage
     End Sub
 
     Private Sub loadReport()
+        Dim ws As ICompany = Nothing
         Try
-            Dim ws As ICompany = ChannelFactoryC.CreateChannel
+            ws = ChannelFactoryC.CreateChannel
             m_dtRecords = ws.CurrencyForeignUnRealisedReport(m_Ledger, My.Settings.UserID, m_UserS).Tables(0)
             CType(ws, System.ServiceModel.Channels.IChannel).Close()
             dgRecords.ItemsSource = m_dtRecords.DefaultView
             txtCaptionText.Text = pelrirex.Strings1.RecordsFound(m_dtRecords.Rows.Count)
         Catch ex As Exception
+            If ws IsNot Nothing Then CType(ws, System.ServiceModel.Channels.IChannel).Abort()
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Title), ex, False)
         End Try
     End Sub
