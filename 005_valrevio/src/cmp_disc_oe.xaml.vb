@@ -281,8 +281,13 @@ Partial Public Class DiscountPage
             Dim status As Integer
             Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
             ' A delete sends only the ID; the other values are placeholders.
-            status = cf.DiscountUpdate(codeID, "", "", 0, 0, "delete", My.Settings.UserID, valrevio.globals1.m_UserS)
-            CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                status = cf.DiscountUpdate(codeID, "", "", 0, 0, "delete", My.Settings.UserID, valrevio.globals1.m_UserS)
+                CType(cf, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             If status = 0 Then
                 lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
                 Return False
