@@ -797,6 +797,7 @@ Partial Public Class CompanySettingsPage
             lblStatus.Text = Strings1.RecordUpdated()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             Dim msg As String = Me.Title + "  Error - unable to update text"
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
@@ -1009,11 +1010,13 @@ Partial Public Class CompanySettingsPage
                 lf = 1
             Else
                 lblStatus.Text = StringsE.TrnFailedAtServer()
+                Cursor = Cursors.Arrow
                 Exit Sub
             End If
 
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             Dim msg As String = Me.Title + ",  Error - unable to update"
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
@@ -1294,6 +1297,7 @@ Partial Public Class CompanySettingsPage
             lblStatus.Text = "Logo Deleted"
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             Dim msg As String = Me.Title + "  Error - unable to delete logo   "
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
@@ -1372,6 +1376,7 @@ Partial Public Class CompanySettingsPage
                 lblStatus.Text = "New Logo Saved"
                 Cursor = Cursors.Arrow
             Catch ex As Exception
+                Cursor = Cursors.Arrow
                 Dim msg As String = Me.Title + " , Error  - unable to insert insert logo "
                 ErrorLog.WriteMsg(msg, ex, False)
                 Exit Sub
@@ -1480,6 +1485,7 @@ Partial Public Class CompanySettingsPage
             lblStatus.Text = Strings1.TransactionSaved()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
         End Try
     End Sub
