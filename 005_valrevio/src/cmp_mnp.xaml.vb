@@ -236,9 +236,10 @@ Partial Public Class CompanySettingsPage
     ''' </summary>
     Private Function loadBse() As Boolean
         ' load settings
+        Dim oCompanyChannel As ICompany = Nothing
         Try
             DataContext = Nothing
-            Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+            oCompanyChannel = ChannelFactoryC.CreateChannel()
             dtBse = oCompanyChannel.loadDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS)
             ' The bindings use relative paths, such as AccountName, that resolve against this
             ' view's current row.
@@ -247,6 +248,7 @@ Partial Public Class CompanySettingsPage
             bseLoaded = True
             Return True
         Catch ex As Exception
+            If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Company Details"), ex, False)
             bseLoaded = False
             Return False
@@ -809,8 +811,13 @@ Partial Public Class CompanySettingsPage
     ''' </summary>
     Private Sub updateQuoteDetails()
         Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
-        oCompanyChannel.updateCompanyDetailsQuotationText(My.Settings.AccountID, txtQuotationDetails1.Text, txtSalesInvoiceText.Text, txtSalesInvoiceText2.Text, txtPurchaseOrderText.Text, txtPurchaseOrderText2.Text, txtCatalogShippingText1.Text, My.Settings.UserID, m_UserS)
-        CType(oCompanyChannel, ICommunicationObject).Close()
+        Try
+            oCompanyChannel.updateCompanyDetailsQuotationText(My.Settings.AccountID, txtQuotationDetails1.Text, txtSalesInvoiceText.Text, txtSalesInvoiceText2.Text, txtPurchaseOrderText.Text, txtPurchaseOrderText2.Text, txtCatalogShippingText1.Text, My.Settings.UserID, m_UserS)
+            CType(oCompanyChannel, ICommunicationObject).Close()
+        Catch
+            CType(oCompanyChannel, ICommunicationObject).Abort()
+            Throw
+        End Try
     End Sub
 
     Private Sub txtCatalogShippingText1_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
@@ -990,10 +997,11 @@ Partial Public Class CompanySettingsPage
     Private Sub updateDefaultAddress(ByVal AddressID As Integer)
 
         Dim bReturn As Boolean
+        Dim oCompanyChannel As ICompany = Nothing
         Try
             Cursor = Cursors.Wait
 
-            Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+            oCompanyChannel = ChannelFactoryC.CreateChannel()
             ' Returns False when the server did not change the default. Only a True result clears
             ' the address cache and reloads.
             bReturn = oCompanyChannel.address_updateDefault(1, My.Settings.AccountID, AddressID, My.Settings.UserID, m_UserS)
@@ -1016,6 +1024,7 @@ Partial Public Class CompanySettingsPage
 
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
             Cursor = Cursors.Arrow
             Dim msg As String = Me.Title + ",  Error - unable to update"
             ErrorLog.WriteMsg(msg, ex, False)
@@ -1238,9 +1247,10 @@ Partial Public Class CompanySettingsPage
     ''' </summary>
     Private Sub loadLogo()
 
+        Dim oCompanyChannel As ICompany = Nothing
         Try
 
-            Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+            oCompanyChannel = ChannelFactoryC.CreateChannel()
             Dim ImaByte() As Byte = oCompanyChannel.loadLogo(My.Settings.AccountID, My.Settings.UserID, m_UserS)
             CType(oCompanyChannel, ICommunicationObject).Close()
 
@@ -1274,6 +1284,7 @@ Partial Public Class CompanySettingsPage
             End If
 
         Catch ex As Exception
+            If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Logo"), ex, False)
         End Try
 
@@ -1288,15 +1299,17 @@ Partial Public Class CompanySettingsPage
             Exit Sub
         End If
 
+        Dim oCompanyChannel As ICompany = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+            oCompanyChannel = ChannelFactoryC.CreateChannel()
             oCompanyChannel.deleteLogo(My.Settings.AccountID, My.Settings.UserID, m_UserS)
             CType(oCompanyChannel, ICommunicationObject).Close()
             imgDefImage.Source = Nothing
             lblStatus.Text = "Logo Deleted"
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
             Cursor = Cursors.Arrow
             Dim msg As String = Me.Title + "  Error - unable to delete logo   "
             ErrorLog.WriteMsg(msg, ex, False)
@@ -1326,6 +1339,7 @@ Partial Public Class CompanySettingsPage
 
         If dlg.ShowDialog() = True Then
             Dim Fs As FileStream = Nothing
+            Dim oCompanyChannel As ICompany = Nothing
             Try
                 Dim file As String = dlg.FileName
                 Fs = New FileStream(file, FileMode.Open, FileAccess.Read)
@@ -1364,7 +1378,7 @@ Partial Public Class CompanySettingsPage
                 ImgData.filesize = Fs.Length
 
                 'write the database entry here
-                Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+                oCompanyChannel = ChannelFactoryC.CreateChannel()
                 oCompanyChannel.insertLogo(My.Settings.AccountID, ImgData, My.Settings.UserID, m_UserS)
                 CType(oCompanyChannel, ICommunicationObject).Close()
 
@@ -1376,6 +1390,7 @@ Partial Public Class CompanySettingsPage
                 lblStatus.Text = "New Logo Saved"
                 Cursor = Cursors.Arrow
             Catch ex As Exception
+                If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
                 Cursor = Cursors.Arrow
                 Dim msg As String = Me.Title + " , Error  - unable to insert insert logo "
                 ErrorLog.WriteMsg(msg, ex, False)
@@ -1449,6 +1464,7 @@ Partial Public Class CompanySettingsPage
             Exit Sub
         End If
 
+        Dim oCompanyChannel As ICompany = Nothing
         Try
             Cursor = Cursors.Wait
             Dim sCurrency As String = System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol.ToString
@@ -1456,7 +1472,7 @@ Partial Public Class CompanySettingsPage
             Dim sCountryName As String = System.Globalization.RegionInfo.CurrentRegion.DisplayName
             Dim prevAccountID As Integer = My.Settings.AccountID
 
-            Dim oCompanyChannel As ICompany = ChannelFactoryC.CreateChannel()
+            oCompanyChannel = ChannelFactoryC.CreateChannel()
             ' The returned ID becomes the account ID that every later call on this page uses. -1
             ' means the server refused the insert.
             My.Settings.AccountID = oCompanyChannel.NewCompanyInsert(txtEntityName.Text, sCountryName, sCurrency, scurrName, My.Settings.MassUnit, My.Settings.PurchaseOrderText, My.Settings.PurchaseOrderText2, My.Settings.SalesInvoiceText, My.Settings.SalesInvoiceText2, My.Settings.DimensionUnit, My.Settings.UserID, m_UserS)
@@ -1485,6 +1501,7 @@ Partial Public Class CompanySettingsPage
             lblStatus.Text = Strings1.TransactionSaved()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            If oCompanyChannel IsNot Nothing Then CType(oCompanyChannel, ICommunicationObject).Abort()
             Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
         End Try
