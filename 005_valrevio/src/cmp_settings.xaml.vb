@@ -490,8 +490,10 @@ Partial Public Class SettingsPage
             strEXE = ""
         End If
         Dim hw As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("AppEvents\Schemes\Apps\Explorer\Navigating\.Current", True)
-        hw.SetValue(Nothing, strEXE, Microsoft.Win32.RegistryValueKind.ExpandString)
-        hw.Close()
+        If Not hw Is Nothing Then
+            hw.SetValue(Nothing, strEXE, Microsoft.Win32.RegistryValueKind.ExpandString)
+            hw.Close()
+        End If
         txtCaptionText.Text = "Navigation Sound On"
     End Sub
 
