@@ -219,6 +219,7 @@ Partial Public Class SettingsPage
             m_dtIndex.AcceptChanges()
             m_dtIndex.AcceptChanges()
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
         End Try
 
@@ -1340,6 +1341,7 @@ Partial Public Class SettingsPage
                 txtCaptionText.Text = Strings1.RecordUpdated
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Title + "  Error - unable to update server details   "
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
