@@ -197,10 +197,11 @@ Partial Public Class SettingsPage
             Exit Sub
         End If
         'run save
+        Dim svc As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim _stat As Integer
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             _stat = svc.updateMailServer(My.Settings.AccountID, txtSMTPServer.Text, txtUserNameSMTP.Text, txtSMTPPassword.Password, chkEnableSSL.IsChecked, False, txtSMTPPort.Text, chkSMTPAlways.IsChecked, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
             My.Settings.SMTPAlways = chkSMTPAlways.IsChecked
@@ -219,6 +220,7 @@ Partial Public Class SettingsPage
             m_dtIndex.AcceptChanges()
             m_dtIndex.AcceptChanges()
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
         End Try
@@ -230,8 +232,9 @@ Partial Public Class SettingsPage
     ''' with no rows the fields keep what they showed before.
     ''' </summary>
     Private Sub loadServerDetails()
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             m_dtIndex = svc.loadMailServerDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS).Copy
             ' A binding to a DataView reads row 0 through the view's current item.
             DataContext = m_dtIndex.DefaultView
@@ -249,6 +252,7 @@ Partial Public Class SettingsPage
                 bindSMTPAlways()
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Dim msg As String = "Error - unable load mail settings"
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
@@ -510,11 +514,13 @@ Partial Public Class SettingsPage
 #Region "Numbersettings"
 
     Private Sub loadOrderSettings()
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             m_dtNumbers = svc.loadPrefixDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS).Copy
             CType(svc, IChannel).Close()
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Dim msg As String = "Error - unable load company details"
             ErrorLog.WriteMsg(msg, ex, False)
             Exit Sub
@@ -976,14 +982,16 @@ Partial Public Class SettingsPage
         ' 99 is only a starting value; every path that reaches the return overwrites it with the
         ' service result or with 0.
         Dim returnCode As Integer = 99
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             returnCode = svc.updateCountSettings(My.Settings.AccountID, prefix, NumberStart, suffix, Size, category, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
             If returnCode = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Dim msg As String = "Error - unable udpate number settings"
             ErrorLog.WriteMsg(msg, ex, False)
             returnCode = 0
@@ -1196,8 +1204,9 @@ Partial Public Class SettingsPage
     End Sub
 
     Private Sub loadCustomLabels()
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             dtLabels = svc.CustomLabelsLoad(My.Settings.UserID, m_UserS).Copy
             CType(svc, IChannel).Close()
             ' Hidden changes only how these columns are mapped when the table is written out; the
@@ -1207,6 +1216,7 @@ Partial Public Class SettingsPage
             Me.lv1.ItemsSource = dtLabels.DefaultView
             txtCaptionText.Text = Strings1.RecordsFound(dtLabels.Rows.Count)
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Custom Labels"), ex, False)
         End Try
     End Sub
@@ -1290,9 +1300,10 @@ Partial Public Class SettingsPage
     ''' LastUpdated, and the ageing boxes bind to Days and Interval of that row.
     ''' </summary>
     Private Sub loadOtherSettings()
+        Dim svc As gartara.IAccounts = Nothing
         Try
             Dim mySet As New DataTable
-            Dim svc As gartara.IAccounts = ChannelFactoryA.CreateChannel
+            svc = ChannelFactoryA.CreateChannel
             mySet = svc.AdminAdditionalSettingsLoad(My.Settings.UserID, m_UserS).Tables(0).Copy
             CType(svc, IChannel).Close()
             If mySet.Rows.Count > 0 Then
@@ -1302,6 +1313,7 @@ Partial Public Class SettingsPage
             bindAgeingDays()
             bindAgeingIntervals()
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Other Settings"), ex, False)
         End Try
     End Sub
@@ -1323,6 +1335,7 @@ Partial Public Class SettingsPage
     Private Sub btnSaveUpdatesInvoiceSettings_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If Not UserPermissions.CompanySettingsUpdate() Then Exit Sub
         'run save
+        Dim svc As gartara.IAccounts = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim updateClass As New gartara.serviceDataContracts.glUpdateData()
@@ -1331,7 +1344,7 @@ Partial Public Class SettingsPage
             updateClass.int = Convert.ToInt32(txtAgeingInvoicesDays.Text)
             updateClass.int2 = Convert.ToInt32(txtAgeingInvoicesIntervals.Text)
             Dim _stat As Integer
-            Dim svc As gartara.IAccounts = ChannelFactoryA.CreateChannel
+            svc = ChannelFactoryA.CreateChannel
             _stat = svc.AdminAdditionalSettingsUpdate(updateClass, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
             Me.Cursor = Cursors.Arrow
@@ -1341,6 +1354,7 @@ Partial Public Class SettingsPage
                 txtCaptionText.Text = Strings1.RecordUpdated
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Me.Cursor = Cursors.Arrow
             Dim msg As String = Title + "  Error - unable to update server details   "
             ErrorLog.WriteMsg(msg, ex, False)
@@ -1401,9 +1415,10 @@ Partial Public Class SettingsPage
     ''' </summary>
     Private Sub updateDefaultBarCode()
         Me.Cursor = Cursors.Wait
+        Dim svc As gartara.ICompany = Nothing
         Try
             Dim _stat As Integer
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             _stat = svc.BarcodeDefaultUpdate(My.Settings.AccountID, Me.cmbPickNoteBarCode.Text, txtPickNoteBarCodeBarWidth.Text, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
             Me.Cursor = Cursors.Arrow
@@ -1415,6 +1430,7 @@ Partial Public Class SettingsPage
                 My.Settings.defBarWidth = CDec(txtPickNoteBarCodeBarWidth.Text)
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
         End Try
