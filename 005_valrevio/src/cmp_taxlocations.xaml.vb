@@ -638,8 +638,7 @@ Public Class TaxLocationPage2
                 companyChannel = ChannelFactoryC.CreateChannel
                 Dim result As Integer = companyChannel.TaxLocationUpdate(m_LocationID, "", "", "delete", My.Settings.UserID, m_UserS)
                 CType(companyChannel, ICommunicationObject).Close()
-                ' A result of 0 means the service rejected the change. The cursor is then left as
-                ' set, and nothing local changes.
+                ' A result of 0 means the service rejected the change, and nothing local changes.
                 If result = 0 Then
                     txtCaptionText.Text = StringsE.TrnFailedAtServer
                     Exit Sub
@@ -655,6 +654,8 @@ Public Class TaxLocationPage2
 
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToDelete(Me.Title), ex, False)
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
 
         End If
@@ -770,6 +771,8 @@ Public Class TaxLocationPage2
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
 
@@ -1034,6 +1037,8 @@ Public Class TaxLocationPage2
         Catch ex As Exception
 
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Title), ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -1085,6 +1090,8 @@ Public Class TaxLocationPage2
                 e.Handled = True
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToDelete(Title), ex, False)
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
         End If
 
