@@ -842,7 +842,7 @@ Public Class TaxLocationPage2
             nRow.Item("TaxShipping") = dtTaxCodes.Rows(cmbCodes.SelectedIndex).Item("TaxShipping")
             nRow.Item("Accum") = dtTaxCodes.Rows(cmbCodes.SelectedIndex).Item("Accum")
             dsIndex.Tables(1).Rows.Add(nRow)
-            dsIndex.AcceptChanges()
+            nRow.AcceptChanges()
 
             txtCaptionText.Text = Strings1.RecordSaved
             clearLocationsCache()
@@ -890,7 +890,7 @@ Public Class TaxLocationPage2
                 ' The local row is removed only after the service confirms, and AcceptChanges
                 ' drops it from the table.
                 taxCodeDelete.Delete()
-                dsIndex.AcceptChanges()
+                taxCodeDelete.Row.AcceptChanges()
                 txtCaptionText.Text = "Tax Code Removed "
                 clearLocationsCache()
                 e.Handled = True
@@ -1029,7 +1029,7 @@ Public Class TaxLocationPage2
             ' New item rows go to the top. Selecting index 0 raises dgItemCodes_SelectionChanged,
             ' which refreshes the row label.
             dsIndex.Tables(2).Rows.InsertAt(nRow, 0)
-            dsIndex.AcceptChanges()
+            nRow.AcceptChanges()
             dgItemCodes.SelectedIndex = 0
             clearLocationsCache()
 
@@ -1082,7 +1082,7 @@ Public Class TaxLocationPage2
                 End If
 
                 itemDelete.Delete()
-                dsIndex.AcceptChanges()
+                itemDelete.Row.AcceptChanges()
                 txtCaptionText.Text = Strings1.RecordDeleted(itemnumber)
                 clearLocationsCache()
 
