@@ -89,11 +89,11 @@ Public Class UnitOfMeasurePage
         txtBalance.ToolTip = "details"
     End Sub
     Private Sub btnRefresh_Click(sender As Object, e As RoutedEventArgs)
-        statBarSettings()
         Dim objectDataProvider As ObjectDataProvider = TryCast(FindResource("uomIndex2"), ObjectDataProvider)
         objectDataProvider.Refresh()
 
         loadAttributesuoM()
+        statBarSettings()
 
     End Sub
     Private Sub btnPrintDatatable_Click(sender As Object, e As RoutedEventArgs)
