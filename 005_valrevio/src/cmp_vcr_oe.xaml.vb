@@ -248,6 +248,7 @@ Public Class VoucherTypePage
     End Sub
     Private Sub btnAddCustomer_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim drv As DataRowView = CType(dg1.SelectedItem, DataRowView)
+        If drv Is Nothing Then Exit Sub
         Dim pic As New SalesVoucherConfirmDialog(dg1.SelectedValue, drv.Item("Code"), drv.Item("VoucherName"), drv.Item("Value"))
         ' Width and Height must be set on the dialog, since an unset size is NaN. A 400-high
         ' dialog on a 1080 screen gets Top 340.
