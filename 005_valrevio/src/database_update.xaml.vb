@@ -312,6 +312,7 @@ Public Class DatabaseUpdateWindow
 
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             If db IsNot Nothing Then
                 Try
                     db.DatabaseOptions.UserAccess = DatabaseUserAccess.Multiple
@@ -396,6 +397,7 @@ Public Class DatabaseUpdateWindow
             txtOutput.Text = "Database shrink compeleted"
             txtCaptionText.Text = "Database shrink compeleted"
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim strError As String = Me.Title + " ,  Error - unable to backup database "
             Call ErrorLog.WriteMsg(strError, ex, True)
         End Try
@@ -636,6 +638,7 @@ Public Class DatabaseUpdateWindow
             txtCaptionText.Text = "Database " + txtAttachDatabaseFileLoc.Text + " Attached"
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim strError As String = Me.Title + " , Error  - unable to attach file"
             Call ErrorLog.WriteMsg(strError, ex, True)
         End Try
