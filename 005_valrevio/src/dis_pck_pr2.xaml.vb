@@ -298,7 +298,7 @@ Partial Public Class PickListPage
 
             oPPVDiag = New EnhancedPrintPreviewDialog
             oPPVDiag.Width = Convert.ToInt32((System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.85))
-            oPPVDiag.Height = Convert.ToInt32((System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65))
+            oPPVDiag.Height = Convert.ToInt32((System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65))
             oPPVDiag.PrintPreviewControl.Zoom = 1.0
             oPrintDoc.DocumentName = Me.Title
             oPrintDoc.DefaultPageSettings.Landscape = False
