@@ -635,8 +635,14 @@ Partial Public Class PickListPage
             Next
             dt.AcceptChanges()
             Dim mychannel As gartara.IOperations = ChannelFactoryOp.CreateChannel()
-            Dim result As Integer = mychannel.PickupdateSalesOrderPickListStatus(dt, My.Settings.UserID, m_UserS)
-            CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
+            Dim result As Integer
+            Try
+                result = mychannel.PickupdateSalesOrderPickListStatus(dt, My.Settings.UserID, m_UserS)
+                CType(mychannel, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(mychannel, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
 
             If result = 0 Then
@@ -651,6 +657,7 @@ Partial Public Class PickListPage
             Next
             pickListCaptionText()
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim str As String
             str = Me.Title + " , Error  - unable to update pick status  "
             WriteMsg(str, ex, False)
