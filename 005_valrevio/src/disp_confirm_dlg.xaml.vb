@@ -1571,7 +1571,7 @@ Partial Public Class ShipmentConfirmDialog
                     PrintAreaText.X = PrintAreaText.X - 30
                     PrintAreaText.Width = calWidth + 20
                     PrintAreaText.Y = PrintAreaText.Y + title_text_height
-                    e.Graphics.DrawString(m_dtStockLines.Rows(lp).Item("LotNo"), FontNormal, System.Drawing.Brushes.Black, PrintAreaText, formatter_c)
+                    e.Graphics.DrawString(m_dtStockLines.Rows(lp).Item("LotNo").ToString, FontNormal, System.Drawing.Brushes.Black, PrintAreaText, formatter_c)
                     PrintAreaText.X = PrintAreaText.X + 30
                     PrintAreaText.Width = calWidth - 40
                     PrintAreaText.Y = PrintAreaText.Y - title_text_height
