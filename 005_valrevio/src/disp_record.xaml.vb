@@ -605,8 +605,13 @@ Public Class ShipmentRecordPage
                     Me.txtShippingCharge.IsReadOnly = True
                 End If
                 Dim ws As IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel()
-                dtRecords = ws.sjloadShippingRefDetails(m_RecordID, 0, 0, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0)
-                CType(ws, System.ServiceModel.Channels.IChannel).Close()
+                Try
+                    dtRecords = ws.sjloadShippingRefDetails(m_RecordID, 0, 0, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0)
+                    CType(ws, System.ServiceModel.Channels.IChannel).Close()
+                Catch
+                    CType(ws, System.ServiceModel.Channels.IChannel).Abort()
+                    Throw
+                End Try
                 ' A Hidden mapping is what the print routine uses to skip a column. The list view
                 ' shows its own fixed column set.
                 dtRecords.Columns("UnitPrice").ColumnMapping = MappingType.Hidden
