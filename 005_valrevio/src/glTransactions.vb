@@ -247,8 +247,13 @@ Public Class glTransactions
             dsRecords.Tables.Add(dtDefaultsClone)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postandUpdateJournal(dsRecords, JournalName, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postandUpdateJournal(dsRecords, JournalName, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -374,8 +379,13 @@ Public Class glTransactions
             dsFinInvoice.Tables.Add(LedgerTaxPaymentDiscsClone)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postInvoiceBankPayment(dsFinInvoice, JournalSelect, getAdjustedDate(DatePosted), BankAccountID, AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postInvoiceBankPayment(dsFinInvoice, JournalSelect, getAdjustedDate(DatePosted), BankAccountID, AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -485,8 +495,13 @@ Public Class glTransactions
 
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postSJJournal(dsFinInvoice, getAdjustedDate(DatePosted), AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postSJJournal(dsFinInvoice, getAdjustedDate(DatePosted), AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -533,8 +548,13 @@ Public Class glTransactions
             dsFinInvoice.AcceptChanges()
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postPJJournal(dsFinInvoice, getAdjustedDate(DatePosted), ShipMethodID, AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postPJJournal(dsFinInvoice, getAdjustedDate(DatePosted), ShipMethodID, AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -569,8 +589,13 @@ Public Class glTransactions
             dsSalesVoucher.Tables.Add(tmpJournal)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postSalesVouchersJournalEntry(dsSalesVoucher, SalesVoucherAccountID, Reference, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postSalesVouchersJournalEntry(dsSalesVoucher, SalesVoucherAccountID, Reference, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -605,8 +630,13 @@ Public Class glTransactions
             dsSalesDiscounts.Tables.Add(tmpJournal)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postSalesDiscountsJournalEntry(dsSalesDiscounts, SalesDiscountAccountID, Reference, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postSalesDiscountsJournalEntry(dsSalesDiscounts, SalesDiscountAccountID, Reference, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -779,8 +809,13 @@ Public Class glTransactions
             dsTrans.Tables.Add(tmpLedgerRecord)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            postStatus = CInt(aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                postStatus = CInt(aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             postStatus = 0
