@@ -285,9 +285,9 @@ Public Class frmStoresLocPrintDLG
             reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
 
             If Not reg Is Nothing Then
-                ' SetValue throws on a Nothing value, and the empty Catch swallows it. So with no
-                ' printer selected, none of the later settings are written.
-                reg.SetValue("Printer", cmbPrinters.SelectedItem)
+                ' With no printer selected, SelectedItem is Nothing and the stored printer is left
+                ' as it is.
+                If cmbPrinters.SelectedItem IsNot Nothing Then reg.SetValue("Printer", cmbPrinters.SelectedItem)
                 reg.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
                 reg.SetValue("landscape", RadioLandscape.Checked.ToString)
                 reg.SetValue("left", txtLeft.Text)
@@ -310,7 +310,7 @@ Public Class frmStoresLocPrintDLG
                 newrk = rk.CreateSubKey("Beltevex")
                 newrk1 = newrk.CreateSubKey(Me.Name)
                 'now add value to it
-                newrk1.SetValue("Printer", cmbPrinters.SelectedItem)
+                If cmbPrinters.SelectedItem IsNot Nothing Then newrk1.SetValue("Printer", cmbPrinters.SelectedItem)
                 newrk1.SetValue("PaperSize", cmbPaperSize.SelectedIndex)
                 newrk1.SetValue("landscape", RadioLandscape.Checked.ToString)
                 newrk1.SetValue("left", txtLeft.Text)
