@@ -19,6 +19,18 @@ Public Class ImportsOutputTests
         Assert.Equal({190D, 0D, 190D, 50D, 140D, 950D, 250D, 0D, 0D}, boxes)
     End Sub
 
+    ' An account with no mail server row leaves the emailer unloaded, so no mail goes out to an
+    ' empty host.
+    <Fact>
+    Public Sub EmailerWithNoMailServerRowIsNotLoaded()
+        Microsoft.Practices.EnterpriseLibrary.Caching.CacheFactory.GetCacheManager("Attributes").Add("dtMailServerSettings", New Data.DataTable)
+        Try
+            Assert.False(New valrevio.emailer().SettingsLoaded)
+        Finally
+            valrevio.emailer.flushEmailServerSettings()
+        End Try
+    End Sub
+
     ' A journal whose total is zero builds no posting lines, so posting it sends nothing and
     ' returns False.
     <Fact>
