@@ -392,6 +392,8 @@ Public Class frmInvSearch1
                 regHkcu2.SetValue("attribute", cmbSecondary.SelectedIndex.ToString)
                 regHkcu2.SetValue("index", index.ToString)
                 regHkcu2.Close()
+                regKey.Close()
+                HKCU.Close()
             End If
         Catch ex As Exception
         End Try
