@@ -149,8 +149,13 @@ Public Class VoucherTypePage
         Try
             Dim success As Int32
             Dim ucs As gartara.ICompany = ChannelFactoryC.CreateChannel
-            success = ucs.updateTypeAttribute(RecordID, "oe_vcr_ty", drv.Item("VoucherName"), drv.Item("Value"), drv.Item("Code"), My.Settings.UserID, m_UserS)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                success = ucs.updateTypeAttribute(RecordID, "oe_vcr_ty", drv.Item("VoucherName"), drv.Item("Value"), drv.Item("Code"), My.Settings.UserID, m_UserS)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             ' Zero from the service means the server rejected the change; any other value counts
             ' as success.
             If success = 0 Then
@@ -226,8 +231,13 @@ Public Class VoucherTypePage
             If Not UserPermissions.CompanySettingsUpdate() Then Return False
             Dim success As Int32
             Dim ucs As gartara.ICompany = ChannelFactoryC.CreateChannel
-            success = ucs.removeTypeAttribute(codeID, "oe_vcr_ty", My.Settings.UserID, m_UserS)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                success = ucs.removeTypeAttribute(codeID, "oe_vcr_ty", My.Settings.UserID, m_UserS)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             If success = 0 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer()
                 Return False
@@ -282,8 +292,13 @@ Public Class VoucherTypePage
         Try
             Me.Cursor = Cursors.Wait
             Dim ucs As gartara.ICompany = ChannelFactoryC.CreateChannel
-            success = ucs.attribInsert(My.Settings.UserID, m_UserS, "", "oe_vcr_ty", 0, txtNewCode.Text)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                success = ucs.attribInsert(My.Settings.UserID, m_UserS, "", "oe_vcr_ty", 0, txtNewCode.Text)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             If success = 0 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer()
