@@ -339,10 +339,10 @@ Partial Public Class ColourCodePage
                 dr("Code") = txtNewUom.Text
                 dr("CodeName") = ""
                 dr("LastUpdated") = Now
-                ' The new row goes at the top and is accepted at once, so it is not counted as an
-                ' unsaved change.
+                ' The new row goes at the top and only it is accepted at once, so it is not counted
+                ' as an unsaved change while other rows' unsaved edits still are.
                 m_dtRecords.Rows.InsertAt(dr, 0)
-                m_dtRecords.AcceptChanges()
+                dr.AcceptChanges()
                 setTextPositionsPreview()
 
                 lblCaptionText.Text = Strings1.RecordSaved(txtNewUom.Text)
