@@ -120,6 +120,7 @@ Partial Public Class AccountBalancePage
         ' Three steps run before sending and one after, so the bar spans 0 to 4 with one step per
         ' call.
         ProgressBar1.Maximum = 4
+        ProgressBar1.Value = 0
 
         For LoopIndex As Integer = 0 To 2
             IncrementProgressBar()

@@ -2033,6 +2033,7 @@ Partial Public Class SalesInvoicePage
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
         ProgressBar1.Visibility = Windows.Visibility.Visible
 
         For i = 0 To 2

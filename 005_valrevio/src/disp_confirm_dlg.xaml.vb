@@ -1749,6 +1749,7 @@ Partial Public Class ShipmentConfirmDialog
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
         Dim I As Integer
         For I = 0 To 2
             IncrementProgressBar()

@@ -516,6 +516,7 @@ Partial Public Class ConsignmentStockPage
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
         ' Two increments with pauses before sending and one after. Maximum 3 matches the three
         ' increments.
         For z As Integer = 0 To 1

@@ -1078,6 +1078,7 @@ Public Class PurchaseOrderConfirmDialog
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 4
+        ProgressBar1.Value = 0
         For i As Integer = 0 To 2
             IncrementProgressBar()
             System.Threading.Thread.Sleep(200)

@@ -1069,6 +1069,7 @@ Partial Public Class PurchaseLinesPage
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
         For i = 0 To 1
             IncrementProgressBar()
             ' The two sleeps add half a second before the send so the progress can be seen.

@@ -1298,6 +1298,7 @@ Partial Public Class SalesOrderConfirmDialog
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
         For i = 0 To 2
             IncrementProgressBar()
             Thread.Sleep(100)

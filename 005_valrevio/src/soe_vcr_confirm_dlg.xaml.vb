@@ -271,6 +271,7 @@ Public Class SalesVoucherConfirmDialog
         ProgressBar1.Minimum = 0
         ' Maximum 3 matches the three increments: two in the loop below and one after sending.
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
 
         ' simulated processing
         For i As Integer = 0 To 1
