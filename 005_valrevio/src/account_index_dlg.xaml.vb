@@ -181,7 +181,10 @@ Partial Public Class AccountIndexDialog
                     searchINPUT = cmbSearchIndex.Items(0).ToString()
                 End If
             End If
+            Dim byUserName = chkUserName.IsChecked
+            chkUserName.IsChecked = False
             findIndex(searchINPUT)
+            chkUserName.IsChecked = byUserName
 
         End If
 
