@@ -468,9 +468,9 @@ Partial Public Class BomItemPage
             ' unit value is 0 until the next reload, so the assembly value is not recalculated
             ' here.
             dtRecords.Rows.InsertAt(NewRow, 1)
-            ' The new row is already saved on the server, so it is accepted at once and does not
-            ' count as an unsaved change.
-            dtRecords.AcceptChanges()
+            ' The new row is already saved on the server, so only it is accepted at once. A
+            ' quantity staged on another row stays Modified and still prompts.
+            NewRow.AcceptChanges()
             txtRowCount.Text = RecordSaved(ParentItem + " - " + ItemNo)
 
             pagerowstartcount = 0
@@ -532,8 +532,9 @@ Partial Public Class BomItemPage
             ' The server delete must succeed before the local row goes. The grid is then rebuilt
             ' because the row indices held in button and text box tags shift after a removal.
             If deleteRecord(row) = False Then Exit Sub
-            dtRecords.Rows(row).Delete()
-            dtRecords.AcceptChanges()
+            Dim dr As DataRow = dtRecords.Rows(row)
+            dr.Delete()
+            dr.AcceptChanges()
             setContent()
         End If
     End Sub
