@@ -274,9 +274,9 @@ Partial Public Class TrialBalancePage
             AddHandler docToprint.BeginPrint, AddressOf BeginPrint
 
             Dim pp As New VR.PrintPreview.EnhancedPrintPreviewDialog()
-            ' The preview dialog is sized from 65% of the primary screen's width.
+            ' The preview dialog is sized from 65% of the primary screen.
             pp.Width = Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-            pp.Height = Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+            pp.Height = Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
             pp.PrintPreviewControl.Zoom = 1.0
 
             docToprint.DocumentName = Me.Title

@@ -345,7 +345,7 @@ Public Class InvoiceCopyPage
 
             Dim ppvw As New VR.PrintPreview.EnhancedPrintPreviewDialog()
             ppvw.Width = Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-            ppvw.Height = Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+            ppvw.Height = Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
             ppvw.PrintPreviewControl.Zoom = 1
 
             pd.DocumentName = Title

@@ -160,7 +160,7 @@ Partial Public Class LotRecordPage
 
         Dim dlg As New EnhancedPrintPreviewDialog
         dlg.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-        dlg.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+        dlg.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
         dlg.PrintPreviewControl.Zoom = 1
         dlg.Document = prndoc
         Dim dlt As System.Windows.Forms.DialogResult = dlg.ShowDialog()
@@ -422,7 +422,7 @@ Partial Public Class LotRecordPage
 
         Dim dlg As New EnhancedPrintPreviewDialog
         dlg.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-        dlg.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+        dlg.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
         dlg.PrintPreviewControl.Zoom = 1
         dlg.Document = prndoc
         Dim dlt As System.Windows.Forms.DialogResult = dlg.ShowDialog()

@@ -257,7 +257,7 @@ Partial Public Class InventoryReceivingPage
 
             Dim previewDlg As New VR.PrintPreview.EnhancedPrintPreviewDialog()
             previewDlg.Width = CType(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65, Integer)
-            previewDlg.Height = CType(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65, Integer)
+            previewDlg.Height = CType(Forms.Screen.PrimaryScreen.Bounds.Height * 0.65, Integer)
             previewDlg.PrintPreviewControl.Zoom = 1.0#
             p.DocumentName = Me.Title
             p.DefaultPageSettings.Landscape = False
@@ -889,7 +889,7 @@ Partial Public Class InventoryReceivingPage
 
             Dim previewDlg As New VR.PrintPreview.EnhancedPrintPreviewDialog()
             previewDlg.Width = CType(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65, Integer)
-            previewDlg.Height = CType(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65, Integer)
+            previewDlg.Height = CType(Forms.Screen.PrimaryScreen.Bounds.Height * 0.65, Integer)
             previewDlg.PrintPreviewControl.Zoom = 1.0#
             p.DocumentName = Me.Title
             p.DefaultPageSettings.Landscape = False

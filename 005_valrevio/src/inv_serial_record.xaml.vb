@@ -166,7 +166,7 @@ Partial Public Class InventorySerialRecordPage
         AddHandler p.BeginPrint, AddressOf BeginPrint
         Dim PrintPreviewDialog1 As New EnhancedPrintPreviewDialog()
         PrintPreviewDialog1.Width = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-        PrintPreviewDialog1.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+        PrintPreviewDialog1.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
         PrintPreviewDialog1.PrintPreviewControl.Zoom = 1
         PrintPreviewDialog1.Document = p
         Dim result As System.Windows.Forms.DialogResult = PrintPreviewDialog1.ShowDialog

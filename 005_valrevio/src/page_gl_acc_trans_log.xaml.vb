@@ -256,7 +256,7 @@ Partial Public Class AccountGlJournalPage
 
             Dim dlg As New EnhancedPrintPreviewDialog
             dlg.Width = Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
-            dlg.Height = Windows.Forms.Screen.PrimaryScreen.Bounds.Width * 0.65
+            dlg.Height = Windows.Forms.Screen.PrimaryScreen.Bounds.Height * 0.65
             dlg.PrintPreviewControl.Zoom = 1
             doc.DocumentName = Title
 

@@ -1373,7 +1373,7 @@ Partial Public Class SalesOrderConfirmDialog
             Dim PPV As New EnhancedPrintPreviewDialog
 
             PPV.Width = Convert.ToInt32(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
-            PPV.Height = Convert.ToInt32(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
+            PPV.Height = Convert.ToInt32(Forms.Screen.PrimaryScreen.Bounds.Height * 0.65)
             PPV.PrintPreviewControl.Zoom = 1 'this opens it fit to screen
             oPD.DocumentName = Me.Title
             oPD.DefaultPageSettings.Landscape = False
