@@ -6,6 +6,19 @@ Public Class PrintWPFFunctions
     Public Sub New()
     End Sub
     ''' <summary>
+    ''' Puts grid1 back in MainGrid at its page cell after a print that failed, wherever
+    ''' getPrintGridVisual left it.
+    ''' </summary>
+    Public Shared Sub returnPrintGrid(ByVal MainGrid As Grid, ByVal grid1 As Grid, ByVal row As Integer, ByVal column As Integer, ByVal columnSpan As Integer)
+        If grid1.Parent Is MainGrid Then Return
+        Dim printGrid As Panel = TryCast(grid1.Parent, Panel)
+        If printGrid IsNot Nothing Then printGrid.Children.Remove(grid1)
+        Grid.SetRow(grid1, row)
+        Grid.SetColumn(grid1, column)
+        Grid.SetColumnSpan(grid1, columnSpan)
+        MainGrid.Children.Add(grid1)
+    End Sub
+    ''' <summary>
     ''' Moves grid1 out of MainGrid into row 3 of a new page-sized grid, so the caller's MainGrid no
     ''' longer contains it.
     ''' </summary>

@@ -110,14 +110,7 @@ Partial Public Class PurchaseLedgerSummaryPage
                 mainGrid.Children.Add(grid1)
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
-                Dim parentPanel As Panel = TryCast(grid1.Parent, Panel)
-                If parentPanel IsNot mainGrid Then
-                    If parentPanel IsNot Nothing Then parentPanel.Children.Remove(grid1)
-                    Grid.SetRow(grid1, 2)
-                    Grid.SetColumn(grid1, 1)
-                    Grid.SetColumnSpan(grid1, 2)
-                    mainGrid.Children.Add(grid1)
-                End If
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
             End Try
         End If
     End Sub

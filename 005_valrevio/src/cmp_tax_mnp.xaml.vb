@@ -117,17 +117,7 @@ Partial Public Class TaxLocationPage
                 grid1.Width = Convert.ToDouble(mWidth)
                 grid1.HorizontalAlignment = Windows.HorizontalAlignment.Left
             Catch ex As Exception
-                If grid1.Parent IsNot mainGrid Then
-                    Dim pg As Grid = TryCast(grid1.Parent, Grid)
-                    If pg IsNot Nothing Then pg.Children.Remove(grid1)
-                    If grid1.Parent Is Nothing Then
-                        Grid.SetRow(grid1, 2)
-                        Grid.SetColumn(grid1, 1)
-                        Grid.SetColumnSpan(grid1, 2)
-                        mainGrid.Children.Add(grid1)
-                        grid1.Width = Convert.ToDouble(mWidth)
-                    End If
-                End If
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
                 ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
                 Exit Sub
             End Try

@@ -103,14 +103,7 @@ Partial Public Class RolePermissionsPage
                 grid1.Width = Convert.ToDouble(dW)
                 grid1.HorizontalAlignment = HorizontalAlignment.Left
             Catch ex As Exception
-                ' Puts grid1 back in mainGrid if printing failed while it sat in the print host.
-                If grid1.Parent IsNot mainGrid Then
-                    Dim hostparent As Panel = TryCast(grid1.Parent, Panel)
-                    If hostparent IsNot Nothing Then hostparent.Children.Remove(grid1)
-                    Grid.SetRow(grid1, 2) : Grid.SetColumn(grid1, 1) : Grid.SetColumnSpan(grid1, 2)
-                    mainGrid.Children.Add(grid1)
-                    grid1.Width = Convert.ToDouble(dW)
-                End If
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
                 ErrorLog.WriteMsg(pelrirex.StringsE.UnableToPrint(Me.Title), ex, False)
             End Try
 

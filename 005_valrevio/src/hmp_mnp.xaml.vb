@@ -54,7 +54,9 @@ Partial Public Class DashboardPage
                 mainGrid.Children.Add(grid1)
                 grid1.Width = gridWidth
                 grid1.HorizontalAlignment = Windows.HorizontalAlignment.Left
-            Catch
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 1)
             End Try
         End If
     End Sub

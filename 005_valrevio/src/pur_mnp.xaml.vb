@@ -137,7 +137,9 @@ Partial Public Class PurchasingMenuPage
                 Grid.SetColumn(grid1, 1)
                 Grid.SetColumnSpan(grid1, 2)
                 mainGrid.Children.Add(grid1)
-            Catch
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
             End Try
         End If
     End Sub

@@ -138,7 +138,9 @@ Partial Public Class PurchasingReportMenuPage
                 mainGrid.Children.Add(grid1)
 
 
-            Catch
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
             End Try
 
 

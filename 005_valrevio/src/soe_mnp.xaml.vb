@@ -103,7 +103,9 @@ Partial Public Class SoeMnpPage
                 Grid.SetColumnSpan(grid1, 2)
                 mainGrid.Children.Add(grid1)
                 txtActivitySummary.Text = "Sales on "
-            Catch
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
             End Try
         End If
     End Sub

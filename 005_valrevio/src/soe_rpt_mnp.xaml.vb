@@ -160,8 +160,9 @@ Partial Public Class ActivitySummaryPage4
                 ' the Children.Clear above. Otherwise this Add throws.
                 mainGrid.Children.Add(grid1)
 
-            Catch
-
+            Catch ex As Exception
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
             End Try
 
         Else
