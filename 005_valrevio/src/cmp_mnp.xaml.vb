@@ -1259,7 +1259,6 @@ Partial Public Class CompanySettingsPage
                 ImaStream.Write(ImaByte, 0, ImaByte.Length)
                 Dim img As System.Drawing.Bitmap
                 img = New System.Drawing.Bitmap(ImaStream)
-                ImaStream.Close()
                 imgDefImage.Stretch = Media.Stretch.None
                 ' This tooltip becomes the suggested file name in btnSaveAsFile_Click.
                 imgDefImage.ToolTip = My.Settings.AccountName
@@ -1267,6 +1266,7 @@ Partial Public Class CompanySettingsPage
                 imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
                 DeleteObject(hBitmap)
                 img.Dispose()
+                ImaStream.Close()
 
                 Dim cache As CacheManager = CacheFactory.GetCacheManager("Attributes")
                 ' Remove before Add, so the cached copy is replaced with the bytes just loaded.
@@ -1365,12 +1365,12 @@ Partial Public Class CompanySettingsPage
                 ' Decoding for display happens before the upload, so a file that is not a readable
                 ' image fails here and nothing is sent.
                 img = New System.Drawing.Bitmap(ImaStream)
-                ImaStream.Close()
                 imgDefImage.Stretch = System.Windows.Media.Stretch.None
                 Dim hBitmap As IntPtr = img.GetHbitmap
                 imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
                 DeleteObject(hBitmap)
                 img.Dispose()
+                ImaStream.Close()
 
                 'setup the data object
                 Dim ImgData As New imageData

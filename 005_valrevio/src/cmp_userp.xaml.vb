@@ -744,7 +744,6 @@ Public Class UserSetupPage
                 Using ms As New MemoryStream()
                     ms.Write(binImage, 0, binImage.Length)
                     Using _bmp As New System.Drawing.Bitmap(ms)
-                        ms.Close()
 
                         imgDefImageUser.Stretch = Windows.Media.Stretch.None
                         Dim _hBmp As IntPtr = _bmp.GetHbitmap
@@ -812,7 +811,6 @@ Public Class UserSetupPage
                     Using ms As New MemoryStream()
                         ms.Write(bin, 0, bin.Length)
                         Using _bmp As New System.Drawing.Bitmap(ms)
-                            ms.Close()
 
                             imgDefImageUser.Stretch = Windows.Media.Stretch.None
                             Dim _hBmp As IntPtr = _bmp.GetHbitmap
