@@ -21,6 +21,7 @@ Partial Public Class AccountComparisonPage
     Dim dtAccountType As New DataTable
 
     Private Sub Page_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        lf = 0
         statBarSettings()
         loadTypeandCurrency()
         gridStyle()
@@ -89,6 +90,7 @@ Partial Public Class AccountComparisonPage
             dtAccountType = AttributeCache.GLAccountTypes
 
             ' load the combo box with the category names
+            cmbFilter.Items.Clear()
             For i = 0 To dtAccountType.Rows.Count - 1
                 ' Items are added in table row order, so combo index i matches row i of
                 ' dtAccountType.
@@ -220,12 +222,14 @@ Partial Public Class AccountComparisonPage
         If lf = 0 OrElse cmbFilter.SelectedIndex < 0 Then Exit Sub
         settings.DateInterval(wfdateTimePicker, True, fromDate, tillDate)
         Dim gl As New gartara.serviceDataContracts.glData With {.fromDate = fromDate, .tillDate = tillDate}
+        Dim ws As gartara.IAccounts = Nothing
         Try
-            Dim ws As gartara.IAccounts = ChannelFactoryA.CreateChannel
+            ws = ChannelFactoryA.CreateChannel
             dgv1.DataSource = ws.loadglRpt2Yr(gl, dtAccountType.Rows(cmbFilter.SelectedIndex)("TypeID"), My.Settings.UserID, m_UserS).Tables(0)
             CType(ws, System.ServiceModel.Channels.IChannel).Close()
             readDataset()
         Catch ex As Exception
+            If ws IsNot Nothing Then CType(ws, System.ServiceModel.Channels.IChannel).Abort()
             ErrorLog.WriteMsg(Me.Title & " , Error - Unable to read transactions", ex, False)
         End Try
     End Sub
@@ -241,12 +245,16 @@ Partial Public Class AccountComparisonPage
             Dim sp As New AccountGlJournalPage(dgv1.SelectedRows(0).Cells("AccountID").Value)
             Dim nav As NavigationService = NavigationService.GetNavigationService(Me)
             nav.Navigate(sp)
-        Catch
+        Catch ex As Exception
+            ErrorLog.WriteMsg(Me.Title & " , Error - Unable to open account transactions", ex, False)
+        Finally
+            Cursor = Nothing
         End Try
     End Sub
     Private Sub Page_UnLoaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
     End Sub
     Private Sub dgv_CellContentClick(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
+        If e.RowIndex < 0 Then Exit Sub
         If dgv1.Columns(e.ColumnIndex).Name = "AccountNo" Then
             KeepAlive = True ' otherwise gl object is unloaded
 

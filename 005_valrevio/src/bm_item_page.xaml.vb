@@ -232,6 +232,7 @@ Partial Public Class BomItemPage
 
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title, "List"), ex, False)
         End Try
     End Sub
@@ -319,6 +320,7 @@ Partial Public Class BomItemPage
 
     Private Sub getchildItems()
         Dim I As Integer
+        Dim ops As IOperations = Nothing
         Try
             If lf = 0 Then Exit Sub
             pagerowstartcount = 0
@@ -327,7 +329,7 @@ Partial Public Class BomItemPage
             ' page.
             Dim iSortOrder As String = "no"
             Cursor = Cursors.Wait
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             dtRecords = ops.bmLoad(txtSelectedItem.Text, iSortOrder, My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
             For I = 0 To dtRecords.Rows.Count - 1
@@ -341,6 +343,8 @@ Partial Public Class BomItemPage
             AssyValue1()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title, "List"), ex, False)
         End Try
     End Sub
@@ -428,9 +432,10 @@ Partial Public Class BomItemPage
         If verifyBillOfMaterialRecord(ParentItem, ItemNo) = False Then
             Exit Sub
         End If
+        Dim ops As IOperations = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             rc = ops.bmRecordUpdate(ParentItem, ItemNo, 1, "insert", My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
 
@@ -463,15 +468,17 @@ Partial Public Class BomItemPage
             ' unit value is 0 until the next reload, so the assembly value is not recalculated
             ' here.
             dtRecords.Rows.InsertAt(NewRow, 1)
-            ' The new row is already saved on the server, so it is accepted at once and does not
-            ' count as an unsaved change.
-            dtRecords.AcceptChanges()
+            ' The new row is already saved on the server, so only it is accepted at once. A
+            ' quantity staged on another row stays Modified and still prompts.
+            NewRow.AcceptChanges()
             txtRowCount.Text = RecordSaved(ParentItem + " - " + ItemNo)
 
             pagerowstartcount = 0
             pagerowendcount = 0
             setContent()
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToAddRecord(Title), ex, False)
         End Try
     End Sub
@@ -525,8 +532,9 @@ Partial Public Class BomItemPage
             ' The server delete must succeed before the local row goes. The grid is then rebuilt
             ' because the row indices held in button and text box tags shift after a removal.
             If deleteRecord(row) = False Then Exit Sub
-            dtRecords.Rows(row).Delete()
-            dtRecords.AcceptChanges()
+            Dim dr As DataRow = dtRecords.Rows(row)
+            dr.Delete()
+            dr.AcceptChanges()
             setContent()
         End If
     End Sub
@@ -535,10 +543,11 @@ Partial Public Class BomItemPage
         Dim rc As Integer
         Dim ParentItem As String
         Dim ChildItem As String
+        Dim ops As IOperations = Nothing
         Try
             ParentItem = dtRecords.Rows(row)("ParentItem")
             ChildItem = dtRecords.Rows(row)("ItemNumber")
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             rc = ops.bmRecordUpdate(ParentItem, ChildItem, 0, "delete", My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
             ' Only a positive result counts as a successful delete.
@@ -548,6 +557,7 @@ Partial Public Class BomItemPage
                 Return False
             End If
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
             WriteMsg(UnableToDelete(Title), ex, False)
             Return False
         End Try
@@ -639,9 +649,10 @@ Partial Public Class BomItemPage
 
     Private Function ChildQtyChange(ByVal ParentItem As String, ByVal ChildItem As String, ByVal Qty As Integer) As Boolean
         Dim rc As Integer
+        Dim ops As IOperations = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim ops As IOperations = ChannelFactoryOp.CreateChannel
+            ops = ChannelFactoryOp.CreateChannel
             rc = ops.bmRecordUpdate(ParentItem, ChildItem, Qty, "update", My.MySettings.Default.UserID, m_UserS)
             CType(ops, Channels.IChannel).Close()
             Cursor = Cursors.Arrow
@@ -655,6 +666,8 @@ Partial Public Class BomItemPage
             AssyValue1()
             Return True
         Catch ex As Exception
+            If ops IsNot Nothing Then CType(ops, Channels.IChannel).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToUpdateRecord(Title), ex, False)
             Return False
         End Try

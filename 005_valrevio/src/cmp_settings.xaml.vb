@@ -197,10 +197,11 @@ Partial Public Class SettingsPage
             Exit Sub
         End If
         'run save
+        Dim svc As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim _stat As Integer
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             _stat = svc.updateMailServer(My.Settings.AccountID, txtSMTPServer.Text, txtUserNameSMTP.Text, txtSMTPPassword.Password, chkEnableSSL.IsChecked, False, txtSMTPPort.Text, chkSMTPAlways.IsChecked, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
             My.Settings.SMTPAlways = chkSMTPAlways.IsChecked
@@ -219,6 +220,8 @@ Partial Public Class SettingsPage
             m_dtIndex.AcceptChanges()
             m_dtIndex.AcceptChanges()
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
         End Try
 
@@ -229,8 +232,9 @@ Partial Public Class SettingsPage
     ''' with no rows the fields keep what they showed before.
     ''' </summary>
     Private Sub loadServerDetails()
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             m_dtIndex = svc.loadMailServerDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS).Copy
             ' A binding to a DataView reads row 0 through the view's current item.
             DataContext = m_dtIndex.DefaultView
@@ -248,6 +252,7 @@ Partial Public Class SettingsPage
                 bindSMTPAlways()
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Dim msg As String = "Error - unable load mail settings"
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
@@ -468,7 +473,10 @@ Partial Public Class SettingsPage
     ''' </summary>
     Private Sub writeNavSoundKeyOff()
         Dim hw As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("AppEvents\Schemes\Apps\Explorer\Navigating\.Current", True)
-        hw.SetValue(Nothing, "", Microsoft.Win32.RegistryValueKind.ExpandString)
+        If Not hw Is Nothing Then
+            hw.SetValue(Nothing, "", Microsoft.Win32.RegistryValueKind.ExpandString)
+            hw.Close()
+        End If
         txtCaptionText.Text = "Navigation Sound Off"
     End Sub
 
@@ -487,7 +495,10 @@ Partial Public Class SettingsPage
             strEXE = ""
         End If
         Dim hw As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("AppEvents\Schemes\Apps\Explorer\Navigating\.Current", True)
-        hw.SetValue(Nothing, strEXE, Microsoft.Win32.RegistryValueKind.ExpandString)
+        If Not hw Is Nothing Then
+            hw.SetValue(Nothing, strEXE, Microsoft.Win32.RegistryValueKind.ExpandString)
+            hw.Close()
+        End If
         txtCaptionText.Text = "Navigation Sound On"
     End Sub
 
@@ -503,11 +514,13 @@ Partial Public Class SettingsPage
 #Region "Numbersettings"
 
     Private Sub loadOrderSettings()
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             m_dtNumbers = svc.loadPrefixDetails(My.Settings.AccountID, My.Settings.UserID, m_UserS).Copy
             CType(svc, IChannel).Close()
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Dim msg As String = "Error - unable load company details"
             ErrorLog.WriteMsg(msg, ex, False)
             Exit Sub
@@ -961,22 +974,24 @@ Partial Public Class SettingsPage
     ''' Shared by every numbers Update button. The category code is passed to the service unchanged;
     ''' the codes in use are oe, so, quo, quoP, inv, cr, dr, sh, lt and ser. Returns the service
     ''' result: 0 means the server refused or the call failed, and callers report success only above
-    ''' 0. Start and size arrive as box text and are converted at the call, so text that is not a
-    ''' number throws in the caller, outside this Try.
+    ''' 0. Start and size arrive as box text and are converted in the service call, so text that
+    ''' is not a number lands in this Catch.
     ''' </summary>
-    Private Function UpdateCountSettings(prefix As String, NumberStart As Long, suffix As String, Size As Integer, category As String) As Integer
+    Private Function UpdateCountSettings(prefix As String, NumberStart As String, suffix As String, Size As String, category As String) As Integer
         If Not UserPermissions.CompanySettingsUpdate() Then Return 0
         ' 99 is only a starting value; every path that reaches the return overwrites it with the
         ' service result or with 0.
         Dim returnCode As Integer = 99
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             returnCode = svc.updateCountSettings(My.Settings.AccountID, prefix, NumberStart, suffix, Size, category, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
             If returnCode = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             Dim msg As String = "Error - unable udpate number settings"
             ErrorLog.WriteMsg(msg, ex, False)
             returnCode = 0
@@ -1189,8 +1204,9 @@ Partial Public Class SettingsPage
     End Sub
 
     Private Sub loadCustomLabels()
+        Dim svc As gartara.ICompany = Nothing
         Try
-            Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
+            svc = ChannelFactoryC.CreateChannel
             dtLabels = svc.CustomLabelsLoad(My.Settings.UserID, m_UserS).Copy
             CType(svc, IChannel).Close()
             ' Hidden changes only how these columns are mapped when the table is written out; the
@@ -1200,6 +1216,7 @@ Partial Public Class SettingsPage
             Me.lv1.ItemsSource = dtLabels.DefaultView
             txtCaptionText.Text = Strings1.RecordsFound(dtLabels.Rows.Count)
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Custom Labels"), ex, False)
         End Try
     End Sub
@@ -1239,8 +1256,14 @@ Partial Public Class SettingsPage
         Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
         ' Tag holds the row's RecordID from the XAML binding. The label text comes from the row,
         ' which the cell TextBox updates on every keystroke.
-        returnVal = svc.CustomLabelsLoadUpdate(rTemplateBtn.Tag, dr("CustomLabel"), "update", My.Settings.UserID, m_UserS)
-        CType(svc, IChannel).Close()
+        Try
+            returnVal = svc.CustomLabelsLoadUpdate(rTemplateBtn.Tag, dr("CustomLabel"), "update", My.Settings.UserID, m_UserS)
+            CType(svc, IChannel).Close()
+        Catch ex As Exception
+            CType(svc, IChannel).Abort()
+            ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
+            Exit Sub
+        End Try
         If returnVal = 0 Then
             txtCaptionText.Text = StringsE.TrnFailedAtServer
         Else
@@ -1277,9 +1300,10 @@ Partial Public Class SettingsPage
     ''' LastUpdated, and the ageing boxes bind to Days and Interval of that row.
     ''' </summary>
     Private Sub loadOtherSettings()
+        Dim svc As gartara.IAccounts = Nothing
         Try
             Dim mySet As New DataTable
-            Dim svc As gartara.IAccounts = ChannelFactoryA.CreateChannel
+            svc = ChannelFactoryA.CreateChannel
             mySet = svc.AdminAdditionalSettingsLoad(My.Settings.UserID, m_UserS).Tables(0).Copy
             CType(svc, IChannel).Close()
             If mySet.Rows.Count > 0 Then
@@ -1289,6 +1313,7 @@ Partial Public Class SettingsPage
             bindAgeingDays()
             bindAgeingIntervals()
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Other Settings"), ex, False)
         End Try
     End Sub
@@ -1310,6 +1335,7 @@ Partial Public Class SettingsPage
     Private Sub btnSaveUpdatesInvoiceSettings_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If Not UserPermissions.CompanySettingsUpdate() Then Exit Sub
         'run save
+        Dim svc As gartara.IAccounts = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim updateClass As New gartara.serviceDataContracts.glUpdateData()
@@ -1318,10 +1344,9 @@ Partial Public Class SettingsPage
             updateClass.int = Convert.ToInt32(txtAgeingInvoicesDays.Text)
             updateClass.int2 = Convert.ToInt32(txtAgeingInvoicesIntervals.Text)
             Dim _stat As Integer
-            Dim svc As gartara.IAccounts = ChannelFactoryA.CreateChannel
+            svc = ChannelFactoryA.CreateChannel
             _stat = svc.AdminAdditionalSettingsUpdate(updateClass, My.Settings.UserID, m_UserS)
             CType(svc, IChannel).Close()
-            My.Settings.SMTPAlways = chkSMTPAlways.IsChecked
             Me.Cursor = Cursors.Arrow
             If _stat = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
@@ -1329,6 +1354,8 @@ Partial Public Class SettingsPage
                 txtCaptionText.Text = Strings1.RecordUpdated
             End If
         Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Title + "  Error - unable to update server details   "
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
@@ -1388,18 +1415,25 @@ Partial Public Class SettingsPage
     ''' </summary>
     Private Sub updateDefaultBarCode()
         Me.Cursor = Cursors.Wait
-        Dim _stat As Integer
-        Dim svc As gartara.ICompany = ChannelFactoryC.CreateChannel
-        _stat = svc.BarcodeDefaultUpdate(My.Settings.AccountID, Me.cmbPickNoteBarCode.Text, txtPickNoteBarCodeBarWidth.Text, My.Settings.UserID, m_UserS)
-        CType(svc, IChannel).Close()
-        Me.Cursor = Cursors.Arrow
-        If _stat = 0 Then
-            txtCaptionText.Text = StringsE.TrnFailedAtServer
-        Else
-            txtCaptionText.Text = Strings1.RecordUpdated
-            My.Settings.defBarcode = cmbPickNoteBarCode.Text
-            My.Settings.defBarWidth = CDec(txtPickNoteBarCodeBarWidth.Text)
-        End If
+        Dim svc As gartara.ICompany = Nothing
+        Try
+            Dim _stat As Integer
+            svc = ChannelFactoryC.CreateChannel
+            _stat = svc.BarcodeDefaultUpdate(My.Settings.AccountID, Me.cmbPickNoteBarCode.Text, txtPickNoteBarCodeBarWidth.Text, My.Settings.UserID, m_UserS)
+            CType(svc, IChannel).Close()
+            Me.Cursor = Cursors.Arrow
+            If _stat = 0 Then
+                txtCaptionText.Text = StringsE.TrnFailedAtServer
+            Else
+                txtCaptionText.Text = Strings1.RecordUpdated
+                My.Settings.defBarcode = cmbPickNoteBarCode.Text
+                My.Settings.defBarWidth = CDec(txtPickNoteBarCodeBarWidth.Text)
+            End If
+        Catch ex As Exception
+            If svc IsNot Nothing Then CType(svc, IChannel).Abort()
+            Me.Cursor = Cursors.Arrow
+            ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
+        End Try
     End Sub
 
 
@@ -1437,6 +1471,8 @@ Partial Public Class SettingsPage
                 reg123.SetValue("Attachment", txtAttachmentFilePath.Text)
                 reg123.SetValue("navsound", chkNavSound.IsChecked.ToString)
                 reg123.Close()
+                reg12.Close()
+                reg1.Close()
             End If
         Catch ex As Exception
 

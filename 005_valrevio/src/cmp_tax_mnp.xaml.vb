@@ -116,7 +116,9 @@ Partial Public Class TaxLocationPage
                 ' This restores the width captured before printing.
                 grid1.Width = Convert.ToDouble(mWidth)
                 grid1.HorizontalAlignment = Windows.HorizontalAlignment.Left
-            Catch
+            Catch ex As Exception
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
+                ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
                 Exit Sub
             End Try
         End If
@@ -128,9 +130,10 @@ Partial Public Class TaxLocationPage
     End Sub
 
     Private Sub loadTaxLocation()
+        Dim client As ICompany = Nothing
         Try
 
-            Dim client As ICompany = ChannelFactoryC.CreateChannel
+            client = ChannelFactoryC.CreateChannel
 
             dsTreeView = client.loadTaxLocationsCodes("loc_treeview", 0, My.Settings.UserID, m_UserS)
 
@@ -153,6 +156,7 @@ Partial Public Class TaxLocationPage
 
             tvTax.ItemsSource = dsTreeView.Tables("Locations").DefaultView
         Catch ex As Exception
+            If client IsNot Nothing Then CType(client, System.ServiceModel.IClientChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Tax Tree"), ex, False)
             Exit Sub
         End Try

@@ -416,6 +416,7 @@ Public Class TaxLocationPage2
                 ' index, not an ID, so it points at the same code only while the cached tax code
                 ' list keeps its order. With no saved value the first code is chosen.
                 cmbItemCodes.SelectedIndex = Convert.ToInt32(keyCombo.GetValue("itemcode", 0))
+                keyCombo.Close()
             End If
 
         Catch ex As Exception
@@ -637,8 +638,7 @@ Public Class TaxLocationPage2
                 companyChannel = ChannelFactoryC.CreateChannel
                 Dim result As Integer = companyChannel.TaxLocationUpdate(m_LocationID, "", "", "delete", My.Settings.UserID, m_UserS)
                 CType(companyChannel, ICommunicationObject).Close()
-                ' A result of 0 means the service rejected the change. The cursor is then left as
-                ' set, and nothing local changes.
+                ' A result of 0 means the service rejected the change, and nothing local changes.
                 If result = 0 Then
                     txtCaptionText.Text = StringsE.TrnFailedAtServer
                     Exit Sub
@@ -654,6 +654,8 @@ Public Class TaxLocationPage2
 
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToDelete(Me.Title), ex, False)
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
 
         End If
@@ -720,6 +722,8 @@ Public Class TaxLocationPage2
         Catch ex As Exception
             Dim ErrDesc As String = Me.Title + " , Error  - unable to update tax location "
             ErrorLog.WriteMsg(ErrDesc, ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -767,6 +771,8 @@ Public Class TaxLocationPage2
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
 
@@ -836,7 +842,7 @@ Public Class TaxLocationPage2
             nRow.Item("TaxShipping") = dtTaxCodes.Rows(cmbCodes.SelectedIndex).Item("TaxShipping")
             nRow.Item("Accum") = dtTaxCodes.Rows(cmbCodes.SelectedIndex).Item("Accum")
             dsIndex.Tables(1).Rows.Add(nRow)
-            dsIndex.AcceptChanges()
+            nRow.AcceptChanges()
 
             txtCaptionText.Text = Strings1.RecordSaved
             clearLocationsCache()
@@ -884,7 +890,7 @@ Public Class TaxLocationPage2
                 ' The local row is removed only after the service confirms, and AcceptChanges
                 ' drops it from the table.
                 taxCodeDelete.Delete()
-                dsIndex.AcceptChanges()
+                taxCodeDelete.Row.AcceptChanges()
                 txtCaptionText.Text = "Tax Code Removed "
                 clearLocationsCache()
                 e.Handled = True
@@ -1023,7 +1029,7 @@ Public Class TaxLocationPage2
             ' New item rows go to the top. Selecting index 0 raises dgItemCodes_SelectionChanged,
             ' which refreshes the row label.
             dsIndex.Tables(2).Rows.InsertAt(nRow, 0)
-            dsIndex.AcceptChanges()
+            nRow.AcceptChanges()
             dgItemCodes.SelectedIndex = 0
             clearLocationsCache()
 
@@ -1031,6 +1037,8 @@ Public Class TaxLocationPage2
         Catch ex As Exception
 
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Title), ex, False)
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -1074,7 +1082,7 @@ Public Class TaxLocationPage2
                 End If
 
                 itemDelete.Delete()
-                dsIndex.AcceptChanges()
+                itemDelete.Row.AcceptChanges()
                 txtCaptionText.Text = Strings1.RecordDeleted(itemnumber)
                 clearLocationsCache()
 
@@ -1082,6 +1090,8 @@ Public Class TaxLocationPage2
                 e.Handled = True
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToDelete(Title), ex, False)
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
         End If
 
@@ -1134,6 +1144,8 @@ Public Class TaxLocationPage2
                 keya = masterkey.CreateSubKey(Me.Name)
                 keya.SetValue("itemcode", cmbItemCodes.SelectedIndex.ToString)
                 keya.Close()
+                masterkey.Close()
+                l.Close()
             End If
         Catch ex As Exception
         End Try

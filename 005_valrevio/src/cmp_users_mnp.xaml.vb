@@ -102,8 +102,9 @@ Partial Public Class RolePermissionsPage
 
                 grid1.Width = Convert.ToDouble(dW)
                 grid1.HorizontalAlignment = HorizontalAlignment.Left
-            Catch
-
+            Catch ex As Exception
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
+                ErrorLog.WriteMsg(pelrirex.StringsE.UnableToPrint(Me.Title), ex, False)
             End Try
 
         End If
@@ -125,8 +126,13 @@ Partial Public Class RolePermissionsPage
         Try
             Dim ch As ChannelFactory(Of gartara.ICompany) = globals1.ChannelFactoryC
             Dim RF As gartara.ICompany = ch.CreateChannel()
-            dsTreeView = RF.loadRolesPermissions("role_treeview", 0, My.Settings.UserID, globals1.m_UserS)
-            CType(RF, ICommunicationObject).Close()
+            Try
+                dsTreeView = RF.loadRolesPermissions("role_treeview", 0, My.Settings.UserID, globals1.m_UserS)
+                CType(RF, ICommunicationObject).Close()
+            Catch
+                CType(RF, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' Tables are named by position: the first result is taken as roles and the second as
             ' permissions.
             dsTreeView.Tables(0).TableName = "RoleName"

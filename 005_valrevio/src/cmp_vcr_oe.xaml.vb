@@ -123,8 +123,13 @@ Public Class VoucherTypePage
             m_CSL.tillDate = Now()
 
             Dim ucs As gartara.ISales = ChannelFactoryS.CreateChannel
-            m_dtRecords = ucs.VoucherJournalLoad(m_CSL, 0, 5, My.Settings.UserID, m_UserS)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                m_dtRecords = ucs.VoucherJournalLoad(m_CSL, 0, 5, My.Settings.UserID, m_UserS)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             m_dtRecords.Columns("CodeID").ColumnMapping = MappingType.Hidden
             m_dtRecords.Columns("Archived").ColumnMapping = MappingType.Hidden
             m_dtRecords.Columns("LastUpdated").ColumnMapping = MappingType.Hidden
@@ -144,8 +149,13 @@ Public Class VoucherTypePage
         Try
             Dim success As Int32
             Dim ucs As gartara.ICompany = ChannelFactoryC.CreateChannel
-            success = ucs.updateTypeAttribute(RecordID, "oe_vcr_ty", drv.Item("VoucherName"), drv.Item("Value"), drv.Item("Code"), My.Settings.UserID, m_UserS)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                success = ucs.updateTypeAttribute(RecordID, "oe_vcr_ty", drv.Item("VoucherName"), drv.Item("Value"), drv.Item("Code"), My.Settings.UserID, m_UserS)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             ' Zero from the service means the server rejected the change; any other value counts
             ' as success.
             If success = 0 Then
@@ -198,6 +208,7 @@ Public Class VoucherTypePage
         ' checks.
         If Not UserPermissions.CurrencySettingsUpdate() Then Exit Sub
         Dim drv As DataRowView = CType(dg1.SelectedItem, DataRowView)
+        If drv Is Nothing Then Exit Sub
         Dim nameID As String = drv.Item("Code")
         Dim Answer As String
         Answer = MessageBox.Show("Delete this record? " & nameID, "Delete Record", MessageBoxButton.OKCancel, MessageBoxImage.Question)
@@ -220,8 +231,13 @@ Public Class VoucherTypePage
             If Not UserPermissions.CompanySettingsUpdate() Then Return False
             Dim success As Int32
             Dim ucs As gartara.ICompany = ChannelFactoryC.CreateChannel
-            success = ucs.removeTypeAttribute(codeID, "oe_vcr_ty", My.Settings.UserID, m_UserS)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                success = ucs.removeTypeAttribute(codeID, "oe_vcr_ty", My.Settings.UserID, m_UserS)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             If success = 0 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer()
                 Return False
@@ -242,6 +258,7 @@ Public Class VoucherTypePage
     End Sub
     Private Sub btnAddCustomer_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim drv As DataRowView = CType(dg1.SelectedItem, DataRowView)
+        If drv Is Nothing Then Exit Sub
         Dim pic As New SalesVoucherConfirmDialog(dg1.SelectedValue, drv.Item("Code"), drv.Item("VoucherName"), drv.Item("Value"))
         ' Width and Height must be set on the dialog, since an unset size is NaN. A 400-high
         ' dialog on a 1080 screen gets Top 340.
@@ -275,8 +292,13 @@ Public Class VoucherTypePage
         Try
             Me.Cursor = Cursors.Wait
             Dim ucs As gartara.ICompany = ChannelFactoryC.CreateChannel
-            success = ucs.attribInsert(My.Settings.UserID, m_UserS, "", "oe_vcr_ty", 0, txtNewCode.Text)
-            CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                success = ucs.attribInsert(My.Settings.UserID, m_UserS, "", "oe_vcr_ty", 0, txtNewCode.Text)
+                CType(ucs, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(ucs, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             If success = 0 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer()
@@ -286,6 +308,7 @@ Public Class VoucherTypePage
             ' update and delete need.
             loadRecords()
         Catch Exc As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Me.Title), Exc, False)
         End Try
     End Sub

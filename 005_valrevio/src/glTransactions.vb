@@ -121,9 +121,14 @@ Public Class glTransactions
             dsGL.Tables.Add(tmpinvoicePayments)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            ' The chosen posting day is kept, but the time of day is the moment of sending.
-            isPosted = CInt(aj.postRJJournal(dsGL, getAdjustedDate(DatePosted), Ledger, AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                ' The chosen posting day is kept, but the time of day is the moment of sending.
+                isPosted = CInt(aj.postRJJournal(dsGL, getAdjustedDate(DatePosted), Ledger, AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             ' Any failure, including building the DataSet, opening the channel or converting the
@@ -152,8 +157,13 @@ Public Class glTransactions
             dtLedger = dtTransactions.Copy()
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postLedgerRecords(dtLedger, JrnlCategoryID, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postLedgerRecords(dtLedger, JrnlCategoryID, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -193,9 +203,14 @@ Public Class glTransactions
             dsRecords.Tables.Add(dtTaxClone)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postLedgerRecordsPlusTaxJournal(dsRecords, JrnlCategoryID, getAdjustedDate(DatePosted), AccountID, CurrencyID, _
-                                                                   My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postLedgerRecordsPlusTaxJournal(dsRecords, JrnlCategoryID, getAdjustedDate(DatePosted), AccountID, CurrencyID, _
+                                                                       My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -232,8 +247,13 @@ Public Class glTransactions
             dsRecords.Tables.Add(dtDefaultsClone)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postandUpdateJournal(dsRecords, JournalName, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postandUpdateJournal(dsRecords, JournalName, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -359,8 +379,13 @@ Public Class glTransactions
             dsFinInvoice.Tables.Add(LedgerTaxPaymentDiscsClone)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postInvoiceBankPayment(dsFinInvoice, JournalSelect, getAdjustedDate(DatePosted), BankAccountID, AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postInvoiceBankPayment(dsFinInvoice, JournalSelect, getAdjustedDate(DatePosted), BankAccountID, AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -470,8 +495,13 @@ Public Class glTransactions
 
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postSJJournal(dsFinInvoice, getAdjustedDate(DatePosted), AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postSJJournal(dsFinInvoice, getAdjustedDate(DatePosted), AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -518,8 +548,13 @@ Public Class glTransactions
             dsFinInvoice.AcceptChanges()
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postPJJournal(dsFinInvoice, getAdjustedDate(DatePosted), ShipMethodID, AccountID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postPJJournal(dsFinInvoice, getAdjustedDate(DatePosted), ShipMethodID, AccountID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -554,8 +589,13 @@ Public Class glTransactions
             dsSalesVoucher.Tables.Add(tmpJournal)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postSalesVouchersJournalEntry(dsSalesVoucher, SalesVoucherAccountID, Reference, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postSalesVouchersJournalEntry(dsSalesVoucher, SalesVoucherAccountID, Reference, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -590,8 +630,13 @@ Public Class glTransactions
             dsSalesDiscounts.Tables.Add(tmpJournal)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            isPosted = CInt(aj.postSalesDiscountsJournalEntry(dsSalesDiscounts, SalesDiscountAccountID, Reference, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                isPosted = CInt(aj.postSalesDiscountsJournalEntry(dsSalesDiscounts, SalesDiscountAccountID, Reference, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             isPosted = 0
@@ -764,8 +809,13 @@ Public Class glTransactions
             dsTrans.Tables.Add(tmpLedgerRecord)
 
             Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            postStatus = CInt(aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
-            CType(aj, ServiceModel.Channels.IChannel).Close()
+            Try
+                postStatus = CInt(aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
+                CType(aj, ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(aj, ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         Catch ex As Exception
             postStatus = 0

@@ -1298,6 +1298,7 @@ Partial Public Class SalesOrderConfirmDialog
         ProgressBar1.IsIndeterminate = False
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = 3
+        ProgressBar1.Value = 0
         For i = 0 To 2
             IncrementProgressBar()
             Thread.Sleep(100)
@@ -1372,7 +1373,7 @@ Partial Public Class SalesOrderConfirmDialog
             Dim PPV As New EnhancedPrintPreviewDialog
 
             PPV.Width = Convert.ToInt32(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
-            PPV.Height = Convert.ToInt32(Forms.Screen.PrimaryScreen.Bounds.Width * 0.65)
+            PPV.Height = Convert.ToInt32(Forms.Screen.PrimaryScreen.Bounds.Height * 0.65)
             PPV.PrintPreviewControl.Zoom = 1 'this opens it fit to screen
             oPD.DocumentName = Me.Title
             oPD.DefaultPageSettings.Landscape = False
