@@ -60,6 +60,28 @@ Public Class ImageCache
 
     End Function
 
+    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+    End Function
+
+    ''' <summary>
+    ''' Decodes stored image bytes (a logo or user picture) through a GDI bitmap's HBITMAP. GDI+
+    ''' reads the stream for the bitmap's lifetime, so it stays open until the pixels are copied;
+    ''' the handle, bitmap and stream are freed after.
+    ''' </summary>
+    Public Shared Function FromImageBytes(ByVal bytes As Byte()) As BitmapSource
+        Using ms As New MemoryStream(bytes)
+            Using bmp As New System.Drawing.Bitmap(ms)
+                Dim hBmp As IntPtr = bmp.GetHbitmap()
+                Try
+                    Return System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBmp, IntPtr.Zero, System.Windows.Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                Finally
+                    DeleteObject(hBmp)
+                End Try
+            End Using
+        End Using
+    End Function
+
     Public Shared Function ServerImage18() As BitmapImage
 
         Dim bitmap As New BitmapImage()

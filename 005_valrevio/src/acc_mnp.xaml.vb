@@ -252,26 +252,12 @@ Public Class ActivitySummaryPage
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
         End Try
     End Sub
-    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
-    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
-    End Function
     Private Sub loadLogo()
         Try 'company logo
             Dim logoImage As Byte() = AttributeCache.CompanyLogo
             If Not logoImage Is Nothing Then
-                Dim bmTmp As System.Drawing.Bitmap
-                Dim ms = New MemoryStream
-                ms.Write(logoImage, 0, logoImage.Length)
-                bmTmp = New System.Drawing.Bitmap(ms)
-                Dim hBmp As IntPtr = bmTmp.GetHbitmap()
-                Try
-                    imgDefImage.Stretch = Media.Stretch.None
-                    imgDefImage.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap(hBmp, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
-                Finally
-                    DeleteObject(hBmp)
-                    bmTmp.Dispose()
-                    ms.Close()
-                End Try
+                imgDefImage.Stretch = Media.Stretch.None
+                imgDefImage.Source = ImageCache.FromImageBytes(logoImage)
             Else
                 ' Create source from URI.
                 Dim bi As New BitmapImage

@@ -55,10 +55,6 @@ Partial Public Class CompanySettingsPage
     ''' </summary>
     Private bseLoaded As Boolean
 
-    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
-    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
-    End Function
-
     Sub New()
         KeepAlive = False      ' required to prevent communications error during site config update from the page end
         InitializeComponent()
@@ -1255,18 +1251,10 @@ Partial Public Class CompanySettingsPage
             CType(oCompanyChannel, ICommunicationObject).Close()
 
             If ImaByte IsNot Nothing Then
-                Dim ImaStream As New MemoryStream()
-                ImaStream.Write(ImaByte, 0, ImaByte.Length)
-                Dim img As System.Drawing.Bitmap
-                img = New System.Drawing.Bitmap(ImaStream)
                 imgDefImage.Stretch = Media.Stretch.None
                 ' This tooltip becomes the suggested file name in btnSaveAsFile_Click.
                 imgDefImage.ToolTip = My.Settings.AccountName
-                Dim hBitmap As IntPtr = img.GetHbitmap
-                imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
-                DeleteObject(hBitmap)
-                img.Dispose()
-                ImaStream.Close()
+                imgDefImage.Source = ImageCache.FromImageBytes(ImaByte)
 
                 Dim cache As CacheManager = CacheFactory.GetCacheManager("Attributes")
                 ' Remove before Add, so the cached copy is replaced with the bytes just loaded.
@@ -1359,18 +1347,11 @@ Partial Public Class CompanySettingsPage
 
                 'display picture
                 Dim ImaByte() As Byte = ImageByte
-                Dim ImaStream As New MemoryStream()
-                ImaStream.Write(ImaByte, 0, ImaByte.Length)
-                Dim img As System.Drawing.Bitmap
                 ' Decoding for display happens before the upload, so a file that is not a readable
                 ' image fails here and nothing is sent.
-                img = New System.Drawing.Bitmap(ImaStream)
+                Dim decoded As BitmapSource = ImageCache.FromImageBytes(ImaByte)
                 imgDefImage.Stretch = System.Windows.Media.Stretch.None
-                Dim hBitmap As IntPtr = img.GetHbitmap
-                imgDefImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions)
-                DeleteObject(hBitmap)
-                img.Dispose()
-                ImaStream.Close()
+                imgDefImage.Source = decoded
 
                 'setup the data object
                 Dim ImgData As New imageData

@@ -727,9 +727,6 @@ Public Class UserSetupPage
         End If
     End Sub
 
-    <System.Runtime.InteropServices.DllImport("gdi32.dll")> Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
-    End Function
-
     Private Sub loadImage()
         Try
             Dim binImage As Byte() = Nothing
@@ -741,24 +738,8 @@ Public Class UserSetupPage
 
             If binImage IsNot Nothing Then
                 imgDefImageUser.ToolTip = m_dtIndex.Rows(0)("ImageID")
-                Using ms As New MemoryStream()
-                    ms.Write(binImage, 0, binImage.Length)
-                    Using _bmp As New System.Drawing.Bitmap(ms)
-
-                        imgDefImageUser.Stretch = Windows.Media.Stretch.None
-                        Dim _hBmp As IntPtr = _bmp.GetHbitmap
-                        Try
-                            imgDefImageUser.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap( _
-                                        _hBmp, _
-                                        Nothing, _
-                                        Int32Rect.Empty, _
-                                        Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
-                        Finally
-                            DeleteObject(_hBmp)
-                        End Try
-                    End Using
-
-                End Using
+                imgDefImageUser.Stretch = Windows.Media.Stretch.None
+                imgDefImageUser.Source = ImageCache.FromImageBytes(binImage)
             Else
 
                 Dim bmp As New BitmapImage
@@ -808,23 +789,8 @@ Public Class UserSetupPage
                     Me.Cursor = Cursors.Wait
                     Dim bin() As Byte = _bin
                     'Display image in runtime
-                    Using ms As New MemoryStream()
-                        ms.Write(bin, 0, bin.Length)
-                        Using _bmp As New System.Drawing.Bitmap(ms)
-
-                            imgDefImageUser.Stretch = Windows.Media.Stretch.None
-                            Dim _hBmp As IntPtr = _bmp.GetHbitmap
-                            Try
-                                imgDefImageUser.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap( _
-                                            _hBmp, _
-                                            Nothing, _
-                                            Int32Rect.Empty, _
-                                            Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
-                            Finally
-                                DeleteObject(_hBmp)
-                            End Try
-                        End Using
-                    End Using
+                    imgDefImageUser.Stretch = Windows.Media.Stretch.None
+                    imgDefImageUser.Source = ImageCache.FromImageBytes(bin)
                     'Insert into Database
 
                     Dim imageData As New gartara.serviceDataContracts.imageData

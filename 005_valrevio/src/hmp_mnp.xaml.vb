@@ -153,9 +153,6 @@ Partial Public Class DashboardPage
         End Try
     End Sub
 
-    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
-    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
-    End Function
     Private Sub loadLogo()
         Dim errMsg As String = "Error - unable to load logo"
         Try
@@ -163,24 +160,9 @@ Partial Public Class DashboardPage
             ' With no cached company logo, fall back to the default image in the images folder
             ' under the application directory.
             If DBytes IsNot Nothing Then
-                Dim ms As New System.IO.MemoryStream
-                ms.Write(DBytes, 0, DBytes.Length)
-                Dim dImage As New System.Drawing.Bitmap(ms)
+                ' Stretch None shows the logo at its own pixel size.
                 imgDefImage.Stretch = Media.Stretch.None
-
-                ' Convert the GDI bitmap to a WPF BitmapSource through its HBITMAP, which copies the
-                ' pixels, so the handle, bitmap and stream are freed after. Stretch None shows the
-                ' logo at its own pixel size.
-                Dim hBmp As IntPtr = dImage.GetHbitmap
-                Try
-                    imgDefImage.Source = Interop.Imaging.CreateBitmapSourceFromHBitmap(hBmp,
-                                          IntPtr.Zero, Int32Rect.Empty,
-                                          System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
-                Finally
-                    DeleteObject(hBmp)
-                    dImage.Dispose()
-                    ms.Close()
-                End Try
+                imgDefImage.Source = ImageCache.FromImageBytes(DBytes)
             Else
                 Dim imageSource As New Imaging.BitmapImage()
                 imageSource.BeginInit()
