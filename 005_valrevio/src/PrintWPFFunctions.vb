@@ -6,7 +6,7 @@ Public Class PrintWPFFunctions
     Public Sub New()
     End Sub
     ''' <summary>
-    ''' Puts grid1 back in MainGrid at its page cell after a print that failed, wherever
+    ''' Puts grid1 back in MainGrid at its page cell after a print, failed or not, wherever
     ''' getPrintGridVisual left it.
     ''' </summary>
     Public Shared Sub returnPrintGrid(ByVal MainGrid As Grid, ByVal grid1 As Grid, ByVal row As Integer, ByVal column As Integer, ByVal columnSpan As Integer)

@@ -87,7 +87,6 @@ Public Class ActivitySummaryPage
         Dim pdf As PrintDialog = New PrintDialog
 
         If pdf.ShowDialog().GetValueOrDefault() = True Then
-            Dim viewBox As Grid
             Dim pageMargin As Integer = 40
             Dim pageSize As Size = New Size(pdf.PrintableAreaWidth - pageMargin * 2, pdf.PrintableAreaHeight - pageMargin * 2)
             Try
@@ -98,16 +97,7 @@ Public Class ActivitySummaryPage
                 Return
             Finally
                 'remove print controls, add normal controls 
-                viewBox = grid1.Parent
-                If viewBox IsNot Nothing AndAlso viewBox IsNot mainGrid Then
-                    viewBox.Children.Clear()
-                    viewBox.ColumnDefinitions.Clear()
-                    viewBox.RowDefinitions.Clear()
-                    Grid.SetRow(grid1, 2)
-                    Grid.SetColumn(grid1, 1)
-                    Grid.SetColumnSpan(grid1, 2)
-                    mainGrid.Children.Add(grid1)
-                End If
+                PrintWPFFunctions.returnPrintGrid(mainGrid, grid1, 2, 1, 2)
             End Try
         End If
 
