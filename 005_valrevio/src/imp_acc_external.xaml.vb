@@ -207,7 +207,7 @@ Partial Public Class ImportAccountsPage
             ' Selections are restored by list position, not by ID, from the strings saveIndexes
             ' wrote. This runs after loadCurrency, so a saved currency index overrides
             ' My.Settings.CurrencyID.
-            Dim rk As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_Ledger, True)
+            Using rk As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_Ledger, True)
             If rk IsNot Nothing Then
                 cmbType.SelectedIndex = Convert.ToInt32(rk.GetValue("type", 0))
                 cmbStatus.SelectedIndex = Convert.ToInt32(rk.GetValue("status", 0))
@@ -218,9 +218,9 @@ Partial Public Class ImportAccountsPage
                 chkCopyInvoiceAddress.IsChecked = Convert.ToBoolean(rk.GetValue("copyaddress", 0))
                 txtCreditLimit.Text = rk.GetValue("creditlimit", "0").ToString
             End If
-            rk.Close()
+            End Using
         Catch ex As Exception
-
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Settings"), ex, False)
         End Try
 
         Return True
@@ -689,7 +689,7 @@ Partial Public Class ImportAccountsPage
                 dlg.FilterIndex = 2
                 If dlg.ShowDialog = True Then
 
-                    Dim MyConnection As OleDbConnection
+                    Dim MyConnection As OleDbConnection = Nothing
                     Dim MyCommand As OleDbDataAdapter
                     Dim ConStr As String
                     Try
@@ -704,7 +704,7 @@ Partial Public Class ImportAccountsPage
                         MyConnection = New OleDbConnection(ConStr)
                         ' The sheet name sits inside brackets, so any "]" is removed to keep it
                         ' from closing the identifier; "$" addresses the whole worksheet.
-                        MyCommand = New OleDbDataAdapter("Select * from [" & sMsg.txtWorkSheetName.Text.Replace("]", "") & "$]", ConStr)
+                        MyCommand = New OleDbDataAdapter("Select * from [" & sMsg.txtWorkSheetName.Text.Replace("]", "") & "$]", MyConnection)
 
                         MyConnection.Open()
                         ' With HDR=YES, Fill matches sheet headers to columns by name and appends
@@ -715,6 +715,8 @@ Partial Public Class ImportAccountsPage
 
                     Catch ex As Exception
                         ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Me.Title), ex, False)
+                    Finally
+                        If MyConnection IsNot Nothing Then MyConnection.Dispose()
                     End Try
 
                     ' Validation runs even when reading the workbook failed, so the rows already
@@ -755,7 +757,7 @@ Partial Public Class ImportAccountsPage
                     ' Multiline makes ^ and $ match per line. Lines with a different comma count,
                     ' or with an empty first field, do not match and are skipped without a
                     ' message; a comma inside a quoted field splits it.
-                    restr = "^([^,]+),([^,]*)$"
+                    restr = "^([^,\r\n]+),([^,\r\n]*)\r?$"
 
                     If Regex.Matches(strLine, restr, RegexOptions.Multiline).Count = 0 Then
                         Forms.MessageBox.Show("Data not selected - verify import file matches required columns ", "Import CSV", Forms.MessageBoxButtons.OK, Forms.MessageBoxIcon.Information)
@@ -786,11 +788,11 @@ Partial Public Class ImportAccountsPage
                     Try
 
                         ' BeginLoadData suspends constraints, so duplicate AccountName values from
-                        ' the file are only checked here, and any exception from that check is
-                        ' discarded.
+                        ' the file are only checked here, and a failed check is logged.
                         dtImport.EndLoadData()
 
-                    Catch
+                    Catch ex As Exception
+                        ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Me.Title), ex, False)
                     End Try
 
                 End If
@@ -816,7 +818,7 @@ Partial Public Class ImportAccountsPage
                     Dim regreturn As New Regex("^([^,]+)$")
 
                     Dim restr As String
-                    restr = "^([^,]+),([^,]*),([^,]*),([^,]*)$"
+                    restr = "^([^,\r\n]+),([^,\r\n]*),([^,\r\n]*),([^,\r\n]*)\r?$"
 
                     If Regex.Matches(strLine, restr, RegexOptions.Multiline).Count = 0 Then
                         Forms.MessageBox.Show("Data not selected - verify import file matches required columns ", "Import CSV", Forms.MessageBoxButtons.OK, Forms.MessageBoxIcon.Information)
@@ -846,7 +848,8 @@ Partial Public Class ImportAccountsPage
 
                         dtImport.EndLoadData()
 
-                    Catch
+                    Catch ex As Exception
+                        ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Me.Title), ex, False)
                     End Try
 
                 End If
@@ -1048,7 +1051,7 @@ Partial Public Class ImportAccountsPage
                         dr.SetColumnError("TaxLocation", "not defined")
                         dr.Item("LocCodeID") = 0
                     Else
-                        dr.Item("LocCodeID") = dtTaxLocation.Rows(dvidx).Item("LocationCodeID")
+                        dr.Item("LocCodeID") = dv(dvidx).Item("LocationCodeID")
                     End If
                 End If
 
@@ -1218,13 +1221,23 @@ Partial Public Class ImportAccountsPage
 
         If m_Ledger = "SL" Then
             Dim svcCustomer = ChannelFactoryS.CreateChannel
-            dt = svcCustomer.CustomerNameVerify(str, My.Settings.UserID, m_UserS)
-            CType(svcCustomer, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dt = svcCustomer.CustomerNameVerify(str, My.Settings.UserID, m_UserS)
+                CType(svcCustomer, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(svcCustomer, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
         ElseIf m_Ledger = "PL" Then
             Dim svcSupplier = ChannelFactoryOp.CreateChannel
-            dt = svcSupplier.SupplierNameVerify(str, My.Settings.UserID, m_UserS)
-            CType(svcSupplier, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dt = svcSupplier.SupplierNameVerify(str, My.Settings.UserID, m_UserS)
+                CType(svcSupplier, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(svcSupplier, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
         End If
 
         ' Any returned row means the name is already in use.
@@ -1271,18 +1284,28 @@ Partial Public Class ImportAccountsPage
                 If m_Ledger = "SL" Then
 
                     Dim svcCustomer = ChannelFactoryS.CreateChannel
-                    results = svcCustomer.CustomerImport(dtImport, Addresses.Type(ReportEnums.AddressTypes.Invoice_Address), Addresses.Type(ReportEnums.AddressTypes.Shipping_Address),
-                    ControlAccountID, EquityAccountID, My.Settings.UserID, m_UserS)
-                    CType(svcCustomer, System.ServiceModel.Channels.IChannel).Close()
+                    Try
+                        results = svcCustomer.CustomerImport(dtImport, Addresses.Type(ReportEnums.AddressTypes.Invoice_Address), Addresses.Type(ReportEnums.AddressTypes.Shipping_Address),
+                        ControlAccountID, EquityAccountID, My.Settings.UserID, m_UserS)
+                        CType(svcCustomer, System.ServiceModel.Channels.IChannel).Close()
+                    Catch
+                        CType(svcCustomer, System.ServiceModel.Channels.IChannel).Abort()
+                        Throw
+                    End Try
 
                 ElseIf m_Ledger = "PL" Then
 
                     Dim svcSupplier = ChannelFactoryOp.CreateChannel
                     ' The supplier path passes the copy flag to the service, while the customer
                     ' path copied the addresses in validate.
-                    results = svcSupplier.SupplierImport(dtImport, Addresses.Type(ReportEnums.AddressTypes.Invoice_Address),
-                    ControlAccountID, EquityAccountID, Convert.ToBoolean(chkCopyInvoiceAddress.IsChecked), My.Settings.UserID, m_UserS)
-                    CType(svcSupplier, System.ServiceModel.Channels.IChannel).Close()
+                    Try
+                        results = svcSupplier.SupplierImport(dtImport, Addresses.Type(ReportEnums.AddressTypes.Invoice_Address),
+                        ControlAccountID, EquityAccountID, Convert.ToBoolean(chkCopyInvoiceAddress.IsChecked), My.Settings.UserID, m_UserS)
+                        CType(svcSupplier, System.ServiceModel.Channels.IChannel).Close()
+                    Catch
+                        CType(svcSupplier, System.ServiceModel.Channels.IChannel).Abort()
+                        Throw
+                    End Try
 
 
                 End If
@@ -1358,6 +1381,8 @@ Partial Public Class ImportAccountsPage
                 sk3.SetValue("copyaddress", chkCopyInvoiceAddress.IsChecked.ToString)
                 sk3.SetValue("creditlimit", txtCreditLimit.Text)
                 sk3.Close()
+                sk2.Close()
+                sk1.Close()
             End If
 
         Catch ex As Exception
