@@ -443,13 +443,14 @@ Partial Public Class ImportItemsPage
                         If OFD.FileName.EndsWith(".xls") Then
                             connStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & OFD.FileName & ";Extended Properties=""Excel 8.0;HDR=YES;MAXSCANROWS=16;"";"
                         End If
-                        Dim conn As New OleDb.OleDbConnection(connStr)
+                        Using conn As New OleDb.OleDbConnection(connStr)
                         ' "]" is removed so the typed sheet name cannot close the bracketed
                         ' identifier. The "$" suffix addresses the whole worksheet.
                         Dim da As New System.Data.OleDb.OleDbDataAdapter("Select * from [" & i.txtWorkSheetName.Text.Replace("]", "") & "$]", connStr)
                         conn.Open()
                         da.Fill(dtRecords)
                         conn.Close()
+                        End Using
                     Catch ex As Exception
                         ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Title), ex, False)
                         Exit Sub
@@ -491,6 +492,7 @@ Partial Public Class ImportItemsPage
                     matchCount = Regex.Matches(importText, row_splitter0, RegexOptions.Multiline).Count
                     If matchCount = 0 Then
                         Windows.MessageBox.Show("Data not selected - verify import file matches required columns ", "Import CSV", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Information)
+                        dtRecords.EndLoadData()
                         Exit Sub
                     End If
 
@@ -532,6 +534,7 @@ Partial Public Class ImportItemsPage
                     matchCount = Regex.Matches(importText, row_splitter0, RegexOptions.Multiline).Count
                     If matchCount = 0 Then
                         Windows.MessageBox.Show("Data not selected - verify import file matches required columns ", "Import CSV", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Information)
+                        dtRecords.EndLoadData()
                         Exit Sub
                     End If
 
@@ -739,7 +742,7 @@ Partial Public Class ImportItemsPage
                             Dim selectBarCode As Long = Convert.ToInt64(r.Item("BarCode"))
                             ' Same self-inclusive count as for ItemNumber. Two rows with barcode
                             ' 123 both get "preview duplicate".
-                            Dim n4 = From order In dtRecords Where order.Field(Of Int64)("BarCode") = selectBarCode Select New With {Key .BarCode = order.Field(Of Int64)("BarCode")}
+                            Dim n4 = From order In dtRecords Where Not order.IsNull("BarCode") AndAlso order.Field(Of Int64)("BarCode") = selectBarCode Select New With {Key .BarCode = order.Field(Of Int64)("BarCode")}
                             If n4.Count > 1 Then
                                 r.SetColumnError("BarCode", "preview duplicate")
                             End If
@@ -754,6 +757,7 @@ Partial Public Class ImportItemsPage
             dtRecords.AcceptChanges()
             Me.Cursor = Windows.Input.Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Windows.Input.Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToValidate(Title), ex, False)
             Return False
         End Try
@@ -942,9 +946,15 @@ Partial Public Class ImportItemsPage
                 Dim h As IOperations = ChannelFactoryOp.CreateChannel
                 ' All rows go to the server in one call. The Boolean result is the only signal of
                 ' success.
-                t = h.ItemsInsert(dtRecords, My.Settings.UserID, m_UserS)
-                CType(h, System.ServiceModel.Channels.IChannel).Close()
-                Me.Cursor = Windows.Input.Cursors.Arrow
+                Try
+                    t = h.ItemsInsert(dtRecords, My.Settings.UserID, m_UserS)
+                    CType(h, System.ServiceModel.Channels.IChannel).Close()
+                Catch
+                    CType(h, System.ServiceModel.Channels.IChannel).Abort()
+                    Throw
+                Finally
+                    Me.Cursor = Windows.Input.Cursors.Arrow
+                End Try
                 If t Then
                     lblCaptionText.Text = Strings1.TransactionSaved()
                     ' Save stays disabled until reset runs, through Remove, Clear All or the page
@@ -999,6 +1009,8 @@ Partial Public Class ImportItemsPage
             OK.SetValue("bom", cmbBMLevels.SelectedIndex.ToString)
             OK.SetValue("service", chkService.IsChecked.ToString)
             OK.Close()
+            NewKey.Close()
+            SW.Close()
         Catch ex As Exception
         End Try
     End Sub
