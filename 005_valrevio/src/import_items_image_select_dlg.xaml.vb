@@ -90,6 +90,8 @@ Public Class import_items_image_select_dlg
             newkey2.SetValue("worksheet", Me.txtWorkSheetName.Text)
 
             newkey2.Close()
+            newkey1.Close()
+            hkcu.Close()
 
         Catch ex As Exception
 
