@@ -92,15 +92,19 @@ Public Class import_items_select_dlg
             Dim hkcu As RegistryKey
 
             hkcu = Registry.CurrentUser.OpenSubKey("Software", True)
+            Using hkcu
 
             'create the key or open it if it exists
-            Dim newkey1 As RegistryKey = hkcu.CreateSubKey("Beltevex")
+            Using newkey1 As RegistryKey = hkcu.CreateSubKey("Beltevex")
 
-            Dim newkey2 As RegistryKey = newkey1.CreateSubKey(Me.Name)
+            Using newkey2 As RegistryKey = newkey1.CreateSubKey(Me.Name)
 
             newkey2.SetValue("worksheet", Me.txtWorkSheetName.Text)
 
             newkey2.Close()
+            End Using
+            End Using
+            End Using
         Catch ex As Exception
 
         End Try
