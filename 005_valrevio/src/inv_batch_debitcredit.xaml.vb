@@ -599,7 +599,9 @@ Partial Public Class StockBatchPage
         ' Any reload re-enables Save and recomputes the total, starting a new preview.
         reset()
 
-        dtRecords.Columns("LastUpdated").ColumnMapping = MappingType.Hidden
+        If dtRecords.Columns.Contains("LastUpdated") Then
+            dtRecords.Columns("LastUpdated").ColumnMapping = MappingType.Hidden
+        End If
         setContent(True)
     End Sub
 
@@ -985,7 +987,8 @@ Partial Public Class StockBatchPage
                 getTotalValue()
             End If
             txt.BorderThickness = New System.Windows.Thickness(0)
-        ElseIf newValue < 0 Then
+        ElseIf newValue < 0 OrElse txt.Text.Trim <> "" AndAlso
+                Not isWholeNumber.TryParsePlusZero(txt.Text, newValue) Then
             txt.Background = Brushes.Yellow
             txt.ToolTip = "Value must be a number"
         Else
@@ -1279,8 +1282,9 @@ Partial Public Class StockBatchPage
         ' Delete followed by AcceptChanges removes the row from Rows at once, so every later
         ' row drops one index. The redraw at the end rebuilds every Tag from the new indexes,
         ' and older Tags must not be used after this.
-        dtRecords.Rows(rowid).Delete()
-        dtRecords.Rows(rowid).AcceptChanges()
+        Dim dr As DataRow = dtRecords.Rows(rowid)
+        dr.Delete()
+        If dr.RowState = DataRowState.Deleted Then dr.AcceptChanges()
 
         dg1.Children.RemoveAt(rowid + 2)
 
@@ -1689,6 +1693,7 @@ Partial Public Class StockBatchPage
 
     Private Function validate() As Boolean
 
+        Dim pc As ICompany = Nothing
         Try
 
             ' An empty table returns False without any message.
@@ -1705,7 +1710,7 @@ Partial Public Class StockBatchPage
             ' matched by warehouse name.
             dvWh.Sort = "Name"
 
-            Dim pc As ICompany = ChannelFactoryC.CreateChannel
+            pc = ChannelFactoryC.CreateChannel
 
             Dim dtTable As New DataTable
             dtTable.MinimumCapacity = 1
@@ -1857,6 +1862,8 @@ Partial Public Class StockBatchPage
             End If
 
         Catch ex As Exception
+            If pc IsNot Nothing Then CType(pc, IClientChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToValidate(Title), ex, False)
             Return False
         End Try
@@ -1912,8 +1919,9 @@ Partial Public Class StockBatchPage
             Else
                 ' Zero-quantity rows are dropped from dtRecords itself, not only from the copy
                 ' sent, so the grid shows only the saved lines afterwards.
-                dtRecords.Rows(i).Delete()
-                dtRecords.Rows(i).AcceptChanges()
+                Dim dr As DataRow = dtRecords.Rows(i)
+                dr.Delete()
+                If dr.RowState = DataRowState.Deleted Then dr.AcceptChanges()
             End If
         Next
 
@@ -2194,7 +2202,7 @@ Partial Public Class StockBatchPage
             pg1.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
 
             If DebitCredit = "Debit" And cmbBranchName.SelectedIndex > 0 Then
-                pg1.Graphics.DrawString(30, 150, "Branch: " & cmbBranchName.SelectedItem.ToString)
+                pg1.Graphics.DrawString(30, 140, "Branch: " & cmbBranchName.SelectedItem.ToString)
                 pg1.Graphics.DrawString(30, 150, "Type: " & cmbTransaction.SelectedItem.ToString)
             End If
 
