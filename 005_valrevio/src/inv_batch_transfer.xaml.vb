@@ -361,7 +361,7 @@ Public Class BatchTransferPage
                     dt = client.ItemLocationVerify(r("ItemNumber").ToString, defaultLocation, defaultPlantID, 0, My.Settings.UserID, globals1.m_UserS).Copy
                     If dt.Rows.Count = 0 Then
                         Dim b As Boolean = UpdateFunctions.InsertNewLocationRecord(defaultPlantID, r("ItemNumber").ToString, defaultLocation, LocTypeID, 0, 0D)
-                        If Not b Then MessageBox.Show("Unable to add new location record for: " & r("ItemNumber").ToString, Title, MessageBoxButton.OK) : Return False
+                        If Not b Then MessageBox.Show("Unable to add new location record for: " & r("ItemNumber").ToString, Title, MessageBoxButton.OK) : CType(client, System.ServiceModel.ICommunicationObject).Close() : Return False
                         dt = client.ItemLocationVerify(r("ItemNumber").ToString, defaultLocation, defaultPlantID, 0, My.Settings.UserID, globals1.m_UserS).Copy
                     End If
                     ' The target is assigned only when exactly one location record matches.
@@ -1199,6 +1199,7 @@ Public Class BatchTransferPage
                 Dim client As gartara.ICompany = globals1.ChannelFactoryC.CreateChannel()
                 Dim dt As New DataTable
                 dt = client.ItemDefaultLocationLoad(dtRecords.Rows(i)("ItemNumber"), My.Settings.UserID, globals1.m_UserS)
+                CType(client, System.ServiceModel.ICommunicationObject).Close()
                 ' Rows without a default location keep their current target.
                 If dt.Rows.Count > 0 Then
                     dtRecords.Rows(i).ClearErrors()
@@ -1526,6 +1527,7 @@ Public Class BatchTransferPage
         If chkPreview.IsChecked = b Then dtRecords.Clear()
 
         ' The schema is written so readData can rebuild the column types.
+        If dtRecords.TableName = "" Then dtRecords.TableName = "nodata"
         dtRecords.WriteXml(filepaths.LocalUserProgramData() & "\stock_transfer.xml", XmlWriteMode.WriteSchema)
 
     End Sub
