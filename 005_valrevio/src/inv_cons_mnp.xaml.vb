@@ -265,6 +265,8 @@ Partial Public Class WarehouseIndexPage
 
                 regMeKey.SetValue("index", lv1.SelectedIndex.ToString)
                 regMeKey.Close()
+                regSoftwareKey.Close()
+                regKey.Close()
 
             End If
         Catch ex As Exception
