@@ -483,8 +483,8 @@ Partial Public Class ConsignmentStockPage
         End If
         Dim w As New PrintGrids
         ' The copy hides price and contract columns, so the printout shows stock and quantities
-        ' only. dtStatus keeps its own mappings.
-        w.SourceTable = dtStatus.Copy
+        ' only. dtPrint keeps its own mappings.
+        w.SourceTable = dtPrint.Copy
         w.SourceTable.Columns("ContractNo").ColumnMapping = MappingType.Hidden
         w.SourceTable.Columns("UnitPrice").ColumnMapping = MappingType.Hidden
         w.SourceTable.Columns("ItemDiscount").ColumnMapping = MappingType.Hidden
@@ -573,6 +573,7 @@ Partial Public Class ConsignmentStockPage
             Return True
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Locations"), ex, False)
             Return False
         End Try
@@ -583,6 +584,7 @@ Partial Public Class ConsignmentStockPage
             Return
         End If
         Dim mn_p As System.Windows.Navigation.NavigationService = System.Windows.Navigation.NavigationService.GetNavigationService(Me)
+        KeepAlive = True
         Dim p As New AccountPage("SL", m_customerID)
         mn_p.Navigate(p)
     End Sub
@@ -617,6 +619,10 @@ Partial Public Class ConsignmentStockPage
                 Dim part0 As DataTable
                 part0 = New DataTable
                 part0 = part0.Clone
+                part0.Columns.Add("ItemNumber", GetType(String))
+                part0.Columns.Add("Location", GetType(String))
+                part0.Columns.Add("Quantity", GetType(String))
+                part0.Columns.Add()
                 part0.BeginLoadData()
                 For Each m As Match In Regex.Matches(xx, pattern, RegexOptions.Multiline)
                     Dim vals() As Object = {m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value, m.Groups(4).Value}
@@ -632,6 +638,8 @@ Partial Public Class ConsignmentStockPage
                 Next
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Title), ex, False)
+            Finally
+                Me.Cursor = Cursors.Arrow
             End Try
         End If
 
@@ -934,10 +942,11 @@ Partial Public Class ConsignmentStockPage
                 ErrorLog.WriteMsg(StringsE.UnableToSaveTransaction(Title), ex, False)
                 Return
             End Try
+        Else
+            Return
         End If
-        ' This point is also reached when the confirmation was cancelled. A PDF is then still
-        ' written under the current SalesOrderID, which is the preview status text until an issue
-        ' succeeds.
+        ' This point is reached only after a successful issue, so the PDF is written under the
+        ' SalesOrderID assigned by the server.
         file = ""
         filepath1 = ""
         If Not SaveAsPDF() Then
