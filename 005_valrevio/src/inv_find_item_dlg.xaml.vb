@@ -38,10 +38,15 @@ Class inv_find_item_dlg
         ' yields the item number.
         lv1.SelectedValuePath = "ItemNumber"
 
-        lv1.ItemsSource = clientop.ItemMatch(m_findstring, My.Settings.UserID, globals1.m_UserS).DefaultView()
+        Try
+            lv1.ItemsSource = clientop.ItemMatch(m_findstring, My.Settings.UserID, globals1.m_UserS).DefaultView()
 
-        ' The rows are already returned, so closing the channel here leaves the list intact.
-        CType(clientop, ICommunicationObject).Close() 'close the inventory client connection
+            ' The rows are already returned, so closing the channel here leaves the list intact.
+            CType(clientop, ICommunicationObject).Close() 'close the inventory client connection
+        Catch ex As Exception
+            CType(clientop, ICommunicationObject).Abort()
+            ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Me.Title), ex, False)
+        End Try
 
         lblCaptionText.Text = pelrirex.Strings1.RecordsFound(lv1.Items.Count)
 
