@@ -39,8 +39,9 @@ Partial Class inv_find_location_win_dlg
         loadLocs()
     End Sub
     Private Sub loadLocs()
+        Dim rpt As gartara.ICompany = Nothing
         Try
-            Dim rpt As gartara.ICompany = ChannelFactoryC.CreateChannel
+            rpt = ChannelFactoryC.CreateChannel
             dtLoc = rpt.StockLocationsRpt(m_ItemNumber, gartara.ReportEnums.StockReport.LocationStock, 0, False, My.Settings.UserID, m_UserS)
             CType(rpt, System.ServiceModel.IClientChannel).Close()
 
@@ -98,6 +99,7 @@ Partial Class inv_find_location_win_dlg
             End If
 
         Catch ex As Exception
+            If rpt IsNot Nothing Then CType(rpt, System.ServiceModel.IClientChannel).Abort()
             ErrorLog.WriteMsg(UnableToLoad(Title), ex, False)
         End Try
     End Sub
@@ -231,14 +233,16 @@ Partial Class inv_find_location_win_dlg
         End If
     End Sub
     Private Sub UpdateRefLocationReference(i As Integer)
+        Dim company As gartara.ICompany = Nothing
         Try
             ' The cursor is reset on both the success and the error path.
             Me.Cursor = Cursors.Wait
-            Dim company As gartara.ICompany = ChannelFactoryC.CreateChannel
+            company = ChannelFactoryC.CreateChannel
             Dim NewID As Integer = company.ItemLocationDefaultUpdate(m_ItemNumber, CInt(dtLoc.Rows(i).Item("LocationID")), True, My.Settings.UserID, m_UserS)
             CType(company, System.ServiceModel.IClientChannel).Close()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If company IsNot Nothing Then CType(company, System.ServiceModel.IClientChannel).Abort()
             Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , Error  - unable to update location  "
             ErrorLog.WriteMsg(msg, ex, False)
