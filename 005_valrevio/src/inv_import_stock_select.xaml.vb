@@ -77,6 +77,8 @@ Public Class inv_import_stock_select
                 Dim software = xSoftware.CreateSubKey(Me.Name)
                 software.SetValue("worksheet", txtWorkSheetName.Text)
                 software.Close()
+                xSoftware.Close()
+                softwareKey.Close()
             End If
         Catch ex As Exception
 
