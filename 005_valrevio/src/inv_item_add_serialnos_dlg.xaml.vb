@@ -26,6 +26,7 @@ Partial Public Class AddSerialNosDialog
         Me.lv1.ItemsSource = m_dtRecords.DefaultView
     End Sub
     Private Sub btngetSystemSerialNo_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
+        Dim proxy_c As gartara.ICompany = Nothing
         Try
             Dim clickedButton As Button = e.Source
             ' Clicking a button inside a row does not select that row. Selecting its container
@@ -36,7 +37,7 @@ Partial Public Class AddSerialNosDialog
             ' Nothing, the next assignment throws and the error is logged.
             Dim drv As DataRowView = Me.lv1.SelectedItem
             Me.Cursor = Cursors.Wait
-            Dim proxy_c As gartara.ICompany = ChannelFactoryC.CreateChannel
+            proxy_c = ChannelFactoryC.CreateChannel
             drv("SerialNo") = proxy_c.SerialNoGetNextSystem(My.Settings.AccountID, False, My.Settings.UserID, m_UserS)
             CType(proxy_c, ServiceModel.IClientChannel).Close()
             Me.txtSerialNoSystemCurrent.Text = drv("SerialNo").ToString
@@ -45,14 +46,17 @@ Partial Public Class AddSerialNosDialog
             ' ones.
             m_dtRecords.AcceptChanges()
         Catch ex As Exception
+            If proxy_c IsNot Nothing Then CType(proxy_c, ServiceModel.IClientChannel).Abort()
             Dim strLogMsg As String = Title + " , Error  - unable to get no "
             ErrorLog.WriteMsg(strLogMsg, ex, False)
+            Me.Cursor = Cursors.Arrow
         End Try
     End Sub
     Private Sub btnGetSerialNosAll_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
+        Dim proxy_c As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            Dim proxy_c As gartara.ICompany = ChannelFactoryC.CreateChannel
+            proxy_c = ChannelFactoryC.CreateChannel
             ' Uses one channel for the whole loop and fills only rows whose SerialNo is empty.
             ' Typed values are kept, and a value of spaces counts as filled.
             For i As Integer = 0 To m_dtRecords.Rows.Count() - 1
@@ -66,8 +70,10 @@ Partial Public Class AddSerialNosDialog
             m_dtRecords.AcceptChanges()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If proxy_c IsNot Nothing Then CType(proxy_c, ServiceModel.IClientChannel).Abort()
             Dim strLogMsg As String = Title + " , Error  - unable to get no "
             ErrorLog.WriteMsg(strLogMsg, ex, False)
+            Me.Cursor = Cursors.Arrow
         End Try
     End Sub
 
