@@ -390,13 +390,19 @@ Partial Public Class ItemCostPage
             Me.Cursor = Cursors.Wait
             Dim cf As IOperations = ChannelFactoryOp.CreateChannel
             ' Each service call opens its own channel and closes it straight after the call.
-            m_dtRecords = cf.CostCodesLoad(txtSelectedItem.Text, 0, My.Settings.UserID, m_UserS)
-            CType(cf, Channels.IChannel).Close()
+            Try
+                m_dtRecords = cf.CostCodesLoad(txtSelectedItem.Text, 0, My.Settings.UserID, m_UserS)
+                CType(cf, Channels.IChannel).Close()
+            Catch
+                CType(cf, Channels.IChannel).Abort()
+                Throw
+            End Try
             m_dtRecords.Columns("RecordID").ColumnMapping = MappingType.Hidden
             setContent()
             getCost()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToLoad(Title, "List"), ex, False)
         End Try
     End Sub
@@ -812,7 +818,7 @@ Partial Public Class ItemCostPage
         ' the deleted row from the collection, and setContent then renumbers every Tag.
         m_dtRecords.Rows(i).Delete()
 
-        m_dtRecords.AcceptChanges()
+        m_dtRecords.Rows(i).AcceptChanges()
         setContent()
         txtCaptionText.Text = RecordsFound(m_dtRecords.Rows.Count)
         getCost()
@@ -879,7 +885,7 @@ Partial Public Class ItemCostPage
                 ' counted as an unsaved edit.
                 m_dtRecords.Rows.InsertAt(drInsert, 0)
 
-                m_dtRecords.AcceptChanges()
+                drInsert.AcceptChanges()
                 setContent()
 
             Else
@@ -1236,6 +1242,8 @@ Partial Public Class ItemCostPage
                 reg3.SetValue("code", cmbCodes.SelectedIndex.ToString)
                 reg3.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 reg3.Close()
+                reg2.Close()
+                reg1.Close()
 
             End If
         Catch ex As Exception
