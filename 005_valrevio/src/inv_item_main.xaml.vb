@@ -358,6 +358,7 @@ Partial Public Class ItemDetailsPage
             dsIndex.AcceptChanges()
             dsIndex.AcceptChanges()
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToLoad(Me.Title, "Attributes"), ex, False)
             Return False
         End Try
