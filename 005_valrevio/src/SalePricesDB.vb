@@ -41,8 +41,8 @@ Public Class SalePricesDB
     End Function
 
     ''' <summary>
-    ''' There is no Try here, so a service failure, a missing result table or a failed cast reaches
-    ''' the caller. An empty table gives an empty list.
+    ''' Errors are not handled here, so a service failure, a missing result table or a failed
+    ''' cast reaches the caller. An empty table gives an empty list.
     ''' </summary>
     Public Shared Function getSalePrices(ItemNumber As String, singleitem As String) As List(Of ItemSalePriceDataObject)
         'Wcf call changes
@@ -52,9 +52,14 @@ Public Class SalePricesDB
         Dim ics As IOperations = factory.CreateChannel()
 
         ' The table is copied before the channel is closed, and the list is built from that copy.
-        dt = ics.SalePricesLoad(ItemNumber, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0).Copy
+        Try
+            dt = ics.SalePricesLoad(ItemNumber, 0, 0, My.Settings.UserID, globals1.m_UserS).Tables(0).Copy
 
-        CType(ics, System.ServiceModel.Channels.IChannel).Close()
+            CType(ics, System.ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(ics, System.ServiceModel.Channels.IChannel).Abort()
+            Throw
+        End Try
 
         Dim SalePricesL As New List(Of ItemSalePriceDataObject)
         For Each row As DataRow In dt.Rows
