@@ -103,8 +103,13 @@ Partial Public Class ItemSalePricesPage
             m_oREcords.tillDate = tillDate
 
             Dim client As IOperations = ChannelFactoryOp.CreateChannel
-            m_dtRecords = client.rptOrderLineDetails(m_oREcords, lineFilter, itemno, My.Settings.UserID, m_UserS)
-            CType(client, ServiceModel.IClientChannel).Close()
+            Try
+                m_dtRecords = client.rptOrderLineDetails(m_oREcords, lineFilter, itemno, My.Settings.UserID, m_UserS)
+                CType(client, ServiceModel.IClientChannel).Close()
+            Catch
+                CType(client, ServiceModel.IClientChannel).Abort()
+                Throw
+            End Try
 
             ' The ID columns stay in the table for the link handler. Hidden mapping keeps them out
             ' of DataSet XML output.
@@ -168,6 +173,8 @@ Partial Public Class ItemSalePricesPage
                 rkApp.SetValue("chart", cmbItemUsageChart.SelectedIndex.ToString)
                 rkApp.SetValue("lines", cmbLineFilter.SelectedIndex.ToString)
                 rkApp.Close()
+                rkCompany.Close()
+                myKey.Close()
             End If
         Catch ex As Exception
 
