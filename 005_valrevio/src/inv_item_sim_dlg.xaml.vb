@@ -16,8 +16,9 @@ Partial Public Class inv_item_sim_dlg
         loadLocs()
     End Sub
     Private Sub loadLocs()
+        Dim proxy_op As gartara.IOperations = Nothing
         Try
-            Dim proxy_op As gartara.IOperations = ChannelFactoryOp.CreateChannel
+            proxy_op = ChannelFactoryOp.CreateChannel
             ' Only the first table of the returned set is shown.
             dtLoc = proxy_op.ItemloadSimilar(m_ItemNumber, My.Settings.UserID, m_UserS).Tables(0)
             CType(proxy_op, ServiceModel.IClientChannel).Close()
@@ -25,6 +26,7 @@ Partial Public Class inv_item_sim_dlg
             Me.lv1.ItemsSource = dtLoc.DefaultView
             Me.lblCaptionText.Text = pelrirex.Strings1.RecordsFound(lv1.Items.Count)
         Catch ex As Exception
+            If proxy_op IsNot Nothing Then CType(proxy_op, ServiceModel.IClientChannel).Abort()
             ' On failure dtLoc stays empty and the list is never bound, so OK shows the no-record
             ' message.
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Me.Title), ex, False)
