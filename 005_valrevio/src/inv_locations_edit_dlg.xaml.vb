@@ -175,9 +175,10 @@ Public Class inv_locations_edit_dlg
     End Sub
 
     Public Sub loadLocationsSearch(ByVal rpt As StockReport)
+        Dim pcp As gartara.ICompany = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim pcp = ChannelFactoryC.CreateChannel
+            pcp = ChannelFactoryC.CreateChannel
 
             ' Copy gives the dialog its own table, independent of the service result; a missing
             ' hidden column throws and is reported below.
@@ -191,6 +192,7 @@ Public Class inv_locations_edit_dlg
             CType(pcp, ICommunicationObject).Close()
             Cursor = Cursors.Arrow
         Catch ex As Exception
+            If pcp IsNot Nothing Then CType(pcp, ICommunicationObject).Abort()
             WriteMsg(UnableToLoad(Title), ex, False)
         End Try
     End Sub
@@ -226,6 +228,8 @@ Public Class inv_locations_edit_dlg
             ' Add the  value under the  key.
             subFormKey.SetValue("search", chkSearchBy.IsChecked.ToString)
             subFormKey.Close()
+            schieKey2.Close()
+            softwareKey.Close()
         Catch ex As Exception
             ' ignore
         End Try
