@@ -387,10 +387,11 @@ Public Class PlantSetupPage
 
     Private Sub btnUpdate_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         If Validate() = False Then Exit Sub
+        Dim pl As gartara.ICompany = Nothing
         Try
             Me.Cursor = System.Windows.Input.Cursors.Wait
             Dim PlantID As Integer
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             ' Validate has already replaced empty rates and a non-numeric customer ID with "0", so
             ' these conversions get numeric text.
             PlantID = pl.PlantDetailsUpdate(m_PlantID, txtAccountName.Text, txtArea.Text, CInt(cmbPlantType.SelectedValue), txtAdditionalDetails.Text, Convert.ToDecimal(txtLabourRate.Text), Convert.ToDecimal(txtExpenseRate.Text), Convert.ToInt32(txtConsignmentCustomerID.Text), My.Settings.UserID, m_UserS)
@@ -410,8 +411,11 @@ Public Class PlantSetupPage
             clearWarehouseIndexCaches()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - unable to update details "
             WriteMsg(msg, ex, False)
+        Finally
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
         End Try
     End Sub
     ''' <summary>
@@ -667,7 +671,10 @@ Public Class PlantSetupPage
         ' The search form is a Windows Forms dialog, so its result is compared with the Windows
         ' Forms DialogResult.
         If win.DialogResult = System.Windows.Forms.DialogResult.OK Then
-            If validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID) = False Then Exit Sub
+            If validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID) = False Then
+                win.Dispose()
+                Exit Sub
+            End If
         End If
         win.Dispose()
     End Sub
@@ -741,7 +748,7 @@ Public Class PlantSetupPage
             If dt1.Rows.Count = 1 Then
                 Dim type As String = "INV"
                 If m_typeID = 3 Then type = "EXT"
-                NewItemEntry(ItemNumber, ItemDesc, CInt(dt1.Rows(0).Item("LocationTypeID")), txtDefaultLocation.Text, type, 0)
+                NewItemEntry(ItemNumber, ItemDesc, CInt(dt1.Rows(0).Item("LocationID")), txtDefaultLocation.Text, type, 0)
 
             End If
             txtCaptionText.Text = Strings1.RecordSaved(ItemNumber & "-" & defaultLocation)
@@ -777,6 +784,8 @@ Public Class PlantSetupPage
                     Dim Key2 As Microsoft.Win32.RegistryKey = Key1.CreateSubKey(Me.Name)
                     Key2.SetValue("type", cmbPlantType.SelectedIndex.ToString)
                     Key2.Close()
+                    Key1.Close()
+                    Software.Close()
                 End If
             Catch ex As Exception
             End Try
