@@ -116,6 +116,7 @@ Partial Public Class InventoryAssyIndexPage
     Private Sub loadIndex()
         If lf = 0 Then Exit Sub
         Dim ShowValues As Integer
+        Dim webservice As gartara.IOperations = Nothing
 
         Try
             ShowValues = 0
@@ -124,14 +125,17 @@ Partial Public Class InventoryAssyIndexPage
 
             Me.Cursor = Cursors.Wait
             ' A new channel is opened for each load and closed right after the call.
-            Dim webservice As gartara.IOperations = valrevio.globals2.ChannelFactoryOp.CreateChannel()
+            webservice = valrevio.globals2.ChannelFactoryOp.CreateChannel()
             m_dtRecords = webservice.rptInvAssyItemsIndex(ShowValues, cmbBMLevels.SelectedValue, My.Settings.UserID, globals1.m_UserS)
             CType(webservice, ICommunicationObject).Close()
 
             Me.Cursor = Cursors.Arrow
+            pagerowstartcount = 0
             setContent()
 
         Catch ex As Exception
+            If webservice IsNot Nothing Then CType(webservice, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(pelrirex.StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
     End Sub
@@ -208,7 +212,9 @@ Partial Public Class InventoryAssyIndexPage
         Dim rows As Integer = 2
         Dim y As Integer
 
-        For x = 0 To Me.m_dtRecords.Rows.Count - 1
+        ' An empty list leaves the start at -1, so no rows are drawn.
+        If pagerowstartcount < 0 Then Exit Sub
+        For x = pagerowstartcount To pagerowendcount - 1
             ' Even and odd rows get different background elements, so the rows alternate.
             If rows Mod 2 = 0 Then
                 Me.dg1.Children.Add(RGrid.StackPanel(rows, 0, colspan))
