@@ -110,10 +110,11 @@ Public Class CostCodesPage
     '------------------------------------ load routines---------------------------------------
     '
     Private Sub loadDetails()                                      ' load records into datatable
+        Dim cli As gartara.IOperations = Nothing
         Try
             pagerowstartcount = 0 : pagerowendcount = 0
             Me.Cursor = Cursors.Wait
-            Dim cli As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+            cli = globals2.ChannelFactoryOp.CreateChannel
             ' The whole table is replaced for the selected code, so any earlier sort or page is
             ' lost.
             m_dtRecords = cli.CostCodesLoad("", Me.cmbCodes.SelectedValue, My.Settings.UserID, globals1.m_UserS)
@@ -124,6 +125,8 @@ Public Class CostCodesPage
             Me.Cursor = Cursors.Arrow
             setContent()
         Catch ex As Exception
+            If cli IsNot Nothing Then CType(cli, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
     End Sub
@@ -388,7 +391,7 @@ Public Class CostCodesPage
         ' Math.Ceiling returns a Double, which is converted to Integer here. 31 rows give 3, so
         ' the last page starts at row 30.
         Dim c As Integer = Math.Ceiling(m_dtRecords.Rows.Count / rowspan).ToString
-        c = c - 1
+        If c > 0 Then c = c - 1
         pagerowstartcount = rowspan * c
         setContent()
         e.Handled = True
@@ -402,9 +405,10 @@ Public Class CostCodesPage
             Me.txtResetUnitValue.Background = Brushes.Yellow
             Exit Sub
         End If
+        Dim ServiceOperationsCLQ As gartara.IOperations = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            Dim ServiceOperationsCLQ As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel
+            ServiceOperationsCLQ = globals2.ChannelFactoryOp.CreateChannel
             ' One call resets the unit value of every item under the selected code to newvalue.
             ' The service returns an Integer, and 0 is treated as failure.
             Dim l As Integer = ServiceOperationsCLQ.CostCodesUpdate(0, "", Me.cmbCodes.SelectedValue, newvalue, 0D, "update", My.Settings.UserID, globals1.m_UserS)
@@ -419,6 +423,8 @@ Public Class CostCodesPage
             Me.loadDetails()
             Me.txtRowCount.Text = "All Item Values Reset"
         Catch ex As Exception
+            If ServiceOperationsCLQ IsNot Nothing Then CType(ServiceOperationsCLQ, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , Error  - unable to update code - all values "
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
