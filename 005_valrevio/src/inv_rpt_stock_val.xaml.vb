@@ -226,29 +226,33 @@ Public Class StockValuationPage
     End Sub
 
     Private Sub loadStockValuationSummaryByItemtypeClass(method As String, TypeClassBM As String)
+        Dim serverOp As IOperations = Nothing
         Try
             Dim dates As glData = Nothing
-            ' If DateInterval returns False, nothing is fetched and dtRecords keeps its previous
-            ' rows. populateGrid still redraws those rows.
+            ' If DateInterval returns False, nothing is fetched and dtRecords is emptied, so
+            ' populateGrid draws no rows.
             If settings.DateInterval(DatePickerTransaction, dates, False, fromDate, tillDate, False) = False Then
+                dtRecords.Clear()
                 Exit Sub
             End If
 
             Me.Cursor = Cursors.Wait
-            Dim serverOp As IOperations = globals2.ChannelFactoryOp.CreateChannel()
+            serverOp = globals2.ChannelFactoryOp.CreateChannel()
             ' The returned table replaces dtRecords, which is what the grid, print, Excel and
             ' clipboard all read.
             dtRecords = serverOp.rptInvValuation(TypeClassBM, method, dates,
                                                  My.Settings.UserID, globals1.m_UserS)
 
-            ' The channel is closed only after a successful call. On an exception the handler
-            ' restores the cursor and logs the error, and dtRecords is left unchanged.
+            ' The channel is closed after a successful call. On an exception the handler aborts
+            ' the channel, empties dtRecords, restores the cursor and logs the error.
             CType(serverOp, System.ServiceModel.Channels.IChannel).Close()
             lblCaptionText.Text = "Method: " + getMethod() + "   filter: " + getFilter()
 
 
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If serverOp IsNot Nothing Then CType(serverOp, System.ServiceModel.Channels.IChannel).Abort()
+            dtRecords.Clear()
             Me.Cursor = Cursors.Arrow
             Dim StrErrMsg As String = "InventoryStockReports ,  Error - unable to load Stock Valuation - method   " & method & "sort by " & TypeClassBM
             ErrorLog.WriteMsg(StrErrMsg, ex, False)
@@ -273,7 +277,7 @@ Public Class StockValuationPage
             cl1.Width = New GridLength(1, GridUnitType.Star)
             dg1.ColumnDefinitions.Add(cl1)
         Next
-        Dim colspan As Integer = dtRecords.Columns.Count
+        Dim colspan As Integer = Math.Max(1, dtRecords.Columns.Count)
         ' The heading uses tillDate, which every radio click resets to Now before reloading.
         m_SubTitle = "Stock Valuation as of " & tillDate.ToString(settings.getDisplayDateformat())
         Dim title As New TextBlock
@@ -455,6 +459,8 @@ Public Class StockValuationPage
                 skey = skApp.CreateSubKey(Me.Name)
                 skey.SetValue("valmethod", val)
                 skey.Close()
+                skApp.Close()
+                skCurrentU.Close()
             End If
         Catch ex As Exception
 
