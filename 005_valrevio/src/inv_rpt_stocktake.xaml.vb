@@ -236,6 +236,9 @@ Partial Public Class StockTakePage
     End Function
 
     Private Sub btnRefresh_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        If m_updateMode Then
+            If HasUpdatedRow() = MessageBoxResult.Cancel Then Exit Sub
+        End If
         ' This clears the keep-alive set by a detail link, so the next Loaded runs the full setup
         ' again.
         KeepAlive = False
@@ -1228,6 +1231,8 @@ Partial Public Class StockTakePage
             Return True
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            dtRecords.Clear()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             Return False
         End Try
@@ -1238,12 +1243,13 @@ Partial Public Class StockTakePage
     End Sub
     Private Function SaveUpdates(ByVal LocationID As Integer, ByVal qty As Integer) As Integer
 
+        Dim proxy As gartara.IOperations = Nothing
         Try
             Me.Cursor = Cursors.Wait
 
             ' A new channel is opened for each save and closed after the call. The server
             ' overwrites the count for this location under the current stock take.
-            Dim proxy As gartara.IOperations = ChannelFactoryOp.CreateChannel()
+            proxy = ChannelFactoryOp.CreateChannel()
             Dim cnt As Integer = proxy.ItemLocationOverWriteStock(m_StockTakeRecordID, qty, LocationID, My.Settings.UserID, m_UserS)
             CType(proxy, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
@@ -1252,6 +1258,8 @@ Partial Public Class StockTakePage
 
         Catch ex As Exception
             ' A failed call reports 0, which callers treat as not saved.
+            Me.Cursor = Cursors.Arrow
+            If proxy IsNot Nothing Then CType(proxy, ICommunicationObject).Abort()
             Dim cnt As Integer = 0
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Me.Title), ex, False)
             Return cnt
@@ -1282,6 +1290,8 @@ Partial Public Class StockTakePage
                 app.SetValue("main", cmbMainFilter.SelectedIndex.ToString)
                 app.SetValue("filter2", cmbFilter.SelectedIndex.ToString)
                 app.Close()
+                beltevex.Close()
+                softwareRegistryKey.Close()
 
             End If
         Catch ex As Exception
