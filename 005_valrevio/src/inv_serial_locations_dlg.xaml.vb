@@ -109,16 +109,23 @@ Public Class inv_serial_locations_dlg
         End If
     End Sub
     Private Function getLocationHeader() As DataTable
-        Dim LocationHeader As DataTable
+        Dim LocationHeader As New DataTable
         Dim client = ChannelFactoryC.CreateChannel()
         ' Only the location ID is passed with a value; the other key arguments are empty or zero.
-        LocationHeader = client.ItemLocationVerify("", "", 0, m_LocationID, My.Settings.UserID, m_UserS)
-        DirectCast(client, ServiceModel.ICommunicationObject).Close()
+        Try
+            LocationHeader = client.ItemLocationVerify("", "", 0, m_LocationID, My.Settings.UserID, m_UserS)
+            DirectCast(client, ServiceModel.ICommunicationObject).Close()
+        Catch ex As Exception
+            DirectCast(client, ServiceModel.ICommunicationObject).Abort()
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Locations"), ex, False)
+        End Try
         Return LocationHeader
     End Function
     Private Sub loadLocs()
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             Dim client = ChannelFactoryOp.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
 
             ' dtLoc is replaced on every load, so ItemsSource is assigned again below.
             dtLoc = client.SerialHeaderbyLocation(0, m_ItemNumber, 34, My.Settings.UserID, m_UserS).Copy
@@ -138,6 +145,7 @@ Public Class inv_serial_locations_dlg
 
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Locations"), ex, False)
         End Try
     End Sub
@@ -167,8 +175,13 @@ Public Class inv_serial_locations_dlg
             n = client.SerialHeaderUpdate(SerialID, 0, "", "", intPick, "update_pickstatus", My.Settings.UserID, m_UserS)
             DirectCast(client, ServiceModel.ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
-            dtLoc.Rows(i)("OnPick") = isPicked
-            dtLoc.AcceptChanges()
+            If n > 0 Then
+                dtLoc.Rows(i)("OnPick") = isPicked
+                dtLoc.AcceptChanges()
+            Else
+                lv1.Items.Refresh()
+                lblCaptionText.Text = StringsE.TrnFailedAtServer()
+            End If
 
         Catch ex As Exception
             Dim strCaption As String = Me.Title & " , Error  - unable to update location  "
@@ -266,6 +279,7 @@ Public Class inv_serial_locations_dlg
         Catch ex As Exception
             Dim strCaption As String = Me.Title & " , Error  - unable to get no "
             ErrorLog.WriteMsg(strCaption, ex, False)
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -392,12 +406,16 @@ Public Class inv_serial_locations_dlg
 
                 DirectCast(client, ServiceModel.ICommunicationObject).Close()
                 Me.Cursor = Cursors.Arrow
-                ' Moving a unit changes which location checkifStockAvailable counts it against.
-                dtLoc.Rows(selRow)("LocationID") = LocDlg.returnStockLocationID
-                dtLoc.Rows(selRow)("Location") = LocDlg.returnLoc
-                dtLoc.Rows(selRow)("Warehouse") = LocDlg.returnWarehouse
+                If rowsAffected > 0 Then
+                    ' Moving a unit changes which location checkifStockAvailable counts it against.
+                    dtLoc.Rows(selRow)("LocationID") = LocDlg.returnStockLocationID
+                    dtLoc.Rows(selRow)("Location") = LocDlg.returnLoc
+                    dtLoc.Rows(selRow)("Warehouse") = LocDlg.returnWarehouse
 
-                dtLoc.AcceptChanges()
+                    dtLoc.AcceptChanges()
+                Else
+                    lblCaptionText.Text = StringsE.TrnFailedAtServer()
+                End If
 
             Catch ex As Exception
                 Dim strCaption As String = Me.Title & " , Error  - unable to update location  "
