@@ -166,6 +166,7 @@ Partial Public Class StockTakePage2
         End If
     End Sub
     Private Sub loadPage()
+        Dim myservice As IOperations = Nothing
         Try
             Dim myfilters As New serviceDataContracts.glData
             ' When DateInterval returns False, nothing is queried and the previous list stays on
@@ -174,7 +175,7 @@ Partial Public Class StockTakePage2
                 Exit Sub
             End If
             Me.Cursor = Cursors.Wait
-            Dim myservice As IOperations = globals2.ChannelFactoryOp.CreateChannel
+            myservice = globals2.ChannelFactoryOp.CreateChannel
             dtRecords = myservice.rptStockTakes(myfilters, My.Settings.UserID, globals1.m_UserS)
             ' StatusID stays in dtRecords for the Completed check when opening items, but is
             ' hidden from the view.
@@ -190,6 +191,10 @@ Partial Public Class StockTakePage2
             Me.Cursor = Cursors.Arrow
             txtInterval.Text = Strings2.DateCaption(myfilters.fromDate, myfilters.tillDate)
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If myservice IsNot Nothing Then
+                DirectCast(myservice, ICommunicationObject).Abort()
+            End If
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
         End Try
 
@@ -201,6 +206,9 @@ Partial Public Class StockTakePage2
         loadPage()
     End Sub
     Private Sub btnPreviousDay_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If Not DatePickerTransaction.SelectedDate.HasValue Then
+            Return
+        End If
         If chkMonthInterval.IsChecked = Not True Then
             ' Each date change raises SelectedDateChanged, which reloads the list.
             DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(-1)
@@ -212,6 +220,9 @@ Partial Public Class StockTakePage2
     End Sub
 
     Private Sub btnNextDay_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If Not DatePickerTransaction.SelectedDate.HasValue Then
+            Return
+        End If
         If chkMonthInterval.IsChecked = Not True Then
             DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(1)
         Else
@@ -313,6 +324,8 @@ Partial Public Class StockTakePage2
                 Dim k As Microsoft.Win32.RegistryKey = c.CreateSubKey(Me.Name)
                 k.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 k.Close()
+                c.Close()
+                b.Close()
             End If
         Catch ex As Exception
         End Try
