@@ -22,8 +22,9 @@ Partial Public Class InvStocktakeDlg
     Private Function saveTransaction() As Boolean
         txtReference.Background = Brushes.White
         Dim result As Integer
+        Dim ioperation As gartara.IOperations = Nothing
         Try
-            Dim ioperation = ChannelFactoryOp.CreateChannel
+            ioperation = ChannelFactoryOp.CreateChannel
             result = ioperation.StockTakeRecordUpdate(0, 0, txtReference.Text, "insert", My.Settings.UserID, globals1.m_UserS)
             ioperation.Close()
             ' Return codes below 99 count as a server-side failure.
@@ -33,6 +34,7 @@ Partial Public Class InvStocktakeDlg
             End If
         Catch ex As Exception
             ' Channel and call errors are logged rather than shown and keep the dialog open.
+            If ioperation IsNot Nothing Then CType(ioperation, System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveTransaction(Me.Title), ex, False)
             Return False
         End Try
