@@ -206,7 +206,7 @@ Partial Public Class InventoryCatalogPage
 
         ElseIf m_rptType = "catalog" Then
 
-            If RGrid.SourceTable.Columns.Contains("MinQuantity") Then
+            If RGrid.SourceTable.Columns.Contains("Image") Then
                 RGrid.SourceTable.Columns("Image").ColumnMapping = MappingType.Hidden
             End If
 
@@ -967,10 +967,10 @@ Partial Public Class InventoryCatalogPage
         If r > 1 Then
 
             str = str + " (" + r.ToString + ")"
-            ' For rows after the first, the suffixed name is checked again. Renaming to "Saws"
+            ' For a rename, the suffixed name is checked again. Renaming to "Saws"
             ' beside an existing "Saws" gives "Saws (2)", and if that name also exists, "Saws (2)
             ' (2)".
-            If tablerow > 0 Then
+            If tablerow >= 0 Then
                 Return verifyUniqueCategory(str, CategoryID, tablerow)
             End If
 
@@ -1820,8 +1820,9 @@ Partial Public Class InventoryCatalogPage
     Private Sub ItemImage_ImageFailed(ByVal sender As Object, ByVal e As System.Windows.ExceptionRoutedEventArgs)
 
         Dim i As Image = e.Source
-        ' Replaces the picture only when none is set, at the decode height of the current view.
-        If i.Source Is Nothing Then
+        ' Replaces the picture unless the fallback is already shown, at the decode height of the
+        ' current view.
+        If i.Source Is Nothing OrElse Not i.Source.ToString.EndsWith("image_download_failed.png") Then
 
             Dim bmp As New BitmapImage
             bmp.BeginInit()
