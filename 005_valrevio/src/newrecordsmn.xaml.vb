@@ -18,6 +18,7 @@ Public Class NewRecordsPage
     ''' call.
     ''' </summary>
     Private Sub getRecordsCount()
+        Dim objClient As IOperations = Nothing
         Try
          
             Me.Cursor = System.Windows.Input.Cursors.Wait
@@ -25,7 +26,7 @@ Public Class NewRecordsPage
             Dim idates As serviceDataContracts.glData
             idates = New serviceDataContracts.glData() With {.fromDate = Now, .tillDate = Now}
             ds = New DataSet
-            Dim objClient As IOperations = ChannelFactoryOp.CreateChannel
+            objClient = ChannelFactoryOp.CreateChannel
 
             ' ItemCount returns two tables, each read from row 0 only. Table 0 holds the inventory
             ' and stock location counts, and table 1 holds the customer, supplier, price and
@@ -51,6 +52,7 @@ Public Class NewRecordsPage
             ' The cursor is reset here as well as in the Try, so a failed call does not leave the
             ' wait cursor showing.
             Me.Cursor = System.Windows.Input.Cursors.Arrow
+            If objClient IsNot Nothing Then CType(objClient, System.ServiceModel.Channels.IChannel).Abort()
             Dim strMessage As String = Me.Title & "   Error - unable to get records count "
             ErrorLog.WriteMsg(strMessage, ex, False)
         End Try
