@@ -106,8 +106,8 @@ Partial Public Class PlantAssetsMainPage
         'PARAMETERS: None
         'RETURNS:  Nothing
         '######################################################
+        Dim cf As gartara.ICompany = Nothing
         Try
-            Dim cf As gartara.ICompany
             cf = ChannelFactoryC.CreateChannel
 
             ' The list shows each category (Category) with its count of equipment tags (EquipmentTags).
@@ -115,6 +115,7 @@ Partial Public Class PlantAssetsMainPage
 
             CType(cf, ICommunicationObject).Close()
         Catch ex As Exception
+            If cf IsNot Nothing Then CType(cf, ICommunicationObject).Abort()
             ' Failures are logged and not rethrown, so the page still opens, just with an empty
             ' asset list.
             Call ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
