@@ -55,12 +55,11 @@ Partial Public Class ProdCompItemOrderPage
             ' page, named after x:Name.
             RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
             If Not RegistryKey Is Nothing Then
-                ' The index is applied before the Batch tab is collapsed, so a saved Batch index
-                ' still selects that tab for orders at 200 and above.
+                ' The index is applied before the Batch tab is collapsed; a saved Batch index is
+                ' moved to the first tab for orders at 200 and above.
                 MainTabControl.SelectedIndex = Convert.ToInt32(RegistryKey.GetValue("pos", 0))
                 RegistryKey.Close()
             End If
-            lf = 1
 
             ' Below 200 the View Order button is hidden; at 200 and above the Batch Back Orders
             ' tab is hidden instead.
@@ -69,7 +68,9 @@ Partial Public Class ProdCompItemOrderPage
             Else
 
                 TabPageBatch.Visibility = Visibility.Collapsed
+                If MainTabControl.SelectedItem Is TabPageBatch Then MainTabControl.SelectedIndex = 0
             End If
+            lf = 1
 
             ' If nothing is selected, ti is Nothing, and the exception is logged by the handler
             ' below.
@@ -257,8 +258,13 @@ Partial Public Class ProdCompItemOrderPage
         Try
 
             Dim fc = ChannelFactoryOp.CreateChannel
-            dtRecords = fc.rptloadCompletedLineLocations(m_WorkOrderID, My.Settings.UserID, m_UserS).Tables(0)
-            CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dtRecords = fc.rptloadCompletedLineLocations(m_WorkOrderID, My.Settings.UserID, m_UserS).Tables(0)
+                CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(fc, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             ' Both ID columns stay in the rows; the Lot No link binds its Tag to LotID. A missing
             ' column throws and is logged.
@@ -302,8 +308,13 @@ Partial Public Class ProdCompItemOrderPage
             Dim totalCosts As Decimal
 
             Dim fc = ChannelFactoryOp.CreateChannel
-            dtRecords = fc.rptloadPeriodBuildVarCostCodeDetail(m_RecordID, "", glp, My.Settings.UserID, m_UserS).Tables(0)
-            CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dtRecords = fc.rptloadPeriodBuildVarCostCodeDetail(m_RecordID, "", glp, My.Settings.UserID, m_UserS).Tables(0)
+                CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(fc, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             lvStandardCosts.ItemsSource = dtRecords.DefaultView
 
@@ -333,8 +344,13 @@ Partial Public Class ProdCompItemOrderPage
 
             Dim sKey = "key_jobno"
             Dim fc = ChannelFactoryOp.CreateChannel
-            dtRecords = fc.rptloadPeriodProductionRejects(glp, sKey, m_RecordID, "", My.Settings.UserID, m_UserS).Tables(0)
-            CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dtRecords = fc.rptloadPeriodProductionRejects(glp, sKey, m_RecordID, "", My.Settings.UserID, m_UserS).Tables(0)
+                CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(fc, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             lvRejects.ItemsSource = dtRecords.DefaultView
             txtCaptionText.Text = Strings1.RecordsFound(dtRecords.Rows.Count)
@@ -365,8 +381,13 @@ Partial Public Class ProdCompItemOrderPage
         'requisition issue data from production order
         Try
             Dim fc = ChannelFactoryOp.CreateChannel
-            dtRecords = fc.loadCompletedJobNoIssueDetails(m_WorkOrderID, My.Settings.UserID, m_UserS).Tables(0)
-            CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dtRecords = fc.loadCompletedJobNoIssueDetails(m_WorkOrderID, My.Settings.UserID, m_UserS).Tables(0)
+                CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(fc, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             dtRecords.Columns("IssueID").ColumnMapping = MappingType.Hidden
             lvShipments.ItemsSource = dtRecords.DefaultView
@@ -386,8 +407,13 @@ Partial Public Class ProdCompItemOrderPage
 
             Dim fc = ChannelFactoryOp.CreateChannel
             ' This call returns a DataTable directly, not a DataSet.
-            dtRecords = fc.BackOrdersInBatch(m_RecordID, My.Settings.UserID, m_UserS)
-            CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Try
+                dtRecords = fc.BackOrdersInBatch(m_RecordID, My.Settings.UserID, m_UserS)
+                CType(fc, System.ServiceModel.Channels.IChannel).Close()
+            Catch
+                CType(fc, System.ServiceModel.Channels.IChannel).Abort()
+                Throw
+            End Try
 
             lvBatch.ItemsSource = dtRecords.DefaultView
             txtCaptionText.Text = Strings1.RecordsFound(dtRecords.Rows.Count)
@@ -456,6 +482,8 @@ Partial Public Class ProdCompItemOrderPage
                 swKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 RegKey = swKey.CreateSubKey("Beltevex")
                 RegistryKey = RegKey.CreateSubKey(Me.Name)
+                RegKey.Close()
+                swKey.Close()
                 RegistryKey.SetValue("pos", MainTabControl.SelectedIndex.ToString)
                 RegistryKey.Close()
             End If
