@@ -88,8 +88,13 @@ Private Sub addItem(ByVal itemNo As String)
         Dim ioperation = ChannelFactoryOp.CreateChannel
         ' Sends the total quantity: per-unit quantity times the order quantity, e.g. 3 on an order
         ' of 5 sends 15.
-        result = ioperation.AddItemToAssemblyOrder(itemNo, Convert.ToInt32(txtNewChildQty.Text) * m_OrderQty, m_ParentItem, m_JobNoID, 1, My.Settings.UserID, globals1.m_UserS)
-        ioperation.Close()
+        Try
+            result = ioperation.AddItemToAssemblyOrder(itemNo, Convert.ToInt32(txtNewChildQty.Text) * m_OrderQty, m_ParentItem, m_JobNoID, 1, My.Settings.UserID, globals1.m_UserS)
+            ioperation.Close()
+        Catch
+            CType(ioperation, System.ServiceModel.ICommunicationObject).Abort()
+            Throw
+        End Try
         Me.Cursor = Cursors.Arrow
         ' Only 0 keeps the dialog open; any other code, listed or not, closes it.
         If result = 0 Then
@@ -104,6 +109,7 @@ Private Sub addItem(ByVal itemNo As String)
         End If
         Me.DialogResult = True
     Catch ex As Exception
+        Me.Cursor = Cursors.Arrow
         ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Me.Title), ex, False)
     End Try
 End Sub
