@@ -123,6 +123,8 @@ Partial Public Class prod_item_add_reject_dlg
                 
                 ApplicationKey.SetValue("code", cmbReject.SelectedIndex.ToString)
                 ApplicationKey.Close()
+                CompanyKey.Close()
+                CUkey.Close()
             End If
         Catch ex As Exception
         End Try
