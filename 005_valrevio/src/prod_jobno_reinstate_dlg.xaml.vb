@@ -3,6 +3,7 @@ Imports Microsoft.Win32
 Imports System.ServiceModel
 Imports System.Threading
 Imports System.Windows.Input
+Imports System.Windows.Threading
 Imports pelrirex
 
 Partial Public Class prod_jobno_reinstate_dlg
@@ -18,7 +19,7 @@ Partial Public Class prod_jobno_reinstate_dlg
     Private Sub Page_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
 
         loadWODetails()
-        Cancel = False
+        Cancel = True
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -63,10 +64,12 @@ Partial Public Class prod_jobno_reinstate_dlg
     ''' </summary>
     Private Function reinstateWO() As Boolean
 
+        Dim commObj As ICommunicationObject = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim numAffectedRecords As Integer
             Dim paramo_proProxy = ChannelFactoryS.CreateChannel
+            commObj = DirectCast(paramo_proProxy, ICommunicationObject)
             numAffectedRecords = paramo_proProxy.reInstateWorkOrderID(m_WorkOrderID, My.Settings.UserID, m_UserS)
             DirectCast(paramo_proProxy, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
@@ -83,10 +86,13 @@ Partial Public Class prod_jobno_reinstate_dlg
 
 
             lblCaptionText.Text = "Back Order Reinstated"
+            Me.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Return))
             Thread.Sleep(1000)
             Return True
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If commObj IsNot Nothing Then commObj.Abort()
             Dim msg As String = Me.Title + " , Error  - unable to complete  "
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
