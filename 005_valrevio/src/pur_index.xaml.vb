@@ -251,8 +251,13 @@ Partial Public Class PurchaseOrderIndexPage
         Dim proxy As IOperations = ChannelFactoryOp.CreateChannel
         ' The returned table is copied so the grid owns a table that does not depend on the
         ' channel, which is closed straight after the call.
-        dt1 = proxy.poLinesAccountIndex("byvalue", m_ShowPrintedList, m_AccountID, My.Settings.UserID, m_UserS).Copy()
-        CType(proxy, System.ServiceModel.Channels.IChannel).Close()
+        Try
+            dt1 = proxy.poLinesAccountIndex("byvalue", m_ShowPrintedList, m_AccountID, My.Settings.UserID, m_UserS).Copy()
+            CType(proxy, System.ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(proxy, System.ServiceModel.Channels.IChannel).Abort()
+            Throw
+        End Try
         ' IsActive has no grid column; hiding its mapping keeps the flag out of print and Excel
         ' output while the loop below can still read it.
         dt1.Columns("IsActive").ColumnMapping = MappingType.Hidden
