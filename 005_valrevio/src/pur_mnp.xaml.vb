@@ -43,7 +43,7 @@ Partial Public Class PurchasingMenuPage
             rk.Close()
         End If
 
-        Me.DatePickerTransaction.SelectedDate = Now.ToString(settings.getDisplayDateformat)
+        Me.DatePickerTransaction.SelectedDate = Now.Date
         Me.txtActivitySummary.Text = "Activity "
 
         statBarSettings()
@@ -242,6 +242,7 @@ Partial Public Class PurchasingMenuPage
 
         chart1.HorizontalAlignment = System.Windows.HorizontalAlignment.Stretch
 
+        RemoveHandler chart1.BarClickHandler, AddressOf BarClickHandler
         AddHandler chart1.BarClickHandler, AddressOf BarClickHandler
         chart1.Generate()
     End Sub
@@ -390,6 +391,8 @@ Partial Public Class PurchasingMenuPage
                 Dim rk4 As RegistryKey = rk3.CreateSubKey(Me.Name)
                 rk4.SetValue("receiving", Me.chkDisplayReceivingActivity.IsChecked.ToString)
                 rk4.Close()
+                rk3.Close()
+                rk2.Close()
             End If
         Catch ex As Exception
         End Try
