@@ -630,13 +630,19 @@ End Sub
             Dim c1 As IAccounts = valrevio.globals4.ChannelFactoryA.CreateChannel
             ' The fourth argument is True in weekly mode and False in six-month mode. The service
             ' result replaces the table emptied just above.
-            dtChartData = c1.jrTrendsload(gl, Journal, 0, Not Me.chk6Months.IsChecked, My.Settings.UserID, globals1.m_UserS)
+            Try
+                dtChartData = c1.jrTrendsload(gl, Journal, 0, Not Me.chk6Months.IsChecked, My.Settings.UserID, globals1.m_UserS)
+            Catch
+                CType(c1, IChannel).Abort()
+                Throw
+            End Try
             ' The channel is created per call from the shared factory and closed once the result
             ' is in.
             CType(c1, IChannel).Close()
             Me.Cursor = Cursors.Arrow
             Return True
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
             Return False
@@ -1664,6 +1670,8 @@ End Sub
             rk.SetValue("month", Me.chk6Months.IsChecked.ToString)
             rk.SetValue("mainfilter", Me.cmbMainFilter.SelectedIndex.ToString)
             rk.Close()
+            rk2.Close()
+            rk1.Close()
         Catch ex As Exception
 
         End Try
