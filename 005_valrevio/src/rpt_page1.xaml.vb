@@ -725,6 +725,7 @@ Partial Public Class ReportPage
                 If dgv1.Rows(i).Cells("ContractNo").Value <> "" Then
                     gotcontracts = True
                 End If
+                UnitPr += dgv1.Rows(i).Cells("UnitPrice").Value * dgv1.Rows(i).Cells("Quantity").Value
             Next
 
             dgv1.Columns("ConversionRate").Visible = False
@@ -1655,6 +1656,8 @@ Partial Public Class ReportPage
                 rk1 = regKey.CreateSubKey(Me.Name + "_" + CInt(m_rpt).ToString)
                 rk1.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 rk1.Close()
+                regKey.Close()
+                skey.Close()
             End If
 
         Catch ex As Exception
