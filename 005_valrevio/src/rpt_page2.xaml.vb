@@ -562,6 +562,8 @@ Partial Public Class SalesReportPage
     Private Sub dgv_CellContentClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
 
 
+        If e.RowIndex < 0 Then Exit Sub
+
         If dgv1.Columns(e.ColumnIndex).Name = "ShipNo" Then
 
             KeepAlive = True
@@ -607,9 +609,14 @@ Partial Public Class SalesReportPage
 
             Dim s As IOperations = ChannelFactoryOp.CreateChannel
 
-            dt = s.rptloadSalesShippingConsignments(p, AccountID, My.Settings.UserID, m_UserS).Tables(0)
+            Try
+                dt = s.rptloadSalesShippingConsignments(p, AccountID, My.Settings.UserID, m_UserS).Tables(0)
 
-            CType(s, Channels.IChannel).Close()
+                CType(s, Channels.IChannel).Close()
+            Catch
+                CType(s, Channels.IChannel).Abort()
+                Throw
+            End Try
 
 
             dgv1.DataSource = dt
@@ -740,9 +747,14 @@ Partial Public Class SalesReportPage
 
             Dim s As ISales = ChannelFactoryS.CreateChannel()
 
-            dt = s.rptSalesShipmentsPeriod(p, WorkOrderID, AccountID, "", 3, My.Settings.UserID, m_UserS).Tables(0)
+            Try
+                dt = s.rptSalesShipmentsPeriod(p, WorkOrderID, AccountID, "", 3, My.Settings.UserID, m_UserS).Tables(0)
 
-            CType(s, Channels.IChannel).Close()
+                CType(s, Channels.IChannel).Close()
+            Catch
+                CType(s, Channels.IChannel).Abort()
+                Throw
+            End Try
 
 
             dgv1.DataSource = dt
@@ -883,11 +895,14 @@ Partial Public Class SalesReportPage
                 masterKey.Close()
 
             Else
-                Dim softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
-                Dim beltevex As RegistryKey = softwareKey.CreateSubKey("Beltevex")
-                Dim Key As RegistryKey = beltevex.CreateSubKey(Me.Name & "_" & CInt(m_rpt).ToString)
-                Key.SetValue("month", Me.chkMonthInterval.IsChecked.ToString)
-                Key.Close()
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
+                    Using beltevex As RegistryKey = softwareKey.CreateSubKey("Beltevex")
+                        Using Key As RegistryKey = beltevex.CreateSubKey(Me.Name & "_" & CInt(m_rpt).ToString)
+                            Key.SetValue("month", Me.chkMonthInterval.IsChecked.ToString)
+                            Key.Close()
+                        End Using
+                    End Using
+                End Using
 
             End If
         Catch ex As Exception
