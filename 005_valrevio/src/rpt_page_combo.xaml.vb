@@ -472,6 +472,7 @@ Partial Public Class ReportComboPage
     End Sub
     Private Sub dgv_CellContentClick(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
 
+        If e.RowIndex < 0 Then Return
         If m_rpt = RptCombo3.Production Then
             If dgv1.Columns(e.ColumnIndex).Name = "ItemNumber" Then
                 ' KeepAlive keeps this instance in the navigation journal, so going back returns
@@ -589,8 +590,13 @@ Partial Public Class ReportComboPage
                 gl.fromDate = fromDate
                 gl.tillDate = tillDate
                 Dim client = ChannelFactoryOp.CreateChannel
-                Me.dgv1.DataSource = client.loadSaleGrossProfit(gl, accountid, My.Settings.UserID, m_UserS)
-                CType(client, ICommunicationObject).Close()
+                Try
+                    Me.dgv1.DataSource = client.loadSaleGrossProfit(gl, accountid, My.Settings.UserID, m_UserS)
+                    CType(client, ICommunicationObject).Close()
+                Catch
+                    CType(client, ICommunicationObject).Abort()
+                    Throw
+                End Try
                 ' Hidden rather than removed, because the Sales LineNo drill-down reads
                 ' WorkOrderID from the selected row.
                 Me.dgv1.Columns("WorkOrderID").Visible = False
@@ -756,8 +762,13 @@ Partial Public Class ReportComboPage
                 Me.dgv1.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
                 Dim client = ChannelFactoryOp.CreateChannel
                 ''report with all cost codes = 0 and product type empty
-                Me.dgv1.DataSource = client.rptloadPeriodBuildVarCostCodeDetail(0, "", gl, My.Settings.UserID, m_UserS).Tables(0)
-                CType(client, ICommunicationObject).Close()
+                Try
+                    Me.dgv1.DataSource = client.rptloadPeriodBuildVarCostCodeDetail(0, "", gl, My.Settings.UserID, m_UserS).Tables(0)
+                    CType(client, ICommunicationObject).Close()
+                Catch
+                    CType(client, ICommunicationObject).Abort()
+                    Throw
+                End Try
                 ' Hidden, not removed, because the Production LineNo drill-down reads JobNoID from
                 ' the selected row.
                 Me.dgv1.Columns("JobNoID").Visible = False
@@ -769,8 +780,13 @@ Partial Public Class ReportComboPage
                 gl.tillDate = tillDate
                 Me.dgv1.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
                 Dim client = ChannelFactoryOp.CreateChannel
-                Me.dgv1.DataSource = client.rptloadPeriodBuildVarCostCodeSummary(gl, My.Settings.UserID, m_UserS).Tables(0)
-                CType(client, ICommunicationObject).Close()
+                Try
+                    Me.dgv1.DataSource = client.rptloadPeriodBuildVarCostCodeSummary(gl, My.Settings.UserID, m_UserS).Tables(0)
+                    CType(client, ICommunicationObject).Close()
+                Catch
+                    CType(client, ICommunicationObject).Abort()
+                    Throw
+                End Try
 
             End If
 
@@ -868,8 +884,13 @@ Partial Public Class ReportComboPage
             ' SelectedIndex + 1 turns the combo position into the server's order kind: "Completed
             ' Stock Orders" sends 1 and "Completed Back Orders" sends 2. This depends on the item
             ' order in statBarSettings.
-            Me.dgv1.DataSource = client.masOrdersCompleted(gl, cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS)
-            CType(client, ICommunicationObject).Close()
+            Try
+                Me.dgv1.DataSource = client.masOrdersCompleted(gl, cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS)
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             Dim indx As Integer
             For indx = 0 To dgv1.Rows.Count - 1
@@ -934,8 +955,13 @@ Partial Public Class ReportComboPage
             ' SelectedIndex + 1 maps the combo item to the server's location type, from 1 for
             ' "Shipments Picked" to 7 for "*All Location Types*". Reordering the items in
             ' statBarSettings changes what is requested.
-            Me.dgv1.DataSource = client.rptSalesOrdersCompletedLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS)
-            CType(client, ICommunicationObject).Close()
+            Try
+                Me.dgv1.DataSource = client.rptSalesOrdersCompletedLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS)
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' WorkOrderID is kept, hidden, for the LineNo drill-down to SalesOrderLinePage.
             Me.dgv1.Columns("WorkOrderID").Visible = False
 
@@ -1006,8 +1032,13 @@ Partial Public Class ReportComboPage
             Dim client = ChannelFactoryOp.CreateChannel
             ' Same index-plus-one mapping as the other loaders, from 1 for "Purchasing Received
             ' and Credited" to 7.
-            Me.dgv1.DataSource = client.rptReceivingLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, 0, My.Settings.UserID, m_UserS)
-            CType(client, ICommunicationObject).Close()
+            Try
+                Me.dgv1.DataSource = client.rptReceivingLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, 0, My.Settings.UserID, m_UserS)
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
             ' JobNoID is kept, hidden, for the LineNo drill-down to ProdItemOrderPage.
             Me.dgv1.Columns("JobNoID").Visible = False
             dgv1.Columns.Remove("LineNo")
@@ -1116,8 +1147,13 @@ Partial Public Class ReportComboPage
             gl.tillDate = tillDate
             Dim client = ChannelFactoryOp.CreateChannel
             ' The returned table is copied so the grid is bound to a table of its own.
-            Me.dgv1.DataSource = client.rptInvDebitCreditSummary(gl, True, TransactionTypeID, My.Settings.UserID, m_UserS).Copy
-            CType(client, ICommunicationObject).Close()
+            Try
+                Me.dgv1.DataSource = client.rptInvDebitCreditSummary(gl, True, TransactionTypeID, My.Settings.UserID, m_UserS).Copy
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             '====compute sum
             Dim totalCredits = 0
@@ -1173,8 +1209,13 @@ Partial Public Class ReportComboPage
             ' an inserted ItemNumber link.
             dgv1.DataSource = Nothing
             dgv1.Columns.Clear()
-            Me.dgv1.DataSource = client.rptInvDebitLineDetail(gl, TransactionTypeID, itemNo, My.Settings.UserID, m_UserS).Copy
-            CType(client, ICommunicationObject).Close()
+            Try
+                Me.dgv1.DataSource = client.rptInvDebitLineDetail(gl, TransactionTypeID, itemNo, My.Settings.UserID, m_UserS).Copy
+                CType(client, ICommunicationObject).Close()
+            Catch
+                CType(client, ICommunicationObject).Abort()
+                Throw
+            End Try
 
             '====compute sum
             Dim totalCredits As Integer = 0
@@ -1261,6 +1302,8 @@ Partial Public Class ReportComboPage
             rkSetting.SetValue("mainfilter", Me.cmbMainFilter.SelectedIndex.ToString)
 
             rkSetting.Close()
+            regKeySch.Close()
+            rk.Close()
         End If
     End Sub
 
