@@ -510,9 +510,10 @@ Partial Public Class RptNoDatesPage
         ElseIf m_rpt = ReportEnums.RptNoDates.CurrentBackOrdersReserved Then
             Dim strOk As String = MsgBox("Remove Reserved Stock at all Locations? ", MsgBoxStyle.OkCancel, Me.Title)
             If strOk = MsgBoxResult.Ok Then
+                Dim ic As IOperations = Nothing
                 Try
                     Cursor = System.Windows.Input.Cursors.Wait
-                    Dim ic As IOperations = ChannelFactoryOp.CreateChannel
+                    ic = ChannelFactoryOp.CreateChannel
                     Dim i = ic.ReservationUnReserveItem(m_key1, My.Settings.UserID, m_UserS)
                     '--- return: 0=failed, -1=duplicate attempted update, 1=record updated
                     CType(ic, IChannel).Close()
@@ -526,6 +527,8 @@ Partial Public Class RptNoDatesPage
                     Next
                     lblCaptionText.Text = RecordUpdated()
                 Catch ex As Exception
+                    If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+                    Cursor = System.Windows.Input.Cursors.Arrow
                     Dim strMsg As String = Title & "  Error - unable to removed reserved stock "
                     WriteMsg(strMsg, ex, False)
                 End Try
@@ -1136,6 +1139,7 @@ Partial Public Class RptNoDatesPage
 
     Private Sub getForeignCurrencyAccountsDB()
 
+        Dim ic As ICompany = Nothing
         Try
 
             Dim ds As New DataSet
@@ -1150,7 +1154,7 @@ Partial Public Class RptNoDatesPage
             dgv1.AutoGenerateColumns = False
             dgv1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
 
-            Dim ic As ICompany = ChannelFactoryC.CreateChannel
+            ic = ChannelFactoryC.CreateChannel
             ds = ic.CurrencyForeignAccountList(intType, m_filterID, My.Settings.UserID, m_UserS)
             CType(ic, IChannel).Close()
 
@@ -1230,6 +1234,8 @@ Partial Public Class RptNoDatesPage
             lblCaptionText.Text = RecordsFound(dgv1.Rows.Count)
             txtStock.Text = lblCaptionText.Text
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
