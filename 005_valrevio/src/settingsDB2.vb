@@ -33,10 +33,12 @@ Public Class settingsDB2
                 Key1.SetValue("settings2", strC2)
                 Key1.SetValue("set99", action.ToString)
                 Key1.Close()
+                key2.Close()
+                key3.Close()
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -71,10 +73,12 @@ Public Class settingsDB2
                 Key1.SetValue("bkTime", bkTime.ToString)
                 Key1.SetValue("bkOldFiles", bkOldFiles.ToString)
                 Key1.Close()
+                key2.Close()
+                key3.Close()
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
