@@ -81,6 +81,8 @@ Public Class soe_import_records_select
                 subKey = subKey2.CreateSubKey(Me.Name)
                 subKey.SetValue("worksheet", txtWorkSheetName.Text)
                 subKey.Close()
+                subKey2.Close()
+                baseKey.Close()
             End If
         Catch ex As Exception
         End Try
