@@ -220,9 +220,14 @@ Partial Public Class SoeMnpPage
                 Me.Cursor = Cursors.Wait
                 Dim r As Integer
                 Dim channel = globals3.ChannelFactoryS.CreateChannel
-                r = channel.AutoPayUnpostedPrePayments(StringsA.JRNNamePrePayments, My.Settings.UserID, globals1.m_UserS)
-                ' The channel is closed before the result is checked, and only on the path with no
-                ' exception.
+                Try
+                    r = channel.AutoPayUnpostedPrePayments(StringsA.JRNNamePrePayments, My.Settings.UserID, globals1.m_UserS)
+                Catch
+                    DirectCast(channel, Channels.IChannel).Abort()
+                    Throw
+                End Try
+                ' The channel is closed before the result is checked; a failed call aborts it
+                ' instead.
                 DirectCast(channel, Channels.IChannel).Close()
                 Me.Cursor = Cursors.Arrow
                 ' A result from 0 to 98 counts as a server failure. Negative results and results
@@ -235,6 +240,7 @@ Partial Public Class SoeMnpPage
                     Return True
                 End If
             Catch ex As Exception
+                Me.Cursor = Cursors.Arrow
                 ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Me.Title), ex, False)
                 Return False
             End Try
