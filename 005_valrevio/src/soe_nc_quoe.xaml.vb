@@ -692,6 +692,7 @@ Partial Public Class QuotePage  'create new quotation
             ' Only a search that finds exactly one item adds a line. No match or several matches
             ' add nothing, but the entry still goes into the history.
             If dt.Rows.Count = 1 Then loadNewItem(dt.Rows(0).Item("ItemNumber"), dt.Rows(0).Item("ItemDesc"), dt.Rows(0).Item("Unit"), dt.Rows(0).Item("Discontinued"), manualEntry, dt.Rows(0).Item("uomID"))
+            If dt.Rows.Count <> 1 AndAlso manualEntry = False Then Return False
 
             If manualEntry = True Then
                 lf = 0
@@ -729,8 +730,8 @@ Partial Public Class QuotePage  'create new quotation
 
 
             Dim drv As DataRowView = CType(dgp.SelectedItem, DataRowView)
-            ' The price below is written even when unitConversion returns False.
-            unitConversion(drv, salesPrice.uomID, salesPrice.uomMultiple, salesPrice.Unit)
+            ' The price below is written only when unitConversion returns True.
+            If unitConversion(drv, salesPrice.uomID, salesPrice.uomMultiple, salesPrice.Unit) = False Then Exit Sub
             drv("PriceType") = salesPrice.PriceType
             drv("UnitPrice") = salesPrice.UnitPrice
             ' If the quantity is below the chosen price's minimum, the user is asked to raise it.
