@@ -576,6 +576,7 @@ Public Class QuotationConfirmDialog
 
 
     Private Function saveQuotationCurrentCustomer(QuotationNo As String, ByVal AccountID As Integer, ByVal ShipMethodID As Integer, ByVal StatusID As Integer) As Integer
+        Dim obj As ISales = Nothing
         Try
             ' A zero rate is treated as 1 from here on, and this also affects later shipping
             ' recalculations.
@@ -584,7 +585,7 @@ Public Class QuotationConfirmDialog
             End If
             Cursor = Cursors.Wait
 
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
 
             ' The function's return value is the service result, and 0 means failure. The catch
             ' block also returns 0.
@@ -595,6 +596,8 @@ Public Class QuotationConfirmDialog
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
             Return 0
         End Try
@@ -624,6 +627,7 @@ Public Class QuotationConfirmDialog
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             Dim msg As String = Title & " , Error  - unable to get Quotation ID  "
             ErrorLog.WriteMsg(msg, ex, False)
             Return ""
@@ -711,6 +715,7 @@ Public Class QuotationConfirmDialog
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
             Dim msg As String = Title & " , Error  - unable to get DocPlus   "
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -722,7 +727,7 @@ Public Class QuotationConfirmDialog
     Private Function SaveASPDF() As Boolean
         Try
             ' get Catalog Plus if showing images or specification
-            getDocPlus()
+            If getDocPlus() = False Then Return False
             ' Until a quotation is saved, QuotationNo holds the preview status text, so repeated
             ' previews for one customer produce the same file name. FileMode.Create then
             ' overwrites the earlier file.
@@ -1204,9 +1209,9 @@ Public Class QuotationConfirmDialog
             fullPath = filePath & "\" & fName & ".pdf"
             lblPDFfilename.Text = fName & ".pdf"
             ' FileMode.Create replaces an existing file of the same name.
-            Dim wr As New System.IO.FileStream(fullPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            pdfDoc.Generate(wr)
-            wr.Close()
+            Using wr As New System.IO.FileStream(fullPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+                pdfDoc.Generate(wr)
+            End Using
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToGenerateDocument(Title), ex, False)
             Return False
@@ -1237,6 +1242,8 @@ Public Class QuotationConfirmDialog
                 myKey.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
                 myKey.SetValue("catalog", cmbOrderStatusSelect.SelectedIndex.ToString)
                 myKey.Close()
+                applicationKey.Close()
+                softwareKey.Close()
             End If
         Catch
         End Try
