@@ -217,6 +217,7 @@ Partial Public Class SalesQuotationsPage
         chart1.ShowValueOnBar = True
         chart1.DataSource = ds
         chart1.HorizontalAlignment = HorizontalAlignment.Stretch
+        RemoveHandler chart1.BarClickHandler, AddressOf BarClickHandler
         AddHandler chart1.BarClickHandler, AddressOf BarClickHandler
         chart1.Generate()
     End Sub
