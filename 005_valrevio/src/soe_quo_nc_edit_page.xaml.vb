@@ -412,10 +412,11 @@ Public Class QuotationNcEditPage
     ''' </summary>
     Private Sub loadItems()
         ' should be invoke fresh when edit of lines is allowed on quotes
+        Dim scf As ISales = Nothing
         Try
             If lf = 0 Then Exit Sub
             Me.Cursor = Cursors.Wait
-            Dim scf As ISales = ChannelFactoryS.CreateChannel
+            scf = ChannelFactoryS.CreateChannel
             dtCurrent = scf.QuotationItemsLoad(m_QuotationID, My.Settings.UserID, m_UserS)
             ' hide uomID , uomMultiple
             dtCurrent.Columns("uomID").ColumnMapping = MappingType.Hidden
@@ -430,6 +431,8 @@ Public Class QuotationNcEditPage
             lv1.ItemsSource = dtCurrent.DefaultView
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            If scf IsNot Nothing Then CType(scf, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim strerr As String = Me.Title & " , Error  - unable to load quotation details. "
             ErrorLog.WriteMsg(strerr, ex, False)
         End Try
@@ -749,12 +752,14 @@ Public Class QuotationNcEditPage
         If bResp = True Then
             newAccountID = dlg.retnAccountID
             newAccountCurrencyID = dlg.retnCurrencyID
+        Else
+            Exit Sub
         End If
         If newAccountCurrencyID <> dtHeader.Rows(i)("CurrencyID") Then
             MessageBox.Show("Account currency mismatch - select an account with the same currency", Title, MessageBoxButton.OK, MessageBoxImage.Information)
             Exit Sub
         End If
-        saveAsExistingCustomerQuotation(newAccountID, i)
+        If saveAsExistingCustomerQuotation(newAccountID, i) = False Then lblStatus.Text = "Quotation Save - " + StringsE.TrnFailedAtServer : Exit Sub
         lblStatus.Text = "Quotation added to Customer: " & newAccountID.ToString
         'clean up
         txtCustomer.Text = txtCustomer.Text
@@ -805,7 +810,7 @@ Public Class QuotationNcEditPage
         If newAccountID = 0 Then lblStatus.Text = "Customer Save - " + StringsE.TrnFailedAtServer : Exit Sub
         ''save new inserted Customer address from table quotation_hdr
         If insertNewAddress(newAccountID, index) = 0 Then lblStatus.Text = "Customer Address Save - " + StringsE.TrnFailedAtServer : Exit Sub
-        saveAsExistingCustomerQuotation(newAccountID, index)
+        If saveAsExistingCustomerQuotation(newAccountID, index) = False Then lblStatus.Text = "Quotation Save - " + StringsE.TrnFailedAtServer : Exit Sub
         lblStatus.Text = "New Customer added with Account No: " & newAccountID.ToString
 
         'clean up
