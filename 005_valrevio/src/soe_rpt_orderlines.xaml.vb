@@ -127,7 +127,7 @@ Public Class OrderLinesReportPage
                     po = True
                 End If
             Next
-            If po = True Then
+            If po = False Then
                 x.SourceTable.Columns("OrderPO").ColumnMapping = MappingType.Hidden
             End If
         End If
@@ -337,12 +337,13 @@ Public Class OrderLinesReportPage
     ''' </summary>
     Private Function loadAckLinesDB(ByVal fromDate As DateTime, ByVal tillDate As DateTime, ByVal rptType As String, ByVal AlternateLineNoSearch As String) As Boolean
         Dim x As glData
+        Dim m_Channel1 As ISales = Nothing
         Try
             Cursor = Cursors.Wait
             x = New glData
             x.fromDate = fromDate
             x.tillDate = tillDate
-            Dim m_Channel1 As ISales = globals3.ChannelFactoryS.CreateChannel
+            m_Channel1 = globals3.ChannelFactoryS.CreateChannel
             ' The service returns a new table, so dtRecords is replaced, not refilled.
             dtRecords = m_Channel1.oeAckloadByLineNo(x, rptType, 0, AlternateLineNoSearch, My.Settings.UserID, globals1.m_UserS)
             CType(m_Channel1, System.ServiceModel.Channels.IChannel).Close()
@@ -366,6 +367,10 @@ Public Class OrderLinesReportPage
             Cursor = Cursors.Arrow
             Return True
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If m_Channel1 IsNot Nothing Then
+                CType(m_Channel1, System.ServiceModel.Channels.IChannel).Abort()
+            End If
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             Return False
         End Try
