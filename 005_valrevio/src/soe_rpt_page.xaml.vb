@@ -418,9 +418,14 @@ Partial Public Class SalesReportPage2
             Dim stockTake As Decimal
 
             Dim ch As ISales = ChannelFactoryS.CreateChannel
-            ' Only the first table of the returned set is shown.
-            dgv1.DataSource = ch.rptSalesShipmentsPeriod(gL, 0, 0, "", 1, My.Settings.UserID, m_UserS).Tables(0)
-            CType(ch, IChannel).Close()
+            Try
+                ' Only the first table of the returned set is shown.
+                dgv1.DataSource = ch.rptSalesShipmentsPeriod(gL, 0, 0, "", 1, My.Settings.UserID, m_UserS).Tables(0)
+                CType(ch, IChannel).Close()
+            Catch
+                CType(ch, IChannel).Abort()
+                Throw
+            End Try
 
             For intLoop As Integer = 0 To dgv1.Rows.Count - 1
                 stockTake = stockTake + dgv1.Rows.Item(intLoop).Cells("Net").Value
@@ -586,8 +591,13 @@ Partial Public Class SalesReportPage2
             glSD.tillDate = tillDate
 
             Dim ch As ISales = ChannelFactoryS.CreateChannel
-            dgv1.DataSource = ch.rptAttributesSL(Attribute, glSD, 0, My.Settings.UserID, m_UserS)
-            CType(ch, IChannel).Close()
+            Try
+                dgv1.DataSource = ch.rptAttributesSL(Attribute, glSD, 0, My.Settings.UserID, m_UserS)
+                CType(ch, IChannel).Close()
+            Catch
+                CType(ch, IChannel).Abort()
+                Throw
+            End Try
 
             Dim stockTake As Decimal
             For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -612,8 +622,13 @@ Partial Public Class SalesReportPage2
             glSD.tillDate = tillDate
             If cmbMainFilter.SelectedIndex = 0 Then 'invoiced by price code
                 Dim ch As ISales = ChannelFactoryS.CreateChannel
-                dgv1.DataSource = ch.rptAttributesSL("invoiced_bypricetype", glSD, 0, My.Settings.UserID, m_UserS)
-                CType(ch, IChannel).Close()
+                Try
+                    dgv1.DataSource = ch.rptAttributesSL("invoiced_bypricetype", glSD, 0, My.Settings.UserID, m_UserS)
+                    CType(ch, IChannel).Close()
+                Catch
+                    CType(ch, IChannel).Abort()
+                    Throw
+                End Try
 
                 Dim stockTake As Decimal
                 For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -626,8 +641,13 @@ Partial Public Class SalesReportPage2
 
             ElseIf cmbMainFilter.SelectedIndex = 1 Then 'invoiced by region
                 Dim ch As ISales = ChannelFactoryS.CreateChannel
-                dgv1.DataSource = ch.rptAttributesSL("invoiced_byregion", glSD, 0, My.Settings.UserID, m_UserS)
-                CType(ch, IChannel).Close()
+                Try
+                    dgv1.DataSource = ch.rptAttributesSL("invoiced_byregion", glSD, 0, My.Settings.UserID, m_UserS)
+                    CType(ch, IChannel).Close()
+                Catch
+                    CType(ch, IChannel).Abort()
+                    Throw
+                End Try
 
                 Dim stockTake As Decimal
                 For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -638,8 +658,13 @@ Partial Public Class SalesReportPage2
 
             ElseIf cmbMainFilter.SelectedIndex = 2 Then 'credit notes by region
                 Dim ch As ISales = ChannelFactoryS.CreateChannel
-                dgv1.DataSource = ch.rptAttributesSL("creditnotes_byregion", glSD, 0, My.Settings.UserID, m_UserS)
-                CType(ch, IChannel).Close()
+                Try
+                    dgv1.DataSource = ch.rptAttributesSL("creditnotes_byregion", glSD, 0, My.Settings.UserID, m_UserS)
+                    CType(ch, IChannel).Close()
+                Catch
+                    CType(ch, IChannel).Abort()
+                    Throw
+                End Try
 
                 Dim stockTake As Decimal
                 For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -659,6 +684,7 @@ Partial Public Class SalesReportPage2
     ''' already selected that row.
     ''' </summary>
     Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv1.CellContentClick
+        If e.RowIndex < 0 Then Exit Sub
         If dgv1.Columns(e.ColumnIndex).Name = "AccountNo" Then
             ' Daily customers added and invoices open the account page for the "SL" ledger. All
             ' other types, including customers added under daily shipping, open the balance page.
@@ -724,6 +750,8 @@ Partial Public Class SalesReportPage2
                 key.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 key.SetValue("index", cmbMainFilter.SelectedIndex.ToString)
                 key.Close()
+                keysch.Close()
+                keytype.Close()
             End If
         Catch ex As Exception
         End Try
