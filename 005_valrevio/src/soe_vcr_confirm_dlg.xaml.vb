@@ -465,7 +465,12 @@ Public Class SalesVoucherConfirmDialog
         Dim m_Amount As Integer
 
         '---------- Save the record to the database
-        m_Amount = getVoucherID(m_CodeID, m_AccountID, Convert.ToInt32(cmbDays.Text))
+        Dim dayCount As Integer
+        If Not Integer.TryParse(cmbDays.Text, dayCount) Then
+            MessageBox.Show("Select the number of days.", Title, MessageBoxButton.OK, MessageBoxImage.Information)
+            Exit Sub
+        End If
+        m_Amount = getVoucherID(m_CodeID, m_AccountID, dayCount)
         If m_Amount <= 0 Then
 
             lblemailStatus.Text = StringsE.TrnFailedAtServer
@@ -494,23 +499,28 @@ Public Class SalesVoucherConfirmDialog
     Private Function getVoucherID(ByVal CodeID As Integer, ByVal AccountID As Integer, ByVal days As Integer) As Integer
         '---------- Updates the database and returns the CustomerID depending on the parameters
         Dim m_CustomerID As Integer
+        Dim srvObj As ISales = Nothing
         Try
 
             Me.Cursor = Cursors.Wait
 
-            Dim srvObj As ISales = ChannelFactoryS.CreateChannel
+            srvObj = ChannelFactoryS.CreateChannel
 
             m_CustomerID = srvObj.VoucherRecordUpdate(0, CodeID, AccountID, days _
                                                    , "insert", My.Settings.UserID, m_UserS)
 
-            ' The channel is closed only when the call succeeds.
+            ' The channel is closed when the call succeeds and aborted when it fails.
             CType(srvObj, IClientChannel).Close()
-            Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            If srvObj IsNot Nothing Then
+                CType(srvObj, IClientChannel).Abort()
+            End If
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
             ' -1 tells btnPrintAll_Click the save failed.
             Return -1
+        Finally
+            Me.Cursor = Cursors.Arrow
         End Try
 
         Return m_CustomerID
@@ -571,6 +581,8 @@ Public Class SalesVoucherConfirmDialog
                 subKey.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
                 subKey.SetValue("days", cmbDays.Text.ToString)
                 subKey.Close()
+                prgkey2.Close()
+                prgkey.Close()
             End If
 
         Catch ex As Exception
