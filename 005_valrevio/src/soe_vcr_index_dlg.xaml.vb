@@ -33,9 +33,14 @@ Public Class SoeVcrIndexDialog
 
         Dim channel = globals3.ChannelFactoryS.CreateChannel
 
-        dtIndex = channel.VoucherJournalLoad(glData, m_AccountID, 1, My.Settings.UserID, m_UserS)
+        Try
+            dtIndex = channel.VoucherJournalLoad(glData, m_AccountID, 1, My.Settings.UserID, m_UserS)
+        Catch
+            DirectCast(channel, ICommunicationObject).Abort()
+            Throw
+        End Try
 
-        ' If VoucherJournalLoad throws, Close is skipped and Page_Loaded logs the exception.
+        ' If VoucherJournalLoad throws, the channel is aborted and Page_Loaded logs the exception.
         DirectCast(channel, ICommunicationObject).Close()
         ListBox1.ItemsSource = dtIndex.DefaultView
         txtCaptionText.Text = pelrirex.Strings1.RecordsFound(dtIndex.Rows.Count)
