@@ -531,9 +531,13 @@ Public Class statements
 
 
         Catch ex As Exception
+            If gf IsNot Nothing Then gf.Close()
 
             ErrorLog.WriteMsg(UnableToGenerateDocument(docName), ex, False)
             Return "document failed"
+        Finally
+            If img IsNot Nothing Then img.Dispose()
+            If ms IsNot Nothing Then ms.Dispose()
         End Try
 
         Return fullPath
@@ -886,6 +890,7 @@ Public Class statements
 
 
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
 
             ErrorLog.WriteMsg(UnableToGenerateDocument(docName), ex, False)
             Return "document failed"
@@ -900,6 +905,7 @@ Public Class statements
         'CREATES THE STATEMENT SUMMARY TABLE
         Const C_CMD_OPTION As Int16 = 0 'EXPENSES IS 1 AND ALL OTHER SOURCES ARE 0 
         Dim balanceValue As Decimal
+        Dim AccountsJ As gartara.IAccountsJ = Nothing
         Try
 
 
@@ -907,7 +913,7 @@ Public Class statements
                                                                         .tillDate = tillDate}
 
             Dim dr As DataRow
-            Dim AccountsJ As gartara.IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            AccountsJ = globals5.ChannelFactoryAJ.CreateChannel
             If getSourceID() = ReportEnums.Source.Sales Then
                 ' If the ledger maps to neither source, no call is made and m_dtRecords keeps
                 ' whatever table it held before.
@@ -972,21 +978,23 @@ Public Class statements
 
 
         Catch ex As Exception
+            If AccountsJ IsNot Nothing Then CType(AccountsJ, System.ServiceModel.Channels.IChannel).Abort()
+            m_dtRecords = New DataTable
             ErrorLog.WriteMsg(UnableToLoad(CLabels.AccountStatement), ex, False)
         End Try
 
-        ' On failure the error is only logged, and whatever m_dtRecords held is returned. That may
-        ' be the rows loaded for the previous account.
+        ' On failure the error is only logged, and an empty table is returned.
         Return m_dtRecords
 
     End Function
     Public Function getOsInvoices(ByVal AccountID As Integer) As DataTable
         'CREATES THE STATEMENT SUMMARY TABLE
         Const C_CMD_OPTION As Int16 = 0 'EXPENSES IS 1 AND ALL OTHER SOURCES ARE 0 
+        Dim AccountsJ As gartara.IAccountsJ = Nothing
         Try
 
 
-            Dim AccountsJ As gartara.IAccountsJ = globals5.ChannelFactoryAJ.CreateChannel
+            AccountsJ = globals5.ChannelFactoryAJ.CreateChannel
             If getSourceID() = ReportEnums.Source.Sales Then
                 m_dtRecords = AccountsJ.sjloadOsInvoices(AccountID, C_CMD_OPTION, My.Settings.UserID, m_UserS).Tables(0).Copy()
             ElseIf getSourceID() = ReportEnums.Source.Purchases Then
@@ -1008,6 +1016,8 @@ Public Class statements
             Next
 
         Catch ex As Exception
+            If AccountsJ IsNot Nothing Then CType(AccountsJ, System.ServiceModel.Channels.IChannel).Abort()
+            m_dtRecords = New DataTable
             ErrorLog.WriteMsg(UnableToLoad(getEntityType() & "  Ageing Invoices"), ex, False)
         End Try
 
