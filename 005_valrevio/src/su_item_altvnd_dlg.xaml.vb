@@ -136,9 +136,10 @@ Class su_item_altvnd_dlg
         e.Handled = True
     End Sub
     Private Function loadAltSuppliers() As Boolean
+        Dim opS As IOperations = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            Dim opS As IOperations = ChannelFactoryOp.CreateChannel
+            opS = ChannelFactoryOp.CreateChannel
             ' Each call replaces m_dtPrices with a new table and rebinds the list, so callers must
             ' not keep references to the old table or its rows.
             m_dtPrices = opS.ItemAltSuppliersLoad(m_ItemNumber, My.Settings.UserID, m_UserS).Tables(0)
@@ -151,6 +152,8 @@ Class su_item_altvnd_dlg
             m_dtPrices.Columns("uomMultiple").ColumnMapping = MappingType.Hidden
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If opS IsNot Nothing Then CType(opS, IChannel).Abort()
             WriteMsg(StringsE.UnableToLoad(Title), ex, False)
         End Try
         Return True
@@ -164,11 +167,12 @@ Class su_item_altvnd_dlg
         UpdateCurrentItemSupplier(pos)
     End Sub
     Private Function UpdateCurrentItemSupplier(ByVal i As Integer) As Boolean
+        Dim buSales As ISales = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Dim itemRow As DataRow
             itemRow = m_dtPrices.Rows(i)
-            Dim buSales As ISales = ChannelFactoryS.CreateChannel()
+            buSales = ChannelFactoryS.CreateChannel()
             Dim res As Integer = buSales.ContractUpdate(itemRow("TransactionID"), 0, itemRow("ContractNo"), _
                                                   itemRow("MinQuantity"), itemRow("UnitPrice"), itemRow("LeadTime"), itemRow("DefaultContract"), _
                                                   "PL", itemRow("uomID"), "update", My.Settings.UserID, m_UserS)
@@ -187,9 +191,11 @@ Class su_item_altvnd_dlg
             itemRow.AcceptChanges()
             Return True
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If buSales IsNot Nothing Then CType(buSales, IChannel).Abort()
             WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
         End Try
-        Return True
+        Return False
     End Function
     Private Sub Click_DeleteRecord(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim btn = DirectCast(e.Source, Button)
@@ -286,6 +292,7 @@ Class su_item_altvnd_dlg
                 MessageBox.Show("Supplier must be selected", "New Supplier Price Record", MessageBoxButton.OK, MessageBoxImage.Information)
                 Exit Sub
             End If
+            Dim buSales As ISales = Nothing
             Try
                 ' The item is checked again right before inserting, because a missing header would
                 ' leave the new record without a valid unit.
@@ -294,7 +301,7 @@ Class su_item_altvnd_dlg
                     MessageBox.Show("Invalid item", "New Supplier Price Record", MessageBoxButton.OK, MessageBoxImage.Information)
                     Exit Sub
                 End If
-                Dim buSales As ISales = ChannelFactoryS.CreateChannel()
+                buSales = ChannelFactoryS.CreateChannel()
                 Dim res As Integer = buSales.ContractsInsert(getPriceRecordDataTable(m_ItemNumber, m_ItemDesc), _
                                                              "PL", accountID, My.Settings.UserID, m_UserS)
                 CType(buSales, IChannel).Close()
@@ -307,6 +314,7 @@ Class su_item_altvnd_dlg
                 loadAltSuppliers()
                 lblCaptionText.Text = Strings1.RecordSaved
             Catch ex As Exception
+                If buSales IsNot Nothing Then CType(buSales, IChannel).Abort()
                 WriteMsg(StringsE.UnableToAddRecord(Title), ex, False)
             End Try
         End If
