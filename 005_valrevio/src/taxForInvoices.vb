@@ -118,7 +118,7 @@ Public Class taxForInvoices
                     netTaxable = thisTaxable
                     thisTaxable = thisTaxable * (CDec(dsTaxIndex.Tables(1).Rows(i)("TaxRate")) / 100)
                     taxQty += thisTaxable
-                    CodesTableLookup(dsTaxIndex.Tables(1).Rows(i)("TaxCodeID"), -thisTaxable, taxable)
+                    CodesTableLookup(dsTaxIndex.Tables(1).Rows(i)("TaxCodeID"), -thisTaxable, -netTaxable)
                 Next
             End If
         Catch ex As Exception
