@@ -10,7 +10,7 @@ Public Class Strings1
         Return Strings1a.TransactionSaved.ToString
     End Function
     Public Shared Function TransactionSaved(TransactionNo As Integer) As String
-        Return Strings1a.TransactionSaved.ToString
+        Return Strings1a.TransactionSaved.ToString & "  " & TransactionNo.ToString
     End Function
 
     Public Shared Function RecordUpdated() As String
