@@ -488,7 +488,7 @@ Partial Public Class ImportItemsPage
                     ' and a non-empty first field, and any other line is skipped. For a CRLF file,
                     ' "AB12,Steel bolt\r" leaves "Steel bolt\r" in group 2, which TrimEnd reduces
                     ' to "Steel bolt".
-                    Dim row_splitter0 As String = "^([^,]+),([^,]*)$"
+                    Dim row_splitter0 As String = "^([^,\n]+),([^,\n]*)$"
                     matchCount = Regex.Matches(importText, row_splitter0, RegexOptions.Multiline).Count
                     If matchCount = 0 Then
                         Windows.MessageBox.Show("Data not selected - verify import file matches required columns ", "Import CSV", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Information)
@@ -530,7 +530,7 @@ Partial Public Class ImportItemsPage
                     importText = stream.ReadToEnd
                     stream.Close()
                     dtRecords.BeginLoadData()
-                    Dim row_splitter0 As String = "^([^,]*),([^,]*),([^,]*)$"
+                    Dim row_splitter0 As String = "^([^,\n]*),([^,\n]*),([^,\n]*)$"
                     matchCount = Regex.Matches(importText, row_splitter0, RegexOptions.Multiline).Count
                     If matchCount = 0 Then
                         Windows.MessageBox.Show("Data not selected - verify import file matches required columns ", "Import CSV", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Information)
