@@ -336,6 +336,8 @@ Partial Public Class InventoryReceivingPage
                 Dim curImage As System.Drawing.Image = System.Drawing.Image.FromStream(myMemStream)
                 ' The logo is drawn at its own pixel size.
                 e.Graphics.DrawImage(curImage, logoLft, top, curImage.Width, curImage.Height)
+                curImage.Dispose()
+                myMemStream.Dispose()
             End If
 
             top = top + redHeight
@@ -346,7 +348,10 @@ Partial Public Class InventoryReceivingPage
             ' The rest of the header needs a selected supplier. Without one, the page ends after
             ' the title and logo.
             Dim y As Integer = cmbAccountIDs.SelectedIndex
-            If y < 0 Then Exit Sub
+            If y < 0 Then
+                disposeAll(blueFnt, redFnt, tinyFnt, mainFnt, underLn, ItalicUnderLn, itmNoFont, boldFnt)
+                Exit Sub
+            End If
 
             e.Graphics.DrawString("Supplier (" & cmbAccountIDs.SelectedValue.ToString & ")", ItalicUnderLn, Brushes.Black, Left, top)
             top = top + mainHeight
@@ -468,6 +473,7 @@ Partial Public Class InventoryReceivingPage
                 Dim ptEnd As New System.Drawing.Point(e.MarginBounds.Right, CType(top, Integer))
                 Dim LinePen As New Pen(Brushes.Black, 1)
                 e.Graphics.DrawLine(LinePen, ptStart, ptEnd)
+                LinePen.Dispose()
                 top = top + mainHeight
 
                 ' Rows that fit below the header. For example, bottom 1069, top 400, footer 25 and
@@ -544,6 +550,7 @@ Partial Public Class InventoryReceivingPage
 
             pc = pc + 1
             printStandardFooter(pc, pt, e)
+            disposeAll(blueFnt, redFnt, tinyFnt, mainFnt, underLn, ItalicUnderLn, itmNoFont, boldFnt)
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToPrint(Me.Title), ex, False)
         End Try
@@ -979,6 +986,8 @@ Partial Public Class InventoryReceivingPage
             myMemStream.Position = 0
             Dim curImage As System.Drawing.Image = System.Drawing.Image.FromStream(myMemStream)
             e.Graphics.DrawImage(curImage, logoLft, top, curImage.Width, curImage.Height)
+            curImage.Dispose()
+            myMemStream.Dispose()
         End If
 
         top = top + nlHeight
@@ -987,7 +996,10 @@ Partial Public Class InventoryReceivingPage
         top = top + mainHeight
 
         Dim y As Integer = cmbAccountIDs.SelectedIndex
-        If y < 0 Then Exit Sub
+        If y < 0 Then
+            disposeAll(headerFnt, nlFnt, tinyFnt, mainFnt, underLn, ItalicUnderLn, itmNoFont, boldFnt)
+            Exit Sub
+        End If
 
         e.Graphics.DrawString("Supplier (" & cmbAccountIDs.SelectedValue.ToString & ")", ItalicUnderLn, Brushes.Black, Left, top)
         top = top + nlHeight
@@ -1004,6 +1016,7 @@ Partial Public Class InventoryReceivingPage
         Dim ptEnd As New System.Drawing.Point(e.MarginBounds.Right, CType(top, Integer))
         Dim LinePen As New Pen(Brushes.Black, 1)
         e.Graphics.DrawLine(LinePen, ptStart, ptEnd)
+        LinePen.Dispose()
         top = top + mainHeight
 
         pt = getPagePTCount(m_dtLines.Rows.Count, CType(RowHeightNL, Decimal), RowHeightNL2, FooterHeight, CType(top + nlHeight, Decimal), e.MarginBounds.Bottom)
@@ -1110,7 +1123,14 @@ Partial Public Class InventoryReceivingPage
 
         pc = pc + 1
         printStandardFooter(pc, pt, e)
+        disposeAll(headerFnt, nlFnt, tinyFnt, mainFnt, underLn, ItalicUnderLn, itmNoFont, boldFnt)
 
+    End Sub
+
+    Private Sub disposeAll(ParamArray items() As IDisposable)
+        For Each item As IDisposable In items
+            If item IsNot Nothing Then item.Dispose()
+        Next
     End Sub
 #End Region
 
@@ -1432,14 +1452,16 @@ Partial Public Class InventoryReceivingPage
         Dim dt As New DataTable
 
         Dim locUpdated As Boolean = False
+        Dim com As gartara.ICompany = Nothing
         Try
 
-            Dim com As gartara.ICompany = ChannelFactoryC.CreateChannel
+            com = ChannelFactoryC.CreateChannel
             For Each dr As DataRow In dtPreview.Rows
 
                 ' Clears earlier errors, including the "No location" error set when the line was
                 ' loaded.
                 dr.ClearErrors()
+                If CType(dr.Item("LocationID"), Integer) < 0 Then Continue For
                 dt = com.ItemLocationVerify(dr.Item("ItemNumber").ToString, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
                 If dt.Rows.Count = 0 Then
 
@@ -1447,7 +1469,10 @@ Partial Public Class InventoryReceivingPage
                     ' again. A failed insert returns False at once, leaving rows already processed
                     ' updated.
                     Dim success As Boolean = UpdateFunctions.InsertNewLocationRecord(defaultPlantID, dr.Item("ItemNumber").ToString, defaultLocation, LocTypeID, 0, 0D)
-                    If Not success Then Return False
+                    If Not success Then
+                        CType(com, ICommunicationObject).Close()
+                        Return False
+                    End If
                     'try again
 
                     dt = com.ItemLocationVerify(dr.Item("ItemNumber").ToString, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
@@ -1467,6 +1492,7 @@ Partial Public Class InventoryReceivingPage
             Next
             CType(com, ICommunicationObject).Close()
         Catch ex As Exception
+            If com IsNot Nothing Then CType(com, ICommunicationObject).Abort()
             Dim msg As String = Me.Title & " , Error  - unable to fill default locations "
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -1713,6 +1739,7 @@ Partial Public Class InventoryReceivingPage
 
             ' receiveOrderLines returns 0 on failure, 33 when a lot number does not exist and 34
             ' when a serial number could not be saved. Any other value is taken as success.
+            Me.Cursor = Cursors.Arrow
             If dcID = 0 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer
             ElseIf dcID = 33 Then
@@ -1720,7 +1747,6 @@ Partial Public Class InventoryReceivingPage
             ElseIf dcID = 34 Then
                 txtCaptionText.Text = StringsE.TrnFailedAtServer & " - unable to save serial number"
             Else
-                Me.Cursor = Cursors.Arrow
                 txtCaptionText.Text = Strings1.TransactionSaved
                 ' Disabling Receive after a successful post keeps the same preview from being
                 ' posted twice. Serialise and Add Serial Nos also check this flag, and only
@@ -1742,6 +1768,7 @@ Partial Public Class InventoryReceivingPage
             End If
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
 
             ErrorLog.WriteMsg(StringsE.UnableToSaveTransaction(Me.Title), ex, False)
         End Try
@@ -1911,7 +1938,7 @@ Partial Public Class InventoryReceivingPage
         CType(com, ICommunicationObject).Close()
         dtPreview.AcceptChanges()
 
-        If lotReq Then
+        If lotNosRequired > 0 Then
             lblLotNoNote.Visibility = Visibility.Visible
         Else
             lblLotNoNote.Visibility = Visibility.Hidden
@@ -1927,7 +1954,7 @@ Partial Public Class InventoryReceivingPage
         End If
 
 
-        If lotReq Then
+        If lotNosRequired > 0 Then
             txtCaptionText.Text = txtCaptionText.Text & "   Lot Nos Found: " & lotNosFound.ToString & " of " & lotNosRequired.ToString
         End If
 
@@ -2009,7 +2036,7 @@ Partial Public Class InventoryReceivingPage
 
         End While
         drv.Item("Quantity") = 1
-        drv.Item("POQuantity") = 1
+        drv.Item("POQuantity") = 1 / CType(drv.Item("uomMultiple"), Decimal)
 
         dtPreview.AcceptChanges()
 
@@ -2113,6 +2140,8 @@ Partial Public Class InventoryReceivingPage
                 kName.SetValue("warehouse", cmbWarehouseTransfer.SelectedIndex.ToString)
                 kName.SetValue("locindex", cmbWarehouseTransferLocation.SelectedIndex.ToString)
                 kName.Close()
+                kBeltevex.Close()
+                kSoftware.Close()
 
             End If
         Catch ex As Exception
