@@ -1666,10 +1666,11 @@ Partial Public Class InventoryReceivingPage
     End Sub
     Private Sub btnGetItemDefaultLocations_Click(sender As Object, e As RoutedEventArgs) Handles btnGetItemDefaultLocations.Click
 
+        Dim com As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
 
-            Dim com As gartara.ICompany = ChannelFactoryC.CreateChannel
+            com = ChannelFactoryC.CreateChannel
 
             Dim locsLoaded As Integer
             Dim dt As New DataTable
@@ -1695,6 +1696,8 @@ Partial Public Class InventoryReceivingPage
             txtCaptionText.Text = locsLoaded.ToString & " Default Locations Added"
             Exit Sub
         Catch ex As Exception
+            If com IsNot Nothing Then CType(com, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , Error  - unable to fill locations "
             ErrorLog.WriteMsg(msg, ex, False)
         End Try
