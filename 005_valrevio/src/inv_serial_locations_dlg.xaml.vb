@@ -163,6 +163,7 @@ Public Class inv_serial_locations_dlg
         UpdatePickStatus(isPicked)
     End Sub
     Private Sub UpdatePickStatus(isPicked As Boolean)
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             Dim intPick As Integer = 0
             ' The server takes the pick flag as 1 or 0.
@@ -172,6 +173,7 @@ Public Class inv_serial_locations_dlg
             Dim n As Integer
             Me.Cursor = Cursors.Wait
             Dim client = ChannelFactoryOp.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
             n = client.SerialHeaderUpdate(SerialID, 0, "", "", intPick, "update_pickstatus", My.Settings.UserID, m_UserS)
             DirectCast(client, ServiceModel.ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
@@ -184,8 +186,10 @@ Public Class inv_serial_locations_dlg
             End If
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             Dim strCaption As String = Me.Title & " , Error  - unable to update location  "
             ErrorLog.WriteMsg(strCaption, ex, False)
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -265,10 +269,12 @@ Public Class inv_serial_locations_dlg
 
     Private Sub btngetSerialNo_Click(sender As Object, e As RoutedEventArgs)
 
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             Me.Cursor = Cursors.Wait
 
             Dim client = ChannelFactoryC.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
             txtSerialNo.Text = client.SerialNoGetNextSystem(My.Settings.AccountID, False, My.Settings.UserID, m_UserS)
             DirectCast(client, ServiceModel.ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
@@ -277,6 +283,7 @@ Public Class inv_serial_locations_dlg
             insertSerialNo()
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             Dim strCaption As String = Me.Title & " , Error  - unable to get no "
             ErrorLog.WriteMsg(strCaption, ex, False)
             Me.Cursor = Cursors.Arrow
@@ -303,6 +310,7 @@ Public Class inv_serial_locations_dlg
 
     End Function
     Private Sub insertSerialNo()
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             ' Clears the highlight left by an earlier failed attempt.
             txtSerialNo.Background = Brushes.White
@@ -324,6 +332,7 @@ Public Class inv_serial_locations_dlg
             Dim intRowsAffected As Integer
 
             Dim client = ChannelFactoryOp.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
 
 
             intRowsAffected = client.SerialHeaderUpdate(0, m_LocationID, m_ItemNumber, txtSerialNo.Text, 34, "insert", My.Settings.UserID, m_UserS)
@@ -353,6 +362,7 @@ Public Class inv_serial_locations_dlg
             End If
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             Dim strCaption As String = Me.Title & " , Error  - unable to get no "
             ErrorLog.WriteMsg(strCaption, ex, False)
         End Try
@@ -394,6 +404,7 @@ Public Class inv_serial_locations_dlg
 
         Dim dr = LocDlg.ShowDialog()
         If (dr.GetValueOrDefault() = True) Then
+            Dim comm As ServiceModel.ICommunicationObject = Nothing
             Try
                 Dim serialRowID As Integer
                 serialRowID = dtLoc.Rows(selRow)("SerialID")
@@ -401,6 +412,7 @@ Public Class inv_serial_locations_dlg
                 Me.Cursor = Cursors.Wait
                 Dim rowsAffected As Integer
                 Dim client = ChannelFactoryOp.CreateChannel()
+                comm = DirectCast(client, ServiceModel.ICommunicationObject)
 
                 rowsAffected = client.SerialHeaderUpdate(serialRowID, LocDlg.returnStockLocationID, "", "", 0, "update_serial_location", My.Settings.UserID, m_UserS)
 
@@ -418,8 +430,10 @@ Public Class inv_serial_locations_dlg
                 End If
 
             Catch ex As Exception
+                If comm IsNot Nothing Then comm.Abort()
                 Dim strCaption As String = Me.Title & " , Error  - unable to update location  "
                 ErrorLog.WriteMsg(strCaption, ex, False)
+                Me.Cursor = Cursors.Arrow
 
             End Try
         Else : lblCaptionText.Text = StringsE.TrnFailedAtServer()
