@@ -19,8 +19,13 @@ Partial Public Class AddSerialNosDialog
     End Sub
     Private Sub getCurrentSystemNo()
         Dim proxy_c As gartara.ICompany = ChannelFactoryC.CreateChannel
-        Me.txtSerialNoSystemCurrent.Text = proxy_c.SerialNoGetNextSystem(My.Settings.AccountID, True, My.Settings.UserID, m_UserS)
-        CType(proxy_c, ServiceModel.IClientChannel).Close()
+        Try
+            Me.txtSerialNoSystemCurrent.Text = proxy_c.SerialNoGetNextSystem(My.Settings.AccountID, True, My.Settings.UserID, m_UserS)
+            CType(proxy_c, ServiceModel.IClientChannel).Close()
+        Catch ex As Exception
+            CType(proxy_c, ServiceModel.IClientChannel).Abort()
+            ErrorLog.WriteMsg(Title + " , Error  - unable to get no ", ex, False)
+        End Try
     End Sub
     Private Sub tableSchema()
         Me.lv1.ItemsSource = m_dtRecords.DefaultView
