@@ -193,6 +193,7 @@ Public Class inv_locations_edit_dlg
             Cursor = Cursors.Arrow
         Catch ex As Exception
             If pcp IsNot Nothing Then CType(pcp, ICommunicationObject).Abort()
+            Cursor = Cursors.Arrow
             WriteMsg(UnableToLoad(Title), ex, False)
         End Try
     End Sub
