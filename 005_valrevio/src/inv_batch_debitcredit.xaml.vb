@@ -1304,6 +1304,7 @@ Partial Public Class StockBatchPage
 
     Private Function LoadFilteredReport(ByVal rpt As StockReport) As Boolean
 
+        Dim pc As ICompany = Nothing
         Try
             Dim isDebit As Boolean = False
 
@@ -1320,7 +1321,7 @@ Partial Public Class StockBatchPage
 
             Me.Cursor = Cursors.Wait
 
-            Dim pc As ICompany = ChannelFactoryC.CreateChannel
+            pc = ChannelFactoryC.CreateChannel
             dtRecords = pc.StockLocationsRpt("", rpt, id, isDebit, My.Settings.UserID, m_UserS)
             CType(pc, IClientChannel).Close()
 
@@ -1328,6 +1329,8 @@ Partial Public Class StockBatchPage
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            If pc IsNot Nothing Then CType(pc, IClientChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "List"), ex, False)
             Return False
         End Try
@@ -1355,6 +1358,7 @@ Partial Public Class StockBatchPage
     End Sub
 
     Private Function LoadLocationsbyItemNumber(ByVal itemNo As String) As Boolean
+        Dim pc As ICompany = Nothing
         Try
 
             Dim m_isDebit As Boolean = False
@@ -1364,7 +1368,7 @@ Partial Public Class StockBatchPage
             End If
 
             Dim itemdt As New DataTable
-            Dim pc As ICompany = ChannelFactoryC.CreateChannel
+            pc = ChannelFactoryC.CreateChannel
             itemdt = pc.StockLocationsRpt(itemNo, StockReport.RI_ItemIndex, 0, m_isDebit, My.Settings.UserID, m_UserS)
             CType(pc, IClientChannel).Close()
 
@@ -1381,6 +1385,7 @@ Partial Public Class StockBatchPage
             Next
 
         Catch ex As Exception
+            If pc IsNot Nothing Then CType(pc, IClientChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "List"), ex, False)
             Return False
         End Try
