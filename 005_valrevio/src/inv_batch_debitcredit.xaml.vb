@@ -2483,6 +2483,7 @@ Partial Public Class StockBatchPage
         ' With preview off, the table is cleared before writing, so the file keeps only the
         ' schema and no rows come back. readData runs only when preview is checked.
         If chkPreview.IsChecked = False Then dtRecords.Clear()
+        If dtRecords.TableName = "" Then dtRecords.TableName = "nodata"
         dtRecords.WriteXml(filepaths.LocalUserProgramData() & "\stock_" & m_DebitCredit.ToLower & ".xml", System.Data.XmlWriteMode.WriteSchema)
     End Sub
 
