@@ -2553,6 +2553,8 @@ Partial Public Class StockBatchPage
                     regKey.SetValue("brindex", cmbBranchName.SelectedIndex.ToString)
                 End If
                 regKey.Close()
+                regSpar.Close()
+                regCU.Close()
             End If
         Catch
 
