@@ -1515,6 +1515,8 @@ Public Class BatchTransferPage
                 regKeyAppRoots.SetValue("itemadditive", chkItemAdditive.IsChecked.ToString)
                 regKeyAppRoots.SetValue("reference", txtReference.Text)
                 regKeyAppRoots.Close()
+                regSoftwareKey.Close()
+                regKey.Close()
 
             End If
         Catch ex As Exception
