@@ -1397,6 +1397,8 @@ Partial Public Class ConsignmentStockPage
                 key2.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
                 key2.SetValue("printissuedstock", chkPrintIssuedStockOnly1.IsChecked.ToString)
                 key2.Close()
+                key1.Close()
+                key.Close()
             End If
         Catch ex As Exception
         End Try
