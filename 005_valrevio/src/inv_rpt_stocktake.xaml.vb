@@ -1204,6 +1204,7 @@ Partial Public Class StockTakePage
 
 
     Private Function LoadFilteredReport(ByVal rpt As StockReport) As Boolean
+        Dim proxy As gartara.ICompany = Nothing
         Try
 
             Dim keyid As Integer = 0
@@ -1219,7 +1220,7 @@ Partial Public Class StockTakePage
             Me.Cursor = Cursors.Wait
 
 
-            Dim proxy As gartara.ICompany = ChannelFactoryC.CreateChannel()
+            proxy = ChannelFactoryC.CreateChannel()
 
             ' Replaces the whole table, so any unsaved edits are dropped. Callers in update mode
             ' ask first through HasUpdatedRow.
@@ -1232,6 +1233,7 @@ Partial Public Class StockTakePage
 
         Catch ex As Exception
             Me.Cursor = Cursors.Arrow
+            If proxy IsNot Nothing Then CType(proxy, ICommunicationObject).Abort()
             dtRecords.Clear()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             Return False
