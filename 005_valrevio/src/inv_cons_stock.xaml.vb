@@ -543,9 +543,10 @@ Partial Public Class ConsignmentStockPage
         Return True
     End Function
     Private Function LoadLocations() As Boolean
+        Dim objChannel As ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            Dim objChannel As ICompany = ChannelFactoryC.CreateChannel
+            objChannel = ChannelFactoryC.CreateChannel
             dtStatus = objChannel.StockLocationsRpt("", ReportEnums.StockReport.WarehouseFilter, m_PlantID, False, My.Settings.UserID, m_UserS)
             CType(objChannel, ICommunicationObject).Close()
             ' These columns stay in the table for posting and unit checks but are marked hidden.
@@ -574,6 +575,7 @@ Partial Public Class ConsignmentStockPage
 
         Catch ex As Exception
             Me.Cursor = Cursors.Arrow
+            If objChannel IsNot Nothing Then CType(objChannel, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Locations"), ex, False)
             Return False
         End Try
