@@ -1178,12 +1178,14 @@ Public Class BatchTransferPage
     End Sub
 
     Private Sub btnPreviousDay_Click(sender As Object, e As RoutedEventArgs)
-        ' Needs a selected date, which Page_Loaded sets. Changing the date reloads through
-        ' SelectedDateChanged.
+        ' With the picker cleared by the user there is no date to step from, and the click does
+        ' nothing. Changing the date reloads through SelectedDateChanged.
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return
         DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(-1)
     End Sub
 
     Private Sub btnNextDay_Click(sender As Object, e As RoutedEventArgs)
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return
         DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(1)
     End Sub
 #End Region
