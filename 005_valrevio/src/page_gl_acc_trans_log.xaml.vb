@@ -269,6 +269,8 @@ Partial Public Class AccountGlJournalPage
             If result = Forms.DialogResult.OK Then
                 doc.Print()
             End If
+            dlg.Dispose()
+            doc.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToPrint(Title), ex, False)
@@ -331,6 +333,8 @@ Partial Public Class AccountGlJournalPage
                 ms.Position = 0
                 Dim im As Image = Image.FromStream(ms)
                 e.Graphics.DrawImage(im, xCoordImg, yCoord - printReportCaptionHeight, im.Width, im.Height)
+                im.Dispose()
+                ms.Dispose()
 
             End If
 
@@ -493,6 +497,10 @@ Partial Public Class AccountGlJournalPage
             e.Graphics.DrawString("Date Printed: " & Now(), printFont, Brushes.Black, e.MarginBounds.Left, e.MarginBounds.Bottom)
 
             e.Graphics.DrawString("page " & pc.ToString & " of " & pt.ToString, printFont, Brushes.Black, e.MarginBounds.Right - 75, e.MarginBounds.Bottom)
+            printFontCaption.Dispose()
+            printFontReport.Dispose()
+            printFontBold.Dispose()
+            printFont.Dispose()
 
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToPrint(Title), ex, False)
@@ -528,6 +536,7 @@ Partial Public Class AccountGlJournalPage
         dgvJournal.SelectAll()
         Dim dataObj As System.Windows.Forms.DataObject = dgvJournal.GetClipboardContent()
         dgvJournal.ClearSelection()
+        If dataObj Is Nothing Then Exit Sub
         System.Windows.Forms.Clipboard.SetDataObject(dataObj)
     End Sub
 
