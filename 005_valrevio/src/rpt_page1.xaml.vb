@@ -518,6 +518,7 @@ Partial Public Class ReportPage
     ''' </summary>
     Private Sub dgv_CellContentClick(sender As Object, e As Global.System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
 
+        If e.RowIndex < 0 Then Exit Sub
         If m_rpt = ReportEnums.ReportKind.PurchasingTotalsInBaseCurrency Then
             If dgv1.Columns(e.ColumnIndex).Name = "NoteNo" Then
                 Dim ns As NavigationService = NavigationService.GetNavigationService(Me)
