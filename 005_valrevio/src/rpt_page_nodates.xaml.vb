@@ -563,6 +563,7 @@ Partial Public Class RptNoDatesPage
     Private Sub dgv_CellContentClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
 
 
+        If e.RowIndex < 0 Then Exit Sub
         If m_rpt = ReportEnums.RptNoDates.LocationsList Then
 
             If dgv1.Columns(e.ColumnIndex).Name = "LocationCode" Then
