@@ -623,6 +623,7 @@ Partial Public Class AccountGlJournalPage
     End Sub
 
     Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvJournal.CellContentClick
+        If e.RowIndex < 0 Then Exit Sub
         If dgvJournal.Columns(e.ColumnIndex).Name = "Jr" Then
             ' The journal number is read from the selected row. FullRowSelect makes a click select
             ' the whole row.
