@@ -538,9 +538,10 @@ Partial Public Class RptNoDatesPage
             Dim strOk As String = MsgBox("Remove pick lines? ", MsgBoxStyle.OkCancel, Me.Title)
 
             If strOk = MsgBoxResult.Ok Then
+                Dim ic As IOperations = Nothing
                 Try
                     Cursor = System.Windows.Input.Cursors.Wait
-                    Dim ic As IOperations = ChannelFactoryOp.CreateChannel
+                    ic = ChannelFactoryOp.CreateChannel
                     Dim i = ic.ItemRemovePickLines("", m_key1, My.Settings.UserID, m_UserS)
                     '--- return: 0=failed, -1=duplicate attempted update, 1=record updated
                     CType(ic, IChannel).Close()
@@ -551,6 +552,8 @@ Partial Public Class RptNoDatesPage
                     End If
                     lblCaptionText.Text = RecordUpdated()
                 Catch ex As Exception
+                    If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+                    Cursor = System.Windows.Input.Cursors.Arrow
                     Dim strMsg As String = Title & "  Error - unable to removed pick lines "
                     WriteMsg(strMsg, ex, False)
                 End Try
