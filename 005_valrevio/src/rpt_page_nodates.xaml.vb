@@ -1247,6 +1247,7 @@ Partial Public Class RptNoDatesPage
 
     Private Sub getTaxLocationAccountListDB()
 
+        Dim ic As ICompany = Nothing
         Try
             Dim ds As New DataSet
             Dim intType As Integer
@@ -1261,7 +1262,7 @@ Partial Public Class RptNoDatesPage
             dgv1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
 
 
-            Dim ic As ICompany = ChannelFactoryC.CreateChannel
+            ic = ChannelFactoryC.CreateChannel
             ds = ic.TaxLocationsAccountList(intType, m_filterID, My.Settings.UserID, m_UserS)
             CType(ic, IChannel).Close()
 
@@ -1343,6 +1344,8 @@ Partial Public Class RptNoDatesPage
             lblCaptionText.Text = RecordsFound(dgv1.Rows.Count)
             txtStock.Text = lblCaptionText.Text
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
