@@ -681,10 +681,11 @@ Partial Public Class RptNoDatesPage
 
 
     Private Sub getOrphanAssemblyChildOrdersDB()
+        Dim ic As IOperations = Nothing
         Try
             Cursor = System.Windows.Input.Cursors.Wait
 
-            Dim ic As IOperations = ChannelFactoryOp.CreateChannel
+            ic = ChannelFactoryOp.CreateChannel
             dgv1.DataSource = ic.rptProductionOrphanBackOrders(My.Settings.UserID, m_UserS).Copy
 
             CType(ic, IChannel).Close()
@@ -720,6 +721,8 @@ Partial Public Class RptNoDatesPage
             dgv1.Columns.Insert(3, dgvColCur)
 
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
@@ -1127,14 +1130,17 @@ Partial Public Class RptNoDatesPage
 
     Private Sub getCurrencyUpdatesDB()
 
+        Dim ic As ICompany = Nothing
         Try
             Cursor = System.Windows.Input.Cursors.Wait
-            Dim ic As ICompany = ChannelFactoryC.CreateChannel
+            ic = ChannelFactoryC.CreateChannel
             dgv1.DataSource = ic.CurrencyUpdatesLog(m_filterID, My.Settings.UserID, m_UserS).Tables(0)
             CType(ic, IChannel).Close()
             Cursor = System.Windows.Input.Cursors.Arrow
 
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
