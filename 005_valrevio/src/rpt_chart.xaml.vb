@@ -1012,6 +1012,7 @@ End Sub
             txtChartSubTitle.Text = txtChartSubTitle.Text & "     Printed: " & Now.ToString(settings.getDisplayDateformat) & "   " & my.MySettings.Default.AccountName
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1125,6 +1126,7 @@ End Sub
             txtChartSubTitle.Text = txtChartSubTitle.Text & "     Printed: " & Now.ToString(settings.getDisplayDateformat) & "   " & my.MySettings.Default.AccountName
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1453,6 +1455,7 @@ End Sub
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1530,6 +1533,7 @@ End Sub
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1624,6 +1628,7 @@ End Sub
             txtChartSubTitle.Text = txtChartSubTitle.Text & "     Printed: " & Now.ToString(settings.getDisplayDateformat) & "   " & my.MySettings.Default.AccountName
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
