@@ -1550,6 +1550,7 @@ End Sub
     ''' dtChartData keeps its previous table.
     ''' </summary>
     Private Sub loadChartDataBank(ByVal gl As glData)
+        Dim s1 As IAccounts = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Me.chart1.Series.Clear()
@@ -1557,7 +1558,7 @@ End Sub
 
             Dim bParIn As Boolean = True
             Dim bParOut As Boolean = True
-            Dim s1 As IAccounts = valrevio.globals4.ChannelFactoryA.CreateChannel
+            s1 = valrevio.globals4.ChannelFactoryA.CreateChannel
             If cmbMainFilter.SelectedIndex = 0 Then
                 dtChartData = s1.bankTrendsload(1, gl, Not Me.chk6Months.IsChecked, My.Settings.UserID, globals1.m_UserS)
             ElseIf cmbMainFilter.SelectedIndex = 1 Then
@@ -1629,6 +1630,7 @@ End Sub
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
             Me.Cursor = Cursors.Arrow
+            If s1 IsNot Nothing Then CType(s1, IChannel).Abort()
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
