@@ -344,13 +344,14 @@ Partial Public Class PurchaseOrderLinesPage
     End Sub
 
     Private Function loadAckLinesDB(ByVal fromDate As Date, ByVal tillDate As Date, ByVal rptType As String, ByVal AlternateLineNoSearch As String) As Boolean
+        Dim proxy As gartara.IOperations = Nothing
         Try
             Cursor = Cursors.Wait
             Dim gl As New serviceDataContracts.glData
             gl.fromDate = fromDate
             gl.tillDate = tillDate
             ' A new channel is opened for each load and closed once the table is back.
-            Dim proxy As gartara.IOperations = globals2.ChannelFactoryOp.CreateChannel()
+            proxy = globals2.ChannelFactoryOp.CreateChannel()
 
             dtRecords = proxy.poCurrentOrdersLoad(gl, rptType, AlternateLineNoSearch, My.Settings.UserID, valrevio.globals1.m_UserS)
             CType(proxy, System.ServiceModel.Channels.IChannel).Close()
@@ -374,6 +375,8 @@ Partial Public Class PurchaseOrderLinesPage
 
             Return True
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If proxy IsNot Nothing Then CType(proxy, System.ServiceModel.Channels.IChannel).Abort()
             Dim Str As String = Title & " , Error  - unable to load "
             ErrorLog.WriteMsg(Str, ex, False)
             Return False
