@@ -137,11 +137,13 @@ Partial Public Class SalesOrderConfirmDialog
         dlg.Top = ((SystemParameters.PrimaryScreenHeight - dlg.Height) / 2)
         dlg.Left = ((SystemParameters.PrimaryScreenWidth - dlg.Width) / 2)
         If dlg.ShowDialog = True Then
-            applyVoucher(CInt(dlg.returnVcrNo), dlg.returnVcrCode, dlg.returnVcrName, dlg.returnVcrUsableValue * m_ConversionRate)
+            applyVoucher(CInt(dlg.returnVcrNo), dlg.returnVcrCode, dlg.returnVcrName, dlg.returnVcrUsableValue)
         Else
             m_VoucherID = 0
             m_VoucherValue = 0
             m_VoucherCode = ""
+            Me.txtVoucherSubTotal.Text = ""
+            setOrderTotals()
         End If
     End Sub
     ''' <summary>
@@ -258,10 +260,12 @@ Partial Public Class SalesOrderConfirmDialog
     End Sub
     ''' <summary>
     ''' The combobox SelectedIndex is used directly as a row index into Functions1.ShipMethods. The
-    ''' combobox must therefore stay bound to that table's default view in the same order and have a
-    ''' selection. StdCharge is converted into the account currency with m_ConversionRate.
+    ''' combobox must therefore stay bound to that table's default view in the same order. With no
+    ''' selection the charge is 0. StdCharge is converted into the account currency with
+    ''' m_ConversionRate.
     ''' </summary>
     Private Function getShippingCharge() As Decimal
+        If Me.cmbDefaultShipMethod.SelectedIndex < 0 Then Return 0
         Dim decShippingCharge As Decimal = Convert.ToDecimal(Functions1.ShipMethods.Rows(Me.cmbDefaultShipMethod.SelectedIndex)("StdCharge")) * m_ConversionRate
         lblShipMethod.ToolTip = "Shipping Charge: " & m_currencySymbol & decShippingCharge.ToString("N2")
         Return decShippingCharge
@@ -390,13 +394,16 @@ Partial Public Class SalesOrderConfirmDialog
         End If
         ' Combines the picked date with the hhmm time text.
         DateReq = cmbDate.InPutValues(DateTimeDateReq.SelectedDate.Value, txtTimeRequired.Text)
+        Dim IT As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            Dim IT As gartara.ICompany = ChannelFactoryC.CreateChannel
+            IT = ChannelFactoryC.CreateChannel
             SalesRef = IT.oeGetOrderID(My.Settings.AccountID, My.Settings.UserID, m_UserS)
             CType(IT, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If IT IsNot Nothing Then CType(IT, ICommunicationObject).Abort()
             Dim strError = Title & " , Error  - unable to create new sales ref "
             ErrorLog.WriteMsg(strError, ex, False)
             Exit Sub
@@ -1461,10 +1468,12 @@ Partial Public Class SalesOrderConfirmDialog
             Dim arr() As Byte
             arr = AttributeCache.CompanyLogo
             If Not arr Is Nothing Then
-                Dim ms As New IO.MemoryStream(arr)
-                ms.Position = 0
-                Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                e.Graphics.DrawImage(img, strandpoint2, fltTop, img.Width, img.Height)
+                Using ms As New IO.MemoryStream(arr)
+                    ms.Position = 0
+                    Using img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+                        e.Graphics.DrawImage(img, strandpoint2, fltTop, img.Width, img.Height)
+                    End Using
+                End Using
             End If
 
             fltTop += sub1Height
@@ -1735,6 +1744,8 @@ Partial Public Class SalesOrderConfirmDialog
                 regkeyA = Registry.CurrentUser.OpenSubKey("Software", True)
                 regKeySF = regkeyA.CreateSubKey("Beltevex")
                 regkey = regKeySF.CreateSubKey(Me.Name)
+                regKeySF.Close()
+                regkeyA.Close()
                 regkey.SetValue("TimeReq", Me.txtTimeRequired.Text)
                 regkey.SetValue("filepath", Me.filepath)
                 regkey.SetValue("ack", Me.chkAck.IsChecked.ToString)
