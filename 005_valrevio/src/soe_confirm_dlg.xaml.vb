@@ -445,13 +445,15 @@ Partial Public Class SalesOrderConfirmDialog
     ''' </summary>
     Private Function saveSalesOrderLines() As Integer
         Dim recordsToTable As Integer = 0
+        Dim IS1 As gartara.ISales = Nothing
         Try
             m_dtLines.AcceptChanges()
             dtPayment.AcceptChanges()
-            Dim IS1 As gartara.ISales = ChannelFactoryS.CreateChannel
+            IS1 = ChannelFactoryS.CreateChannel
             recordsToTable = IS1.OrderLinesInsert(m_dtLines, dtPayment, m_AccountID, Convert.ToInt32(Me.dtToAdr.Rows(adrShipTo)("AddressID")), Convert.ToInt32(Me.cmbDefaultShipMethod.SelectedValue), Me.txtCustomerReference.Text, SalesRef, DateReq, Me.cmbOrderPolicy.SelectedIndex, m_CurrencyID, m_ConversionRate, m_spDiscountPercentage, m_spDiscID, m_VoucherValue, m_VoucherID, My.Settings.UserID, m_UserS)
             CType(IS1, ICommunicationObject).Close()
         Catch ex As Exception
+            If IS1 IsNot Nothing Then CType(IS1, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveTransaction(Title), ex, False)
             recordsToTable = 0
         End Try
@@ -783,6 +785,7 @@ Partial Public Class SalesOrderConfirmDialog
     ''' the second table as line specifications; otherwise dtSpec is emptied.
     ''' </summary>
     Private Function getDocPlus() As Boolean
+        Dim IS1 As gartara.ISales = Nothing
         Try
             Dim catalogType As DocumentEnums.CatalogDisplay
             If cmbOrderStatusSelect.SelectedIndex = 0 Then
@@ -795,7 +798,7 @@ Partial Public Class SalesOrderConfirmDialog
             End If
             Me.Cursor = Cursors.Wait
             Dim dsQuote As DataSet
-            Dim IS1 As gartara.ISales = ChannelFactoryS.CreateChannel
+            IS1 = ChannelFactoryS.CreateChannel
             dsQuote = IS1.QuotationAddToDoc(m_dtLines, catalogType, My.Settings.UserID, m_UserS).Copy
             CType(IS1, ICommunicationObject).Close()
             Me.m_dtLines = dsQuote.Tables(0).Copy
@@ -806,6 +809,8 @@ Partial Public Class SalesOrderConfirmDialog
             End If
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If IS1 IsNot Nothing Then CType(IS1, ICommunicationObject).Abort()
             Dim strError = Title & " , Error  - unable to get DocPlus   "
             ErrorLog.WriteMsg(strError, ex, False)
             Return False
