@@ -1280,9 +1280,9 @@ Partial Public Class SalesOrderConfirmDialog
                 filepath = filepaths.SalesAcknowledgements()
             End If
             fullPath = Me.filepath & "\" & FileName & ".pdf"
-            Dim stream As New IO.FileStream(fullPath, IO.FileMode.Create, IO.FileAccess.Write)
-            pdfDoc.Generate(stream)
-            stream.Close()
+            Using stream As New IO.FileStream(fullPath, IO.FileMode.Create, IO.FileAccess.Write)
+                pdfDoc.Generate(stream)
+            End Using
             lblPDFfilename.Text = FileName & ".pdf"
             ' Only acknowledgements of saved orders go into the documents log.
             If btnPrintAll.IsEnabled = False Then UpdateFunctions.UpdateDocumentsLog(lblPDFfilename.Text, filepath, DocumentEnums.DocumentTypes.SalesAcknowledgement, DocumentEnums.DocumentSource.Sales, m_AccountID)
