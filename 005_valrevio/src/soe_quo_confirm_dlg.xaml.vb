@@ -604,8 +604,9 @@ Public Class QuotationConfirmDialog
     End Function
     Private Function saveQuotationNewCustomer(QuotationNo As String) As Boolean
         Dim Result As Boolean = True
+        Dim obj As ISales = Nothing
         Try
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
             Result = obj.QuotationNCInsert(m_dtLines, QuotationNo, txtQuotationName.Text, CustomerName,
             Convert.ToDecimal(txtDiscountPercentage.Text), CInt(cmbDefaultShipMethod.SelectedValue), nc_Email,
             nc_Tel, nc_Contact, nc_AddLine1, nc_AddLine2, nc_AddLine3, nc_AddPostCode, nc_AddCountry,
@@ -613,21 +614,24 @@ Public Class QuotationConfirmDialog
             CType(obj, IChannel).Close()
         Catch ex As Exception
             Result = False
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
         End Try
 
         Return Result
     End Function
     Private Function getQuotationNo(SourceID As Integer) As String
+        Dim obj As ISales = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
             getQuotationNo = obj.QuotationIDget(My.Settings.AccountID, SourceID, My.Settings.UserID, globals1.m_UserS)
             CType(obj, IChannel).Close()
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
             Cursor = Cursors.Arrow
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             Dim msg As String = Title & " , Error  - unable to get Quotation ID  "
             ErrorLog.WriteMsg(msg, ex, False)
             Return ""
@@ -684,6 +688,7 @@ Public Class QuotationConfirmDialog
     End Function
 
     Private Function getDocPlus() As Boolean
+        Dim obj As ISales = Nothing
         Try
             Dim ip As DocumentEnums.CatalogDisplay
 
@@ -699,7 +704,7 @@ Public Class QuotationConfirmDialog
             End If
             Cursor = Cursors.Wait
             Dim ds As DataSet
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
             ds = obj.QuotationAddToDoc(m_dtLines, ip, My.Settings.UserID, globals1.m_UserS).Copy
             CType(obj, IChannel).Close()
             ' m_dtLines is replaced by the service's first table. The totals and PDF lines that
@@ -716,6 +721,7 @@ Public Class QuotationConfirmDialog
 
         Catch ex As Exception
             Cursor = Cursors.Arrow
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             Dim msg As String = Title & " , Error  - unable to get DocPlus   "
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
