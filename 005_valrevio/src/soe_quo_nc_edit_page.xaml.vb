@@ -842,11 +842,12 @@ Public Class QuotationNcEditPage
     ''' the new address ID, or 0 on an exception, which the caller treats as failure.
     ''' </summary>
     Private Function insertNewAddress(ByVal AccountID As Integer, index As Integer) As Integer
+        Dim scf As ICompany = Nothing
 
         Try
             Me.Cursor = Cursors.Wait
             Dim intAddId As Integer
-            Dim scf As ICompany = ChannelFactoryC.CreateChannel
+            scf = ChannelFactoryC.CreateChannel
             intAddId = scf.address_insert(ReportEnums.AddressEntities.Acc _
                                              , AccountID _
                                              , dtHeader.Rows(index)("AddLine1") _
@@ -868,6 +869,8 @@ Public Class QuotationNcEditPage
             Me.Cursor = Cursors.Arrow
             Return intAddId
         Catch ex As Exception
+            If scf IsNot Nothing Then CType(scf, ICommunicationObject).Abort()
+            Me.Cursor = Cursors.Arrow
             Dim strerr As String = Me.Title + " , Error  - unable to save address "
             ErrorLog.WriteMsg(strerr, ex, False)
             Return 0
@@ -880,10 +883,11 @@ Public Class QuotationNcEditPage
     ''' </summary>
     Private Function saveAsExistingCustomerQuotation(AccountID As Integer, index As Integer) As Boolean
         If AccountID = 0 Then Return False
+        Dim scf As ISales = Nothing
 
         Try
 
-            Dim scf As ISales = ChannelFactoryS.CreateChannel
+            scf = ChannelFactoryS.CreateChannel
             scf.QuotationCurrentInsert(dtCurrent _
                                     , AccountID _
                                    , dtHeader.Rows(index)("ShipMethodID") _
@@ -896,6 +900,7 @@ Public Class QuotationNcEditPage
                                    , m_UserS)
             CType(scf, ICommunicationObject).Close()
         Catch ex As Exception
+            If scf IsNot Nothing Then CType(scf, ICommunicationObject).Abort()
             Dim strerr As String = Me.Title & " , Error  - unable to save Quotation details. "
             ErrorLog.WriteMsg(strerr, ex, False)
             Return False
