@@ -154,6 +154,7 @@ Partial Public Class SoeMnpPage
         chart1.ShowValueOnBar = True
         chart1.DataSource = dsRecords
         chart1.HorizontalAlignment = Windows.HorizontalAlignment.Stretch
+        RemoveHandler chart1.BarClickHandler, AddressOf BarClickHandler
         AddHandler chart1.BarClickHandler, AddressOf BarClickHandler
         chart1.Generate()
     End Sub
