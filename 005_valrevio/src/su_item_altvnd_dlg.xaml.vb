@@ -213,8 +213,9 @@ Class su_item_altvnd_dlg
 
     End Sub
     Private Function deleteRecord(TransactionID As Long) As Boolean
+        Dim buSales As ISales = Nothing
         Try
-            Dim buSales As ISales = ChannelFactoryS.CreateChannel()
+            buSales = ChannelFactoryS.CreateChannel()
             Dim res As Integer = buSales.ContractUpdate(TransactionID, 0, "", _
                                         0, 0, 0, False, _
                                         "PL", 0, "delete", My.Settings.UserID, m_UserS)
@@ -224,6 +225,7 @@ Class su_item_altvnd_dlg
                 Return False
             End If
         Catch ex As Exception
+            If buSales IsNot Nothing Then CType(buSales, IChannel).Abort()
             WriteMsg(StringsE.UnableToDelete(Title), ex, False)
             ' A failure returns False so the caller keeps the row in the grid.
             Return False
