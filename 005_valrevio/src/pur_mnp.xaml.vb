@@ -164,11 +164,13 @@ Partial Public Class PurchasingMenuPage
     Private Function loadActivitySummary() As Boolean
         Dim gl As New serviceDataContracts.glData
         If Not ActivitySummaryPage3.newDay(DatePickerTransaction, gl, fromDatePrev, tillDatePrev) Then Return DatePickerTransaction.SelectedDate.HasValue
+        Dim op As IOperations = Nothing
         Try
-            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            op = ChannelFactoryOp.CreateChannel
             dsRecords = op.SupplierActivitySummary(gl, 0, If(chkDisplayReceivingActivity.IsChecked, "su_receiving", "su_printed"), My.Settings.UserID, m_UserS)
             CType(op, System.ServiceModel.ICommunicationObject).Close()
         Catch ex As Exception
+            If op IsNot Nothing Then CType(op, System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             Return False
         End Try
