@@ -894,6 +894,9 @@ Public Class statements
 
             ErrorLog.WriteMsg(UnableToGenerateDocument(docName), ex, False)
             Return "document failed"
+        Finally
+            If img IsNot Nothing Then img.Dispose()
+            If ms IsNot Nothing Then ms.Dispose()
         End Try
 
         Return fullPath
