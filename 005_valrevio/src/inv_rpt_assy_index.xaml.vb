@@ -386,7 +386,7 @@ Partial Public Class InventoryAssyIndexPage
         ' Jumps to the last page. For example, 40 rows give 3 pages, so the start row is 30.
         Dim i As Integer = CType(Math.Ceiling(m_dtRecords.Rows.Count / rowspan
                                               ).ToString, Integer)
-        i = i - 1
+        If i > 0 Then i = i - 1
         pagerowstartcount = rowspan * i
         setContent()
         e.Handled = True
