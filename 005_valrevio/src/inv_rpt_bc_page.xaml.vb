@@ -238,7 +238,9 @@ Public Class CostCodesPage
         ' Grid row 0 holds the headers and row 1 the underline, so records start at row 2.
         Dim rowstart As Integer = 2 ' header
         '
-        For m_row = 0 To m_dtRecords.Rows.Count - 1
+        ' An empty list leaves the start at -1, so no rows are drawn.
+        If pagerowstartcount < 0 Then Exit Sub
+        For m_row = pagerowstartcount To pagerowendcount - 1
             ' COLOR ROWS
             If rowstart Mod 2 = 0 Then
                 dg1.Children.Add(RGrid.StackPanel(rowstart, 0, colspan))
