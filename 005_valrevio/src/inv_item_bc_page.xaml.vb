@@ -668,14 +668,20 @@ Partial Public Class ItemCostPage
             Dim cf As IOperations = ChannelFactoryOp.CreateChannel
             ' RecordID, UnitValue and Units are sent from the local row. The code and item
             ' arguments are left empty because an update changes only the values.
-            SaveOK = cf.CostCodesUpdate(m_dtRecords.Rows(i).Item("RecordID"), "", 0, m_dtRecords.Rows(i).Item("UnitValue"), m_dtRecords.Rows(i).Item("Units"), "update", My.Settings.UserID, m_UserS)
-            CType(cf, Channels.IChannel).Close()
+            Try
+                SaveOK = cf.CostCodesUpdate(m_dtRecords.Rows(i).Item("RecordID"), "", 0, m_dtRecords.Rows(i).Item("UnitValue"), m_dtRecords.Rows(i).Item("Units"), "update", My.Settings.UserID, m_UserS)
+                CType(cf, Channels.IChannel).Close()
+            Catch
+                CType(cf, Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             If SaveOK = 0 Then
                 txtCaptionText.Text = TrnFailedAtServer()
                 Return 0
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToUpdateRecord(Title), ex, False)
         End Try
 
@@ -829,8 +835,14 @@ Partial Public Class ItemCostPage
         Try
 
             Dim cf As IOperations = ChannelFactoryOp.CreateChannel
-            Dim SaveOK As Integer = cf.CostCodesUpdate(RecordID, "", 0, 0, 0, "delete", My.Settings.UserID, m_UserS)
-            CType(cf, Channels.IChannel).Close()
+            Dim SaveOK As Integer
+            Try
+                SaveOK = cf.CostCodesUpdate(RecordID, "", 0, 0, 0, "delete", My.Settings.UserID, m_UserS)
+                CType(cf, Channels.IChannel).Close()
+            Catch
+                CType(cf, Channels.IChannel).Abort()
+                Throw
+            End Try
 
             If SaveOK = 0 Then
                 txtCaptionText.Text = TrnFailedAtServer()
@@ -867,8 +879,14 @@ Partial Public Class ItemCostPage
             Dim cf As IOperations = ChannelFactoryOp.CreateChannel
             ' The server inserts with Units 1 and UnitValue 0 and returns the new RecordID. Any
             ' value of 0 or less is treated as failure.
-            Dim SaveOK As Long = cf.CostCodesUpdate(0, txtSelectedItem.Text, cmbCodes.SelectedValue, 0, 1, "insert", My.Settings.UserID, m_UserS)
-            CType(cf, Channels.IChannel).Close()
+            Dim SaveOK As Long
+            Try
+                SaveOK = cf.CostCodesUpdate(0, txtSelectedItem.Text, cmbCodes.SelectedValue, 0, 1, "insert", My.Settings.UserID, m_UserS)
+                CType(cf, Channels.IChannel).Close()
+            Catch
+                CType(cf, Channels.IChannel).Abort()
+                Throw
+            End Try
             Me.Cursor = Cursors.Arrow
             If SaveOK > 0 Then
                 txtCaptionText.Text = RecordSaved(dr.Item("Code"))
@@ -893,6 +911,7 @@ Partial Public Class ItemCostPage
                 Exit Sub
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToAddRecord(Title), ex, False)
         End Try
     End Sub
@@ -1174,8 +1193,13 @@ Partial Public Class ItemCostPage
             glDataRange.tillDate = tillDate
 
             Dim cf As IOperations = ChannelFactoryOp.CreateChannel
-            m_dtRecords = cf.rptloadPeriodBuildVarCostCodeDetail(0, itemno, glDataRange, My.Settings.UserID, m_UserS).Tables(0)
-            CType(cf, Channels.IChannel).Close()
+            Try
+                m_dtRecords = cf.rptloadPeriodBuildVarCostCodeDetail(0, itemno, glDataRange, My.Settings.UserID, m_UserS).Tables(0)
+                CType(cf, Channels.IChannel).Close()
+            Catch
+                CType(cf, Channels.IChannel).Abort()
+                Throw
+            End Try
 
             ' JobNoID is hidden from the column mapping but stays in the table, because the line
             ' link reads it.
@@ -1186,6 +1210,7 @@ Partial Public Class ItemCostPage
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(UnableToLoad(Title, "List"), ex, False)
         End Try
         ' The list is returned through m_dtRecords; the string result is always empty.
