@@ -206,8 +206,9 @@ Public Class PlantSetupPage
         End If
     End Sub
     Private Sub getHeader()
+        Dim pl As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             m_dtHdr = pl.PlantDetailsload(m_PlantID, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             ' Bindings are created in code only when a row came back. When no record is found the
@@ -231,6 +232,7 @@ Public Class PlantSetupPage
             readCustomerName()
 
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             WriteMsg(StringsE.UnableToLoad(Me.Title, "Header"), ex, False)
         End Try
     End Sub
@@ -474,13 +476,14 @@ Public Class PlantSetupPage
         ' The result is held as its numeric text. MessageBoxResult.OK is 1, so only OK goes on to
         ' delete.
         If CDbl(strx) = 1 Then
+            Dim pl As gartara.ICompany = Nothing
             Try
                 ' A plant that still has locations is never sent for deletion.
                 If m_dtHdr.Rows(0)("LocationsCount") > 0 Then
                     MessageBox.Show("Warehouse locations must be removed before deletion ", Title, MessageBoxButton.OK, MessageBoxImage.Asterisk)
                     Exit Sub
                 End If
-                Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+                pl = ChannelFactoryC.CreateChannel
                 pl.PlantDelete(m_PlantID, My.Settings.UserID, m_UserS)
                 CType(pl, IClientChannel).Close()
 
@@ -491,6 +494,7 @@ Public Class PlantSetupPage
                 m_dtHdr.AcceptChanges()
                 clearWarehouseIndexCaches()
             Catch ex As Exception
+                If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
                 Dim msg As String = Me.Title & " , Error - unable to delete record  "
                 WriteMsg(msg, ex, False)
             End Try
@@ -498,8 +502,9 @@ Public Class PlantSetupPage
     End Sub
     Private Sub btnSaveNew_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         If Validate() = False Then Exit Sub
+        Dim pl As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             ' The insert returns the new plant ID, or 0 on failure.
             m_PlantID = pl.WarehouseRecordInsert(txtAccountName.Text, txtArea.Text, CInt(cmbPlantType.SelectedValue), txtAdditionalDetails.Text, Convert.ToDecimal(txtLabourRate.Text), Convert.ToDecimal(txtExpenseRate.Text), Convert.ToInt32(txtConsignmentCustomerID.Text), My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
@@ -514,6 +519,7 @@ Public Class PlantSetupPage
             txtCaptionText.Text = Strings1.RecordSaved()
             clearWarehouseIndexCaches()
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - unable to insert new Record "
             WriteMsg(msg, ex, False)
         End Try
@@ -528,12 +534,13 @@ Public Class PlantSetupPage
         parent2.Navigate(selectPageForm)
     End Sub
     Private Sub Click_UpdateWarehouseRecord(sender As System.Object, e As System.Windows.RoutedEventArgs)
+        Dim pl As gartara.ICompany = Nothing
         Try
             Dim selRow As DataRowView
             selRow = dg1.SelectedItem
             Me.Cursor = System.Windows.Input.Cursors.Wait
             Dim LocationID As Long
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             ' The row's Update button works on the selected row. SelectedValue is the LocationID
             ' because loadlocations sets SelectedValuePath.
             LocationID = pl.ItemLocationUpdate(CInt(dg1.SelectedValue), selRow.Item("Location"), CInt(selRow.Item("LocationTypeID")), UpdateAction.Update, My.Settings.UserID, m_UserS)
@@ -547,12 +554,16 @@ Public Class PlantSetupPage
             txtCaptionText.Text = Strings1.RecordUpdated()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & "  Error - unable to update item - location "
             WriteMsg(msg, ex, False)
+        Finally
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
         End Try
     End Sub
 
     Private Sub Click_DeleteLocation(sender As System.Object, e As System.Windows.RoutedEventArgs)
+        Dim pl As gartara.ICompany = Nothing
         Try
             Dim selRow As DataRowView
             selRow = dg1.SelectedItem
@@ -564,7 +575,7 @@ Public Class PlantSetupPage
                 Exit Sub
             End If
             Me.Cursor = System.Windows.Input.Cursors.Wait
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             LocationID = pl.ItemLocationUpdate(CInt(selRow.Item("LocationID")), "", 0, UpdateAction.Delete, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
@@ -577,6 +588,8 @@ Public Class PlantSetupPage
             dtRecords.AcceptChanges()
             txtCaptionText.Text = Strings1.RecordDeleted()
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToDelete(Title), ex, False)
         End Try
     End Sub
@@ -617,8 +630,9 @@ Public Class PlantSetupPage
         e.Handled = True
     End Sub
     Private Sub loadlocations()
+        Dim pl As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             dtRecords = pl.PlantLocationsLoad(False, m_PlantID, My.Settings.UserID, m_UserS)
             ' The ID columns stay in the table for the row handlers. The grid defines its own
             ' columns, so they are not displayed.
@@ -630,6 +644,7 @@ Public Class PlantSetupPage
             CType(pl, IClientChannel).Close()
             txtCaptionText.Text = Strings1.RecordsFound(dg1.Items.Count)
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - Unable to load locations  "
             WriteMsg(msg, ex, False)
         End Try
@@ -722,8 +737,9 @@ Public Class PlantSetupPage
         If defaultPlantID <= 0 Then Return False
 
         Dim dt1 As New DataTable
+        Dim pl As gartara.ICompany = Nothing, p1 As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             dt1 = pl.ItemLocationVerify(ItemNumber, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             If dt1.Rows.Count = 0 Then
@@ -734,7 +750,7 @@ Public Class PlantSetupPage
                 If empty = False Then
                     Return False
                 Else
-                    Dim p1 As gartara.ICompany = ChannelFactoryC.CreateChannel
+                    p1 = ChannelFactoryC.CreateChannel
                     ' The pair is read again after the insert to get the row the server created.
                     dt1 = p1.ItemLocationVerify(ItemNumber, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
                     CType(p1, IClientChannel).Close()
@@ -753,6 +769,8 @@ Public Class PlantSetupPage
             End If
             txtCaptionText.Text = Strings1.RecordSaved(ItemNumber & "-" & defaultLocation)
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
+            If p1 IsNot Nothing Then CType(p1, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error  - unable to fill default locations "
             WriteMsg(msg, ex, False)
             Return False
