@@ -2031,6 +2031,8 @@ Partial Public Class InventoryCatalogPage
                 newkey2.SetValue("index", selectedIndex.ToString)
                 newkey2.SetValue("pricetype", cmbPriceType.SelectedIndex.ToString)
                 newkey2.Close()
+                newKey.Close()
+                swKey.Close()
             End If
         Catch
         End Try
