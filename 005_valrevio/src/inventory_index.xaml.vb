@@ -425,8 +425,13 @@ Partial Public Class InventoryCatalogPage
     Private Sub loadCategoryIndex(ByVal ParentCategoryID As Integer)
 
         Dim myOp As IOperations = ChannelFactoryOp.CreateChannel
-        dtCategory = myOp.CategoryBranchLoad(0, My.Settings.UserID, m_UserS).Tables(0)
-        myOp.Close()
+        Try
+            dtCategory = myOp.CategoryBranchLoad(0, My.Settings.UserID, m_UserS).Tables(0)
+            myOp.Close()
+        Catch
+            CType(myOp, ICommunicationObject).Abort()
+            Throw
+        End Try
         '********************************************************************
         '   BuildTree datatable, dtTree
         '********************************************************************
@@ -1124,10 +1129,11 @@ Partial Public Class InventoryCatalogPage
     Private Function updateCategory(ByVal ParentCategoryID As Integer, ByVal CategoryID As Integer, ByVal Category As String, ByVal updateAction As String) As Integer
 
         Dim result As Integer = 99
+        Dim channelOp As IOperations = Nothing
 
         Try
 
-            Dim channelOp As IOperations = ChannelFactoryOp.CreateChannel()
+            channelOp = ChannelFactoryOp.CreateChannel()
             result = channelOp.CategoryUpdateAction(ParentCategoryID, CategoryID, Category, updateAction, My.Settings.UserID, m_UserS)
             channelOp.Close()
             purgeCacheOnUpdate = True
@@ -1137,6 +1143,7 @@ Partial Public Class InventoryCatalogPage
             End If
 
         Catch ex As Exception
+            If channelOp IsNot Nothing Then CType(channelOp, ICommunicationObject).Abort()
             result = 0
             Dim msg As String = Me.Title + " Unable to update category."
             ErrorLog.WriteMsg(msg, ex, False)
@@ -1183,6 +1190,7 @@ Partial Public Class InventoryCatalogPage
     '   Load record set - No category table
     '----------------------------------------------------
     Private Sub loadInvBasicList(ByVal itemno As String)
+        Dim channelOp As IOperations = Nothing
 
         Try
 
@@ -1193,7 +1201,7 @@ Partial Public Class InventoryCatalogPage
             pagerowstartcount = 0
             pagerowendcount = 0
             Cursor = Cursors.Wait
-            Dim channelOp As IOperations = ChannelFactoryOp.CreateChannel()
+            channelOp = ChannelFactoryOp.CreateChannel()
             m_dtRecords = channelOp.ItemListBasic(x, itemno, My.Settings.UserID, m_UserS)
             ' CategoryID stays in the table but is hidden from the grid and from prints;
             ' getSelectedCategory reads it after an item search.
@@ -1208,6 +1216,8 @@ Partial Public Class InventoryCatalogPage
             setContent()
 
         Catch ex As Exception
+            If channelOp IsNot Nothing Then CType(channelOp, ICommunicationObject).Abort()
+            Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
         End Try
 
@@ -1217,6 +1227,7 @@ Partial Public Class InventoryCatalogPage
     '   Load record set - Catalog table
     '----------------------------------------------------
     Private Sub loadCategoryList(ByVal itemno As String)
+        Dim channelOp As IOperations = Nothing
 
         Try
             Dim x As Integer = 0
@@ -1225,7 +1236,7 @@ Partial Public Class InventoryCatalogPage
             pagerowstartcount = 0
             pagerowendcount = 0
             Cursor = Cursors.Wait
-            Dim channelOp As IOperations = ChannelFactoryOp.CreateChannel()
+            channelOp = ChannelFactoryOp.CreateChannel()
             m_dtRecords = channelOp.CatPriceList(x, cmbPriceType.SelectedValue(), itemno, My.Settings.UserID, m_UserS)
             channelOp.Close()
             m_dtRecords.Columns("CategoryID").ColumnMapping = MappingType.Hidden
@@ -1240,6 +1251,8 @@ Partial Public Class InventoryCatalogPage
             End If
 
         Catch ex As Exception
+            If channelOp IsNot Nothing Then CType(channelOp, ICommunicationObject).Abort()
+            Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
         End Try
 
