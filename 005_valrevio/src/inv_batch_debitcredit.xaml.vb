@@ -599,7 +599,9 @@ Partial Public Class StockBatchPage
         ' Any reload re-enables Save and recomputes the total, starting a new preview.
         reset()
 
-        dtRecords.Columns("LastUpdated").ColumnMapping = MappingType.Hidden
+        If dtRecords.Columns.Contains("LastUpdated") Then
+            dtRecords.Columns("LastUpdated").ColumnMapping = MappingType.Hidden
+        End If
         setContent(True)
     End Sub
 
@@ -985,7 +987,8 @@ Partial Public Class StockBatchPage
                 getTotalValue()
             End If
             txt.BorderThickness = New System.Windows.Thickness(0)
-        ElseIf newValue < 0 Then
+        ElseIf newValue < 0 OrElse txt.Text.Trim <> "" AndAlso
+                Not isWholeNumber.TryParsePlusZero(txt.Text, newValue) Then
             txt.Background = Brushes.Yellow
             txt.ToolTip = "Value must be a number"
         Else
@@ -1279,8 +1282,9 @@ Partial Public Class StockBatchPage
         ' Delete followed by AcceptChanges removes the row from Rows at once, so every later
         ' row drops one index. The redraw at the end rebuilds every Tag from the new indexes,
         ' and older Tags must not be used after this.
-        dtRecords.Rows(rowid).Delete()
-        dtRecords.Rows(rowid).AcceptChanges()
+        Dim dr As DataRow = dtRecords.Rows(rowid)
+        dr.Delete()
+        If dr.RowState = DataRowState.Deleted Then dr.AcceptChanges()
 
         dg1.Children.RemoveAt(rowid + 2)
 
@@ -1300,6 +1304,7 @@ Partial Public Class StockBatchPage
 
     Private Function LoadFilteredReport(ByVal rpt As StockReport) As Boolean
 
+        Dim pc As ICompany = Nothing
         Try
             Dim isDebit As Boolean = False
 
@@ -1316,7 +1321,7 @@ Partial Public Class StockBatchPage
 
             Me.Cursor = Cursors.Wait
 
-            Dim pc As ICompany = ChannelFactoryC.CreateChannel
+            pc = ChannelFactoryC.CreateChannel
             dtRecords = pc.StockLocationsRpt("", rpt, id, isDebit, My.Settings.UserID, m_UserS)
             CType(pc, IClientChannel).Close()
 
@@ -1324,6 +1329,8 @@ Partial Public Class StockBatchPage
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            If pc IsNot Nothing Then CType(pc, IClientChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "List"), ex, False)
             Return False
         End Try
@@ -1351,6 +1358,7 @@ Partial Public Class StockBatchPage
     End Sub
 
     Private Function LoadLocationsbyItemNumber(ByVal itemNo As String) As Boolean
+        Dim pc As ICompany = Nothing
         Try
 
             Dim m_isDebit As Boolean = False
@@ -1360,7 +1368,7 @@ Partial Public Class StockBatchPage
             End If
 
             Dim itemdt As New DataTable
-            Dim pc As ICompany = ChannelFactoryC.CreateChannel
+            pc = ChannelFactoryC.CreateChannel
             itemdt = pc.StockLocationsRpt(itemNo, StockReport.RI_ItemIndex, 0, m_isDebit, My.Settings.UserID, m_UserS)
             CType(pc, IClientChannel).Close()
 
@@ -1377,6 +1385,7 @@ Partial Public Class StockBatchPage
             Next
 
         Catch ex As Exception
+            If pc IsNot Nothing Then CType(pc, IClientChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "List"), ex, False)
             Return False
         End Try
@@ -1689,6 +1698,7 @@ Partial Public Class StockBatchPage
 
     Private Function validate() As Boolean
 
+        Dim pc As ICompany = Nothing
         Try
 
             ' An empty table returns False without any message.
@@ -1705,7 +1715,7 @@ Partial Public Class StockBatchPage
             ' matched by warehouse name.
             dvWh.Sort = "Name"
 
-            Dim pc As ICompany = ChannelFactoryC.CreateChannel
+            pc = ChannelFactoryC.CreateChannel
 
             Dim dtTable As New DataTable
             dtTable.MinimumCapacity = 1
@@ -1857,6 +1867,8 @@ Partial Public Class StockBatchPage
             End If
 
         Catch ex As Exception
+            If pc IsNot Nothing Then CType(pc, IClientChannel).Abort()
+            Me.Cursor = Cursors.Arrow
             ErrorLog.WriteMsg(StringsE.UnableToValidate(Title), ex, False)
             Return False
         End Try
@@ -1912,8 +1924,9 @@ Partial Public Class StockBatchPage
             Else
                 ' Zero-quantity rows are dropped from dtRecords itself, not only from the copy
                 ' sent, so the grid shows only the saved lines afterwards.
-                dtRecords.Rows(i).Delete()
-                dtRecords.Rows(i).AcceptChanges()
+                Dim dr As DataRow = dtRecords.Rows(i)
+                dr.Delete()
+                If dr.RowState = DataRowState.Deleted Then dr.AcceptChanges()
             End If
         Next
 
@@ -2194,7 +2207,7 @@ Partial Public Class StockBatchPage
             pg1.Graphics.Brush = New System.Drawing.SolidBrush(System.Drawing.Color.Black)
 
             If DebitCredit = "Debit" And cmbBranchName.SelectedIndex > 0 Then
-                pg1.Graphics.DrawString(30, 150, "Branch: " & cmbBranchName.SelectedItem.ToString)
+                pg1.Graphics.DrawString(30, 140, "Branch: " & cmbBranchName.SelectedItem.ToString)
                 pg1.Graphics.DrawString(30, 150, "Type: " & cmbTransaction.SelectedItem.ToString)
             End If
 
@@ -2470,6 +2483,7 @@ Partial Public Class StockBatchPage
         ' With preview off, the table is cleared before writing, so the file keeps only the
         ' schema and no rows come back. readData runs only when preview is checked.
         If chkPreview.IsChecked = False Then dtRecords.Clear()
+        If dtRecords.TableName = "" Then dtRecords.TableName = "nodata"
         dtRecords.WriteXml(filepaths.LocalUserProgramData() & "\stock_" & m_DebitCredit.ToLower & ".xml", System.Data.XmlWriteMode.WriteSchema)
     End Sub
 
@@ -2539,6 +2553,8 @@ Partial Public Class StockBatchPage
                     regKey.SetValue("brindex", cmbBranchName.SelectedIndex.ToString)
                 End If
                 regKey.Close()
+                regSpar.Close()
+                regCU.Close()
             End If
         Catch
 

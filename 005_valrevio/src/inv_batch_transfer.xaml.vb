@@ -361,7 +361,7 @@ Public Class BatchTransferPage
                     dt = client.ItemLocationVerify(r("ItemNumber").ToString, defaultLocation, defaultPlantID, 0, My.Settings.UserID, globals1.m_UserS).Copy
                     If dt.Rows.Count = 0 Then
                         Dim b As Boolean = UpdateFunctions.InsertNewLocationRecord(defaultPlantID, r("ItemNumber").ToString, defaultLocation, LocTypeID, 0, 0D)
-                        If Not b Then MessageBox.Show("Unable to add new location record for: " & r("ItemNumber").ToString, Title, MessageBoxButton.OK) : Return False
+                        If Not b Then MessageBox.Show("Unable to add new location record for: " & r("ItemNumber").ToString, Title, MessageBoxButton.OK) : CType(client, System.ServiceModel.ICommunicationObject).Close() : Return False
                         dt = client.ItemLocationVerify(r("ItemNumber").ToString, defaultLocation, defaultPlantID, 0, My.Settings.UserID, globals1.m_UserS).Copy
                     End If
                     ' The target is assigned only when exactly one location record matches.
@@ -1178,12 +1178,14 @@ Public Class BatchTransferPage
     End Sub
 
     Private Sub btnPreviousDay_Click(sender As Object, e As RoutedEventArgs)
-        ' Needs a selected date, which Page_Loaded sets. Changing the date reloads through
-        ' SelectedDateChanged.
+        ' With the picker cleared by the user there is no date to step from, and the click does
+        ' nothing. Changing the date reloads through SelectedDateChanged.
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return
         DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(-1)
     End Sub
 
     Private Sub btnNextDay_Click(sender As Object, e As RoutedEventArgs)
+        If Not DatePickerTransaction.SelectedDate.HasValue Then Return
         DatePickerTransaction.SelectedDate = DatePickerTransaction.SelectedDate.Value.AddDays(1)
     End Sub
 #End Region
@@ -1199,6 +1201,7 @@ Public Class BatchTransferPage
                 Dim client As gartara.ICompany = globals1.ChannelFactoryC.CreateChannel()
                 Dim dt As New DataTable
                 dt = client.ItemDefaultLocationLoad(dtRecords.Rows(i)("ItemNumber"), My.Settings.UserID, globals1.m_UserS)
+                CType(client, System.ServiceModel.ICommunicationObject).Close()
                 ' Rows without a default location keep their current target.
                 If dt.Rows.Count > 0 Then
                     dtRecords.Rows(i).ClearErrors()
@@ -1514,6 +1517,8 @@ Public Class BatchTransferPage
                 regKeyAppRoots.SetValue("itemadditive", chkItemAdditive.IsChecked.ToString)
                 regKeyAppRoots.SetValue("reference", txtReference.Text)
                 regKeyAppRoots.Close()
+                regSoftwareKey.Close()
+                regKey.Close()
 
             End If
         Catch ex As Exception
@@ -1526,6 +1531,7 @@ Public Class BatchTransferPage
         If chkPreview.IsChecked = b Then dtRecords.Clear()
 
         ' The schema is written so readData can rebuild the column types.
+        If dtRecords.TableName = "" Then dtRecords.TableName = "nodata"
         dtRecords.WriteXml(filepaths.LocalUserProgramData() & "\stock_transfer.xml", XmlWriteMode.WriteSchema)
 
     End Sub

@@ -206,8 +206,9 @@ Public Class PlantSetupPage
         End If
     End Sub
     Private Sub getHeader()
+        Dim pl As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             m_dtHdr = pl.PlantDetailsload(m_PlantID, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             ' Bindings are created in code only when a row came back. When no record is found the
@@ -231,6 +232,7 @@ Public Class PlantSetupPage
             readCustomerName()
 
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             WriteMsg(StringsE.UnableToLoad(Me.Title, "Header"), ex, False)
         End Try
     End Sub
@@ -387,10 +389,11 @@ Public Class PlantSetupPage
 
     Private Sub btnUpdate_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         If Validate() = False Then Exit Sub
+        Dim pl As gartara.ICompany = Nothing
         Try
             Me.Cursor = System.Windows.Input.Cursors.Wait
             Dim PlantID As Integer
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             ' Validate has already replaced empty rates and a non-numeric customer ID with "0", so
             ' these conversions get numeric text.
             PlantID = pl.PlantDetailsUpdate(m_PlantID, txtAccountName.Text, txtArea.Text, CInt(cmbPlantType.SelectedValue), txtAdditionalDetails.Text, Convert.ToDecimal(txtLabourRate.Text), Convert.ToDecimal(txtExpenseRate.Text), Convert.ToInt32(txtConsignmentCustomerID.Text), My.Settings.UserID, m_UserS)
@@ -410,8 +413,11 @@ Public Class PlantSetupPage
             clearWarehouseIndexCaches()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - unable to update details "
             WriteMsg(msg, ex, False)
+        Finally
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
         End Try
     End Sub
     ''' <summary>
@@ -470,13 +476,14 @@ Public Class PlantSetupPage
         ' The result is held as its numeric text. MessageBoxResult.OK is 1, so only OK goes on to
         ' delete.
         If CDbl(strx) = 1 Then
+            Dim pl As gartara.ICompany = Nothing
             Try
                 ' A plant that still has locations is never sent for deletion.
                 If m_dtHdr.Rows(0)("LocationsCount") > 0 Then
                     MessageBox.Show("Warehouse locations must be removed before deletion ", Title, MessageBoxButton.OK, MessageBoxImage.Asterisk)
                     Exit Sub
                 End If
-                Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+                pl = ChannelFactoryC.CreateChannel
                 pl.PlantDelete(m_PlantID, My.Settings.UserID, m_UserS)
                 CType(pl, IClientChannel).Close()
 
@@ -487,6 +494,7 @@ Public Class PlantSetupPage
                 m_dtHdr.AcceptChanges()
                 clearWarehouseIndexCaches()
             Catch ex As Exception
+                If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
                 Dim msg As String = Me.Title & " , Error - unable to delete record  "
                 WriteMsg(msg, ex, False)
             End Try
@@ -494,8 +502,9 @@ Public Class PlantSetupPage
     End Sub
     Private Sub btnSaveNew_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         If Validate() = False Then Exit Sub
+        Dim pl As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             ' The insert returns the new plant ID, or 0 on failure.
             m_PlantID = pl.WarehouseRecordInsert(txtAccountName.Text, txtArea.Text, CInt(cmbPlantType.SelectedValue), txtAdditionalDetails.Text, Convert.ToDecimal(txtLabourRate.Text), Convert.ToDecimal(txtExpenseRate.Text), Convert.ToInt32(txtConsignmentCustomerID.Text), My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
@@ -510,6 +519,7 @@ Public Class PlantSetupPage
             txtCaptionText.Text = Strings1.RecordSaved()
             clearWarehouseIndexCaches()
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - unable to insert new Record "
             WriteMsg(msg, ex, False)
         End Try
@@ -524,12 +534,13 @@ Public Class PlantSetupPage
         parent2.Navigate(selectPageForm)
     End Sub
     Private Sub Click_UpdateWarehouseRecord(sender As System.Object, e As System.Windows.RoutedEventArgs)
+        Dim pl As gartara.ICompany = Nothing
         Try
             Dim selRow As DataRowView
             selRow = dg1.SelectedItem
             Me.Cursor = System.Windows.Input.Cursors.Wait
             Dim LocationID As Long
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             ' The row's Update button works on the selected row. SelectedValue is the LocationID
             ' because loadlocations sets SelectedValuePath.
             LocationID = pl.ItemLocationUpdate(CInt(dg1.SelectedValue), selRow.Item("Location"), CInt(selRow.Item("LocationTypeID")), UpdateAction.Update, My.Settings.UserID, m_UserS)
@@ -543,12 +554,16 @@ Public Class PlantSetupPage
             txtCaptionText.Text = Strings1.RecordUpdated()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & "  Error - unable to update item - location "
             WriteMsg(msg, ex, False)
+        Finally
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
         End Try
     End Sub
 
     Private Sub Click_DeleteLocation(sender As System.Object, e As System.Windows.RoutedEventArgs)
+        Dim pl As gartara.ICompany = Nothing
         Try
             Dim selRow As DataRowView
             selRow = dg1.SelectedItem
@@ -560,7 +575,7 @@ Public Class PlantSetupPage
                 Exit Sub
             End If
             Me.Cursor = System.Windows.Input.Cursors.Wait
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             LocationID = pl.ItemLocationUpdate(CInt(selRow.Item("LocationID")), "", 0, UpdateAction.Delete, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             Me.Cursor = System.Windows.Input.Cursors.Arrow
@@ -573,6 +588,8 @@ Public Class PlantSetupPage
             dtRecords.AcceptChanges()
             txtCaptionText.Text = Strings1.RecordDeleted()
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
+            Me.Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToDelete(Title), ex, False)
         End Try
     End Sub
@@ -613,8 +630,9 @@ Public Class PlantSetupPage
         e.Handled = True
     End Sub
     Private Sub loadlocations()
+        Dim pl As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             dtRecords = pl.PlantLocationsLoad(False, m_PlantID, My.Settings.UserID, m_UserS)
             ' The ID columns stay in the table for the row handlers. The grid defines its own
             ' columns, so they are not displayed.
@@ -626,6 +644,7 @@ Public Class PlantSetupPage
             CType(pl, IClientChannel).Close()
             txtCaptionText.Text = Strings1.RecordsFound(dg1.Items.Count)
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - Unable to load locations  "
             WriteMsg(msg, ex, False)
         End Try
@@ -667,7 +686,10 @@ Public Class PlantSetupPage
         ' The search form is a Windows Forms dialog, so its result is compared with the Windows
         ' Forms DialogResult.
         If win.DialogResult = System.Windows.Forms.DialogResult.OK Then
-            If validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID) = False Then Exit Sub
+            If validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID) = False Then
+                win.Dispose()
+                Exit Sub
+            End If
         End If
         win.Dispose()
     End Sub
@@ -715,8 +737,9 @@ Public Class PlantSetupPage
         If defaultPlantID <= 0 Then Return False
 
         Dim dt1 As New DataTable
+        Dim pl As gartara.ICompany = Nothing, p1 As gartara.ICompany = Nothing
         Try
-            Dim pl As gartara.ICompany = ChannelFactoryC.CreateChannel
+            pl = ChannelFactoryC.CreateChannel
             dt1 = pl.ItemLocationVerify(ItemNumber, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             If dt1.Rows.Count = 0 Then
@@ -727,7 +750,7 @@ Public Class PlantSetupPage
                 If empty = False Then
                     Return False
                 Else
-                    Dim p1 As gartara.ICompany = ChannelFactoryC.CreateChannel
+                    p1 = ChannelFactoryC.CreateChannel
                     ' The pair is read again after the insert to get the row the server created.
                     dt1 = p1.ItemLocationVerify(ItemNumber, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
                     CType(p1, IClientChannel).Close()
@@ -741,11 +764,13 @@ Public Class PlantSetupPage
             If dt1.Rows.Count = 1 Then
                 Dim type As String = "INV"
                 If m_typeID = 3 Then type = "EXT"
-                NewItemEntry(ItemNumber, ItemDesc, CInt(dt1.Rows(0).Item("LocationTypeID")), txtDefaultLocation.Text, type, 0)
+                NewItemEntry(ItemNumber, ItemDesc, CInt(dt1.Rows(0).Item("LocationID")), txtDefaultLocation.Text, type, 0)
 
             End If
             txtCaptionText.Text = Strings1.RecordSaved(ItemNumber & "-" & defaultLocation)
         Catch ex As Exception
+            If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
+            If p1 IsNot Nothing Then CType(p1, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error  - unable to fill default locations "
             WriteMsg(msg, ex, False)
             Return False
@@ -777,6 +802,8 @@ Public Class PlantSetupPage
                     Dim Key2 As Microsoft.Win32.RegistryKey = Key1.CreateSubKey(Me.Name)
                     Key2.SetValue("type", cmbPlantType.SelectedIndex.ToString)
                     Key2.Close()
+                    Key1.Close()
+                    Software.Close()
                 End If
             Catch ex As Exception
             End Try

@@ -109,16 +109,23 @@ Public Class inv_serial_locations_dlg
         End If
     End Sub
     Private Function getLocationHeader() As DataTable
-        Dim LocationHeader As DataTable
+        Dim LocationHeader As New DataTable
         Dim client = ChannelFactoryC.CreateChannel()
         ' Only the location ID is passed with a value; the other key arguments are empty or zero.
-        LocationHeader = client.ItemLocationVerify("", "", 0, m_LocationID, My.Settings.UserID, m_UserS)
-        DirectCast(client, ServiceModel.ICommunicationObject).Close()
+        Try
+            LocationHeader = client.ItemLocationVerify("", "", 0, m_LocationID, My.Settings.UserID, m_UserS)
+            DirectCast(client, ServiceModel.ICommunicationObject).Close()
+        Catch ex As Exception
+            DirectCast(client, ServiceModel.ICommunicationObject).Abort()
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Locations"), ex, False)
+        End Try
         Return LocationHeader
     End Function
     Private Sub loadLocs()
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             Dim client = ChannelFactoryOp.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
 
             ' dtLoc is replaced on every load, so ItemsSource is assigned again below.
             dtLoc = client.SerialHeaderbyLocation(0, m_ItemNumber, 34, My.Settings.UserID, m_UserS).Copy
@@ -138,6 +145,7 @@ Public Class inv_serial_locations_dlg
 
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title, "Locations"), ex, False)
         End Try
     End Sub
@@ -155,6 +163,7 @@ Public Class inv_serial_locations_dlg
         UpdatePickStatus(isPicked)
     End Sub
     Private Sub UpdatePickStatus(isPicked As Boolean)
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             Dim intPick As Integer = 0
             ' The server takes the pick flag as 1 or 0.
@@ -164,15 +173,23 @@ Public Class inv_serial_locations_dlg
             Dim n As Integer
             Me.Cursor = Cursors.Wait
             Dim client = ChannelFactoryOp.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
             n = client.SerialHeaderUpdate(SerialID, 0, "", "", intPick, "update_pickstatus", My.Settings.UserID, m_UserS)
             DirectCast(client, ServiceModel.ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
-            dtLoc.Rows(i)("OnPick") = isPicked
-            dtLoc.AcceptChanges()
+            If n > 0 Then
+                dtLoc.Rows(i)("OnPick") = isPicked
+                dtLoc.AcceptChanges()
+            Else
+                lv1.Items.Refresh()
+                lblCaptionText.Text = StringsE.TrnFailedAtServer()
+            End If
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             Dim strCaption As String = Me.Title & " , Error  - unable to update location  "
             ErrorLog.WriteMsg(strCaption, ex, False)
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -252,10 +269,12 @@ Public Class inv_serial_locations_dlg
 
     Private Sub btngetSerialNo_Click(sender As Object, e As RoutedEventArgs)
 
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             Me.Cursor = Cursors.Wait
 
             Dim client = ChannelFactoryC.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
             txtSerialNo.Text = client.SerialNoGetNextSystem(My.Settings.AccountID, False, My.Settings.UserID, m_UserS)
             DirectCast(client, ServiceModel.ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
@@ -264,8 +283,10 @@ Public Class inv_serial_locations_dlg
             insertSerialNo()
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             Dim strCaption As String = Me.Title & " , Error  - unable to get no "
             ErrorLog.WriteMsg(strCaption, ex, False)
+            Me.Cursor = Cursors.Arrow
         End Try
 
     End Sub
@@ -289,6 +310,7 @@ Public Class inv_serial_locations_dlg
 
     End Function
     Private Sub insertSerialNo()
+        Dim comm As ServiceModel.ICommunicationObject = Nothing
         Try
             ' Clears the highlight left by an earlier failed attempt.
             txtSerialNo.Background = Brushes.White
@@ -310,6 +332,7 @@ Public Class inv_serial_locations_dlg
             Dim intRowsAffected As Integer
 
             Dim client = ChannelFactoryOp.CreateChannel()
+            comm = DirectCast(client, ServiceModel.ICommunicationObject)
 
 
             intRowsAffected = client.SerialHeaderUpdate(0, m_LocationID, m_ItemNumber, txtSerialNo.Text, 34, "insert", My.Settings.UserID, m_UserS)
@@ -339,6 +362,7 @@ Public Class inv_serial_locations_dlg
             End If
 
         Catch ex As Exception
+            If comm IsNot Nothing Then comm.Abort()
             Dim strCaption As String = Me.Title & " , Error  - unable to get no "
             ErrorLog.WriteMsg(strCaption, ex, False)
         End Try
@@ -380,6 +404,7 @@ Public Class inv_serial_locations_dlg
 
         Dim dr = LocDlg.ShowDialog()
         If (dr.GetValueOrDefault() = True) Then
+            Dim comm As ServiceModel.ICommunicationObject = Nothing
             Try
                 Dim serialRowID As Integer
                 serialRowID = dtLoc.Rows(selRow)("SerialID")
@@ -387,21 +412,28 @@ Public Class inv_serial_locations_dlg
                 Me.Cursor = Cursors.Wait
                 Dim rowsAffected As Integer
                 Dim client = ChannelFactoryOp.CreateChannel()
+                comm = DirectCast(client, ServiceModel.ICommunicationObject)
 
                 rowsAffected = client.SerialHeaderUpdate(serialRowID, LocDlg.returnStockLocationID, "", "", 0, "update_serial_location", My.Settings.UserID, m_UserS)
 
                 DirectCast(client, ServiceModel.ICommunicationObject).Close()
                 Me.Cursor = Cursors.Arrow
-                ' Moving a unit changes which location checkifStockAvailable counts it against.
-                dtLoc.Rows(selRow)("LocationID") = LocDlg.returnStockLocationID
-                dtLoc.Rows(selRow)("Location") = LocDlg.returnLoc
-                dtLoc.Rows(selRow)("Warehouse") = LocDlg.returnWarehouse
+                If rowsAffected > 0 Then
+                    ' Moving a unit changes which location checkifStockAvailable counts it against.
+                    dtLoc.Rows(selRow)("LocationID") = LocDlg.returnStockLocationID
+                    dtLoc.Rows(selRow)("Location") = LocDlg.returnLoc
+                    dtLoc.Rows(selRow)("Warehouse") = LocDlg.returnWarehouse
 
-                dtLoc.AcceptChanges()
+                    dtLoc.AcceptChanges()
+                Else
+                    lblCaptionText.Text = StringsE.TrnFailedAtServer()
+                End If
 
             Catch ex As Exception
+                If comm IsNot Nothing Then comm.Abort()
                 Dim strCaption As String = Me.Title & " , Error  - unable to update location  "
                 ErrorLog.WriteMsg(strCaption, ex, False)
+                Me.Cursor = Cursors.Arrow
 
             End Try
         Else : lblCaptionText.Text = StringsE.TrnFailedAtServer()

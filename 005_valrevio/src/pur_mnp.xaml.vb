@@ -43,7 +43,7 @@ Partial Public Class PurchasingMenuPage
             rk.Close()
         End If
 
-        Me.DatePickerTransaction.SelectedDate = Now.ToString(settings.getDisplayDateformat)
+        Me.DatePickerTransaction.SelectedDate = Now.Date
         Me.txtActivitySummary.Text = "Activity "
 
         statBarSettings()
@@ -164,11 +164,13 @@ Partial Public Class PurchasingMenuPage
     Private Function loadActivitySummary() As Boolean
         Dim gl As New serviceDataContracts.glData
         If Not ActivitySummaryPage3.newDay(DatePickerTransaction, gl, fromDatePrev, tillDatePrev) Then Return DatePickerTransaction.SelectedDate.HasValue
+        Dim op As IOperations = Nothing
         Try
-            Dim op As IOperations = ChannelFactoryOp.CreateChannel
+            op = ChannelFactoryOp.CreateChannel
             dsRecords = op.SupplierActivitySummary(gl, 0, If(chkDisplayReceivingActivity.IsChecked, "su_receiving", "su_printed"), My.Settings.UserID, m_UserS)
             CType(op, System.ServiceModel.ICommunicationObject).Close()
         Catch ex As Exception
+            If op IsNot Nothing Then CType(op, System.ServiceModel.ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title), ex, False)
             Return False
         End Try
@@ -242,6 +244,7 @@ Partial Public Class PurchasingMenuPage
 
         chart1.HorizontalAlignment = System.Windows.HorizontalAlignment.Stretch
 
+        RemoveHandler chart1.BarClickHandler, AddressOf BarClickHandler
         AddHandler chart1.BarClickHandler, AddressOf BarClickHandler
         chart1.Generate()
     End Sub
@@ -390,6 +393,8 @@ Partial Public Class PurchasingMenuPage
                 Dim rk4 As RegistryKey = rk3.CreateSubKey(Me.Name)
                 rk4.SetValue("receiving", Me.chkDisplayReceivingActivity.IsChecked.ToString)
                 rk4.Close()
+                rk3.Close()
+                rk2.Close()
             End If
         Catch ex As Exception
         End Try

@@ -630,13 +630,19 @@ End Sub
             Dim c1 As IAccounts = valrevio.globals4.ChannelFactoryA.CreateChannel
             ' The fourth argument is True in weekly mode and False in six-month mode. The service
             ' result replaces the table emptied just above.
-            dtChartData = c1.jrTrendsload(gl, Journal, 0, Not Me.chk6Months.IsChecked, My.Settings.UserID, globals1.m_UserS)
+            Try
+                dtChartData = c1.jrTrendsload(gl, Journal, 0, Not Me.chk6Months.IsChecked, My.Settings.UserID, globals1.m_UserS)
+            Catch
+                CType(c1, IChannel).Abort()
+                Throw
+            End Try
             ' The channel is created per call from the shared factory and closed once the result
             ' is in.
             CType(c1, IChannel).Close()
             Me.Cursor = Cursors.Arrow
             Return True
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
             Return False
@@ -1006,6 +1012,7 @@ End Sub
             txtChartSubTitle.Text = txtChartSubTitle.Text & "     Printed: " & Now.ToString(settings.getDisplayDateformat) & "   " & my.MySettings.Default.AccountName
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1119,6 +1126,7 @@ End Sub
             txtChartSubTitle.Text = txtChartSubTitle.Text & "     Printed: " & Now.ToString(settings.getDisplayDateformat) & "   " & my.MySettings.Default.AccountName
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1447,6 +1455,7 @@ End Sub
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1524,6 +1533,7 @@ End Sub
             Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1540,6 +1550,7 @@ End Sub
     ''' dtChartData keeps its previous table.
     ''' </summary>
     Private Sub loadChartDataBank(ByVal gl As glData)
+        Dim s1 As IAccounts = Nothing
         Try
             Me.Cursor = Cursors.Wait
             Me.chart1.Series.Clear()
@@ -1547,7 +1558,7 @@ End Sub
 
             Dim bParIn As Boolean = True
             Dim bParOut As Boolean = True
-            Dim s1 As IAccounts = valrevio.globals4.ChannelFactoryA.CreateChannel
+            s1 = valrevio.globals4.ChannelFactoryA.CreateChannel
             If cmbMainFilter.SelectedIndex = 0 Then
                 dtChartData = s1.bankTrendsload(1, gl, Not Me.chk6Months.IsChecked, My.Settings.UserID, globals1.m_UserS)
             ElseIf cmbMainFilter.SelectedIndex = 1 Then
@@ -1618,6 +1629,8 @@ End Sub
             txtChartSubTitle.Text = txtChartSubTitle.Text & "     Printed: " & Now.ToString(settings.getDisplayDateformat) & "   " & my.MySettings.Default.AccountName
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If s1 IsNot Nothing Then CType(s1, IChannel).Abort()
             Dim s As String = Me.Title & ",  Error - unable to load chart data"
             ErrorLog.WriteMsg(s, ex, False)
         End Try
@@ -1664,6 +1677,8 @@ End Sub
             rk.SetValue("month", Me.chk6Months.IsChecked.ToString)
             rk.SetValue("mainfilter", Me.cmbMainFilter.SelectedIndex.ToString)
             rk.Close()
+            rk2.Close()
+            rk1.Close()
         Catch ex As Exception
 
         End Try

@@ -518,6 +518,7 @@ Partial Public Class ReportPage
     ''' </summary>
     Private Sub dgv_CellContentClick(sender As Object, e As Global.System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
 
+        If e.RowIndex < 0 Then Exit Sub
         If m_rpt = ReportEnums.ReportKind.PurchasingTotalsInBaseCurrency Then
             If dgv1.Columns(e.ColumnIndex).Name = "NoteNo" Then
                 Dim ns As NavigationService = NavigationService.GetNavigationService(Me)
@@ -725,6 +726,7 @@ Partial Public Class ReportPage
                 If dgv1.Rows(i).Cells("ContractNo").Value <> "" Then
                     gotcontracts = True
                 End If
+                UnitPr += dgv1.Rows(i).Cells("UnitPrice").Value * dgv1.Rows(i).Cells("Quantity").Value
             Next
 
             dgv1.Columns("ConversionRate").Visible = False
@@ -1655,6 +1657,8 @@ Partial Public Class ReportPage
                 rk1 = regKey.CreateSubKey(Me.Name + "_" + CInt(m_rpt).ToString)
                 rk1.SetValue("month", chkMonthInterval.IsChecked.ToString)
                 rk1.Close()
+                regKey.Close()
+                skey.Close()
             End If
 
         Catch ex As Exception

@@ -510,9 +510,10 @@ Partial Public Class RptNoDatesPage
         ElseIf m_rpt = ReportEnums.RptNoDates.CurrentBackOrdersReserved Then
             Dim strOk As String = MsgBox("Remove Reserved Stock at all Locations? ", MsgBoxStyle.OkCancel, Me.Title)
             If strOk = MsgBoxResult.Ok Then
+                Dim ic As IOperations = Nothing
                 Try
                     Cursor = System.Windows.Input.Cursors.Wait
-                    Dim ic As IOperations = ChannelFactoryOp.CreateChannel
+                    ic = ChannelFactoryOp.CreateChannel
                     Dim i = ic.ReservationUnReserveItem(m_key1, My.Settings.UserID, m_UserS)
                     '--- return: 0=failed, -1=duplicate attempted update, 1=record updated
                     CType(ic, IChannel).Close()
@@ -526,6 +527,8 @@ Partial Public Class RptNoDatesPage
                     Next
                     lblCaptionText.Text = RecordUpdated()
                 Catch ex As Exception
+                    If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+                    Cursor = System.Windows.Input.Cursors.Arrow
                     Dim strMsg As String = Title & "  Error - unable to removed reserved stock "
                     WriteMsg(strMsg, ex, False)
                 End Try
@@ -535,9 +538,10 @@ Partial Public Class RptNoDatesPage
             Dim strOk As String = MsgBox("Remove pick lines? ", MsgBoxStyle.OkCancel, Me.Title)
 
             If strOk = MsgBoxResult.Ok Then
+                Dim ic As IOperations = Nothing
                 Try
                     Cursor = System.Windows.Input.Cursors.Wait
-                    Dim ic As IOperations = ChannelFactoryOp.CreateChannel
+                    ic = ChannelFactoryOp.CreateChannel
                     Dim i = ic.ItemRemovePickLines("", m_key1, My.Settings.UserID, m_UserS)
                     '--- return: 0=failed, -1=duplicate attempted update, 1=record updated
                     CType(ic, IChannel).Close()
@@ -548,6 +552,8 @@ Partial Public Class RptNoDatesPage
                     End If
                     lblCaptionText.Text = RecordUpdated()
                 Catch ex As Exception
+                    If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+                    Cursor = System.Windows.Input.Cursors.Arrow
                     Dim strMsg As String = Title & "  Error - unable to removed pick lines "
                     WriteMsg(strMsg, ex, False)
                 End Try
@@ -560,6 +566,7 @@ Partial Public Class RptNoDatesPage
     Private Sub dgv_CellContentClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
 
 
+        If e.RowIndex < 0 Then Exit Sub
         If m_rpt = ReportEnums.RptNoDates.LocationsList Then
 
             If dgv1.Columns(e.ColumnIndex).Name = "LocationCode" Then
@@ -674,10 +681,11 @@ Partial Public Class RptNoDatesPage
 
 
     Private Sub getOrphanAssemblyChildOrdersDB()
+        Dim ic As IOperations = Nothing
         Try
             Cursor = System.Windows.Input.Cursors.Wait
 
-            Dim ic As IOperations = ChannelFactoryOp.CreateChannel
+            ic = ChannelFactoryOp.CreateChannel
             dgv1.DataSource = ic.rptProductionOrphanBackOrders(My.Settings.UserID, m_UserS).Copy
 
             CType(ic, IChannel).Close()
@@ -713,6 +721,8 @@ Partial Public Class RptNoDatesPage
             dgv1.Columns.Insert(3, dgvColCur)
 
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
@@ -1120,14 +1130,17 @@ Partial Public Class RptNoDatesPage
 
     Private Sub getCurrencyUpdatesDB()
 
+        Dim ic As ICompany = Nothing
         Try
             Cursor = System.Windows.Input.Cursors.Wait
-            Dim ic As ICompany = ChannelFactoryC.CreateChannel
+            ic = ChannelFactoryC.CreateChannel
             dgv1.DataSource = ic.CurrencyUpdatesLog(m_filterID, My.Settings.UserID, m_UserS).Tables(0)
             CType(ic, IChannel).Close()
             Cursor = System.Windows.Input.Cursors.Arrow
 
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
@@ -1136,6 +1149,7 @@ Partial Public Class RptNoDatesPage
 
     Private Sub getForeignCurrencyAccountsDB()
 
+        Dim ic As ICompany = Nothing
         Try
 
             Dim ds As New DataSet
@@ -1150,7 +1164,7 @@ Partial Public Class RptNoDatesPage
             dgv1.AutoGenerateColumns = False
             dgv1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
 
-            Dim ic As ICompany = ChannelFactoryC.CreateChannel
+            ic = ChannelFactoryC.CreateChannel
             ds = ic.CurrencyForeignAccountList(intType, m_filterID, My.Settings.UserID, m_UserS)
             CType(ic, IChannel).Close()
 
@@ -1230,6 +1244,8 @@ Partial Public Class RptNoDatesPage
             lblCaptionText.Text = RecordsFound(dgv1.Rows.Count)
             txtStock.Text = lblCaptionText.Text
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 
@@ -1237,6 +1253,7 @@ Partial Public Class RptNoDatesPage
 
     Private Sub getTaxLocationAccountListDB()
 
+        Dim ic As ICompany = Nothing
         Try
             Dim ds As New DataSet
             Dim intType As Integer
@@ -1251,7 +1268,7 @@ Partial Public Class RptNoDatesPage
             dgv1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
 
 
-            Dim ic As ICompany = ChannelFactoryC.CreateChannel
+            ic = ChannelFactoryC.CreateChannel
             ds = ic.TaxLocationsAccountList(intType, m_filterID, My.Settings.UserID, m_UserS)
             CType(ic, IChannel).Close()
 
@@ -1333,6 +1350,8 @@ Partial Public Class RptNoDatesPage
             lblCaptionText.Text = RecordsFound(dgv1.Rows.Count)
             txtStock.Text = lblCaptionText.Text
         Catch ex As Exception
+            If ic IsNot Nothing Then CType(ic, IChannel).Abort()
+            Cursor = System.Windows.Input.Cursors.Arrow
             WriteMsg(StringsE.UnableToLoad(Me.Title, "List"), ex, False)
         End Try
 

@@ -137,11 +137,13 @@ Partial Public Class SalesOrderConfirmDialog
         dlg.Top = ((SystemParameters.PrimaryScreenHeight - dlg.Height) / 2)
         dlg.Left = ((SystemParameters.PrimaryScreenWidth - dlg.Width) / 2)
         If dlg.ShowDialog = True Then
-            applyVoucher(CInt(dlg.returnVcrNo), dlg.returnVcrCode, dlg.returnVcrName, dlg.returnVcrUsableValue * m_ConversionRate)
+            applyVoucher(CInt(dlg.returnVcrNo), dlg.returnVcrCode, dlg.returnVcrName, dlg.returnVcrUsableValue)
         Else
             m_VoucherID = 0
             m_VoucherValue = 0
             m_VoucherCode = ""
+            Me.txtVoucherSubTotal.Text = ""
+            setOrderTotals()
         End If
     End Sub
     ''' <summary>
@@ -258,10 +260,12 @@ Partial Public Class SalesOrderConfirmDialog
     End Sub
     ''' <summary>
     ''' The combobox SelectedIndex is used directly as a row index into Functions1.ShipMethods. The
-    ''' combobox must therefore stay bound to that table's default view in the same order and have a
-    ''' selection. StdCharge is converted into the account currency with m_ConversionRate.
+    ''' combobox must therefore stay bound to that table's default view in the same order. With no
+    ''' selection the charge is 0. StdCharge is converted into the account currency with
+    ''' m_ConversionRate.
     ''' </summary>
     Private Function getShippingCharge() As Decimal
+        If Me.cmbDefaultShipMethod.SelectedIndex < 0 Then Return 0
         Dim decShippingCharge As Decimal = Convert.ToDecimal(Functions1.ShipMethods.Rows(Me.cmbDefaultShipMethod.SelectedIndex)("StdCharge")) * m_ConversionRate
         lblShipMethod.ToolTip = "Shipping Charge: " & m_currencySymbol & decShippingCharge.ToString("N2")
         Return decShippingCharge
@@ -390,13 +394,16 @@ Partial Public Class SalesOrderConfirmDialog
         End If
         ' Combines the picked date with the hhmm time text.
         DateReq = cmbDate.InPutValues(DateTimeDateReq.SelectedDate.Value, txtTimeRequired.Text)
+        Dim IT As gartara.ICompany = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            Dim IT As gartara.ICompany = ChannelFactoryC.CreateChannel
+            IT = ChannelFactoryC.CreateChannel
             SalesRef = IT.oeGetOrderID(My.Settings.AccountID, My.Settings.UserID, m_UserS)
             CType(IT, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If IT IsNot Nothing Then CType(IT, ICommunicationObject).Abort()
             Dim strError = Title & " , Error  - unable to create new sales ref "
             ErrorLog.WriteMsg(strError, ex, False)
             Exit Sub
@@ -438,13 +445,15 @@ Partial Public Class SalesOrderConfirmDialog
     ''' </summary>
     Private Function saveSalesOrderLines() As Integer
         Dim recordsToTable As Integer = 0
+        Dim IS1 As gartara.ISales = Nothing
         Try
             m_dtLines.AcceptChanges()
             dtPayment.AcceptChanges()
-            Dim IS1 As gartara.ISales = ChannelFactoryS.CreateChannel
+            IS1 = ChannelFactoryS.CreateChannel
             recordsToTable = IS1.OrderLinesInsert(m_dtLines, dtPayment, m_AccountID, Convert.ToInt32(Me.dtToAdr.Rows(adrShipTo)("AddressID")), Convert.ToInt32(Me.cmbDefaultShipMethod.SelectedValue), Me.txtCustomerReference.Text, SalesRef, DateReq, Me.cmbOrderPolicy.SelectedIndex, m_CurrencyID, m_ConversionRate, m_spDiscountPercentage, m_spDiscID, m_VoucherValue, m_VoucherID, My.Settings.UserID, m_UserS)
             CType(IS1, ICommunicationObject).Close()
         Catch ex As Exception
+            If IS1 IsNot Nothing Then CType(IS1, ICommunicationObject).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveTransaction(Title), ex, False)
             recordsToTable = 0
         End Try
@@ -776,6 +785,7 @@ Partial Public Class SalesOrderConfirmDialog
     ''' the second table as line specifications; otherwise dtSpec is emptied.
     ''' </summary>
     Private Function getDocPlus() As Boolean
+        Dim IS1 As gartara.ISales = Nothing
         Try
             Dim catalogType As DocumentEnums.CatalogDisplay
             If cmbOrderStatusSelect.SelectedIndex = 0 Then
@@ -788,7 +798,7 @@ Partial Public Class SalesOrderConfirmDialog
             End If
             Me.Cursor = Cursors.Wait
             Dim dsQuote As DataSet
-            Dim IS1 As gartara.ISales = ChannelFactoryS.CreateChannel
+            IS1 = ChannelFactoryS.CreateChannel
             dsQuote = IS1.QuotationAddToDoc(m_dtLines, catalogType, My.Settings.UserID, m_UserS).Copy
             CType(IS1, ICommunicationObject).Close()
             Me.m_dtLines = dsQuote.Tables(0).Copy
@@ -799,6 +809,8 @@ Partial Public Class SalesOrderConfirmDialog
             End If
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
+            Me.Cursor = Cursors.Arrow
+            If IS1 IsNot Nothing Then CType(IS1, ICommunicationObject).Abort()
             Dim strError = Title & " , Error  - unable to get DocPlus   "
             ErrorLog.WriteMsg(strError, ex, False)
             Return False
@@ -1268,9 +1280,9 @@ Partial Public Class SalesOrderConfirmDialog
                 filepath = filepaths.SalesAcknowledgements()
             End If
             fullPath = Me.filepath & "\" & FileName & ".pdf"
-            Dim stream As New IO.FileStream(fullPath, IO.FileMode.Create, IO.FileAccess.Write)
-            pdfDoc.Generate(stream)
-            stream.Close()
+            Using stream As New IO.FileStream(fullPath, IO.FileMode.Create, IO.FileAccess.Write)
+                pdfDoc.Generate(stream)
+            End Using
             lblPDFfilename.Text = FileName & ".pdf"
             ' Only acknowledgements of saved orders go into the documents log.
             If btnPrintAll.IsEnabled = False Then UpdateFunctions.UpdateDocumentsLog(lblPDFfilename.Text, filepath, DocumentEnums.DocumentTypes.SalesAcknowledgement, DocumentEnums.DocumentSource.Sales, m_AccountID)
@@ -1461,10 +1473,12 @@ Partial Public Class SalesOrderConfirmDialog
             Dim arr() As Byte
             arr = AttributeCache.CompanyLogo
             If Not arr Is Nothing Then
-                Dim ms As New IO.MemoryStream(arr)
-                ms.Position = 0
-                Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                e.Graphics.DrawImage(img, strandpoint2, fltTop, img.Width, img.Height)
+                Using ms As New IO.MemoryStream(arr)
+                    ms.Position = 0
+                    Using img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
+                        e.Graphics.DrawImage(img, strandpoint2, fltTop, img.Width, img.Height)
+                    End Using
+                End Using
             End If
 
             fltTop += sub1Height
@@ -1735,6 +1749,8 @@ Partial Public Class SalesOrderConfirmDialog
                 regkeyA = Registry.CurrentUser.OpenSubKey("Software", True)
                 regKeySF = regkeyA.CreateSubKey("Beltevex")
                 regkey = regKeySF.CreateSubKey(Me.Name)
+                regKeySF.Close()
+                regkeyA.Close()
                 regkey.SetValue("TimeReq", Me.txtTimeRequired.Text)
                 regkey.SetValue("filepath", Me.filepath)
                 regkey.SetValue("ack", Me.chkAck.IsChecked.ToString)

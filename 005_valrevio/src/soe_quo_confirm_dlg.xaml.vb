@@ -576,6 +576,7 @@ Public Class QuotationConfirmDialog
 
 
     Private Function saveQuotationCurrentCustomer(QuotationNo As String, ByVal AccountID As Integer, ByVal ShipMethodID As Integer, ByVal StatusID As Integer) As Integer
+        Dim obj As ISales = Nothing
         Try
             ' A zero rate is treated as 1 from here on, and this also affects later shipping
             ' recalculations.
@@ -584,7 +585,7 @@ Public Class QuotationConfirmDialog
             End If
             Cursor = Cursors.Wait
 
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
 
             ' The function's return value is the service result, and 0 means failure. The catch
             ' block also returns 0.
@@ -595,14 +596,17 @@ Public Class QuotationConfirmDialog
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
             Return 0
         End Try
     End Function
     Private Function saveQuotationNewCustomer(QuotationNo As String) As Boolean
         Dim Result As Boolean = True
+        Dim obj As ISales = Nothing
         Try
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
             Result = obj.QuotationNCInsert(m_dtLines, QuotationNo, txtQuotationName.Text, CustomerName,
             Convert.ToDecimal(txtDiscountPercentage.Text), CInt(cmbDefaultShipMethod.SelectedValue), nc_Email,
             nc_Tel, nc_Contact, nc_AddLine1, nc_AddLine2, nc_AddLine3, nc_AddPostCode, nc_AddCountry,
@@ -610,20 +614,24 @@ Public Class QuotationConfirmDialog
             CType(obj, IChannel).Close()
         Catch ex As Exception
             Result = False
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
         End Try
 
         Return Result
     End Function
     Private Function getQuotationNo(SourceID As Integer) As String
+        Dim obj As ISales = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
             getQuotationNo = obj.QuotationIDget(My.Settings.AccountID, SourceID, My.Settings.UserID, globals1.m_UserS)
             CType(obj, IChannel).Close()
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             Dim msg As String = Title & " , Error  - unable to get Quotation ID  "
             ErrorLog.WriteMsg(msg, ex, False)
             Return ""
@@ -680,6 +688,7 @@ Public Class QuotationConfirmDialog
     End Function
 
     Private Function getDocPlus() As Boolean
+        Dim obj As ISales = Nothing
         Try
             Dim ip As DocumentEnums.CatalogDisplay
 
@@ -695,7 +704,7 @@ Public Class QuotationConfirmDialog
             End If
             Cursor = Cursors.Wait
             Dim ds As DataSet
-            Dim obj As ISales = globals3.ChannelFactoryS.CreateChannel
+            obj = globals3.ChannelFactoryS.CreateChannel
             ds = obj.QuotationAddToDoc(m_dtLines, ip, My.Settings.UserID, globals1.m_UserS).Copy
             CType(obj, IChannel).Close()
             ' m_dtLines is replaced by the service's first table. The totals and PDF lines that
@@ -711,6 +720,8 @@ Public Class QuotationConfirmDialog
             Cursor = Cursors.Arrow
 
         Catch ex As Exception
+            Cursor = Cursors.Arrow
+            If obj IsNot Nothing Then CType(obj, IChannel).Abort()
             Dim msg As String = Title & " , Error  - unable to get DocPlus   "
             ErrorLog.WriteMsg(msg, ex, False)
             Return False
@@ -722,7 +733,7 @@ Public Class QuotationConfirmDialog
     Private Function SaveASPDF() As Boolean
         Try
             ' get Catalog Plus if showing images or specification
-            getDocPlus()
+            If getDocPlus() = False Then Return False
             ' Until a quotation is saved, QuotationNo holds the preview status text, so repeated
             ' previews for one customer produce the same file name. FileMode.Create then
             ' overwrites the earlier file.
@@ -1204,9 +1215,9 @@ Public Class QuotationConfirmDialog
             fullPath = filePath & "\" & fName & ".pdf"
             lblPDFfilename.Text = fName & ".pdf"
             ' FileMode.Create replaces an existing file of the same name.
-            Dim wr As New System.IO.FileStream(fullPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            pdfDoc.Generate(wr)
-            wr.Close()
+            Using wr As New System.IO.FileStream(fullPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+                pdfDoc.Generate(wr)
+            End Using
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToGenerateDocument(Title), ex, False)
             Return False
@@ -1237,6 +1248,8 @@ Public Class QuotationConfirmDialog
                 myKey.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
                 myKey.SetValue("catalog", cmbOrderStatusSelect.SelectedIndex.ToString)
                 myKey.Close()
+                applicationKey.Close()
+                softwareKey.Close()
             End If
         Catch
         End Try
