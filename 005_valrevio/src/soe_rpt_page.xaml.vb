@@ -581,6 +581,20 @@ Partial Public Class SalesReportPage2
             dgv1.Columns.Insert(idx, linkAccountNumber)
         End If
     End Function
+    ''' <summary>
+    ''' Shows rptAttributesSL's rows for the attribute in dgv1. A failed call aborts the channel
+    ''' and is thrown on to the caller, which logs it.
+    ''' </summary>
+    Private Sub showAttributesSL(ByVal Attribute As String, ByVal glSD As glData)
+        Dim ch As ISales = ChannelFactoryS.CreateChannel
+        Try
+            dgv1.DataSource = ch.rptAttributesSL(Attribute, glSD, 0, My.Settings.UserID, m_UserS)
+            CType(ch, IChannel).Close()
+        Catch
+            CType(ch, IChannel).Abort()
+            Throw
+        End Try
+    End Sub
     Private Function loadbyAttribute(ByVal Attribute As String, fromDate As Date, tillDate As Date) As String
 
         Try
@@ -590,14 +604,7 @@ Partial Public Class SalesReportPage2
             glSD.fromDate = fromDate
             glSD.tillDate = tillDate
 
-            Dim ch As ISales = ChannelFactoryS.CreateChannel
-            Try
-                dgv1.DataSource = ch.rptAttributesSL(Attribute, glSD, 0, My.Settings.UserID, m_UserS)
-                CType(ch, IChannel).Close()
-            Catch
-                CType(ch, IChannel).Abort()
-                Throw
-            End Try
+            showAttributesSL(Attribute, glSD)
 
             Dim stockTake As Decimal
             For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -621,14 +628,7 @@ Partial Public Class SalesReportPage2
             glSD.fromDate = fromDate
             glSD.tillDate = tillDate
             If cmbMainFilter.SelectedIndex = 0 Then 'invoiced by price code
-                Dim ch As ISales = ChannelFactoryS.CreateChannel
-                Try
-                    dgv1.DataSource = ch.rptAttributesSL("invoiced_bypricetype", glSD, 0, My.Settings.UserID, m_UserS)
-                    CType(ch, IChannel).Close()
-                Catch
-                    CType(ch, IChannel).Abort()
-                    Throw
-                End Try
+                showAttributesSL("invoiced_bypricetype", glSD)
 
                 Dim stockTake As Decimal
                 For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -640,14 +640,7 @@ Partial Public Class SalesReportPage2
                 getInvoicedData = My.Settings.CurrencySymbol & stockTake.ToString("N2")
 
             ElseIf cmbMainFilter.SelectedIndex = 1 Then 'invoiced by region
-                Dim ch As ISales = ChannelFactoryS.CreateChannel
-                Try
-                    dgv1.DataSource = ch.rptAttributesSL("invoiced_byregion", glSD, 0, My.Settings.UserID, m_UserS)
-                    CType(ch, IChannel).Close()
-                Catch
-                    CType(ch, IChannel).Abort()
-                    Throw
-                End Try
+                showAttributesSL("invoiced_byregion", glSD)
 
                 Dim stockTake As Decimal
                 For intLoop As Integer = 0 To dgv1.Rows.Count - 1
@@ -657,14 +650,7 @@ Partial Public Class SalesReportPage2
                 getInvoicedData = My.Settings.CurrencySymbol & stockTake.ToString("N2")
 
             ElseIf cmbMainFilter.SelectedIndex = 2 Then 'credit notes by region
-                Dim ch As ISales = ChannelFactoryS.CreateChannel
-                Try
-                    dgv1.DataSource = ch.rptAttributesSL("creditnotes_byregion", glSD, 0, My.Settings.UserID, m_UserS)
-                    CType(ch, IChannel).Close()
-                Catch
-                    CType(ch, IChannel).Abort()
-                    Throw
-                End Try
+                showAttributesSL("creditnotes_byregion", glSD)
 
                 Dim stockTake As Decimal
                 For intLoop As Integer = 0 To dgv1.Rows.Count - 1
