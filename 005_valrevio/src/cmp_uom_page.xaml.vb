@@ -216,18 +216,10 @@ Public Class UnitOfMeasurePage
             If Not UserPermissions.CurrencySettingsUpdate() Then Return False
 
             Dim rtn As Integer
-            Dim channel = globals1.ChannelFactoryC.CreateChannel()  ' Create the channel and call
 
             ' Sends the row's current Unit, Multiple and ParentID. A DBNull in any of these makes
             ' the conversion throw, and that is logged below.
-            Try
-                rtn = channel.uomUpdate(uomID, CStr(drv("Unit")), CDec(drv("Multiple")), CInt(drv("ParentID")), DocumentEnums.UpdateAction.edit, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
-
-                CType(channel, IChannel).Close()
-            Catch
-                CType(channel, IChannel).Abort()
-                Throw
-            End Try
+            rtn = sendUomUpdate(uomID, CStr(drv("Unit")), CDec(drv("Multiple")), CInt(drv("ParentID")), DocumentEnums.UpdateAction.edit, typeID)
 
             ' Any non-zero result is treated as success.
             If rtn = 0 Then
@@ -249,6 +241,22 @@ Public Class UnitOfMeasurePage
             Return False
         End Try
 
+    End Function
+    ''' <summary>
+    ''' Sends one uomUpdate on its own channel and returns the server's result. A failed call
+    ''' aborts the channel and is thrown on to the caller, which logs it.
+    ''' </summary>
+    Private Function sendUomUpdate(ByVal uomID As Integer, ByVal unit As String, ByVal multiple As Decimal,
+                                   ByVal parentID As Integer, ByVal action As DocumentEnums.UpdateAction,
+                                   ByVal typeID As DocumentEnums.UOMType) As Integer
+        Dim channel = globals1.ChannelFactoryC.CreateChannel()
+        Try
+            sendUomUpdate = channel.uomUpdate(uomID, unit, multiple, parentID, action, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
+            CType(channel, IChannel).Close()
+        Catch
+            CType(channel, IChannel).Abort()
+            Throw
+        End Try
     End Function
 
     Private Sub setTextPositionsPreview()
@@ -394,19 +402,10 @@ Public Class UnitOfMeasurePage
     Private Function deleteRecord(ByVal uomID As Integer) As Boolean
         Try
             Dim rtn As Integer
-            Dim channel = globals1.ChannelFactoryC.CreateChannel()  ' Create the channel and call
-
 
             ' The same fixed unit, multiple, parent and SKU type are sent whichever tab the row
             ' came from.
-            Try
-                rtn = channel.uomUpdate(uomID, "", 1, 1, DocumentEnums.UpdateAction.delete, DocumentEnums.UOMType.SKU, My.MySettings.Default.UserID, globals1.m_UserS)
-
-                CType(channel, IChannel).Close()
-            Catch
-                CType(channel, IChannel).Abort()
-                Throw
-            End Try
+            rtn = sendUomUpdate(uomID, "", 1, 1, DocumentEnums.UpdateAction.delete, DocumentEnums.UOMType.SKU)
             If rtn = 0 Then
                 lblCaptionText.Text = StringsE.TrnFailedAtServer() 'Server says no
                 Return False
@@ -506,15 +505,7 @@ Public Class UnitOfMeasurePage
                 End If
             End If
 
-            Dim channel = globals1.ChannelFactoryC.CreateChannel()  ' Create the channel and call
-            Try
-                rtn = channel.uomUpdate(0, txtNewUom.Text, 1, ID, DocumentEnums.UpdateAction.insert, typeID, My.MySettings.Default.UserID, globals1.m_UserS)
-
-                CType(channel, IChannel).Close()
-            Catch
-                CType(channel, IChannel).Abort()
-                Throw
-            End Try
+            rtn = sendUomUpdate(0, txtNewUom.Text, 1, ID, DocumentEnums.UpdateAction.insert, typeID)
 
             ' Zero or a negative value means the server rejected the insert.
             If rtn > 0 Then           'rtn value is ID of inserted record
