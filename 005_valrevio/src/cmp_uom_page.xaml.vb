@@ -563,7 +563,6 @@ Public Class UnitOfMeasurePage
             Else
                 lblCaptionText.Text = StringsE.TrnFailedAtServer() 'Server says no
             End If
-            Me.Cursor = Input.Cursors.Arrow
 
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToAddRecord(Title), ex, False)
