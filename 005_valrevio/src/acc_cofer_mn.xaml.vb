@@ -444,28 +444,12 @@ Public Class AccountActivityPage
                 End Try
 
             Else
-                Dim regKey As RegistryKey
-                Dim regsubkey As RegistryKey
-                Dim regsubkey2 As RegistryKey
-
-                regsubkey = My.Computer.Registry.CurrentUser.OpenSubKey("Software", True)
-                Try
-                    regsubkey2 = regsubkey.CreateSubKey("Beltevex")
-                Finally
-                    regsubkey.Close()
-                End Try
-                Try
-                    regKey = regsubkey2.CreateSubKey("BCJ")
-                Finally
-                    regsubkey2.Close()
-                End Try
-
-                Try
+                Using regsubkey As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software", True),
+                      regsubkey2 As RegistryKey = regsubkey.CreateSubKey("Beltevex"),
+                      regKey As RegistryKey = regsubkey2.CreateSubKey("BCJ")
                     regKey.SetValue("bankaccountID", lv1.SelectedValue)
                     regKey.SetValue("index", lv1.SelectedIndex.ToString)
-                Finally
-                    regKey.Close()
-                End Try
+                End Using
             End If
         Catch ex As Exception
 
