@@ -276,7 +276,6 @@ Public Class DatabaseUpdateWindow
             txtOutput.Text = "Check Tables function started..."
 
             Dim srv As New Server(settingsDL.DBInstance)
-            db = New Database()
             Dim databaseFileName As String = settingsDB1.DBFileName(settingsDL.CurrentDB)
             db = srv.Databases(databaseFileName)
             srv.KillAllProcesses(db.Name) 'kill any processes running 
