@@ -37,7 +37,6 @@ Partial Public Class AccountPage
                 cmbDefaultShipMethod.SelectedIndex = Convert.ToInt32(key.GetValue("ship", 0))
                 ' Any non-zero stored value reads as checked.
                 chk6Months.IsChecked = Convert.ToBoolean((key.GetValue("month", 0)))
-                key.Close()
             End If
             End Using
 
