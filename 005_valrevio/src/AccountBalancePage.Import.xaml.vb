@@ -534,7 +534,6 @@ Partial Public Class AccountBalancePage
                 Dim xcmd As New OleDbDataAdapter("Select * from [" & If(worksheetname, "").Replace("]", "") & "$]", xconn)
                 xconn.Open()
                 xcmd.Fill(dtLines)
-                xconn.Close()
                 End Using
             End If
             ' This runs even when no file was chosen, and then re-checks whatever lines are
