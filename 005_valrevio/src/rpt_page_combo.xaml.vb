@@ -575,6 +575,21 @@ Partial Public Class ReportComboPage
         End If
     End Sub
 
+    ''' <summary>
+    ''' Runs one report call on a new operations channel. The channel is closed after the call and
+    ''' aborted when the call or the close fails; the error still reaches the caller.
+    ''' </summary>
+    Private Function opCall(Of T)(load As Func(Of gartara.IOperations, T)) As T
+        Dim client = ChannelFactoryOp.CreateChannel
+        Try
+            opCall = load(client)
+            CType(client, ICommunicationObject).Close()
+        Catch
+            CType(client, ICommunicationObject).Abort()
+            Throw
+        End Try
+    End Function
+
 #Region "  Sales  "
     ''' <summary>
     ''' Loads the Sales gross profit report for the account (0 for all) and the given range.
@@ -589,14 +604,7 @@ Partial Public Class ReportComboPage
                 Dim gl As New glData
                 gl.fromDate = fromDate
                 gl.tillDate = tillDate
-                Dim client = ChannelFactoryOp.CreateChannel
-                Try
-                    Me.dgv1.DataSource = client.loadSaleGrossProfit(gl, accountid, My.Settings.UserID, m_UserS)
-                    CType(client, ICommunicationObject).Close()
-                Catch
-                    CType(client, ICommunicationObject).Abort()
-                    Throw
-                End Try
+                Me.dgv1.DataSource = opCall(Function(c) c.loadSaleGrossProfit(gl, accountid, My.Settings.UserID, m_UserS))
                 ' Hidden rather than removed, because the Sales LineNo drill-down reads
                 ' WorkOrderID from the selected row.
                 Me.dgv1.Columns("WorkOrderID").Visible = False
@@ -760,15 +768,8 @@ Partial Public Class ReportComboPage
                 gl.fromDate = fromDate
                 gl.tillDate = tillDate
                 Me.dgv1.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
-                Dim client = ChannelFactoryOp.CreateChannel
                 ''report with all cost codes = 0 and product type empty
-                Try
-                    Me.dgv1.DataSource = client.rptloadPeriodBuildVarCostCodeDetail(0, "", gl, My.Settings.UserID, m_UserS).Tables(0)
-                    CType(client, ICommunicationObject).Close()
-                Catch
-                    CType(client, ICommunicationObject).Abort()
-                    Throw
-                End Try
+                Me.dgv1.DataSource = opCall(Function(c) c.rptloadPeriodBuildVarCostCodeDetail(0, "", gl, My.Settings.UserID, m_UserS).Tables(0))
                 ' Hidden, not removed, because the Production LineNo drill-down reads JobNoID from
                 ' the selected row.
                 Me.dgv1.Columns("JobNoID").Visible = False
@@ -779,14 +780,7 @@ Partial Public Class ReportComboPage
                 gl.fromDate = fromDate
                 gl.tillDate = tillDate
                 Me.dgv1.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
-                Dim client = ChannelFactoryOp.CreateChannel
-                Try
-                    Me.dgv1.DataSource = client.rptloadPeriodBuildVarCostCodeSummary(gl, My.Settings.UserID, m_UserS).Tables(0)
-                    CType(client, ICommunicationObject).Close()
-                Catch
-                    CType(client, ICommunicationObject).Abort()
-                    Throw
-                End Try
+                Me.dgv1.DataSource = opCall(Function(c) c.rptloadPeriodBuildVarCostCodeSummary(gl, My.Settings.UserID, m_UserS).Tables(0))
 
             End If
 
@@ -880,17 +874,10 @@ Partial Public Class ReportComboPage
             Dim gl As New glData
             gl.fromDate = fromDate
             gl.tillDate = tillDate
-            Dim client = ChannelFactoryOp.CreateChannel
             ' SelectedIndex + 1 turns the combo position into the server's order kind: "Completed
             ' Stock Orders" sends 1 and "Completed Back Orders" sends 2. This depends on the item
             ' order in statBarSettings.
-            Try
-                Me.dgv1.DataSource = client.masOrdersCompleted(gl, cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS)
-                CType(client, ICommunicationObject).Close()
-            Catch
-                CType(client, ICommunicationObject).Abort()
-                Throw
-            End Try
+            Me.dgv1.DataSource = opCall(Function(c) c.masOrdersCompleted(gl, cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS))
 
             Dim indx As Integer
             For indx = 0 To dgv1.Rows.Count - 1
@@ -951,17 +938,10 @@ Partial Public Class ReportComboPage
             gl.fromDate = fromDate
             gl.tillDate = tillDate
 
-            Dim client = ChannelFactoryOp.CreateChannel
             ' SelectedIndex + 1 maps the combo item to the server's location type, from 1 for
             ' "Shipments Picked" to 7 for "*All Location Types*". Reordering the items in
             ' statBarSettings changes what is requested.
-            Try
-                Me.dgv1.DataSource = client.rptSalesOrdersCompletedLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS)
-                CType(client, ICommunicationObject).Close()
-            Catch
-                CType(client, ICommunicationObject).Abort()
-                Throw
-            End Try
+            Me.dgv1.DataSource = opCall(Function(c) c.rptSalesOrdersCompletedLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, My.Settings.UserID, m_UserS))
             ' WorkOrderID is kept, hidden, for the LineNo drill-down to SalesOrderLinePage.
             Me.dgv1.Columns("WorkOrderID").Visible = False
 
@@ -1029,16 +1009,9 @@ Partial Public Class ReportComboPage
             Dim gl As New glData
             gl.fromDate = fromDate
             gl.tillDate = tillDate
-            Dim client = ChannelFactoryOp.CreateChannel
             ' Same index-plus-one mapping as the other loaders, from 1 for "Purchasing Received
             ' and Credited" to 7.
-            Try
-                Me.dgv1.DataSource = client.rptReceivingLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, 0, My.Settings.UserID, m_UserS)
-                CType(client, ICommunicationObject).Close()
-            Catch
-                CType(client, ICommunicationObject).Abort()
-                Throw
-            End Try
+            Me.dgv1.DataSource = opCall(Function(c) c.rptReceivingLocations(gl, Me.cmbMainFilter.SelectedIndex + 1, 0, My.Settings.UserID, m_UserS))
             ' JobNoID is kept, hidden, for the LineNo drill-down to ProdItemOrderPage.
             Me.dgv1.Columns("JobNoID").Visible = False
             dgv1.Columns.Remove("LineNo")
@@ -1145,15 +1118,8 @@ Partial Public Class ReportComboPage
             Dim gl As New glData
             gl.fromDate = fromDate
             gl.tillDate = tillDate
-            Dim client = ChannelFactoryOp.CreateChannel
             ' The returned table is copied so the grid is bound to a table of its own.
-            Try
-                Me.dgv1.DataSource = client.rptInvDebitCreditSummary(gl, True, TransactionTypeID, My.Settings.UserID, m_UserS).Copy
-                CType(client, ICommunicationObject).Close()
-            Catch
-                CType(client, ICommunicationObject).Abort()
-                Throw
-            End Try
+            Me.dgv1.DataSource = opCall(Function(c) c.rptInvDebitCreditSummary(gl, True, TransactionTypeID, My.Settings.UserID, m_UserS).Copy)
 
             '====compute sum
             Dim totalCredits = 0
@@ -1204,18 +1170,11 @@ Partial Public Class ReportComboPage
             Dim gl As New glData
             gl.fromDate = fromDate
             gl.tillDate = tillDate
-            Dim client = ChannelFactoryOp.CreateChannel
             ' Unbinding and clearing before the new source drops the previous columns, including
             ' an inserted ItemNumber link.
             dgv1.DataSource = Nothing
             dgv1.Columns.Clear()
-            Try
-                Me.dgv1.DataSource = client.rptInvDebitLineDetail(gl, TransactionTypeID, itemNo, My.Settings.UserID, m_UserS).Copy
-                CType(client, ICommunicationObject).Close()
-            Catch
-                CType(client, ICommunicationObject).Abort()
-                Throw
-            End Try
+            Me.dgv1.DataSource = opCall(Function(c) c.rptInvDebitLineDetail(gl, TransactionTypeID, itemNo, My.Settings.UserID, m_UserS).Copy)
 
             '====compute sum
             Dim totalCredits As Integer = 0
