@@ -762,8 +762,6 @@ Public Class AccountGlPage
                 Return False
             End If
 
-            Me.Cursor = Cursors.Arrow
-
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
             Return False
@@ -906,7 +904,6 @@ Public Class AccountGlPage
                 txtCaptionText.Text = Strings1.RecordSaved
                 ' Clearing the index cache lets later duplicate checks see the account just added.
                 AttributeCache.clearGLAccountIndexCache()
-                Me.Cursor = Cursors.Arrow
 
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
