@@ -142,7 +142,6 @@ Class AccountDefaultsPage
     If (e.Action = DataRowAction.Change) And (e.Action <> DataRowAction.Delete) Then
       Dim x As Integer
       Dim flg As Boolean = False
-      Dim saved As Boolean = True
       For x = 0 To e.Row.ItemArray.Count - 1
         If Not IsDBNull(e.Row.Item(x)) Then
           ' Only columns whose current value is not DBNull are compared.
@@ -156,7 +155,6 @@ Class AccountDefaultsPage
         Dim row As DataRow = e.Row
         ' The task name comes from the changed row itself.
         Dim result As Boolean = UpdateDefault(CStr(row.Item("TaskName")), CInt(row.Item("AccountNo")))
-        saved = result
 
         If result Then
           ' The flag must be set before LastUpdated is written and cleared after, or the handler
@@ -164,12 +162,15 @@ Class AccountDefaultsPage
           m_dtRecords.ExtendedProperties("BlockEvents") = True
           row.Item("LastUpdated") = Now()
           m_dtRecords.ExtendedProperties("BlockEvents") = False
+        Else
+          ' A failed save leaves the row modified.
+          Exit Sub
         End If
       End If
       ' This runs unless the save failed. It makes the Original values equal the
       ' Current ones, so the next edit compares against this value and HasUpdatedRow no longer
       ' counts the row as modified.
-      If saved Then e.Row.AcceptChanges()
+      e.Row.AcceptChanges()
 
     End If
   End Sub
