@@ -168,7 +168,7 @@ Partial Public Class ItemSalePricesPage
     End Sub
 
     Private Sub loadPrices()
-        Dim w_loadChannel As ICommunicationObject = Nothing
+        Dim m_Operations As gartara.IOperations = Nothing
 
         Try
             Dim xsearchStr As String = Me.txtSelectedItem.Text
@@ -177,8 +177,7 @@ Partial Public Class ItemSalePricesPage
                 xsearchStr = "--"
             End If
 
-            Dim m_Operations = ChannelFactoryOp.CreateChannel
-            w_loadChannel = CType(m_Operations, ICommunicationObject)
+            m_Operations = ChannelFactoryOp.CreateChannel
             m_dtRecords = m_Operations.SalePricesLoad(xsearchStr, 0, 0, My.Settings.UserID, m_UserS).Tables(0).Copy
             ' Hidden columns get no header or cell in the grid but stay in the table for saving.
             m_dtRecords.Columns("RecordID").ColumnMapping = MappingType.Hidden
@@ -199,8 +198,8 @@ Partial Public Class ItemSalePricesPage
         Catch ex As Exception
             ' On failure m_dtRecords and the grid keep their previous content.
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
-            If w_loadChannel IsNot Nothing Then
-                w_loadChannel.Abort()
+            If m_Operations IsNot Nothing Then
+                CType(m_Operations, ICommunicationObject).Abort()
             End If
         End Try
 
@@ -486,11 +485,10 @@ Partial Public Class ItemSalePricesPage
 
     Private Function SaveUpdates(ByVal i As Integer) As Integer
         Dim updateResult As Integer
-        Dim w_saveChannel As ICommunicationObject = Nothing
+        Dim m_Operations As gartara.IOperations = Nothing
 
         Try
-            Dim m_Operations = ChannelFactoryOp.CreateChannel
-            w_saveChannel = CType(m_Operations, ICommunicationObject)
+            m_Operations = ChannelFactoryOp.CreateChannel
 
             ' Values are read from the DataTable row, not from the on-screen controls, so the
             ' edits must already be written into the row before this call.
@@ -500,8 +498,8 @@ Partial Public Class ItemSalePricesPage
         Catch ex As Exception
             updateResult = 9
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
-            If w_saveChannel IsNot Nothing Then
-                w_saveChannel.Abort()
+            If m_Operations IsNot Nothing Then
+                CType(m_Operations, ICommunicationObject).Abort()
             End If
         End Try
 
