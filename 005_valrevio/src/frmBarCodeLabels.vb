@@ -602,8 +602,6 @@ Public Class frmBarCodeLabels
                 ' Saved as text; on load it is written back to NumericUpDown1.Text, whose range is
                 ' 10 to 48.
                 regKey.SetValue("font", Me.NumericUpDown1.Text)
-
-                regKey.Close()
             Else
                 Dim UserKey As Microsoft.Win32.RegistryKey
                 Dim MySoftwareKey As Microsoft.Win32.RegistryKey
@@ -636,8 +634,6 @@ Public Class frmBarCodeLabels
                 Myfile.SetValue("QuietZoneBottom", txtQuietZoneBottom.Text)
 
                 Myfile.SetValue("font", Me.NumericUpDown1.Text)
-
-                Myfile.Close()
 
             End If
 
