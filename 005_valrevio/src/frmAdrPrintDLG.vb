@@ -73,18 +73,18 @@ Public Class frmAdrPrintDLG
                 txtBottom.Text = CStr(Key.GetValue("bottom", 10))
                 ' Must fall within the control's 7 to 48 range or the assignment throws.
                 NumericUpDown1.Value = Convert.ToInt32(Key.GetValue("font", 10))
-                Key.Close()
             End If
 
 
         Catch ex As Exception
-            If Key IsNot Nothing Then Key.Close()
             ' Any failure above leaves the values already restored but resets the margins to their
             ' defaults.
             txtLeft.Text = "25"
             txtRight.Text = "10"
             txtTop.Text = "25"
             txtBottom.Text = "10"
+        Finally
+            If Key IsNot Nothing Then Key.Close()
         End Try
 
     End Sub
