@@ -23,7 +23,7 @@ Public Class frmAdrPrintDLG
     ''' One PrintDocument serves both print and preview. Its page settings are rewritten from the
     ''' controls before each use.
     ''' </summary>
-    Dim lbl As New System.Drawing.Printing.PrintDocument
+    Dim WithEvents lbl As New System.Drawing.Printing.PrintDocument
 
     Private Printername As String
     Private printDoc As PrintDocument
@@ -144,8 +144,6 @@ Public Class frmAdrPrintDLG
                 Return False
             End If
 
-            RemoveHandler lbl.PrintPage, AddressOf LBL_PrintPage
-            AddHandler lbl.PrintPage, AddressOf LBL_PrintPage
             Dim prdialog As New PrintDialog
 
 
@@ -178,7 +176,7 @@ Public Class frmAdrPrintDLG
 
     End Function
 
-    Private Sub LBL_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+    Private Sub LBL_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles lbl.PrintPage
 
         Dim nFontSize As Single
         Dim Shfont As Font
@@ -342,8 +340,6 @@ Public Class frmAdrPrintDLG
             If ErrorProvider1.GetError(txtRight) <> "" Then Exit Sub
             If ErrorProvider1.GetError(txtBottom) <> "" Then Exit Sub
 
-            RemoveHandler lbl.PrintPage, AddressOf LBL_PrintPage
-            AddHandler lbl.PrintPage, AddressOf LBL_PrintPage
             Dim prdialog As New PrintPreviewDialog
 
             lbl.DefaultPageSettings.PrinterSettings.PrinterName = CStr(cmbPrinters.SelectedItem)
