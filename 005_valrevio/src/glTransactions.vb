@@ -120,15 +120,8 @@ Public Class glTransactions
             dsGL.Tables.Add(tmpTax)
             dsGL.Tables.Add(tmpinvoicePayments)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                ' The chosen posting day is kept, but the time of day is the moment of sending.
-                isPosted = CInt(aj.postRJJournal(dsGL, getAdjustedDate(DatePosted), Ledger, AccountID, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            ' The chosen posting day is kept, but the time of day is the moment of sending.
+            isPosted = postOnChannel(Function(aj) aj.postRJJournal(dsGL, getAdjustedDate(DatePosted), Ledger, AccountID, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             ' Any failure, including building the DataSet, opening the channel or converting the
@@ -156,14 +149,7 @@ Public Class glTransactions
             ' of "Table1".
             dtLedger = dtTransactions.Copy()
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postLedgerRecords(dtLedger, JrnlCategoryID, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postLedgerRecords(dtLedger, JrnlCategoryID, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -202,15 +188,8 @@ Public Class glTransactions
 
             dsRecords.Tables.Add(dtTaxClone)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postLedgerRecordsPlusTaxJournal(dsRecords, JrnlCategoryID, getAdjustedDate(DatePosted), AccountID, CurrencyID, _
-                                                                       My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postLedgerRecordsPlusTaxJournal(dsRecords, JrnlCategoryID, getAdjustedDate(DatePosted), AccountID, CurrencyID, _
+                                                                   My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -246,14 +225,7 @@ Public Class glTransactions
 
             dsRecords.Tables.Add(dtDefaultsClone)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postandUpdateJournal(dsRecords, JournalName, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postandUpdateJournal(dsRecords, JournalName, getAdjustedDate(DatePosted), My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -378,14 +350,7 @@ Public Class glTransactions
             LedgerTaxPaymentDiscsClone.TableName = "Table3"
             dsFinInvoice.Tables.Add(LedgerTaxPaymentDiscsClone)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postInvoiceBankPayment(dsFinInvoice, JournalSelect, getAdjustedDate(DatePosted), BankAccountID, AccountID, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postInvoiceBankPayment(dsFinInvoice, JournalSelect, getAdjustedDate(DatePosted), BankAccountID, AccountID, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -494,14 +459,7 @@ Public Class glTransactions
             dsFinInvoice.AcceptChanges()
 
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postSJJournal(dsFinInvoice, getAdjustedDate(DatePosted), AccountID, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postSJJournal(dsFinInvoice, getAdjustedDate(DatePosted), AccountID, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -547,14 +505,7 @@ Public Class glTransactions
             ' Same as the sales journal: every copied row is sent as Unchanged.
             dsFinInvoice.AcceptChanges()
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postPJJournal(dsFinInvoice, getAdjustedDate(DatePosted), ShipMethodID, AccountID, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postPJJournal(dsFinInvoice, getAdjustedDate(DatePosted), ShipMethodID, AccountID, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -588,14 +539,7 @@ Public Class glTransactions
             dsSalesVoucher.Tables.Add(tmpLedgerRecord)
             dsSalesVoucher.Tables.Add(tmpJournal)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postSalesVouchersJournalEntry(dsSalesVoucher, SalesVoucherAccountID, Reference, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postSalesVouchersJournalEntry(dsSalesVoucher, SalesVoucherAccountID, Reference, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -629,14 +573,7 @@ Public Class glTransactions
             dsSalesDiscounts.Tables.Add(tmpLedgerRecord)
             dsSalesDiscounts.Tables.Add(tmpJournal)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                isPosted = CInt(aj.postSalesDiscountsJournalEntry(dsSalesDiscounts, SalesDiscountAccountID, Reference, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            isPosted = postOnChannel(Function(aj) aj.postSalesDiscountsJournalEntry(dsSalesDiscounts, SalesDiscountAccountID, Reference, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             isPosted = 0
@@ -659,6 +596,21 @@ Public Class glTransactions
 
         Return postDate
 
+    End Function
+
+    ''' <summary>
+    ''' Runs one post on a fresh accounting channel and closes it. A failed post or close aborts the
+    ''' channel and rethrows, so the calling post method logs it and returns 0.
+    ''' </summary>
+    Private Shared Function postOnChannel(post As Func(Of IAccountsJ, Integer)) As Integer
+        Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
+        Try
+            postOnChannel = post(aj)
+            CType(aj, ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(aj, ServiceModel.Channels.IChannel).Abort()
+            Throw
+        End Try
     End Function
 
     ''' <summary>
@@ -808,14 +760,7 @@ Public Class glTransactions
             tmpLedgerRecord.TableName = "Table1"
             dsTrans.Tables.Add(tmpLedgerRecord)
 
-            Dim aj As IAccountsJ = ChannelFactoryAJ.CreateChannel
-            Try
-                postStatus = CInt(aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
-                CType(aj, ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(aj, ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            postStatus = postOnChannel(Function(aj) aj.postAccountRefunds(dsTrans, jr, refundID, My.Settings.UserID, m_UserS))
 
         Catch ex As Exception
             postStatus = 0
