@@ -93,20 +93,9 @@ Partial Public Class ItemDetailsPage
 
             Me.Cursor = Cursors.Wait
 
-            ' A fresh channel is made per load and closed once the DataSet is returned.
-            Dim portC As IOperations = ChannelFactoryOp.CreateChannel
-
             ' False selects production orders here; loadOrders_sales passes True for sales orders
             ' with the same call.
-            Try
-                dsRecords = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, False, My.Settings.UserID, m_UserS)
-
-
-                CType(portC, IChannel).Close()
-            Catch
-                CType(portC, IChannel).Abort()
-                Throw
-            End Try
+            dsRecords = loadScheduleOrders(eG, False)
 
 
             lvCurrentOrders.ItemsSource = dsRecords.Tables(0).DefaultView
@@ -153,6 +142,22 @@ Partial Public Class ItemDetailsPage
 
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Loads the item's current and completed orders for the period in eG: production orders, or
+    ''' sales orders when salesOrders is True. A fresh channel is made per load and closed once the
+    ''' DataSet is returned; a failed call aborts it and rethrows to the caller's Catch.
+    ''' </summary>
+    Private Function loadScheduleOrders(eG As glData, salesOrders As Boolean) As DataSet
+        Dim portC As IOperations = ChannelFactoryOp.CreateChannel
+        Try
+            loadScheduleOrders = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, salesOrders, My.Settings.UserID, m_UserS)
+            CType(portC, IChannel).Close()
+        Catch
+            CType(portC, IChannel).Abort()
+            Throw
+        End Try
+    End Function
 
     Private Sub MouseUp_HyperLinkUpdateLineNo(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
         Dim textBlock As TextBlock = CType(e.Source, TextBlock)
@@ -435,16 +440,7 @@ Partial Public Class ItemDetailsPage
 
             Me.Cursor = Cursors.Wait
 
-            Dim portC As IOperations = ChannelFactoryOp.CreateChannel
-
-            Try
-                dsRecords = portC.ItemMasterScheduleOrdersLoad(eG, m_itemno, True, My.Settings.UserID, m_UserS)
-
-                CType(portC, IChannel).Close()
-            Catch
-                CType(portC, IChannel).Abort()
-                Throw
-            End Try
+            dsRecords = loadScheduleOrders(eG, True)
 
             lvCurrentOrdersSales.ItemsSource = dsRecords.Tables(0).DefaultView
 
