@@ -649,8 +649,6 @@ Public Class TaxLocationPage2
                 clearLocationsCache()
                 m_LocationID = 0
 
-                Me.Cursor = Cursors.Arrow
-
 
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToDelete(Me.Title), ex, False)
@@ -717,7 +715,6 @@ Public Class TaxLocationPage2
             clearLocationsCache()
             txtTagNo.BorderThickness = New Windows.Thickness(0)
             txtTagName.BorderThickness = New Windows.Thickness(0)
-            Me.Cursor = Cursors.Arrow
 
         Catch ex As Exception
             Dim ErrDesc As String = Me.Title + " , Error  - unable to update tax location "
@@ -768,7 +765,6 @@ Public Class TaxLocationPage2
             txtCaptionText.Text = Strings1.RecordSaved
             clearLocationsCache()
 
-            Me.Cursor = Cursors.Arrow
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToSaveRecord(Title), ex, False)
         Finally
@@ -1086,7 +1082,6 @@ Public Class TaxLocationPage2
                 txtCaptionText.Text = Strings1.RecordDeleted(itemnumber)
                 clearLocationsCache()
 
-                Me.Cursor = Cursors.Arrow
                 e.Handled = True
             Catch ex As Exception
                 ErrorLog.WriteMsg(StringsE.UnableToDelete(Title), ex, False)
