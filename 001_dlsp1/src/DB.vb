@@ -102,9 +102,6 @@ Partial Public Class DB
 
                 result = _items
             End While
-            rdr.Close()
-            strConn.Close()
-            strConn.Dispose()
 
             ' A query with no rows returns an empty list. Nothing means an error has already
             ' been reported.
@@ -184,9 +181,6 @@ Partial Public Class DB
                 End If
 
             End While
-            rdr.Close()
-            strConn.Close()
-            strConn.Dispose()
 
             Return result
 
