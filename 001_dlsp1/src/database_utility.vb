@@ -58,7 +58,6 @@ Public Class database_utility
                     sqlCommand.ExecuteNonQuery()
                 End If
             Next
-            conn.Close()
         Catch ex As SqlException
             Dim errMsg As String = ex.Procedure.ToString
             If errMsg Is Nothing Then
@@ -97,7 +96,6 @@ Public Class database_utility
             sqlCommand.Connection = conn
             sqlCommand.CommandText = My.Resources.database_scripts.rebuildTableIndexes.ToString
             sqlCommand.ExecuteNonQuery()
-            conn.Close()
         Catch ex As SqlException
             Dim errMsg As String = ex.Procedure.ToString
             If errMsg Is Nothing Then
