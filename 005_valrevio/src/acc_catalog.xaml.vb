@@ -535,7 +535,6 @@ Partial Public Class AccountPage
                 ' With HDR=YES the first sheet row supplies the column names. Fill matches them to
                 ' dtContracts columns by name and adds any columns it lacks.
                 adp.Fill(dtContracts)
-                conn.Close()
                 End Using
             End If
 
