@@ -899,7 +899,6 @@ Partial Public Class SalesReportPage
                     Using beltevex As RegistryKey = softwareKey.CreateSubKey("Beltevex")
                         Using Key As RegistryKey = beltevex.CreateSubKey(Me.Name & "_" & CInt(m_rpt).ToString)
                             Key.SetValue("month", Me.chkMonthInterval.IsChecked.ToString)
-                            Key.Close()
                         End Using
                     End Using
                 End Using
