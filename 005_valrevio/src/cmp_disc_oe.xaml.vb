@@ -189,14 +189,7 @@ Partial Public Class DiscountPage
     Private Function UpdateRecord(ByVal RecordID As Integer, ByVal drv As DataRowView) As Boolean
         Try
             Dim status As Integer
-            Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
-            Try
-                status = cf.DiscountUpdate(RecordID, drv("Code"), drv("Description"), drv("StatusID"), drv("Percentage"), "update", My.Settings.UserID, valrevio.globals1.m_UserS)
-                CType(cf, System.ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            status = discountUpdateDB(RecordID, drv("Code"), drv("Description"), drv("StatusID"), drv("Percentage"), "update")
             ' A status of 0 means the server rejected the change; the row stays Modified, so the
             ' leave prompt still appears.
             If status = 0 Then
@@ -279,15 +272,8 @@ Partial Public Class DiscountPage
             If Not UserPermissions.CompanySettingsUpdate Then Exit Function
 
             Dim status As Integer
-            Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
             ' A delete sends only the ID; the other values are placeholders.
-            Try
-                status = cf.DiscountUpdate(codeID, "", "", 0, 0, "delete", My.Settings.UserID, valrevio.globals1.m_UserS)
-                CType(cf, System.ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            status = discountUpdateDB(codeID, "", "", 0, 0, "delete")
             If status = 0 Then
                 lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer()
                 Return False
@@ -297,6 +283,20 @@ Partial Public Class DiscountPage
         Catch ex As Exception
             Call ErrorLog.WriteMsg(pelrirex.StringsE.UnableToDelete(Me.Title), ex, False)
             Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Sends one DiscountUpdate on its own channel, closed after the call or aborted on failure.
+    ''' </summary>
+    Private Function discountUpdateDB(ByVal RecordID As Integer, ByVal Code As String, ByVal Description As String, ByVal StatusID As Integer, ByVal Percentage As Decimal, ByVal updateAction As String) As Integer
+        Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
+        Try
+            discountUpdateDB = cf.DiscountUpdate(RecordID, Code, Description, StatusID, Percentage, updateAction, My.Settings.UserID, valrevio.globals1.m_UserS)
+            CType(cf, System.ServiceModel.Channels.IChannel).Close()
+        Catch
+            CType(cf, System.ServiceModel.Channels.IChannel).Abort()
+            Throw
         End Try
     End Function
 
@@ -333,15 +333,7 @@ Partial Public Class DiscountPage
 
         Try
             Me.Cursor = Cursors.Wait
-            Dim cf = valrevio.globals3.ChannelFactoryS.CreateChannel
-            Dim status As Integer
-            Try
-                status = cf.DiscountUpdate(0, txtNewCode.Text, "", 0, 0, "insert", My.Settings.UserID, valrevio.globals1.m_UserS)
-                CType(cf, System.ServiceModel.Channels.IChannel).Close()
-            Catch
-                CType(cf, System.ServiceModel.Channels.IChannel).Abort()
-                Throw
-            End Try
+            Dim status As Integer = discountUpdateDB(0, txtNewCode.Text, "", 0, 0, "insert")
             Me.Cursor = Cursors.Arrow
             If status = 0 Then                                        ' error
                 lblCaptionText.Text = pelrirex.StringsE.TrnFailedAtServer
