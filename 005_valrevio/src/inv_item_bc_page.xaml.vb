@@ -665,16 +665,9 @@ Partial Public Class ItemCostPage
 
         Try
             Me.Cursor = Cursors.Wait
-            Dim cf As IOperations = ChannelFactoryOp.CreateChannel
             ' RecordID, UnitValue and Units are sent from the local row. The code and item
             ' arguments are left empty because an update changes only the values.
-            Try
-                SaveOK = cf.CostCodesUpdate(m_dtRecords.Rows(i).Item("RecordID"), "", 0, m_dtRecords.Rows(i).Item("UnitValue"), m_dtRecords.Rows(i).Item("Units"), "update", My.Settings.UserID, m_UserS)
-                CType(cf, Channels.IChannel).Close()
-            Catch
-                CType(cf, Channels.IChannel).Abort()
-                Throw
-            End Try
+            SaveOK = costCodesUpdateDB(m_dtRecords.Rows(i).Item("RecordID"), "", 0, m_dtRecords.Rows(i).Item("UnitValue"), m_dtRecords.Rows(i).Item("Units"), "update")
             Me.Cursor = Cursors.Arrow
             If SaveOK = 0 Then
                 txtCaptionText.Text = TrnFailedAtServer()
@@ -834,15 +827,7 @@ Partial Public Class ItemCostPage
 
         Try
 
-            Dim cf As IOperations = ChannelFactoryOp.CreateChannel
-            Dim SaveOK As Integer
-            Try
-                SaveOK = cf.CostCodesUpdate(RecordID, "", 0, 0, 0, "delete", My.Settings.UserID, m_UserS)
-                CType(cf, Channels.IChannel).Close()
-            Catch
-                CType(cf, Channels.IChannel).Abort()
-                Throw
-            End Try
+            Dim SaveOK As Integer = costCodesUpdateDB(RecordID, "", 0, 0, 0, "delete")
 
             If SaveOK = 0 Then
                 txtCaptionText.Text = TrnFailedAtServer()
@@ -855,6 +840,20 @@ Partial Public Class ItemCostPage
         End Try
         Return True
 
+    End Function
+
+    ''' <summary>
+    ''' Sends one CostCodesUpdate on its own channel, closed after the call or aborted on failure.
+    ''' </summary>
+    Private Function costCodesUpdateDB(RecordID As Integer, ItemNo As String, CodeID As Integer, UnitValue As Decimal, Units As Decimal, updateAction As String) As Long
+        Dim cf As IOperations = ChannelFactoryOp.CreateChannel
+        Try
+            costCodesUpdateDB = cf.CostCodesUpdate(RecordID, ItemNo, CodeID, UnitValue, Units, updateAction, My.Settings.UserID, m_UserS)
+            CType(cf, Channels.IChannel).Close()
+        Catch
+            CType(cf, Channels.IChannel).Abort()
+            Throw
+        End Try
     End Function
 
     ''' <summary>
@@ -876,17 +875,9 @@ Partial Public Class ItemCostPage
             Me.Cursor = Cursors.Wait
             dr = cmbCodes.SelectedItem
 
-            Dim cf As IOperations = ChannelFactoryOp.CreateChannel
             ' The server inserts with Units 1 and UnitValue 0 and returns the new RecordID. Any
             ' value of 0 or less is treated as failure.
-            Dim SaveOK As Long
-            Try
-                SaveOK = cf.CostCodesUpdate(0, txtSelectedItem.Text, cmbCodes.SelectedValue, 0, 1, "insert", My.Settings.UserID, m_UserS)
-                CType(cf, Channels.IChannel).Close()
-            Catch
-                CType(cf, Channels.IChannel).Abort()
-                Throw
-            End Try
+            Dim SaveOK As Long = costCodesUpdateDB(0, txtSelectedItem.Text, cmbCodes.SelectedValue, 0, 1, "insert")
             Me.Cursor = Cursors.Arrow
             If SaveOK > 0 Then
                 txtCaptionText.Text = RecordSaved(dr.Item("Code"))
