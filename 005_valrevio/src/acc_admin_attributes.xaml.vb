@@ -474,7 +474,6 @@ Public Class AccountAttributesPage
             Else
                 dtTrnTypes.Clear()
                 getPaymentTypes()
-                Me.Cursor = Cursors.Arrow
             End If
         Catch ex As Exception
             ErrorLog.WriteMsg(UnableToSaveRecord(Title), ex, False)
