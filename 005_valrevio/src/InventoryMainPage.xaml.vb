@@ -191,7 +191,6 @@ Public Class InventoryMainPage
             dtRecords.Columns("TypeID").ColumnMapping = MappingType.Hidden
             lv1.DataContext = dtRecords
             txtCaptionText.Text = Strings1.RecordsFound(dtRecords.Rows.Count)
-            Cursor = Cursors.Arrow
             txtInterval.Text = Strings2.DateCaption(dt.fromDate, dt.tillDate)
         Catch ex As System.Exception
             ErrorLog.WriteMsg(StringsE.UnableToLoad(Title), ex, False)
