@@ -411,7 +411,6 @@ Public Class PlantSetupPage
             ' Cached warehouse lists are cleared so other pages reload them with the changed
             ' record.
             clearWarehouseIndexCaches()
-            Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
             If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - unable to update details "
@@ -552,7 +551,6 @@ Public Class PlantSetupPage
             End If
             dtRecords.AcceptChanges()
             txtCaptionText.Text = Strings1.RecordUpdated()
-            Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
             If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & "  Error - unable to update item - location "
