@@ -684,10 +684,7 @@ Public Class PlantSetupPage
         ' The search form is a Windows Forms dialog, so its result is compared with the Windows
         ' Forms DialogResult.
         If win.DialogResult = System.Windows.Forms.DialogResult.OK Then
-            If validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID) = False Then
-                win.Dispose()
-                Exit Sub
-            End If
+            validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID)
         End If
         win.Dispose()
     End Sub
