@@ -148,14 +148,13 @@ Public Class AgeingInvoicesPage
     dt = AttributeCache.InvoiceAgeingDays().Copy
     CurrentDay = 30
     Dim Interval As Integer = 4
-    ' The step between entries follows CurrentDay, including any override below.
-    Dim cellDay As Integer = CurrentDay
 
     If dt.Rows.Count > 0 Then
       CurrentDay = dt.Rows(0).Item("Days")
-      cellDay = CurrentDay
       Interval = dt.Rows(0).Item("Interval")
     End If
+    ' The step between entries is the start day, including any override above.
+    Dim cellDay As Integer = CurrentDay
 
     Dim EligibilityDays As DataTable = New DataTable
     EligibilityDays.Columns.Add("DaysDisplay")
