@@ -13,18 +13,11 @@ Partial Public Class ItemSalePricesPage
     Private Sub getSalesItemTrendData(ByVal gl As glData)
         If cmbItemUsageChart.SelectedIndex = 0 OrElse cmbItemUsageChart.SelectedIndex = 1 Then
             m_SelectCustomer = True
-            Dim Sales = ChannelFactoryS.CreateChannel
             ' The period flag is the inverse of the six-month box, so unticking it asks for daily
             ' rows. The series below must then bind to Day rather than Month.
-            Try
-                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "order_entry", My.Settings.UserID, m_UserS)
-            Catch
-                CType(Sales, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
             ' The channel is closed right after the call. The series bind only to the returned
             ' table, not to the channel.
-            CType(Sales, System.ServiceModel.IClientChannel).Close()
+            loadSalesTrendRecords(gl, "order_entry")
 
             ' Indexes 0 and 1 share the same "order_entry" data: 0 charts values and 1 charts
             ' quantities.
@@ -83,16 +76,9 @@ Partial Public Class ItemSalePricesPage
         ElseIf cmbItemUsageChart.SelectedIndex = 2 Then
 
             m_SelectCustomer = True
-            Dim Sales = ChannelFactoryS.CreateChannel
             ' Index 2 draws Min and Max as lines and Average as columns, all from the
             ' "sale_prices" data.
-            Try
-                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "sale_prices", My.Settings.UserID, m_UserS)
-            Catch
-                CType(Sales, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Sales, System.ServiceModel.IClientChannel).Close()
+            loadSalesTrendRecords(gl, "sale_prices")
 
             ' MinPrice, AvgPrice and MaxPrice must match the columns returned for "sale_prices".
             Dim lineSeriesSP As New LineSeries() With
@@ -141,17 +127,10 @@ Partial Public Class ItemSalePricesPage
             chart1.Series.Add(lineSeriesSSP)
 
         ElseIf cmbItemUsageChart.SelectedIndex = 3 Then
-            Dim Sales = ChannelFactoryS.CreateChannel
             ' Indexes 3 and 4 both request "shipping_value": 3 charts Total against Invoiced and 4
             ' charts Quantity against Lines. Neither sets m_SelectCustomer, so it keeps whatever
             ' value the previous chart left.
-            Try
-                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "shipping_value", My.Settings.UserID, m_UserS)
-            Catch
-                CType(Sales, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Sales, System.ServiceModel.IClientChannel).Close()
+            loadSalesTrendRecords(gl, "shipping_value")
 
             Dim columnSeriesProduction1 As New ColumnSeries() With {.Title = "Value (" & currencySymbol & ")", .DependentValueBinding = New System.Windows.Data.Binding("Total"), .DataPointStyle = CType(Me.Resources("DataPointColumnBlueTotal"), Style)}
             If chk6Months.IsChecked Then
@@ -175,14 +154,7 @@ Partial Public Class ItemSalePricesPage
 
 
         ElseIf cmbItemUsageChart.SelectedIndex = 4 Then
-            Dim Sales = ChannelFactoryS.CreateChannel
-            Try
-                m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, "shipping_value", My.Settings.UserID, m_UserS)
-            Catch
-                CType(Sales, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Sales, System.ServiceModel.IClientChannel).Close()
+            loadSalesTrendRecords(gl, "shipping_value")
 
             ' Binds to Quantity, whereas index 1 binds to TotalQuantity. Each name must match the
             ' column returned for its own report.
@@ -209,16 +181,9 @@ Partial Public Class ItemSalePricesPage
         ElseIf cmbItemUsageChart.SelectedIndex = 5 Then
 
             m_SelectCustomer = True
-            Dim Operations = ChannelFactoryOp.CreateChannel
             ' The operations call takes the report name before the account, which is the reverse
             ' of loadSalesTrends, so keep the argument order when editing.
-            Try
-                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "sales_turnaround", accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
-            Catch
-                CType(Operations, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Operations, System.ServiceModel.IClientChannel).Close()
+            loadProductionTrendRecords(gl, "sales_turnaround", accountID)
 
             Dim columnSeriesProduction12 As New ColumnSeries()
             columnSeriesProduction12.Title = "Min (Days)"
@@ -275,16 +240,9 @@ Partial Public Class ItemSalePricesPage
         ElseIf cmbItemUsageChart.SelectedIndex = 6 Then
             ' m_SelectCustomer is False for indexes 6, 8 and 9 and True for 0, 1, 2, 5 and 7.
             m_SelectCustomer = False
-            Dim Operations = ChannelFactoryOp.CreateChannel
             ' The report key "skx" is sent exactly as written and must match what the service
             ' expects.
-            Try
-                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "skx", accountID, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
-            Catch
-                CType(Operations, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Operations, System.ServiceModel.IClientChannel).Close()
+            loadProductionTrendRecords(gl, "skx", accountID)
 
             'create each series, setting style and independent and dependent values
             Dim columnSeriesProduction1 As New LineSeries()
@@ -319,15 +277,8 @@ Partial Public Class ItemSalePricesPage
 
         ElseIf cmbItemUsageChart.SelectedIndex = 7 Then
             m_SelectCustomer = True
-            Dim Operations = ChannelFactoryOp.CreateChannel
             ' Passes 0 where other charts pass accountID.
-            Try
-                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "shippedlines_grossprofit", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
-            Catch
-                CType(Operations, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Operations, System.ServiceModel.IClientChannel).Close()
+            loadProductionTrendRecords(gl, "shippedlines_grossprofit", 0)
 
             ' The column is added only when the returned table lacks it, because adding a column
             ' name that already exists throws. It must exist before the loop below writes to it
@@ -395,16 +346,9 @@ Partial Public Class ItemSalePricesPage
 
         ElseIf cmbItemUsageChart.SelectedIndex = 8 Then
             m_SelectCustomer = False
-            Dim Operations = ChannelFactoryOp.CreateChannel
             ' Indexes 8 and 9 fetch the same "item_stock_value" data: 8 charts StockValue and 9
             ' charts Stock.
-            Try
-                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "item_stock_value", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
-            Catch
-                CType(Operations, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Operations, System.ServiceModel.IClientChannel).Close()
+            loadProductionTrendRecords(gl, "item_stock_value", 0)
 
             Dim columnSeriesRMVAL As New ColumnSeries() With
                         {
@@ -423,14 +367,7 @@ Partial Public Class ItemSalePricesPage
 
         ElseIf cmbItemUsageChart.SelectedIndex = 9 Then
             m_SelectCustomer = False
-            Dim Operations = ChannelFactoryOp.CreateChannel
-            Try
-                m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, "item_stock_value", 0, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
-            Catch
-                CType(Operations, System.ServiceModel.IClientChannel).Abort()
-                Throw
-            End Try
-            CType(Operations, System.ServiceModel.IClientChannel).Close()
+            loadProductionTrendRecords(gl, "item_stock_value", 0)
 
             Dim columnSeriesRMQty As New ColumnSeries() With
                         {
@@ -447,6 +384,37 @@ Partial Public Class ItemSalePricesPage
             columnSeriesRMQty.ItemsSource = m_dtRecords.DefaultView
             chart1.Series.Add(columnSeriesRMQty)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Fills m_dtRecords with one loadSalesTrends report for the selected item. The period flag is
+    ''' the inverse of the six-month box. The channel is aborted when the call fails and closed
+    ''' once it returns.
+    ''' </summary>
+    Private Sub loadSalesTrendRecords(ByVal gl As glData, ByVal rpt As String)
+        Dim Sales = ChannelFactoryS.CreateChannel
+        Try
+            m_dtRecords = Sales.loadSalesTrends(txtSelectedItem.Text, gl, accountID, Not chk6Months.IsChecked, rpt, My.Settings.UserID, m_UserS)
+        Catch
+            CType(Sales, System.ServiceModel.IClientChannel).Abort()
+            Throw
+        End Try
+        CType(Sales, System.ServiceModel.IClientChannel).Close()
+    End Sub
+
+    ''' <summary>
+    ''' Fills m_dtRecords with one rptProductionTrends report for the selected item, in the same way
+    ''' as loadSalesTrendRecords. The operations call takes the report name before the account.
+    ''' </summary>
+    Private Sub loadProductionTrendRecords(ByVal gl As glData, ByVal rpt As String, ByVal account As Integer)
+        Dim Operations = ChannelFactoryOp.CreateChannel
+        Try
+            m_dtRecords = Operations.rptProductionTrends(txtSelectedItem.Text, gl, rpt, account, Not chk6Months.IsChecked, My.Settings.UserID, m_UserS)
+        Catch
+            CType(Operations, System.ServiceModel.IClientChannel).Abort()
+            Throw
+        End Try
+        CType(Operations, System.ServiceModel.IClientChannel).Close()
     End Sub
 
 End Class
