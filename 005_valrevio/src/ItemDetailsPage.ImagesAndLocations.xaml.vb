@@ -256,8 +256,8 @@ Partial Public Class ItemDetailsPage
         ' the failure from routing further.
         Dim failedUri As New Uri(IO.Path.Combine(My.Application.Info.DirectoryPath, "images", "image_download_failed_large.png"))
         Dim current As BitmapImage = TryCast(img.Source, BitmapImage)
-        If current Is Nothing OrElse current.UriSource Is Nothing OrElse Not failedUri.Equals(current.UriSource) Then
-            img.Source = New BitmapImage(New Uri(IO.Path.Combine(My.Application.Info.DirectoryPath, "images", "image_download_failed_large.png")))
+        If current Is Nothing OrElse Not failedUri.Equals(current.UriSource) Then
+            img.Source = New BitmapImage(failedUri)
             ' Guarantees text for the prefix on the next line.
             If img.ToolTip Is Nothing Then img.ToolTip = ""
             imgItemImage.ToolTip = "download failed for " + imgItemImage.ToolTip
