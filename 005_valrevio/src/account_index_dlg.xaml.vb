@@ -181,10 +181,7 @@ Partial Public Class AccountIndexDialog
                     searchINPUT = cmbSearchIndex.Items(0).ToString()
                 End If
             End If
-            Dim byUserName = chkUserName.IsChecked
-            chkUserName.IsChecked = False
-            findIndex(searchINPUT)
-            chkUserName.IsChecked = byUserName
+            findIndex(searchINPUT, False)
 
         End If
 
@@ -196,10 +193,7 @@ Partial Public Class AccountIndexDialog
         If lf = 0 Then Exit Sub
 
 
-        Dim byUserName = chkUserName.IsChecked
-        chkUserName.IsChecked = False
-        findIndex(cmbSearchIndex.SelectedValue)
-        chkUserName.IsChecked = byUserName
+        findIndex(cmbSearchIndex.SelectedValue, False)
 
         e.Handled = True
     End Sub
@@ -228,15 +222,16 @@ Partial Public Class AccountIndexDialog
         Me.Cursor = Cursors.Arrow
     End Sub
 
-    Private Sub findIndex(ByVal FindString As String)
+    Private Sub findIndex(ByVal FindString As String, Optional ByVal allowUserName As Boolean = True)
 
         Try
             Me.Cursor = Cursors.Wait
 
 
-            ' The user-name checkbox takes priority. Otherwise non-numeric text searches by name
+            ' The user-name checkbox takes priority unless allowUserName is False, as for history
+            ' entries, which hold account numbers. Otherwise non-numeric text searches by name
             ' (mode 1) and whole numbers search by account number (mode 0).
-            If chkUserName.IsChecked Then
+            If allowUserName AndAlso chkUserName.IsChecked Then
                 If isCustomer Then
                     dtIndex = Functions1.CustomerIndexFind("", 2, FindString, True, True).Copy
                 Else
