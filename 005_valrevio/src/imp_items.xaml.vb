@@ -446,7 +446,7 @@ Partial Public Class ImportItemsPage
                         Using conn As New OleDb.OleDbConnection(connStr)
                         ' "]" is removed so the typed sheet name cannot close the bracketed
                         ' identifier. The "$" suffix addresses the whole worksheet.
-                        Dim da As New System.Data.OleDb.OleDbDataAdapter("Select * from [" & i.txtWorkSheetName.Text.Replace("]", "") & "$]", connStr)
+                        Dim da As New System.Data.OleDb.OleDbDataAdapter("Select * from [" & i.txtWorkSheetName.Text.Replace("]", "") & "$]", conn)
                         conn.Open()
                         da.Fill(dtRecords)
                         conn.Close()
