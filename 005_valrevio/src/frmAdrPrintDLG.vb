@@ -23,7 +23,7 @@ Public Class frmAdrPrintDLG
     ''' One PrintDocument serves both print and preview. Its page settings are rewritten from the
     ''' controls before each use.
     ''' </summary>
-    Dim lbl As New System.Drawing.Printing.PrintDocument
+    Dim WithEvents lbl As New System.Drawing.Printing.PrintDocument
 
     Private Printername As String
     Private printDoc As PrintDocument
@@ -73,18 +73,18 @@ Public Class frmAdrPrintDLG
                 txtBottom.Text = CStr(Key.GetValue("bottom", 10))
                 ' Must fall within the control's 7 to 48 range or the assignment throws.
                 NumericUpDown1.Value = Convert.ToInt32(Key.GetValue("font", 10))
-                Key.Close()
             End If
 
 
         Catch ex As Exception
-            If Key IsNot Nothing Then Key.Close()
             ' Any failure above leaves the values already restored but resets the margins to their
             ' defaults.
             txtLeft.Text = "25"
             txtRight.Text = "10"
             txtTop.Text = "25"
             txtBottom.Text = "10"
+        Finally
+            If Key IsNot Nothing Then Key.Close()
         End Try
 
     End Sub
@@ -144,8 +144,6 @@ Public Class frmAdrPrintDLG
                 Return False
             End If
 
-            RemoveHandler lbl.PrintPage, AddressOf LBL_PrintPage
-            AddHandler lbl.PrintPage, AddressOf LBL_PrintPage
             Dim prdialog As New PrintDialog
 
 
@@ -178,7 +176,7 @@ Public Class frmAdrPrintDLG
 
     End Function
 
-    Private Sub LBL_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+    Private Sub LBL_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles lbl.PrintPage
 
         Dim nFontSize As Single
         Dim Shfont As Font
@@ -342,8 +340,6 @@ Public Class frmAdrPrintDLG
             If ErrorProvider1.GetError(txtRight) <> "" Then Exit Sub
             If ErrorProvider1.GetError(txtBottom) <> "" Then Exit Sub
 
-            RemoveHandler lbl.PrintPage, AddressOf LBL_PrintPage
-            AddHandler lbl.PrintPage, AddressOf LBL_PrintPage
             Dim prdialog As New PrintPreviewDialog
 
             lbl.DefaultPageSettings.PrinterSettings.PrinterName = CStr(cmbPrinters.SelectedItem)

@@ -411,7 +411,6 @@ Public Class PlantSetupPage
             ' Cached warehouse lists are cleared so other pages reload them with the changed
             ' record.
             clearWarehouseIndexCaches()
-            Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
             If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & " , Error - unable to update details "
@@ -552,7 +551,6 @@ Public Class PlantSetupPage
             End If
             dtRecords.AcceptChanges()
             txtCaptionText.Text = Strings1.RecordUpdated()
-            Me.Cursor = System.Windows.Input.Cursors.Arrow
         Catch ex As Exception
             If pl IsNot Nothing Then CType(pl, IClientChannel).Abort()
             Dim msg As String = Me.Title & "  Error - unable to update item - location "
@@ -686,10 +684,7 @@ Public Class PlantSetupPage
         ' The search form is a Windows Forms dialog, so its result is compared with the Windows
         ' Forms DialogResult.
         If win.DialogResult = System.Windows.Forms.DialogResult.OK Then
-            If validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID) = False Then
-                win.Dispose()
-                Exit Sub
-            End If
+            validateDefaultReceiving(win.findItem, win.ItemDesc, m_PlantID, txtDefaultLocation.Text, m_typeID)
         End If
         win.Dispose()
     End Sub
