@@ -8,23 +8,23 @@ Public Class database_utility
 
 
     Public Shared Function getSQLScript_tables() As String
-        Return My.Resources.database_scripts.tables.ToString
+        Return My.Resources.database_scripts.tables
     End Function
 
     Public Shared Function getSQLScript_procedures() As String
-        Return My.Resources.database_scripts.procedures.ToString
+        Return My.Resources.database_scripts.procedures
     End Function
 
     Public Shared Function getSQLScript_udf_functions() As String
-        Return My.Resources.database_scripts.udf_functions.ToString
+        Return My.Resources.database_scripts.udf_functions
     End Function
 
     Public Shared Function getSQLScript_defaultproduction() As String
-        Return My.Resources.database_scripts.defaultproductiondata.ToString
+        Return My.Resources.database_scripts.defaultproductiondata
     End Function
 
     Public Shared Function getSQLScript_defaultaccounts() As String
-        Return My.Resources.database_scripts.defaultaccountdata.ToString
+        Return My.Resources.database_scripts.defaultaccountdata
     End Function
 
 
@@ -94,7 +94,7 @@ Public Class database_utility
             conn.Open()
             Dim sqlCommand As New System.Data.SqlClient.SqlCommand()
             sqlCommand.Connection = conn
-            sqlCommand.CommandText = My.Resources.database_scripts.rebuildTableIndexes.ToString
+            sqlCommand.CommandText = My.Resources.database_scripts.rebuildTableIndexes
             sqlCommand.ExecuteNonQuery()
         Catch ex As SqlException
             Dim errMsg As String = ex.Procedure.ToString
