@@ -363,8 +363,8 @@ Public Class ServiceType1
 
         If 0 <= X And X < 99 Then Return X
 
-        Dim UpdateRequired = dbConv.insertPersonalLedgerRecord(dt, DatePosted, JournalNo)
-        If UpdateRequired = 0 Then Return 0
+        Dim LedgerRecordID = dbConv.insertPersonalLedgerRecord(dt, DatePosted, JournalNo)
+        If LedgerRecordID = 0 Then Return 0
 
         If dbConv.commitTransaction() = False Then Return 0
         Return JournalNo * -1
@@ -390,9 +390,9 @@ Public Class ServiceType1
         If 0 <= X And X < 99 Then Return X
 
 
-        Dim UpdateRequired = dbConv.insertPersonalLedgerRecord(ds.Tables("Table1"), DatePosted, JournalNo)
+        Dim LedgerRecordID = dbConv.insertPersonalLedgerRecord(ds.Tables("Table1"), DatePosted, JournalNo)
 
-        If UpdateRequired = 0 Then Return 0
+        If LedgerRecordID = 0 Then Return 0
 
 
         If dbConv.taxCodesTrnInsert(0, ds.Tables("Tax"), JournalNo, AccountID) = False Then Return 14
@@ -431,10 +431,10 @@ Public Class ServiceType1
         Dim X = dbConv.insertGLLedgerRecords(sAd.Tables("Table1"), DatePosted, JournalNo)
         If 0 <= X And X < 99 Then Return X
 
-        Dim UpdateRequired = dbConv.insertPersonalLedgerRecord(sAd.Tables("Table1"), DatePosted, JournalNo)
+        Dim LedgerRecordID = dbConv.insertPersonalLedgerRecord(sAd.Tables("Table1"), DatePosted, JournalNo)
 
-        If UpdateRequired = 0 Then Return 14
-        If dbConv.taxCodesTrnInsert(UpdateRequired, sAd.Tables("Table3"), JournalNo, AccountID) = False Then Return 15
+        If LedgerRecordID = 0 Then Return 14
+        If dbConv.taxCodesTrnInsert(LedgerRecordID, sAd.Tables("Table3"), JournalNo, AccountID) = False Then Return 15
         If 0 <= X And X < 99 Then Return X
 
         If dbConv.commitTransaction() = False Then Return 33
@@ -553,8 +553,8 @@ Public Class ServiceType1
         myReturnID = dbConv.insertGLLedgerRecords(ds.Tables("Table1"), Now, JournalNo)
         If 0 <= myReturnID And myReturnID < 99 Then Return myReturnID
 
-        Dim UpdateRequired = dbConv.insertPersonalLedgerRecord(ds.Tables("Table1"), Now, JournalNo)
-        If UpdateRequired = 0 Then Return 0
+        Dim LedgerRecordID = dbConv.insertPersonalLedgerRecord(ds.Tables("Table1"), Now, JournalNo)
+        If LedgerRecordID = 0 Then Return 0
         If dbConv.commitTransaction() = False Then Return 33
         Return JournalNo * -1
     End Function
