@@ -206,8 +206,8 @@ Namespace System.Windows.Controls.DataVisualization.Charting
                 dc.DrawLine(axis, New Point(left, yOf(0)), New Point(left + w, yOf(0)))
                 Dim band As Double = w / categories.Count
                 Dim columns As Integer = m_Chart.m_Series.Where(Function(s) TypeOf s Is ColumnSeries).Count()
-                Dim step1 As Integer = CInt(Math.Ceiling(categories.Count * 60 / w))
-                For c As Integer = 0 To categories.Count - 1 Step Math.Max(1, step1)
+                Dim labelStep As Integer = CInt(Math.Ceiling(categories.Count * 60 / w))
+                For c As Integer = 0 To categories.Count - 1 Step Math.Max(1, labelStep)
                     Dim ft = Label(categories(c))
                     dc.DrawText(ft, New Point(left + band * (c + 0.5) - ft.Width / 2, top + h + 3))
                 Next
