@@ -24,8 +24,8 @@ Namespace Neodynamic.WinControls.BarcodeProfessional
         Code128CharSetA = 1
         Code128CharSetB = 2
         Code128CharSetC = 3
-        B = 2
-        CodeSetB = 2
+        B = Code128CharSetB
+        CodeSetB = Code128CharSetB
     End Enum
 
     Public Class BarcodeProfessional
