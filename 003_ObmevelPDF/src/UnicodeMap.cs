@@ -103,10 +103,9 @@ namespace Obmevel.PDF
 			w.Write("/CMapName /"+_fontReference.Font.ResourceName()+"+0 def"); w.Write(Obmevel.Utils.Constants.NewLineByte);
 			w.Write("/CMapType 2 def");                                    w.Write(Obmevel.Utils.Constants.NewLineByte);
 
-			Writer s = w;
 			// Only the low byte of FirstIndex and LastIndex is written, so the code space is
 			// always one byte wide; 0x20..0xFF gives "<20><FF>".
-			s.Write("1 begincodespacerange <"+Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.FirstIndex) + "><" + Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.LastIndex) + "> endcodespacerange"); w.Write(Obmevel.Utils.Constants.NewLineByte);
+			w.Write("1 begincodespacerange <"+Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.FirstIndex) + "><" + Obmevel.Utils.Converter.ToHex((byte)_fontReference.Encoding.LastIndex) + "> endcodespacerange"); w.Write(Obmevel.Utils.Constants.NewLineByte);
 			
 			// The count must equal the number of bfchar lines that follow, and that number is
 			// _size.
@@ -119,8 +118,7 @@ namespace Obmevel.PDF
 				// digits; 'é' (233) becomes <00E9>.
 				byte hi  = (byte)(item.Char/256);
 				byte low = (byte)(item.Char);
-				Writer t = w;
-				t.Write("<"+Obmevel.Utils.Converter.ToHex((byte)item.Code) + "><" + Obmevel.Utils.Converter.ToHex(hi) + Obmevel.Utils.Converter.ToHex(low) + ">"); w.Write(Obmevel.Utils.Constants.NewLineByte);
+				w.Write("<"+Obmevel.Utils.Converter.ToHex((byte)item.Code) + "><" + Obmevel.Utils.Converter.ToHex(hi) + Obmevel.Utils.Converter.ToHex(low) + ">"); w.Write(Obmevel.Utils.Constants.NewLineByte);
 			}
 
 			w.Write("endbfchar");                                           w.Write(Obmevel.Utils.Constants.NewLineByte);
