@@ -26,7 +26,7 @@ Class Application
     End Sub
 
     Private Sub startService()
-        ' Step 2 Create a ServiceHost instance
+        ' Create a ServiceHost instance
         host = New ServiceHost(GetType(DataLayerStore.ServiceType1))
 
         setNetNamedPipeBinding()
@@ -35,7 +35,7 @@ Class Application
         End If
 
         Try
-            ' Step 3 Open the ServiceHost to start listening.
+            ' Open the ServiceHost to start listening.
             host.Open()
         Catch ex As Exception
             Dim Msg As String = "Unable to start service and changing to single user mode. Restart application to retry. "
