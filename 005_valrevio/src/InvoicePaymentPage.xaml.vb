@@ -450,7 +450,7 @@ Partial Public Class InvoicePaymentPage
             If m_multiCurrency = False Then
                 e.Graphics.DrawString("Payment:", txtFont, System.Drawing.Brushes.Black, lm, tm)
 
-                e.Graphics.DrawString(My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec), txtFont, System.Drawing.Brushes.Black, lm + 150, tm)
+                e.Graphics.DrawString(My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec), txtFont, System.Drawing.Brushes.Black, lm + 150, tm)
                 tm += nfH * 2
             Else
                 e.Graphics.DrawString("Foreign Payment:", txtFont, System.Drawing.Brushes.Black, lm, tm)
@@ -458,11 +458,11 @@ Partial Public Class InvoicePaymentPage
                 ' Foreign payment is rate × base payment. The rate is printed as 1/rate, so rate
                 ' 1.25 on a payment of 100 prints 125.00 and @0.80000. A zero rate throws, and the
                 ' catch below logs it.
-                e.Graphics.DrawString(m_CurrencySymbol & Convert.ToDecimal(m_ConversionRate * m_totalPayment).ToString(strRoundDec), txtFont, System.Drawing.Brushes.Black, lm + 150, tm)
+                e.Graphics.DrawString(m_CurrencySymbol & (m_ConversionRate * m_totalPayment).ToString(strRoundDec), txtFont, System.Drawing.Brushes.Black, lm + 150, tm)
                 tm += txtH
                 e.Graphics.DrawString("Payment:", txtFont, System.Drawing.Brushes.Black, lm, tm)
 
-                e.Graphics.DrawString(My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec) & "  @" & Convert.ToDecimal(1 / m_ConversionRate).ToString("N5"), txtFont, System.Drawing.Brushes.Black, lm + 150, tm)
+                e.Graphics.DrawString(My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec) & "  @" & (1 / m_ConversionRate).ToString("N5"), txtFont, System.Drawing.Brushes.Black, lm + 150, tm)
                 tm += nfH * 2
             End If
 
@@ -493,23 +493,23 @@ Partial Public Class InvoicePaymentPage
                 tm += txtH
                 'column headings
                 For i As Integer = 0 To m_dtRecords.Columns.Count - lnCoLabelSpace
-                    If Not m_dtRecords.Columns(i).ColumnName.ToString = "Days" Then
+                    If Not m_dtRecords.Columns(i).ColumnName = "Days" Then
 
                         If m_dtRecords.Columns(i).DataType.ToString = "System.Decimal" Or m_dtRecords.Columns(i).DataType.ToString = "System.Int32" Then
 
-                            If m_dtRecords.Columns(i).ColumnName.ToString = "ConversionRate" Then
+                            If m_dtRecords.Columns(i).ColumnName = "ConversionRate" Then
                                 Dim rect As New System.Drawing.Rectangle(lm, tm, colWidth, nfH)
                                 e.Graphics.DrawString("Conv Rate", bFont, System.Drawing.Brushes.Black, rect, sfC)
                                 lm += colWidth
                             Else
                                 Dim rect As New System.Drawing.Rectangle(lm, tm, colWidth, nfH)
-                                e.Graphics.DrawString(Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), bFont, System.Drawing.Brushes.Black, rect, sfC)
+                                e.Graphics.DrawString(Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), bFont, System.Drawing.Brushes.Black, rect, sfC)
                                 lm += colWidth
                             End If
 
                         Else
                             Dim rect As New System.Drawing.Rectangle(lm, tm, colWidth, nfH)
-                            e.Graphics.DrawString(Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), bFont, System.Drawing.Brushes.Black, rect, sf)
+                            e.Graphics.DrawString(Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), bFont, System.Drawing.Brushes.Black, rect, sf)
                             lm += colWidth
                         End If
 
@@ -531,7 +531,7 @@ Partial Public Class InvoicePaymentPage
                     End If
 
                     For coNum As Integer = 0 To m_dtRecords.Columns.Count - lnCoLabelSpace
-                        If Not m_dtRecords.Columns(coNum).ColumnName.ToString = "Days" Then
+                        If Not m_dtRecords.Columns(coNum).ColumnName = "Days" Then
 
                             Dim r As New System.Drawing.RectangleF(lm, tm, colWidth, nfH)
 
@@ -547,7 +547,7 @@ Partial Public Class InvoicePaymentPage
                                 e.Graphics.DrawString(Date.Parse(m_dtRecords.Rows(lp)(coNum).ToString).ToShortDateString, nFont, System.Drawing.Brushes.Black, r, sf)
                             ElseIf m_dtRecords.Rows(lp)(coNum).GetType.ToString = "System.Decimal" Then
                                 e.Graphics.DrawString(Convert.ToDecimal(m_dtRecords.Rows(lp)(coNum)).ToString(strRoundDec), nFont, System.Drawing.Brushes.Black, r, sfC)
-                            ElseIf m_dtRecords.Columns(coNum).ColumnName.ToString = "Days" Then
+                            ElseIf m_dtRecords.Columns(coNum).ColumnName = "Days" Then
                                 e.Graphics.DrawString(m_dtRecords.Rows(lp)(coNum).ToString, nFont, System.Drawing.Brushes.Black, r, sfC)
 
                             Else
@@ -753,7 +753,7 @@ Partial Public Class InvoicePaymentPage
             dg1.ItemsSource = Nothing
             dg1.ItemsSource = m_dtRecords.DefaultView
             setAppliedTotal()
-            txtTotalPayment.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec)
+            txtTotalPayment.Text = My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec)
         Else
             clearPayments()
         End If
@@ -1336,17 +1336,17 @@ Partial Public Class InvoicePaymentPage
             m_totalOutstanding += CType(m_dtRecords.Rows(i)("Remaining"), Decimal)
 
         Next
-        txtInvoicesValueTotalDiscount.Text = bsSymbol & Convert.ToDecimal(m_totalDiscount).ToString(strRoundDec)
+        txtInvoicesValueTotalDiscount.Text = bsSymbol & m_totalDiscount.ToString(strRoundDec)
 
-        txtAppliedTotal.Text = bsSymbol & Convert.ToDecimal(m_totalApplied).ToString(strRoundDec)
+        txtAppliedTotal.Text = bsSymbol & m_totalApplied.ToString(strRoundDec)
         m_totalOutstanding = m_totalOutstanding - m_totalApplied - m_totalDiscount
-        txtOutstanding.Text = bsSymbol & Convert.ToDecimal(m_totalOutstanding).ToString(strRoundDec)
+        txtOutstanding.Text = bsSymbol & m_totalOutstanding.ToString(strRoundDec)
 
         ' With an on-account payment the payment amount follows what is applied, so editing
         ' Applied changes how much of the balance is used.
         If m_UseBalance1 Then
             m_totalPayment = m_totalApplied
-            txtTotalPayment.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec)
+            txtTotalPayment.Text = My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec)
         End If
 
         'forex gain loss
@@ -1497,7 +1497,7 @@ Partial Public Class InvoicePaymentPage
             ' note's rate: 250 at 1.25 gives 200. The page rate is replaced by the note's rate, so
             ' gain or loss is measured against it.
             m_totalPayment = Dlg.returnValue / Dlg.returnConversionRate
-            txtTotalPayment.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec)
+            txtTotalPayment.Text = My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec)
 
             ApplyPayments(m_totalPayment)
             setAppliedTotal()
@@ -1545,7 +1545,7 @@ Partial Public Class InvoicePaymentPage
             txtPayReference1.Text = payDlg.txtPaymentReference.Text
             txtPayMethod.Text = payDlg.Code & "  " & payDlg.CodeName
             m_totalPayment = payDlg.m_receipt
-            txtTotalPayment.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec)
+            txtTotalPayment.Text = My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec)
 
             ApplyPayments(m_totalPayment)
             setAppliedTotal()
@@ -1783,7 +1783,7 @@ Partial Public Class InvoicePaymentPage
         ' posting.
         If m_UseBalance1 Then
             m_totalPayment = totalApplied
-            txtTotalPayment.Text = My.Settings.CurrencySymbol & Convert.ToDecimal(m_totalPayment).ToString(strRoundDec)
+            txtTotalPayment.Text = My.Settings.CurrencySymbol & m_totalPayment.ToString(strRoundDec)
 
 
         End If
@@ -2408,9 +2408,9 @@ Partial Public Class InvoicePaymentPage
                     nr("LocationCodeID") = ds.Tables(2).Rows(i)("LocationCodeID")
                     nr("SourceID") = getTaxSourceSourceID()
                     nr("TaxRate") = ds.Tables(2).Rows(i)("TaxRate")
-                    nr("InvoiceID") = CType(InvoiceID, Integer)
-                    nr("ConversionRate") = CType(ConversionRate, Decimal)
-                    nr("CurrencyID") = CType(m_CurrencyID, Integer)
+                    nr("InvoiceID") = InvoiceID
+                    nr("ConversionRate") = ConversionRate
+                    nr("CurrencyID") = m_CurrencyID
 
                     'set tax as base and update conversion rates in posting 
                     nr("isBase") = True
@@ -2462,8 +2462,8 @@ Partial Public Class InvoicePaymentPage
             If Not regKey Is Nothing Then
                 regKey.SetValue("print", chkPrint.IsChecked.ToString)
                 regKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
-                regKey.SetValue("standardpercentage", txtPercentageStandardTerms.Text.ToString)
-                regKey.SetValue("standardterms", txtDaysStandardTerms.Text.ToString)
+                regKey.SetValue("standardpercentage", txtPercentageStandardTerms.Text)
+                regKey.SetValue("standardterms", txtDaysStandardTerms.Text)
                 regKey.SetValue("applystandardterms", chkApplyStandardTerms.IsChecked.ToString)
                 regKey.SetValue("accountindex", accID.ToString)
                 regKey.SetValue("showaccountname", chkDisplayAccountNameOnPrint.IsChecked.ToString)
@@ -2477,8 +2477,8 @@ Partial Public Class InvoicePaymentPage
                 regKey1.Close()
                 regKey.SetValue("print", chkPrint.IsChecked.ToString)
                 regKey.SetValue("decimals", chkDecimals.IsChecked.ToString)
-                regKey.SetValue("standardpercentage", txtPercentageStandardTerms.Text.ToString)
-                regKey.SetValue("standardterms", txtDaysStandardTerms.Text.ToString)
+                regKey.SetValue("standardpercentage", txtPercentageStandardTerms.Text)
+                regKey.SetValue("standardterms", txtDaysStandardTerms.Text)
                 regKey.SetValue("applystandardterms", chkApplyStandardTerms.IsChecked.ToString)
                 regKey.SetValue("accountindex", accID.ToString)
                 regKey.SetValue("showaccountname", chkDisplayAccountNameOnPrint.IsChecked.ToString)
