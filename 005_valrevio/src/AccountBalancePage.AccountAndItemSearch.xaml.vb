@@ -63,9 +63,9 @@ Partial Public Class AccountBalancePage
         ' Numeric text is searched as an account number; any other text is searched by display
         ' key. The text is also passed as DisplayKey so a miss can echo it back.
         If isWholeNumberPlusZero.valid(cmbSearchIndex.Text) = True Then
-            getHdrPlus(CInt(cmbSearchIndex.Text), CStr(cmbSearchIndex.Text), 0)
+            getHdrPlus(CInt(cmbSearchIndex.Text), cmbSearchIndex.Text, 0)
         Else
-            getHdrPlus(0, CStr(cmbSearchIndex.Text), 1)
+            getHdrPlus(0, cmbSearchIndex.Text, 1)
         End If
         e.Handled = True
     End Sub
@@ -86,10 +86,10 @@ Partial Public Class AccountBalancePage
     Private Sub cmbSearchIndex_KeyDown(sender As Object, e As KeyEventArgs)
         If _dateLoadEnabled = 0 Then Exit Sub
         If e.Key = Key.Enter Or e.Key = Key.Return Or e.Key = Key.Return Then
-            If isWholeNumberPlusZero.valid(CStr(cmbSearchIndex.Text)) = True Then
-                getHdrPlus(CInt(cmbSearchIndex.Text), CStr(cmbSearchIndex.Text), 0)
+            If isWholeNumberPlusZero.valid(cmbSearchIndex.Text) = True Then
+                getHdrPlus(CInt(cmbSearchIndex.Text), cmbSearchIndex.Text, 0)
             Else
-                getHdrPlus(0, CStr(cmbSearchIndex.Text), 1)
+                getHdrPlus(0, cmbSearchIndex.Text, 1)
             End If
             e.Handled = True
         End If
@@ -109,7 +109,7 @@ Partial Public Class AccountBalancePage
             ' The page for the selected tab is reloaded by the tab's name so that it shows the
             ' newly loaded account.
             l_tabitem = CType(TabControl1.SelectedItem, TabItem)
-            l_ind = l_tabitem.Name.ToString
+            l_ind = l_tabitem.Name
             loadPage(l_ind)
         Catch ex As Exception
             ErrorLog.WriteMsg(Title + " , Error  - unable to read account index  ", ex, False)

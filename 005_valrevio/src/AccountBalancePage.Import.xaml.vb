@@ -25,7 +25,7 @@ Partial Public Class AccountBalancePage
     ''' </summary>
     Private Sub btnCopyToClipBoard_Click(sender As Object, e As RoutedEventArgs)
         Dim currentTab As System.Windows.Controls.TabItem = DirectCast(TabControl1.SelectedItem, Controls.TabItem)
-        If currentTab.Name.ToString() = "TabPageOrderPreview" Then
+        If currentTab.Name = "TabPageOrderPreview" Then
             Dim namelist As DataTable
             namelist = getPreviewTableForCopy()
             ' The second argument True keeps the text on the clipboard after the application
@@ -34,28 +34,28 @@ Partial Public Class AccountBalancePage
             Exit Sub
         End If
 
-        If currentTab.Name.ToString() = "TabPageQuote" Then
+        If currentTab.Name = "TabPageQuote" Then
             Dim namelist As DataTable
             namelist = getQuoteTableForCopy()
             Clipboard.SetDataObject(Strings2.TableToString(namelist, True), True)
             Exit Sub
         End If
 
-        If currentTab.Name.ToString() = "TabPageCurrentOrders" Then
+        If currentTab.Name = "TabPageCurrentOrders" Then
             Dim namelist As DataTable
             namelist = m_dtData
             Clipboard.SetDataObject(Strings2.TableToString(namelist, True), True)
             Exit Sub
         End If
 
-        If currentTab.Name.ToString() = "TabPageOrderHistory" Then
+        If currentTab.Name = "TabPageOrderHistory" Then
             Dim namelist As DataTable
             namelist = m_dtData
             Clipboard.SetDataObject(Strings2.TableToString(namelist, True), True)
             Exit Sub
         End If
 
-        If currentTab.Name.ToString() = "TabPageContactLog" Then
+        If currentTab.Name = "TabPageContactLog" Then
             Dim namelist As DataTable
             namelist = m_dtData
             Clipboard.SetDataObject(Strings2.TableToString(namelist, True), True)

@@ -402,7 +402,7 @@ Partial Public Class AccountBalancePage
 
         ' txtTotal shows the gross before discount; the discounted figure is kept only in
         ' txtTotal.Tag and the return value.
-        txtTotal.Text = CurrencySymbol & Convert.ToDecimal(OrderNet).ToString("N2")
+        txtTotal.Text = CurrencySymbol & OrderNet.ToString("N2")
         OrderNet = OrderNet - Net
         txtTotalDiscount.Tag = Net
         txtTotalDiscount.Text = CurrencySymbol & Convert.ToDecimal(-txtTotalDiscount.Tag).ToString("N2")

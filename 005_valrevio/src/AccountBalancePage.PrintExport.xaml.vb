@@ -546,7 +546,7 @@ Partial Public Class AccountBalancePage
         '-----------------------
         ' Order Preview
         '-----------------------
-        If selTab.Name.ToString = "TabPageOrderPreview" Then
+        If selTab.Name = "TabPageOrderPreview" Then
 
             ' The preview table is passed as returned, while the quote table is copied.
             rep.SourceTable = getPreviewTableForCopy()
@@ -556,7 +556,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Quote
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageQuote" Then
+        ElseIf selTab.Name = "TabPageQuote" Then
 
             rep.SourceTable = getQuoteTableForCopy.Copy
 
@@ -565,7 +565,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Current Orders
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageCurrentOrders" Then
+        ElseIf selTab.Name = "TabPageCurrentOrders" Then
 
             ' Only this tab returns early on an empty grid; the others print even with no rows.
             If m_dtData.Rows.Count = 0 Then Exit Sub
@@ -604,7 +604,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Order History
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageOrderHistory" Then
+        ElseIf selTab.Name = "TabPageOrderHistory" Then
 
             rep.SourceTable = m_dtData.Copy
             ' ContractNo is always hidden in the order history printout, whatever its values.
@@ -621,7 +621,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Contact Log
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageContactLog" Then
+        ElseIf selTab.Name = "TabPageContactLog" Then
 
             rep.SourceTable = m_dtData.Copy
 
@@ -647,7 +647,7 @@ Partial Public Class AccountBalancePage
         '-----------------------
         ' Order Preview
         '-----------------------
-        If selTab.Name.ToString = "TabPageOrderPreview" Then
+        If selTab.Name = "TabPageOrderPreview" Then
 
             Dim rep As New ExcelPrintData
 
@@ -656,7 +656,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Quote
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageQuote" Then
+        ElseIf selTab.Name = "TabPageQuote" Then
 
             Dim rep As New ExcelPrintData
 
@@ -665,7 +665,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Current Orders
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageCurrentOrders" Then
+        ElseIf selTab.Name = "TabPageCurrentOrders" Then
 
             Dim rep As New ExcelPrintData
 
@@ -675,7 +675,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Order History
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageOrderHistory" Then
+        ElseIf selTab.Name = "TabPageOrderHistory" Then
 
             Dim rep As New ExcelPrintData
 
@@ -684,7 +684,7 @@ Partial Public Class AccountBalancePage
             '-----------------------
             ' Contact Log
             '-----------------------
-        ElseIf selTab.Name.ToString = "TabPageContactLog" Then
+        ElseIf selTab.Name = "TabPageContactLog" Then
             Dim rep As New ExcelPrintData
 
             rep.CopyToExcel(m_dtData, "")

@@ -195,7 +195,7 @@ Partial Public Class AccountBalancePage
     Private Sub readSpecialDiscount()
         SalesSpecialDiscount(m_spDiscountPercentage, m_spDiscID)
         ' Shown with two decimals, for example 12.5 as "12.50%". A zero discount is drawn in gray.
-        lblBtnSpecialDiscount.Text = Convert.ToDecimal(m_spDiscountPercentage).ToString("N2") & "%"
+        lblBtnSpecialDiscount.Text = m_spDiscountPercentage.ToString("N2") & "%"
         If m_spDiscountPercentage = 0 Then
             lblBtnSpecialDiscount.Foreground = Brushes.Gray
         Else
@@ -296,7 +296,7 @@ Partial Public Class AccountBalancePage
         TabControl1.Focus()
         Dim selectedItem As TabItem
         selectedItem = CType(TabControl1.SelectedItem, TabItem)
-        loadPage(selectedItem.Name.ToString)
+        loadPage(selectedItem.Name)
         ' Marked handled so the selection change does not bubble further up the tree.
         e.Handled = True
     End Sub
