@@ -427,16 +427,16 @@ Public Class AccountListPage
         'Body row header definitions
         For currentrow = 0 To dtRecords.Columns.Count - columnoffset
             If dtRecords.Columns(currentrow).ColumnMapping <> MappingType.Hidden Then
-                If dtRecords.Columns(currentrow).ColumnName.ToString = "AccountNo" Then
+                If dtRecords.Columns(currentrow).ColumnName = "AccountNo" Then
                     ' The AccountNo header is shortened to "No". The tooltip keeps the spaced full
                     ' name.
-                    dg1.Children.Add(getColHeaderTextblock(0, currentrow, "No", HorizontalAlignment.Center, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName.ToString)))
-                ElseIf dtRecords.Columns(currentrow).ColumnName.ToString = "Balance" Then
-                    dg1.Children.Add(getColHeaderTextblock(0, currentrow, "Balance", HorizontalAlignment.Right, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName.ToString)))
+                    dg1.Children.Add(getColHeaderTextblock(0, currentrow, "No", HorizontalAlignment.Center, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName)))
+                ElseIf dtRecords.Columns(currentrow).ColumnName = "Balance" Then
+                    dg1.Children.Add(getColHeaderTextblock(0, currentrow, "Balance", HorizontalAlignment.Right, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName)))
                 ElseIf dtRecords.Columns(currentrow).ColumnName = "BalanceValue" Then
 
                 Else
-                    dg1.Children.Add(getColHeaderTextblock(0, currentrow, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName.ToString), HorizontalAlignment.Left, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName.ToString)))
+                    dg1.Children.Add(getColHeaderTextblock(0, currentrow, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName), HorizontalAlignment.Left, Strings2.setMiddleSpace(dtRecords.Columns(currentrow).ColumnName)))
                 End If
             End If
         Next currentrow

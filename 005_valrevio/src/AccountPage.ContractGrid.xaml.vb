@@ -39,25 +39,25 @@ Partial Public Class AccountPage
             ' The count includes hidden columns so the header underline spans every grid column.
             columnTotalCount += 1
             If dtContracts.Columns(colIndex).ColumnMapping <> MappingType.Hidden Then
-                If dtContracts.Columns(colIndex).ColumnName.ToString = "ItemNumber" Then
+                If dtContracts.Columns(colIndex).ColumnName = "ItemNumber" Then
                     Dim Col_Item_Number As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto), .MinWidth = 105}
                     dgCatalog.ColumnDefinitions.Add(Col_Item_Number)
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "ContractNo" Then
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "ContractNo" Then
                     Dim Col_ContractNo As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto), .MinWidth = 95}
                     dgCatalog.ColumnDefinitions.Add(Col_ContractNo)
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "Unit" Then
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "Unit" Then
                     Dim UOM As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto), .MinWidth = 130}
                     dgCatalog.ColumnDefinitions.Add(UOM)
                 ElseIf dtContracts.Columns(colIndex).DataType.ToString = "System.Int32" Then
                     Dim Integers As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto), .MinWidth = 45}
                     dgCatalog.ColumnDefinitions.Add(Integers)
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "LastUpdated" Then
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "LastUpdated" Then
                     Dim LastUpdated As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto)}
                     dgCatalog.ColumnDefinitions.Add(LastUpdated)
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "UnitPrice" Then
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "UnitPrice" Then
                     Dim Col_Item_Unit_Price As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto), .MinWidth = 80}
                     dgCatalog.ColumnDefinitions.Add(Col_Item_Unit_Price)
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "DefaultContract" Then
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "DefaultContract" Then
                     Dim defaultcontract As New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto), .MinWidth = 35}
                     dgCatalog.ColumnDefinitions.Add(defaultcontract)
                 Else
@@ -90,22 +90,22 @@ Partial Public Class AccountPage
 
         For colIndex = 0 To dtContracts.Columns.Count - columnheaderoffset
             If dtContracts.Columns(colIndex).ColumnMapping <> MappingType.Hidden Then
-                If dtContracts.Columns(colIndex).ColumnName.ToString = "DefaultContract" Then
+                If dtContracts.Columns(colIndex).ColumnName = "DefaultContract" Then
                     ' The header shows a short label, and the tooltip carries the full column name
                     ' with spaces inserted.
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, "d", Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "LeadTime" Then
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, "L/T", Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "MinQuantity" Then
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, "Min", Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "Unit" Then
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "UnitPrice" Then
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Right))
-                ElseIf dtContracts.Columns(colIndex).ColumnName.ToString = "LastUpdated" Then
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Right))
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, "d", Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Center))
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "LeadTime" Then
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, "L/T", Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Center))
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "MinQuantity" Then
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, "Min", Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Center))
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "Unit" Then
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Center))
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "UnitPrice" Then
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Right))
+                ElseIf dtContracts.Columns(colIndex).ColumnName = "LastUpdated" Then
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Right))
                 Else
-                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName.ToString), HorizontalAlignment.Left))
+                    dgCatalog.Children.Add(getColHeaderTextblock(0, colIndex, Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), Strings2.setMiddleSpace(dtContracts.Columns(colIndex).ColumnName), HorizontalAlignment.Left))
                 End If
             End If
         Next

@@ -165,7 +165,7 @@ Partial Public Class AccountPage
             getBalance(AccountNo, DisplayKey, False, searchCol)
             ' The tab is reloaded for the new account, whichever tab is selected.
             Dim ti As TabItem = TabControl1.SelectedItem
-            Dim sPageName As String = ti.Name.ToString
+            Dim sPageName As String = ti.Name
             loadPage(sPageName)
         Catch ex As Exception
             Dim msg As String = Me.Title & " , Error  - unable to read account index  "
@@ -459,7 +459,7 @@ Partial Public Class AccountPage
 
     Private Sub stdprint()
         Dim ti As TabItem = TabControl1.SelectedItem
-        Dim sPageName As String = ti.Name.ToString
+        Dim sPageName As String = ti.Name
         If sPageName = "TabPagePriceList" Then
             Dim p As New PrintGrids
             ' The table is copied so renaming and hiding columns for the printout leaves the
@@ -491,7 +491,7 @@ Partial Public Class AccountPage
 
     Private Sub stdexcel()
         Dim ti As TabItem = TabControl1.SelectedItem
-        Dim sPageName As String = ti.Name.ToString
+        Dim sPageName As String = ti.Name
         If sPageName = "TabPagePriceList" Then
             Dim l As New ExcelPrintData
             l.CopyToExcel(dtContracts, "")
@@ -506,7 +506,7 @@ Partial Public Class AccountPage
     End Sub
     Private Sub btnCopyToClipBoard_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim ti As TabItem = TabControl1.SelectedItem
-        Dim sPageName As String = ti.Name.ToString
+        Dim sPageName As String = ti.Name
         If sPageName = "TabPagePriceList" Then
             ' The True argument keeps the text on the clipboard after the application exits.
             Clipboard.SetDataObject(TableToString(dtContracts, True), True)
