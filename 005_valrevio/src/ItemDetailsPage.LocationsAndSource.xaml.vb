@@ -218,7 +218,7 @@ Partial Public Class ItemDetailsPage
          txtSource.Text = obj.AccountName
          ' With symbol "$" and a price of 1234.5 this shows "$1,234.50". Grouping and the decimal
          ' mark follow the current culture.
-         txtUnitPricePurch.Text = obj.CurrencySymbol & Convert.ToDecimal(obj.UnitPrice).ToString("N2")
+         txtUnitPricePurch.Text = obj.CurrencySymbol & obj.UnitPrice.ToString("N2")
          txtPOunit.Text = obj.Unit
       End If
    End Sub
@@ -427,17 +427,17 @@ Partial Public Class ItemDetailsPage
    Private Sub txtBuildDetails_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
       ' This counter can go negative for a moment. Pasting 2510 characters shows -10, and then the
       ' truncation below re-raises the event and it shows 0.
-      lblAdditionalDescription.Text = "Production Notes (Characters Remaining " & (2500 - Convert.ToInt32(txtBuildDetails.Text.Length)).ToString() & ")"
+      lblAdditionalDescription.Text = "Production Notes (Characters Remaining " & (2500 - txtBuildDetails.Text.Length).ToString() & ")"
       ' Option Strict is off, so this String and Integer comparison is done as numbers. Exactly
       ' 2500 characters matches neither branch. Setting Text below raises TextChanged again, and
       ' that second pass lands at exactly 2500, so the yellow background and tooltip stay until
       ' the text is shorter.
-      If (CStr(txtBuildDetails.Text.Length.ToString)) > 2500 Then
+      If (txtBuildDetails.Text.Length.ToString) > 2500 Then
          txtBuildDetails.ToolTip = "Too many characters"
          txtBuildDetails.Background = Brushes.Yellow
          txtBuildDetails.Text = txtBuildDetails.Text.Substring(0, 2500)
          txtBuildDetails.SelectionStart = 2500 'sets cursor to end
-      ElseIf (CStr(txtBuildDetails.Text.Length.ToString)) < 2500 Then
+      ElseIf (txtBuildDetails.Text.Length.ToString) < 2500 Then
          txtBuildDetails.ToolTip = ""
          txtBuildDetails.Background = Brushes.White
       End If
@@ -453,7 +453,7 @@ Partial Public Class ItemDetailsPage
       Dim t As TabItem
       t = tab1.SelectedItem
       ' The tab's Name is the key loadPage works from, so renaming a TabItem changes what loads.
-      loadPage(t.Name.ToString)
+      loadPage(t.Name)
 
       ' Marked handled so the bubbling change does not reach enclosing handlers.
       e.Handled = True
@@ -472,7 +472,7 @@ Partial Public Class ItemDetailsPage
 
       Dim t As TabItem
       t = tab1.SelectedItem
-      loadPage(t.Name.ToString)
+      loadPage(t.Name)
 
    End Sub
 End Class

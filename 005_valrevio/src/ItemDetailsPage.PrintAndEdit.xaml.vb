@@ -314,7 +314,7 @@ Partial Public Class ItemDetailsPage
             ' The revision number shares the process ID row, with the label in the fourth column
             ' and the value in the fifth.
             e.Graphics.DrawString("Revision No: ", printFont, System.Drawing.Brushes.Black, columnThr, yPos)
-            e.Graphics.DrawString(txtBuildRevisionNo.Text.ToString, printFont, System.Drawing.Brushes.Black, _
+            e.Graphics.DrawString(txtBuildRevisionNo.Text, printFont, System.Drawing.Brushes.Black, _
                                                columnFou, yPos)
             yPos = yPos + lineHeight
             yPos = yPos + lineHeight

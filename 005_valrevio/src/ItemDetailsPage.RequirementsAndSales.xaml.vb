@@ -349,7 +349,7 @@ Partial Public Class ItemDetailsPage
 
         DatePickerTransactionSales.IsEnabled = True
         Dim newtabitem As TabItem = CType(tab1.SelectedItem, TabItem)
-        loadPage(newtabitem.Name.ToString)
+        loadPage(newtabitem.Name)
         e.Handled = True
 
     End Sub
@@ -370,7 +370,7 @@ Partial Public Class ItemDetailsPage
 
         Dim newtabitem As TabItem = CType(tab1.SelectedItem, TabItem)
         txtCaptionText.Text = newtabitem.Header
-        loadPage(newtabitem.Name.ToString)
+        loadPage(newtabitem.Name)
 
     End Sub
 

@@ -33,7 +33,7 @@ Partial Public Class ItemDetailsPage
         txtCaptionText.Text = tb.Header
         ' Loaders are chosen by x:Name. Renaming a tab in the markup silently stops its data from
         ' loading.
-        loadPage(tb.Name.ToString)
+        loadPage(tb.Name)
 
         'Handles the event completely
         e.Handled = True
@@ -187,7 +187,7 @@ Partial Public Class ItemDetailsPage
         tillDate = Now
         Dim tb As TabItem = tab1.SelectedItem
         ' Reloads whichever tab is open, so it shows the new item.
-        loadPage(tb.Name.ToString)
+        loadPage(tb.Name)
 
 
     End Sub
@@ -511,10 +511,10 @@ Partial Public Class ItemDetailsPage
 
         Dim tb As TabItem = tab1.SelectedItem
 
-        If tb.Name.ToString = "TabPageDetails" Then
+        If tb.Name = "TabPageDetails" Then
             PrintDetails()
 
-        ElseIf tb.Name.ToString = "TabPageWarehouses" Then
+        ElseIf tb.Name = "TabPageWarehouses" Then
             Dim pg As New PrintGrids()
             ' Works on a copy, so hiding columns for print does not change the on-screen table.
             pg.SourceTable = dtSilo.Copy
@@ -537,17 +537,17 @@ Partial Public Class ItemDetailsPage
                 pg.SourceTable.Columns("LotNo").ColumnMapping = MappingType.Hidden
             End If
             pg.PrintDatatable("Item Warehouse Details", txtSelectedItem.Text & "  " & txtSelectedItemDesc.Text, "", txtCaptionText.Text, False, True)
-        ElseIf tb.Name.ToString = "TabPageProduction" Then
+        ElseIf tb.Name = "TabPageProduction" Then
             PrintProduction()
 
 
-        ElseIf tb.Name.ToString = "TabPageRequirements" Then
+        ElseIf tb.Name = "TabPageRequirements" Then
             Dim pg As New PrintGrids()
 
             pg.SourceTable = dsRecords.Tables(0).Copy
             pg.PrintDatatable(tb.Header, txtSelectedItem.Text & "  " & txtSelectedItemDesc.Text, lblCurrentOrders.Text, "", False, True)
 
-        ElseIf tb.Name.ToString = "TabPageSalesOrders" Then
+        ElseIf tb.Name = "TabPageSalesOrders" Then
             Dim pg As New PrintGrids()
 
             pg.SourceTable = dsRecords.Tables(0).Copy
@@ -564,17 +564,17 @@ Partial Public Class ItemDetailsPage
     Private Sub stdexcel()
         Dim tb As TabItem = tab1.SelectedItem
 
-        If tb.Name.ToString = "TabPageWarehouses" Then
+        If tb.Name = "TabPageWarehouses" Then
             Dim dt As New DataTable
             dt = dtSilo.Copy
             Dim clex As New ExcelPrintData
             clex.CopyToExcel(dt, "")
 
-        ElseIf tb.Name.ToString = "TabPageBuildPurch" Then
-        ElseIf tb.Name.ToString = "TabPageRequirements" Then
+        ElseIf tb.Name = "TabPageBuildPurch" Then
+        ElseIf tb.Name = "TabPageRequirements" Then
             Dim clex As New ExcelPrintData
             clex.CopyToExcel(dsRecords.Tables(0), "")
-        ElseIf tb.Name.ToString = "TabPageSalesOrders" Then
+        ElseIf tb.Name = "TabPageSalesOrders" Then
             Dim clex As New ExcelPrintData
             clex.CopyToExcel(dsRecords.Tables(0), "")
         End If
