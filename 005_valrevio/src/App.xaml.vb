@@ -39,7 +39,7 @@ Class Application
             host.Open()
         Catch ex As Exception
             Dim Msg As String = "Unable to start service and changing to single user mode. Restart application to retry. "
-            MessageBox.Show(Msg & ex.Message.ToString)
+            MessageBox.Show(Msg & ex.Message)
             ErrorLog.WriteMsg(Msg, ex, True)
             My.Settings.isMultiUser = False
             My.Settings.Save()
@@ -132,7 +132,7 @@ Class Application
         Dim StackTrace As String = ""
         If e.Exception IsNot Nothing Then
             If e.Exception.Message IsNot Nothing Then
-                eMsg = e.Exception.Message.ToString
+                eMsg = e.Exception.Message
             End If
             If e.Exception.InnerException IsNot Nothing Then
                 StackTrace = e.Exception.InnerException.ToString

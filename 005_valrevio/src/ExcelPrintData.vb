@@ -20,7 +20,7 @@ Public Class ExcelPrintData
             Dim j As Integer = 1
             For c As Integer = 0 To dt.Columns.Count - 1
                 If dt.Columns(c).ColumnMapping <> MappingType.Hidden Then
-                    workSheet.Cells(6, j) = dt.Columns(c).ColumnName.ToString
+                    workSheet.Cells(6, j) = dt.Columns(c).ColumnName
                     j += 1
                 End If
             Next
@@ -35,7 +35,7 @@ Public Class ExcelPrintData
             Next
             oExcel.Visible = True
         Catch ex As Exception
-            MsgBox("Copy to Excel , Error  - unable to copy:  " & ex.Message.ToString, vbOKOnly, "Copy to Excel")
+            MsgBox("Copy to Excel , Error  - unable to copy:  " & ex.Message, vbOKOnly, "Copy to Excel")
         End Try
     End Sub
     Public Sub ImportTemplate(ByVal it As ArrayList)
