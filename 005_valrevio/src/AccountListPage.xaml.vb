@@ -200,9 +200,9 @@ Public Class AccountListPage
     Private Function getSourceID() As Int32
         Dim SourceID As Int32
         If m_Ledger = "PL" Then
-            SourceID = 2
+            SourceID = ReportEnums.Source.Supplier
         ElseIf m_Ledger = "SL" Then
-            SourceID = 3
+            SourceID = ReportEnums.Source.Customer
         End If
         Return SourceID
     End Function

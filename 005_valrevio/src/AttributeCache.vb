@@ -213,7 +213,7 @@ Public Class AttributeCache
             End If
         Else
             Dim ws As gartara.ICompany = ChannelFactoryC.CreateChannel()
-            CompanyAddresses = ws.address_load(1, My.Settings.AccountID, My.Settings.UserID, m_UserS)
+            CompanyAddresses = ws.address_load(gartara.ReportEnums.Source.Company, My.Settings.AccountID, My.Settings.UserID, m_UserS)
             cacheManager.Add("adrCompany", CompanyAddresses)
             CType(ws, IChannel).Close()
         End If
