@@ -140,8 +140,8 @@ Public Class ReconciliationPage
             NavigationService.GoBack()
         Else
             Dim nextpage As NavigationService = NavigationService.GetNavigationService(Me)
-            Dim morepeople As New DashboardPage
-            nextpage.Navigate(morepeople)
+            Dim targetPage As New DashboardPage
+            nextpage.Navigate(targetPage)
         End If
     End Sub
 
