@@ -1029,10 +1029,10 @@ Public Class ReconciliationPage
             ' With no transactions in the period, the opening balance comes from the ledger before
             ' fromDate. It gets the same sign flip as the rows.
             balvalue = Functions1.PreviousBalance("gl", fromDate, bankAccountID)
-            If CDec(balvalue) < 0 Then
-                balvalue = Math.Abs(CDec(balvalue))
+            If balvalue < 0 Then
+                balvalue = Math.Abs(balvalue)
             Else
-                balvalue = CDec(balvalue) * Decimal.MinusOne
+                balvalue = balvalue * Decimal.MinusOne
             End If
             balance = Strings2.BalanceSuffix(My.Settings.CurrencySymbol, balvalue, strRoundDec)
         End If
