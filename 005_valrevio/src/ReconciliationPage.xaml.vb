@@ -344,15 +344,15 @@ Public Class ReconciliationPage
                     rect.Y = yPos
 
                     For col As Integer = 0 To dtRecords.Columns.Count - 1
-                        If dtRecords.Columns(col).ColumnName.ToString() = "Date" Then
+                        If dtRecords.Columns(col).ColumnName = "Date" Then
                             rect.Width = colWidth - 35
                             e.Graphics.DrawString(DateTime.Parse(dtRecords.Rows(lp)(col).ToString()).ToShortDateString(), fontText, System.Drawing.Brushes.Black, rect, fmtString)
                             rect.X = rect.X + rect.Width
-                        ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Type" Then
+                        ElseIf dtRecords.Columns(col).ColumnName = "Type" Then
                             rect.Width = colWidth - 50
                             e.Graphics.DrawString(dtRecords.Rows(lp)(col).ToString(), fontText, System.Drawing.Brushes.Black, rect, fmtString)
                             rect.X = rect.X + rect.Width
-                        ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Description" Then
+                        ElseIf dtRecords.Columns(col).ColumnName = "Description" Then
                             rect.Width = colWidth + 85
                             Dim nar As String = ""
                             ' A Narrative, when present, is printed ahead of the description,
@@ -362,7 +362,7 @@ Public Class ReconciliationPage
                             End If
                             e.Graphics.DrawString(nar & dtRecords.Rows(lp)(col).ToString(), fontText, System.Drawing.Brushes.Black, rect, fmtString)
                             rect.X = rect.X + rect.Width
-                        ElseIf dtRecords.Columns(col).ColumnName.ToString() = "PaidIn" Then
+                        ElseIf dtRecords.Columns(col).ColumnName = "PaidIn" Then
                             rect.Width = colWidth
                             If IsNumeric(dtRecords.Rows(lp)(col)) = True Then
                                 e.Graphics.DrawString(CDec(dtRecords.Rows(lp)(col)).ToString(strRoundDec), fontText, System.Drawing.Brushes.Black, rect, fmtStringRight)
@@ -370,7 +370,7 @@ Public Class ReconciliationPage
                                 e.Graphics.DrawString(dtRecords.Rows(lp)(col).ToString(), fontText, System.Drawing.Brushes.Black, rect, fmtStringRight)
                             End If
                             rect.X = rect.X + rect.Width
-                        ElseIf dtRecords.Columns(col).ColumnName.ToString() = "PaidOut" Then
+                        ElseIf dtRecords.Columns(col).ColumnName = "PaidOut" Then
 
                             rect.Width = colWidth
                             If IsNumeric(dtRecords.Rows(lp)(col)) = True Then
@@ -380,12 +380,12 @@ Public Class ReconciliationPage
                             End If
 
                             rect.X = rect.X + rect.Width
-                        ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Balance" And m_reconcile = False Then
+                        ElseIf dtRecords.Columns(col).ColumnName = "Balance" And m_reconcile = False Then
                             rect.Width = colWidth
 
                             e.Graphics.DrawString(dtRecords.Rows(lp)(col).ToString(), fontText, System.Drawing.Brushes.Black, rect, fmtStringRight)
                             rect.X = rect.X + rect.Width
-                        ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Matched" And m_reconcile = True Then
+                        ElseIf dtRecords.Columns(col).ColumnName = "Matched" And m_reconcile = True Then
                             rect.Width = colWidth
 
                             e.Graphics.DrawString(dtRecords.Rows(lp)(col).ToString(), fontText, System.Drawing.Brushes.Black, rect, fmtStringRight)
@@ -1295,12 +1295,12 @@ Public Class ReconciliationPage
         If c = 0 Then c = 6
         For colheader = 0 To dtRecords.Columns.Count - columnoffset
 
-            If dtRecords.Columns(colheader).ColumnName.ToString() = "PaidIn" OrElse dtRecords.Columns(colheader).ColumnName.ToString() = "PaidOut" OrElse
-                dtRecords.Columns(colheader).ColumnName.ToString() = "Balance" Then
+            If dtRecords.Columns(colheader).ColumnName = "PaidIn" OrElse dtRecords.Columns(colheader).ColumnName = "PaidOut" OrElse
+                dtRecords.Columns(colheader).ColumnName = "Balance" Then
 
-                dg1.Children.Add(getColHeaderTextblock(0, colheader, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName.ToString), False, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName.ToString)))
+                dg1.Children.Add(getColHeaderTextblock(0, colheader, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName), False, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName)))
             Else
-                dg1.Children.Add(getColHeaderTextblock(0, colheader, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName.ToString), True, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName.ToString)))
+                dg1.Children.Add(getColHeaderTextblock(0, colheader, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName), True, Strings2.setMiddleSpace(dtRecords.Columns(colheader).ColumnName)))
             End If
 
         Next
@@ -1334,27 +1334,27 @@ Public Class ReconciliationPage
 
             For col = 0 To dtRecords.Columns.Count - columnoffset
 
-                If dtRecords.Columns(col).ColumnName.ToString() = "Date" Then
+                If dtRecords.Columns(col).ColumnName = "Date" Then
                     dg1.Children.Add(RGrid.ContentTextblock(i, col, DateTime.Parse(dtRecords.Rows(row)(col).ToString()).ToShortDateString(), HorizontalAlignment.Left, True))
-                ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Jr" Then
+                ElseIf dtRecords.Columns(col).ColumnName = "Jr" Then
 
                     dg1.Children.Add(getTextblockJournalHyperLink(i, col, dtRecords.Rows(row)("Jr").ToString()))
-                ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Matched" AndAlso CInt(dtRecords.Rows(row)("TransactionID")) <> -1 Then
+                ElseIf dtRecords.Columns(col).ColumnName = "Matched" AndAlso CInt(dtRecords.Rows(row)("TransactionID")) <> -1 Then
                     dg1.Children.Add(getContentCheckBox(i, col, CBool(dtRecords.Rows(row)(col)), CInt(dtRecords.Rows(row)("TransactionID"))))
 
-                ElseIf dtRecords.Columns(col).ColumnName.ToString() = "PaidIn" OrElse dtRecords.Columns(col).ColumnName.ToString() = "PaidOut" Then
+                ElseIf dtRecords.Columns(col).ColumnName = "PaidIn" OrElse dtRecords.Columns(col).ColumnName = "PaidOut" Then
 
                     If IsNumeric(dtRecords.Rows(row)(col)) = True Then
                         dg1.Children.Add(RGrid.ContentTextblock(i, col, CDec(dtRecords.Rows(row)(col)).ToString(strRoundDec), HorizontalAlignment.Right, True))
                     End If
 
-                ElseIf dtRecords.Columns(col).ColumnName.ToString() = "Balance" Then
+                ElseIf dtRecords.Columns(col).ColumnName = "Balance" Then
                     If CDec(dtRecords.Rows(row)("BalanceValue")) < 0 Then
                         dg1.Children.Add(RGrid.ContentTextblock(i, col, dtRecords.Rows(row)(col).ToString(), HorizontalAlignment.Right, Brushes.Red))
                     Else
                         dg1.Children.Add(RGrid.ContentTextblock(i, col, dtRecords.Rows(row)(col).ToString(), HorizontalAlignment.Right, True))
                     End If
-                ElseIf Not dtRecords.Columns(col).ColumnName.ToString() = "Matched" Then
+                ElseIf Not dtRecords.Columns(col).ColumnName = "Matched" Then
                     dg1.Children.Add(RGrid.ContentTextblock(i, col, dtRecords.Rows(row)(col).ToString(), HorizontalAlignment.Left, True))
                 End If
 
