@@ -93,7 +93,7 @@ Partial Public Class ItemSalePricesPage
         ' Option Compare Text makes this and the column name checks case-insensitive.
         If m_ChartTypeRpt = "Sales" Then
             Dim selecteditem As TabItem = CType(Me.tab1.SelectedItem, TabItem)
-            loadPage(selecteditem.Name.ToString, True)
+            loadPage(selecteditem.Name, True)
         Else
             ' The state is cleared around the focus change so handlers that check it ignore this
             ' change of focus.
@@ -283,18 +283,18 @@ Partial Public Class ItemSalePricesPage
         ' Tag.
         For i As Integer = 0 To m_dtRecords.Columns.Count - col
             If m_dtRecords.Columns(i).ColumnMapping <> MappingType.Hidden Then
-                If m_dtRecords.Columns(i).ColumnName.ToString = "LeadTime" Then
-                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf m_dtRecords.Columns(i).ColumnName.ToString = "MinQuantity" Then
-                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf m_dtRecords.Columns(i).ColumnName.ToString = "Unit" Then
-                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), HorizontalAlignment.Center))
-                ElseIf m_dtRecords.Columns(i).ColumnName.ToString = "UnitPrice" Then
-                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), HorizontalAlignment.Right))
-                ElseIf m_dtRecords.Columns(i).ColumnName.ToString = "LastUpdated" Then
-                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), HorizontalAlignment.Right))
+                If m_dtRecords.Columns(i).ColumnName = "LeadTime" Then
+                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), HorizontalAlignment.Center))
+                ElseIf m_dtRecords.Columns(i).ColumnName = "MinQuantity" Then
+                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), HorizontalAlignment.Center))
+                ElseIf m_dtRecords.Columns(i).ColumnName = "Unit" Then
+                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), HorizontalAlignment.Center))
+                ElseIf m_dtRecords.Columns(i).ColumnName = "UnitPrice" Then
+                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), HorizontalAlignment.Right))
+                ElseIf m_dtRecords.Columns(i).ColumnName = "LastUpdated" Then
+                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), HorizontalAlignment.Right))
                 Else
-                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName.ToString), HorizontalAlignment.Left))
+                    Me.dg1.Children.Add(getColHeaderTextblock(0, i, Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), Strings2.setMiddleSpace(m_dtRecords.Columns(i).ColumnName), HorizontalAlignment.Left))
 
                 End If
             End If

@@ -280,7 +280,7 @@ Partial Public Class ItemSalePricesPage
         If _chartLoadState = 0 Then Exit Sub
         ' The reload uses the name of the selected tab item, so a tab must be selected.
         Dim tabItem As TabItem = tab1.SelectedItem
-        loadPage(tabItem.Name.ToString, False)
+        loadPage(tabItem.Name, False)
         e.Handled = True
     End Sub
 
@@ -296,7 +296,7 @@ Partial Public Class ItemSalePricesPage
         DatePickerTransaction.SelectedDate = sel_date
         _chartLoadState = 1
         Dim tabItem As TabItem = tab1.SelectedItem
-        loadPage(tabItem.Name.ToString, True)
+        loadPage(tabItem.Name, True)
 
 
     End Sub
@@ -355,7 +355,7 @@ Partial Public Class ItemSalePricesPage
             Me.fromDate = fa.DateFrom.SelectedDate
             Me.tillDate = fa.DateTo.SelectedDate
             Dim tabItem As TabItem = tab1.SelectedItem
-            loadPage(tabItem.Name.ToString, False)
+            loadPage(tabItem.Name, False)
         End If
     End Sub
 
@@ -422,7 +422,7 @@ Partial Public Class ItemSalePricesPage
         'create column header
         For c = 0 To m_dtRecords.Columns.Count - columnoffset
 
-            dgLineNos.Children.Add(getColHeaderTextblock(0, c, setMiddleSpace(m_dtRecords.Columns(c).ColumnName.ToString), setMiddleSpace(m_dtRecords.Columns(c).ColumnName.ToString), HorizontalAlignment.Left))
+            dgLineNos.Children.Add(getColHeaderTextblock(0, c, setMiddleSpace(m_dtRecords.Columns(c).ColumnName), setMiddleSpace(m_dtRecords.Columns(c).ColumnName), HorizontalAlignment.Left))
         Next
 
         'add line

@@ -195,7 +195,7 @@ Partial Public Class ItemSalePricesPage
     Private Sub stdprint()
         Dim TabItem1 As TabItem, Tabname As String
         TabItem1 = tab1.SelectedItem
-        Tabname = TabItem1.Name.ToString
+        Tabname = TabItem1.Name
         ' Tab names are matched against the TabItem Name values, not their headers.
         If Tabname = "TabPageSalePrices" Then
 
@@ -416,7 +416,7 @@ Partial Public Class ItemSalePricesPage
         Dim TabItem1 As TabItem, Tabname As String
         TabItem1 = tab1.SelectedItem
         txtCaptionText.Text = TabItem1.Header
-        Tabname = TabItem1.Name.ToString
+        Tabname = TabItem1.Name
         ' Dates are reset to today on every tab switch.
         loadPage(Tabname, True)
         e.Handled = True
