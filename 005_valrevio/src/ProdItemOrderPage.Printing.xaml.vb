@@ -322,33 +322,33 @@ Partial Public Class ProdItemOrderPage
 
                             rect.X = x7
 
-                            If dt.Columns(nCols).ColumnName.ToString = "Depth" Then
+                            If dt.Columns(nCols).ColumnName = "Depth" Then
                                 rect.Width = 85
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf100)
 
-                            ElseIf dt.Columns(nCols).ColumnName.ToString = "LineNo" Then
+                            ElseIf dt.Columns(nCols).ColumnName = "LineNo" Then
                                 rect.Width = nColWdt * 0.75
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf100)
 
-                            ElseIf dt.Columns(nCols).ColumnName.ToString = "Status" Then
+                            ElseIf dt.Columns(nCols).ColumnName = "Status" Then
                                 rect.Width = 75
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf100)
 
-                            ElseIf dt.Columns(nCols).ColumnName.ToString = "ItemNumber" Then
+                            ElseIf dt.Columns(nCols).ColumnName = "ItemNumber" Then
                                 rect.Width = nColWdt * 1.25
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf100)
 
-                            ElseIf dt.Columns(nCols).ColumnName.ToString = "Description" Then
+                            ElseIf dt.Columns(nCols).ColumnName = "Description" Then
                                 rect.Width = nColWdt * 2.5
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf100)
 
-                            ElseIf dt.Columns(nCols).ColumnName.ToString = "Quantity" Then
+                            ElseIf dt.Columns(nCols).ColumnName = "Quantity" Then
                                 rect.Width = 80
                                 ' Quantity and Source are centred. The other columns are left
                                 ' aligned.
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf)
 
-                            ElseIf dt.Columns(nCols).ColumnName.ToString = "Source" Then
+                            ElseIf dt.Columns(nCols).ColumnName = "Source" Then
                                 rect.Width = 80
                                 e.Graphics.DrawString(dt.Rows(_rowCursor).Item(nCols), fntSubtitle, Brushes.Black, rect, sf)
                             End If
@@ -664,7 +664,7 @@ CloseUp:
                 For nCols = 0 To dtPrintDetail.Columns.Count - 1 ' printing the header row for Activities comleted
                     If dtPrintDetail.Columns(nCols).ColumnMapping <> MappingType.Hidden Then
                         pr = New Rectangle(CInt(x1), CInt(y1), nColWdt, nLineHeight)
-                        e.Graphics.DrawString(Strings2.setMiddleSpace(dtPrintDetail.Columns(nCols).ColumnName.ToString), fntSubtitle, Brushes.Black, CType(pr, RectangleF), strFmt)
+                        e.Graphics.DrawString(Strings2.setMiddleSpace(dtPrintDetail.Columns(nCols).ColumnName), fntSubtitle, Brushes.Black, CType(pr, RectangleF), strFmt)
                         x1 = x1 + nColWdt
                     End If
                 Next

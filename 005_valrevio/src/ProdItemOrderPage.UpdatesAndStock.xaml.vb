@@ -339,7 +339,7 @@ Partial Public Class ProdItemOrderPage
         PopupAckDate.IsOpen = False
         ' SelectedDate must hold a value, or .Value throws.
         If Not m_popupDateRequired Then
-            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat).ToString
+            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat)
         Else
 
             ' The required date keeps its existing hour and minute and gets zero seconds. With
@@ -363,7 +363,7 @@ Partial Public Class ProdItemOrderPage
         If Not DateTimeAck.SelectedDate.HasValue Then Exit Sub
         PopupAckDate.IsOpen = False
         If Not m_popupDateRequired Then
-            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat).ToString
+            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat)
         Else
 
             If IsDate(txtDateRequired.Text) Then

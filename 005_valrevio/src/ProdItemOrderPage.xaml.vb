@@ -227,7 +227,7 @@ Partial Public Class ProdItemOrderPage
                 For c As Integer = 0 To target.Columns.Count - 1
                     If target.Columns(c).ColumnMapping <> MappingType.Hidden Then
                         Dim rec As New Rectangle(leftMargin, topMargin, columnWidth, lineHeight)
-                        e.Graphics.DrawString(Strings2.setMiddleSpace(target.Columns(c).ColumnName.ToString), headingFont, Brushes.Black, rec, sformat)
+                        e.Graphics.DrawString(Strings2.setMiddleSpace(target.Columns(c).ColumnName), headingFont, Brushes.Black, rec, sformat)
                         leftMargin = leftMargin + columnWidth
                     End If
                 Next
