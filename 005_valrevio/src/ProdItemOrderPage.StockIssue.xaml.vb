@@ -183,7 +183,7 @@ Partial Public Class ProdItemOrderPage
                 ' the child button.
                 If dt.Rows.Count = 1 Then
                     sepIssueStock.Visibility = Windows.Visibility.Collapsed
-                    If dt.Rows(0).Item("OrderSourceID") = 201 Then
+                    If dt.Rows(0).Item("OrderSourceID") = OrderSource.DirectBackOrder Then
                         btnIssueChildStock.Visibility = Windows.Visibility.Collapsed
                     Else
                         btnIssueSalesStock.Visibility = Windows.Visibility.Collapsed
@@ -322,7 +322,7 @@ Partial Public Class ProdItemOrderPage
         End If
 
         ' validateStockUnit checks only the Pick of the first sales line.
-        If dt.Rows(0).Item("OrderSourceID") = 201 Then
+        If dt.Rows(0).Item("OrderSourceID") = OrderSource.DirectBackOrder Then
             If validateStockUnit(dt.Rows(0).Item("Pick")) = False Then
                 Exit Sub
             End If
@@ -461,7 +461,7 @@ Partial Public Class ProdItemOrderPage
 
         For i = 0 To m_dtRecords1.Rows.Count - 1
             ' Only OrderSourceID 201 lines with a positive Pick are sent as a sales issue.
-            If m_dtRecords1.Rows(i).Item("OrderSourceID") = 201 And m_dtRecords1.Rows(i).Item("Pick") > 0 Then
+            If m_dtRecords1.Rows(i).Item("OrderSourceID") = OrderSource.DirectBackOrder And m_dtRecords1.Rows(i).Item("Pick") > 0 Then
                 dt.ImportRow(m_dtRecords1.Rows(i))
             End If
         Next
@@ -481,7 +481,7 @@ Partial Public Class ProdItemOrderPage
 
         frm.Top = (SystemParameters.PrimaryScreenHeight - frm.Height) / 2
         frm.Left = (SystemParameters.PrimaryScreenWidth - frm.Width) / 2
-        frm.m_OrderSourceID = 201
+        frm.m_OrderSourceID = OrderSource.DirectBackOrder
         If frm.ShowDialog = True Then
             ' Only a pick that fits the stock available at the chosen location goes on; otherwise
             ' nothing is changed on the server or in the grid.

@@ -538,7 +538,7 @@ Partial Public Class ProdItemOrderPage
         If m_recordFound = False Then Exit Sub
 
         ' Source 100 is refused with a message.
-        If _dataSet.Tables(0).Rows(0).Item("OrderSourceID") = 100 Then
+        If _dataSet.Tables(0).Rows(0).Item("OrderSourceID") = OrderSource.StockOrder Then
             MessageBox.Show("Stock orders cannot be reserved.", Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
             Exit Sub
         End If
