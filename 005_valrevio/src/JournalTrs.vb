@@ -136,7 +136,7 @@ Public Class JournalTrs
         Dim a1 As ISales = Nothing
         Try
             a1 = ChannelFactoryS.CreateChannel()
-            dtTransactions = a1.VoucherJournalLoad(glDT, 0, 4, My.MySettings.Default.UserID, m_UserS)
+            dtTransactions = a1.VoucherJournalLoad(glDT, 0, jrSummaryFilter.AnyCustomer, My.MySettings.Default.UserID, m_UserS)
             a1.Close()
         Catch ex As Exception
             If a1 IsNot Nothing Then CType(a1, ICommunicationObject).Abort()
