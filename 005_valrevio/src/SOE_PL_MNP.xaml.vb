@@ -81,7 +81,7 @@ Public Class SoePlMnpPage
 
 
     Private Sub statBarSettings()
-        lblStatusUser.Text = "User: " + My.Settings.UserName + " - " + CType(UserRolesCache.Name(My.Settings.RoleID), String)
+        lblStatusUser.Text = "User: " + My.Settings.UserName + " - " + UserRolesCache.Name(My.Settings.RoleID)
         lblStatusUser.ToolTip = "Current User"
         txtHostName.Text = My.Settings.ipAddress.ToString + " " + My.Settings.hostName.ToString
         imgStatusBarAppType.Stretch = Media.Stretch.None
