@@ -96,8 +96,8 @@ Partial Public Class StockTakeReportPage
     End Sub
 
     Private Sub btnExcelDatatable_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim ex As New ExcelPrintData
-        ex.CopyToExcel(dtRecords, Title)
+        Dim excel As New ExcelPrintData
+        excel.CopyToExcel(dtRecords, Title)
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
