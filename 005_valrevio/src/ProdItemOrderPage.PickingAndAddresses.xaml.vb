@@ -227,7 +227,7 @@ Partial Public Class ProdItemOrderPage
         ' Drop-ship index 2 lists the customer's addresses and names the customer account. Indexes
         ' 0 and 1 list the company's own addresses.
         If cmbDropShip.SelectedIndex = 2 Then
-            dt = AccountBalance(3, CStr(CustomerID), "")
+            dt = AccountBalance(ReportEnums.Source.Customer, CStr(CustomerID), "")
             If dt.Rows.Count = 1 Then
                 accountName = CStr(dt.Rows(0).Item("AccountName"))
             Else
@@ -267,7 +267,7 @@ Partial Public Class ProdItemOrderPage
         _bomLoadState = 1
     End Sub
     Private Function loadSupplierHeader(SupplierAccountID As Integer) As String
-        Dim dt As DataTable = AccountBalance(2, CStr(SupplierAccountID), "")
+        Dim dt As DataTable = AccountBalance(ReportEnums.Source.Supplier, CStr(SupplierAccountID), "")
         If dt.Rows.Count = 1 Then
             txtSupplierAccount.Text = " " + dt.Rows(0).Item("AccountName") + " (" + SupplierAccountID.ToString() + ")"
             Return CType(dt.Rows(0).Item("CurrencySymbol"), String)
