@@ -314,11 +314,11 @@ Partial Public Class ProdItemOrderPage
         dlgAdr.AdrIndex = adrShipTo
         If cmbDropShip.SelectedIndex = 2 Then
             dlgAdr.m_AccountID = CType(dsPurchasing.Tables(0).Rows(0).Item("CustomerID"), Integer)
-            dlgAdr.EntityType = 3
+            dlgAdr.EntityType = ReportEnums.AddressEntities.Customer
         Else
             dlgAdr.m_AccountID = My.Settings.AccountID
             dlgAdr.m_AccountName = My.Settings.AccountName
-            dlgAdr.EntityType = 1
+            dlgAdr.EntityType = ReportEnums.AddressEntities.Company
         End If
         dlgAdr.m_AccountName = accountName
         dlgAdr.TypeID = 4
