@@ -321,7 +321,7 @@ Partial Public Class ProdItemOrderPage
             dlgAdr.EntityType = ReportEnums.AddressEntities.Company
         End If
         dlgAdr.m_AccountName = accountName
-        dlgAdr.TypeID = 4
+        dlgAdr.TypeID = ReportEnums.AddressTypes.Shipping
         ' The dialog gets a copy, so cancelling leaves dtAddresses untouched.
         dlgAdr.dtAddresses = dtAddresses.Copy()
         res = dlgAdr.ShowDialog
