@@ -236,7 +236,7 @@ Partial Public Class ProdItemOrderPage
             ' A current record offers all of the customer's addresses. Otherwise only the stored
             ' address is shown, named with its account, e.g. "Main Site (1042)".
             If m_isCurrent Then
-                dtAddresses = Addresses.loadAddressNoCacheDB(3, CustomerID).Copy
+                dtAddresses = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, CustomerID).Copy
             Else
                 dtAddresses = Addresses.loadAddressNoCacheDB(ShippingAddressID).Copy
                 If dtAddresses.Rows.Count = 1 Then
