@@ -21,7 +21,7 @@ Partial Public Class TrialBalancePage
         If _isLoaded = 0 Then Exit Sub
 
         Dim counter As Integer
-        Dim flagZeroExist As Boolean
+        Dim totalsRowExists As Boolean
 
         Dim totalDR, totalCR As Decimal
 
@@ -39,7 +39,7 @@ Partial Public Class TrialBalancePage
 
             Dim prevCategory As String = ""
 
-            flagZeroExist = False
+            totalsRowExists = False
 
 
             For counter = 0 To dtPreview.Rows.Count - 1
@@ -64,12 +64,12 @@ Partial Public Class TrialBalancePage
                     dtPreview.Rows(counter)("Credit") = dtPreview.Rows(counter)("BalanceValue")
                 End If
 
-                If dtPreview.Rows(counter)("Tag").ToString() = "TOTALS" Then flagZeroExist = True
+                If dtPreview.Rows(counter)("Tag").ToString() = "TOTALS" Then totalsRowExists = True
 
             Next
 
 
-            If flagZeroExist = False Then
+            If totalsRowExists = False Then
 
                 Dim dr As DataRow = dtPreview.NewRow()
                 dr("Tag") = "TOTALS"
