@@ -495,9 +495,9 @@ Public Class InvoiceCopyPage
                 e.Graphics.DrawString(m_CurrencySymbol + " @ " + m_jrnlConversionRate.ToString("N5"), fnt6, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
 
                 topmargin = topmargin + fntHt1 * 2
-                foreignTotal = m_CurrencySymbol + Convert.ToDecimal(m_OriginalAmount).ToString(strRoundDec)
-                foreignRemaining = m_CurrencySymbol + Convert.ToDecimal(m_Remaining).ToString(strRoundDec)
-                foreignBadDebt = m_CurrencySymbol + Convert.ToDecimal(m_Remaining).ToString(strRoundDec)
+                foreignTotal = m_CurrencySymbol + m_OriginalAmount.ToString(strRoundDec)
+                foreignRemaining = m_CurrencySymbol + m_Remaining.ToString(strRoundDec)
+                foreignBadDebt = m_CurrencySymbol + m_Remaining.ToString(strRoundDec)
                 foreignTax = m_CurrencySymbol + Convert.ToDecimal(ds.Tables(1).Rows(0).Item("Tax") * m_jrnlConversionRate).ToString(strRoundDec)
             End If
 
@@ -510,18 +510,18 @@ Public Class InvoiceCopyPage
             topmargin = topmargin + fntHt1 * 2
 
             e.Graphics.DrawString("Original Invoice Value:", fnt6, System.Drawing.Brushes.Black, leftmargin, topmargin)
-            e.Graphics.DrawString(My.Settings.CurrencySymbol + (CType(m_OriginalAmount, Decimal) / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
+            e.Graphics.DrawString(My.Settings.CurrencySymbol + (m_OriginalAmount / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
             e.Graphics.DrawString(foreignTotal, fnt6, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
 
             topmargin = topmargin + fntHt1 * 2
             e.Graphics.DrawString("Remaining Value:", fnt6, System.Drawing.Brushes.Black, leftmargin, topmargin)
-            e.Graphics.DrawString(My.Settings.CurrencySymbol + (CType(m_RemainingForPrint, Decimal) / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
+            e.Graphics.DrawString(My.Settings.CurrencySymbol + (m_RemainingForPrint / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
             e.Graphics.DrawString(foreignRemaining, fnt6, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
 
             topmargin = topmargin + fntHt1 * 2
 
             e.Graphics.DrawString("Bad Debt:", fnt5, System.Drawing.Brushes.Black, leftmargin, topmargin)
-            e.Graphics.DrawString(My.Settings.CurrencySymbol + (CType(m_Remaining, Decimal) / m_jrnlConversionRate).ToString(strRoundDec), fnt5, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
+            e.Graphics.DrawString(My.Settings.CurrencySymbol + (m_Remaining / m_jrnlConversionRate).ToString(strRoundDec), fnt5, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
             e.Graphics.DrawString(foreignBadDebt, fnt5, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
 
 
@@ -531,9 +531,9 @@ Public Class InvoiceCopyPage
             ' m_taxReversed.
             If m_taxReversed > 0 Then
                 e.Graphics.DrawString("Tax Reversed:", fnt6, System.Drawing.Brushes.Black, leftmargin, topmargin)
-                e.Graphics.DrawString(My.Settings.CurrencySymbol + (CType(m_taxReversed, Decimal) / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
+                e.Graphics.DrawString(My.Settings.CurrencySymbol + (m_taxReversed / m_jrnlConversionRate).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 150, topmargin)
                 If m_multiCurrency = True Then
-                    e.Graphics.DrawString(m_CurrencySymbol + Convert.ToDecimal(m_taxReversed).ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
+                    e.Graphics.DrawString(m_CurrencySymbol + m_taxReversed.ToString(strRoundDec), fnt6, System.Drawing.Brushes.Black, leftmargin + 300, topmargin)
                 End If
                 topmargin = topmargin + fntHt1 * 2
             End If
@@ -973,7 +973,7 @@ Public Class InvoiceCopyPage
             text.AddContent(Constants.vbCr)
             text.AddContent(txtTotalInvoiceValue.Text, s1)
             text.AddContent(Constants.vbCr)
-            text.AddContent(m_CurrencySymbol + Convert.ToDecimal(m_Remaining).ToString(strRoundDec), s1)
+            text.AddContent(m_CurrencySymbol + m_Remaining.ToString(strRoundDec), s1)
 
             ' The right alignment and the Left of pdfPage.Width − 90 keep the values flush against
             ' the labels drawn at pdfPage.Width − 160.
@@ -1539,7 +1539,7 @@ Public Class InvoiceCopyPage
             text.Style = s1
             ' This matches the Discount label added above; both depend on the same flag.
             If Discount = True Then
-                text.AddContent(m_CurrencySymbol + Convert.ToDecimal(discountTotal).ToString(strRoundDec), s1)
+                text.AddContent(m_CurrencySymbol + discountTotal.ToString(strRoundDec), s1)
                 text.AddContent(Constants.vbCr)
             End If
             text.AddContent(txtNet.Text)
@@ -1553,7 +1553,7 @@ Public Class InvoiceCopyPage
             text.AddContent(Constants.vbCr)
             text.AddContent(txtTotalInvoiceValue.Text, s1)
             text.AddContent(Constants.vbCr)
-            text.AddContent(m_CurrencySymbol + Convert.ToDecimal(m_Remaining).ToString(strRoundDec), s1)
+            text.AddContent(m_CurrencySymbol + m_Remaining.ToString(strRoundDec), s1)
 
             text.Spacings.Bottom = 10
             text.Alignment = Layout.TextAlignment.Right
