@@ -229,13 +229,13 @@ Partial Public Class TrialBalancePage
             Dim r1 As New Run("-  ")
             r1.FontStyle = FontStyles.Italic
 
-            Dim r2 As New Run(My.Settings.CurrencySymbol & Convert.ToDecimal(totalDR).ToString(strRoundDec))
+            Dim r2 As New Run(My.Settings.CurrencySymbol & totalDR.ToString(strRoundDec))
             r2.Foreground = Brushes.DarkRed
 
             Dim r3 As New Run("     +  ")
             r3.FontStyle = FontStyles.Italic
 
-            Dim r4 As New Run(My.Settings.CurrencySymbol & Convert.ToDecimal(totalCR).ToString(strRoundDec))
+            Dim r4 As New Run(My.Settings.CurrencySymbol & totalCR.ToString(strRoundDec))
             r4.Foreground = Brushes.Green
 
 

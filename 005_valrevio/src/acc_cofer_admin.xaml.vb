@@ -364,7 +364,7 @@ Partial Public Class PaymentAdminPage
 
             e.Graphics.DrawString("Transaction Date: ", font11r, System.Drawing.Brushes.Black, iLeftMargin, iTopMargin)
             ' This prints the time of printing, not a stored posting date.
-            e.Graphics.DrawString(CType(Now(), Date).ToString(settings.getDisplayDateformat()), font11r, System.Drawing.Brushes.Black, iLeftMargin + 150, iTopMargin)
+            e.Graphics.DrawString(Now().ToString(settings.getDisplayDateformat()), font11r, System.Drawing.Brushes.Black, iLeftMargin + 150, iTopMargin)
 
             iTopMargin = iTopMargin + lineHeigh12
             e.Graphics.DrawString("Reference: ", font11r, System.Drawing.Brushes.Black, iLeftMargin, iTopMargin)
@@ -560,7 +560,7 @@ Partial Public Class PaymentAdminPage
 
             e.Graphics.DrawString("Transaction Date: ", font11r, System.Drawing.Brushes.Black, iLeftMargin, iTopMargin)
             ' This prints the time of printing, not a stored posting date.
-            e.Graphics.DrawString(CType(Now(), Date).ToString(settings.getDisplayDateformat()), font11r, System.Drawing.Brushes.Black, iLeftMargin + 150, iTopMargin)
+            e.Graphics.DrawString(Now().ToString(settings.getDisplayDateformat()), font11r, System.Drawing.Brushes.Black, iLeftMargin + 150, iTopMargin)
 
             iTopMargin = iTopMargin + lineHeigh12
             e.Graphics.DrawString("Reference: ", font11r, System.Drawing.Brushes.Black, iLeftMargin, iTopMargin)
@@ -1414,7 +1414,7 @@ Partial Public Class PaymentAdminPage
         Dim tb As New TextBox
         ' set for edit
         tb.IsUndoEnabled = False
-        tb.Text = Convert.ToDecimal(Amount).ToString(strRoundDec)
+        tb.Text = Amount.ToString(strRoundDec)
         tb.Tag = linkrow
 
         tb.Background = Brushes.Transparent

@@ -901,7 +901,7 @@ Partial Public Class BankOtherTransactionPage
         Dim d1 As Integer
         Dim r1 As DataRow
         r1 = dtPreview.NewRow
-        r1("AccountNo") = CInt(selAccount)
+        r1("AccountNo") = selAccount
         r1("Name") = AccountName
         r1("Value") = 0
         r1("Description") = ""

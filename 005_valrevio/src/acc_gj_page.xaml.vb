@@ -716,13 +716,13 @@ Public Class GeneralJournalPage
 
         Dim rback1, rback2, rmid As Run
 
-        rback1 = New Run("- " & My.Settings.CurrencySymbol & CDec(sumDr).ToString(strRoundDec))
+        rback1 = New Run("- " & My.Settings.CurrencySymbol & sumDr.ToString(strRoundDec))
         rback1.Foreground = Brushes.DarkRed
 
 
         rmid = New Run("                    ")
         rmid.FontStyle = FontStyles.Italic
-        rback2 = New Run("+ " & My.Settings.CurrencySymbol & CDec(totalSumCr).ToString(strRoundDec))
+        rback2 = New Run("+ " & My.Settings.CurrencySymbol & totalSumCr.ToString(strRoundDec))
         rback2.Foreground = Brushes.Green
 
         txtSubTitle3.Inlines.Add(rback1)

@@ -474,8 +474,8 @@ Partial Public Class JournalEntryPage
         Dim PlusRun As New Run("+  ")
         PlusRun.FontStyle = FontStyles.Italic
 
-        Dim creditRun As New Run(My.Settings.CurrencySymbol & Convert.ToDecimal(cbalance).ToString(strRoundDec))
-        Dim debitRun As New Run(My.Settings.CurrencySymbol & Convert.ToDecimal(dbalance).ToString(strRoundDec))
+        Dim creditRun As New Run(My.Settings.CurrencySymbol & cbalance.ToString(strRoundDec))
+        Dim debitRun As New Run(My.Settings.CurrencySymbol & dbalance.ToString(strRoundDec))
 
         dec = True
 
