@@ -637,7 +637,7 @@ Public Class AccountGlPage
         ' The remaining count is 1000 minus the current length, so 940 characters shows
         ' "(Characters Remaining 60)". MaxLength limits only typed text, so the truncation below
         ' covers text set through the binding.
-        txtNotesCount.Text = "(Characters Remaining " & (1000 - Convert.ToInt32(txtNotes.Text.Length)).ToString & ")"
+        txtNotesCount.Text = "(Characters Remaining " & (1000 - txtNotes.Text.Length).ToString & ")"
         If txtNotes.Text.Length.ToString > 1000 Then
             txtNotes.ToolTip = "Too many characters"
             txtNotes.Background = Brushes.Yellow

@@ -997,7 +997,7 @@ Public Class ReturnNoteConfirmDialog
     ''' matches neither branch, so the yellow warning stays until the text is shorter.
     ''' </summary>
     Private Sub txtNotes_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
-        lblNotesText.Text = "Description (Characters " & txtNotes.Text.Length.ToString & "  Remaining " & (140 - Convert.ToInt32(txtNotes.Text.Length)).ToString & ")"
+        lblNotesText.Text = "Description (Characters " & txtNotes.Text.Length.ToString & "  Remaining " & (140 - txtNotes.Text.Length).ToString & ")"
 
         If txtNotes.Text.Length.ToString > 140 Then
             txtNotes.ToolTip = "Too many characters"

@@ -665,7 +665,7 @@ Partial Public Class CompanySettingsPage
 
         ' Remaining count, e.g. 748 characters typed gives "Characters Remaining 2", and 760 typed
         ' briefly gives -10 before the truncation below.
-        lblQuotationText1.Text = "Quotation Text (Characters Remaining " + CInt(750 - Convert.ToInt32(txtQuotationDetails1.Text.Length)).ToString + ")"
+        lblQuotationText1.Text = "Quotation Text (Characters Remaining " + (750 - txtQuotationDetails1.Text.Length).ToString + ")"
 
         ' The length's string form is converted back to a number for this comparison, so it is a
         ' numeric test. Exactly 750 matches neither branch and keeps the current colours.
@@ -685,7 +685,7 @@ Partial Public Class CompanySettingsPage
     End Sub
     Private Sub txtSalesInvoiceText_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
 
-        lblSalesText1.Text = "Sales Invoice Text1 (Characters Remaining " + CInt(250 - Convert.ToInt32(txtSalesInvoiceText.Text.Length)).ToString + ")"
+        lblSalesText1.Text = "Sales Invoice Text1 (Characters Remaining " + (250 - txtSalesInvoiceText.Text.Length).ToString + ")"
 
         ' Same limit pattern at 250. Pasting 260 characters keeps the first 250, and the field
         ' stays yellow until the text drops below 250.
@@ -702,7 +702,7 @@ Partial Public Class CompanySettingsPage
     End Sub
     Private Sub txtSalesInvoiceText2_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
 
-        lblSalesText2.Text = "Sales Invoice Text2 (Characters Remaining " + CInt(125 - Convert.ToInt32(txtSalesInvoiceText2.Text.Length)).ToString + ")"
+        lblSalesText2.Text = "Sales Invoice Text2 (Characters Remaining " + (125 - txtSalesInvoiceText2.Text.Length).ToString + ")"
 
         ' Same limit pattern at 125 characters.
         If (txtSalesInvoiceText2.Text.Length.ToString()) > 125 Then
@@ -719,7 +719,7 @@ Partial Public Class CompanySettingsPage
 
     Private Sub txtPurchaseOrderText_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
 
-        lblPurchaseOrderText1.Text = "Purchase Order Text1 (Characters Remaining " + CInt(250 - Convert.ToInt32(txtPurchaseOrderText.Text.Length)).ToString + ")"
+        lblPurchaseOrderText1.Text = "Purchase Order Text1 (Characters Remaining " + (250 - txtPurchaseOrderText.Text.Length).ToString + ")"
 
         ' Same limit pattern at 250 characters.
         If (txtPurchaseOrderText.Text.Length.ToString()) > 250 Then
@@ -735,7 +735,7 @@ Partial Public Class CompanySettingsPage
     End Sub
     Private Sub txtPurchaseOrderText2_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
 
-        lblPurchaseOrderText2.Text = "Purchase Order Text2 (Characters Remaining " + CInt(250 - Convert.ToInt32(txtPurchaseOrderText2.Text.Length)).ToString + ")"
+        lblPurchaseOrderText2.Text = "Purchase Order Text2 (Characters Remaining " + (250 - txtPurchaseOrderText2.Text.Length).ToString + ")"
 
         ' Same limit pattern at 250 characters.
         If (txtPurchaseOrderText2.Text.Length.ToString()) > 250 Then
@@ -818,7 +818,7 @@ Partial Public Class CompanySettingsPage
 
     Private Sub txtCatalogShippingText1_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
 
-        lblCatalogShippingText1.Text = "Catalog / Quotation Shipping Terms Text (Characters Remaining " + CInt(125 - Convert.ToInt32(txtCatalogShippingText1.Text.Length)).ToString + ")"
+        lblCatalogShippingText1.Text = "Catalog / Quotation Shipping Terms Text (Characters Remaining " + (125 - txtCatalogShippingText1.Text.Length).ToString + ")"
 
         ' Same limit pattern at 125 characters.
         If (txtCatalogShippingText1.Text.Length.ToString()) > 125 Then

@@ -507,7 +507,7 @@ Partial Public Class PickListPage
 
                     rect.X = Xpos : rect.Y = Ypos : rect.Width = cellWidth
 
-                    For count As Integer = 0 To CInt(dt.Columns.Count - 1)
+                    For count As Integer = 0 To dt.Columns.Count - 1
                         If dt.Columns(count).ColumnName.ToString = "ItemNumber" Then
                             rect.Width = cellWidth + 10
                             e.Graphics.DrawString(dt.Rows(lp)(count).ToString, font_item, System.Drawing.Brushes.Black, rect, sf)
@@ -845,7 +845,7 @@ Partial Public Class PickListPage
 
             For i As Integer = 0 To dsRecords.Tables(0).Rows.Count - 1
                 dsRecords.Tables(0).Rows(i)("Picked") = False 'not picked
-                dsRecords.Tables(0).Rows(i)("Ship") = CType(bmpNotPosted, BitmapImage)
+                dsRecords.Tables(0).Rows(i)("Ship") = bmpNotPosted
                 ' BarKey keeps the LineNo-LocationID key as it was at load time. getbarcodeKeyRow
                 ' searches this column, while txtBarCode_KeyDown rebuilds the key from the current
                 ' LocationID.
@@ -1364,7 +1364,7 @@ Partial Public Class PickListPage
     Private Function UpdateTableWithPickStatus(k As Integer) As Boolean
 
         If CBool(dsRecords.Tables(0).Rows(k)("Picked")) Then
-            dsRecords.Tables(0).Rows(k)("Ship") = CType(bmpNotPosted, BitmapImage)
+            dsRecords.Tables(0).Rows(k)("Ship") = bmpNotPosted
             dsRecords.Tables(0).Rows(k)("Picked") = False
             Return True
         Else
@@ -1379,25 +1379,25 @@ Partial Public Class PickListPage
 
             If Convert.ToInt32(dsRecords.Tables(0).Rows(k)("Pick")) > 0 And Convert.ToInt32(dsRecords.Tables(0).Rows(k)("LocationID")) > 0 Then
                 If Convert.ToBoolean(dsRecords.Tables(0).Rows(k)("LotReq")) And dsRecords.Tables(0).Rows(k)("LotNo").ToString = "" Then
-                    dsRecords.Tables(0).Rows(k)("Ship") = CType(bmpNotPosted, BitmapImage)
+                    dsRecords.Tables(0).Rows(k)("Ship") = bmpNotPosted
                     dsRecords.Tables(0).Rows(k)("Picked") = False
                     MessageBox.Show("Lot No required for Line No " & (k + 1).ToString, Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
                     Return False
                 Else
-                    dsRecords.Tables(0).Rows(k)("Ship") = CType(bmpOK, BitmapImage)
+                    dsRecords.Tables(0).Rows(k)("Ship") = bmpOK
                     dsRecords.Tables(0).Rows(k)("Picked") = True
                     If Convert.ToBoolean(dsRecords.Tables(0).Rows(k)("SerReq")) Then
                         If dsRecords.Tables(0).Rows(k)("SerialNo").ToString = "" Then
-                            dsRecords.Tables(0).Rows(k)("Ship") = CType(bmpNotPosted, BitmapImage)
+                            dsRecords.Tables(0).Rows(k)("Ship") = bmpNotPosted
                             dsRecords.Tables(0).Rows(k)("Picked") = False
                             MessageBox.Show("Serial No required for Line No " & (k + 1).ToString, Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
                             Return False
                         Else
-                            dsRecords.Tables(0).Rows(k)("Ship") = CType(bmpOK, BitmapImage)
+                            dsRecords.Tables(0).Rows(k)("Ship") = bmpOK
                             dsRecords.Tables(0).Rows(k)("Picked") = True
                         End If
                     Else
-                        dsRecords.Tables(0).Rows(k)("Ship") = CType(bmpOK, BitmapImage)
+                        dsRecords.Tables(0).Rows(k)("Ship") = bmpOK
                         dsRecords.Tables(0).Rows(k)("Picked") = True
                     End If
                 End If
