@@ -362,12 +362,12 @@ Partial Public Class TrialBalancePage
     Private Sub HyperLinkforAccountNo_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         Dim tb As TextBlock = CType(e.Source, TextBlock)
         ' The Tag was set to the integer account ID when the cell was built.
-        Dim lVendorNo As Integer = tb.Tag
+        Dim accountID As Integer = tb.Tag
 
         ' KeepAlive keeps this page instance in the journal, so going back returns to the built
         ' report without rebuilding it.
         KeepAlive = True
-        viewAccountTrans(lVendorNo)
+        viewAccountTrans(accountID)
         ' The link turns dark red once it has been followed.
         tb.Foreground = Brushes.DarkRed
     End Sub
