@@ -131,7 +131,7 @@ Public Class AccountAttributesPage
 
 
 #Region "Services"
-    Private Function adminGLAttributesert(TableName As String, Description As String, Code As String) As Boolean
+    Private Function adminGLAttributeInsert(TableName As String, Description As String, Code As String) As Boolean
         Try
             If Not UserPermissions.CompanySettingsUpdate() Then Return False
             Me.Cursor = Cursors.Wait
@@ -366,8 +366,8 @@ Public Class AccountAttributesPage
     Private Sub btnUpdateListBox1_Click(sender As Object, e As RoutedEventArgs)
         ' IsSynchronizedWithCurrentItem is True, so the current item is the selected row, which is
         ' the one showing the Update button.
-        Dim blabr = CType(ListBox1.Items.CurrentItem, DataRowView)
-        Dim itm = CType(ListBox1.ItemContainerGenerator.ContainerFromItem(blabr), ListBoxItem)
+        Dim currentItem = CType(ListBox1.Items.CurrentItem, DataRowView)
+        Dim itm = CType(ListBox1.ItemContainerGenerator.ContainerFromItem(currentItem), ListBoxItem)
         ' FindName on a DataTemplate needs the element the template was applied to. For a
         ' ListBoxItem that is its ContentPresenter.
         Dim parent = GetObjectOfTypeInVisualTree(Of ContentPresenter)(itm)
