@@ -960,9 +960,9 @@ Partial Public Class AccountReturnPage
         Try
             If dtPreview.Rows.Count = 0 Then Return False
             Me.Cursor = Cursors.Wait
-            Dim dtv2 As New DataView(dtWareHouse) 'for sorting and using find
+            Dim warehouseView As New DataView(dtWareHouse) 'for sorting and using find
             ' DataView.Find needs Sort to be set. The warehouse is looked up by its display name.
-            dtv2.Sort = "Name"
+            warehouseView.Sort = "Name"
             Dim dt As DataTable = New DataTable
             Dim count As Integer = 0
             Dim rowPreview As DataRow
@@ -999,13 +999,13 @@ Partial Public Class AccountReturnPage
                 End If
 
                 If IsDBNull(rowPreview.Item("Warehouse")) Then rowPreview.Item("Warehouse") = ""
-                Dim index As Integer = dtv2.Find(rowPreview.Item("Warehouse"))
+                Dim index As Integer = warehouseView.Find(rowPreview.Item("Warehouse"))
                 If index < 0 Then
                     invalidLocations = invalidLocations + 1
                     rowPreview.SetColumnError("Warehouse", "Invalid Warehouse ")
                 Else
                     dt = dbStockC.ItemLocationVerify(rowPreview.Item("ItemNumber"), rowPreview.Item("Location"),
-                                                     dtv2(index).Item("PlantID"), 0,
+                                                     warehouseView(index).Item("PlantID"), 0,
                                                      My.Settings.UserID, m_UserS)
                     If dt.Rows.Count = 0 Then
                         invalidLocations = invalidLocations + 1
