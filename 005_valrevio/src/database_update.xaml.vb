@@ -569,10 +569,10 @@ Public Class DatabaseUpdateWindow
             ' False is returned. An error that ends the batch can also end the transaction at the
             ' server, and Connection is then Nothing: Rollback would throw out of this Catch.
             If trans IsNot Nothing AndAlso trans.Connection IsNot Nothing Then trans.Rollback() ' roll back if fails
-            MessageBox.Show(ex.Number.ToString + " " + ex.Message.ToString, "Update Script")
+            MessageBox.Show(ex.Number.ToString + " " + ex.Message, "Update Script")
             Return False
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString, "Update Script")
+            MessageBox.Show(ex.Message, "Update Script")
             Return False
         Finally
             cn.Dispose()
