@@ -319,7 +319,7 @@ Partial Public Class CompanySettingsPage
 
             ' The region shown is the machine's current Windows region. btnCompanyInsert_Click
             ' creates the company with this same country and currency.
-            txtCurrentRegion.Text = "Country: " & System.Globalization.RegionInfo.CurrentRegion.DisplayName & "   Currency: " & System.Globalization.RegionInfo.CurrentRegion.CurrencyEnglishName.ToString & "  (" & System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol.ToString & ")"
+            txtCurrentRegion.Text = "Country: " & System.Globalization.RegionInfo.CurrentRegion.DisplayName & "   Currency: " & System.Globalization.RegionInfo.CurrentRegion.CurrencyEnglishName & "  (" & System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol & ")"
             txtCurrentRegion.ToolTip = "Country and Currency"
 
             If dtBse.Rows.Count > 0 Then
@@ -1448,7 +1448,7 @@ Partial Public Class CompanySettingsPage
         Dim oCompanyChannel As ICompany = Nothing
         Try
             Cursor = Cursors.Wait
-            Dim sCurrency As String = System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol.ToString
+            Dim sCurrency As String = System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol
             Dim scurrName As String = System.Globalization.RegionInfo.CurrentRegion.CurrencyEnglishName
             Dim sCountryName As String = System.Globalization.RegionInfo.CurrentRegion.DisplayName
             Dim prevAccountID As Integer = My.Settings.AccountID

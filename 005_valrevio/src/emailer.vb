@@ -85,7 +85,7 @@ Public Class emailer
             If ex.InnerException IsNot Nothing Then
                 errmsg = ex.InnerException.ToString
             End If
-            MessageBox.Show("SMTP mail  error " & ex.Message.ToString & ",  " & errmsg)
+            MessageBox.Show("SMTP mail  error " & ex.Message & ",  " & errmsg)
             Return False
         End Try
         Return True
