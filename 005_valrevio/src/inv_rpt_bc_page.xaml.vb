@@ -407,14 +407,14 @@ Public Class CostCodesPage
             Me.txtResetUnitValue.Background = Brushes.Yellow
             Exit Sub
         End If
-        Dim ServiceOperationsCLQ As gartara.IOperations = Nothing
+        Dim opChannel As gartara.IOperations = Nothing
         Try
             Me.Cursor = Cursors.Wait
-            ServiceOperationsCLQ = globals2.ChannelFactoryOp.CreateChannel
+            opChannel = globals2.ChannelFactoryOp.CreateChannel
             ' One call resets the unit value of every item under the selected code to newvalue.
             ' The service returns an Integer, and 0 is treated as failure.
-            Dim l As Integer = ServiceOperationsCLQ.CostCodesUpdate(0, "", Me.cmbCodes.SelectedValue, newvalue, 0D, "update", My.Settings.UserID, globals1.m_UserS)
-            CType(ServiceOperationsCLQ, ICommunicationObject).Close()
+            Dim l As Integer = opChannel.CostCodesUpdate(0, "", Me.cmbCodes.SelectedValue, newvalue, 0D, "update", My.Settings.UserID, globals1.m_UserS)
+            CType(opChannel, ICommunicationObject).Close()
             Me.Cursor = Cursors.Arrow
             ' On failure the list is left as it was and the server message is shown.
             If l = 0 Then
@@ -425,7 +425,7 @@ Public Class CostCodesPage
             Me.loadDetails()
             Me.txtRowCount.Text = "All Item Values Reset"
         Catch ex As Exception
-            If ServiceOperationsCLQ IsNot Nothing Then CType(ServiceOperationsCLQ, ICommunicationObject).Abort()
+            If opChannel IsNot Nothing Then CType(opChannel, ICommunicationObject).Abort()
             Me.Cursor = Cursors.Arrow
             Dim msg As String = Me.Title & " , Error  - unable to update code - all values "
             ErrorLog.WriteMsg(msg, ex, False)
