@@ -2184,10 +2184,10 @@ Partial Public Class StockBatchPage
                 Dim ms As New IO.MemoryStream(imageBytePointer)
                 ms.Position = 0
 
-                Dim iimI As System.Drawing.Image
-                iimI = System.Drawing.Image.FromStream(ms)
+                Dim logoImage As System.Drawing.Image
+                logoImage = System.Drawing.Image.FromStream(ms)
 
-                pg1.Graphics.DrawImage(iimI, 100, 385, 50, iimI.Width, iimI.Height)
+                pg1.Graphics.DrawImage(logoImage, 100, 385, 50, logoImage.Width, logoImage.Height)
 
             End If
 

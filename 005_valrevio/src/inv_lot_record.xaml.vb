@@ -837,15 +837,15 @@ Partial Public Class LotRecordPage
         ' More than one header row means the typed number matched several lots. The chosen KeyID
         ' then drives a second call, and that call clears m_recordNo through the check above.
         If ds.Tables(0).Rows.Count > 1 Then
-            Dim stkQmd As New multiple_record_select_dlg(ds.Tables(0), m_recordNo)
-            stkQmd.Top = (System.Windows.SystemParameters.PrimaryScreenHeight - stkQmd.Height) / 2
-            stkQmd.Left = (System.Windows.SystemParameters.PrimaryScreenWidth - stkQmd.Width) / 2
+            Dim selectDlg As New multiple_record_select_dlg(ds.Tables(0), m_recordNo)
+            selectDlg.Top = (System.Windows.SystemParameters.PrimaryScreenHeight - selectDlg.Height) / 2
+            selectDlg.Left = (System.Windows.SystemParameters.PrimaryScreenWidth - selectDlg.Width) / 2
             Dim blnResult As Boolean?
-            blnResult = stkQmd.ShowDialog
+            blnResult = selectDlg.ShowDialog
             ' If the dialog is cancelled, ds keeps several header rows, and getHeader then shows
             ' the lot as not found.
             If blnResult = True Then
-                m_RecordID = stkQmd.returnKeyID
+                m_RecordID = selectDlg.returnKeyID
                 getHeaderDB() 'call finction get account details again
             End If
         End If
@@ -1034,11 +1034,11 @@ Partial Public Class LotRecordPage
 
         ' lv1.SelectedIndex is used as a row index into ds.Tables(1). This holds only while lv1
         ' shows that table's DefaultView unsorted and unfiltered.
-        Dim stkQmd As New LotNoEntryDialog(ds.Tables(1).Rows(ic).Item("LocationID"), txtItemNumber.Text, txtItemDescription.Text, False)
-        stkQmd.Top = (System.Windows.SystemParameters.PrimaryScreenHeight - stkQmd.Height) / 2
-        stkQmd.Left = (System.Windows.SystemParameters.PrimaryScreenWidth - stkQmd.Width) / 2
+        Dim lotDlg As New LotNoEntryDialog(ds.Tables(1).Rows(ic).Item("LocationID"), txtItemNumber.Text, txtItemDescription.Text, False)
+        lotDlg.Top = (System.Windows.SystemParameters.PrimaryScreenHeight - lotDlg.Height) / 2
+        lotDlg.Left = (System.Windows.SystemParameters.PrimaryScreenWidth - lotDlg.Width) / 2
         Dim blnResult As Boolean?
-        blnResult = stkQmd.ShowDialog
+        blnResult = lotDlg.ShowDialog
         If blnResult = True Then
             getHeader()
         End If
