@@ -1247,7 +1247,7 @@ Partial Public Class PurchaseLinesPage
             txt.Draw(pg.Graphics)
             Dim blnFirstPage As Boolean = True
             Dim currentH As Single = pg.Height
-            Dim pgALlH As Boolean = True
+            Dim startNewTable As Boolean = True
             Dim blnHasContractNo As Boolean = False
             For ctr As Integer = 0 To m_dtRecords.Rows.Count - 1
                 If m_dtRecords.Rows(ctr)("ContractNo") <> "" Then
@@ -1255,10 +1255,10 @@ Partial Public Class PurchaseLinesPage
                 End If
             Next
             For ctr = 0 To m_dtRecords.Rows.Count - 1
-                ' pgALlH is True for the first record and after each page break. Each page gets
+                ' startNewTable is True for the first record and after each page break. Each page gets
                 ' its own table, with a header row whose optional columns match the data rows
                 ' below.
-                If pgALlH Then
+                If startNewTable Then
                     tl = New Obmevel.Drawing.Layout.Table.Table()
                     tl.Borders = New Obmevel.Drawing.Layout.Borders(0.5F, System.Drawing.Color.Gray, System.Drawing.Drawing2D.DashStyle.Solid)
                     tl.CellPaddings = New Obmevel.Drawing.Layout.Paddings(5.0F)
@@ -1345,7 +1345,7 @@ Partial Public Class PurchaseLinesPage
                     txt.AddContent("Acknowledged")
                     tc.VerticalAlignment = CType(1, Obmevel.Drawing.Layout.VerticalAlignment)
 
-                    pgALlH = False
+                    startNewTable = False
                 End If
                 tr = tl.AddRow()
                 If chkDisplayLineNos.IsChecked Then
@@ -1484,7 +1484,7 @@ Partial Public Class PurchaseLinesPage
                     tl.Measure(pg.Graphics)
                     tl.Draw(pg.Graphics)
                     pg = doc.Pages.AddPage
-                    pgALlH = True
+                    startNewTable = True
                     pdfFunctions.StandardHeaderContinuation(txt, CLabels.PurchaseOrderStatus(), "", pg)
                 End If
             Next

@@ -1465,9 +1465,9 @@ Partial Public Class SalesOrderConfirmDialog
         ' header.
         If pc = 0 Then
             e.Graphics.DrawString(CLabels.SalesOrderReceipt, fontArial14, Brushes.Black, fltLeft, fltTop)
-            Dim strandpoint1, strandpoint2 As Single
-            strandpoint1 = Convert.ToSingle(e.MarginBounds.Left + (e.MarginBounds.Right - e.MarginBounds.Left) / 2)
-            strandpoint2 = strandpoint1 + 125.0F
+            Dim centreX, logoX As Single
+            centreX = Convert.ToSingle(e.MarginBounds.Left + (e.MarginBounds.Right - e.MarginBounds.Left) / 2)
+            logoX = centreX + 125.0F
 
             ' the company logo loaded from database do not load from disk
             Dim arr() As Byte
@@ -1476,7 +1476,7 @@ Partial Public Class SalesOrderConfirmDialog
                 Using ms As New IO.MemoryStream(arr)
                     ms.Position = 0
                     Using img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
-                        e.Graphics.DrawImage(img, strandpoint2, fltTop, img.Width, img.Height)
+                        e.Graphics.DrawImage(img, logoX, fltTop, img.Width, img.Height)
                     End Using
                 End Using
             End If
@@ -1497,7 +1497,7 @@ Partial Public Class SalesOrderConfirmDialog
             fltTop += Height1
             fltTop += Height1
             e.Graphics.DrawString("Date: " & Now.ToString(settings.getDisplayDateformat), fontArial8Regular, Brushes.Black, fltLeft, fltTop)
-            e.Graphics.DrawString(Me.lblShipMethod.Text & ": " & Functions1.ShipMethods.Rows(Me.cmbDefaultShipMethod.SelectedIndex)("ShipMethod").ToString, fontArial8Regular, Brushes.Black, strandpoint1, fltTop)
+            e.Graphics.DrawString(Me.lblShipMethod.Text & ": " & Functions1.ShipMethods.Rows(Me.cmbDefaultShipMethod.SelectedIndex)("ShipMethod").ToString, fontArial8Regular, Brushes.Black, centreX, fltTop)
             fltTop += sub1Height
             Dim p1 As Point = New Point(e.MarginBounds.Left, Convert.ToInt32(fltTop))
             Dim p2 As Point = New Point(e.MarginBounds.Right, Convert.ToInt32(fltTop))
@@ -1505,11 +1505,11 @@ Partial Public Class SalesOrderConfirmDialog
             e.Graphics.DrawLine(pn2, p1, p2)
             fltTop += Height1
             e.Graphics.DrawString(Me.lblInvoiceAdr.Text & "  (" & m_AccountID.ToString & ")", fontArial8Ital, Brushes.Black, fltLeft, fltTop)
-            e.Graphics.DrawString(Me.lblShippingAdr.Text, fontArial8Ital, Brushes.Black, strandpoint1, fltTop)
+            e.Graphics.DrawString(Me.lblShippingAdr.Text, fontArial8Ital, Brushes.Black, centreX, fltTop)
             fltTop += Height1
             e.Graphics.DrawString(Addresses.AddressString(dtToAdr, m_AccountName, adrInv, True), fontArial8Regular, Brushes.Black, fltLeft, fltTop)
             Dim aa As Integer = AddressLinesInString
-            e.Graphics.DrawString(Addresses.AddressString(dtToAdr, m_AccountName, adrShipTo, True), fontArial8Regular, Brushes.Black, strandpoint1, fltTop)
+            e.Graphics.DrawString(Addresses.AddressString(dtToAdr, m_AccountName, adrShipTo, True), fontArial8Regular, Brushes.Black, centreX, fltTop)
             Dim bb As Integer = AddressLinesInString
             ' Advances past the taller of the two address blocks.
             If aa >= bb Then
