@@ -98,7 +98,7 @@ Partial Public Class ProdItemOrderPage
         ' KeepAlive is set to False here, but updateCosts sets it back to True before navigating,
         ' so this page is still kept in the journal.
         KeepAlive = False
-        Dim somevar As Boolean = updateCosts()
+        updateCosts()
     End Sub
     Private Sub runNavigateSalesOrderMouseUp(ByVal sender As Object, _
         ByVal e As System.Windows.Input.MouseButtonEventArgs)
