@@ -106,7 +106,7 @@ Public Class ImportItemLocationsPage
 
     Private Sub btnPrintDatatable_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim _print As New PrintGrids
-        _print.SourceTable = CType(dtRecords.Copy, DataTable)
+        _print.SourceTable = dtRecords.Copy
         ' The copy is printed, so hiding UnitValue does not change the grid's table.
         _print.SourceTable.Columns.Item("UnitValue").ColumnMapping = MappingType.Hidden
 

@@ -311,7 +311,7 @@ Partial Public Class InventoryDebitsPage
         r1.FontStyle = FontStyles.Italic
         ' N2 gives two decimals with group separators, so 1234.5 becomes 1,234.50 after the
         ' currency symbol.
-        Dim r2 As New Documents.Run(My.Settings.CurrencySymbol & Convert.ToDecimal(value).ToString("N2"))
+        Dim r2 As New Documents.Run(My.Settings.CurrencySymbol & value.ToString("N2"))
         r2.Foreground = Windows.Media.Brushes.DarkBlue
 
         txtStock.Inlines.Add(r1)

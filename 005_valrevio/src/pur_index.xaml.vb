@@ -297,7 +297,7 @@ Partial Public Class PurchaseOrderIndexPage
 
         ' Example: "Commitment" and 1234.5 show "Commitment:  " in italics, then the currency
         ' symbol and 1,234.50, with separators from the current culture.
-        Dim rStockRun2 As New System.Windows.Documents.Run(My.Settings.CurrencySymbol & Convert.ToDecimal(value).ToString("N2")) With {
+        Dim rStockRun2 As New System.Windows.Documents.Run(My.Settings.CurrencySymbol & value.ToString("N2")) With {
             .Foreground = System.Windows.Media.Brushes.DarkBlue
             }
         txtStock.Inlines.Add(rStockRun)

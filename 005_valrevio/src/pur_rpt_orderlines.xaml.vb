@@ -433,7 +433,7 @@ Partial Public Class PurchaseOrderLinesPage
             Dim sGTotal As New System.Windows.Documents.Run("Total Value: ")
             sGTotal.FontStyle = FontStyles.Italic
 
-            Dim sGTotalValue As New System.Windows.Documents.Run(My.Settings.CurrencySymbol & Convert.ToDecimal(gTotal).ToString("N2"))
+            Dim sGTotalValue As New System.Windows.Documents.Run(My.Settings.CurrencySymbol & gTotal.ToString("N2"))
             sGTotalValue.Foreground = Brushes.DarkBlue
 
             txtStock.Inlines.Add(sGTotal)

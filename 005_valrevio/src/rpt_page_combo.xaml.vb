@@ -678,7 +678,7 @@ Partial Public Class ReportComboPage
                 End If
                 ' Gross Profit is Net Sale minus Direct Costs, e.g. 1,250.00 - 800.00 = 450.00.
                 ' The account part appears only while an account filter is set (ID above 0).
-                Me.txtStock.Text = accountText + "Net Sale: " & Me.currSym & Convert.ToDecimal(netSale).ToString("N2") & "  Direct Costs: " & Me.currSym & Convert.ToDecimal(directCost).ToString("N2") + "    Gross Profit: " & My.Settings.CurrencySymbol & Convert.ToDecimal(netSale - directCost).ToString("N2")
+                Me.txtStock.Text = accountText + "Net Sale: " & Me.currSym & netSale.ToString("N2") & "  Direct Costs: " & Me.currSym & directCost.ToString("N2") + "    Gross Profit: " & My.Settings.CurrencySymbol & (netSale - directCost).ToString("N2")
 
 
             ElseIf cmbMainFilter.SelectedIndex = 1 Then
