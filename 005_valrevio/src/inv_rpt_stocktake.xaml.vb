@@ -270,7 +270,7 @@ Partial Public Class StockTakePage
                 ' The shared index is copied so the extra All Warehouses row is added only to this
                 ' page's list. The row is appended last and carries PlantID 0.
                 dt = WarehouseIndex(PlantTypes.Warehouse).Copy
-                ' Patch2.1 Add all warehouses option to warehouse list
+                ' Add all warehouses option to warehouse list
                 Dim row As DataRow = dt.NewRow
                 row("Name") = "*All Warehouses*"
                 row("PlantID") = 0
@@ -616,7 +616,7 @@ Partial Public Class StockTakePage
         If e.Key = Key.Enter OrElse e.Key = Key.Return OrElse e.Key = Key.Return Then
             Dim cellvalueasnumber As Integer
 
-            'Patch2.1 replaced quick and dirty method of validating a number for a more robust method
+            ' The entry must be a whole number, zero included.
 
             If isWholeNumber.TryParsePlusZero(tb.Text.ToString, cellvalueasnumber) = True Then
                 Dim savedOK As Boolean
@@ -925,7 +925,7 @@ Partial Public Class StockTakePage
         ' visible cell, and then this button. Any change to the report's column order or to which
         ' columns are hidden breaks these casts.
         Dim tbx As TextBox = DirectCast(dg1.Children(dg1.Children.IndexOf(btn) - 3), TextBox)
-        ' Patch2.1 replaced quick and dirty method of validating a number for a more robust method
+        ' The entry must be a whole number, zero included.
 
         If isWholeNumber.TryParsePlusZero(tbx.Text.ToString, cellvalueasnumber) = True Then
             Dim savedOK As Boolean
@@ -1208,10 +1208,10 @@ Partial Public Class StockTakePage
         Try
 
             Dim keyid As Integer = 0
-            ' Patch2.47 Only load 2nd level filter if present
+            ' Only load 2nd level filter if present
             If cmbFilter.SelectedValue IsNot Nothing Then
 
-                'Patch2.0 use (2nd level filter) selected value of combobox to filter database list
+                'use (2nd level filter) selected value of combobox to filter database list
 
                 keyid = CInt(cmbFilter.SelectedValue)
             End If
