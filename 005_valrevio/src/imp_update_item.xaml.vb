@@ -1460,14 +1460,14 @@ Partial Public Class BatchItemMaintenancePage
             Dim key As Microsoft.Win32.RegistryKey
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_typeID.ToString, True)
             If Not key Is Nothing Then
-                key.SetValue("reorderlevel", txtReOrderLevel.Text.ToString)
+                key.SetValue("reorderlevel", txtReOrderLevel.Text)
                 key.SetValue("reorderqty", txtReOrderQty.Text)
                 key.Close()
             Else
                 Dim rk_Software As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim rk_comp As Microsoft.Win32.RegistryKey = rk_Software.CreateSubKey("Beltevex")
                 Dim rk_user As Microsoft.Win32.RegistryKey = rk_comp.CreateSubKey(Me.Name & m_typeID.ToString)
-                rk_user.SetValue("reorderlevel", txtReOrderLevel.Text.ToString)
+                rk_user.SetValue("reorderlevel", txtReOrderLevel.Text)
                 rk_user.SetValue("reorderqty", txtReOrderQty.Text)
                 rk_user.Close()
             End If

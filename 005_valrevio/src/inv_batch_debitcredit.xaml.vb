@@ -973,7 +973,7 @@ Partial Public Class StockBatchPage
         Dim newValue As Integer
         Dim rowid As Integer = Convert.ToInt32(txt.Tag)
 
-        If isWholeNumber.TryParse(txt.Text.ToString, newValue) Then
+        If isWholeNumber.TryParse(txt.Text, newValue) Then
 
             If newValue <> dtRecords.Rows(rowid).Item("Quantity") Then
                 txt.ToolTip = Strings1.StatusPreview

@@ -589,7 +589,7 @@ Public Class BatchTransferPage
         Dim r As Integer = Convert.ToInt32(txt.Tag)
 
         Dim a As Integer
-        If isWholeNumber.TryParse(txt.Text.ToString, a) Then
+        If isWholeNumber.TryParse(txt.Text, a) Then
             If a <> dtRecords.Rows(r)(("Quantity")) Then
                 txt.ToolTip = Strings1.StatusPreview()
                 txt.Background = System.Windows.Media.Brushes.LightGreen

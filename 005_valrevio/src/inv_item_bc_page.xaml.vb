@@ -205,7 +205,7 @@ Partial Public Class ItemCostPage
 
         Dim ti As TabItem = tab1.SelectedItem
         txtCaptionText.Text = ti.Header
-        loadPage(ti.Name.ToString, True)
+        loadPage(ti.Name, True)
 
         e.Handled = True
     End Sub
@@ -264,7 +264,7 @@ Partial Public Class ItemCostPage
         End If
 
         Dim ti As TabItem = tab1.SelectedItem
-        loadPage(ti.Name.ToString, True)
+        loadPage(ti.Name, True)
     End Sub
 
     Private Function removeSearchValue(ByVal searchStr As String) As Boolean
@@ -911,7 +911,7 @@ Partial Public Class ItemCostPage
     Private Sub DatePickerTransaction_SelectedDateChanged(sender As Object, e As SelectionChangedEventArgs)
         If lf = 0 Then Exit Sub
         Dim ti As TabItem = tab1.SelectedItem
-        loadPage(ti.Name.ToString, False)
+        loadPage(ti.Name, False)
         e.Handled = True
 
     End Sub
@@ -928,7 +928,7 @@ Partial Public Class ItemCostPage
         lf = 1
 
         Dim ti As TabItem = tab1.SelectedItem
-        loadPage(ti.Name.ToString, True)
+        loadPage(ti.Name, True)
 
     End Sub
 
@@ -984,7 +984,7 @@ Partial Public Class ItemCostPage
             tillDate = frm.DateTo.SelectedDate
 
             Dim ti As TabItem = tab1.SelectedItem
-            loadPage(ti.Name.ToString, True)
+            loadPage(ti.Name, True)
 
         End If
 

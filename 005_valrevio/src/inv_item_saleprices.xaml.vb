@@ -139,7 +139,7 @@ Partial Public Class ItemSalePricesPage
         tillDate = Now
         Dim t As TabItem
         t = tab1.SelectedItem
-        loadPage(t.Name.ToString, True)
+        loadPage(t.Name, True)
 
 
         e.Handled = True

@@ -171,25 +171,25 @@ Partial Public Class InventoryReceivingPage
         Dim ti As TabItem = CType(TabControl1.SelectedItem, TabItem)
         ' Tabs are told apart by x:Name, so renaming a TabItem in XAML breaks this. Option Compare
         ' Text makes the comparison ignore case.
-        If ti.Name.ToString = "TabPageOustanding" Then
+        If ti.Name = "TabPageOustanding" Then
             Clipboard.SetDataObject(Strings2.TableToString(m_dtLines, True), True)
-        ElseIf ti.Name.ToString = "TabPagePreviewLines" Then
+        ElseIf ti.Name = "TabPagePreviewLines" Then
             Clipboard.SetDataObject(Strings2.TableToString(dtPreview, True), True)
-        ElseIf ti.Name.ToString = "TabPageReturnedPreviewLines" Then
+        ElseIf ti.Name = "TabPageReturnedPreviewLines" Then
             Clipboard.SetDataObject(Strings2.TableToString(dtReturns, True), True)
         End If
     End Sub
 
     Private Sub btnExcelDatatable_Click(sender As Object, e As RoutedEventArgs) Handles btnExcelDatatable.Click
         Dim ti As TabItem = CType(TabControl1.SelectedItem, TabItem)
-        If ti.Name.ToString = "TabPageOustanding" Then
+        If ti.Name = "TabPageOustanding" Then
 
             Dim excelPrint As New ExcelPrintData
             excelPrint.CopyToExcel(m_dtLines, "")
-        ElseIf ti.Name.ToString = "TabPagePreviewLines" Then
+        ElseIf ti.Name = "TabPagePreviewLines" Then
             Dim excelPrint As New ExcelPrintData
             excelPrint.CopyToExcel(dtPreview, "")
-        ElseIf ti.Name.ToString = "TabPageReturnedPreviewLines" Then
+        ElseIf ti.Name = "TabPageReturnedPreviewLines" Then
             Dim excelPrint As New ExcelPrintData
             excelPrint.CopyToExcel(dtReturns, "")
         End If
@@ -198,7 +198,7 @@ Partial Public Class InventoryReceivingPage
 
     Private Sub btnPrintDatatable_Click(sender As Object, e As RoutedEventArgs) Handles btnPrintDatatable.Click
         Dim ti As TabItem = CType(TabControl1.SelectedItem, TabItem)
-        If ti.Name.ToString = "TabPageOustanding" Then
+        If ti.Name = "TabPageOustanding" Then
             If m_dtLines.Rows.Count = 0 Then
                 Exit Sub
             End If
@@ -215,13 +215,13 @@ Partial Public Class InventoryReceivingPage
             Exit Sub
         End If
 
-        If ti.Name.ToString = "TabPagePreviewLines" Then
+        If ti.Name = "TabPagePreviewLines" Then
             ' On the preview tab, Print produces the receiving note rather than a grid listing.
             dgReturnNotePrintSet()
             Exit Sub
         End If
 
-        If ti.Name.ToString = "TabPageReturnedPreviewLines" Then
+        If ti.Name = "TabPageReturnedPreviewLines" Then
             dgvPreviewReturnPrint()
             Exit Sub
         End If
@@ -694,7 +694,7 @@ Partial Public Class InventoryReceivingPage
         TabControl1.Focus()
 
         Dim ti As TabItem = CType(TabControl1.SelectedItem, TabItem)
-        loadpage(ti.Name.ToString)
+        loadpage(ti.Name)
         e.Handled = True
     End Sub
 
@@ -766,7 +766,7 @@ Partial Public Class InventoryReceivingPage
         indexBinding()
 
         Dim ti As TabItem = CType(TabControl1.SelectedItem, TabItem)
-        loadpage(ti.Name.ToString)
+        loadpage(ti.Name)
         cmbAccountIDs.ToolTip = Strings1.RecordsFound(cmbAccountIDs.Items.Count)
         Me.Cursor = Cursors.Arrow
     End Sub
@@ -844,7 +844,7 @@ Partial Public Class InventoryReceivingPage
         indexBinding()
 
         Dim ti As TabItem = CType(TabControl1.SelectedItem, TabItem)
-        loadpage(ti.Name.ToString)
+        loadpage(ti.Name)
     End Sub
 
     Private Function indexBinding() As Boolean

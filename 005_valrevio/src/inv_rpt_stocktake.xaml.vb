@@ -197,7 +197,7 @@ Partial Public Class StockTakePage
         Dim chkstock As String = ""
         If chkShowCount.IsChecked Then chkstock = "  -  Stock Only"
 
-        pg.PrintDatatable(Me.Title, "List By: " & cmbMainFilter.Text.ToString, _
+        pg.PrintDatatable(Me.Title, "List By: " & cmbMainFilter.Text, _
                             "2nd filter: " & cmbFilter.Text, _
                             Strings1.RecordsFound(dtRecords.Rows.Count) & chkstock, True, True, 1, 4)
 
@@ -585,7 +585,7 @@ Partial Public Class StockTakePage
 
         ' Text that is not a whole number, zero included, is flagged yellow and the row is left
         ' unchanged.
-        If isWholeNumber.TryParsePlusZero(tb.Text.ToString, idValue) = False Then
+        If isWholeNumber.TryParsePlusZero(tb.Text, idValue) = False Then
             tb.Background = Brushes.Yellow
             tb.ToolTip = "invalid number"
             e.Handled = True
@@ -618,7 +618,7 @@ Partial Public Class StockTakePage
 
             ' The entry must be a whole number, zero included.
 
-            If isWholeNumber.TryParsePlusZero(tb.Text.ToString, cellvalueasnumber) = True Then
+            If isWholeNumber.TryParsePlusZero(tb.Text, cellvalueasnumber) = True Then
                 Dim savedOK As Boolean
                 Dim linkrow As Integer = Convert.ToInt32(tb.Tag)
                 ' SaveUpdates returns the server's count, which converts to True when non-zero. A
@@ -927,7 +927,7 @@ Partial Public Class StockTakePage
         Dim tbx As TextBox = DirectCast(dg1.Children(dg1.Children.IndexOf(btn) - 3), TextBox)
         ' The entry must be a whole number, zero included.
 
-        If isWholeNumber.TryParsePlusZero(tbx.Text.ToString, cellvalueasnumber) = True Then
+        If isWholeNumber.TryParsePlusZero(tbx.Text, cellvalueasnumber) = True Then
             Dim savedOK As Boolean
             Dim linkrow As Integer = Convert.ToInt32(tbx.Tag)
             savedOK = SaveUpdates(dtRecords.Rows(linkrow).Item("LocationID"), cellvalueasnumber)

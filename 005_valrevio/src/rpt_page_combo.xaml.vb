@@ -173,7 +173,7 @@ Partial Public Class ReportComboPage
         Next
         ' The page title, the filter with the item header, the totals line, and the caption with
         ' the interval become the printout's headings.
-        prt.PrintDatatable(Me.Title, cmbMainFilter.Text.ToString & "  " & lblSelectedItem.Text, txtStock.Text, Me.txtCaptionText.Text & "  " & Me.txtInterval.Text, False, False)
+        prt.PrintDatatable(Me.Title, cmbMainFilter.Text & "  " & lblSelectedItem.Text, txtStock.Text, Me.txtCaptionText.Text & "  " & Me.txtInterval.Text, False, False)
     End Sub
 
     Private Sub gridStyle()

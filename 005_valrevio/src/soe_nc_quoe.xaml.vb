@@ -91,7 +91,7 @@ Partial Public Class QuotePage  'create new quotation
             setConversionRate()
 
             Dim tab1 As TabItem = CType(TabControl1.SelectedItem, TabItem)
-            loadPage(tab1.Name.ToString)
+            loadPage(tab1.Name)
             readDataFile()
             findTotalValue()
             txtCaptionText.Text = cmbPriceType.Text
@@ -192,7 +192,7 @@ Partial Public Class QuotePage  'create new quotation
         If lf = 0 Then Exit Sub
         TabControl1.Focus()
         Dim tab1 As TabItem = CType(TabControl1.SelectedItem, TabItem)
-        loadPage(tab1.Name.ToString)
+        loadPage(tab1.Name)
         e.Handled = True
     End Sub
 
@@ -346,7 +346,7 @@ Partial Public Class QuotePage  'create new quotation
     Private Sub stdexcel()
         Dim tab1 As TabItem = CType(TabControl1.SelectedItem, TabItem)
         ' Excel export only runs while the Items tab is selected.
-        If tab1.Name.ToString = "TabPageOrderPreview" Then
+        If tab1.Name = "TabPageOrderPreview" Then
             Dim excel As New ExcelPrintData
             excel.CopyToExcel(getPreviewTableForCopy, "")
         End If

@@ -562,7 +562,7 @@ Public Class SalesVoucherConfirmDialog
             If prgkey1 IsNot Nothing Then
 
                 prgkey1.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
-                prgkey1.SetValue("days", cmbDays.Text.ToString)
+                prgkey1.SetValue("days", cmbDays.Text)
 
                 prgkey1.Close()
             Else
@@ -579,7 +579,7 @@ Public Class SalesVoucherConfirmDialog
                 Dim subKey As Microsoft.Win32.RegistryKey = prgkey2.CreateSubKey(Me.Name)
 
                 subKey.SetValue("email", chkAlwaysEmail.IsChecked.ToString)
-                subKey.SetValue("days", cmbDays.Text.ToString)
+                subKey.SetValue("days", cmbDays.Text)
                 subKey.Close()
                 prgkey2.Close()
                 prgkey.Close()
