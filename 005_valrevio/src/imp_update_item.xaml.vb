@@ -1199,21 +1199,21 @@ Partial Public Class BatchItemMaintenancePage
             Dim itemchanged As Boolean = False
             Dim act_text As String = ""
             Dim act_indx As Integer = 0
-            Dim int_find As New DataView
+            Dim codesView As New DataView
             If m_typeID = 4 Then
                 ' This is the default name for blank rows; the picker index is also the
                 ' dtComboCodes row index.
                 act_text = dtComboCodes.Rows(Me.cmbColour.SelectedIndex).Item("CodeName").ToString
-                int_find.Table = dtComboCodes
-                int_find.Sort = "CodeName"
+                codesView.Table = dtComboCodes
+                codesView.Sort = "CodeName"
             ElseIf m_typeID = 5 Then
                 act_text = dtComboCodes.Rows(Me.cmbSize.SelectedIndex).Item("Code").ToString
-                int_find.Table = dtComboCodes
-                int_find.Sort = "Code"
+                codesView.Table = dtComboCodes
+                codesView.Sort = "Code"
             ElseIf m_typeID = 6 Then
                 act_text = dtComboCodes.Rows(Me.cmbSize.SelectedIndex).Item("CodeName").ToString
-                int_find.Table = dtComboCodes
-                int_find.Sort = "CodeName"
+                codesView.Table = dtComboCodes
+                codesView.Sort = "CodeName"
             End If
             Dim dra As DataRow
             For Each dra In dtRecords.Rows
@@ -1351,11 +1351,11 @@ Partial Public Class BatchItemMaintenancePage
                             dra.Item("ColourName") = act_text
                             dra.Item("CodeID") = cmbColour.SelectedValue
                         Else
-                            act_indx = int_find.Find(dra.Item("ColourName"))
+                            act_indx = codesView.Find(dra.Item("ColourName"))
                             If act_indx < 0 Then
                                 dra.SetColumnError("ColourName", "not defined")
                             Else
-                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = codesView(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 5 Then
@@ -1367,11 +1367,11 @@ Partial Public Class BatchItemMaintenancePage
                             dra.Item("SizeCode") = act_text
                             dra.Item("CodeID") = cmbSize.SelectedValue
                         Else
-                            act_indx = int_find.Find(dra.Item("SizeCode"))
+                            act_indx = codesView.Find(dra.Item("SizeCode"))
                             If act_indx < 0 Then
                                 dra.SetColumnError("SizeCode", "not defined")
                             Else
-                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = codesView(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 6 Then
@@ -1383,11 +1383,11 @@ Partial Public Class BatchItemMaintenancePage
                             dra.Item("Brand") = act_text
                             dra.Item("CodeID") = cmbSize.SelectedValue
                         Else
-                            act_indx = int_find.Find(dra.Item("Brand"))
+                            act_indx = codesView.Find(dra.Item("Brand"))
                             If act_indx < 0 Then
                                 dra.SetColumnError("Brand", "not defined")
                             Else
-                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = codesView(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 7 Then
