@@ -767,8 +767,8 @@ Partial Public Class ImportAccountsPage
 
                     For Each m As Match In Regex.Matches(strLine, restr, RegexOptions.Multiline)
                         ' Under Option Compare Text the header line is skipped whatever its case.
-                        If m.Groups(1).Value.ToString <> "AccountName" Then
-                            Dim ob As String = m.Groups(2).Value.ToString
+                        If m.Groups(1).Value <> "AccountName" Then
+                            Dim ob As String = m.Groups(2).Value
                             Dim obd As Decimal = 0.0
                             ' The first bad balance ends the import; rows loaded from earlier
                             ' lines stay in the table.
@@ -776,7 +776,7 @@ Partial Public Class ImportAccountsPage
                                 Forms.MessageBox.Show("Opening balance must be a value ", "Import CSV", Forms.MessageBoxButtons.OK, Forms.MessageBoxIcon.Information)
                                 Return
                             Else
-                                Dim records1 As Object() = {m.Groups(1).Value.ToString, m.Groups(2).Value.ToString}
+                                Dim records1 As Object() = {m.Groups(1).Value, m.Groups(2).Value}
                                 ' LoadDataRow fills columns by position, so the two fields land in
                                 ' AccountName and OpeningBal. With no primary key every call adds
                                 ' a new row after those already present.
@@ -827,15 +827,15 @@ Partial Public Class ImportAccountsPage
 
 
                     For Each m As Match In Regex.Matches(strLine, restr, RegexOptions.Multiline)
-                        If m.Groups(1).Value.ToString <> "AccountName" Then
-                            Dim ob As String = m.Groups(2).Value.ToString
+                        If m.Groups(1).Value <> "AccountName" Then
+                            Dim ob As String = m.Groups(2).Value
                             Dim obd As Decimal = 0.0
                             If Not verifyDecimal.valid(ob, obd) Then
                                 Forms.MessageBox.Show("Opening balance must be a value ", "Import CSV", Forms.MessageBoxButtons.OK, Forms.MessageBoxIcon.Information)
                                 Return
                             Else
-                                Dim records1 As Object() = {m.Groups(1).Value.ToString, m.Groups(2).Value.ToString,
-                                   m.Groups(3).Value.ToString, m.Groups(4).Value.ToString}
+                                Dim records1 As Object() = {m.Groups(1).Value, m.Groups(2).Value,
+                                   m.Groups(3).Value, m.Groups(4).Value}
                                 ' By position the four fields land in AccountName, OpeningBal,
                                 ' UserName and Password. The address columns stay DBNull until
                                 ' validate blanks them.

@@ -792,14 +792,14 @@ Public Class ImportItemLocationsPage
                         ' Quoted commas are not supported. The first field is not trimmed, but the
                         ' others are trimmed at the end. This also strips the carriage return of
                         ' CRLF files, because Multiline $ matches only before the line feed.
-                        If match.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If match.Groups(1).Value <> "ItemNumber" Then
                             ' Values are passed by position, so the column order set in
                             ' tableSchema must stay ItemNumber, Description, Warehouse, Location,
                             ' Quantity, UnitValue. There is no primary key, so LoadDataRow always
                             ' adds a new row. A header line is skipped only when its first field
                             ' is ItemNumber, compared without case under Option Compare Text.
-                            row = dtRecords.LoadDataRow(New Object() {CStr(match.Groups(1).Value.ToString), CStr(match.Groups(2).Value.ToString.TrimEnd), CStr(match.Groups(3).Value.ToString.TrimEnd), CStr(match.Groups(4).Value.ToString.TrimEnd), _
-                                                                      CStr(match.Groups(5).Value.ToString.TrimEnd)}, False)
+                            row = dtRecords.LoadDataRow(New Object() {match.Groups(1).Value, match.Groups(2).Value.TrimEnd, match.Groups(3).Value.TrimEnd, match.Groups(4).Value.TrimEnd, _
+                                                                      match.Groups(5).Value.TrimEnd}, False)
                         End If
                     Next
 
@@ -841,13 +841,13 @@ Public Class ImportItemLocationsPage
                     End If
 
                     For Each match As Match In matches
-                        If match.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If match.Groups(1).Value <> "ItemNumber" Then
                             ' Six fields are read in column order, adding UnitValue. Here the
                             ' first field may be empty, and validate then marks it as an invalid
                             ' item.
-                            row = dtRecords.LoadDataRow(New Object() {CStr(match.Groups(1).Value.ToString), CStr(match.Groups(2).Value.ToString.TrimEnd), CStr(match.Groups(3).Value.ToString.TrimEnd), CStr(match.Groups(4).Value.ToString.TrimEnd), _
-                                                                      CStr(match.Groups(5).Value.ToString.TrimEnd), _
-                                                                      CStr(match.Groups(6).Value.ToString.TrimEnd)}, False)
+                            row = dtRecords.LoadDataRow(New Object() {match.Groups(1).Value, match.Groups(2).Value.TrimEnd, match.Groups(3).Value.TrimEnd, match.Groups(4).Value.TrimEnd, _
+                                                                      match.Groups(5).Value.TrimEnd, _
+                                                                      match.Groups(6).Value.TrimEnd}, False)
                         End If
                     Next
 
@@ -889,12 +889,12 @@ Public Class ImportItemLocationsPage
 
                     For Each match As Match In matches
 
-                        If match.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If match.Groups(1).Value <> "ItemNumber" Then
                             ' Three fields are read: ItemNumber, Description and Quantity.
                             ' Warehouse and Location are loaded as empty strings so that validate
                             ' fills them from the selected warehouse and the default location.
-                            row = dtRecords.LoadDataRow(New Object() {CStr(match.Groups(1).Value.ToString), CStr(match.Groups(2).Value.ToString.TrimEnd), "", "", _
-                                                                      CStr(match.Groups(3).Value.ToString.TrimEnd)}, False)
+                            row = dtRecords.LoadDataRow(New Object() {match.Groups(1).Value, match.Groups(2).Value.TrimEnd, "", "", _
+                                                                      match.Groups(3).Value.TrimEnd}, False)
                         End If
                     Next
 

@@ -499,8 +499,8 @@ Partial Public Class ImportItemsPage
                     For Each r As Match In Regex.Matches(importText, row_splitter0, RegexOptions.Multiline)
                         ' Option Compare Text makes this <> ignore case, so a header of
                         ' "itemnumber" is also dropped.
-                        If r.Groups(1).Value.ToString <> "ItemNumber" Then
-                            Dim values0 = {DirectCast(r.Groups(1).Value.ToString.Trim(), Object), DirectCast(r.Groups(2).Value.ToString().TrimEnd(), Object)}
+                        If r.Groups(1).Value <> "ItemNumber" Then
+                            Dim values0 = {DirectCast(r.Groups(1).Value.Trim(), Object), DirectCast(r.Groups(2).Value.TrimEnd(), Object)}
                             ' An array load fills columns by position: ItemNumber, then
                             ' Description, then Description2. With no primary key, every matched
                             ' line is appended as an Added row.
@@ -539,8 +539,8 @@ Partial Public Class ImportItemsPage
                     End If
 
                     For Each r As Match In Regex.Matches(importText, row_splitter0, RegexOptions.Multiline)
-                        If r.Groups(1).Value.ToString <> "ItemNumber" Then
-                            Dim values0 = {DirectCast(r.Groups(1).Value.ToString(), Object), DirectCast(r.Groups(2).Value.ToString().TrimEnd(), Object), DirectCast(r.Groups(3).Value.TrimEnd, Object)}
+                        If r.Groups(1).Value <> "ItemNumber" Then
+                            Dim values0 = {DirectCast(r.Groups(1).Value, Object), DirectCast(r.Groups(2).Value.TrimEnd(), Object), DirectCast(r.Groups(3).Value.TrimEnd, Object)}
                             dtRecords.LoadDataRow(values0, False)
                         End If
 

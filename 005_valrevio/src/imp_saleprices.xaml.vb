@@ -445,14 +445,14 @@ Partial Public Class SalePriceImportPage
                     For Each m In Regex.Matches(sInput, strRegex, RegexOptions.Multiline)
                         ' Skips the header line. Option Compare Text makes this test
                         ' case-insensitive.
-                        If m.Groups(3).Value.ToString <> "Description" Then
+                        If m.Groups(3).Value <> "Description" Then
                             ' Multiline $ matches before \n, so a CRLF file leaves \r on the last
                             ' field. TrimEnd removes it: "A1,Widget,1.50\r" gives "1.50". Fields
                             ' line up with the table's column order: PriceType, ItemNumber,
                             ' Description, UnitPrice, then MinQuantity and LeadTime.
                             Dim LNarray() As Object = {
-                                    m.Groups(1).Value.ToString(),
-                                    m.Groups(2).Value.ToString.TrimEnd,
+                                    m.Groups(1).Value,
+                                    m.Groups(2).Value.TrimEnd,
                                     m.Groups(3).Value.TrimEnd,
                                     m.Groups(4).Value.TrimEnd,
                                     1,
@@ -494,13 +494,13 @@ Partial Public Class SalePriceImportPage
                     End If
 
                     For Each m In Regex.Matches(sInput, strRegex, RegexOptions.Multiline)
-                        If m.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If m.Groups(1).Value <> "ItemNumber" Then
                             ' PriceType is left blank so validate assigns the selected price type.
                             ' MinQuantity starts at 1 and LeadTime comes from the Lead Time box.
                             Dim LNarray() As Object = {
                                 "",
-                                m.Groups(1).Value.ToString(),
-                                m.Groups(2).Value.ToString.TrimEnd,
+                                m.Groups(1).Value,
+                                m.Groups(2).Value.TrimEnd,
                                 m.Groups(3).Value.TrimEnd,
                                 1,
                                 txtLeadTime.Text

@@ -1024,13 +1024,13 @@ Partial Public Class BatchItemMaintenancePage
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
                             ' Option Compare Text makes this comparison ignore case, so a header
                             ' line starting with ItemNumber in any casing is skipped.
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
+                            If Not m.Groups(1).Value = "ItemNumber" Then
                                 ' Values are placed by position, so the column order built in
                                 ' tableSchema must match the file order. In Multiline mode $
                                 ' matches only before \n, so a CRLF file leaves \r on the last
                                 ' field. TrimEnd removes it before the text is converted into the
                                 ' Integer or Decimal column.
-                                Dim itemArray() = New Object(3) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
+                                Dim itemArray() = New Object(3) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
                                 ' The table has no primary key, so LoadDataRow always adds a new
                                 ' row. Rows are left in the Added state.
                                 dtRecords.LoadDataRow(itemArray, False)
@@ -1043,8 +1043,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(4) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(4) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1055,8 +1055,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(3) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(3) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1067,10 +1067,10 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
+                            If Not m.Groups(1).Value = "ItemNumber" Then
                                 ' CodeID, the fourth column, is left empty here. validate() fills
                                 ' it from the name given or from the default selection.
-                                Dim itemArray() = New Object(2) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd()}
+                                Dim itemArray() = New Object(2) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1082,8 +1082,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(2) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(2) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1094,8 +1094,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(2) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(2) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1106,8 +1106,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(4) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(4) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1118,11 +1118,11 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
+                            If Not m.Groups(1).Value = "ItemNumber" Then
                                 ' Only the item number and description are taken. The third field
                                 ' is matched but not loaded; validate() fills Category and CodeID
                                 ' from the default picked in cmbSize.
-                                Dim itemArray() = New Object(1) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd()}
+                                Dim itemArray() = New Object(1) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next

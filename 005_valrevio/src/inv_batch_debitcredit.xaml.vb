@@ -1486,10 +1486,10 @@ Partial Public Class StockBatchPage
                     For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(myString, regexstring, System.Text.RegularExpressions.RegexOptions.Multiline)
                         ' Option Compare Text makes this test case-insensitive, so
                         ' "itemnumber" is also taken as a header.
-                        If Not match.Groups(1).Value.ToString = "ItemNumber" Then ' ignore headers
+                        If Not match.Groups(1).Value = "ItemNumber" Then ' ignore headers
                             ' Values are positional. They must follow dtRecords' column order
                             ' as left by the last load, because Clear keeps that schema.
-                            dtRecords.LoadDataRow({match.Groups(1).Value, match.Groups(2).Value, match.Groups(3).Value, match.Groups(4).Value, 0, 0, match.Groups(5).Value.ToString, 0}, False)
+                            dtRecords.LoadDataRow({match.Groups(1).Value, match.Groups(2).Value, match.Groups(3).Value, match.Groups(4).Value, 0, 0, match.Groups(5).Value, 0}, False)
                         End If
                     Next
                     Try
@@ -1526,8 +1526,8 @@ Partial Public Class StockBatchPage
                     End If
 
                     For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(myString, regexstring, System.Text.RegularExpressions.RegexOptions.Multiline)
-                        If Not match.Groups(1).Value.ToString = "ItemNumber" Then ' ignore headers
-                            dtRecords.LoadDataRow({match.Groups(1).Value, match.Groups(2).Value, match.Groups(3).Value, match.Groups(4).Value, 0, 0, match.Groups(5).Value.ToString, match.Groups(6).Value.ToString}, False)
+                        If Not match.Groups(1).Value = "ItemNumber" Then ' ignore headers
+                            dtRecords.LoadDataRow({match.Groups(1).Value, match.Groups(2).Value, match.Groups(3).Value, match.Groups(4).Value, 0, 0, match.Groups(5).Value, match.Groups(6).Value}, False)
                         End If
                     Next
                     Try
@@ -1564,9 +1564,9 @@ Partial Public Class StockBatchPage
 
                     For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(myString, regexstring, System.Text.RegularExpressions.RegexOptions.Multiline)
 
-                        If Not match.Groups(1).Value.ToString = "ItemNumber" Then ' ignore headers
+                        If Not match.Groups(1).Value = "ItemNumber" Then ' ignore headers
 
-                            dtRecords.LoadDataRow({match.Groups(1).Value.ToString, match.Groups(2).Value.ToString.TrimEnd, "", "", 0, 0, match.Groups(3).Value.ToString, 0}, False)
+                            dtRecords.LoadDataRow({match.Groups(1).Value, match.Groups(2).Value.TrimEnd, "", "", 0, 0, match.Groups(3).Value, 0}, False)
 
                         End If
 

@@ -406,13 +406,13 @@ Partial Public Class PlantAssetsImportPage
                     For Each m In Regex.Matches(file, x, RegexOptions.Multiline)
                         ' Skips a heading line. Under Option Compare Text this also matches
                         ' "tagno".
-                        If m.Groups(1).Value.ToString = "TagNo" Then Continue For
+                        If m.Groups(1).Value = "TagNo" Then Continue For
                         Dim o(1) As Object
-                        o(0) = m.Groups(1).Value.ToString
+                        o(0) = m.Groups(1).Value
                         ' In Multiline mode $ matches before \n but not before \r, so CRLF files
                         ' leave a trailing \r in the second field. TrimEnd strips it, e.g.
                         ' "P-101,Feed pump\r" gives "Feed pump".
-                        o(1) = m.Groups(2).Value.ToString.TrimEnd
+                        o(1) = m.Groups(2).Value.TrimEnd
                         ' Only TagNo and TagName are supplied. The other columns stay DBNull until
                         ' validate fills them in. Passing False leaves the rows in the Added
                         ' state.
