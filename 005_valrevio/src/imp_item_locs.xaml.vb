@@ -668,7 +668,7 @@ Public Class ImportItemLocationsPage
                 msegCaption = msegCaption & "   Unit Value: " & CStr(categoryError)
             End If
 
-            txtCaptionErrors.Text = "Error lines:  " & CStr(errCount) & CStr(msegCaption)
+            txtCaptionErrors.Text = "Error lines:  " & CStr(errCount) & msegCaption
 
             'show current row and row count
             ndx = -1
