@@ -968,7 +968,7 @@ Public Class PurchaseOrderConfirmDialog
             eP.AddContent(currencySymbol + decShipping.ToString("N2"))
             eP.AddContent(vbCr)
 
-            eP.AddContent(currencySymbol + (Convert.ToDecimal(tfi.getTotalTax)).ToString("N2"))
+            eP.AddContent(currencySymbol + tfi.getTotalTax.ToString("N2"))
             eP.AddContent(vbCr)
             eP.AddContent(txtTotalInvoice.Text, styleStandard)
             eP.AddContent(vbCr)
@@ -1454,7 +1454,7 @@ Public Class PurchaseOrderConfirmDialog
             amountArea.Y = CInt(topMargin)
             ' if tax applicable - then 
             e.Graphics.DrawString("Tax:", fontBodytextregular, System.Drawing.Brushes.Black, rightPos1, topMargin)
-            e.Graphics.DrawString(currencySymbol + (Convert.ToDecimal(tfi.getTotalTax)).ToString("N2"), fontBodytextregular, System.Drawing.Brushes.Black, amountArea, rightDescHeadings)
+            e.Graphics.DrawString(currencySymbol + tfi.getTotalTax.ToString("N2"), fontBodytextregular, System.Drawing.Brushes.Black, amountArea, rightDescHeadings)
             e.Graphics.DrawString(tfi.taxableCodesAsString, fontBodytextregular, System.Drawing.Brushes.Black, leftmargin, topMargin)
             topMargin += stringHeight
             amountArea.Y = CInt(topMargin)

@@ -1235,7 +1235,7 @@ Partial Public Class SalesOrderConfirmDialog
             End If
             tx1.AddContent(m_currencySymbol & getShippingCharge.ToString("N2"))
             tx1.AddContent(vbCr)
-            tx1.AddContent(m_currencySymbol & Convert.ToDecimal(tfi.getTotalTax).ToString("N2"))
+            tx1.AddContent(m_currencySymbol & tfi.getTotalTax.ToString("N2"))
             tx1.AddContent(vbCr)
             tx1.AddContent(txtTotalInvoice.Text, Headingstyle)
             tx1.AddContent(vbCr)

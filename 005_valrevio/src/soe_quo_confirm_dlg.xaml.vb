@@ -1172,7 +1172,7 @@ Public Class QuotationConfirmDialog
             txt.AddContent(vbCr)
             txt.AddContent(currencySymbol & decShipping.ToString("N2"))
             txt.AddContent(vbCr)
-            txt.AddContent(currencySymbol & Convert.ToDecimal(tfi.getTotalTax).ToString("N2"))
+            txt.AddContent(currencySymbol & tfi.getTotalTax.ToString("N2"))
             txt.AddContent(vbCr)
             txt.AddContent(currencySymbol & Convert.ToDecimal(tfi.getTotalTax + netValue() + decShipping).ToString("N2"), boldStyle)
             txt.Spacings.Bottom = 10

@@ -419,7 +419,7 @@ Public Class OrderLinesReportPage
             run1.FontStyle = FontStyles.Italic
             run1.Text = "Total Value: "
             Dim run3 As New System.Windows.Documents.Run
-            run3.Text = My.Settings.CurrencySymbol & CDec(runTot).ToString("N2")
+            run3.Text = My.Settings.CurrencySymbol & runTot.ToString("N2")
             run3.Foreground = Windows.Media.Brushes.DarkBlue
             txtStock.Inlines.Add(run1)
             txtStock.Inlines.Add(run3)
