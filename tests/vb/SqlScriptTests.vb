@@ -57,7 +57,7 @@ Public Class SqlScriptTests
             Dim refs As New ReferenceCollector
             st.Accept(refs)
             If refs.Tables.Count = 0 OrElse refs.OtherSources OrElse Not refs.Tables.All(Function(x) columns.ContainsKey(x.Item1)) Then Continue For
-            For Each c In refs.Bare.Where(Function(x) Not refs.OutputNames.Contains(x) AndAlso Not refs.Tables.Any(Function(x2) columns(x2.Item1).Contains(x)))
+            For Each c In refs.Bare.Where(Function(x) Not refs.OutputNames.Contains(x) AndAlso Not refs.Tables.Any(Function(t) columns(t.Item1).Contains(x)))
                 faults.Add(String.Join("/", refs.Tables.Select(Function(x) x.Item1).Distinct()) & "." & c)
             Next
         Next
@@ -552,16 +552,16 @@ Public Class SqlScriptTests
                         current(c.Item1) = site
                         If site.Names.Count > 0 Then sites.Add(site)
                     Next
-                    Dim site2 As CallSite = Nothing
+                    Dim commandSite As CallSite = Nothing
                     For Each m As Match In add.Matches(body(k))
-                        If current.TryGetValue(m.Groups(1).Value, site2) Then site2.Params.Add("@" & m.Groups(2).Value.Trim().TrimStart("@"c))
+                        If current.TryGetValue(m.Groups(1).Value, commandSite) Then commandSite.Params.Add("@" & m.Groups(2).Value.Trim().TrimStart("@"c))
                     Next
                     Dim np = Regex.Match(body(k), "New SqlParameter\(""(@\w+)""")
                     If np.Success Then lastParameter = np.Groups(1).Value
                     Dim ao = addObject.Match(body(k))
-                    If ao.Success AndAlso lastParameter IsNot Nothing AndAlso current.TryGetValue(ao.Groups(1).Value, site2) Then
-                        site2.Params.Add(lastParameter)
-                        If hasOutput Then site2.Outputs.Add(lastParameter)
+                    If ao.Success AndAlso lastParameter IsNot Nothing AndAlso current.TryGetValue(ao.Groups(1).Value, commandSite) Then
+                        commandSite.Params.Add(lastParameter)
+                        If hasOutput Then commandSite.Outputs.Add(lastParameter)
                     End If
                 Next
                 start = -1
