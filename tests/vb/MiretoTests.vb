@@ -63,8 +63,7 @@ Public Class MiretoTests
 
     <Fact>
     Public Sub CmbDateJoinsDateAndTime()
-        Dim d As Date = cmbDate.InPutValues(New Date(2024, 3, 5, 17, 0, 0), "930")
-        Assert.Equal(New Date(2024, 3, 5, 9, 30, 0), d)
+        Assert.Equal(New Date(2024, 3, 5, 9, 30, 0), cmbDate.InPutValues(New Date(2024, 3, 5, 17, 0, 0), "930"))
     End Sub
 
     Private Shared Function Table() As DataTable
@@ -127,8 +126,7 @@ Public Class MiretoTests
 
     <Fact>
     Public Sub CopyToClipBoardSkipsHiddenColumnsAndMarksEmpty()
-        Dim text As String = New CopyToClipBoard().Copy(Table())
-        Dim lines As String() = text.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim lines As String() = New CopyToClipBoard().Copy(Table()).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal("Code, Name", lines(0))
         Assert.Equal("A10, -", lines(2))
     End Sub
