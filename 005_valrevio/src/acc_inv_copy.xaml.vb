@@ -268,9 +268,9 @@ Public Class InvoiceCopyPage
 
         ' PL gives 2 and SL gives 3. Any other ledger returns 0, the Integer default.
         If m_Ledger = "PL" Then
-            getSourceID = 2
+            getSourceID = ReportEnums.Source.Supplier
         ElseIf m_Ledger = "SL" Then
-            getSourceID = 3
+            getSourceID = ReportEnums.Source.Customer
         End If
 
     End Function

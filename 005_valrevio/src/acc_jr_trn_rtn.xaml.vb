@@ -173,9 +173,9 @@ Public Class JournalRecordsPage
   ''' </summary>
   Private Function getSourceID() As Integer
     If m_Ledger = "PL" Then
-      getSourceID = 2
+      getSourceID = ReportEnums.Source.Supplier
     ElseIf m_Ledger = "SL" Then
-      getSourceID = 3
+      getSourceID = ReportEnums.Source.Customer
     End If
   End Function
 
@@ -868,7 +868,7 @@ Public Class JournalRecordsPage
     Dim journal As ReportEnums.journalName
 
     ' Any source other than 2 (PL) posts to the Credit Notes journal.
-    If getSourceID() = 2 Then
+    If getSourceID() = ReportEnums.Source.Supplier Then
       journal = ReportEnums.journalName.DebitNotes
     Else
       journal = ReportEnums.journalName.CreditNotes

@@ -151,9 +151,9 @@ Partial Public Class AccountReturnPage
     Private Function getSourceID() As Integer
         Dim retn As Integer
         If m_Ledger = "PL" Then
-            retn = 2
+            retn = ReportEnums.Source.Supplier
         ElseIf m_Ledger = "SL" Then
-            retn = 3
+            retn = ReportEnums.Source.Customer
         End If
         Return retn
     End Function

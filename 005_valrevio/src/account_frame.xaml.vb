@@ -129,9 +129,9 @@ Partial Public Class AccountPage
     Private Function getSourceID() As Integer
         getSourceID = 0
         If m_Ledger = "PL" Then
-            getSourceID = 2  'creditors
+            getSourceID = gartara.ReportEnums.Source.Supplier  'creditors
         ElseIf m_Ledger = "SL" Then
-            getSourceID = 3  'debitors
+            getSourceID = gartara.ReportEnums.Source.Customer  'debitors
         End If
     End Function
 
