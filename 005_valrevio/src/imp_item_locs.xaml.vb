@@ -280,9 +280,9 @@ Public Class ImportItemLocationsPage
         Try
             ' Only types 1 and 3 have location codes. Any other type leaves the list empty, so
             ' validate stops with "Location code not selected".
-            If m_typeID = 1 Then
+            If m_typeID = DocumentEnums.PlantTypes.Warehouse Then
                 dtLocationTypes = Functions1.InventoryLocationCodesINV()
-            ElseIf m_typeID = 3 Then
+            ElseIf m_typeID = DocumentEnums.PlantTypes.ConsignmentWarehouse Then
                 dtLocationTypes = Functions1.InventoryLocationCodesExternal()
             End If
 
@@ -313,11 +313,11 @@ Public Class ImportItemLocationsPage
         Try
             cmbWarehouses.Items.Clear()
 
-            If m_typeID = 1 Then
+            If m_typeID = DocumentEnums.PlantTypes.Warehouse Then
                 ' The warehouse list is chosen by type: 1 means inventory plants and 3 means
                 ' external plants.
                 dtWareHouse = AttributeCache.WarehouseIndex(DocumentEnums.PlantTypes.Inventory)
-            ElseIf m_typeID = 3 Then
+            ElseIf m_typeID = DocumentEnums.PlantTypes.ConsignmentWarehouse Then
                 dtWareHouse = AttributeCache.WarehouseIndex(DocumentEnums.PlantTypes.External)
                 WindowTitle = "Import External Warehouse Locations"
                 Title = "Import External Warehouse Locations"
@@ -589,10 +589,10 @@ Public Class ImportItemLocationsPage
     End Sub
     Private Sub runNavigateWarehousePageMouseUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
-        If m_typeID = 1 Then
+        If m_typeID = DocumentEnums.PlantTypes.Warehouse Then
             Dim Page_cu As New InventoryIndexPage()
             Me.NavigationService.Navigate(Page_cu)
-        ElseIf m_typeID = 3 Then
+        ElseIf m_typeID = DocumentEnums.PlantTypes.ConsignmentWarehouse Then
             Dim Page_cu As New WarehouseIndexPage()
             Me.NavigationService.Navigate(Page_cu)
         End If

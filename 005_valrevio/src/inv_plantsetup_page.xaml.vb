@@ -67,7 +67,7 @@ Public Class PlantSetupPage
     ''' </summary>
     Private Sub loadTypes()
         Try
-            If m_typeID = 1 Then
+            If m_typeID = PlantTypes.Warehouse Then
                 stkPaneLCons.Visibility = Windows.Visibility.Hidden
                 cmbPlantType.SelectedValuePath = "PlantTypeID"
                 cmbPlantType.DisplayMemberPath = "PlantType"
@@ -87,7 +87,7 @@ Public Class PlantSetupPage
                     End If
                 Catch ex As Exception
                 End Try
-            ElseIf m_typeID = 3 Then
+            ElseIf m_typeID = PlantTypes.ConsignmentWarehouse Then
                 stkPaneLCons.Visibility = Windows.Visibility.Visible
                 cmbPlantType.SelectedValuePath = "PlantTypeID"
                 cmbPlantType.DisplayMemberPath = "PlantType"
@@ -359,7 +359,7 @@ Public Class PlantSetupPage
             If m_dtHdr.Rows.Count = 1 Then
                 ' The name is looked up only for type 3 with a customer set. A lookup that returns
                 ' no row throws and is reported by the catch below.
-                If (m_dtHdr.Rows(0)("AccountID") > 0) AndAlso (m_typeID = 3) Then
+                If (m_dtHdr.Rows(0)("AccountID") > 0) AndAlso (m_typeID = PlantTypes.ConsignmentWarehouse) Then
                     txtConsignmentCustomerName.Text = AccountBalance(3, CStr(m_dtHdr.Rows(0)("AccountID")), "").Rows(0).Item("AccountName")
                 End If
             End If
@@ -703,7 +703,7 @@ Public Class PlantSetupPage
             row("Type") = LocType
             ' Type 3 plants get location type 4 and all others get 1, the same rule
             ' validateDefaultReceiving uses.
-            If m_typeID = 3 Then
+            If m_typeID = PlantTypes.ConsignmentWarehouse Then
                 row("LocationTypeID") = 4
             Else
                 row("LocationTypeID") = 1
@@ -738,7 +738,7 @@ Public Class PlantSetupPage
             dt1 = pl.ItemLocationVerify(ItemNumber, defaultLocation, defaultPlantID, 0, My.Settings.UserID, m_UserS)
             CType(pl, IClientChannel).Close()
             If dt1.Rows.Count = 0 Then
-                If m_typeID = 3 Then
+                If m_typeID = PlantTypes.ConsignmentWarehouse Then
                     LocTypeID = 4
                 End If
                 Dim empty As Boolean = InsertNewLocationRecord(defaultPlantID, ItemNumber, defaultLocation, LocTypeID, 0, 0)
@@ -758,7 +758,7 @@ Public Class PlantSetupPage
             ' still returns True otherwise.
             If dt1.Rows.Count = 1 Then
                 Dim type As String = "INV"
-                If m_typeID = 3 Then type = "EXT"
+                If m_typeID = PlantTypes.ConsignmentWarehouse Then type = "EXT"
                 NewItemEntry(ItemNumber, ItemDesc, CInt(dt1.Rows(0).Item("LocationID")), txtDefaultLocation.Text, type, 0)
 
             End If
@@ -782,7 +782,7 @@ Public Class PlantSetupPage
     End Sub
     Private Sub saveKeys()
         ' Only type 1 keeps the choice, matching what loadTypes restores.
-        If m_typeID = 1 Then
+        If m_typeID = PlantTypes.Warehouse Then
             Try
                 Dim regKey As Microsoft.Win32.RegistryKey
                 regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name, True)
