@@ -130,7 +130,7 @@ Partial Public Class PickListPage
         Dim i As Integer
         For i = 0 To dsRecords.Tables(0).Rows.Count - 1
             If Convert.ToInt32(dsRecords.Tables(0).Rows(i)("Pick")) > 0 _
-                            AndAlso Not Convert.ToInt32(dsRecords.Tables(0).Rows(i)("StatusID")) = 35 Then
+                            AndAlso Not Convert.ToInt32(dsRecords.Tables(0).Rows(i)("StatusID")) = Status.Picked Then
                 isPosted = False
             End If
         Next
@@ -1205,7 +1205,7 @@ Partial Public Class PickListPage
             Exit Sub
         End If
 
-        If Convert.ToInt32(drv("StatusID")) <> 35 Then
+        If Convert.ToInt32(drv("StatusID")) <> Status.Picked Then
             MessageBox.Show("Line No must have On-Pick Status before serialisation", Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
             Exit Sub
         End If
