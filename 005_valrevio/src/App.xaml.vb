@@ -26,7 +26,7 @@ Class Application
     End Sub
 
     Private Sub startService()
-        ' Step 2 Create a ServiceHost instance
+        ' Create a ServiceHost instance
         host = New ServiceHost(GetType(DataLayerStore.ServiceType1))
 
         setNetNamedPipeBinding()
@@ -35,11 +35,11 @@ Class Application
         End If
 
         Try
-            ' Step 3 Open the ServiceHost to start listening.
+            ' Open the ServiceHost to start listening.
             host.Open()
         Catch ex As Exception
             Dim Msg As String = "Unable to start service and changing to single user mode. Restart application to retry. "
-            MessageBox.Show(Msg & ex.Message.ToString)
+            MessageBox.Show(Msg & ex.Message)
             ErrorLog.WriteMsg(Msg, ex, True)
             My.Settings.isMultiUser = False
             My.Settings.Save()
@@ -132,7 +132,7 @@ Class Application
         Dim StackTrace As String = ""
         If e.Exception IsNot Nothing Then
             If e.Exception.Message IsNot Nothing Then
-                eMsg = e.Exception.Message.ToString
+                eMsg = e.Exception.Message
             End If
             If e.Exception.InnerException IsNot Nothing Then
                 StackTrace = e.Exception.InnerException.ToString

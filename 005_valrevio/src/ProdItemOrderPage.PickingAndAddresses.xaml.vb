@@ -227,7 +227,7 @@ Partial Public Class ProdItemOrderPage
         ' Drop-ship index 2 lists the customer's addresses and names the customer account. Indexes
         ' 0 and 1 list the company's own addresses.
         If cmbDropShip.SelectedIndex = 2 Then
-            dt = AccountBalance(3, CStr(CustomerID), "")
+            dt = AccountBalance(ReportEnums.Source.Customer, CStr(CustomerID), "")
             If dt.Rows.Count = 1 Then
                 accountName = CStr(dt.Rows(0).Item("AccountName"))
             Else
@@ -236,7 +236,7 @@ Partial Public Class ProdItemOrderPage
             ' A current record offers all of the customer's addresses. Otherwise only the stored
             ' address is shown, named with its account, e.g. "Main Site (1042)".
             If m_isCurrent Then
-                dtAddresses = Addresses.loadAddressNoCacheDB(3, CustomerID).Copy
+                dtAddresses = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, CustomerID).Copy
             Else
                 dtAddresses = Addresses.loadAddressNoCacheDB(ShippingAddressID).Copy
                 If dtAddresses.Rows.Count = 1 Then
@@ -267,7 +267,7 @@ Partial Public Class ProdItemOrderPage
         _bomLoadState = 1
     End Sub
     Private Function loadSupplierHeader(SupplierAccountID As Integer) As String
-        Dim dt As DataTable = AccountBalance(2, CStr(SupplierAccountID), "")
+        Dim dt As DataTable = AccountBalance(ReportEnums.Source.Supplier, CStr(SupplierAccountID), "")
         If dt.Rows.Count = 1 Then
             txtSupplierAccount.Text = " " + dt.Rows(0).Item("AccountName") + " (" + SupplierAccountID.ToString() + ")"
             Return CType(dt.Rows(0).Item("CurrencySymbol"), String)
@@ -314,14 +314,14 @@ Partial Public Class ProdItemOrderPage
         dlgAdr.AdrIndex = adrShipTo
         If cmbDropShip.SelectedIndex = 2 Then
             dlgAdr.m_AccountID = CType(dsPurchasing.Tables(0).Rows(0).Item("CustomerID"), Integer)
-            dlgAdr.EntityType = 3
+            dlgAdr.EntityType = ReportEnums.AddressEntities.Customer
         Else
             dlgAdr.m_AccountID = My.Settings.AccountID
             dlgAdr.m_AccountName = My.Settings.AccountName
-            dlgAdr.EntityType = 1
+            dlgAdr.EntityType = ReportEnums.AddressEntities.Company
         End If
         dlgAdr.m_AccountName = accountName
-        dlgAdr.TypeID = 4
+        dlgAdr.TypeID = ReportEnums.AddressTypes.Shipping
         ' The dialog gets a copy, so cancelling leaves dtAddresses untouched.
         dlgAdr.dtAddresses = dtAddresses.Copy()
         res = dlgAdr.ShowDialog

@@ -339,7 +339,7 @@ Partial Public Class ProdItemOrderPage
         PopupAckDate.IsOpen = False
         ' SelectedDate must hold a value, or .Value throws.
         If Not m_popupDateRequired Then
-            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat).ToString
+            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat)
         Else
 
             ' The required date keeps its existing hour and minute and gets zero seconds. With
@@ -363,7 +363,7 @@ Partial Public Class ProdItemOrderPage
         If Not DateTimeAck.SelectedDate.HasValue Then Exit Sub
         PopupAckDate.IsOpen = False
         If Not m_popupDateRequired Then
-            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat).ToString
+            txtDateAck.Text = DateTimeAck.SelectedDate.Value.ToString(settings.getDisplayDateformat)
         Else
 
             If IsDate(txtDateRequired.Text) Then
@@ -538,7 +538,7 @@ Partial Public Class ProdItemOrderPage
         If m_recordFound = False Then Exit Sub
 
         ' Source 100 is refused with a message.
-        If _dataSet.Tables(0).Rows(0).Item("OrderSourceID") = 100 Then
+        If _dataSet.Tables(0).Rows(0).Item("OrderSourceID") = OrderSource.StockOrder Then
             MessageBox.Show("Stock orders cannot be reserved.", Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
             Exit Sub
         End If

@@ -21,7 +21,7 @@ Partial Public Class TrialBalancePage
         If _isLoaded = 0 Then Exit Sub
 
         Dim counter As Integer
-        Dim flagZeroExist As Boolean
+        Dim totalsRowExists As Boolean
 
         Dim totalDR, totalCR As Decimal
 
@@ -39,7 +39,7 @@ Partial Public Class TrialBalancePage
 
             Dim prevCategory As String = ""
 
-            flagZeroExist = False
+            totalsRowExists = False
 
 
             For counter = 0 To dtPreview.Rows.Count - 1
@@ -64,12 +64,12 @@ Partial Public Class TrialBalancePage
                     dtPreview.Rows(counter)("Credit") = dtPreview.Rows(counter)("BalanceValue")
                 End If
 
-                If dtPreview.Rows(counter)("Tag").ToString() = "TOTALS" Then flagZeroExist = True
+                If dtPreview.Rows(counter)("Tag").ToString() = "TOTALS" Then totalsRowExists = True
 
             Next
 
 
-            If flagZeroExist = False Then
+            If totalsRowExists = False Then
 
                 Dim dr As DataRow = dtPreview.NewRow()
                 dr("Tag") = "TOTALS"
@@ -229,13 +229,13 @@ Partial Public Class TrialBalancePage
             Dim r1 As New Run("-  ")
             r1.FontStyle = FontStyles.Italic
 
-            Dim r2 As New Run(My.Settings.CurrencySymbol & Convert.ToDecimal(totalDR).ToString(strRoundDec))
+            Dim r2 As New Run(My.Settings.CurrencySymbol & totalDR.ToString(strRoundDec))
             r2.Foreground = Brushes.DarkRed
 
             Dim r3 As New Run("     +  ")
             r3.FontStyle = FontStyles.Italic
 
-            Dim r4 As New Run(My.Settings.CurrencySymbol & Convert.ToDecimal(totalCR).ToString(strRoundDec))
+            Dim r4 As New Run(My.Settings.CurrencySymbol & totalCR.ToString(strRoundDec))
             r4.Foreground = Brushes.Green
 
 
@@ -362,12 +362,12 @@ Partial Public Class TrialBalancePage
     Private Sub HyperLinkforAccountNo_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         Dim tb As TextBlock = CType(e.Source, TextBlock)
         ' The Tag was set to the integer account ID when the cell was built.
-        Dim lVendorNo As Integer = tb.Tag
+        Dim accountID As Integer = tb.Tag
 
         ' KeepAlive keeps this page instance in the journal, so going back returns to the built
         ' report without rebuilding it.
         KeepAlive = True
-        viewAccountTrans(lVendorNo)
+        viewAccountTrans(accountID)
         ' The link turns dark red once it has been followed.
         tb.Foreground = Brushes.DarkRed
     End Sub

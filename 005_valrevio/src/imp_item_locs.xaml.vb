@@ -106,7 +106,7 @@ Public Class ImportItemLocationsPage
 
     Private Sub btnPrintDatatable_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim _print As New PrintGrids
-        _print.SourceTable = CType(dtRecords.Copy, DataTable)
+        _print.SourceTable = dtRecords.Copy
         ' The copy is printed, so hiding UnitValue does not change the grid's table.
         _print.SourceTable.Columns.Item("UnitValue").ColumnMapping = MappingType.Hidden
 
@@ -280,9 +280,9 @@ Public Class ImportItemLocationsPage
         Try
             ' Only types 1 and 3 have location codes. Any other type leaves the list empty, so
             ' validate stops with "Location code not selected".
-            If m_typeID = 1 Then
+            If m_typeID = DocumentEnums.PlantTypes.Warehouse Then
                 dtLocationTypes = Functions1.InventoryLocationCodesINV()
-            ElseIf m_typeID = 3 Then
+            ElseIf m_typeID = DocumentEnums.PlantTypes.ConsignmentWarehouse Then
                 dtLocationTypes = Functions1.InventoryLocationCodesExternal()
             End If
 
@@ -313,11 +313,11 @@ Public Class ImportItemLocationsPage
         Try
             cmbWarehouses.Items.Clear()
 
-            If m_typeID = 1 Then
+            If m_typeID = DocumentEnums.PlantTypes.Warehouse Then
                 ' The warehouse list is chosen by type: 1 means inventory plants and 3 means
                 ' external plants.
                 dtWareHouse = AttributeCache.WarehouseIndex(DocumentEnums.PlantTypes.Inventory)
-            ElseIf m_typeID = 3 Then
+            ElseIf m_typeID = DocumentEnums.PlantTypes.ConsignmentWarehouse Then
                 dtWareHouse = AttributeCache.WarehouseIndex(DocumentEnums.PlantTypes.External)
                 WindowTitle = "Import External Warehouse Locations"
                 Title = "Import External Warehouse Locations"
@@ -589,10 +589,10 @@ Public Class ImportItemLocationsPage
     End Sub
     Private Sub runNavigateWarehousePageMouseUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
-        If m_typeID = 1 Then
+        If m_typeID = DocumentEnums.PlantTypes.Warehouse Then
             Dim Page_cu As New InventoryIndexPage()
             Me.NavigationService.Navigate(Page_cu)
-        ElseIf m_typeID = 3 Then
+        ElseIf m_typeID = DocumentEnums.PlantTypes.ConsignmentWarehouse Then
             Dim Page_cu As New WarehouseIndexPage()
             Me.NavigationService.Navigate(Page_cu)
         End If
@@ -668,7 +668,7 @@ Public Class ImportItemLocationsPage
                 msegCaption = msegCaption & "   Unit Value: " & CStr(categoryError)
             End If
 
-            txtCaptionErrors.Text = "Error lines:  " & CStr(errCount) & CStr(msegCaption)
+            txtCaptionErrors.Text = "Error lines:  " & CStr(errCount) & msegCaption
 
             'show current row and row count
             ndx = -1
@@ -792,14 +792,14 @@ Public Class ImportItemLocationsPage
                         ' Quoted commas are not supported. The first field is not trimmed, but the
                         ' others are trimmed at the end. This also strips the carriage return of
                         ' CRLF files, because Multiline $ matches only before the line feed.
-                        If match.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If match.Groups(1).Value <> "ItemNumber" Then
                             ' Values are passed by position, so the column order set in
                             ' tableSchema must stay ItemNumber, Description, Warehouse, Location,
                             ' Quantity, UnitValue. There is no primary key, so LoadDataRow always
                             ' adds a new row. A header line is skipped only when its first field
                             ' is ItemNumber, compared without case under Option Compare Text.
-                            row = dtRecords.LoadDataRow(New Object() {CStr(match.Groups(1).Value.ToString), CStr(match.Groups(2).Value.ToString.TrimEnd), CStr(match.Groups(3).Value.ToString.TrimEnd), CStr(match.Groups(4).Value.ToString.TrimEnd), _
-                                                                      CStr(match.Groups(5).Value.ToString.TrimEnd)}, False)
+                            row = dtRecords.LoadDataRow(New Object() {match.Groups(1).Value, match.Groups(2).Value.TrimEnd, match.Groups(3).Value.TrimEnd, match.Groups(4).Value.TrimEnd, _
+                                                                      match.Groups(5).Value.TrimEnd}, False)
                         End If
                     Next
 
@@ -841,13 +841,13 @@ Public Class ImportItemLocationsPage
                     End If
 
                     For Each match As Match In matches
-                        If match.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If match.Groups(1).Value <> "ItemNumber" Then
                             ' Six fields are read in column order, adding UnitValue. Here the
                             ' first field may be empty, and validate then marks it as an invalid
                             ' item.
-                            row = dtRecords.LoadDataRow(New Object() {CStr(match.Groups(1).Value.ToString), CStr(match.Groups(2).Value.ToString.TrimEnd), CStr(match.Groups(3).Value.ToString.TrimEnd), CStr(match.Groups(4).Value.ToString.TrimEnd), _
-                                                                      CStr(match.Groups(5).Value.ToString.TrimEnd), _
-                                                                      CStr(match.Groups(6).Value.ToString.TrimEnd)}, False)
+                            row = dtRecords.LoadDataRow(New Object() {match.Groups(1).Value, match.Groups(2).Value.TrimEnd, match.Groups(3).Value.TrimEnd, match.Groups(4).Value.TrimEnd, _
+                                                                      match.Groups(5).Value.TrimEnd, _
+                                                                      match.Groups(6).Value.TrimEnd}, False)
                         End If
                     Next
 
@@ -889,12 +889,12 @@ Public Class ImportItemLocationsPage
 
                     For Each match As Match In matches
 
-                        If match.Groups(1).Value.ToString <> "ItemNumber" Then
+                        If match.Groups(1).Value <> "ItemNumber" Then
                             ' Three fields are read: ItemNumber, Description and Quantity.
                             ' Warehouse and Location are loaded as empty strings so that validate
                             ' fills them from the selected warehouse and the default location.
-                            row = dtRecords.LoadDataRow(New Object() {CStr(match.Groups(1).Value.ToString), CStr(match.Groups(2).Value.ToString.TrimEnd), "", "", _
-                                                                      CStr(match.Groups(3).Value.ToString.TrimEnd)}, False)
+                            row = dtRecords.LoadDataRow(New Object() {match.Groups(1).Value, match.Groups(2).Value.TrimEnd, "", "", _
+                                                                      match.Groups(3).Value.TrimEnd}, False)
                         End If
                     Next
 

@@ -1024,13 +1024,13 @@ Partial Public Class BatchItemMaintenancePage
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
                             ' Option Compare Text makes this comparison ignore case, so a header
                             ' line starting with ItemNumber in any casing is skipped.
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
+                            If Not m.Groups(1).Value = "ItemNumber" Then
                                 ' Values are placed by position, so the column order built in
                                 ' tableSchema must match the file order. In Multiline mode $
                                 ' matches only before \n, so a CRLF file leaves \r on the last
                                 ' field. TrimEnd removes it before the text is converted into the
                                 ' Integer or Decimal column.
-                                Dim itemArray() = New Object(3) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
+                                Dim itemArray() = New Object(3) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
                                 ' The table has no primary key, so LoadDataRow always adds a new
                                 ' row. Rows are left in the Added state.
                                 dtRecords.LoadDataRow(itemArray, False)
@@ -1043,8 +1043,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(4) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(4) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1055,8 +1055,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(3) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(3) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1067,10 +1067,10 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
+                            If Not m.Groups(1).Value = "ItemNumber" Then
                                 ' CodeID, the fourth column, is left empty here. validate() fills
                                 ' it from the name given or from the default selection.
-                                Dim itemArray() = New Object(2) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd()}
+                                Dim itemArray() = New Object(2) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1082,8 +1082,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(2) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(2) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1094,8 +1094,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(2) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(2) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1106,8 +1106,8 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
-                                Dim itemArray() = New Object(4) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
+                            If Not m.Groups(1).Value = "ItemNumber" Then
+                                Dim itemArray() = New Object(4) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd(), m.Groups(3).Value.TrimEnd(), m.Groups(4).Value.TrimEnd(), m.Groups(5).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1118,11 +1118,11 @@ Partial Public Class BatchItemMaintenancePage
                             Exit Sub
                         End If
                         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(str1, pattern, Text.RegularExpressions.RegexOptions.Multiline)
-                            If Not m.Groups(1).Value.ToString() = "ItemNumber" Then
+                            If Not m.Groups(1).Value = "ItemNumber" Then
                                 ' Only the item number and description are taken. The third field
                                 ' is matched but not loaded; validate() fills Category and CodeID
                                 ' from the default picked in cmbSize.
-                                Dim itemArray() = New Object(1) {m.Groups(1).Value.ToString(), m.Groups(2).Value.ToString().TrimEnd()}
+                                Dim itemArray() = New Object(1) {m.Groups(1).Value, m.Groups(2).Value.TrimEnd()}
                                 dtRecords.LoadDataRow(itemArray, False)
                             End If
                         Next
@@ -1199,21 +1199,21 @@ Partial Public Class BatchItemMaintenancePage
             Dim itemchanged As Boolean = False
             Dim act_text As String = ""
             Dim act_indx As Integer = 0
-            Dim int_find As New DataView
+            Dim codesView As New DataView
             If m_typeID = 4 Then
                 ' This is the default name for blank rows; the picker index is also the
                 ' dtComboCodes row index.
                 act_text = dtComboCodes.Rows(Me.cmbColour.SelectedIndex).Item("CodeName").ToString
-                int_find.Table = dtComboCodes
-                int_find.Sort = "CodeName"
+                codesView.Table = dtComboCodes
+                codesView.Sort = "CodeName"
             ElseIf m_typeID = 5 Then
                 act_text = dtComboCodes.Rows(Me.cmbSize.SelectedIndex).Item("Code").ToString
-                int_find.Table = dtComboCodes
-                int_find.Sort = "Code"
+                codesView.Table = dtComboCodes
+                codesView.Sort = "Code"
             ElseIf m_typeID = 6 Then
                 act_text = dtComboCodes.Rows(Me.cmbSize.SelectedIndex).Item("CodeName").ToString
-                int_find.Table = dtComboCodes
-                int_find.Sort = "CodeName"
+                codesView.Table = dtComboCodes
+                codesView.Sort = "CodeName"
             End If
             Dim dra As DataRow
             For Each dra In dtRecords.Rows
@@ -1351,11 +1351,11 @@ Partial Public Class BatchItemMaintenancePage
                             dra.Item("ColourName") = act_text
                             dra.Item("CodeID") = cmbColour.SelectedValue
                         Else
-                            act_indx = int_find.Find(dra.Item("ColourName"))
+                            act_indx = codesView.Find(dra.Item("ColourName"))
                             If act_indx < 0 Then
                                 dra.SetColumnError("ColourName", "not defined")
                             Else
-                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = codesView(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 5 Then
@@ -1367,11 +1367,11 @@ Partial Public Class BatchItemMaintenancePage
                             dra.Item("SizeCode") = act_text
                             dra.Item("CodeID") = cmbSize.SelectedValue
                         Else
-                            act_indx = int_find.Find(dra.Item("SizeCode"))
+                            act_indx = codesView.Find(dra.Item("SizeCode"))
                             If act_indx < 0 Then
                                 dra.SetColumnError("SizeCode", "not defined")
                             Else
-                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = codesView(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 6 Then
@@ -1383,11 +1383,11 @@ Partial Public Class BatchItemMaintenancePage
                             dra.Item("Brand") = act_text
                             dra.Item("CodeID") = cmbSize.SelectedValue
                         Else
-                            act_indx = int_find.Find(dra.Item("Brand"))
+                            act_indx = codesView.Find(dra.Item("Brand"))
                             If act_indx < 0 Then
                                 dra.SetColumnError("Brand", "not defined")
                             Else
-                                dra.Item("CodeID") = int_find(act_indx).Item("CodeID")
+                                dra.Item("CodeID") = codesView(act_indx).Item("CodeID")
                             End If
                         End If
                     ElseIf m_typeID = 7 Then
@@ -1460,14 +1460,14 @@ Partial Public Class BatchItemMaintenancePage
             Dim key As Microsoft.Win32.RegistryKey
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Beltevex\" & Me.Name & m_typeID.ToString, True)
             If Not key Is Nothing Then
-                key.SetValue("reorderlevel", txtReOrderLevel.Text.ToString)
+                key.SetValue("reorderlevel", txtReOrderLevel.Text)
                 key.SetValue("reorderqty", txtReOrderQty.Text)
                 key.Close()
             Else
                 Dim rk_Software As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", True)
                 Dim rk_comp As Microsoft.Win32.RegistryKey = rk_Software.CreateSubKey("Beltevex")
                 Dim rk_user As Microsoft.Win32.RegistryKey = rk_comp.CreateSubKey(Me.Name & m_typeID.ToString)
-                rk_user.SetValue("reorderlevel", txtReOrderLevel.Text.ToString)
+                rk_user.SetValue("reorderlevel", txtReOrderLevel.Text)
                 rk_user.SetValue("reorderqty", txtReOrderQty.Text)
                 rk_user.Close()
             End If

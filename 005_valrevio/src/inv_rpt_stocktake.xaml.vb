@@ -197,7 +197,7 @@ Partial Public Class StockTakePage
         Dim chkstock As String = ""
         If chkShowCount.IsChecked Then chkstock = "  -  Stock Only"
 
-        pg.PrintDatatable(Me.Title, "List By: " & cmbMainFilter.Text.ToString, _
+        pg.PrintDatatable(Me.Title, "List By: " & cmbMainFilter.Text, _
                             "2nd filter: " & cmbFilter.Text, _
                             Strings1.RecordsFound(dtRecords.Rows.Count) & chkstock, True, True, 1, 4)
 
@@ -270,7 +270,7 @@ Partial Public Class StockTakePage
                 ' The shared index is copied so the extra All Warehouses row is added only to this
                 ' page's list. The row is appended last and carries PlantID 0.
                 dt = WarehouseIndex(PlantTypes.Warehouse).Copy
-                ' Patch2.1 Add all warehouses option to warehouse list
+                ' Add all warehouses option to warehouse list
                 Dim row As DataRow = dt.NewRow
                 row("Name") = "*All Warehouses*"
                 row("PlantID") = 0
@@ -585,7 +585,7 @@ Partial Public Class StockTakePage
 
         ' Text that is not a whole number, zero included, is flagged yellow and the row is left
         ' unchanged.
-        If isWholeNumber.TryParsePlusZero(tb.Text.ToString, idValue) = False Then
+        If isWholeNumber.TryParsePlusZero(tb.Text, idValue) = False Then
             tb.Background = Brushes.Yellow
             tb.ToolTip = "invalid number"
             e.Handled = True
@@ -616,9 +616,9 @@ Partial Public Class StockTakePage
         If e.Key = Key.Enter OrElse e.Key = Key.Return OrElse e.Key = Key.Return Then
             Dim cellvalueasnumber As Integer
 
-            'Patch2.1 replaced quick and dirty method of validating a number for a more robust method
+            ' The entry must be a whole number, zero included.
 
-            If isWholeNumber.TryParsePlusZero(tb.Text.ToString, cellvalueasnumber) = True Then
+            If isWholeNumber.TryParsePlusZero(tb.Text, cellvalueasnumber) = True Then
                 Dim savedOK As Boolean
                 Dim linkrow As Integer = Convert.ToInt32(tb.Tag)
                 ' SaveUpdates returns the server's count, which converts to True when non-zero. A
@@ -925,9 +925,9 @@ Partial Public Class StockTakePage
         ' visible cell, and then this button. Any change to the report's column order or to which
         ' columns are hidden breaks these casts.
         Dim tbx As TextBox = DirectCast(dg1.Children(dg1.Children.IndexOf(btn) - 3), TextBox)
-        ' Patch2.1 replaced quick and dirty method of validating a number for a more robust method
+        ' The entry must be a whole number, zero included.
 
-        If isWholeNumber.TryParsePlusZero(tbx.Text.ToString, cellvalueasnumber) = True Then
+        If isWholeNumber.TryParsePlusZero(tbx.Text, cellvalueasnumber) = True Then
             Dim savedOK As Boolean
             Dim linkrow As Integer = Convert.ToInt32(tbx.Tag)
             savedOK = SaveUpdates(dtRecords.Rows(linkrow).Item("LocationID"), cellvalueasnumber)
@@ -1208,10 +1208,10 @@ Partial Public Class StockTakePage
         Try
 
             Dim keyid As Integer = 0
-            ' Patch2.47 Only load 2nd level filter if present
+            ' Only load 2nd level filter if present
             If cmbFilter.SelectedValue IsNot Nothing Then
 
-                'Patch2.0 use (2nd level filter) selected value of combobox to filter database list
+                'use (2nd level filter) selected value of combobox to filter database list
 
                 keyid = CInt(cmbFilter.SelectedValue)
             End If
