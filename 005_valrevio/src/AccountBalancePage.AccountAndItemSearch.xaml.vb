@@ -122,11 +122,11 @@ Partial Public Class AccountBalancePage
     Private Sub getBalance(ByVal AccountNo As Integer, ByVal DisplayKey As String, ByVal refresh As Boolean, ByVal searchCol As Integer)
         Try
             If searchCol = 0 Then 'list by account no
-                _headerTable = Functions1.AccountBalance(3, AccountNo.ToString, "")
+                _headerTable = Functions1.AccountBalance(ReportEnums.Source.Customer, AccountNo.ToString, "")
             ElseIf searchCol = 1 Then 'list by displaykey 
-                _headerTable = Functions1.AccountBalance(3, DisplayKey, "")
+                _headerTable = Functions1.AccountBalance(ReportEnums.Source.Customer, DisplayKey, "")
             ElseIf searchCol = 2 Then 'list by username 
-                _headerTable = Functions1.AccountBalance(3, "", DisplayKey)
+                _headerTable = Functions1.AccountBalance(ReportEnums.Source.Customer, "", DisplayKey)
             End If
 
             ' Colours are reset only on a fresh lookup; the fields below are reset every time, so

@@ -711,7 +711,7 @@ Partial Public Class JournalEntryPage
                 m_account_number = dtPreview.Rows(j).Item("AccountNo")
                 If dtPreview.Rows(j).Item("Ledger") = "PL" Then
                     Dim dtCL As New DataTable
-                    dtCL = Functions1.AccountBalance(2, m_account_number, "").Copy
+                    dtCL = Functions1.AccountBalance(ReportEnums.Source.Supplier, m_account_number, "").Copy
                     If dtCL.Rows.Count = 0 Then
                         MessageBox.Show("Invalid account " & m_account_number.ToString & ". Check entries", Title, MessageBoxButton.OK, MessageBoxImage.Information)
                         Exit Sub
@@ -769,7 +769,7 @@ Partial Public Class JournalEntryPage
                     End If
                 ElseIf dtPreview.Rows(j).Item("Ledger") = "SL" Then
                     Dim dtCL As New DataTable
-                    dtCL = Functions1.AccountBalance(3, m_account_number, "").Copy
+                    dtCL = Functions1.AccountBalance(ReportEnums.Source.Customer, m_account_number, "").Copy
                     If dtCL.Rows.Count = 0 Then
                         MessageBox.Show("Invalid account " & m_account_number.ToString & ". Check entries", Title, MessageBoxButton.OK, MessageBoxImage.Information)
                         Exit Sub

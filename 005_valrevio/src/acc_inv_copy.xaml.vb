@@ -1738,7 +1738,7 @@ Public Class InvoiceCopyPage
             ds.Tables(3).AcceptChanges()
 
             If ds.Tables(1).Rows(0).Item("dsAddress") = 2 Then
-                Dim dt1 As DataTable = Functions1.AccountBalance(3, ds.Tables(3).Rows(0).Item("AccountID"), "")
+                Dim dt1 As DataTable = Functions1.AccountBalance(ReportEnums.Source.Customer, ds.Tables(3).Rows(0).Item("AccountID"), "")
                 Name = dt1.Rows(0).Item("AccountName")
             End If
 

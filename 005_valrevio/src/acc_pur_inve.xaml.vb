@@ -472,7 +472,7 @@ Public Partial Class PurchaseInvoicePage
             txtCurrencyUpdate.Visibility = Windows.Visibility.Hidden
             imgCurrencyUpdate.Visibility = Windows.Visibility.Hidden
 
-            dtBalance = AccountBalance(2, cmbAccountIDs.SelectedValue, "")
+            dtBalance = AccountBalance(ReportEnums.Source.Supplier, cmbAccountIDs.SelectedValue, "")
 
             If dtBalance.Rows.Count = 1 Then
 
@@ -554,7 +554,7 @@ Public Partial Class PurchaseInvoicePage
         If dsLine = 1 Then
             dtDelAddress.Rows(0).Item("UseName") = True
         ElseIf dsLine = 2 Then
-            Dim dt As DataTable = AccountBalance(3, dtDelAddress.Rows(0).Item("AccountID"), "")
+            Dim dt As DataTable = AccountBalance(ReportEnums.Source.Customer, dtDelAddress.Rows(0).Item("AccountID"), "")
             accountName = dt.Rows(0).Item("AccountName")
         End If
 

@@ -420,7 +420,7 @@ Partial Public Class SalesInvoicePage
                 dtIndex.Rows(idSL).Item("AccountID") = nForm.retnAccountID
                 dtIndex.Rows(idSL).Item("AccountName") = nForm.retnAccountName
                 Dim dt As New DataTable
-                dt = Functions1.AccountBalance(3, nForm.retnAccountID.ToString, "")
+                dt = Functions1.AccountBalance(ReportEnums.Source.Customer, nForm.retnAccountID.ToString, "")
                 If dt.Rows.Count = 1 Then
                     dtIndex.Rows(idSL).Item("LocCodeID") = dt.Rows(0)("LocCodeID")
                 End If
@@ -865,7 +865,7 @@ Partial Public Class SalesInvoicePage
             txtCurrencyUpdate.Visibility = Windows.Visibility.Hidden
             imgCurrencyUpdate.Visibility = Windows.Visibility.Hidden
 
-            dtBalance = Functions1.AccountBalance(3, dtIndex.Rows(idx).Item("AccountID").ToString, "")
+            dtBalance = Functions1.AccountBalance(ReportEnums.Source.Customer, dtIndex.Rows(idx).Item("AccountID").ToString, "")
             If dtBalance.Rows.Count = 1 Then
                 m_CurrencySymbol = dtBalance.Rows(0)("CurrencySymbol").ToString
                 m_ConversionRate = Convert.ToDecimal(dtBalance.Rows(0)("ConversionRate"))

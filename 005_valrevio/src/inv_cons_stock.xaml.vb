@@ -191,7 +191,7 @@ Partial Public Class ConsignmentStockPage
     Private Sub getCustomerRecord(accountID As Integer)
         txtCustomerName.Background = Brushes.Yellow
         txtCustomerName.ToolTip = "customer name"
-        m_dtHdrx = Functions1.AccountBalance(3, accountID, "")
+        m_dtHdrx = Functions1.AccountBalance(ReportEnums.Source.Customer, accountID, "")
         If m_dtHdrx.Rows.Count = 1 Then
             m_PriceTypeID = m_dtHdrx.Rows(0)("TypeID")
             txtCustomerName.Background = Brushes.White

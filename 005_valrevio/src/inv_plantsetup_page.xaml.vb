@@ -360,7 +360,7 @@ Public Class PlantSetupPage
                 ' The name is looked up only for type 3 with a customer set. A lookup that returns
                 ' no row throws and is reported by the catch below.
                 If (m_dtHdr.Rows(0)("AccountID") > 0) AndAlso (m_typeID = PlantTypes.ConsignmentWarehouse) Then
-                    txtConsignmentCustomerName.Text = AccountBalance(3, CStr(m_dtHdr.Rows(0)("AccountID")), "").Rows(0).Item("AccountName")
+                    txtConsignmentCustomerName.Text = AccountBalance(gartara.ReportEnums.Source.Customer, CStr(m_dtHdr.Rows(0)("AccountID")), "").Rows(0).Item("AccountName")
                 End If
             End If
         Catch ex As Exception
@@ -382,7 +382,7 @@ Public Class PlantSetupPage
         If win.ShowDialog = True Then
             txtConsignmentCustomerID.Text = win.retnAccountID.ToString
             If win.retnAccountID > 0 Then
-                txtConsignmentCustomerName.Text = AccountBalance(3, win.retnAccountID, "").Rows(0).Item("AccountName")
+                txtConsignmentCustomerName.Text = AccountBalance(gartara.ReportEnums.Source.Customer, win.retnAccountID, "").Rows(0).Item("AccountName")
             End If
         End If
     End Sub

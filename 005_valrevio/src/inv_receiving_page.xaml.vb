@@ -801,7 +801,7 @@ Partial Public Class InventoryReceivingPage
 
             ' For an account drop ship, the name comes from the account that the address belongs
             ' to.
-            Dim dtTemp As DataTable = AccountBalance(3, dt.Rows(0).Item("AccountID"), "")
+            Dim dtTemp As DataTable = AccountBalance(ReportEnums.Source.Customer, dt.Rows(0).Item("AccountID"), "")
             AccountName = dtTemp.Rows(0).Item("AccountName")
 
 

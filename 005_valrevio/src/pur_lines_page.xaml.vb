@@ -371,7 +371,7 @@ Partial Public Class PurchaseLinesPage
     Private Function indexBinding() As Boolean
         Dim strMessage As String = ""
         Try
-            dtIndex = Functions1.AccountBalance(2, CStr(m_accountID), "")
+            dtIndex = Functions1.AccountBalance(gartara.ReportEnums.Source.Supplier, CStr(m_accountID), "")
             readIndex()
         Catch ex As Exception
             strMessage = Title + " , Error  - unable to read account index  "
@@ -561,7 +561,7 @@ Partial Public Class PurchaseLinesPage
         If dsLine = 1 Then
             dt.Rows(0)("UseName") = True
         ElseIf dsLine = 2 Then
-            dtCustomer = Functions1.AccountBalance(3, CStr(dt.Rows(0)("AccountID")), "")
+            dtCustomer = Functions1.AccountBalance(gartara.ReportEnums.Source.Customer, CStr(dt.Rows(0)("AccountID")), "")
             strAccountName = CStr(dtCustomer.Rows(0)("AccountName"))
             m_AccountnameShipTo = CStr(dtCustomer.Rows(0)("AccountName"))
             m_AccountIdShipTo = dt.Rows(0)("AccountID")

@@ -125,7 +125,7 @@ Public Class SalesVoucherConfirmDialog
 
             ' Rows(0) assumes AccountBalance returns at least one row for the account. This
             ' overwrites the name returned by the picker.
-            m_CustomerName = Functions1.AccountBalance(3, m_AccountID.ToString, "").Rows(0)("AccountName").ToString
+            m_CustomerName = Functions1.AccountBalance(ReportEnums.Source.Customer, m_AccountID.ToString, "").Rows(0)("AccountName").ToString
 
             ' load to address
             loadToAddress(3, m_AccountID, m_CustomerName)
