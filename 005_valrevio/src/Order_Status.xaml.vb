@@ -172,7 +172,7 @@ Partial Public Class AccountBalancePage
         Return True
     End Function
     Private Function loadAddr() As Boolean
-        _toAddressTable = Addresses.loadAddressNoCacheDB(3, m_accountiD)
+        _toAddressTable = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, m_accountiD)
         _toAddressIndex = Addresses.getIndex(_toAddressTable, ReportEnums.AddressTypes.Primary)
         If _toAddressIndex = -1 Then
             MessageBox.Show(Addresses.ToAddressNoFound(txtAccountName.Text, ReportEnums.AddressTypes.Primary), Strings1.DocumentSetup(), MessageBoxButton.OK, MessageBoxImage.Information)

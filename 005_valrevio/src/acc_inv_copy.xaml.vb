@@ -1677,7 +1677,7 @@ Public Class InvoiceCopyPage
     Private Function loadCustomerAddress() As Boolean
 
         Try
-            dtToAdr = Addresses.loadAddressNoCacheDB(3, m_AccountID)
+            dtToAdr = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, m_AccountID)
             Addresses.ReadType(txtAddress1, dtToAdr, m_AccountName, True, adrTo, ReportEnums.AddressTypes.InvoiceAddress)
 
             ' UseName is copied from the header's dsAddress. When it is set, the name stored on

@@ -232,7 +232,7 @@ Partial Public Class SalesInvoicePage
         fm.AdrIndex = 1
         fm.m_AccountID = actyID
         fm.m_AccountName = dtIndex.Rows(index).Item("AccountName").ToString
-        fm.EntityType = 3
+        fm.EntityType = ReportEnums.AddressEntities.Customer
         fm.TypeID = ReportEnums.AddressTypes.Invoice
         fm.dtAddresses = dtToAdr.Copy
 
@@ -1020,7 +1020,7 @@ Partial Public Class SalesInvoicePage
         Dim idx As Int32 = cmbAccountIDs.SelectedIndex
         If idx < 0 Then Exit Sub
         If isAddressCached(Convert.ToInt32(dtIndex.Rows(idx).Item("AddressID"))) Then Exit Sub
-        dtToAdr = Addresses.loadAddressNoCacheDB(3, Convert.ToInt32(dtIndex.Rows(idx).Item("AccountID")))
+        dtToAdr = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, Convert.ToInt32(dtIndex.Rows(idx).Item("AccountID")))
 
         lblAddress.Inlines.Clear()
         adrShipTo = Addresses.getIndex2(dtToAdr, Convert.ToInt32(dtIndex.Rows(idx).Item("AddressID")))

@@ -27,7 +27,7 @@ Partial Public Class AddressEditWindow
 
     Private Sub Page_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         ' EntityType 1 shows the account name alone; other types also show the account ID.
-        If EntityType = 1 Then
+        If EntityType = gartara.ReportEnums.AddressEntities.Company Then
             Me.Title = "Address: " & m_AccountName
         Else
             Me.Title = "Address: " & m_AccountName & " (" & m_AccountID.ToString & ")"
@@ -489,7 +489,7 @@ Partial Public Class AddressEditWindow
     Private Sub clearCache()
         ' Only EntityType 1 uses the company address cache, and it is cleared only after a change
         ' succeeded.
-        If EntityType = 1 And isUpdated = True Then
+        If EntityType = gartara.ReportEnums.AddressEntities.Company And isUpdated = True Then
             AttributeCache.clearCompanyAddressCache()
         End If
     End Sub

@@ -846,7 +846,7 @@ Partial Public Class CompanySettingsPage
 
         Try
             If dtAddress.Rows.Count = 0 Then
-                dtAddress = valrevio.Addresses.loadAddressNoCacheDB(1, My.Settings.AccountID)
+                dtAddress = valrevio.Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Company, My.Settings.AccountID)
 
                 ' These columns are hidden by mapping but are still read by name below, in the
                 ' print loop and in the default-address logic.
@@ -908,7 +908,7 @@ Partial Public Class CompanySettingsPage
         ' after a reported update.
         frmAddress.dtAddresses = dtAddress.Copy
         frmAddress.AdrIndex = Addresses.getIndex(dtAddress, ReportEnums.AddressTypes.Invoice)
-        frmAddress.EntityType = 1
+        frmAddress.EntityType = ReportEnums.AddressEntities.Company
         frmAddress.TypeID = 1
         If frmAddress.ShowDialog() = True Then
             If frmAddress.isUpdated = True Then
@@ -932,8 +932,8 @@ Partial Public Class CompanySettingsPage
         ' The ship-to editor opens on the address selected in the combo, not on a fixed address
         ' type.
         frmAddress.AdrIndex = Addresses.getIndex2(dtAddress, CInt(cmbAddressIndexShip.SelectedValue))
-        frmAddress.EntityType = 1
-        frmAddress.TypeID = 4
+        frmAddress.EntityType = ReportEnums.AddressEntities.Company
+        frmAddress.TypeID = ReportEnums.AddressTypes.Shipping
         If frmAddress.ShowDialog() = True Then
             If frmAddress.isUpdated = True Then
                 dtAddress.Clear()
@@ -952,7 +952,7 @@ Partial Public Class CompanySettingsPage
         frmAddress.m_AccountName = My.Settings.AccountName
         frmAddress.dtAddresses = dtAddress.Copy
         frmAddress.AdrIndex = Addresses.getIndex(dtAddress, ReportEnums.AddressTypes.Sales)
-        frmAddress.EntityType = 1
+        frmAddress.EntityType = ReportEnums.AddressEntities.Company
         frmAddress.TypeID = 3
         If frmAddress.ShowDialog() = True Then
             If frmAddress.isUpdated = True Then
@@ -972,7 +972,7 @@ Partial Public Class CompanySettingsPage
         frmAddress.m_AccountName = My.Settings.AccountName
         frmAddress.dtAddresses = dtAddress.Copy
         frmAddress.AdrIndex = Addresses.getIndex(dtAddress, ReportEnums.AddressTypes.Purchasing)
-        frmAddress.EntityType = 1
+        frmAddress.EntityType = ReportEnums.AddressEntities.Company
         frmAddress.TypeID = 2
         If frmAddress.ShowDialog() = True Then
             If frmAddress.isUpdated = True Then

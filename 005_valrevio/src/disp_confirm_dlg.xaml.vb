@@ -568,7 +568,7 @@ Partial Public Class ShipmentConfirmDialog
     Private Function loadAddress() As Boolean
         Try
 
-            dtToAdr = Addresses.loadAddressNoCacheDB(3, m_AccountID)
+            dtToAdr = Addresses.loadAddressNoCacheDB(gartara.ReportEnums.AddressEntities.Customer, m_AccountID)
 
             Addresses.ReadType(txtAddress1, dtToAdr, m_AccountName, True, adrInv, 1)
             lf = 0
@@ -632,8 +632,8 @@ Partial Public Class ShipmentConfirmDialog
         frmAddress.AdrIndex = adrShipFrom
         frmAddress.m_AccountID = My.Settings.AccountID
         frmAddress.m_AccountName = My.Settings.AccountName  'company name
-        frmAddress.EntityType = 1  'company
-        frmAddress.TypeID = 4    'Dispatch
+        frmAddress.EntityType = gartara.ReportEnums.AddressEntities.Company  'company
+        frmAddress.TypeID = gartara.ReportEnums.AddressTypes.Shipping    'Dispatch
         frmAddress.dtAddresses = dtCmpAdr.Copy
         If frmAddress.ShowDialog = True Then
             If frmAddress.isUpdated Then

@@ -651,7 +651,7 @@ Partial Public Class ConsignmentStockPage
         Try
             txtAddress1.Text = ""
             txtAddress2.Text = ""
-            dtToAdr = Addresses.loadAddressNoCacheDB(3, m_customerID)
+            dtToAdr = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, m_customerID)
             Addresses.ReadType(txtAddress1, dtToAdr, m_CustomerName, True, adrInv, ReportEnums.AddressTypes.SOEInvoice)
             Addresses.ReadTypeDefault(txtAddress2, dtToAdr, m_CustomerName, True, adrShipTo, ReportEnums.AddressTypes.SOEDocument)
             ' lf is 0 while ItemsSource and the selected value are set, so the change handler

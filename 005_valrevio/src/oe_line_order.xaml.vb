@@ -617,7 +617,7 @@ Partial Public Class SalesOrderLinePage
     Private Function loadAddress1() As Boolean
         Try
             If m_isCurrent Then
-                dtToAdr = loadAddressNoCacheDB(3, m_AccountID)
+                dtToAdr = loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, m_AccountID)
             Else
                 dtToAdr = loadAddressNoCacheDB(CInt(ds.Tables(0).Rows(0).Item("AddressID")))
                 If dtToAdr.Rows.Count = 1 Then

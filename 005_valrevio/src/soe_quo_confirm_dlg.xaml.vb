@@ -429,7 +429,7 @@ Public Class QuotationConfirmDialog
     End Sub
     Private Sub loadToAddress(AccountID As Integer, AccountName As String)
         ' Purchasing addresses are loaded with entity type 3 into the dialog's own copy.
-        dtToAdr = Addresses.loadAddressNoCacheDB(3, AccountID).Copy
+        dtToAdr = Addresses.loadAddressNoCacheDB(ReportEnums.AddressEntities.Customer, AccountID).Copy
         Addresses.ReadType(txtToAddress, dtToAdr, AccountName, True, adrTo, ReportEnums.AddressTypes.CustomerPurchasing)
         Addresses.readContact(txtToeMail, txtToTelNo, txtToContact, dtToAdr, adrTo)
     End Sub
