@@ -174,7 +174,7 @@ Partial Public Class acc_ledger_trs_dlg
         Dim listdataClient As gartara.ISales = Nothing
         Try
             listdataClient = ChannelFactoryS.CreateChannel
-            dtTransactions = listdataClient.VoucherJournalLoad(pRule, 0, 4, My.Settings.UserID, m_UserS)
+            dtTransactions = listdataClient.VoucherJournalLoad(pRule, 0, gartara.ReportEnums.jrSummaryFilter.AnyCustomer, My.Settings.UserID, m_UserS)
 
 
             CType(listdataClient, ICommunicationObject).Close()
