@@ -191,10 +191,10 @@ Partial Public Class ProdItemOrderPage
         ' OrderSourceID 100 is a stock or batch order depending on isBatch, and above 100 is a
         ' back order. Any value below 100 leaves Title and WindowTitle unchanged.
         If isCurrent = True Then
-            If OrderSourceID = 100 And Not isBatch Then
+            If OrderSourceID = OrderSource.StockOrder And Not isBatch Then
                 Title = "Stock Order Record"
                 WindowTitle = "Stock Order Record"
-            ElseIf OrderSourceID = 100 And isBatch Then
+            ElseIf OrderSourceID = OrderSource.StockOrder And isBatch Then
                 Title = "Batch Order Record"
                 WindowTitle = "Batch Order Record"
             ElseIf (OrderSourceID > 100) Then
@@ -204,10 +204,10 @@ Partial Public Class ProdItemOrderPage
 
         Else
 
-            If OrderSourceID = 100 And Not isBatch Then
+            If OrderSourceID = OrderSource.StockOrder And Not isBatch Then
                 Title = "Stock Order Completed Record"
                 WindowTitle = "Stock Order Completed Record"
-            ElseIf OrderSourceID = 100 And isBatch Then
+            ElseIf OrderSourceID = OrderSource.StockOrder And isBatch Then
                 Title = "Batch Order Completed Record"
                 WindowTitle = "Batch Order Completed Record"
             ElseIf (OrderSourceID > 100) Then
