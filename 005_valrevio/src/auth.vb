@@ -114,7 +114,7 @@ Public Class Auth
 
             Case Else
 
-                hash = New MD5CryptoServiceProvider()
+                Throw New ArgumentException("Unknown hash algorithm: " & hashAlgorithm, "hashAlgorithm")
 
         End Select
 
@@ -203,9 +203,9 @@ Public Class Auth
 
                 hashSizeInBits = 512
 
-            Case Else ' Must be MD5
+            Case Else
 
-                hashSizeInBits = 128
+                Throw New ArgumentException("Unknown hash algorithm: " & hashAlgorithm, "hashAlgorithm")
 
         End Select
 

@@ -69,6 +69,12 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub PasswordHashRefusesAnUnnamedAlgorithm()
+        Assert.Throws(Of ArgumentException)(Function() Auth.ComputeHash("secret1", Nothing, Nothing))
+        Assert.Throws(Of ArgumentException)(Function() Auth.VerifyHash("secret1", "MD5", Auth.ComputeHash("secret1", "SHA1", Nothing)))
+    End Sub
+
+    <Fact>
     Public Sub UserWithoutPasswordSignsInWithAnEmptyOneOnly()
         Dim s = valrevio.My.MySettings.Default
         Try
