@@ -2032,7 +2032,8 @@ Public Class InvBsDB
                                            , ByVal ItemNumber As String _
                                            , ByVal RecordNo As String _
                                            , ByVal statusID As Integer, ByVal updateAction As String _
-                                           , ByVal UserID As Integer, ByVal userS As String) As Integer
+                                           , ByVal UserID As Integer, ByVal userS As String _
+                                           , Optional ByVal tran As SqlTransaction = Nothing) As Integer
         Dim result As Integer
         Dim query As String = ""
         result = 99
@@ -2055,8 +2056,9 @@ Public Class InvBsDB
 
         End If
 
-        Dim Con As SqlConnection = New SqlConnection(My.Settings.connectionString)
-        Dim com As SqlCommand = New SqlCommand(query, Con)
+        ' With tran the command joins the caller's open transaction and leaves its connection open.
+        Dim Con As SqlConnection = If(tran Is Nothing, New SqlConnection(My.Settings.connectionString), tran.Connection)
+        Dim com As SqlCommand = New SqlCommand(query, Con, tran)
 
         com.Parameters.Add("@RecordID", SqlDbType.Int, 50).Value = RecordID
 
@@ -2083,7 +2085,7 @@ Public Class InvBsDB
 
         Finally
 
-            If Con IsNot Nothing Then
+            If Con IsNot Nothing AndAlso tran Is Nothing Then
                 Con.Close()
             End If
 

@@ -36,10 +36,10 @@ Public Class recDB
                     End If
                 End If
                 If dt.Rows(i)("SerialNo").ToString <> "" Then
-                    ' The new serial header ID is stored on the row and passed to rec_ins. A
-                    ' returned 0 stops the receipt.
+                    ' The new serial header is inserted in the receipt's transaction; its ID is stored
+                    ' on the row and passed to rec_ins. A returned 0 stops the receipt.
                     dt.Rows(i)("SerialID") = InvBsDB.SerialHeaderUpdate(0, Convert.ToInt32(dt.Rows(i)("LocationID")), dt.Rows(i)("ItemNumber").ToString, dt.Rows(i)("SerialNo").ToString _
-                                                                  , 0, "insert", UserID, userS)
+                                                                  , 0, "insert", UserID, userS, tran)
                     If Convert.ToInt32(dt.Rows(i)("SerialID")) = 0 Then
                         Return 34
                     End If
