@@ -1323,7 +1323,7 @@ Public Class ItemCatalogPage
 
         'unit price
         If m_displayLineNoPrice = False Then
-            If dsCatalog.Tables(2).Rows.Count = 0 Then
+            If dsCatalog.Tables(3).Rows.Count = 0 Then
                 'price not found
                 setUnitPriceNotFound()
             Else
