@@ -1014,7 +1014,7 @@ Public Class ImportItemLocationsPage
                     dtRecords.Rows(rowloc).Item("WarehouseID") = dtWareHouse.Rows(cmbWarehouses.SelectedIndex).Item("PlantID")
                     dtRecords.Rows(rowloc).Item("Warehouse") = dtWareHouse.Rows(cmbWarehouses.SelectedIndex).Item("Name")
                 Else
-                    dtRecords.Rows(rowloc).Item("WarehouseID") = (dtWareHouse.Rows(found).Item("PlantID"))
+                    dtRecords.Rows(rowloc).Item("WarehouseID") = (view(found).Item("PlantID"))
                 End If
 
                 ' The row is an error only if both the row's location and the default location are
