@@ -36,8 +36,9 @@ Public Class db_util
             If serviceController.Status <> ServiceControllerStatus.Running Then
                 ' Start service 
                 serviceController.Start()
-                ' now wait a bit
-                serviceController.WaitForStatus(ServiceControllerStatus.Running)
+                ' now wait a bit, at most two minutes: a service still not running then throws a
+                ' TimeoutException and is reported as not started below
+                serviceController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromMinutes(2))
             End If
         Catch ex As Exception
             Dim str As String = " Error  - Unable to start " & settingsDL.dbType()
