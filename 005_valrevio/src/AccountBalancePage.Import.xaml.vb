@@ -412,9 +412,9 @@ Partial Public Class AccountBalancePage
         dlg.Left = (SystemParameters.PrimaryScreenWidth - dlg.Width) / 2
         dlg.ShowDialog()
         If dlg.DialogResult = True Then
-            ' Lines are cleared first, so an import replaces the order lines and does not add to
-            ' them. findTotalValue runs even if the import failed or was cancelled.
-            dtLines.Clear()
+            ' Each import clears the lines only once it has data to load, so an import replaces the
+            ' order lines and does not add to them, and a cancelled or unreadable file leaves them.
+            ' findTotalValue runs even if the import failed or was cancelled.
             If dlg.chk1.IsChecked Then
                 addPasteEntries(dlg.dtPaste)
             ElseIf dlg.chk3.IsChecked Then
@@ -491,6 +491,7 @@ Partial Public Class AccountBalancePage
                     Exit Sub
                 End If
 
+                dtLines.Clear()
                 dtLines.BeginLoadData()
                 For Each FoundMatch As System.Text.RegularExpressions.Match In matches
                     ' Under Option Compare Text this header-row check ignores case.
@@ -533,12 +534,12 @@ Partial Public Class AccountBalancePage
                 ' text, so sheet headers must match dtLines column names.
                 Dim xcmd As New OleDbDataAdapter("Select * from [" & If(worksheetname, "").Replace("]", "") & "$]", xconn)
                 xconn.Open()
+                dtLines.Clear()
                 xcmd.Fill(dtLines)
                 End Using
+                ' On an exception the method exits before setLineEditTextPositions.
+                importValidateRecords()
             End If
-            ' This runs even when no file was chosen, and then re-checks whatever lines are
-            ' already present. On an exception the method exits before setLineEditTextPositions.
-            importValidateRecords()
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToReadFileForImport(Title), ex, False)
             Exit Sub
