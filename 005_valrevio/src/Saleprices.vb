@@ -18,12 +18,15 @@ Public Class Saleprices
         Return dt
     End Function
     Public Shared Function getPriceIndex(ByRef dt As DataTable, PriceTypeID As Integer, Quantity As Integer) As Integer
-        ' This returns the index of the first row whose PriceTypeID matches, or -1 when none does.
+        ' The rows of a type come lowest MinQuantity first. This returns the index of the last row
+        ' of the type whose MinQuantity the quantity reaches, else the first row of the type, or -1
+        ' when none matches.
+        Dim index As Integer = -1
         For rowCount As Integer = 0 To dt.Rows.Count - 1
             If dt.Rows(rowCount).Item("PriceTypeID") = PriceTypeID Then
-                Return rowCount
+                If index = -1 OrElse dt.Rows(rowCount).Item("MinQuantity") <= Quantity Then index = rowCount
             End If
         Next
-        Return -1
+        Return index
     End Function
 End Class
