@@ -41,8 +41,7 @@ Partial Public Class AccountBalancePage
         End If
         ' With False this only runs the index and e-mail checks and sends nothing, so a bad
         ' address stops the caller before the PDF is built or mailed.
-        eMailSend(False)
-        Return True
+        Return eMailSend(False)
 
     End Function
     Private Function getDocPlus() As Boolean
@@ -135,22 +134,22 @@ Partial Public Class AccountBalancePage
         ProgressBar1.Visibility = Visibility.Hidden
 
     End Sub
-    Private Sub eMailSend(ByVal sendDocument As Boolean)
+    Private Function eMailSend(ByVal sendDocument As Boolean) As Boolean
 
         ' These guards let eMailSend be called before the address loads, when either index may
         ' still be -1.
         If _toAddressIndex = -1 Then
             MessageBox.Show(Addresses.ToAddressNoFound(txtAccountName.Text, ReportEnums.AddressTypes.Primary), Title, MessageBoxButton.OK)
-            Return
+            Return False
         End If
         If _fromAddressIndex = -1 Then
             MessageBox.Show(Addresses.FromAddressNoFound(ReportEnums.AddressTypes.Shipping), Title, MessageBoxButton.OK)
-            Return
+            Return False
         End If
 
         ' A failed check of either address ends the send silently; any message is left to
         ' ValidateEmail.
-        If emailer.ValidateEmail(_companyAddressTable.Rows(_fromAddressIndex).Item("eMail").ToString, ReportEnums.AddressTypes.Shipping, _toAddressTable.Rows(_toAddressIndex).Item("eMail").ToString, txtAccountName.Text, ReportEnums.AddressTypes.Primary) = False Then Return
+        If emailer.ValidateEmail(_companyAddressTable.Rows(_fromAddressIndex).Item("eMail").ToString, ReportEnums.AddressTypes.Shipping, _toAddressTable.Rows(_toAddressIndex).Item("eMail").ToString, txtAccountName.Text, ReportEnums.AddressTypes.Primary) = False Then Return False
         If sendDocument = True Then
             ' The started text shows until SetUpMessageAndSend returns, then its result message
             ' replaces it.
@@ -158,8 +157,9 @@ Partial Public Class AccountBalancePage
             Dim msg As String = emailer.SetUpMessageAndSend(fullPath, txtAccountName.Text, _toAddressTable.Rows(_toAddressIndex).Item("Contact").ToString, _toAddressTable.Rows(_toAddressIndex).Item("eMail").ToString, CLabels.SalesOrderStatus(), _companyAddressTable.Rows(_fromAddressIndex).Item("Contact").ToString, _companyAddressTable.Rows(_fromAddressIndex).Item("eMail").ToString, _companyAddressTable.Rows(_fromAddressIndex).Item("TelNo").ToString)
             lblStatus.Text = msg
         End If
+        Return True
 
-    End Sub
+    End Function
 
     Private Function loadCompanyAddress1() As Boolean
         'load company addresses
