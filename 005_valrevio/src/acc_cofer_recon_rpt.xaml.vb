@@ -367,8 +367,9 @@ Partial Public Class ReconciliationReportPage
         Try
             ' A missing file does nothing: the table and captions stay as they were.
             If My.Computer.FileSystem.FileExists(filepath) Then
-                ' ReadXml adds the file's rows to whatever the table already holds. Earlier loads
-                ' are not cleared here.
+                ' ReadXml adds the file's rows to whatever the table holds, so an earlier load is
+                ' cleared first.
+                dtUnReconciledImports.Clear()
                 dtUnReconciledImports.ReadXml(filepath)
                 Call setCaptionText(filepath)
             End If
