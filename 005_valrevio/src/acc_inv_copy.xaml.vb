@@ -436,7 +436,7 @@ Public Class InvoiceCopyPage
 
             topmargin = topmargin + fntHt3
 
-            e.Graphics.DrawString(Addresses.AddressString(dtcmpAdr, "", adrFr, True), fnt6, System.Drawing.Brushes.Black, leftmargin, topmargin)
+            e.Graphics.DrawString(Addresses.AddressString(dtcmpAdr, "", adrCMPInv, True), fnt6, System.Drawing.Brushes.Black, leftmargin, topmargin)
 
             topmargin = topmargin + fntHt1 * AddressLinesInString
             topmargin = topmargin + fntHt1
