@@ -341,8 +341,9 @@ Public Class inv_serial_locations_dlg
             Me.Cursor = Cursors.Arrow
             If intRowsAffected > 0 Then
                 Dim rowI As DataRow
-                ' A row added here has no SerialID until the list is loaded again.
+                ' The insert returns the new serial's RecordID, which the row keeps as its SerialID.
                 rowI = dtLoc.NewRow
+                rowI("SerialID") = intRowsAffected
                 rowI("DateIssued") = Now
                 rowI("SerialNo") = txtSerialNo.Text
                 rowI("OnPick") = False
