@@ -35,6 +35,7 @@ Partial Public Class PurchaseLinesPage
     Private m_navigationService As System.Windows.Navigation.NavigationService
     Private m_LinkPageNavigated As Boolean
     Private dtSpec As New DataTable
+    Private dtCatalog As New DataTable
     Private m_AccountnameShipTo As String = My.Settings.AccountName
     Private m_AccountIdShipTo = My.Settings.AccountID
     ''' <summary>
@@ -1119,10 +1120,11 @@ Partial Public Class PurchaseLinesPage
             opChannel = globals3.ChannelFactoryS.CreateChannel()
             ds = opChannel.QuotationAddToDoc(m_dtRecords, displayAs, My.Settings.UserID, globals1.m_UserS).Copy
             CType(opChannel, System.ServiceModel.Channels.IChannel).Close()
-            ' For detail levels 1 and 2, m_dtRecords is replaced by the table the server returns,
-            ' which has the Catalog column read when the PDF is drawn. Level 0 returns before
-            ' this, so no Catalog column is needed.
-            m_dtRecords = ds.Tables(0).Copy
+            ' For detail levels 1 and 2, the table the server returns is kept in dtCatalog, row
+            ' for row with m_dtRecords, and its Catalog column is read when the PDF is drawn.
+            ' m_dtRecords stays the table the grid edits and updateAll saves. Level 0 returns
+            ' before this, so no Catalog column is needed.
+            dtCatalog = ds.Tables(0).Copy
             ' Only level 2 reads the specification table. Other levels clear it, so bullets from
             ' an earlier run cannot be printed.
             If cmbOrderStatusSelect.SelectedIndex = 2 Then
@@ -1428,7 +1430,7 @@ Partial Public Class PurchaseLinesPage
                     txt.Style = styleSupplierGray
                     txt.AddContent("catalog: ")
                     txt.Style = stylecolHead
-                    txt.AddContent(m_dtRecords.Rows(ctr)("Catalog").ToString)
+                    txt.AddContent(dtCatalog.Rows(ctr)("Catalog").ToString)
                     txt.Alignment = CType(0, Obmevel.Drawing.Layout.TextAlignment)
                     If cmbOrderStatusSelect.SelectedIndex = 1 Then
                         txt.AddContent(vbCr)
