@@ -645,10 +645,10 @@ Partial Public Class PurchaseLinesPage
     Private Function getNetValue() As Decimal
         Dim net As Decimal
         For index As Integer = 0 To m_dtRecords.Rows.Count - 1
-            ' A null price is written back to the row as 0. That marks the row Modified, so it
-            ' counts as an unsaved change and will be sent by updateAll. Example: lines of 3 ×
-            ' 10.00 and 5 × 2.50 give a net of 42.50.
-            If IsDBNull(m_dtRecords.Rows(index)("POUnitPrice")) Then m_dtRecords.Rows(index)("POUnitPrice") = 0
+            ' A null price adds nothing and is left null in the row, so validate still flags the
+            ' line as having no price. Example: lines of 3 × 10.00 and 5 × 2.50 give a net of
+            ' 42.50.
+            If IsDBNull(m_dtRecords.Rows(index)("POUnitPrice")) Then Continue For
             net += m_dtRecords.Rows(index)("POUnitPrice") * m_dtRecords.Rows(index)("POQuantity")
         Next
         Return net
