@@ -582,7 +582,8 @@ Partial Public Class PurchaseLinesPage
         txtAddress.Inlines.Add(strAddress)
 
         ' The Tag holds the formatted address that the PDF prints in the ship-to box. When no
-        ' address row is found the Tag stays empty and that box is printed blank.
+        ' address row is found the Tag stays empty, and when the load returns no address table
+        ' it is never set; either way that box is printed blank.
         txtAddress.Tag = Addresses.AddressString(dt, strAccountName, 0, False)
     End Sub
     Private Sub MouseUp_NavShipAddressID(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs)
@@ -1238,7 +1239,7 @@ Partial Public Class PurchaseLinesPage
             txt.Style = stylecolHead
             txt.AddContent(CLabels.ShipToAddress(), styleSupplier)
             txt.AddContent(vbCr)
-            txt.AddContent(txtAddress.Tag.ToString() + vbCr, stylecolHead)
+            txt.AddContent(Convert.ToString(txtAddress.Tag) + vbCr, stylecolHead)
             txt.AddContent(vbCr)
             txt.Spacings.Bottom = 10
             txt.Alignment = CType(0, Obmevel.Drawing.Layout.TextAlignment)
