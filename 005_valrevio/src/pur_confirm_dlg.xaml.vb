@@ -457,8 +457,8 @@ Public Class PurchaseOrderConfirmDialog
     End Function
 
     ''' <summary>
-    ''' Checking the box opens the customer picker and loads that customer's addresses on OK.
-    ''' Unchecking it reloads the company addresses.
+    ''' Checking the box opens the customer picker and loads that customer's addresses on OK;
+    ''' Cancel unchecks it again. Unchecking it reloads the company addresses.
     ''' </summary>
     Private Sub chkDropShipCustomer_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim dialogue As AccountIndexDialog
@@ -471,6 +471,8 @@ Public Class PurchaseOrderConfirmDialog
                 dsCustomerID = dialogue.retnAccountID
                 ShippingAccountName = dialogue.retnAccountName
                 loadShippingAddress(chkDropShipCustomer.IsChecked)
+            Else
+                chkDropShipCustomer.IsChecked = False
             End If
         Else
             loadShippingAddress(False)
