@@ -1549,12 +1549,13 @@ Public Class PurchaseOrderConfirmDialog
             Return
         End If
         ' A required date that is not in the future is moved to tomorrow at the entered delivery
-        ' time. For example, at 15:00 with "1000" entered it becomes tomorrow 10:00.
+        ' time. For example, at 15:00 with "1000" entered it becomes tomorrow 10:00. Either way
+        ' the PDF's required-date text is set from it.
         If DateRequired1 <= Now Then
 
             DateRequired1 = cmbDate.InPutValues(New Date(Now.Year, Now.Month, Now.Day), txtDeliveryTime.Text).AddDays(1)
-            poRequired = Strings1.DateRequired() + DateRequired1.ToString(getDisplayDateformat)
         End If
+        poRequired = Strings1.DateRequired() + DateRequired1.ToString(getDisplayDateformat)
 
         If Not validateAddresses() Then Return
         dropship = 0
