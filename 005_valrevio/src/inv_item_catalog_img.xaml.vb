@@ -669,9 +669,9 @@ Partial Public Class ItemCatalogImagePage
     End Function
 
     Private Sub btnImportSave_Click(sender As Object, e As RoutedEventArgs)
-        ' Nothing is sent when the list is empty or the item lookup returned no rows.
+        ' Nothing is sent when the list is empty or the item lookup did not return exactly one row.
         If dtRecords.Rows.Count = 0 Then Exit Sub
-        If dtIndex.Rows.Count = 0 Then Exit Sub
+        If dtIndex.Rows.Count <> 1 Then Exit Sub
 
         Try
 
