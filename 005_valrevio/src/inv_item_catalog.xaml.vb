@@ -1285,8 +1285,8 @@ Public Class ItemCatalogPage
 
 
     ''' <summary>
-    ''' An item that is not found still returns True after showing the not-found state. On a single
-    ''' match, the item number is moved to the top of the recent list.
+    ''' An item that is not found returns False after showing the not-found state, so the caller
+    ''' stops there. On a single match, the item number is moved to the top of the recent list.
     ''' </summary>
     Private Function setHeader(itemno As String) As Boolean
         'set header 
@@ -1294,7 +1294,7 @@ Public Class ItemCatalogPage
         If dsCatalog.Tables(0).Rows.Count = 0 Then
             'item number not found
             setInventoryItemNotFound(itemno)
-            Return True
+            Return False
         End If
 
         If dsCatalog.Tables(0).Rows.Count = 1 Then
