@@ -202,7 +202,7 @@ Public Class ItemCatalogPage
 
     ''' <summary>
     ''' Writes the page as a single-page XPS file. getPrintVisual moves dg1 into the print grid, so
-    ''' afterwards dg1 is detached and placed in gridMainPage row 1.
+    ''' afterwards dg1 is detached and put back in ScrollViewer1.
     ''' </summary>
     Private Sub btnSaveAsFile_Click(sender As Object, e As RoutedEventArgs)
         Try
@@ -238,15 +238,14 @@ Public Class ItemCatalogPage
                 'remove from child container
                 Dim ptr1 As Grid = dg1.Parent
                 ' dg1 can have only one parent. It now sits inside the print grid, so it has to
-                ' leave that grid before gridMainPage.Children.Add will accept it; otherwise WPF
-                ' throws InvalidOperationException.
+                ' leave that grid before ScrollViewer1 will take it back; otherwise WPF throws.
                 ptr1.Children.Remove(dg1)
 
                 'set grid row
                 Grid.SetRow(dg1, 1)
 
                 'add to parent
-                gridMainPage.Children.Add(dg1)
+                ScrollViewer1.Content = dg1
 
                 lblPDFfilename.ToolTip = System.IO.Path.GetFileName(docfilename)
                 lblPDFfilename.Text = System.IO.Path.GetFileName(docfilename)
@@ -299,9 +298,10 @@ Public Class ItemCatalogPage
 
                 'clear children
                 Dim ptr1 As Grid = dg1.Parent
-                ' This empties the temporary print grid so dg1 is no longer its child. Any
-                ' printing error is ignored.
+                ' This empties the temporary print grid so dg1 is no longer its child, and puts
+                ' dg1 back in ScrollViewer1. Any printing error is ignored.
                 ptr1.Children.Clear()
+                ScrollViewer1.Content = dg1
 
             Catch
             End Try
@@ -312,7 +312,8 @@ Public Class ItemCatalogPage
 
     ''' <summary>
     ''' Builds a 7-row by 3-column page: header text, a top rule, dg1 as the body, a bottom rule and
-    ''' footer text. dg1 is moved into this grid, so callers must detach it again afterwards.
+    ''' footer text. dg1 is moved out of ScrollViewer1 into this grid, so callers must detach it
+    ''' again and put it back afterwards.
     ''' </summary>
     Private Function getPrintVisual(pagemargin As Integer, pagesize As System.Windows.Size) As Grid
         Dim printGrid As New Grid
@@ -370,6 +371,7 @@ Public Class ItemCatalogPage
         'body
         Grid.SetRow(dg1, 3)
         Grid.SetColumnSpan(dg1, 3)
+        ScrollViewer1.Content = Nothing
         printGrid.Children.Add(dg1)
 
         lineBottom = New System.Windows.Shapes.Rectangle
