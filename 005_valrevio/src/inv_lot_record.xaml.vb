@@ -106,11 +106,11 @@ Partial Public Class LotRecordPage
         Dim select1 As TabItem
         select1 = CType(tab1.SelectedItem, TabItem)
         Select Case select1.Name
-            Case "TabPageDetails"
+            Case "TabPageDetails", "TabPageActivity"
                 Dim dt As DataTable
                 dt = ds.Tables(2)
-                ' On Details the activity table ds.Tables(2) is copied; the other tabs copy
-                ' whatever dtAccountRecords holds.
+                ' On Details and Activity the activity table ds.Tables(2) is copied; the other
+                ' tabs copy whatever dtAccountRecords holds.
                 Clipboard.SetDataObject(Strings2.TableToString(dt, True), True)
             Case Else
                 Clipboard.SetDataObject(Strings2.TableToString(dtAccountRecords, True), True)
@@ -122,7 +122,7 @@ Partial Public Class LotRecordPage
         Dim select1 As TabItem
         select1 = CType(tab1.SelectedItem, TabItem)
         Select Case select1.Name
-            Case "TabPageDetails"
+            Case "TabPageDetails", "TabPageActivity"
                 Dim excel1 As New ExcelPrintData
                 excel1.CopyToExcel(ds.Tables(2), "")
             Case Else
@@ -1111,8 +1111,8 @@ Partial Public Class LotRecordPage
     Private Sub loadCustomerActivity()
         Try
             Dim lotChannel As IOperations = ChannelFactoryOp.CreateChannel 'reloadms call related issues
-            ' Replaces dtAccountRecords, which copy, Excel and print use for every tab except
-            ' Details.
+            ' Replaces dtAccountRecords, which copy and Excel use on the shipment and delivery
+            ' tabs, and print on every tab except Details.
             dtAccountRecords = lotChannel.LotRecord(m_RecordID, "", "customer_shipments", My.Settings.UserID, m_UserS).Tables(0)
             CType(lotChannel, ICommunicationObject).Close()
             ' Hidden so the print loop skips the IDs. The Work Order and Issue No cells still read
