@@ -115,6 +115,7 @@ Partial Public Class AccountBalancePage
     End Sub
 
     Private Sub btnQuotationRecordDelete_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        If dgQuotation.SelectedIndex < 0 Then Return
         Dim view As DataRowView = dgQuotation.SelectedItem
         ' The server status must be set before Delete, because the selected row's QuotationID
         ' cannot be read once the row is deleted.
