@@ -118,8 +118,8 @@ Partial Public Class AccountBalancePage
         If dgQuotation.SelectedIndex < 0 Then Return
         Dim view As DataRowView = dgQuotation.SelectedItem
         ' The server status must be set before Delete, because the selected row's QuotationID
-        ' cannot be read once the row is deleted.
-        UpdateQuoteStatus(99)
+        ' cannot be read once the row is deleted. The row stays when the server update fails.
+        If Not UpdateQuoteStatus(99) Then Return
         view.Delete()
         ' AcceptChanges removes the deleted row from the table instead of leaving it pending.
         m_dtData.AcceptChanges()
@@ -184,7 +184,7 @@ Partial Public Class AccountBalancePage
         link.Foreground = Brushes.DarkRed
     End Sub
 
-    Private Sub UpdateQuoteStatus(ByVal updateAction As Integer)
+    Private Function UpdateQuoteStatus(ByVal updateAction As Integer) As Boolean
         Try
             Me.Cursor = Cursors.Wait
             Dim drv As DataRowView = dgQuotation.SelectedItem
@@ -195,8 +195,10 @@ Partial Public Class AccountBalancePage
             Me.Cursor = Cursors.Arrow
         Catch ex As Exception
             ErrorLog.WriteMsg(StringsE.UnableToUpdateRecord(Title), ex, False)
+            Return False
         End Try
-    End Sub
+        Return True
+    End Function
 
     Private Sub UpdateQuoteHeader()
         Try
