@@ -2344,11 +2344,11 @@ Public Class InvoiceCopyPage
                         dttax.AcceptChanges()
                     End If
                 Next
-                ' m_taxReversed keeps the value from before the division on the next line.
-                ' PrintPage divides it by the rate for the base column, prints it unconverted in
-                ' the foreign column, and shows the line only when it is above zero.
-                m_taxReversed = taxTotal
-                taxTotal = taxTotal / m_jrnlConversionRate
+                ' The tax rows, and so taxTotal, are in base currency, as the posting needs.
+                ' m_taxReversed holds it in the invoice currency: PrintPage divides it by the rate
+                ' for the base column, prints it unconverted in the foreign column, and shows the
+                ' line only when it is above zero.
+                m_taxReversed = taxTotal * m_jrnlConversionRate
                 glt.addLedgerPostGL(glt2.AccountID, taxTotal, "Debit", strJournal, getSourceID, m_AccountID, True, DocumentEnums.glTrnTypes.BadDebt)
             End If
         End If
