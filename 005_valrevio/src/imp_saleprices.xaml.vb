@@ -556,6 +556,10 @@ Partial Public Class SalePriceImportPage
     Private Sub btnResetDefault_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         ' Blanking PriceType makes validate apply the currently selected type to every row. Lead
         ' time is overwritten with the page default.
+        If isWholeNumber.valid(txtLeadTime.Text) = False Then
+            MessageBox.Show("Lead time must be a whole number", Me.Title, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Exit Sub
+        End If
         For Each row As DataRow In dtRecords.Rows
             row("LeadTime") = System.Convert.ToInt32(txtLeadTime.Text)
             row("PriceType") = ""
