@@ -650,7 +650,7 @@ Partial Public Class SalePriceImportPage
                     End If
                 End If
                 If isWholeNumber.valid(row("MinQuantity")) = False Then
-                    row("MinQuantity") = System.Convert.ToInt32(txtLeadTime.Text)
+                    row("MinQuantity") = 1
                 End If
 
                 If isWholeNumber.valid(row("LeadTime")) = False Then
