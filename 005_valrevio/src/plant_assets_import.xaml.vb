@@ -420,7 +420,8 @@ Partial Public Class PlantAssetsImportPage
                     Next
                     Try   ' Duplicates in file will solved here !!
                         ' BeginLoadData suspends the TagNo constraint while loading, so duplicate
-                        ' TagNo values in the file only surface here.
+                        ' TagNo values in the file only surface here. They stay loaded, and
+                        ' validate marks each row whose TagNo another row also holds.
                         Me.dtRecords.EndLoadData()
                     Catch
 
@@ -555,7 +556,9 @@ Partial Public Class PlantAssetsImportPage
                     PlantTestData.Clear()
                     PlantTestData = proxy.PlantEquipTagValidate(dr("TagNo"), My.Settings.UserID, m_UserS).Copy()
                     ' Exactly one row returned means the tag is already stored on the server.
-                    If PlantTestData.Rows.Count = 1 Then
+                    ' A tag held by another row here, such as one a file holds twice, is a
+                    ' duplicate too.
+                    If PlantTestData.Rows.Count = 1 OrElse Me.dtRecords.Select("TagNo = '" & dr("TagNo").ToString.Replace("'", "''") & "'").Length > 1 Then
                         dr.SetColumnError("TagNo", "Duplicate TagNo")
                     End If
                     If verifyWhiteSpace.hasNoWhiteSpace(dr("TagNo")) = False Then
