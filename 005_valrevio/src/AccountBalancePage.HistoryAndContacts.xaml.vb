@@ -159,8 +159,12 @@ Partial Public Class AccountBalancePage
     End Sub
 
     Private Sub ContactUpdate_update()
-        Dim r As DataRowView = CType(dgContact.SelectedItem, DataRowView)
-        UpdateContactLog(CInt(r.Item("RecordID")), 0, r.Item("Description").ToString, r.Item("Contact").ToString, "update")
+        Try
+            Dim r As DataRowView = CType(dgContact.SelectedItem, DataRowView)
+            UpdateContactLog(CInt(r.Item("RecordID")), 0, r.Item("Description").ToString, r.Item("Contact").ToString, "update")
+        Catch ex As Exception
+            WriteMsg(UnableToUpdateRecord(Title, "Contact"), ex, False)
+        End Try
     End Sub
 
     ''' <summary>
