@@ -256,6 +256,29 @@ public class PdfTests
     }
 
     [Fact]
+    public void MetafileGoesOnPastARestoreWithNothingToPop()
+    {
+        // A one-inch placeable metafile: a RestoreDC(-1) with no SaveDC before it, then a line
+        // from corner to corner.
+        var wmf = new MemoryStream();
+        var w = new BinaryWriter(wmf);
+        w.Write(0x9AC6CDD7u); w.Write((short)0);
+        w.Write((short)0); w.Write((short)0); w.Write((short)1440); w.Write((short)1440); w.Write((short)1440);
+        w.Write(new byte[6 + 18]);
+        w.Write(4); w.Write((short)0x0127); w.Write((short)-1);
+        w.Write(5); w.Write((short)0x0214); w.Write((short)0); w.Write((short)0);
+        w.Write(5); w.Write((short)0x0213); w.Write((short)1440); w.Write((short)1440);
+        w.Write(3); w.Write((short)0);
+        var doc = NewDocument();
+        var metafile = new Obmevel.WMF.Metafile();
+        metafile.Stream = wmf;
+        metafile.Playback(doc.Pages.AddPage().Graphics, 10, 10, 100);
+        var pdf = Generate(doc);
+
+        Assert.Matches(@"10 782 m 82 710 l S", pdf.PageContent(pdf.Find("/Type /Page\n")));
+    }
+
+    [Fact]
     public void OutlineAndLinkGoToTheSecondPage()
     {
         var doc = NewDocument();

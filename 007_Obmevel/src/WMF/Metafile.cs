@@ -195,11 +195,11 @@ namespace Obmevel.WMF
                         {
                             ms = Math.Max(_states.Size - save, 0);
                         }
-                        // When there is nothing to pop, the method returns, so no later records
-                        // are played.
+                        // When there is nothing to pop, the record is skipped and the later
+                        // records are still played.
                         if (ms == 0)
                         {
-                            return;
+                            break;
                         }
                         for (int n = 0; n < ms; n++)
                         {
