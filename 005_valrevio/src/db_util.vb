@@ -12,6 +12,7 @@ Public Class db_util
             processCurr.WaitForExit()
             Dim intStatus As Integer = 0
             intStatus = processCurr.ExitCode
+            If intStatus <> 0 Then Return False
         Catch ex As Exception
             Dim str As String = " Error  - Unable to install " & settingsDL.dbType()
             ErrorLog.WriteMsg(str, ex, True)

@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports System.ServiceModel
 Imports Xunit
 Imports valrevio
@@ -86,6 +87,13 @@ Public Class StartTests
             s.Reload()
             globals1.m_UserS = ""
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub InstallerThatExitsWithAFailureCodeIsNotReportedInstalled()
+        ' The database server's installer runs and exits with 1, a failure.
+        Dim install = GetType(db_util).GetMethod("install", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.False(CBool(install.Invoke(New db_util, {"/bin/false"})))
     End Sub
 
     <Fact>
