@@ -254,7 +254,7 @@ Public Class dl_config
             Dim m As String
             m = "Database Update, Error - unable to check database backup date "
             ErrorLog.WriteMsg(m, ex, True)
-            Return 47
+            Return 46
         End Try
 
         Return 47 ' has passed
