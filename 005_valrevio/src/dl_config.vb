@@ -294,8 +294,8 @@ Public Class dl_config
                 lg.LoginType = LoginType.WindowsUser
                 If My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator) Then
                     ' ok to run 
-                    lg.AddToRole("sysadmin")
                     lg.Create()
+                    lg.AddToRole("sysadmin")
                 Else
                     m_Msg = "User must be an Adminstrator to create a login to the database server "
                     MsgBox(m_Msg, , "Database Setup")
