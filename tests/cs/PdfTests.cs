@@ -256,16 +256,20 @@ public class PdfTests
     }
 
     [Fact]
-    public void MetafileGoesOnPastARestoreWithNothingToPop()
+    public void MetafileRestoresTheNamedSaveAndPlaysOnPastAnEmptyOne()
     {
         // A one-inch placeable metafile: a RestoreDC(-1) with no SaveDC before it, then a line
-        // from corner to corner.
+        // from corner to corner drawn with the restored one-inch window.
         var wmf = new MemoryStream();
         var w = new BinaryWriter(wmf);
         w.Write(0x9AC6CDD7u); w.Write((short)0);
         w.Write((short)0); w.Write((short)0); w.Write((short)1440); w.Write((short)1440); w.Write((short)1440);
         w.Write(new byte[6 + 18]);
         w.Write(4); w.Write((short)0x0127); w.Write((short)-1);
+        // SaveDC, a window half as wide and high, then RestoreDC(1) back to the first save.
+        w.Write(3); w.Write((short)0x001E);
+        w.Write(5); w.Write((short)0x020C); w.Write((short)720); w.Write((short)720);
+        w.Write(4); w.Write((short)0x0127); w.Write((short)1);
         w.Write(5); w.Write((short)0x0214); w.Write((short)0); w.Write((short)0);
         w.Write(5); w.Write((short)0x0213); w.Write((short)1440); w.Write((short)1440);
         w.Write(3); w.Write((short)0);

@@ -185,15 +185,15 @@ namespace Obmevel.WMF
                         int save = reader.ReadShort();
                         int ms = 0;
                         // A negative value means "go back this many saves", capped at the stack
-                        // depth. A positive value is an absolute depth, and everything above it is
-                        // popped.
+                        // depth. A positive value names a save, the first SaveDC being 1, and that
+                        // save is popped with everything above it. Zero restores nothing.
                         if (save < 0)
                         {
                             ms = Math.Min(-save, _states.Size);
                         }
-                        else
+                        else if (save > 0)
                         {
-                            ms = Math.Max(_states.Size - save, 0);
+                            ms = Math.Max(_states.Size - save + 1, 0);
                         }
                         // When there is nothing to pop, the record is skipped and the later
                         // records are still played.
