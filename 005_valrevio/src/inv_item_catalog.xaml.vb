@@ -241,9 +241,6 @@ Public Class ItemCatalogPage
                 ' leave that grid before ScrollViewer1 will take it back; otherwise WPF throws.
                 ptr1.Children.Remove(dg1)
 
-                'set grid row
-                Grid.SetRow(dg1, 1)
-
                 'add to parent
                 ScrollViewer1.Content = dg1
 
