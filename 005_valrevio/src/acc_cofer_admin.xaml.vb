@@ -1556,6 +1556,17 @@ Partial Public Class PaymentAdminPage
         m_InvoiceDate = CType(dtRecords.Rows(tablerow).Item("Date"), Date)
         m_PaymentReference = CType(dtRecords.Rows(tablerow).Item("InvoiceNo"), String)
         Dim lInvoiceID As Integer = CType(dtRecords.Rows(tablerow).Item("InvoiceID"), Integer)
+        ' The currency is read from this invoice's account, so a refund account loaded earlier
+        ' does not leave its own currency in these fields.
+        Try
+            Dim dtAccount As DataTable = Functions1.AccountBalance(getSourceID, m_AccountID.ToString, "")
+            m_CurrencyID = CType(dtAccount.Rows(0)("CurrencyID"), Integer)
+            m_CurrencySymbol = CType(dtAccount.Rows(0)("CurrencySymbol"), String)
+            m_multiCurrency = (m_CurrencyID <> My.Settings.CurrencyID)
+        Catch ex As Exception
+            ErrorLog.WriteMsg(StringsE.UnableToLoad(Me.Title, "Account"), ex, False)
+            Exit Sub
+        End Try
 
         tb.Background = Brushes.LightGreen
 
