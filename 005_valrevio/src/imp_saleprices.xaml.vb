@@ -268,14 +268,13 @@ Partial Public Class SalePriceImportPage
         End Try
     End Sub
     Private Sub dgv1_CellContentClick(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgv1.CellContentClick
-        ' FullRowSelect makes the clicked row the selected row, so SelectedRows(0) is the row
-        ' whose link was clicked.
-        If Me.dgv1.Columns.Item(e.ColumnIndex).Name = "ItemNumber" Then
+        ' The row comes from the event. A header click gives RowIndex -1 and opens nothing.
+        If e.RowIndex >= 0 AndAlso Me.dgv1.Columns.Item(e.ColumnIndex).Name = "ItemNumber" Then
             Dim ns As NavigationService = NavigationService.GetNavigationService(Me)
             ' Keeps this page and its unsaved rows alive for the return trip. Page_Loaded checks
             ' this flag.
             KeepAlive = True
-            Dim p As New ItemSalePricesPage(Me.dgv1.SelectedRows(0).Cells("ItemNumber").Value, "sales")
+            Dim p As New ItemSalePricesPage(Me.dgv1.Rows(e.RowIndex).Cells("ItemNumber").Value, "sales")
             ns.Navigate(p)
         End If
     End Sub
@@ -411,8 +410,10 @@ Partial Public Class SalePriceImportPage
         Dim FileExplorer As Microsoft.Win32.OpenFileDialog
         Dim file As StreamReader
         Try
-            ' From here the grid is emptied even if the file dialog is cancelled.
+            ' From here the grid is emptied even if the file dialog is cancelled. The new list can
+            ' be saved, as after Clear All.
             dtRecords.Clear()
+            reset()
 
             If filetype = "csv" Then
                 FileExplorer = New Microsoft.Win32.OpenFileDialog
