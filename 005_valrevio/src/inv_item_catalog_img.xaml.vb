@@ -657,15 +657,18 @@ Partial Public Class ItemCatalogImagePage
 
     Private Function GetByteArray(ByVal strFileName As String) As Byte()
 
-        Dim fsObj As New System.IO.FileStream(strFileName, System.IO.FileMode.Open)
-        Dim bytes As New System.IO.BinaryReader(fsObj)
-        Dim retval(fsObj.Length) As Byte 'Sizing the array in the constructor adds one entry to the resulting array.
-        retval = bytes.ReadBytes(Convert.ToInt32(fsObj.Length))
+        ' Read access is enough, so a read-only file opens too. Using closes the file when the
+        ' read throws.
+        Using fsObj As New System.IO.FileStream(strFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+            Dim bytes As New System.IO.BinaryReader(fsObj)
+            Dim retval(fsObj.Length) As Byte 'Sizing the array in the constructor adds one entry to the resulting array.
+            retval = bytes.ReadBytes(Convert.ToInt32(fsObj.Length))
 
-        bytes.Close()
-        fsObj.Close()
+            bytes.Close()
+            fsObj.Close()
 
-        Return retval
+            Return retval
+        End Using
     End Function
 
     Private Sub btnImportSave_Click(sender As Object, e As RoutedEventArgs)
@@ -677,8 +680,8 @@ Partial Public Class ItemCatalogImagePage
 
             Cursor = Cursors.Wait
 
-            ' After this no row is Added or Modified, so leaving the page no longer prompts even
-            ' if the service call below fails.
+            ' This drops deleted rows before the item number is written. Writing it leaves every
+            ' row Modified, so leaving the page still prompts until the save succeeds.
             dtRecords.AcceptChanges()
 
             If Not dtRecords.Columns.Contains("ItemNumber") Then
@@ -690,7 +693,6 @@ Partial Public Class ItemCatalogImagePage
                 ' as one table.
                 dtRecords.Rows(i)("ItemNumber") = txtSelectedItem.Text
             Next
-            dtRecords.AcceptChanges()
             Dim dtq As New DataTable
             Dim tran_num As Int32
 
@@ -707,6 +709,7 @@ Partial Public Class ItemCatalogImagePage
 
             ' The service returns 99 for success. Save stays disabled until reset runs again.
             If tran_num = 99 Then
+                dtRecords.AcceptChanges()
                 lblEmailStatus.Text = Strings1.TransactionSaved()
                 btnImportSave.IsEnabled = False
             Else
