@@ -515,7 +515,8 @@ Partial Public Class PlantAssetsImportPage
 
                 ' Clear empty values
                 If IsDBNull(dr("Supplier")) = True Then dr("Supplier") = ""
-                If IsDBNull(dr("TagNo")) = True Then dr("TagNo") = ""
+                ' An empty TagNo stays DBNull: writing "" into a second row would break the
+                ' unique TagNo constraint. The checks below read it with Convert.ToString.
                 If IsDBNull(dr("TagName")) = True Then dr("TagName") = ""
                 If IsDBNull(dr("Category")) = True Then dr("Category") = ""
                 If IsDBNull(dr("Location")) = True Then dr("Location") = ""
@@ -547,12 +548,12 @@ Partial Public Class PlantAssetsImportPage
                 End If
 
                 ' Validate TagNO -doesn't overlap here
-                If dr("TagNo") = "" Then
+                If Convert.ToString(dr("TagNo")) = "" Then
                     dr.SetColumnError("TagNo", "TagNo is blank")
                 End If
 
                 ' Under Option Compare Text this is a plain non-empty test.
-                If dr("TagNo") > "" Then
+                If Convert.ToString(dr("TagNo")) > "" Then
                     PlantTestData.Clear()
                     PlantTestData = proxy.PlantEquipTagValidate(dr("TagNo"), My.Settings.UserID, m_UserS).Copy()
                     ' Exactly one row returned means the tag is already stored on the server.
