@@ -1253,7 +1253,7 @@ Partial Public Class PurchaseLinesPage
             Dim startNewTable As Boolean = True
             Dim blnHasContractNo As Boolean = False
             For ctr As Integer = 0 To m_dtRecords.Rows.Count - 1
-                If m_dtRecords.Rows(ctr)("ContractNo") <> "" Then
+                If m_dtRecords.Rows(ctr)("ContractNo").ToString <> "" Then
                     blnHasContractNo = True
                 End If
             Next
@@ -1383,7 +1383,7 @@ Partial Public Class PurchaseLinesPage
                     tc.BackColor = System.Drawing.Color.White
                     txt = tc.AddText()
                     txt.Style = stylecolHead
-                    txt.AddContent(m_dtRecords.Rows(ctr)("ContractNo"))
+                    txt.AddContent(m_dtRecords.Rows(ctr)("ContractNo").ToString)
                     txt.Alignment = CType(0, Obmevel.Drawing.Layout.TextAlignment)
                 End If
                 tc = tr.AddCell
