@@ -260,8 +260,16 @@ Partial Public Class ProdOrderStatPage
         wProxy = ChannelFactoryOp.CreateChannel()
         ' dsHdr keeps this result. readOrderHeaderDetails1 later reads its third table for the
         ' stock summary.
-        dsHdr = wProxy.ItemHeaderPlus(itemno, My.Settings.UserID, m_UserS)
-        CType(wProxy, ICommunicationObject).Close()
+        Try
+            dsHdr = wProxy.ItemHeaderPlus(itemno, My.Settings.UserID, m_UserS)
+            CType(wProxy, ICommunicationObject).Close()
+        Catch ex As Exception
+            ' m_itemNoFilter stays False, as when the item is not found.
+            CType(wProxy, ICommunicationObject).Abort()
+            Dim msg As String = Title & " , " & "Error  - unable to load item details"
+            WriteMsg(msg, ex, False)
+            Exit Sub
+        End Try
 
         If dsHdr.Tables.Count >= 1 Then
             If dsHdr.Tables(0).Rows.Count = 1 Then
