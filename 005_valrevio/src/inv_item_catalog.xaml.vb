@@ -2054,7 +2054,8 @@ Public Class ItemCatalogPage
 
         saveKeys()
 
-        RemoveHandler m_navigationService.Navigating, AddressOf NavigationService_Navigating
+        ' The field stays Nothing when Page_Loaded stopped before adding the handler.
+        If m_navigationService IsNot Nothing Then RemoveHandler m_navigationService.Navigating, AddressOf NavigationService_Navigating
     End Sub
 
     ''' <summary>
